@@ -1,0 +1,12 @@
+namespace MelviNor
+{
+	/// <summary>
+	/// Summary description for CSearchSql.
+	/// </summary>
+	class CSearchSQL
+	{
+		public CSearchSQL()
+		{
+		}
+	}
+}

@@ -1,0 +1,23 @@
+using System;
+using System.Runtime.Serialization;
+using ObmeVo.Insurance.Experience.Extensions;
+
+namespace ObmeVo.Insurance.Policy.XSet
+{
+	/// <summary>
+	/// Only link ids are carried; the row records a hired or borrowed relation and no detail of its
+	/// own.
+	/// </summary>
+	[DataContract]
+	public class CommlHiredBorrowedRow : XSetRow
+	{
+		[DataMember]
+		public Nullable<int> ParentXSETID { get; set; }
+
+		[DataMember]
+		public Nullable<int> LinkInd { get; set; }
+
+		[DataMember]
+		public Nullable<int> PKGRefXSETID { get; set; }
+	}
+}

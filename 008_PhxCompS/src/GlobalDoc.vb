@@ -1,0 +1,4 @@
+Imports System.Runtime.InteropServices
+
+<Assembly: ComVisible(True)>
+<Assembly: CLSCompliant(True)> 

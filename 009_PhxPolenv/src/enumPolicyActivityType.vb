@@ -1,0 +1,9 @@
+''' <summary>
+''' Activity log levels numbered from 1: success 1, warn 2, fail 3, debug 4.
+''' </summary>
+Public Enum enumPolicyActivityType
+  ipSuccess = 1
+  ipWarn
+  ipFail
+  ipDebug
+End Enum

@@ -1,0 +1,10 @@
+namespace ZENNEZO
+{
+    /// <summary>
+    /// Holds no members.
+    /// </summary>
+    class CError
+    {
+
+    }
+}
