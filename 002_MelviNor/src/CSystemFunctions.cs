@@ -21,7 +21,7 @@ namespace MelviNor
 				// i % 4096 wraps past the top, so a start of 4000 tries 4000 to 4095 and then 0
 				// onward; 4095 candidates are tried in all.
 				string sName = (i % 4096).ToString();
-				sName = (3 - sName.Length).ToString("0") + sName;
+				sName = sName.PadLeft(3, '0');
 				string sPathTemp = BuildPath(sPath, "dir" + sName + ".tmp");
 				if(! System.IO.Directory.Exists(sPathTemp))
 				{

@@ -28,7 +28,7 @@ namespace MelviNor
 			string sBuffer = new string(' ', MAX_PATH);
 
 			// Pass the buffer size.
-			lResult = apiGetTempPath(MAX_PATH, sBuffer);
+			sBuffer = System.IO.Path.GetTempPath();
 			return SYS_NTrim(sBuffer);
 		}
 

@@ -1,6 +1,5 @@
 using System;
 using System.Runtime.Serialization;
-using ObmeVo.Insurance.Experience.Extensions;
 
 namespace ObmeVo.Insurance.Policy.XSet
 {

@@ -1,15 +1,9 @@
 using System;
 using System.Collections.Generic;
 using System.Xml.Serialization;
-using Ralmerio.ServiceFramework;
-using Ralmerio.ServiceFramework.Client;
-using ObmeVo.InsuredPortal.InsuredServices;
 using System.ServiceModel;
 using System.Runtime.Serialization;
-using ObmeVo.WebServices.Framework;
 using System.Security;
-using ObmeVo.Util;
-using ObmeVo.LogInterface;
 
 
 namespace ObmeVo.Insurance.Policy.XSet

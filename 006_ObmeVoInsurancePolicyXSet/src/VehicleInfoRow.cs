@@ -1,6 +1,5 @@
 using System;
 using System.Runtime.Serialization;
-using ObmeVo.Common.Data;
 
 namespace ObmeVo.Insurance.Policy.XSet
 {

@@ -2,7 +2,6 @@ using System;
 using ADODB;
 using VBA;
 using TALROVEX;
-using CalroVan;
 
 namespace TalleVo
 {
