@@ -62,7 +62,6 @@ namespace ObmeVo
                             default:
                                 throw new ArgumentException("Invalid authentication mode: " + authentication.ToString());
                         }
-                        securityMode = SecurityMode.Message;
                         break;
                     default:
                         throw new ArgumentException("Invalid transport: " + transport.ToString());
