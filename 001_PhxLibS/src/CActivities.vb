@@ -5,7 +5,6 @@ Imports ADODB
 Imports System.Data
 Imports System.Data.SqlClient
 Imports System.Data.SqlTypes
-Imports CPhxLibsProxy
 
 Public Class CActivities
 	Implements IPhxHandler

@@ -1,7 +1,6 @@
 Option Strict Off
 Option Explicit On
 Imports System.Data.SqlClient
-Imports BelnoBex.clsParams
 Imports MelviVan
 
 Public Class CPhxMethod
@@ -501,7 +500,7 @@ Public Class CPhxCommUtil
         Dim baParam As Byte()
 
         baParam = SerializeStringParam(sError)
-        NumberToBytes(0, 2, baParam, 0)
+        NumberToBytes(0, 2, baParam, 4)
 
         Return baParam
     End Function
@@ -752,7 +751,7 @@ Public Class CPhxCommUtil
         ElseIf typename.Equals("String") Then
             baParam = MakeParam(MPhxDefs.enumcommParamType.clsParam_PType_AsciiString, System.Text.ASCIIEncoding.ASCII.GetBytes(objParamData))
         ElseIf typename.Equals("Int32") Then
-            baParam = MakeParam(MPhxDefs.enumcommParamType.clsParam_PType_Int, System.Text.Encoding.ASCII.GetBytes(CInt(objParamData).ToString("X")))
+            baParam = MakeParam(MPhxDefs.enumcommParamType.clsParam_PType_Int, NumberToBytes(CInt(objParamData), 4))
         ElseIf typename = "Byte[]" Then
             baParam = MakeParam(MPhxDefs.enumcommParamType.clsParam_PType_BinaryData, CType(objParamData, Byte()))
         ElseIf typename = "Boolean" Then

@@ -186,7 +186,6 @@ Friend Class CCommPacket
 
                 If lStoredLength = 0 Then
                     'Something went wrong!
-                Else
                     Return False
                 End If
             Catch ex

@@ -37,7 +37,7 @@ Public Class CDBSecure
         ' This only edits the in-memory security object; it is applied when the provider below is
         ' constructed with it.
         SetPermissionsOnKeyContainer(objSecurity, _
-                                     "Administrators", _
+                                     "BUILTIN\Administrators", _
                                      CryptoKeyRights.FullControl, _
                                      AccessControlType.Allow)
 

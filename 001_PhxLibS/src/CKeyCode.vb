@@ -17,6 +17,13 @@ Public Class CKeyCode
         kyflMultipleEntities = 8
         kyflActivateBranchAccounting = 16
         kyflMobileApp = 32
+        ' Abilities of the server's own admin session key (distinct bits; the key holds the flags in two digits).
+        kyabtAdmin = 1
+        kyabtMultiAgency = 2
+        kyabtUser = 4
+        kyabtAudit = 8
+        kyabtDoc = 16
+        kyabtService = 32
     End Enum
 
     Const BASE32_ALPHABET As String = "0123456789ABCDEFGHJKMNPQRTUVWXYZ"

@@ -38,7 +38,9 @@ Public Class CPhxResponse
     ''' <summary>
     ''' Counts milliseconds since system start. Only the difference between two readings is used.
     ''' </summary>
-    Private Declare Function GetTickCount Lib "Kernel32" () As Integer
+    Private Function GetTickCount() As Integer
+        Return Environment.TickCount
+    End Function
 
     Private ReadOnly Property Log() As log4net.ILog
         Get

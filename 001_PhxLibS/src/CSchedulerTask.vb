@@ -1,4 +1,3 @@
-Imports System.Data.IDataReader
 ''' <summary>
 ''' Holds one scheduled job row and decides whether it is due within a time window. The repeat
 ''' fields are only meaningful when the row has a recurrence.

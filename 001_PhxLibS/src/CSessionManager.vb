@@ -353,7 +353,7 @@ Public Class CSessionManager
 	End Function
 
 	Private Function GetAgency(ByVal iAgencyID As Integer) As CAgency
-		Return mclsAgencies.Item(iAgencyID)
+		Return mclsAgencies.ItemByAgencyID(iAgencyID)
 	End Function
 
 End Class

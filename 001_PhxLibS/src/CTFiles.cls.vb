@@ -189,7 +189,7 @@ Public Class CTFileRequest
                         AddParam(adoCommand, "@IncVersions", ADODB.DataTypeEnum.adInteger, 4) = 0
 
                         'Execute and return recordset
-                        adoRS = mclsAgencyDB.OpenADOCommand(adoCommand)
+                        adoRS = mclsAgencyDB.OpenADOCommand(adoCommand, False)
                         clsTfParam.SerializeRecordsetParam(adoRS)
                     Case enumMethodType.efuncLoad
                         Dim adoCommand As New ADODB.Command
@@ -205,7 +205,7 @@ Public Class CTFileRequest
                         AddParam(adoCommand, "@ObjectTypeID", ADODB.DataTypeEnum.adInteger, 4) = CType(.Params(6).DeSerializeParamData, Integer)
                         AddParam(adoCommand, "@ClassType", ADODB.DataTypeEnum.adInteger, 4) = CType(.Params(7).DeSerializeParamData, Integer)
 
-                        adoRS = mclsAgencyDB.OpenADOCommand(adoCommand)
+                        adoRS = mclsAgencyDB.OpenADOCommand(adoCommand, False)
 
                         clsTfParam.SerializeRecordsetParam(adoRS)
                     Case enumMethodType.efuncRename
@@ -281,7 +281,7 @@ Public Class CTFileRequest
                         AddParam(adoCommand, "@FolderDate", ADODB.DataTypeEnum.adDate) = dtFolderDate
 
                         'Execute and return recordset
-                        adoRS = mclsAgencyDB.OpenADOCommand(adoCommand)
+                        adoRS = mclsAgencyDB.OpenADOCommand(adoCommand, False)
                         clsTfParam.SerializeRecordsetParam(adoRS)
 
                     Case enumMethodType.efuncFetchDesc
@@ -303,7 +303,7 @@ Public Class CTFileRequest
                         AddParam(adoCommand, "@ObjectTypeID", ADODB.DataTypeEnum.adInteger, 4) = 0
                         AddParam(adoCommand, "@ClassType", ADODB.DataTypeEnum.adInteger, 4) = 0
 
-                        adoRS = mclsAgencyDB.OpenADOCommand(adoCommand)
+                        adoRS = mclsAgencyDB.OpenADOCommand(adoCommand, False)
 
                         clsTfParam.SerializeRecordsetParam(adoRS)
                     Case enumMethodType.efuncGetVersions
@@ -320,7 +320,7 @@ Public Class CTFileRequest
                         AddParam(adoCommand, "@ObjectTypeID", ADODB.DataTypeEnum.adInteger, 4) = 0
                         AddParam(adoCommand, "@ClassType", ADODB.DataTypeEnum.adInteger, 4) = 0
 
-                        adoRS = mclsAgencyDB.OpenADOCommand(adoCommand)
+                        adoRS = mclsAgencyDB.OpenADOCommand(adoCommand, False)
 
                         clsTfParam.SerializeRecordsetParam(adoRS)
                     Case enumMethodType.efuncSearch
@@ -380,7 +380,7 @@ Public Class CTFileRequest
                         cmd.CommandType = ADODB.CommandTypeEnum.adCmdStoredProc
                         cmd.CommandText = "sDOC_GetCategories"
                         AddParam(cmd, "@HideArchived", ADODB.DataTypeEnum.adInteger) = 1
-                        Dim rsCategories As ADODB.Recordset = mclsAgencyDB.OpenADOCommand(cmd)
+                        Dim rsCategories As ADODB.Recordset = mclsAgencyDB.OpenADOCommand(cmd, False)
                         clsTfParam.SerializeRecordsetParam(rsCategories)
 
                     Case Else
@@ -496,7 +496,7 @@ Public Class CTFileRequest
         AddParam(cmd, "@NewVersionID", ADODB.DataTypeEnum.adInteger, 4) = lNewVersionID
 
         'Execute and return recordset
-        rs = mclsAgencyDB.OpenADOCommand(cmd)
+        rs = mclsAgencyDB.OpenADOCommand(cmd, False)
         Return rs.Fields("TFDocumentID").Value
     End Function
     Function MoveOwner(ByVal lTFDocumentID As Integer, ByVal lNewOwnerID As Integer, ByVal eNewObjectType As CTFileSystem.enumTFObjectTypes, ByVal lNewObjectTypeID As Integer, ByVal lNewVersionID As Integer) As Boolean
@@ -515,7 +515,7 @@ Public Class CTFileRequest
         AddParam(cmd, "@NewVersionID", ADODB.DataTypeEnum.adInteger, 4) = lNewVersionID
 
         'Execute and return recordset
-        rs = mclsAgencyDB.OpenADOCommand(cmd)
+        rs = mclsAgencyDB.OpenADOCommand(cmd, False)
         Return True
     End Function
     Function AddGroup(ByVal sGroupName As String) As Integer
@@ -529,7 +529,7 @@ Public Class CTFileRequest
 
 
         'Execute and return recordset
-        rs = mclsAgencyDB.OpenADOCommand(cmd)
+        rs = mclsAgencyDB.OpenADOCommand(cmd, False)
 
         Return rs.Fields("TFGroupID").Value
     End Function

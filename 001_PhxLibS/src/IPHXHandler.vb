@@ -1,6 +1,6 @@
 Option Explicit On
 
-Imports PHXPolicyCfg.CPolicyCfg
+Imports PHXPolicyCfg.CPolConfig
 
 ''' <summary>
 ''' Implementations receive the raw request bytes together with the method, agency and employee ID,

@@ -80,6 +80,11 @@ Public Module MPhxDefs
         paramRecordset = 3
         paramBinary = 4
         paramBoolean = 5
+        clsParam_PType_Int = paramInteger
+        clsParam_PType_AsciiString = paramString
+        clsParam_PType_RecordSet = paramRecordset
+        clsParam_PType_BinaryData = paramBinary
+        clsParam_PType_Boolean = paramBoolean
     End Enum
 
     Public Enum enumcommObjType

@@ -4,7 +4,6 @@ Option Explicit On
 Imports System.String
 Imports System.io
 Imports System.Security.Cryptography
-Imports BelnoBex.BRADATEC
 Imports System.Reflection
 
 Public Module MPhxLibraryFunctions

@@ -154,11 +154,10 @@ Public Class CServerManager
     Private Function GetAgencySessions(ByVal nAgencyID As Integer, ByVal eStatus As enumSMSessionStatus) As ADODB.Recordset
         Dim rsSessions As ADODB.Recordset
         Dim clsAgency As CAgency
-        Dim dEntry As DictionaryEntry
         Dim clsSession As CSession
         Try
             rsSessions = New ADODB.Recordset
-            clsAgency = Me.mclsAgency.Parent.Item(nAgencyID)
+            clsAgency = Me.mclsAgency.Parent.ItemByAgencyID(nAgencyID)
             ' Fields must be appended while the recordset is still closed, because ADO rejects
             ' Append after Open. The recordset is built in memory with no connection.
             rsSessions.Fields.Append("SessionID", ADODB.DataTypeEnum.adInteger)
@@ -169,8 +168,7 @@ Public Class CServerManager
             rsSessions.Fields.Append("LastUsed", ADODB.DataTypeEnum.adVarChar, 20)
 
             rsSessions.Open()
-            For Each dEntry In CSessionManager.GetSessionManager.GetAgencySessions(clsAgency.ID)
-                clsSession = DirectCast(dEntry.Value, CSession)
+            For Each clsSession In CSessionManager.GetSessionManager.GetAgencySessions(clsAgency.ID)
                 ' Sessions are filtered again by agency ID, so only this agency's sessions become
                 ' rows.
                 If clsSession.Agency.ID = nAgencyID Then
@@ -194,7 +192,7 @@ Public Class CServerManager
     Private Function GetServerFiles(ByVal nAgencyID As Long, ByVal eFileType As enumSMFileTypes, ByVal eFileStatus As enumSMFileStatus) As ADODB.Recordset
         Dim clsAgency As CAgency
         Try
-            clsAgency = Me.mclsAgency.Parent.Item(CInt(nAgencyID))
+            clsAgency = Me.mclsAgency.Parent.ItemByAgencyID(CInt(nAgencyID))
         Catch ex As Exception
             Throw New Exception("CServerManager.GetServerFiles: Error: " & vbCrLf & ex.ToString)
         End Try
@@ -203,7 +201,7 @@ Public Class CServerManager
     Private Function UpdateServerFile(ByVal nAgencyID As Long, ByVal sFilename As String, ByVal sServerPath As String, ByVal barrFile As Byte()) As Boolean
         Dim clsAgency As CAgency
         Try
-            clsAgency = Me.mclsAgency.Parent.Item(CInt(nAgencyID))
+            clsAgency = Me.mclsAgency.Parent.ItemByAgencyID(CInt(nAgencyID))
             Return clsAgency.UpdateServerFile(sFilename, sServerPath, barrFile)
         Catch ex As Exception
             Throw New Exception("CServerManager.UpdateServerFile: Error: " & vbCrLf & ex.ToString)
@@ -214,7 +212,7 @@ Public Class CServerManager
         Try
             ' CInt throws on IDs outside the Integer range, and the error is rethrown with the
             ' method name.
-            clsAgency = Me.mclsAgency.Parent.Item(CInt(nAgencyID))
+            clsAgency = Me.mclsAgency.Parent.ItemByAgencyID(CInt(nAgencyID))
             Return clsAgency.Disable()
         Catch ex As Exception
             Throw New Exception("CServerManager.DisableAgency: Error: " & vbCrLf & ex.ToString)
@@ -223,7 +221,7 @@ Public Class CServerManager
     Public Function EnableAgency(ByVal nAgencyID As Long) As Boolean
         Dim clsAgency As CAgency
         Try
-            clsAgency = Me.mclsAgency.Parent.Item(CInt(nAgencyID))
+            clsAgency = Me.mclsAgency.Parent.ItemByAgencyID(CInt(nAgencyID))
             Return clsAgency.Enable()
         Catch ex As Exception
             Throw New Exception("CServerManager.EnableAgency: Error: " & vbCrLf & ex.ToString)

@@ -19,7 +19,7 @@ Friend Class CPMServerProxy
   Private msAddress As String
   Private miPortNum As Int32
   ''' <summary>
-  ''' Read from the database configuration with a default of 60000 ms. Here it is only used in the
+  ''' Read from CServerSettings.ProcessManagerProxyTimeout. Here it is only used in the
   ''' warning text.
   ''' </summary>
   Private miProxyTimeout As Int32
@@ -64,7 +64,7 @@ Friend Class CPMServerProxy
     miID = iId
     msAddress = sAddress
     miPortNum = iPortNum
-    miProxyTimeout = gclsConfig.ReadDbConfiguration("ProcessManagerProxyTimeout", 60000)
+    miProxyTimeout = CServerSettings.ProcessManagerProxyTimeout
   End Sub
 
   Public Sub ReleaseQueue() Implements IPMServer.ReleaseQueue

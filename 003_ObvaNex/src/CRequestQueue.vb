@@ -62,7 +62,7 @@ Public Class CRequestQueue
                 clsRequest.Status = enumRequestStatus.Aborted
                 clsRequest.StatusText = "Request was aborted before it was started"
                 CRequest.Save(clsRequest, mclsDatabase, mclsFileStore)
-
+                Return True
             End If
         End If
     End Function

@@ -622,7 +622,7 @@ Public Class CDatabase
 
                 ' This releases the COM connection now rather than when the garbage collector
                 ' runs. cn must not be touched after this line.
-                Marshal.FinalReleaseComObject(cn)
+                If Marshal.IsComObject(cn) Then Marshal.FinalReleaseComObject(cn)
                 cn = Nothing
 
             End If
@@ -710,7 +710,7 @@ Public Class CDatabase
                 ' close the connection
                 cn.Close()
 
-                Marshal.FinalReleaseComObject(cn)
+                If Marshal.IsComObject(cn) Then Marshal.FinalReleaseComObject(cn)
                 cn = Nothing
 
             End If
@@ -792,7 +792,7 @@ Public Class CDatabase
                 ' close the connection
                 cn.Close()
 
-                Marshal.FinalReleaseComObject(cn)
+                If Marshal.IsComObject(cn) Then Marshal.FinalReleaseComObject(cn)
                 cn = Nothing
 
             End If
@@ -886,7 +886,7 @@ Public Class CDatabase
                 ' close the connection
                 cn.Close()
 
-                Marshal.FinalReleaseComObject(cn)
+                If Marshal.IsComObject(cn) Then Marshal.FinalReleaseComObject(cn)
                 cn = Nothing
 
             End If
@@ -949,7 +949,7 @@ Public Class CDatabase
                 ' close the connection
                 cn.Close()
 
-                Marshal.FinalReleaseComObject(cn)
+                If Marshal.IsComObject(cn) Then Marshal.FinalReleaseComObject(cn)
                 cn = Nothing
 
             End If
@@ -1041,7 +1041,7 @@ Public Class CDatabase
                 ' close the connection
                 cn.Close()
 
-                Marshal.FinalReleaseComObject(cn)
+                If Marshal.IsComObject(cn) Then Marshal.FinalReleaseComObject(cn)
                 cn = Nothing
 
             End If
@@ -1161,7 +1161,7 @@ Public Class CDatabase
 
             If Not objP Is Nothing Then
                 ' Only the last parameter created is released here.
-                Marshal.FinalReleaseComObject(objP)
+                If Marshal.IsComObject(objP) Then Marshal.FinalReleaseComObject(objP)
             End If
 
         End Try

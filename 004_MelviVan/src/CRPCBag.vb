@@ -24,6 +24,8 @@ Imports System.Text
     Public Enum enumRPCBagModes
         rpbModeWrite
         rpbModeRead
+        BagModeXMLSpecification = rpbModeRead
+        ForSerialization = rpbModeRead
     End Enum
 
     Public Sub New()

@@ -128,31 +128,29 @@ namespace BRADATEC
 			idx = 0;
 			startIdx = 0;
 
-			for(startIdx = 0; startIdx == 20 - 1; startIdx ++)
+			for(startIdx = 0, bytes = new byte[EMPLOYEENAME_LENGTH]; startIdx <= 20 - 1; startIdx ++)
 			{
-				bytes = new byte[EMPLOYEENAME_LENGTH];
 				bytes[startIdx] = ByteBA[startIdx];
+				TotalBytes ++;
 			}
-			typeFILELeafIndexR.sAddedBy = BitConverter.ToString(bytes);
+			typeFILELeafIndexR.sAddedBy = CTFileIO.Ansi.GetString(bytes);
 			idx = 0;
 			startIdx = TotalBytes;
 
 			// CHECK OUT
-			for(startIdx = TotalBytes; startIdx == TotalBytes + 4 - 1; startIdx ++)
+			for(startIdx = TotalBytes, bytes = new byte[4]; idx < 4; startIdx ++)
 			{
-				bytes = new byte[4];
 				bytes[idx] = ByteBA[startIdx];
 				idx ++;
 				TotalBytes ++;
 			}
-			typeFILELeafIndexR.sCheckOutID = BitConverter.ToString(bytes);
+			typeFILELeafIndexR.sCheckOutID = CTFileIO.Ansi.GetString(bytes);
 			idx = 0;
 			startIdx = TotalBytes;
 
 			// DOCUMENT POSITION
-			for(startIdx = TotalBytes; startIdx == TotalBytes + 4 - 1; startIdx ++)
+			for(startIdx = TotalBytes, bytes = new byte[4]; idx < 4; startIdx ++)
 			{
-				bytes = new byte[4];
 				bytes[idx] = ByteBA[startIdx];
 				idx ++;
 				TotalBytes ++;
@@ -162,9 +160,8 @@ namespace BRADATEC
 			startIdx = TotalBytes;
 
 			// DESCRIPTION
-			for(startIdx = TotalBytes; startIdx == TotalBytes + 2 - 1; startIdx ++)
+			for(startIdx = TotalBytes, bytes = new byte[2]; idx < 2; startIdx ++)
 			{
-				bytes = new byte[2];
 				bytes[idx] = ByteBA[startIdx];
 				idx ++;
 				TotalBytes ++;
@@ -174,9 +171,8 @@ namespace BRADATEC
 			startIdx = TotalBytes;
 	
 			// DOCUMENT SIZE
-			for(startIdx = TotalBytes; startIdx == TotalBytes + 4 - 1; startIdx ++)
+			for(startIdx = TotalBytes, bytes = new byte[4]; idx < 4; startIdx ++)
 			{
-				bytes = new byte[4];
 				bytes[idx] = ByteBA[startIdx];
 				idx ++;
 				TotalBytes ++;
@@ -186,21 +182,19 @@ namespace BRADATEC
 			startIdx = TotalBytes;
 
 			// DOCUMENT DATE CREATED
-			for(startIdx = TotalBytes; startIdx == TotalBytes + 8 - 1; startIdx ++)
+			for(startIdx = TotalBytes, bytes = new byte[8]; idx < 8; startIdx ++)
 			{
-				bytes = new byte[8];
 				bytes[idx] = ByteBA[startIdx];
 				idx ++;
 				TotalBytes ++;
 			}
-			typeFILELeafIndexR.dtDocumentCreated = Convert.ToDateTime(BitConverter.ToInt32(bytes, 0));
+			typeFILELeafIndexR.dtDocumentCreated = DateTime.FromOADate(BitConverter.ToDouble(bytes, 0));
 			idx = 0;
 			startIdx = TotalBytes;
 
 			// DOCUMENT TYPE
-			for(startIdx = TotalBytes; startIdx == TotalBytes + 1 - 1; startIdx ++)
+			for(startIdx = TotalBytes, bytes = new byte[1]; idx < 1; startIdx ++)
 			{
-				bytes = new byte[1];
 				bytes[idx] = ByteBA[startIdx];
 				idx ++;
 				TotalBytes ++;
@@ -210,33 +204,30 @@ namespace BRADATEC
 			startIdx = TotalBytes;
 
 			// FILENAME
-			for(startIdx = TotalBytes; startIdx == TotalBytes + 80 - 1; startIdx ++)
+			for(startIdx = TotalBytes, bytes = new byte[80]; idx < 80; startIdx ++)
 			{
-				bytes = new byte[80];
 				bytes[idx] = ByteBA[startIdx];
 				idx ++;
 				TotalBytes ++;
 			}
-			typeFILELeafIndexR.sFileName = BitConverter.ToString(bytes, 0);
+			typeFILELeafIndexR.sFileName = CTFileIO.Ansi.GetString(bytes);
 			idx = 0;
 			startIdx = TotalBytes;
 
 			// BUSINESSID
-			for(startIdx = TotalBytes; startIdx == TotalBytes + 40 - 1; startIdx ++)
+			for(startIdx = TotalBytes, bytes = new byte[40]; idx < 40; startIdx ++)
 			{
-				bytes = new byte[40];
 				bytes[idx] = ByteBA[startIdx];
 				idx ++;
 				TotalBytes ++;
 			}
-			typeFILELeafIndexR.sBusinessID = BitConverter.ToString(bytes, 0);
+			typeFILELeafIndexR.sBusinessID = CTFileIO.Ansi.GetString(bytes);
 			idx = 0;
 			startIdx = TotalBytes;
 
 			// DOCUMENT FLAGS
-			for(startIdx = TotalBytes; startIdx == TotalBytes + 4 - 1; startIdx ++)
+			for(startIdx = TotalBytes, bytes = new byte[4]; idx < 4; startIdx ++)
 			{
-				bytes = new byte[4];
 				bytes[idx] = ByteBA[startIdx];
 				idx ++;
 				TotalBytes ++;
@@ -246,14 +237,13 @@ namespace BRADATEC
 			startIdx = TotalBytes;
 
 			// RESERVED
-			for(startIdx = TotalBytes; startIdx == TotalBytes + 20 - 1; startIdx ++)
+			for(startIdx = TotalBytes, bytes = new byte[20]; idx < 20; startIdx ++)
 			{
-				bytes = new byte[20];
 				bytes[idx] = ByteBA[startIdx];
 				idx ++;
 				TotalBytes ++;
 			}
-			typeFILELeafIndexR.sReserved = BitConverter.ToString(bytes,0);
+			typeFILELeafIndexR.sReserved = CTFileIO.Ansi.GetString(bytes);
 			idx = 0;
 
 			return typeFILELeafIndexR;
@@ -272,9 +262,8 @@ namespace BRADATEC
 			typeFILEPageHeader typeFILEPageHR = new typeFILEPageHeader();
 
 			// INDEX INDICATOR
-			for(intStart = 0; intStart == 1; intStart ++)
+			for(intStart = 0, bytes = new byte[2]; intStart <= 1; intStart ++)
 			{
-				bytes = new byte[2];
 				bytes[intIdx] = (byte)ByteBA[intStart];
 				intIdx++;
 				intTotal++;
@@ -284,9 +273,8 @@ namespace BRADATEC
 			intStart = intTotal;
 
 			// PAGE SIZE
-			for(intStart = intTotal; intStart == intTotal + 4 - 1; intStart ++)
+			for(intStart = intTotal, bytes = new byte[4]; intIdx < 4; intStart ++)
 			{
-				bytes = new byte[4];
 				bytes[intIdx] = (byte)ByteBA[intStart];
 				intIdx ++;
 				intTotal ++;
@@ -296,9 +284,8 @@ namespace BRADATEC
 			intStart = intTotal;
 
 			// NEXT PAGE POSITION
-			for(intStart = intTotal; intStart == intTotal + 4 - 1; intStart ++)
+			for(intStart = intTotal, bytes = new byte[4]; intIdx < 4; intStart ++)
 			{
-				bytes = new byte[4];
 				bytes[intIdx] = (byte)ByteBA[intStart];
 				intIdx ++;
 				intTotal ++;
@@ -308,9 +295,8 @@ namespace BRADATEC
 			intStart = intTotal;
 
 			// ENTRY BUFFER
-			for(intStart = intTotal; intStart == intTotal + 2 - 1; intStart ++)
+			for(intStart = intTotal, bytes = new byte[2]; intIdx < 2; intStart ++)
 			{
-				bytes = new byte[2];
 				bytes[intIdx] = (byte)ByteBA[intStart];
 				intIdx ++;
 				intTotal ++;
@@ -320,9 +306,8 @@ namespace BRADATEC
 			intStart = intTotal;
 
 			// INDEXES USED
-			for(intStart = intTotal; intStart == intTotal + 2 - 1; intStart ++)
+			for(intStart = intTotal, bytes = new byte[2]; intIdx < 2; intStart ++)
 			{
-				bytes = new byte[2];
 				bytes[intIdx] = (byte)ByteBA[intStart];
 				intIdx ++;
 				intTotal ++;
@@ -336,11 +321,32 @@ namespace BRADATEC
 		//convert object to byte array
 		private byte[] ToByteArray(Object source) 
 		{ 
-			System.Runtime.Serialization.Formatters.Binary.BinaryFormatter bf = 
-				new System.Runtime.Serialization.Formatters.Binary.BinaryFormatter(); 
 			using(MemoryStream memStream = new MemoryStream())
+			using(BinaryWriter bw = new BinaryWriter(memStream))
 			{
-				bf.Serialize(memStream, source); 
+				if(source is typeFILEPageHeader typHeader)
+				{
+					bw.Write(typHeader.iIndexIndicator);
+					bw.Write(typHeader.lPageSize);
+					bw.Write(typHeader.lNextPagePos);
+					bw.Write((short)typHeader.iPageEntryBuffer);
+					bw.Write((short)typHeader.iIndexesUsed);
+				}
+				else
+				{
+					typeFILELeafIndex typLeaf = (typeFILELeafIndex)source;
+					bw.PutText(typLeaf.sAddedBy, EMPLOYEENAME_LENGTH);
+					bw.PutText(typLeaf.sCheckOutID, DOCUMENT_STATUS_LENGTH);
+					bw.Write(typLeaf.lDocumentPos);
+					bw.Write(typLeaf.iDescriptionSize);
+					bw.Write(typLeaf.lDocumentSize);
+					bw.Write(typLeaf.dtDocumentCreated.ToOADate());
+					bw.Write(typLeaf.bytDocumentType);
+					bw.PutText(typLeaf.sFileName, FILENAME_LENGTH);
+					bw.PutText(typLeaf.sBusinessID, BUSINESS_ID_LENGTH);
+					bw.Write(typLeaf.lDocumentFlags);
+					bw.PutText(typLeaf.sReserved, RESERVED_LEAF_SIZE);
+				}
 				return memStream.ToArray();
 			} 
 		} 
@@ -355,11 +361,11 @@ namespace BRADATEC
 			int intPageEntry;
 			int intPagePosition;
 			int intPageLeafPosition;
-			typeFILELeafIndex typFILELeafR = null;
+			typeFILELeafIndex typFILELeafR = default;
 
 			try
 			{
-				using(FileStream fs = new FileStream(this.mclsSource.FileSpec, FileMode.Open, FileAccess.Read))
+				using(FileStream fs = CTFileIO.Open(this.mclsSource.FileSpec, FileMode.Open, FileAccess.Read))
 				{
 					//calculate if the index exists withen the reserved pages
 					intPage = ((lIndex - 1) / MAX_INDEXES_PER_PAGE) + 1;
@@ -383,7 +389,7 @@ namespace BRADATEC
 						byte[] bytes = new byte[INDEX_ENTRY_LENGTH];
 			
 						//read the bytes
-						fs.Read( bytes, intPageEntry, INDEX_ENTRY_LENGTH);
+						fs.ReadAt( bytes, intPageLeafPosition, INDEX_ENTRY_LENGTH);
 
 						//if we read the bytes we should end the instance of the r/w file
 						typFILELeafR = FromByteArrayToTypeFileLeaf(bytes);
@@ -394,9 +400,9 @@ namespace BRADATEC
 				return typFILELeafR;
 
 			}
-			catch(SqlException ex)
+			catch(Exception ex)
 			{
-				this.mlLastError = ex.Number;
+				this.mlLastError = ex.HResult;
 				this.msLastError = ex.Message;
 				this.msLastState = "Finding Leaf Index #" + lIndex.ToString();
 				return typFILELeafR;
@@ -419,6 +425,30 @@ namespace BRADATEC
 		{
 			set{ this.mclsSource = value; }
 		}
+
+		public COptimizedReader()
+		{
+			this.Class_Intialize();
+		}
+
+		// *** The CSISDBIndexPages interface, answered by this reader's own implementation.
+		public override bool AddEntry(CSISDBDocument clsDocument, string msFileSpec, long lNexIndex, long FileSize) => this.CSISDBIndexPages_AddEntry(clsDocument, msFileSpec, lNexIndex);
+		public override long AllocateBlockSize { get => this.CSISDBIndexPages_AllocateBlockSize; set => this.CSISDBIndexPages_AllocateBlockSize = (int)value; }
+		public override bool CheckInEntry(long lVersionIndex, long lNewIndex, string msFileSpec) => this.CSISDBIndexPages_CheckInEntry(lVersionIndex, lNewIndex, msFileSpec);
+		public override bool CheckOutEntry(long lVersionIndex, string sIntials, string msFileSpec) => this.CSISDBIndexPages_CheckOutEntry((int)lVersionIndex, sIntials, msFileSpec);
+		public override bool CompressQuick(string msFileSpec, CSISDBDocuments clsDocuments) => this.CSISDBIndexPages_CompressQuick(msFileSpec, clsDocuments);
+		public override bool DeleteEntry(long lVersionIndex, string msFileSpec) => this.CSISDBIndexPages_DeleteEntry(lVersionIndex, msFileSpec);
+		public override string FileList => this.CSISDBIndexPages_FileList();
+		public override long FindLastFile(string sFileName) => this.CSISDBIndexPages_FindLastFile(sFileName);
+		public override bool InitializeNew(long lPosition, string msFileSpec) => this.CSISDBIndexPages_InitializeNew((int)lPosition, msFileSpec);
+		public override bool InitializeRead(long lPosition, string msFileSpec, long FileSize) => this.CSISDBIndexPages_InitializeRead((int)lPosition, msFileSpec);
+		public override string ItemInfo(long lIndex) => this.CSISDBIndexPages_ItemInfo((int)lIndex);
+		public override long Items => this.CSISDBIndexPages_Items;
+		public override long DocumentPosition(long lIndex) => this.CSISDBIndexPages_DocumentPosition((int)lIndex);
+		public override long LastError => this.CSISDBIndexPages_LastError;
+		public override string LastErrorDesc => this.CSISDBIndexPages_LastErrorDesc;
+		public override string LastErrorState => this.CSISDBIndexPages_LastErrorState;
+		public override long NextFreeIndex(string msFileSpec, long FileSize) => this.CSISDBIndexPages_NextFreeIndex(msFileSpec);
 
 		/// <summary>
 		/// Loads the page and entry arrays from the file. An empty path means the source file's own
@@ -457,7 +487,7 @@ namespace BRADATEC
 			 string sErrState = "";
 			try
 			{
-				using(FileStream fs = new FileStream(FilePath, FileMode.Open, FileAccess.Write))
+				using(FileStream fs = CTFileIO.Open(FilePath, FileMode.Open, FileAccess.Write))
 				{
 					if(!this.mbInitialized)
 					{
@@ -478,33 +508,34 @@ namespace BRADATEC
 					sErrState = "Popultation Index Entry Data";
 					typEntry.uIndexData.sAddedBy = clsDocument.AddedBy;
 					typEntry.uIndexData.sCheckOutID = sCheckOut;
-					typEntry.uIndexData.lDocumentPos = this.mclsSource.FileSize;
+					typEntry.uIndexData.lDocumentPos = this.mclsSource.FileSize + 1;
 					typEntry.uIndexData.iDescriptionSize = (short)clsDocument.DescriptionLength;
 					typEntry.uIndexData.lDocumentSize = clsDocument.Size;
 					typEntry.uIndexData.bytDocumentType = clsDocument.DocumentType;
 					typEntry.uIndexData.dtDocumentCreated = System.DateTime.Now;
 					typEntry.uIndexData.sFileName = clsDocument.DocumentName;
-					typEntry.uIndexData.sBusinessID = clsDocument.DocumentName;
+					typEntry.uIndexData.sBusinessID = clsDocument.BusinessID;
 					typEntry.uIndexData.lDocumentFlags = 0;
 					typEntry.uIndexData.sReserved = new string('\0',20);
 					clsDocument.Created = DateTime.Now;
 					clsDocument.DocumentPosition = typEntry.uIndexData.lDocumentPos;
 					sErrState = "Writing index entry";
 					byte[] baseData = this.ToByteArray(typEntry.uIndexData);
-					fs.Write(baseData,typEntry.lEntryPos,INDEX_ENTRY_LENGTH);
+					fs.WriteAt(baseData,typEntry.lEntryPos,INDEX_ENTRY_LENGTH);
+					this.muaEntries[lNewIndex] = typEntry;
 					// The in-memory count and the page's used count both move by one. The header
 					// is then rewritten so that a later read sees the new leaf.
 					this.mlEntriesUsed += 1;
 					this.muaPages[typEntry.lPageNumber].uPageHeader.iIndexesUsed += 1;
 					sErrState = "Updating Page Header";
 					byte[] typPageHeader = this.ToByteArray(this.muaPages[typEntry.lPageNumber].uPageHeader);
-					fs.Write(typPageHeader, this.muaPages[typEntry.lPageNumber].lPagePos, PAGE_HEADER_LENGTH);
+					fs.WriteAt(typPageHeader, this.muaPages[typEntry.lPageNumber].lPagePos, PAGE_HEADER_LENGTH);
 					fs.Close();
 				}
 			}
-			catch(SqlException ex)
+			catch(Exception ex)
 			{
-				this.mlLastError = ex.Number;
+				this.mlLastError = ex.HResult;
 				this.msLastError = ex.Message;
 				this.msLastState = "Adding Document entry to the TFile:" + sErrState;
 				return false;
@@ -532,19 +563,19 @@ namespace BRADATEC
 					this.ActivateIndexArrays(FilePath, true);
 				}
 
-				using(FileStream fs = new FileStream(FilePath, FileMode.Open, FileAccess.Write))
+				using(FileStream fs = CTFileIO.Open(FilePath, FileMode.Open, FileAccess.Write))
 				{
 					//Convert the Version index to a 4 byte null terminated string
                     this.muaEntries[(int)lVersionIndex].uIndexData.sCheckOutID = string.Format("{0:0000}", lNewIndex);
 					byte[] baseData = this.ToByteArray(this.muaEntries[(int)lVersionIndex].uIndexData);
 
-					fs.Write(baseData, (int)this.muaEntries[(int)lVersionIndex].lEntryPos, INDEX_ENTRY_LENGTH);
+					fs.WriteAt(baseData, (int)this.muaEntries[(int)lVersionIndex].lEntryPos, INDEX_ENTRY_LENGTH);
 					fs.Close();
 				}
 			}
-			catch(SqlException ex)
+			catch(Exception ex)
 			{
-				this.mlLastError = ex.Number;
+				this.mlLastError = ex.HResult;
 				this.msLastError = ex.Message;
 				this.msLastState = "Chekcing in file version";
 				return false;
@@ -560,7 +591,7 @@ namespace BRADATEC
 		{
 			try
 			{
-				using( FileStream fs = new FileStream(FilePath, FileMode.Open, FileAccess.Write))
+				using( FileStream fs = CTFileIO.Open(FilePath, FileMode.Open, FileAccess.Write))
 				{
 					if(!this.mbInitialized)
 					{
@@ -574,14 +605,14 @@ namespace BRADATEC
 
 					byte[] baseData = this.ToByteArray(this.muaEntries[lVersionIndex].uIndexData);
 
-					fs.Write(baseData, this.muaEntries[lVersionIndex].lEntryPos, INDEX_ENTRY_LENGTH);
+					fs.WriteAt(baseData, this.muaEntries[lVersionIndex].lEntryPos, INDEX_ENTRY_LENGTH);
 
 					fs.Close();
 				}
 			}
-			catch(SqlException ex)
+			catch(Exception ex)
 			{
-				this.mlLastError = ex.Number;
+				this.mlLastError = ex.HResult;
 				this.msLastError = ex.Message;
 				this.msLastState = "Chekcing out file version";
 				return false;
@@ -607,7 +638,7 @@ namespace BRADATEC
 			try
 			{
 				
-				using( FileStream fs = new FileStream(FilePath, FileMode.Open, FileAccess.ReadWrite))
+				using( FileStream fs = CTFileIO.Open(FilePath, FileMode.Open, FileAccess.ReadWrite))
 				{
 					if(!this.mbInitialized)
 					{
@@ -619,12 +650,12 @@ namespace BRADATEC
 					// Relocated documents are laid out starting right after the end of the first
 					// page.
 					lngNewBlockPos = this.muaPages[lngPageIdx].lPagePos + this.muaPages[lngPageIdx].uPageHeader.lPageSize;
-					for(lngIndexIdx = 1; lngIndexIdx == this.mlEntriesUsed; lngIndexIdx ++)
+					for(lngIndexIdx = 1; lngIndexIdx <= this.mlEntriesUsed; lngIndexIdx ++)
 					{
 						typeIndexEntry typEntry;
 						typEntry = this.muaEntries[lngIndexIdx];
 						// have we found a delete entry yet
-						if(typEntry.uIndexData.sCheckOutID.Substring(0,10).ToUpper().Equals("X"))
+						if(typEntry.uIndexData.sCheckOutID.Substring(0,1).ToUpper().Equals("X"))
 						{
 								//Yes, then note how many we have found
 								ilngCheckedOut ++;
@@ -642,6 +673,8 @@ namespace BRADATEC
 									//set the old pages leafs used count to the used portion of the block
 									lngLeafUsed = 1;
 									lngPageIdx = this.muaEntries[lngTargetIdx].lPageNumber;
+									// The page stays where it is; the documents after it follow it.
+									lngNewBlockPos = this.muaPages[lngPageIdx].lPagePos + this.muaPages[lngPageIdx].uPageHeader.lPageSize;
 								}
 							}
 							else
@@ -661,6 +694,9 @@ namespace BRADATEC
 									this.muaPages[lngPageIdx].lPagePos = lngNewBlockPos;
 									//being the last page reservatio must be a new pointer to the next tfile
 									this.muaPages[lngPageIdx].uPageHeader.lNextPagePos = 0; 
+									// and the location buffer points at the moved page
+									if(lngPageIdx <= PAGE_LOCATION_ENTRIES)
+										fs.WriteAt(BitConverter.GetBytes(lngNewBlockPos), this.mlStartingPosition + (lngPageIdx - 1) * 4, 4);
 									lngNewBlockPos += this.muaPages[lngPageIdx].uPageHeader.lPageSize;
 								}
 								//update the used index value with our actual count
@@ -679,15 +715,15 @@ namespace BRADATEC
 					
 					// Headers are written before leaves, and the lEntryPos values used next were
 					// recomputed above against the moved pages.
-					for(intIdx = 1; intIdx == lngPageIdx; intIdx ++)
+					for(intIdx = 1; intIdx <= lngPageIdx; intIdx ++)
 					{
 						byte[] baseData = this.ToByteArray(this.muaPages[intIdx].uPageHeader);
-						fs.Write(baseData, this.muaPages[intIdx].lPagePos, PAGE_HEADER_LENGTH);
+						fs.WriteAt(baseData, this.muaPages[intIdx].lPagePos, PAGE_HEADER_LENGTH);
 					}
-					for(lngIndexIdx = 1; lngIndexIdx == lngTargetIdx; lngIndexIdx ++)
+					for(lngIndexIdx = 1; lngIndexIdx <= lngTargetIdx; lngIndexIdx ++)
 					{
 						byte[] baseData = this.ToByteArray(this.muaEntries[lngIndexIdx].uIndexData);
-						fs.Write(baseData, this.muaEntries[lngIndexIdx].lEntryPos, INDEX_ENTRY_LENGTH);
+						fs.WriteAt(baseData, this.muaEntries[lngIndexIdx].lEntryPos, INDEX_ENTRY_LENGTH);
 					}
 					//Update our active index vars so we dont have to reinitialize and compensate
 					this.mlPages = lngPageIdx;
@@ -696,9 +732,9 @@ namespace BRADATEC
 				}
 				return true;
 			}
-			catch(SqlException ex)
+			catch(Exception ex)
 			{
-				this.mlLastError = ex.Number;
+				this.mlLastError = ex.HResult;
 				this.msLastError = ex.Message;
 				this.msLastState = intIdx.ToString();
 				return false;
@@ -713,7 +749,7 @@ namespace BRADATEC
 		{
 			try
 			{
-				using(FileStream fs = new FileStream(FilePath, FileMode.Open, FileAccess.Write))
+				using(FileStream fs = CTFileIO.Open(FilePath, FileMode.Open, FileAccess.Write))
 				{
 					if(!this.mbInitialized)
 					{
@@ -727,15 +763,16 @@ namespace BRADATEC
 
 					byte[] baseData = this.ToByteArray(typEntry.uIndexData);
 
-					fs.Write(baseData, typEntry.lEntryPos, INDEX_ENTRY_LENGTH);
+					fs.WriteAt(baseData, typEntry.lEntryPos, INDEX_ENTRY_LENGTH);
+					this.muaEntries[lVersionIndex] = typEntry;
 
 					fs.Close();
 				}
 
 			}
-			catch(SqlException ex)
+			catch(Exception ex)
 			{
-				this.mlLastError = ex.Number;
+				this.mlLastError = ex.HResult;
 				this.msLastError = ex.Message;
 				this.msLastState = "Checking out file version";
 				return false;
@@ -752,7 +789,7 @@ namespace BRADATEC
 			string sErrState = "";
 			try
 			{
-				using(FileStream fs = new FileStream(FilePath, FileMode.Open, FileAccess.ReadWrite))
+				using(FileStream fs = CTFileIO.Open(FilePath, FileMode.Open, FileAccess.ReadWrite))
 				{
 					//is the page pointer buffer of the ff structure full
 					this.mlPages++;
@@ -762,7 +799,7 @@ namespace BRADATEC
 					{
 						//Initialize a block of new page pointers
 						this.mlPagesReserved += this.mlAllocateBlockSize;
-						Array.Resize(ref this.muaPages, this.mlPagesReserved);
+						Array.Resize(ref this.muaPages, this.mlPagesReserved + 1);
 					}
 
 					//set page position array
@@ -775,7 +812,7 @@ namespace BRADATEC
 						byte[] bytesPosition = System.BitConverter.GetBytes(lPosition);
 						// Slot offset = start + (page - 1) * 4. Page 3's pointer lives 8 bytes
 						// after the start.
-						fs.Write(bytesPosition, (this.mlStartingPosition + ((this.mlPages - 1))*4), 4);
+						fs.WriteAt(bytesPosition, (this.mlStartingPosition + ((this.mlPages - 1))*4), 4);
 					}
 
 					//Setup header structure
@@ -789,13 +826,14 @@ namespace BRADATEC
 					// than this.
 					typPageHeader.lPageSize = PAGE_HEADER_LENGTH + INDEX_ENTRY_LENGTH * MAX_INDEXES_PER_PAGE;
 					typPageHeader.iIndexesUsed = 0;
+					this.muaPages[this.mlPages].uPageHeader = typPageHeader;
 			
 					sErrState = "Obtaining file path from the TFile";
 			
 					// write header to file
 					sErrState = "Writing index page header";
 					byte[] pageHeader = this.ToByteArray(this.muaPages[this.mlPages].uPageHeader);
-					fs.Write(pageHeader, (int)lPosition, PAGE_HEADER_LENGTH);
+					fs.WriteAt(pageHeader, (int)lPosition, PAGE_HEADER_LENGTH);
 
 					// Initialize Entries
 					int lngIdx = (int)lPosition + PAGE_HEADER_LENGTH;
@@ -813,7 +851,7 @@ namespace BRADATEC
 					typLeaf.sBusinessID = new String('-',BUSINESS_ID_LENGTH);
 
 					sErrState = "Initializing index leaf";
-					for(intIdx = 1; intIdx == MAX_INDEXES_PER_PAGE; intIdx ++)
+					for(intIdx = 1; intIdx <= MAX_INDEXES_PER_PAGE; intIdx ++)
 					{
 						this.mlEntriesAllocated ++;
 						// The entry array grows by one block of pages' worth of entries each time
@@ -827,15 +865,16 @@ namespace BRADATEC
 						byte[] leaf = this.ToByteArray(typLeaf);
 						this.muaEntries[this.mlEntriesAllocated].lEntryPos = lngIdx;
 						this.muaEntries[this.mlEntriesAllocated].lPageNumber = this.mlPages;
-						fs.Write(leaf, lngIdx, INDEX_ENTRY_LENGTH);
+						fs.WriteAt(leaf, lngIdx, INDEX_ENTRY_LENGTH);
+						lngIdx += INDEX_ENTRY_LENGTH;
 					}
 						fs.Close();
 				}
 				return true;
 			}
-			catch(SqlException ex)
+			catch(Exception ex)
 			{
-				this.mlLastError = ex.Number;
+				this.mlLastError = ex.HResult;
 				this.msLastError = ex.Message;
 				this.msLastState = sErrState;
 				return false;
@@ -858,7 +897,7 @@ namespace BRADATEC
 			{
 				this.ActivateIndexArrays(this.mclsSource.FileSpec, false);
 			}
-			for(intWorking = 1; intWorking == this.mlEntriesAllocated; intWorking ++)
+			for(intWorking = 1; intWorking <= this.mlEntriesAllocated; intWorking ++)
 			{
 				// Only populated entries
 				if(this.muaEntries[intWorking].lTag == 0)
@@ -886,7 +925,7 @@ namespace BRADATEC
 				}
 			}
 	
-			return sFileR.Substring(2);
+			return sFileR.Substring(1);
 		}
 
 		/// <summary>
@@ -906,7 +945,7 @@ namespace BRADATEC
 
 			sFilename = sFilename.ToUpper();
 
-			for(lngR = this.mlEntriesUsed; lngR == 1; lngR --)
+			for(lngR = this.mlEntriesUsed; lngR >= 1; lngR --)
 			{
 				if(this.muaEntries[lngR].uIndexData.sFileName.Trim().ToUpper().Equals(sFilename))
 				{
@@ -931,7 +970,7 @@ namespace BRADATEC
 		
 				bool bSuccess;
 
-				using(FileStream fs = new FileStream(FilePath, FileMode.Open, FileAccess.ReadWrite))
+				using(FileStream fs = CTFileIO.Open(FilePath, FileMode.Open, FileAccess.ReadWrite))
 				{
 					bSuccess = true;
 					this.mlStartingPosition = lPosition;
@@ -941,7 +980,7 @@ namespace BRADATEC
 
 					ArrayList byteArray = new ArrayList();
 				
-					for (int i = 0; i == this.mlaPagePointers.Length - 1;i ++)
+					for (int i = 0; i <= this.mlaPagePointers.Length - 1;i ++)
 					{
 						byteArray.Add(BitConverter.GetBytes(this.mlaPagePointers[i]));
 					}
@@ -950,7 +989,7 @@ namespace BRADATEC
 					int intWorking = lPosition;
 					foreach (byte [] bytes in byteArray)
 					{
-						fs.Write(bytes, intWorking, bytes.Length - 1);
+						fs.WriteAt(bytes, intWorking, bytes.Length);
 						intWorking += bytes.Length;
 					}
 					//Add the first page
@@ -967,9 +1006,9 @@ namespace BRADATEC
 					return bSuccess;
 				}
 			}
-			catch(SqlException ex)
+			catch(Exception ex)
 			{
-				this.mlLastError = ex.Number;
+				this.mlLastError = ex.HResult;
 				this.msLastError = ex.Message;
 				this.msLastState = sErrState;
 				return false;
@@ -993,14 +1032,14 @@ namespace BRADATEC
 				bool bSuccess;
 				int intWorking;
 					
-				using(FileStream fs = new FileStream(FilePath, FileMode.Open, FileAccess.ReadWrite))
+				using(FileStream fs = CTFileIO.Open(FilePath, FileMode.Open, FileAccess.ReadWrite))
 				{
 					if(!this.mbInitialized)
 					{
 						//Initialize the page pointer array
 						ArrayList byteArray = new ArrayList();
 				
-						for (intWorking = 0; intWorking == this.mlaPagePointers.Length - 1;intWorking ++)
+						for (intWorking = 0; intWorking <= this.mlaPagePointers.Length - 1;intWorking ++)
 						{
 							byteArray.Add(BitConverter.GetBytes(this.mlaPagePointers[intWorking]));
 						}
@@ -1010,7 +1049,8 @@ namespace BRADATEC
 
 						foreach (byte [] bytes in byteArray)
 						{
-							fs.Write(bytes, intWorking, bytes.Length - 1);
+							fs.ReadAt(bytes, intWorking, bytes.Length);
+							this.mlaPagePointers[(intWorking - lPosition) / 4] = BitConverter.ToInt32(bytes, 0);
 							intWorking += bytes.Length;
 						}
 						return true;
@@ -1027,7 +1067,7 @@ namespace BRADATEC
 					//Read through all the pages of indexes
 					while(lngCurrentPage > 0)
 					{
-						if(!this.ReadIndexPage(lngCurrentPage, FilePath, this.mclsSource.Size))
+						if(!this.ReadIndexPage(lngCurrentPage, FilePath))
 						{
 							bSuccess = false;
 							break;
@@ -1039,9 +1079,9 @@ namespace BRADATEC
 					return bSuccess;
 				}
 			}
-			catch(SqlException ex)
+			catch(Exception ex)
 			{
-				this.mlLastError = ex.Number;
+				this.mlLastError = ex.HResult;
 				this.msLastError = ex.Message;
 				this.msLastState = sErrState;
 				return false;
@@ -1158,7 +1198,7 @@ namespace BRADATEC
 		private int CSISDBIndexPages_NextFreeIndex(string FilePath)
 		{
 			//test routine to see if a index is available in the open block
-			using(FileStream fs = new FileStream(FilePath, FileMode.Open, FileAccess.ReadWrite))
+			using(FileStream fs = CTFileIO.Open(FilePath, FileMode.Open, FileAccess.ReadWrite))
 			{
 				if(!this.mbInitialized)
 				{
@@ -1170,13 +1210,13 @@ namespace BRADATEC
 				if(this.mlEntriesUsed == this.mlEntriesAllocated)
 				{
 					FileInfo fI = new FileInfo(FilePath);
-					lngPos = (int)fI.Length;
+					lngPos = (int)fI.Length + 1;
 					// The current last page is linked to the new page and its header is saved
 					// before the page is created, so the chain reaches the new page.
 					this.muaPages[this.mlPages].uPageHeader.lNextPagePos = lngPos;
 					// Update Block Pointer Header !
 					byte[] typPageHeader = this.ToByteArray(this.muaPages[this.mlPages].uPageHeader);
-					fs.Write(typPageHeader, this.muaPages[this.mlPages].lPagePos, PAGE_HEADER_LENGTH);
+					fs.WriteAt(typPageHeader, this.muaPages[this.mlPages].lPagePos, PAGE_HEADER_LENGTH);
 					if(this.CreateIndexPage(lngPos, FilePath))
 						return this.mlEntriesUsed + 1;
 					else
@@ -1200,11 +1240,11 @@ namespace BRADATEC
 			typeFILELeafIndex typLeaf = new typeFILELeafIndex();
 			try
 			{
-				using(FileStream fs = new FileStream(FilePath, FileMode.Open, FileAccess.ReadWrite))
+				using(FileStream fs = CTFileIO.Open(FilePath, FileMode.Open, FileAccess.ReadWrite))
 				{
 					// Pages must lie at strictly increasing file positions. A link at or before a
 					// known page is treated as a circular reference.
-					for(idx = 1; idx == this.mlPages; idx ++)
+					for(idx = 1; idx <= this.mlPages; idx ++)
 					{
 						if(this.muaPages[idx].lPagePos >= lPagePos)
 						{
@@ -1220,14 +1260,14 @@ namespace BRADATEC
 					if(this.mlPages > this.mlPagesReserved)
 					{
 						mlPagesReserved += mlAllocateBlockSize;
-						Array.Resize(ref this.muaPages, this.mlPagesReserved);
+						Array.Resize(ref this.muaPages, this.mlPagesReserved + 1);
 					}
 					sErrState = "Reading index page header";
 
 					//get the page header from the file
 					byte[] pageHeader = this.ToByteArray(this.muaPages[this.mlPages].uPageHeader);
 					//read from the file into the array
-					fs.Read(pageHeader, lPagePos, PAGE_HEADER_LENGTH);
+					fs.ReadAt(pageHeader, lPagePos, PAGE_HEADER_LENGTH);
 
 					//convert the byte array into a usable structure
 					this.muaPages[this.mlPages].uPageHeader = fromByteArrayToHeader(pageHeader);
@@ -1267,15 +1307,16 @@ namespace BRADATEC
 						this.CSISDBIndexPages_ClearError();
 						typeIndexPages typeIndediesPages = this.muaPages[this.mlPages];
 						typeIndediesPages.lPagePos = lPagePos;
+						this.muaPages[this.mlPages] = typeIndediesPages;
 						intWorking = lPagePos + PAGE_HEADER_LENGTH;
 						
 						//Loop through the page transferring the index entry chunks to the array
 						//as structures
 						intWorking2 = 0;
-						for(intWorking2 = 1; intWorking2 == typeIndediesPages.uPageHeader.iIndexesUsed; intWorking2 ++)
+						for(intWorking2 = 1; intWorking2 <= typeIndediesPages.uPageHeader.iIndexesUsed; intWorking2 ++)
 						{
 							byte[] leaf = this.ToByteArray(typLeaf);
-							fs.Read(leaf, intWorking, INDEX_ENTRY_LENGTH);
+							fs.ReadAt(leaf, intWorking, INDEX_ENTRY_LENGTH);
 							typLeaf = FromByteArrayToTypeFileLeaf(leaf);
 
 							if(intWorking2 + this.mlEntriesAllocated >= this.mlEntriesReserved)
@@ -1309,9 +1350,9 @@ namespace BRADATEC
 				}
 				return bSuccess;
 			}
-			catch(SqlException ex)
+			catch(Exception ex)
 			{
-				mlLastError = ex.Number;
+				mlLastError = ex.HResult;
 				msLastError = ex.Message;
 				msLastState = sErrState;
 				return false;
@@ -1333,8 +1374,8 @@ namespace BRADATEC
 		private void Class_Intialize()
 		{
 			//Initialize the structures
-			this.muaPages = new typeIndexPages[0];
-			this.muaEntries = new typeIndexEntry[0];
+			this.muaPages = new typeIndexPages[1];
+			this.muaEntries = new typeIndexEntry[1];
 
 			byte[] byBaseData = this.ToByteArray(this.muaEntries[0].uIndexData);
 
@@ -1359,7 +1400,7 @@ namespace BRADATEC
 			this.muaEntries = new typeIndexEntry[0];
 		}
 
-		private class typeFILEPageHeader
+		private struct typeFILEPageHeader
 		{
 			public short iIndexIndicator;
 			public int lPageSize;
@@ -1368,8 +1409,9 @@ namespace BRADATEC
 			public int iIndexesUsed;
 		}
 
-		private class typeFILELeafIndex
+		private struct typeFILELeafIndex
 		{
+			public typeFILELeafIndex() { }
 			public string sAddedBy = new String(' ' , 20);
 			public string sCheckOutID = new String(' ',  4);
 			public int lDocumentPos;
@@ -1383,7 +1425,7 @@ namespace BRADATEC
 			public string sReserved = new String(' ',20);
 		}
 
-		private class typeIndexPages
+		private struct typeIndexPages
 		{
 			public int lPagePos; // Position on Disk of RecordIndex
 			public typeFILEPageHeader uPageHeader;  // Allocation pattern of the file containing Doc
@@ -1392,7 +1434,7 @@ namespace BRADATEC
 		/// <summary>
 		/// lTag is only scratch space. FileList sets it to the previous version's index.
 		/// </summary>
-		private class typeIndexEntry
+		private struct typeIndexEntry
 		{
 			public int lPageNumber;	// Block # that this Index is located on in Document Working Space
 			public int lEntryPos;	// Position of this Index on the StorageMedia

@@ -18,7 +18,7 @@ public class CSISDB
     private const int TFILE_MODIFIED_POSITION = 11;  // *** Position within the TFile header were the modified date is stored
     private const int DOCUMENT_COUNT_POSITION = 19;  // *** Position within the TFile header were the document count is stored
     /// <summary>
-    /// Document count is written as 8 bytes from here, so it runs up to offset 26.
+    /// Document count is written as 4 bytes, so the instance count runs up to offset 26.
     /// </summary>
     private const int TFILE_INSTANCE_COUNT = 23;  // *** Position within the TFile header were the dirty bit-count is stored.
     /// <summary>
@@ -82,7 +82,7 @@ public class CSISDB
     private string msLastState;  // *** Last state description
     private CSISDBIndexPages? mclsIndexes;  // *** Index files
     private CSISDBDocuments? mclsDocuments;  // *** Document Files
-    private long mlAllocateBlockSize;  // *** Document allocation blocks
+    private long mlAllocateBlockSize = 10;  // *** Document allocation blocks
     private object? mvTag;  // *** User defined tag
     #endregion
 
@@ -165,15 +165,15 @@ public class CSISDB
         string sDocumentName;
         long lInstanceCount = 0;
         long returnID = 0;
-        using var TFile = new System.IO.FileStream(FileSpec, System.IO.FileMode.Open, System.IO.FileAccess.ReadWrite);
+        using var TFile = CTFileIO.Open(FileSpec, System.IO.FileMode.Open, System.IO.FileAccess.ReadWrite);
         sDocumentName = clsDocument.DocumentName;
         // These buffers only size the reads; their initial contents are overwritten by Read.
-        byte[] b4Date = DateTo4BytesString(dtTFileModified);
-        byte[] b4Count = BitConverter.GetBytes(lInstanceCount);
-        TFile.Read(b4Date, TFILE_MODIFIED_POSITION, b4Date.Length);
-        TFile.Read(b4Count, TFILE_INSTANCE_COUNT, b4Count.Length);
-        dtTFileModified = BytesStringToDate(b4Date);
-        lInstanceCount = BitConverter.ToInt64(b4Count, 0);
+        byte[] b4Date = BitConverter.GetBytes(dtTFileModified.ToOADate());
+        byte[] b4Count = BitConverter.GetBytes((int)lInstanceCount);
+        TFile.ReadAt(b4Date, TFILE_MODIFIED_POSITION, b4Date.Length);
+        TFile.ReadAt(b4Count, TFILE_INSTANCE_COUNT, b4Count.Length);
+        dtTFileModified = DateTime.FromOADate(BitConverter.ToDouble(b4Date, 0));
+        lInstanceCount = BitConverter.ToInt32(b4Count, 0);
         // *** Refresh the file information only if needed.
         if (dtTFileModified != mdtTFileModified || mlInstanceCount != lInstanceCount)
         {
@@ -181,7 +181,7 @@ public class CSISDB
         }
 
         // *** Get a data poistion to store the document.
-        lNewDocumentID = mclsIndexes.NextFreeIndex(sDocumentName, FileSize);
+        lNewDocumentID = mclsIndexes.NextFreeIndex(msFileSpec, FileSize);
         // An ID of 0 or less means no free index slot; nothing is written and 0 is returned.
         if (lNewDocumentID > 0)
         {
@@ -203,8 +203,8 @@ public class CSISDB
                     // The in-memory count is advanced before being written so the header and the
                     // cache stay equal.
                     mlDocumentCount++;
-                    byte[] b8Count = BitConverter.GetBytes(mlDocumentCount);
-                    TFile.Write(b8Count, DOCUMENT_COUNT_POSITION, b8Count.Length);
+                    byte[] b8Count = BitConverter.GetBytes((int)mlDocumentCount);
+                    TFile.WriteAt(b8Count, DOCUMENT_COUNT_POSITION, b8Count.Length);
                     returnID = lNewDocumentID;
                     clsDocument.DocumentID = lNewDocumentID;
                 }
@@ -273,13 +273,13 @@ public class CSISDB
     public bool CompressTFile(enumTFileCompressMethods eCompressMethod, long lQuitTime)
     {
         bool returnValue;
-        using var TFile = new System.IO.FileStream(FileSpec, System.IO.FileMode.Open, System.IO.FileAccess.ReadWrite);
+        using var TFile = CTFileIO.Open(FileSpec, System.IO.FileMode.Open, System.IO.FileAccess.ReadWrite);
         if (mclsIndexes.CompressQuick(msFileSpec, mclsDocuments))
         {
             // After compression the header count is reset to the number of remaining index items.
             mlDocumentCount = mclsIndexes.Items;
-            byte[] b8Count = BitConverter.GetBytes(mlDocumentCount);
-            TFile.Write(b8Count, DOCUMENT_COUNT_POSITION, b8Count.Length);
+            byte[] b8Count = BitConverter.GetBytes((int)mlDocumentCount);
+            TFile.WriteAt(b8Count, DOCUMENT_COUNT_POSITION, b8Count.Length);
             returnValue = true;
         }
         else
@@ -304,7 +304,7 @@ public class CSISDB
         bool returnValue = false;
         try
         {
-            using var TFile = new System.IO.FileStream(FileSpec, System.IO.FileMode.Open, System.IO.FileAccess.ReadWrite);
+            using var TFile = CTFileIO.Open(FileSpec, System.IO.FileMode.Open, System.IO.FileAccess.ReadWrite);
             // Deletion is attempted only while the container is flagged open; otherwise a lock
             // error is reported.
             if (mbFileOpen)
@@ -335,9 +335,9 @@ public class CSISDB
             TFile.Close();
             return returnValue;
         }
-        catch (System.Data.SqlClient.SqlException e)
+        catch (Exception e)
         {
-            mlLastError = e.Number;
+            mlLastError = e.HResult;
             msLastError = e.Message;
             msLastState = "Deleting Document File: ";
             return false;
@@ -354,7 +354,7 @@ public class CSISDB
         bool returnValue = false;
         try
         {
-            using var TFile = new System.IO.FileStream(FileSpec, System.IO.FileMode.Open, System.IO.FileAccess.Write);
+            using var TFile = CTFileIO.Open(FileSpec, System.IO.FileMode.Open, System.IO.FileAccess.Write);
             // Forces the open flag so that the following CloseFile also rewrites the modified date
             // and instance count.
             if (!mbFileOpen)
@@ -375,9 +375,9 @@ public class CSISDB
             TFile.Close();
             return returnValue;
         }
-        catch (System.Data.SqlClient.SqlException e)
+        catch (Exception e)
         {
-            mlLastError = e.Number;
+            mlLastError = e.HResult;
             msLastError = e.Message;
             msLastState = sLocState;
             return false;
@@ -393,9 +393,9 @@ public class CSISDB
         {
             return mclsIndexes.FindLastFile(sDocumentName);
         }
-        catch (System.Data.SqlClient.SqlException e)
+        catch (Exception e)
         {
-            mlLastError = e.Number;
+            mlLastError = e.HResult;
             msLastError = e.Message;
             msLastState = "Finding Current Document: " + sDocumentName;
             return 0;
@@ -414,9 +414,9 @@ public class CSISDB
             clsDocument.Source = mclsDocuments;
             return clsDocument;
         }
-        catch (System.Data.SqlClient.SqlException e)
+        catch (Exception e)
         {
-            mlLastError = e.Number;
+            mlLastError = e.HResult;
             msLastError = e.Message;
             msLastState = "Creating a new TFileDocument reference";
             return clsDocument;
@@ -435,7 +435,7 @@ public class CSISDB
         bool bLocValidFile = false;
         try
         {
-            using var TFile = new System.IO.FileStream(msFileSpec, System.IO.FileMode.Open, System.IO.FileAccess.ReadWrite);
+            using var TFile = CTFileIO.Open(msFileSpec, System.IO.FileMode.Open, System.IO.FileAccess.ReadWrite);
 
             // If the file was not already open, Refresh closes it again at the end so the caller's
             // open state is kept.
@@ -446,36 +446,36 @@ public class CSISDB
             }
 
             mbFileOpen = true;
-            byte[] b4Date = DateTo4BytesString(dtDateLocModified);
-            byte[] b8Count = BitConverter.GetBytes(lInstanctLocCount);
-            byte[] b4Version = BitConverter.GetBytes(miTFileVersion);
-            byte[] b4Created = DateTo4BytesString(mdtTFileCreated);
-            byte[] b4Modified = DateTo4BytesString(mdtTFileModified);
-            byte[] b8DocumentCount = BitConverter.GetBytes(mlDocumentCount);
-            byte[] b8ItemCount = BitConverter.GetBytes(mlInstanceCount);
+            byte[] b4Date = BitConverter.GetBytes(dtDateLocModified.ToOADate());
+            byte[] b8Count = BitConverter.GetBytes((int)lInstanctLocCount);
+            byte[] b4Version = BitConverter.GetBytes((short)miTFileVersion);
+            byte[] b4Created = BitConverter.GetBytes(mdtTFileCreated.ToOADate());
+            byte[] b4Modified = BitConverter.GetBytes(mdtTFileModified.ToOADate());
+            byte[] b8DocumentCount = BitConverter.GetBytes((int)mlDocumentCount);
+            byte[] b8ItemCount = BitConverter.GetBytes((int)mlInstanceCount);
 
             if (mbFileOpen)
             {
-                TFile.Read(b4Date, TFILE_MODIFIED_POSITION, b4Date.Length);
-                TFile.Read(b8Count, TFILE_INSTANCE_COUNT, b8Count.Length); // *** Advance to the position of the instance count
+                TFile.ReadAt(b4Date, TFILE_MODIFIED_POSITION, b4Date.Length);
+                TFile.ReadAt(b8Count, TFILE_INSTANCE_COUNT, b8Count.Length); // *** Advance to the position of the instance count
 
-                dtDateLocModified = Convert.ToDateTime(b4Date);
-                lInstanctLocCount = Convert.ToInt64(b8Count);
+                dtDateLocModified = DateTime.FromOADate(BitConverter.ToDouble(b4Date, 0));
+                lInstanctLocCount = BitConverter.ToInt32(b8Count, 0);
 
                 // *** Ratify the last depository date and instance count with the actual Timestamp.
                 if (dtDateLocModified != mdtTFileModified || lInstanctLocCount != mlInstanceCount)
                 {
-                    TFile.Read(b4Version, VERSION_POSITION, b4Version.Length);
-                    TFile.Read(b4Created, TFILE_DATE_POSITION, b4Created.Length);
-                    TFile.Read(b4Modified, TFILE_MODIFIED_POSITION, b4Modified.Length);
-                    TFile.Read(b8DocumentCount, DOCUMENT_COUNT_POSITION, b8DocumentCount.Length);
-                    TFile.Read(b8ItemCount, TFILE_INSTANCE_COUNT, b8ItemCount.Length);
+                    TFile.ReadAt(b4Version, VERSION_POSITION, b4Version.Length);
+                    TFile.ReadAt(b4Created, TFILE_DATE_POSITION, b4Created.Length);
+                    TFile.ReadAt(b4Modified, TFILE_MODIFIED_POSITION, b4Modified.Length);
+                    TFile.ReadAt(b8DocumentCount, DOCUMENT_COUNT_POSITION, b8DocumentCount.Length);
+                    TFile.ReadAt(b8ItemCount, TFILE_INSTANCE_COUNT, b8ItemCount.Length);
 
-                    miTFileVersion = Convert.ToInt32(b4Version);
-                    mdtTFileCreated = Convert.ToDateTime(b4Created);
-                    mdtTFileModified = Convert.ToDateTime(b4Modified);
-                    mlDocumentCount = Convert.ToInt64(b8DocumentCount);
-                    mlInstanceCount = Convert.ToInt64(b8ItemCount);
+                    miTFileVersion = BitConverter.ToInt16(b4Version, 0);
+                    mdtTFileCreated = DateTime.FromOADate(BitConverter.ToDouble(b4Created, 0));
+                    mdtTFileModified = DateTime.FromOADate(BitConverter.ToDouble(b4Modified, 0));
+                    mlDocumentCount = BitConverter.ToInt32(b8DocumentCount, 0);
+                    mlInstanceCount = BitConverter.ToInt32(b8ItemCount, 0);
                     sLocState = "Reading intial TFile structure information";
 
                     // Only versions 1 and 2 are read; any other version leaves bLocValidFile
@@ -511,9 +511,9 @@ public class CSISDB
             TFile.Close();
             return bLocValidFile;
         }
-        catch (System.Data.SqlClient.SqlException e)
+        catch (Exception e)
         {
-            mlLastError = e.Number;
+            mlLastError = e.HResult;
             msLastError = e.Message;
             msLastState = sLocState;
             if (CloseFile)
@@ -573,7 +573,7 @@ public class CSISDB
     /// <summary>
     /// Public: Returns the docuemntContents into a byte array and the length of the Document
     /// </summary>
-    public bool DocumentContents(long lDocumentID, byte[] baNullBuffer)
+    public bool DocumentContents(long lDocumentID, ref byte[] baNullBuffer)
     {
         long lTFilePosition;
         bool returnValue = false;
@@ -581,7 +581,7 @@ public class CSISDB
         if ((lDocumentID > 0) && (lDocumentID <= mclsIndexes.Items))
         {
             lTFilePosition = mclsIndexes.DocumentPosition(lDocumentID);
-            returnValue = mclsDocuments.DocumentContents(lTFilePosition, msFileSpec, baNullBuffer);
+            returnValue = mclsDocuments.DocumentContents(lTFilePosition, msFileSpec, ref baNullBuffer);
             CloseFile();
         }
 
@@ -642,9 +642,9 @@ public class CSISDB
             CloseFile();
             return true;
         }
-        catch (System.Data.SqlClient.SqlException e)
+        catch (Exception e)
         {
-            mlLastError = e.Number;
+            mlLastError = e.HResult;
             msLastError = e.Message;
             msLastState = sLocState;
             return false;
@@ -682,15 +682,15 @@ public class CSISDB
         // Calling this when not open does nothing and still returns true.
         if (mbFileOpen)
         {
-            using var TFile = new System.IO.FileStream(FileSpec, System.IO.FileMode.Open, System.IO.FileAccess.ReadWrite);
+            using var TFile = CTFileIO.Open(FileSpec, System.IO.FileMode.Open, System.IO.FileAccess.ReadWrite);
             var TFileInfo = new System.IO.FileInfo(msFileSpec);
             FileSize = (int)TFileInfo.Length;
             if (mbUpdateFile)
             {
                 mbUpdateFile = false;
                 mdtTFileModified = DateTime.Now;
-                byte[] b4Date = DateTo4BytesString(mdtTFileModified);
-                TFile.Write(b4Date, TFILE_MODIFIED_POSITION, b4Date.Length);
+                byte[] b4Date = BitConverter.GetBytes(mdtTFileModified.ToOADate());
+                TFile.WriteAt(b4Date, TFILE_MODIFIED_POSITION, b4Date.Length);
                 // The instance count wraps to 0 after 2,000,000,000 writes, so change detection
                 // relies on inequality, not ordering.
                 mlInstanceCount++;
@@ -698,8 +698,8 @@ public class CSISDB
                 {
                     mlInstanceCount = 0;
                 }
-                byte[] b8Count = BitConverter.GetBytes(mlInstanceCount);
-                TFile.Write(b8Count, TFILE_INSTANCE_COUNT, b8Count.Length);
+                byte[] b8Count = BitConverter.GetBytes((int)mlInstanceCount);
+                TFile.WriteAt(b8Count, TFILE_INSTANCE_COUNT, b8Count.Length);
             }
             mbFileOpen = false;
             TFile.Close();
@@ -722,7 +722,7 @@ public class CSISDB
         bool returnValue = false;
         try
         {
-            using var TFile = new System.IO.FileStream(msFileSpec, System.IO.FileMode.Create, System.IO.FileAccess.ReadWrite);
+            using var TFile = CTFileIO.Open(sFullFileSpec, System.IO.FileMode.Create, System.IO.FileAccess.ReadWrite);
 
             // The default flag always turns on read-optimized, so new files from the default
             // overload are version 2.
@@ -763,14 +763,14 @@ public class CSISDB
 
             // *** Intialize the header information of the TFile
             sLocState = "Intializing TFile Header Information";
-            byte[] b4Version = BitConverter.GetBytes(miTFileVersion);
-            byte[] b4Created = DateTo4BytesString(mdtTFileCreated);
-            byte[] b8Count = BitConverter.GetBytes(mlDocumentCount);
+            byte[] b4Version = BitConverter.GetBytes((short)miTFileVersion);
+            byte[] b4Created = BitConverter.GetBytes(mdtTFileCreated.ToOADate());
+            byte[] b8Count = BitConverter.GetBytes((int)mlDocumentCount);
 
             // *** Write to the main structure of the tfile
-            TFile.Write(b4Version, VERSION_POSITION, b4Version.Length);
-            TFile.Write(b4Created, TFILE_DATE_POSITION, b4Created.Length);
-            TFile.Write(b8Count, DOCUMENT_COUNT_POSITION, b8Count.Length);
+            TFile.WriteAt(b4Version, VERSION_POSITION, b4Version.Length);
+            TFile.WriteAt(b4Created, TFILE_DATE_POSITION, b4Created.Length);
+            TFile.WriteAt(b8Count, DOCUMENT_COUNT_POSITION, b8Count.Length);
 
             // *** Set TFile Property values
             mclsIndexes.AllocateBlockSize = mlAllocateBlockSize;
@@ -794,9 +794,9 @@ public class CSISDB
             TFile.Close();
             return returnValue;
         }
-        catch (System.Data.SqlClient.SqlException e)
+        catch (Exception e)
         {
-            mlLastError = e.Number;
+            mlLastError = e.HResult;
             msLastError = e.Message;
             msLastState = sLocState;
             return returnValue;
@@ -816,9 +816,9 @@ public class CSISDB
             string sUser = "SYS";
             if (Refresh())
             {
-                // The eighth line of ItemInfo is taken as the check-out field; a blank value means
+                // The seventh line of ItemInfo is taken as the check-out field; a blank value means
                 // the document is free.
-                sInfo = ItemInfo(lDocumentID).Split(new string[] { Environment.NewLine }, StringSplitOptions.None)[7];
+                sInfo = ItemInfo(lDocumentID).Split(new string[] { Environment.NewLine }, StringSplitOptions.None)[6];
 
                 if (sInfo.Trim().Length == 0)
                 {
@@ -844,9 +844,9 @@ public class CSISDB
 
             return returnValue;
         }
-        catch (System.Data.SqlClient.SqlException e)
+        catch (Exception e)
         {
-            mlLastError = e.Number;
+            mlLastError = e.HResult;
             msLastError = e.Message;
             msLastState = sLocState;
             return returnValue;
@@ -920,7 +920,7 @@ public class CSISDB
         bool returnValue = false;
         try
         {
-            using var TFile = new System.IO.FileStream(msFileSpec, System.IO.FileMode.Open, System.IO.FileAccess.Read);
+            using var TFile = CTFileIO.Open(sFullFileSpec, System.IO.FileMode.Open, System.IO.FileAccess.Read);
 
             // Default opening always adds read-optimized, so lazy index loading is skipped only
             // when the default flag is not set.
@@ -937,8 +937,9 @@ public class CSISDB
                 sLocState = "Opening TFile";
 
                 sLocState = "Reading TFile header information";
-                byte[] b4Version = BitConverter.GetBytes(miTFileVersion);
-                TFile.Read(b4Version, VERSION_POSITION, b4Version.Length);
+                byte[] b4Version = BitConverter.GetBytes((short)miTFileVersion);
+                TFile.ReadAt(b4Version, VERSION_POSITION, b4Version.Length);
+                miTFileVersion = BitConverter.ToInt16(b4Version, 0);
 
                 // -1 never matches a stored count, so the Refresh below always reloads the header
                 // and index.
@@ -981,9 +982,9 @@ public class CSISDB
 
             return returnValue;
         }
-        catch (System.Data.SqlClient.SqlException e)
+        catch (Exception e)
         {
-            mlLastError = e.Number;
+            mlLastError = e.HResult;
             msLastError = e.Message;
             msLastState = sLocState;
             return returnValue;

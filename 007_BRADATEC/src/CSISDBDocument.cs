@@ -215,9 +215,9 @@ public class CSISDBDocument
                 return false;
             }
         }
-        catch (System.Data.SqlClient.SqlException e)
+        catch (Exception e)
         {
-            mlLastError = e.Number;
+            mlLastError = e.HResult;
             msLastError = e.Message;
             msLastState = "Exporting data to external file";
             return false;
@@ -249,9 +249,9 @@ public class CSISDBDocument
             returnValue = true;
             return returnValue;
         }
-        catch (SqlException e)
+        catch (Exception e)
         {
-            mlLastError = e.Number;
+            mlLastError = e.HResult;
             msLastError = e.Message;
             msLastState = "Exporting data to external file";
             return false;

@@ -63,12 +63,36 @@ namespace BRADATEC
 
         private byte[] ToByteArray(Object source)
         {
-            BinaryFormatter bf = new BinaryFormatter();
+            typeFILEDocumentHeader oHeader = (typeFILEDocumentHeader)source;
             using (MemoryStream ms = new MemoryStream())
+            using (BinaryWriter bw = new BinaryWriter(ms))
             {
-                bf.Serialize(ms, source);
+                bw.Write(oHeader.iDocumentIndicator);
+                bw.Write(oHeader.lDocumentSize);
+                bw.Write(oHeader.iDescriptionSize);
+                bw.Write(oHeader.dtDocumentCreated.ToOADate());
+                bw.Write(oHeader.bytDocumnentType);
+                bw.PutText(oHeader.sFilename, DOCUMENT_STRUCT_FILENAME_SIZE);
+                bw.PutText(oHeader.sBusinessID, DOCUMENT_STRUCT_BUSINESSID_SIZE);
                 return ms.ToArray();
             }
+        }
+
+        // *** Reads the 137-byte document header stored at lPosition.
+        private typeFILEDocumentHeader FromByteArray(Stream oStream, long lPosition)
+        {
+            byte[] abtHeader = new byte[DOCUMENT_HEADER_LENGTH];
+            oStream.ReadAt(abtHeader, lPosition, DOCUMENT_HEADER_LENGTH);
+            BinaryReader br = new BinaryReader(new MemoryStream(abtHeader));
+            typeFILEDocumentHeader oHeader = new typeFILEDocumentHeader();
+            oHeader.iDocumentIndicator = br.ReadInt16();
+            oHeader.lDocumentSize = br.ReadInt32();
+            oHeader.iDescriptionSize = br.ReadInt16();
+            oHeader.dtDocumentCreated = DateTime.FromOADate(br.ReadDouble());
+            oHeader.bytDocumnentType = br.ReadByte();
+            oHeader.sFilename = br.GetText(DOCUMENT_STRUCT_FILENAME_SIZE);
+            oHeader.sBusinessID = br.GetText(DOCUMENT_STRUCT_BUSINESSID_SIZE);
+            return oHeader;
         }
 
         internal bool AddDocument(CSISDBDocument clsDocument, String msFileSpec)
@@ -82,7 +106,7 @@ namespace BRADATEC
                 Int32 lAddAt;
 
                 //----- Open the file
-                using (FileStream oStream = new FileStream(msFileSpec, FileMode.Open, FileAccess.ReadWrite))
+                using (FileStream oStream = CTFileIO.Open(msFileSpec, FileMode.Open, FileAccess.ReadWrite))
                 {
                     sState = "Constructing Document Header";
                     //----- Setup the save data
@@ -101,7 +125,7 @@ namespace BRADATEC
 
                     sState = "Writing Document Header";
                     //----- Write the header
-                    oStream.Write(ToByteArray(oNew), lAddAt, DOCUMENT_HEADER_LENGTH);
+                    oStream.WriteAt(ToByteArray(oNew), lAddAt, DOCUMENT_HEADER_LENGTH);
 
                     //----- Write the description if there is one
                     if (oNew.iDescriptionSize > 0)
@@ -111,21 +135,22 @@ namespace BRADATEC
                         // description length is counted in characters.
                         Encoding tASCII = Encoding.GetEncoding(1252);
                         byte[] abtDescription = tASCII.GetBytes(clsDocument.Description);
-                        oStream.Write(abtDescription, lAddAt + DOCUMENT_HEADER_LENGTH, abtDescription.Length);
+                        oStream.WriteAt(abtDescription, lAddAt + DOCUMENT_HEADER_LENGTH, abtDescription.Length);
                     }
 
                     sState = "Writing Document data";
                     //----- Write the document
-                    oStream.Write(clsDocument.Document, lAddAt + DOCUMENT_HEADER_LENGTH + oNew.iDescriptionSize, clsDocument.Document.Length);
+                    oStream.WriteAt(clsDocument.Document, lAddAt + DOCUMENT_HEADER_LENGTH + oNew.iDescriptionSize, clsDocument.Document.Length);
+                    oStream.WriteAt(BitConverter.GetBytes(DOCUMENT_END_INDICATOR), lAddAt + DOCUMENT_HEADER_LENGTH + oNew.iDescriptionSize + clsDocument.Document.Length, DOCUMENT_INDICATOR_SIZE);
 
                     oStream.Close();
                 }
 
                 return true;
             }
-            catch (SqlException oError)
+            catch (Exception oError)
             {
-                mlLastError = oError.Number;
+                mlLastError = oError.HResult;
                 msLastError = oError.Message;
                 msLastState = sState;
 
@@ -155,10 +180,10 @@ namespace BRADATEC
             newDocument.DocumentPosition = lPosition;
 
             //-- Open the file
-            using (FileStream oStream = new FileStream(msFileSpec, FileMode.Open, FileAccess.ReadWrite))
+            using (FileStream oStream = CTFileIO.Open(msFileSpec, FileMode.Open, FileAccess.ReadWrite))
             {
                 //-- Get the Header
-                oStream.Read(ToByteArray(oNew), (int)lPosition, (int)DOCUMENT_HEADER_LENGTH);
+                oNew = FromByteArray(oStream, lPosition);
 
                 //-- Check Indicator
                 if (oNew.iDocumentIndicator == DOCUMENT_START_INDICATOR)
@@ -169,7 +194,7 @@ namespace BRADATEC
                     newDocument.DocumentPosition = lPosition;
                     newDocument.BusinessID = oNew.sBusinessID;
                     newDocument.Created = oNew.dtDocumentCreated;
-                    newDocument.DocumentName = oNew.sFilename;
+                    newDocument.DocumentName = oNew.sFilename.TrimEnd();
                     newDocument.Size = (int)oNew.lDocumentSize;
                     newDocument.DocumentType = oNew.bytDocumnentType;
                     newDocument.Source = this;
@@ -178,7 +203,7 @@ namespace BRADATEC
                     if (oNew.iDescriptionSize > 0)
                     {
                         abtDescription = new byte[oNew.iDescriptionSize];
-                        oStream.Read(abtDescription, (int)(lPosition + DOCUMENT_HEADER_LENGTH), abtDescription.Length);
+                        oStream.ReadAt(abtDescription, lPosition + DOCUMENT_HEADER_LENGTH, abtDescription.Length);
                         Encoding tASCII = Encoding.GetEncoding(1252);
                         newDocument.Description = tASCII.GetString(abtDescription);
                     }
@@ -192,7 +217,7 @@ namespace BRADATEC
                     else
                     {
                         abtDocument = new Byte[oNew.lDocumentSize];
-                        oStream.Read(abtDocument, (int)(lPosition + DOCUMENT_HEADER_LENGTH + oNew.iDescriptionSize), abtDocument.Length);
+                        oStream.ReadAt(abtDocument, lPosition + DOCUMENT_HEADER_LENGTH + oNew.iDescriptionSize, abtDocument.Length);
                     }
                     newDocument.Document = abtDocument;
                 }
@@ -205,23 +230,22 @@ namespace BRADATEC
         }
 
         /// <summary>
-        /// Returns true only when the indicator at lPosition marks a document start. The buffer is
-        /// replaced inside the method and the caller's array is not reassigned, so any result has
-        /// to be obtained some other way.
+        /// Returns true only when the indicator at lPosition marks a document start, and hands the
+        /// contents back through baNullBuffer.
         /// </summary>
-        public bool DocumentContents(long lPosition, string msFileSpec, byte[] baNullBuffer)
+        public bool DocumentContents(long lPosition, string msFileSpec, ref byte[] baNullBuffer)
         {
             typeFILEDocumentHeader oNew = null;
 
-            using (FileStream oStream = new FileStream(msFileSpec, FileMode.Open, FileAccess.ReadWrite))
+            using (FileStream oStream = CTFileIO.Open(msFileSpec, FileMode.Open, FileAccess.ReadWrite))
             {
                 //----- Get the Document Start
-                oStream.Read(ToByteArray(oNew), (int)lPosition, DOCUMENT_HEADER_LENGTH);
+                oNew = FromByteArray(oStream, lPosition);
 
                 if (oNew.iDocumentIndicator == DOCUMENT_START_INDICATOR)
                 {
                     baNullBuffer = new Byte[oNew.lDocumentSize];
-                    oStream.Read(baNullBuffer, (int)(lPosition + DOCUMENT_HEADER_LENGTH + oNew.iDescriptionSize), baNullBuffer.Length);
+                    oStream.ReadAt(baNullBuffer, lPosition + DOCUMENT_HEADER_LENGTH + oNew.iDescriptionSize, baNullBuffer.Length);
                     return true;
                 }
                 else
@@ -233,7 +257,7 @@ namespace BRADATEC
         }
 
         /// <summary>
-        /// These three hold the details of the last caught SqlException from AddDocument,
+        /// These three hold the details of the last caught exception from AddDocument,
         /// MoveDocument or SearchDocument. A later successful call does not clear them.
         /// </summary>
         public long LastError { get { return mlLastError; } }
@@ -252,13 +276,13 @@ namespace BRADATEC
 
             try
             {
-                using (FileStream oStream = new FileStream(msFileSpec, FileMode.Open, FileAccess.ReadWrite))
+                using (FileStream oStream = CTFileIO.Open(msFileSpec, FileMode.Open, FileAccess.ReadWrite))
                 {
                     //----- Get the Header
-                    oStream.Read(ToByteArray(oNew), (int)lOldPosition, DOCUMENT_HEADER_LENGTH);
+                    oNew = FromByteArray(oStream, lOldPosition);
 
                     //----- Put header at new position
-                    oStream.Write(ToByteArray(oNew), (int)lNewPosition, DOCUMENT_HEADER_LENGTH);
+                    oStream.WriteAt(ToByteArray(oNew), lNewPosition, DOCUMENT_HEADER_LENGTH);
 
                     //----- Calculations
                     lTotalLengthFromDescription = (oNew.iDescriptionSize + oNew.lDocumentSize);
@@ -266,17 +290,17 @@ namespace BRADATEC
                     lPosition = 1;
 
                     //----- Dump Record to buffers
-                    while (lPosition == lTotalLengthFromDescription)
+                    while (lPosition <= lTotalLengthFromDescription)
                     {
                         //----- Get Record in Chunks
                         if ((lPosition + COPY_BUFFER_SIZE) > lTotalLengthFromDescription)
                         {
-                            abtBuffer = new byte[lTotalLengthFromDescription - lPosition];
+                            abtBuffer = new byte[lTotalLengthFromDescription - lPosition + 1];
                         }
 
                         //----- Read then Write buffer
-                        oStream.Read(abtBuffer, (int)(lOldPosition + 137), abtBuffer.Length);
-                        oStream.Write(abtBuffer, (int)(lNewPosition + 137), abtBuffer.Length);
+                        oStream.ReadAt(abtBuffer, lOldPosition + 137 + lPosition - 1, abtBuffer.Length);
+                        oStream.WriteAt(abtBuffer, lNewPosition + 137 + lPosition - 1, abtBuffer.Length);
 
                         //----- Increment Position
                         lPosition += COPY_BUFFER_SIZE;
@@ -287,9 +311,9 @@ namespace BRADATEC
 
                 return true;
             }
-            catch (SqlException oError)
+            catch (Exception oError)
             {
-                mlLastError = oError.Number;
+                mlLastError = oError.HResult;
                 msLastError = oError.Message;
                 msLastState = lState.ToString();
 
@@ -332,10 +356,10 @@ namespace BRADATEC
 
             try
             {
-                using (FileStream oStream = new FileStream(msFileSpec, FileMode.Open, FileAccess.ReadWrite))
+                using (FileStream oStream = CTFileIO.Open(msFileSpec, FileMode.Open, FileAccess.ReadWrite))
                 {
                     //----- Get the Header
-                    oStream.Read(ToByteArray(oNew), (int)lPosition, (int)DOCUMENT_HEADER_LENGTH);
+                    oNew = FromByteArray(oStream, lPosition);
 
                     if (oNew.iDocumentIndicator == DOCUMENT_START_INDICATOR)
                     {
@@ -362,11 +386,11 @@ namespace BRADATEC
                             {
                                 //----- Keep searching record remaining
                                 lReadNext = (lDocumentEnd - lPosition) + 1;
-                                mbaSearchBuffer = new byte[lReadNext - 1];
+                                mbaSearchBuffer = new byte[lReadNext];
                             }
 
                             //----- Read the next document block
-                            oStream.Read(mbaSearchBuffer, (int)lPosition, mbaSearchBuffer.Length);
+                            oStream.ReadAt(mbaSearchBuffer, lPosition, mbaSearchBuffer.Length);
 
                             //----- search
                             Encoding tASCII = Encoding.GetEncoding(1252);
@@ -394,9 +418,9 @@ namespace BRADATEC
 
                 return bFound;
             }
-            catch (SqlException oError)
+            catch (Exception oError)
             {
-                mlLastError = oError.Number;
+                mlLastError = oError.HResult;
                 msLastError = oError.Message;
                 msLastState = sState;
 

@@ -8,10 +8,32 @@ namespace BRADATEC
     {
         private byte[] ToByteArray(object source)
         {
-            var formatter = new System.Runtime.Serialization.Formatters.Binary.BinaryFormatter();
             using (var stream = new System.IO.MemoryStream())
+            using (var writer = new BinaryWriter(stream))
             {
-                formatter.Serialize(stream, source);
+                if (source is typeFILEPageHeader stHeader)
+                {
+                    writer.Write((short)stHeader.iIndexIndicator);
+                    writer.Write((int)stHeader.lPageSize);
+                    writer.Write((int)stHeader.lNextPagePos);
+                    writer.Write((short)stHeader.iPageEntryBuffer);
+                    writer.Write((short)stHeader.iIndexesUsed);
+                }
+                else
+                {
+                    typeFILELeafIndex stEntry = source as typeFILELeafIndex ?? new typeFILELeafIndex();
+                    writer.PutText(stEntry.sAddedby, EMPLOYEENAME_LENGTH);
+                    writer.PutText(stEntry.sCheckOutID, DOCUMENT_STATUS_LENGTH);
+                    writer.Write((int)stEntry.lDocumentPos);
+                    writer.Write((short)stEntry.iDescriptionSize);
+                    writer.Write((int)stEntry.lDocumentSize);
+                    writer.Write(stEntry.dtDocumentCreated.ToOADate());
+                    writer.Write(stEntry.bytDocumentType);
+                    writer.PutText(stEntry.sFileName, FILENAME_LENGTH);
+                    writer.PutText(stEntry.sBusinessID, BUSINESS_ID_LENGTH);
+                    writer.Write((int)stEntry.lDocumentFlags);
+                    writer.PutText(stEntry.sReserved, RESERVED_LEAF_SIZE);
+                }
                 return stream.ToArray();
             }
         }
@@ -65,13 +87,13 @@ namespace BRADATEC
         private string msLastError;
         private string msLastState;
 
-        public bool AddEntry(CSISDBDocument clsDocument, string msFileSpec, long lNexIndex, long FileSize)
+        public virtual bool AddEntry(CSISDBDocument clsDocument, string msFileSpec, long lNexIndex, long FileSize)
         {
             string sSection = "";
 
             try
             {
-                using (var av = new FileStream(msFileSpec, FileMode.Open, FileAccess.ReadWrite))
+                using (var av = CTFileIO.Open(msFileSpec, FileMode.Open, FileAccess.ReadWrite))
                 {
                     sSection = "Intializing muaEntries";
                     typeIndexEntry stIndexEntry = new typeIndexEntry();
@@ -113,7 +135,7 @@ namespace BRADATEC
                     // The entry is written first, then the page's used count is raised and the
                     // header is rewritten, so the count on disk includes the new entry.
                     byte[] newBuffer = ToByteArray(stIndexEntry.uIndexData);
-                    av.Write(newBuffer, (int)stIndexEntry.lEntryPos, newBuffer.Length);
+                    av.WriteAt(newBuffer, stIndexEntry.lEntryPos, newBuffer.Length);
                     mlEntriesUsed++;
 
                     typeIndexPages stPage = muaPages[stIndexEntry.lPageNumber];
@@ -122,15 +144,15 @@ namespace BRADATEC
                     // Update the TFile index page header's index in use count
                     sSection = "Updating Page Header";
                     byte[] newBuffer2 = ToByteArray(stPage.uPageHeader);
-                    av.Write(newBuffer2, (int)stPage.lPagePos, newBuffer2.Length);
+                    av.WriteAt(newBuffer2, stPage.lPagePos, newBuffer2.Length);
                     av.Close();
 
                     return true;
                 }
             }
-            catch (SqlException ex)
+            catch (Exception ex)
             {
-                mlLastError = ex.Number;
+                mlLastError = ex.HResult;
                 msLastError = ex.Message;
                 msLastState = "Adding Document entry to the TFile: " + sSection;
                 return false;
@@ -142,7 +164,7 @@ namespace BRADATEC
         /// Number of pages added to the page reserve each time it is exhausted. ReadIndexPage also
         /// uses it, times 100, to grow the entry reserve.
         /// </summary>
-        public long AllocateBlockSize
+        public virtual long AllocateBlockSize
         {
             get
             {
@@ -155,13 +177,13 @@ namespace BRADATEC
             }
         }
 
-        public bool CheckInEntry(long lVersionIndex, long lNewIndex, string msFileSpec)
+        public virtual bool CheckInEntry(long lVersionIndex, long lNewIndex, string msFileSpec)
         {
 
 
             try
             {
-                using (var av = new FileStream(msFileSpec, FileMode.Open, FileAccess.ReadWrite))
+                using (var av = CTFileIO.Open(msFileSpec, FileMode.Open, FileAccess.ReadWrite))
                 {
                     typeIndexEntry stIndexEntry = muaEntries[lVersionIndex];
                     // A numeric status holds the index of the entry that replaces this version.
@@ -169,26 +191,26 @@ namespace BRADATEC
                     stIndexEntry.uIndexData.sCheckOutID = string.Format("{0,0000}", lNewIndex);
 
                     byte[] newBuffer = ToByteArray(stIndexEntry.uIndexData);
-                    av.Write(newBuffer, (int)stIndexEntry.lEntryPos, newBuffer.Length);
+                    av.WriteAt(newBuffer, stIndexEntry.lEntryPos, newBuffer.Length);
                     av.Close();
 
                     return true;
                 }
             }
-            catch (SqlException ex)
+            catch (Exception ex)
             {
-                mlLastError = ex.Number;
+                mlLastError = ex.HResult;
                 msLastError = ex.Message;
                 msLastState = "Checking in file version";
                 return false;
             }
         }
 
-        public bool CheckOutEntry(long lVersionIndex, string sIntials, string msFileSpec)
+        public virtual bool CheckOutEntry(long lVersionIndex, string sIntials, string msFileSpec)
         {
             try
             {
-                using (var av = new FileStream(msFileSpec, FileMode.Open, FileAccess.ReadWrite))
+                using (var av = CTFileIO.Open(msFileSpec, FileMode.Open, FileAccess.ReadWrite))
                 {
                     typeIndexEntry stIndexEntry = muaEntries[lVersionIndex];
                     string sBlank = new String(' ', 4);
@@ -197,16 +219,16 @@ namespace BRADATEC
                     stIndexEntry.uIndexData.sCheckOutID = ("O" + sIntials + sBlank).Substring(0, 4);
 
                     byte[] newBuffer = ToByteArray(stIndexEntry.uIndexData);
-                    av.Write(newBuffer, (int)stIndexEntry.lEntryPos, newBuffer.Length);
+                    av.WriteAt(newBuffer, stIndexEntry.lEntryPos, newBuffer.Length);
 
                     av.Close();
 
                     return true;
                 }
             }
-            catch (SqlException ex)
+            catch (Exception ex)
             {
-                mlLastError = ex.Number;
+                mlLastError = ex.HResult;
                 msLastError = ex.Message;
                 msLastState = "Checking out file version";
                 return false;
@@ -218,7 +240,7 @@ namespace BRADATEC
         /// its document to follow the previous kept one. Page headers are written before entries,
         /// and the in-memory counts are updated only after both writes.
         /// </summary>
-        public bool CompressQuick(string msFileSpec, CSISDBDocuments clsDocuments)
+        public virtual bool CompressQuick(string msFileSpec, CSISDBDocuments clsDocuments)
         {
             long lEntryIndex, lPage, lPagePos, lIndex, lPageIndex;
             lIndex = 0L;
@@ -232,7 +254,7 @@ namespace BRADATEC
 
             try
             {
-                using (var av = new FileStream(msFileSpec, FileMode.Open, FileAccess.ReadWrite))
+                using (var av = CTFileIO.Open(msFileSpec, FileMode.Open, FileAccess.ReadWrite))
                 {
                     lDocWritePos = muaPages[lPage].lPagePos + muaPages[lPage].uPageHeader.lPageSize;
                     for (lPagePos = 1; lPagePos <= mlEntriesUsed; lPagePos++)
@@ -290,13 +312,13 @@ namespace BRADATEC
                     for (lPageIndex = 1; lPageIndex <= lPage; lPageIndex++)
                     {
                         byte[] newBuffer = ToByteArray(muaPages[lPageIndex].uPageHeader);
-                        av.Write(newBuffer, (int)muaPages[lPageIndex].lPagePos, newBuffer.Length);
+                        av.WriteAt(newBuffer, muaPages[lPageIndex].lPagePos, newBuffer.Length);
                     }
 
                     for (lPagePos = 1; lPagePos <= lEntryIndex; lPagePos++)
                     {
                         byte[] newBuffer = ToByteArray(muaEntries[lPagePos].uIndexData);
-                        av.Write(newBuffer, (int)muaEntries[lPagePos].lEntryPos, newBuffer.Length);
+                        av.WriteAt(newBuffer, muaEntries[lPagePos].lEntryPos, newBuffer.Length);
                     }
 
                     mlPages = lPage;
@@ -305,20 +327,20 @@ namespace BRADATEC
                     return true;
                 }
             }
-            catch (SqlException ex)
+            catch (Exception ex)
             {
-                mlLastError = ex.Number;
+                mlLastError = ex.HResult;
                 msLastError = ex.Message;
                 msLastState = lSection.ToString();
                 return false;
             }
         }
 
-        public bool DeleteEntry(long lVersionIndex, string msFileSpec)
+        public virtual bool DeleteEntry(long lVersionIndex, string msFileSpec)
         {
             try
             {
-                using (var av = new FileStream(msFileSpec, FileMode.Open, FileAccess.ReadWrite))
+                using (var av = CTFileIO.Open(msFileSpec, FileMode.Open, FileAccess.ReadWrite))
                 {
                     typeIndexEntry stIndexEntry = muaEntries[lVersionIndex];
                     // A status starting with "X" marks the entry as deleted. CompressQuick drops
@@ -327,15 +349,15 @@ namespace BRADATEC
                     stIndexEntry.uIndexData.dtDocumentCreated = DateTime.Now;
 
                     byte[] newBuffer = ToByteArray(stIndexEntry.uIndexData);
-                    av.Write(newBuffer, (int)stIndexEntry.lEntryPos, newBuffer.Length);
+                    av.WriteAt(newBuffer, stIndexEntry.lEntryPos, newBuffer.Length);
                     av.Close();
 
                     return true;
                 }
             }
-            catch (SqlException ex)
+            catch (Exception ex)
             {
-                mlLastError = ex.Number;
+                mlLastError = ex.HResult;
                 msLastError = ex.Message;
                 msLastState = "Checking out file version";
                 return false;
@@ -353,7 +375,7 @@ namespace BRADATEC
 
             try
             {
-                using (var av = new FileStream(msFileSpec, FileMode.Open, FileAccess.ReadWrite))
+                using (var av = CTFileIO.Open(msFileSpec, FileMode.Open, FileAccess.ReadWrite))
                 {
                     // Pages and entries are numbered from 1, and slot 0 of each array is left
                     // unused, hence the arrays are sized reserved + 1.
@@ -377,7 +399,7 @@ namespace BRADATEC
 
                     byte[] newBuffer2 = ToByteArray(muaPages[mlPages].uPageHeader);
 
-                    av.Write(newBuffer2, (int)lPosition, newBuffer2.Length);
+                    av.WriteAt(newBuffer2, lPosition, newBuffer2.Length);
 
                     lIndexPos = lPosition + PAGE_HEADER_LENGTH;
                     string sAddedby = new String(' ', EMPLOYEENAME_LENGTH); ;
@@ -407,7 +429,7 @@ namespace BRADATEC
 
                         byte[] lpIndexBuffer = ToByteArray(stEntry);
 
-                        av.Write(lpIndexBuffer, (int)lIndexPos, lpIndexBuffer.Length);
+                        av.WriteAt(lpIndexBuffer, lIndexPos, lpIndexBuffer.Length);
 
                         lIndexPos = lIndexPos + INDEX_ENTRY_LENGTH;
                     }
@@ -417,9 +439,9 @@ namespace BRADATEC
                     return true;
                 }
             }
-            catch (SqlException ex)
+            catch (Exception ex)
             {
-                mlLastError = ex.Number;
+                mlLastError = ex.HResult;
                 msLastError = ex.Message;
                 msLastState = sSection;
                 return false;
@@ -427,7 +449,7 @@ namespace BRADATEC
 
         }
 
-        public string FileList
+        public virtual string FileList
         {
             get
             {
@@ -465,7 +487,7 @@ namespace BRADATEC
             }
         }
 
-        public long FindLastFile(string sFileName)
+        public virtual long FindLastFile(string sFileName)
         {
             long lFileIndex;
             long lReturn = 0L;
@@ -483,7 +505,7 @@ namespace BRADATEC
             return lReturn;
         }
 
-        public bool InitializeNew(long lPosition, string msFileSpec)
+        public virtual bool InitializeNew(long lPosition, string msFileSpec)
 
 
         {
@@ -500,9 +522,9 @@ namespace BRADATEC
 
                 return bLocalValue;
             }
-            catch (SqlException ex)
+            catch (Exception ex)
             {
-                mlLastError = ex.Number;
+                mlLastError = ex.HResult;
                 msLastError = ex.Message;
                 msLastState = sSection;
                 return false;
@@ -511,7 +533,7 @@ namespace BRADATEC
         }
 
 
-        public bool InitializeRead(long lPosition, string msFileSpec, long FileSize)
+        public virtual bool InitializeRead(long lPosition, string msFileSpec, long FileSize)
         {
             string sSection = "";
 
@@ -542,16 +564,16 @@ namespace BRADATEC
 
                 return bReturn;
             }
-            catch (SqlException ex)
+            catch (Exception ex)
             {
-                mlLastError = ex.Number;
+                mlLastError = ex.HResult;
                 msLastError = ex.Message;
                 msLastState = sSection;
                 return false;
             }
         }
 
-        public string ItemInfo(long lIndex)
+        public virtual string ItemInfo(long lIndex)
         {
             string sReturn = Environment.NewLine;
             if (lIndex > mlEntriesUsed)
@@ -564,15 +586,14 @@ namespace BRADATEC
             {
                 typeFILELeafIndex stIndex = muaEntries[lIndex].uIndexData;
                 // Fields are separated by new lines and the date is formatted as MM/dd/yyyy
-                // hh:mm:ss. The document position and the trimmed file name share one line with no
-                // separator.
-                sReturn = lIndex.ToString() + sReturn + stIndex.lDocumentSize + sReturn + stIndex.lDocumentPos + stIndex.sFileName.Trim() + sReturn + String.Format("{0:MM/dd/yyyy hh:mm:ss}", stIndex.dtDocumentCreated) + sReturn + stIndex.sAddedby.Trim() + sReturn + stIndex.sCheckOutID + sReturn + stIndex.sBusinessID.Trim() + sReturn + stIndex.bytDocumentType;
+                // hh:mm:ss.
+                sReturn = lIndex.ToString() + sReturn + stIndex.lDocumentSize + sReturn + stIndex.lDocumentPos + sReturn + stIndex.sFileName.Trim() + sReturn + String.Format("{0:MM/dd/yyyy hh:mm:ss}", stIndex.dtDocumentCreated) + sReturn + stIndex.sAddedby.Trim() + sReturn + stIndex.sCheckOutID + sReturn + stIndex.sBusinessID.Trim() + sReturn + stIndex.bytDocumentType;
             }
 
             return sReturn;
         }
 
-        public long Items
+        public virtual long Items
         {
             // Returns the number of entries in the TFile index.
             get
@@ -581,12 +602,12 @@ namespace BRADATEC
             }
         }
 
-        public long DocumentPosition(long lIndex)
+        public virtual long DocumentPosition(long lIndex)
         {
             return muaEntries[lIndex].uIndexData.lDocumentPos;
         }
 
-        public long LastError
+        public virtual long LastError
         {
             get
             {
@@ -594,7 +615,7 @@ namespace BRADATEC
             }
         }
 
-        public string LastErrorDesc
+        public virtual string LastErrorDesc
         {
             get
             {
@@ -602,7 +623,7 @@ namespace BRADATEC
             }
         }
 
-        public string LastErrorState
+        public virtual string LastErrorState
         {
             get
             {
@@ -610,10 +631,10 @@ namespace BRADATEC
             }
         }
 
-        public long NextFreeIndex(string msFileSpec, long FileSize)
+        public virtual long NextFreeIndex(string msFileSpec, long FileSize)
         {
             long lPos;
-            using (var av = new FileStream(msFileSpec, FileMode.Open, FileAccess.ReadWrite))
+            using (var av = CTFileIO.Open(msFileSpec, FileMode.Open, FileAccess.ReadWrite))
             {
                 // When every allocated slot is in use, a new page is appended past the current end
                 // of the file. The last page's header is first relinked to point at it. Returns 0
@@ -623,7 +644,7 @@ namespace BRADATEC
                     lPos = FileSize + 1L;
                     muaPages[mlPages].uPageHeader.lNextPagePos = lPos;
                     byte[] newBuffer = ToByteArray(muaPages[mlPages].uPageHeader);
-                    av.Write(newBuffer, (int)muaPages[mlPages].lPagePos, newBuffer.Length);
+                    av.WriteAt(newBuffer, muaPages[mlPages].lPagePos, newBuffer.Length);
                     av.Close();
                     if (CreateIndexPage(lPos, msFileSpec))
                     {
@@ -648,7 +669,7 @@ namespace BRADATEC
                 long lPagePosition, lPosition;
                 typeFILELeafIndex stEntry = null;
 
-                using (var av = new FileStream(msFileSpec, FileMode.Open, FileAccess.ReadWrite))
+                using (var av = CTFileIO.Open(msFileSpec, FileMode.Open, FileAccess.ReadWrite))
                 {
                     // Pages must follow each other forward in the file. Any loaded page at or
                     // beyond the requested position is rejected as a loop in the chain.
@@ -674,7 +695,7 @@ namespace BRADATEC
                     sSection = "Reading index page header";
 
                     byte[] header = ToByteArray(muaPages[mlPages].uPageHeader);
-                    av.Read(header, (int)lPagePos, header.Length);
+                    av.ReadAt(header, lPagePos, header.Length);
 
 
                     sSection = "Verifying page integrity";
@@ -716,7 +737,7 @@ namespace BRADATEC
                         for (lPosition = 1L; lPosition <= stHeader.iIndexesUsed; lPosition++)
                         {
                             byte[] lpIndexBuffer = ToByteArray(stEntry);
-                            av.Read(lpIndexBuffer, (int)lPagePosition, lpIndexBuffer.Length);
+                            av.ReadAt(lpIndexBuffer, lPagePosition, lpIndexBuffer.Length);
 
                             if ((lPosition + mlEntriesAllocated) >= mlEntriesReserved)
                             {
@@ -752,9 +773,9 @@ namespace BRADATEC
 
                 return bIsValid;
             }
-            catch (SqlException ex)
+            catch (Exception ex)
             {
-                mlLastError = ex.Number;
+                mlLastError = ex.HResult;
                 msLastError = ex.Message;
                 msLastState = sSection;
                 return false;
@@ -768,10 +789,15 @@ namespace BRADATEC
             msLastState = "";
         }
 
+        public CSISDBIndexPages()
+        {
+            Class_Initialize();
+        }
+
         private void Class_Initialize()
         {
-            muaPages = new typeIndexPages[0];
-            muaEntries = new typeIndexEntry[0];
+            muaPages = new typeIndexPages[1];
+            muaEntries = new typeIndexEntry[1];
 
             // Throws if a serialized entry or header differs from the fixed sizes above, since
             // every position in the file is computed from those sizes.

@@ -167,9 +167,7 @@ namespace ZENNEZO
                     {
 
                         // The line-of-business code is read from the BPI record at a fixed offset
-                        // of 71 characters from the group name. OpenAL3File reads the same field
-                        // at offset 70, so the two entry points do not take the same slice of a
-                        // given buffer.
+                        // of 71 characters from the group name.
                         msLOB = sBuffer.Substring(iRecPos + 71, 5).Trim();
                         // A FLOOD line of business is split into two codes by the partner-agency
                         // flag taken from the 2TRG record: "P" gives FLDP and anything else,
@@ -216,8 +214,7 @@ namespace ZENNEZO
                     //* If Nothing then ERROR
 
                     iPosLAG = sBuffer.IndexOf("5LAG", 0);
-                    // LAG is searched with the "5LAG" group name and BIS with "9BIS". The state
-                    // offsets of 113 and 109 differ from the 112 and 108 used in OpenAL3File.
+                    // LAG is searched with the "5LAG" group name and BIS with "9BIS".
                     iPosBIS = sBuffer.IndexOf("9BIS", 0);
                     if (iPosLAG > 0)
                     {
@@ -1141,8 +1138,7 @@ namespace ZENNEZO
                 string sBuffer = sDataBuffer;
                 string sPartnerAgency = "";
                 iPolPos2 = sBuffer.IndexOf("2TRG");
-                // The partner flag is read at offset 23 here and at 24 in the DataBuffer setter.
-                sPartnerAgency = sBuffer.Substring(iPolPos2 + 23, 1).Trim();
+                sPartnerAgency = sBuffer.Substring(iPolPos2 + 24, 1).Trim();
                 iRecPos = sBuffer.IndexOf("5BPI", 0);
                 while (iRecPos > 0)
                 {
@@ -1154,7 +1150,7 @@ namespace ZENNEZO
 
                 if (iRecPos > 0)
                 {
-                    msLOB = sBuffer.Substring(iRecPos + 70, 5).Trim();
+                    msLOB = sBuffer.Substring(iRecPos + 71, 5).Trim();
                     if (msLOB.ToUpper().Equals("FLOOD"))
                     {
                         if (sPartnerAgency.ToUpper().Equals("P"))
@@ -1190,14 +1186,14 @@ namespace ZENNEZO
                 iPosBIS = sBuffer.IndexOf("9BIS", 0);
                 if (iPosLAG > 0)
                 {
-                    msControllingState = sBuffer.Substring(iPosLAG + 112, 2).Trim();
+                    msControllingState = sBuffer.Substring(iPosLAG + 113, 2).Trim();
                     // Unlike the DataBuffer setter, only a blank state triggers the BIS fallback
                     // here; a value starting with "?" is kept.
                     if (msControllingState.Length == 0)
                     {
                         if (iPosBIS > 0)
                         {
-                            msControllingState = sBuffer.Substring(iPosBIS + 108, 2).Trim();
+                            msControllingState = sBuffer.Substring(iPosBIS + 109, 2).Trim();
                             if (msControllingState.Equals(""))
                             {
                                 throw new Exception("ZENNEZO.AL3.DataBuffer, Controlling State (5LAG05) & (9BIS04) not present in AL3 File.");
@@ -1207,7 +1203,7 @@ namespace ZENNEZO
                 }
                 else if (iPosBIS > 0)
                 {
-                    msControllingState = sBuffer.Substring(iPosBIS + 108, 2).Trim();
+                    msControllingState = sBuffer.Substring(iPosBIS + 109, 2).Trim();
                     if (msControllingState.Equals(""))
                     {
                         throw new Exception("ZENNEZO.AL3.DataBuffer  Controlling State (5LAG05) & (9BIS04) not present in AL3 File.");
@@ -1550,7 +1546,7 @@ namespace ZENNEZO
                         varBookmark = mrsData.Bookmark;
                         // A record with at least one row parented under it is always written, even
                         // when its own data is blank.
-                        mrsData.Find("Parent LIKE '" + mrsData.Fields["Key"].Value.ToString().Trim() + "%'", 0, 0, 0);
+                        mrsData.Find("Parent LIKE '" + mrsData.Fields["Key"].Value.ToString().Trim() + "%'", 0, SearchDirectionEnum.adSearchForward, 0);
 
                         if (!mrsData.EOF)
                         {
@@ -1625,7 +1621,7 @@ namespace ZENNEZO
                 strSaveString = "";
                 if (sHeader.Trim().Length > 0)
                 {
-                    strSaveString = strSaveString + sHeader + Environment.NewLine;
+                    strSaveString = strSaveString + sHeader + "\r\n";
                 }
                 mrsData.Filter = FilterGroupEnum.adFilterNone;
 
@@ -1698,7 +1694,7 @@ namespace ZENNEZO
 
                             if (sLine.Substring(iGroupNo).Trim().Length > 0 || blnHasData)
                             {
-                                strSaveString = strSaveString + sLine + Environment.NewLine;
+                                strSaveString = strSaveString + sLine + "\r\n";
                             }
                             break;
                     }
@@ -1708,7 +1704,7 @@ namespace ZENNEZO
                 msLastNodeKey = "";
                 if (sFooter.Trim().Length > 0)
                 {
-                    strSaveString = strSaveString + sFooter + Environment.NewLine;
+                    strSaveString = strSaveString + sFooter + "\r\n";
                 }
 
                 return strSaveString;

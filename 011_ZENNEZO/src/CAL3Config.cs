@@ -25,7 +25,11 @@ namespace ZENNEZO
         public enum enumTransactionType: int
         {
             ttChangePolicy = 1,
-            ttRenewPolicy = 2
+            ttRenewPolicy = 2,
+            ttMVR = 3,
+            NewBusiness = 4,
+            Policy = ttChangePolicy,
+            RenewalBinding = ttRenewPolicy
         }
         private const byte TT_POLICY_CHANGE = (byte)enumTransactionType.ttChangePolicy;
         private const byte TT_POLICY_RENEWAL = (byte)enumTransactionType.ttRenewPolicy;
@@ -140,9 +144,9 @@ namespace ZENNEZO
         }
 
         /// <summary>
-        /// Positions are 1-based in the style of VB: iStartPos 1 maps to index 0. The first search
-        /// looks for "\n", and later ones look for "\r\n"; each step skips two characters past the
-        /// match.
+        /// Positions are 1-based in the style of VB: iStartPos 1 maps to index 0. Each search looks
+        /// for "\n", whose 0-based index is the 1-based position of the "\r" before it; each step
+        /// skips two characters past the match.
         /// </summary>
         public void ConvertRecDef(string sRecDefData, 
                                   ADODB.Recordset rsProtectedGroups,
@@ -162,11 +166,11 @@ namespace ZENNEZO
                     AddRecord(sRecord, rsProtectedGroups, rsFieldFlags);
                 }
                 iStartPos = iEndPos + "\r\n".Length;
-                iEndPos = sRecDefData.IndexOf("\r\n", iStartPos - 1);
+                iEndPos = sRecDefData.IndexOf("\n", iStartPos - 1);
             }
             if (iStartPos <= sRecDefData.Length)
             {
-                sRecord = sRecord.Substring(iStartPos - 1);
+                AddRecord(sRecDefData.Substring(iStartPos - 1), rsProtectedGroups, rsFieldFlags);
             }
         }
 
@@ -185,35 +189,27 @@ namespace ZENNEZO
                 // A protected group gets a row for both change and renewal.
                 if (sRecord.Substring(21, 1).ToUpper().Equals("P"))
                 {// protected
-                    rsProtectedGroups.AddNew(RS_TRANSACTION_TYPE_ID, TT_POLICY_CHANGE);
-                    rsProtectedGroups.AddNew(RS_AL3_GROUP, sRecord.Substring(5, 4));
-                    rsProtectedGroups.AddNew(RS_TRANSACTION_TYPE_ID, TT_POLICY_RENEWAL);
-                    rsProtectedGroups.AddNew(RS_AL3_GROUP, sRecord.Substring(5, 4));
+                    rsProtectedGroups.AddNew(new object[] { RS_TRANSACTION_TYPE_ID, RS_AL3_GROUP }, new object[] { TT_POLICY_CHANGE, sRecord.Substring(5, 4) });
+                    rsProtectedGroups.AddNew(new object[] { RS_TRANSACTION_TYPE_ID, RS_AL3_GROUP }, new object[] { TT_POLICY_RENEWAL, sRecord.Substring(5, 4) });
                 }
             }
             else
             {// field record
                 if (sRecord.Substring(19, 1).ToUpper().Equals("K"))
                 {// key field
-                    rsFieldFlags.AddNew(RS_TRANSACTION_TYPE_ID, TT_POLICY_CHANGE);
-                    rsFieldFlags.AddNew(RS_FLAG_TYPE_ID, FT_KEY);
-                    rsFieldFlags.AddNew(RS_AL3_GROUP, sRecord.Substring(5, 4));
                     // Only the first two digits of the sequence are used, so "07xxx" gives 7.
-                    rsFieldFlags.AddNew(RS_FIELD_SEQUENCE, Convert.ToInt32(sRecord.Substring(9, 2)));
+                    rsFieldFlags.AddNew(new object[] { RS_TRANSACTION_TYPE_ID, RS_FLAG_TYPE_ID, RS_AL3_GROUP, RS_FIELD_SEQUENCE },
+                        new object[] { TT_POLICY_CHANGE, FT_KEY, sRecord.Substring(5, 4), Convert.ToInt32(sRecord.Substring(9, 2)) });
                 }
                 if (sRecord.Substring(21, 1).ToUpper().Equals("P"))
                 {// policy change protected
-                    rsFieldFlags.AddNew(RS_TRANSACTION_TYPE_ID, TT_POLICY_CHANGE);
-                    rsFieldFlags.AddNew(RS_FLAG_TYPE_ID, FT_PROTECTED);
-                    rsFieldFlags.AddNew(RS_AL3_GROUP, sRecord.Substring(5, 4));
-                    rsFieldFlags.AddNew(RS_FIELD_SEQUENCE, Convert.ToInt32(sRecord.Substring(9, 2)));
+                    rsFieldFlags.AddNew(new object[] { RS_TRANSACTION_TYPE_ID, RS_FLAG_TYPE_ID, RS_AL3_GROUP, RS_FIELD_SEQUENCE },
+                        new object[] { TT_POLICY_CHANGE, FT_PROTECTED, sRecord.Substring(5, 4), Convert.ToInt32(sRecord.Substring(9, 2)) });
                 }
                 if (sRecord.Substring(22, 1).ToUpper().Equals("R"))
                 {// policy renewal protected
-                    rsFieldFlags.AddNew(RS_TRANSACTION_TYPE_ID, TT_POLICY_RENEWAL);
-                    rsFieldFlags.AddNew(RS_FLAG_TYPE_ID, FT_PROTECTED);
-                    rsFieldFlags.AddNew(RS_AL3_GROUP, sRecord.Substring(5, 4));
-                    rsFieldFlags.AddNew(RS_FIELD_SEQUENCE, Convert.ToInt32(sRecord.Substring(9, 2)));
+                    rsFieldFlags.AddNew(new object[] { RS_TRANSACTION_TYPE_ID, RS_FLAG_TYPE_ID, RS_AL3_GROUP, RS_FIELD_SEQUENCE },
+                        new object[] { TT_POLICY_RENEWAL, FT_PROTECTED, sRecord.Substring(5, 4), Convert.ToInt32(sRecord.Substring(9, 2)) });
                 }
             }
         }

@@ -572,7 +572,7 @@ namespace ZENNEZO
 		/// and not thrown. Only SqlException is wrapped here; other exceptions pass to the caller
 		/// unchanged.
 		/// </summary>
-		public bool Load(string strBuffer, bool bOutFatalErrorOccured)
+		public bool Load(string strBuffer, ref bool bOutFatalErrorOccured)
 		{
 			try
 			{
@@ -950,7 +950,11 @@ namespace ZENNEZO
 			eProcessorCImportMsgLogic = 1,
 			eProcessorCImportPolicyLogic = 2,
 			eProcessorCImportCommissionLogic = 3,
-			eProcessorCImportOtherLogic = 4
+			eProcessorCImportOtherLogic = 4,
+			CompanyMessages = eProcessorCImportMsgLogic,
+			Policy = eProcessorCImportPolicyLogic,
+			ptPrimary = eProcessorCImportPolicyLogic,
+			Commission = eProcessorCImportCommissionLogic
 		}
 	}
 }

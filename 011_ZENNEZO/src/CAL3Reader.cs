@@ -315,7 +315,7 @@ namespace ZENNEZO
             }
         }
 
-        public string GetNiceField(int lStart, int lLength, bool bTrimeSpace, bool bReplaceQuestionMarks)
+        public string GetNiceField(int lStart, int lLength, bool bTrimeSpace = true, bool bReplaceQuestionMarks = true)
         {
             string sRet;
 

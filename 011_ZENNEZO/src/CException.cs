@@ -12,7 +12,13 @@ namespace ZENNEZO
         {
             esWarning = 2,
             esError = 3,
-            esDebug = 4
+            esDebug = 4,
+            exFatal = 1,
+            Critical = exFatal,
+            Error = esError,
+            exError = esError,
+            Warning = esWarning,
+            exWarning = esWarning
         }
 
         private enumExceptionSeverity meSeverity;

@@ -27,12 +27,14 @@ namespace ZENNEZO
             {
                 int lRetCount = 0;
 
-                // A short read pads with nulls to lCount and reports lCount, and the offset does
-                // not move. The null padding is what makes the reader stop at the end.
+                // A short read pads with nulls to lCount, moves the offset to the end and reports
+                // the characters actually read. The null padding is what makes the reader stop at
+                // the end.
                 if ((mlOffset + lCount) > mlBufferLen)
                 {
-                    lRetCount = mlBufferLen - mlOffset + 1;
-                    string sBuf = msBuffer.Substring(mlOffset - 1, lRetCount);
+                    lRetCount = mlBufferLen - mlOffset;
+                    string sBuf = msBuffer.Substring(mlOffset, lRetCount);
+                    mlOffset = mlBufferLen;
                     sBuffer = sBuffer.Remove(lOffset, lCount);
                     for (int i = 0; i < (lCount - lRetCount); i++)
                     {
@@ -40,7 +42,7 @@ namespace ZENNEZO
                     }
 
                     sBuffer = sBuffer.Insert(lOffset, sBuf);
-                    return lCount;
+                    return lRetCount;
                 }
                 else
                 {

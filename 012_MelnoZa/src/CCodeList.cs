@@ -27,14 +27,17 @@ namespace MelnoZa
         {
             ectVELTEVIK = 0,
             ectAL3 = 1,
-            ectXML = 2
+            ectXML = 2,
+            CODE = ectVELTEVIK,
+            SISCODE = ectAL3
         }
 
         public enum enumDescription : int
         {
             edCodeOnly = 0,
             edDescriptionOnly = 1,
-            edCodeAndDescription = 2
+            edCodeAndDescription = 2,
+            SHORT = edCodeOnly
         }
 
         /// <summary>
@@ -42,7 +45,7 @@ namespace MelnoZa
         /// </summary>
         /// <param name="rsLOBList"></param>
         /// <param name="rsCodeList"></param>
-        public void SetVELTEVIKData(ADODB.Recordset rsLOBList, ADODB.Recordset rsCodeList)
+        public void SetSISData(ADODB.Recordset rsLOBList, ADODB.Recordset rsCodeList)
         {
             try
             {
@@ -145,7 +148,7 @@ namespace MelnoZa
         /// </summary>
         /// <param name="sVELTEVIKAliasName">Alias name of Code List</param>
         /// <param name="sCode"></param>
-        public string GetVELTEVIKCode(string sLOB, string sVELTEVIKAliasName, string sCode, enumCodeType iCodeType, enumCodeType iReturnCodeType, enumDescription iReturnType)
+        public string GetSISCode(string sLOB, string sVELTEVIKAliasName, string sCode, enumCodeType iCodeType, enumCodeType iReturnCodeType, enumDescription iReturnType)
         {
             try
             {
@@ -223,7 +226,7 @@ namespace MelnoZa
                 }
 
                 // Start and End are the inclusive row range in maData for this code list, written
-                // in SetVELTEVIKData.
+                // in SetSISData.
                 iStartIndex = Convert.ToInt64(mrsBookMark.Fields[3].Value);
                 iEndIndex = Convert.ToInt64(mrsBookMark.Fields[4].Value);
 

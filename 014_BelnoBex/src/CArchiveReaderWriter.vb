@@ -63,17 +63,17 @@ Friend MustInherit Class CArchiveReaderWriter
     Dim clsStream As Stream = Nothing
 
     bSuccess = True
-    ' Retries until the open succeeds. Only a sharing violation is retried; any other IOException
-    ' propagates. The loop has no limit, so it waits for as long as another process keeps the
-    ' file.
+    ' Retries until the open succeeds. Only a sharing violation (error 32) is retried; any other
+    ' IOException propagates. The loop has no limit, so it waits for as long as another process
+    ' keeps the file.
     Do While bSuccess
       Try
         clsStream = New FileStream(msArchivePath, FileMode.Open, FileAccess.ReadWrite, FileShare.Read)
         bSuccess = False
 
       Catch ex As IOException
-        ' A sharing violation is recognised only by the ending of the exception message text.
-        If Not ex.Message.EndsWith("it is being used by another process.") Then
+        ' A sharing violation is recognised by its error code, whatever the message text.
+        If (ex.HResult And &HFFFF) <> 32 Then
           Throw
         End If
       End Try

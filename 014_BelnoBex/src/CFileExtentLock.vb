@@ -1,8 +1,8 @@
 Imports System.IO
 
 ''' <summary>
-''' Holds a stream together with a position and a length. Disposing it only flushes the stream,
-''' which stays open and belongs to the caller.
+''' Locks a region of a stream against other processes while it lives. Disposing it flushes the
+''' stream and unlocks the region; the stream stays open and belongs to the caller.
 ''' </summary>
 Public Class CFileExtentLock : Implements IDisposable
 
@@ -14,6 +14,7 @@ Public Class CFileExtentLock : Implements IDisposable
     mclsFileStream = clsFileStream
     mlPosition = lPosition
     mlLength = lLength
+    mclsFileStream.Lock(mlPosition, mlLength)
   End Sub
 
   Private disposedValue As Boolean = False        ' To detect redundant calls
@@ -22,8 +23,9 @@ Public Class CFileExtentLock : Implements IDisposable
   Protected Overridable Sub Dispose(ByVal disposing As Boolean)
     If Not Me.disposedValue Then
       If disposing Then
-        ' The flush runs once; later Dispose calls do nothing.
+        ' The flush and unlock run once; later Dispose calls do nothing.
         mclsFileStream.Flush()
+        mclsFileStream.Unlock(mlPosition, mlLength)
       End If
     End If
     Me.disposedValue = True

@@ -1,4 +1,4 @@
-Imports VELTEVIK.BRADATEC
+Imports BRADATEC
 Imports System.Text
 
 ''' <summary>
@@ -18,7 +18,7 @@ Friend Class CV3ArchiveReaderWriter
 #Region "Header Entries etc."
   Private Const HEADER_POSITION As Long = 0
 
-  Private Const HEADER_CREATE_TIME_POSITION As Long = HEADER_POSITION + 8
+  Private Const HEADER_CREATE_TIME_POSITION As Long = HEADER_POSITION + 4
   Private Const HEADER_MODIFIED_TIME_POSITION As Long = HEADER_POSITION + 12
   Private Const HEADER_DOCUMENT_COUNT_POSITION As Long = HEADER_POSITION + 20
   Private Const HEADER_INSTANCE_COUNT_POSITION As Long = HEADER_POSITION + 24
@@ -401,7 +401,7 @@ Friend Class CV3ArchiveReaderWriter
 
       fbsVELTEVIK.Position = HEADER_CREATE_TIME_POSITION
 
-      dtCreateTime = DateTime.FromOADate(brVELTEVIK.ReadDouble())
+      dtCreateTime = New DateTime(brVELTEVIK.ReadInt64())
     Finally
       If fbsVELTEVIK IsNot Nothing Then
         CType(fbsVELTEVIK, IDisposable).Dispose()
@@ -848,7 +848,7 @@ Friend Class CV3ArchiveReaderWriter
   End Function
 
   ''' <summary>
-  ''' Same scan as FindLatestVersionEntry, but returns the zero-based index. Returns 0 when no entry
+  ''' Same scan as FindLatestVersionEntry, but returns the zero-based index. Returns -1 when no entry
   ''' matches.
   ''' </summary>
   Private Function FindLatestVersion(ByVal clsStream As System.IO.FileStream, _
@@ -868,7 +868,7 @@ Friend Class CV3ArchiveReaderWriter
       End If
     Next
 
-    Return 0
+    Return -1
 
   End Function
 

@@ -46,7 +46,7 @@ Friend Class CV4ArchiveReaderWriter
     Friend Const VERSION_NUMBER As Short = 4
     ' Global Header
     Private Const HEADER_POSITION As Long = 0
-    Private Const HEADER_CREATE_TIME_POSITION As Long = 8      ' create date/time.
+    Private Const HEADER_CREATE_TIME_POSITION As Long = 4      ' create date/time.
     Private Const HEADER_MODIFIED_TIME_POSITION As Long = 12
     Private Const HEADER_DOCUMENT_COUNT_POSITION As Long = 20  ' 20-24 bytes
     Private Const HEADER_INSTANCE_COUNT_POSITION As Long = 24    ' Number of times this archive has been opened
@@ -315,7 +315,7 @@ Friend Class CV4ArchiveReaderWriter
         Using clsStream As FileStream = OpenArchiveForReading()
             Dim clsReader = New BinaryReader(clsStream, GetEncoding)
             clsStream.Position = HEADER_CREATE_TIME_POSITION
-            dtReturn = Date.FromOADate(clsReader.ReadDouble())
+            dtReturn = New Date(clsReader.ReadInt64())
         End Using
         Return dtReturn
     End Function
@@ -340,8 +340,7 @@ Friend Class CV4ArchiveReaderWriter
 
     ''' <summary>
     ''' Returns the ID of the newest entry whose name matches case-insensitively. A name that is not
-    ''' found also gives 0 from FindLatestVersion, so it yields ID 1, the same result as a match on
-    ''' the first document.
+    ''' found gives -1 from FindLatestVersion, so it yields ID 0.
     ''' </summary>
     Friend Overrides Function GetCurrentDocumentID(ByVal sFileName As String) As Integer
         Dim iIndex As Integer
@@ -711,7 +710,7 @@ Friend Class CV4ArchiveReaderWriter
     End Function
 
     ''' <summary>
-    ''' Same backward scan, but returns the slot index, or 0 when nothing matches.
+    ''' Same backward scan, but returns the slot index, or -1 when nothing matches.
     ''' </summary>
     Private Function FindLatestVersion(ByVal clsStream As FileStream, ByVal sFileName As String) As Integer
         Dim clsReturn As CV4IndexEntry
@@ -725,7 +724,7 @@ Friend Class CV4ArchiveReaderWriter
                 Return iIndex
             End If
         Next
-        Return 0
+        Return -1
     End Function
 
 

@@ -11,6 +11,7 @@ End Enum
 
 'Document flags
 Public Enum enumV3DocumentFlags
+    None = 0
     Compressed = 1
     Encrypted = 2
 End Enum

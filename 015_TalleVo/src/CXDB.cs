@@ -721,7 +721,7 @@ namespace TalleVo
 					// nothing. Any other type clears it.
 					blnIntelligentUnique = true;
 					
-					CreateCURecordset(colRS, rsUnique, colCUChapter, colCUIDs, sCUList, sCUChapterList);
+					CreateCURecordset(colRS, rsUnique, ref colCUChapter, ref colCUIDs, ref sCUList, ref sCUChapterList);
 
 					if (sSourceType.Equals("A"))
 					{
@@ -820,14 +820,14 @@ namespace TalleVo
 			try
 			{
 				// Check if we already have a CompanyUnique definition.
-				clsXSet.GetCU(colNode, blnUnique);		
+				blnUnique = clsXSet.GetCU(ref colNode, blnUnique);		
 				
 				// If we don't have a definition ...
 				if (blnUnique == false)
 				{
 					// Initialize (dynamic constructor) CompanyUnique recordsets
 					blnUnique = true;
-					CreateCURecordset(colNode, rsCUDef, colCUChapter, colCUID, sIDList, sChapterList);
+					CreateCURecordset(colNode, rsCUDef, ref colCUChapter, ref colCUID, ref sIDList, ref sChapterList);
 
 					// If no CompanyUnique definition is passed in, call apropriate function
 					// to build CompanyUnique logic from Node structure
@@ -1200,7 +1200,7 @@ namespace TalleVo
 		/// <param name="sIDs">List of Ids.</param>
 		/// <param name="sChapters">List of Chapters.</param>
 		/// <returns>Whether Company Unique is created or not</returns>
-		private bool CreateCURecordset(VBA.Collection colNode, ADODB.Recordset rsCUDef, VBA.Collection colCUID, VBA.Collection colCUName, string sIDs, string sChapters)
+		private bool CreateCURecordset(VBA.Collection colNode, ADODB.Recordset rsCUDef, ref VBA.Collection colCUID, ref VBA.Collection colCUName, ref string sIDs, ref string sChapters)
 		{
 
 			ADODB.Recordset rs = new ADODB.Recordset();
@@ -1233,7 +1233,7 @@ namespace TalleVo
 
 							// Add recordset for next group
 							colNode.Add(rs, sGroupPrefix, pobjMissing, pobjMissing);
-							sGroupPrefix = sGroupPrefix + 1;
+							sGroupPrefix = (Convert.ToInt32(sGroupPrefix) + 1).ToString();
 						}
 
 						rs = new Recordset();
@@ -1254,7 +1254,7 @@ namespace TalleVo
 					}
 
 					// Add colums by the specified data types
-					switch ((int) rsCUDef.Fields["FieldType"].Value)
+					switch (Convert.ToInt32(rsCUDef.Fields["FieldType"].Value))
 					{
 						case 1 :
 							rs.Fields.Append((string) rsCUDef.Fields["FieldName"].Value, DataTypeEnum.adDecimal, 0, FieldAttributeEnum.adFldIsNullable, null);
@@ -1266,7 +1266,7 @@ namespace TalleVo
 							rs.Fields.Append((string) rsCUDef.Fields["FieldName"].Value, DataTypeEnum.adDate, 0, FieldAttributeEnum.adFldIsNullable, null);
 							break;
 						case 4 :
-							rs.Fields.Append((string) rsCUDef.Fields["FieldName"].Value, DataTypeEnum.adVarChar, (int) rsCUDef.Fields["FieldLenght"].Value, FieldAttributeEnum.adFldIsNullable, null);
+							rs.Fields.Append((string) rsCUDef.Fields["FieldName"].Value, DataTypeEnum.adVarChar, Convert.ToInt32(rsCUDef.Fields["FieldLength"].Value), FieldAttributeEnum.adFldIsNullable, null);
 							break;
 						case 5 :
 							rs.Fields.Append((string) rsCUDef.Fields["FieldName"].Value, DataTypeEnum.adSmallInt, 0, FieldAttributeEnum.adFldIsNullable, null);
@@ -1359,8 +1359,8 @@ namespace TalleVo
 								// The slice starts at FieldStart + 30; for example, FieldStart 10
 								// and FieldLength 4 read characters 40 to 43 of the raw data.
 								rsCUGroup.Fields[((string) rsCUDef.Fields["FieldName"].Value)].Value 
-									= this.FormatValue(strGroup.Substring(((int) rsCUDef.Fields["FieldStart"].Value) + 30, ((int) rsCUDef.Fields["FieldLength"].Value)), 
-									(long) rsCUDef.Fields["FieldType"].Value, (long) rsCUDef.Fields["FieldDecimal"].Value);
+									= this.FormatValue(strGroup.Substring((Convert.ToInt32(rsCUDef.Fields["FieldStart"].Value)) + 30, (Convert.ToInt32(rsCUDef.Fields["FieldLength"].Value))), 
+									Convert.ToInt64(rsCUDef.Fields["FieldType"].Value), Convert.ToInt64(rsCUDef.Fields["FieldDecimal"].Value));
 								rsCUDef.MoveNext();
 							}
 						}
@@ -1542,7 +1542,7 @@ namespace TalleVo
 								IDPlaceHolder = sNewID;
 								// Blank fields are padded to the group length after the kept
 								// prefix, and each field is written over its slice below.
-								recordID = colData.Item(ref IDPlaceHolder) + new string(' ', ((int) rsCUDef.Fields["GroupLength"].Value));
+								recordID = colData.Item(ref IDPlaceHolder) + new string(' ', (Convert.ToInt32(rsCUDef.Fields["GroupLength"].Value)));
 								
 								// Data columns start at index 5, after the four ID columns and
 								// XCOL5, in the same order as the definition fields.
@@ -1550,7 +1550,7 @@ namespace TalleVo
 								while (rsCUDef.EOF == false)
 								{
 									j++;
-									recordID = recordID.Remove(((int) rsCUDef.Fields["FieldStart"].Value) + 30, ((int) rsCUDef.Fields["FieldLength"].Value)).Insert(((int) rsCUDef.Fields["FieldStart"].Value) + 30, this.FormatAcord(rsGroup.Fields[j].Value, (long) rsCUDef.Fields["FieldLength"].Value, (long) rsCUDef.Fields["FieldType"].Value, (long) rsCUDef.Fields["FieldDecimal"].Value));
+									recordID = recordID.Remove((Convert.ToInt32(rsCUDef.Fields["FieldStart"].Value)) + 30, (Convert.ToInt32(rsCUDef.Fields["FieldLength"].Value))).Insert((Convert.ToInt32(rsCUDef.Fields["FieldStart"].Value)) + 30, this.FormatAcord(rsGroup.Fields[j].Value, Convert.ToInt64(rsCUDef.Fields["FieldLength"].Value), Convert.ToInt64(rsCUDef.Fields["FieldType"].Value), Convert.ToInt64(rsCUDef.Fields["FieldDecimal"].Value)));
 									rsCUDef.MoveNext();
 								}
 								
@@ -1838,7 +1838,7 @@ namespace TalleVo
 							rsCU.MoveNext();
 							continue;
 						}
-						strGID = rsCU.Fields["RawwData"].Value.ToString();
+						strGID = rsCU.Fields["refXSetID"].Value.ToString();
 						strNGID = rsCU.Fields["XSetID"].Value.ToString();
 						strPID = rsCU.Fields["PKGRefXSetID"].Value.ToString();
 						sRawData = rsCU.Fields["Rawdata"].Value.ToString();
@@ -2020,7 +2020,7 @@ namespace TalleVo
 			while(rsFromIndex.EOF == false)
 			{
 				// Find a chapter that matched
-				if ((bool) rsFromIndex.Fields["Matched"].Value)
+				if (Convert.ToBoolean(rsFromIndex.Fields["Matched"].Value))
 				{
 					// Get the matched ID
 					strFromID = rsFromIndex.Fields["ID"].Value.ToString();
@@ -2287,14 +2287,14 @@ namespace TalleVo
 			// Create columns headers for ID's and Keys
 			rs.Fields.Append("ID", DataTypeEnum.adVarChar,15, FieldAttributeEnum.adFldIsNullable, null);
 			rs.Fields.Append("Parent", DataTypeEnum.adVarChar,15, FieldAttributeEnum.adFldIsNullable, null);
-			// Matched starts null; the compare loop sets it to true when a pair is found.
+			// Matched starts at 0; the compare loop sets it to true when a pair is found.
 			rs.Fields.Append("Matched", DataTypeEnum.adTinyInt, 0, FieldAttributeEnum.adFldIsNullable, null);
 			rs.Fields.Append("Key", DataTypeEnum.adVarChar,1000, FieldAttributeEnum.adFldIsNullable, null);
 			rs.Fields.Append("KeyChange", DataTypeEnum.adVarChar,1000, FieldAttributeEnum.adFldIsNullable, null);
 			rs.Open(null,null, CursorTypeEnum.adOpenUnspecified, LockTypeEnum.adLockUnspecified, 0);
 			
 			// Create headers for array, and initial array to blank
-			mvFieldName = new object[4];
+			mvFieldName = new object[5];
 			for (int i = 0; i < mvFieldName.Length; i++)
 			{
 				mvFieldName[i] = "";
@@ -2303,12 +2303,14 @@ namespace TalleVo
 			mvFieldName[1] = "Parent";
 			mvFieldName[2] = "Key";
 			mvFieldName[3] = "KeyChange";
+			mvFieldName[4] = "Matched";
 
-			mvFieldVal = new object[4];
+			mvFieldVal = new object[5];
 			for (int i = 0; i < mvFieldVal.Length; i++)
 			{
 				mvFieldVal[i] = "";
 			}
+			mvFieldVal[4] = 0;
 			
 			// Enable the virtual view so that every node gets indexed
 			clsXSet.VirtualView = true;

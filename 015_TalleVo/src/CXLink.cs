@@ -79,7 +79,7 @@ namespace TalleVo
             this.mlSeq = 0;
             this.msExecBuffer = BufferPad;
             this.mlExecBuffer = 5000;
-            this.mlExecPos = 0;
+            this.mlExecPos = 1;
             return this.mbDisconnected;
         }
 
@@ -829,16 +829,14 @@ namespace TalleVo
 
             if (sAction.Equals("A"))
             {
-                // Strings are immutable and the result of Remove/Insert is not assigned, so
-                // msExecBuffer itself is unchanged here; only mlExecPos advances.
-                msExecBuffer.Remove((int)mlExecPos - 1, 1).Insert((int)mlExecPos - 1, "A");
+                msExecBuffer = msExecBuffer.Remove((int)mlExecPos - 1, 1).Insert((int)mlExecPos - 1, "A");
 
                 mlExecPos = mlExecPos + 1;
 
                 if (iParentCol == -1)
                 {
                     // No Parent Row needed in log.
-                    msExecBuffer.Remove((int)mlExecPos - 1, 10).Insert((int)mlExecPos - 1, string.Format("{0,9}#", mrsXMark.Fields[iCol].Value));
+                    msExecBuffer = msExecBuffer.Remove((int)mlExecPos - 1, 10).Insert((int)mlExecPos - 1, string.Format("{0,9}#", mrsXMark.Fields[iCol].Value));
                     // Positions are 1-based via the "- 1": an add with no parent uses 1 + 25
                     // characters before the field name slot, so all actions align at column 27.
                     mlExecPos = mlExecPos + 25;
@@ -846,13 +844,13 @@ namespace TalleVo
                 else
                 {
                     // Update the Child Row Field value.
-                    msExecBuffer.Remove((int)mlExecPos - 1, 10).Insert((int)mlExecPos - 1, string.Format("{0,9}#", mrsXMark.Fields[iCol].Value));
+                    msExecBuffer = msExecBuffer.Remove((int)mlExecPos - 1, 10).Insert((int)mlExecPos - 1, string.Format("{0,9}#", mrsXMark.Fields[iCol].Value));
                     mlExecPos = mlExecPos + 10;
 
                     if (iParentCol == 0)
                     {
                         // Parent is the node the XLink views.
-                        msExecBuffer.Remove((int)mlExecPos - 1, 9).Insert((int)mlExecPos - 1, string.Format("{0,9}", mrsXMark.Fields[0].Value));
+                        msExecBuffer = msExecBuffer.Remove((int)mlExecPos - 1, 9).Insert((int)mlExecPos - 1, string.Format("{0,9}", mrsXMark.Fields[0].Value));
                         // Parent slot of 9 plus 16 keeps the total at 26 after the action letter,
                         // matching the no-parent layout.
                         mlExecPos = mlExecPos + 16;
@@ -860,59 +858,59 @@ namespace TalleVo
                     else
                     {
                         // Parent is the node of the parent row.
-                        msExecBuffer.Remove((int)mlExecPos - 1, 10).Insert((int)mlExecPos - 1, string.Format("{0,9}#", mrsXMark.Fields[iParentCol].Value));
+                        msExecBuffer = msExecBuffer.Remove((int)mlExecPos - 1, 10).Insert((int)mlExecPos - 1, string.Format("{0,9}#", mrsXMark.Fields[iParentCol].Value));
                         mlExecPos = mlExecPos + 15;
                     }
                 }
 
-                msExecBuffer.Remove((int)mlExecPos - 1, sFieldName.Length).Insert((int)mlExecPos - 1, sFieldName);
+                msExecBuffer = msExecBuffer.Remove((int)mlExecPos - 1, sFieldName.Length).Insert((int)mlExecPos - 1, sFieldName);
                 // The field name slot is a fixed 30 characters; the value that follows is variable
-                // length, then a two-character line end.
+                // length, then a line end.
                 mlExecPos = mlExecPos + 30;
 
-                msExecBuffer.Remove((int)mlExecPos - 1, sValue.Length).Insert((int)mlExecPos - 1, sValue);
+                msExecBuffer = msExecBuffer.Remove((int)mlExecPos - 1, sValue.Length).Insert((int)mlExecPos - 1, sValue);
                 mlExecPos = mlExecPos + sValue.Length;
 
-                msExecBuffer.Remove((int)mlExecPos - 1, 2).Insert((int)mlExecPos - 1, "\n");
-                mlExecPos = mlExecPos + 2;
+                msExecBuffer = msExecBuffer.Remove((int)mlExecPos - 1, 2).Insert((int)mlExecPos - 1, "\n");
+                mlExecPos = mlExecPos + 1;
 
             }
             else if (sAction.Equals("U"))
             {
 
-                msExecBuffer.Remove((int)mlExecPos - 1, 1).Insert((int)mlExecPos - 1, "U");
+                msExecBuffer = msExecBuffer.Remove((int)mlExecPos - 1, 1).Insert((int)mlExecPos - 1, "U");
 
                 mlExecPos = mlExecPos + 1;
 
-                msExecBuffer.Remove((int)mlExecPos - 1, 10).Insert((int)mlExecPos - 1, string.Format("{0,9}#", mrsXMark.Fields[iCol].Value));
+                msExecBuffer = msExecBuffer.Remove((int)mlExecPos - 1, 10).Insert((int)mlExecPos - 1, string.Format("{0,9}#", mrsXMark.Fields[iCol].Value));
                 mlExecPos = mlExecPos + 25;
 
-                msExecBuffer.Remove((int)mlExecPos - 1, sFieldName.Length).Insert((int)mlExecPos - 1, sFieldName);
+                msExecBuffer = msExecBuffer.Remove((int)mlExecPos - 1, sFieldName.Length).Insert((int)mlExecPos - 1, sFieldName);
                 mlExecPos = mlExecPos + 30;
 
-                msExecBuffer.Remove((int)mlExecPos - 1, sValue.Length).Insert((int)mlExecPos - 1, sValue);
+                msExecBuffer = msExecBuffer.Remove((int)mlExecPos - 1, sValue.Length).Insert((int)mlExecPos - 1, sValue);
                 mlExecPos = mlExecPos + sValue.Length;
 
-                msExecBuffer.Remove((int)mlExecPos - 1, 2).Insert((int)mlExecPos - 1, "\n");
-                mlExecPos = mlExecPos + 2;
+                msExecBuffer = msExecBuffer.Remove((int)mlExecPos - 1, 2).Insert((int)mlExecPos - 1, "\n");
+                mlExecPos = mlExecPos + 1;
 
             }
             else
             {
-                msExecBuffer.Remove((int)mlExecPos - 1, 1).Insert((int)mlExecPos - 1, "D");
+                msExecBuffer = msExecBuffer.Remove((int)mlExecPos - 1, 1).Insert((int)mlExecPos - 1, "D");
                 mlExecPos = mlExecPos + 1;
 
-                msExecBuffer.Remove((int)mlExecPos - 1, 10).Insert((int)mlExecPos - 1, string.Format("{0,9} ", mrsXMark.Fields[iCol].Value));
+                msExecBuffer = msExecBuffer.Remove((int)mlExecPos - 1, 10).Insert((int)mlExecPos - 1, string.Format("{0,9} ", mrsXMark.Fields[iCol].Value));
                 mlExecPos = mlExecPos + 25;
 
-                msExecBuffer.Remove((int)mlExecPos - 1, sFieldName.Length).Insert((int)mlExecPos - 1, sFieldName);
+                msExecBuffer = msExecBuffer.Remove((int)mlExecPos - 1, sFieldName.Length).Insert((int)mlExecPos - 1, sFieldName);
                 mlExecPos = mlExecPos + 30;
 
-                msExecBuffer.Remove((int)mlExecPos - 1, sValue.Length).Insert((int)mlExecPos - 1, sValue);
+                msExecBuffer = msExecBuffer.Remove((int)mlExecPos - 1, sValue.Length).Insert((int)mlExecPos - 1, sValue);
                 mlExecPos = mlExecPos + sValue.Length;
 
-                msExecBuffer.Remove((int)mlExecPos - 1, 2).Insert((int)mlExecPos - 1, "\n");
-                mlExecPos = mlExecPos + 2;
+                msExecBuffer = msExecBuffer.Remove((int)mlExecPos - 1, 2).Insert((int)mlExecPos - 1, "\n");
+                mlExecPos = mlExecPos + 1;
             }
         }
 

@@ -96,7 +96,7 @@ namespace TalleVo
                         // and lowercasing both sides gives an exact, case-insensitive whole-name
                         // match, so "Loc" never matches ",Locations,". Each list must therefore
                         // start and end with a comma.
-                        A3 = this.NODE_HOLDER_LIST.ToLower().Contains("," + sNodeName.ToLower() + ",");
+                        A3 = NODE_HOLDER_LIST.ToLower().Contains("," + sNodeName.ToLower() + ",");
                         if (A3)
                         {
                             sParentXSetID = ((object)((ADODB._Recordset)rs).Fields[(object)"ParentXSetID"].Value).ToString();
@@ -106,7 +106,7 @@ namespace TalleVo
                             // The new holder record copies the parent and cross-reference links of
                             // the record that was found, so it lands under the same parent.
                             sOtherNodeID = ((object)((ADODB._Recordset)rs).Fields[(object)"vrefXSetID"].Value).ToString();
-                            A3 = this.PACKAGE_LIST.ToLower().Contains("," + sNodeName.ToLower() + ",");
+                            A3 = PACKAGE_LIST.ToLower().Contains("," + sNodeName.ToLower() + ",");
                             if (A3)
                             {
                                 tNames = new object[]
@@ -164,7 +164,7 @@ namespace TalleVo
                                     if (A3)
                                     {
                                         sParentXSetID = ((object)((ADODB._Recordset)rs).Fields[(object)"refXSetID"].Value).ToString();
-                                        A3 = this.PACKAGE_LIST.ToLower().Contains("," + sNodeName.ToLower() + ",");
+                                        A3 = PACKAGE_LIST.ToLower().Contains("," + sNodeName.ToLower() + ",");
                                         if (A3)
                                         {
                                             tNames = new object[]
@@ -198,7 +198,7 @@ namespace TalleVo
                                     }
                                     else
                                     {
-                                        A3 = this.PACKAGE_LIST.ToLower().Contains("," + sNodeName.ToLower() + ",");
+                                        A3 = PACKAGE_LIST.ToLower().Contains("," + sNodeName.ToLower() + ",");
                                         if (A3)
                                         {
                                             tNames = new object[]
@@ -229,7 +229,7 @@ namespace TalleVo
                                 }
                                 else
                                 {
-                                    A3 = this.PACKAGE_LIST.ToLower().Contains("," + sNodeName.ToLower() + ",");
+                                    A3 = PACKAGE_LIST.ToLower().Contains("," + sNodeName.ToLower() + ",");
                                     if (A3)
                                     {
                                         tNames = new object[]
@@ -284,7 +284,7 @@ namespace TalleVo
                                     // The sibling's parent becomes the new record's parent.
                                     sParentXSetID = ((object)((ADODB._Recordset)rs).Fields[(object)"ParentXSetID"].Value).ToString();
                                     sNextID = (sNodeID + this.NextIDSequence());
-                                    A3 = this.PACKAGE_LIST.ToLower().Contains("," + sNodeName.ToLower() + ",");
+                                    A3 = PACKAGE_LIST.ToLower().Contains("," + sNodeName.ToLower() + ",");
                                     if (A3)
                                     {
                                         tNames = new object[]
@@ -323,7 +323,7 @@ namespace TalleVo
                     {
                         // A single segment that names a holder node. Holder records live in a node
                         // whose path is the name plus "s", for example "Location" and "Locations".
-                        A3 = this.NODE_HOLDER_LIST.ToLower().Contains("," + sNodeKey.ToLower() + ",");
+                        A3 = NODE_HOLDER_LIST.ToLower().Contains("," + sNodeKey.ToLower() + ",");
                         if (A3)
                         {
                             // sMsg is set before each risky step, so the message recorded in the
@@ -354,7 +354,7 @@ namespace TalleVo
                                 // The created holder gets its own fresh id, and that id becomes
                                 // the parent of the record added below.
                                 sParentXSetID = (sNodeID + this.NextIDSequence());
-                                A3 = this.PACKAGE_LIST.ToLower().Contains("," + sNodeName.ToLower() + ",");
+                                A3 = PACKAGE_LIST.ToLower().Contains("," + sNodeName.ToLower() + ",");
                                 if (A3)
                                 {
                                     tNames = new object[]
@@ -396,7 +396,7 @@ namespace TalleVo
                             sMsg = "Error adding new record.";
                             tKey1 = sNodeID;
                             rs = (ADODB.Recordset)((VBA._Collection)this.mcolNode).Item(ref tKey1);
-                            A3 = this.PACKAGE_LIST.ToLower().Contains("," + sNodeName.ToLower() + ",");
+                            A3 = PACKAGE_LIST.ToLower().Contains("," + sNodeName.ToLower() + ",");
                             if (A3)
                             {
                                 tNames = new object[]
@@ -459,7 +459,7 @@ namespace TalleVo
                                 sMsg = "Error adding new record.";
                                 vaKey = sNodeID;
                                 rs = (ADODB.Recordset)((VBA._Collection)this.mcolNode).Item(ref vaKey);
-                                A3 = this.PACKAGE_LIST.ToLower().Contains("," + sNodeName.ToLower() + ",");
+                                A3 = PACKAGE_LIST.ToLower().Contains("," + sNodeName.ToLower() + ",");
                                 if (A3)
                                 {
                                     tNames = new object[]
@@ -499,7 +499,7 @@ namespace TalleVo
                                 sMsg = "Error adding new record.";
                                 vaKey = sNodeID;
                                 rs = (ADODB.Recordset)((VBA._Collection)this.mcolNode).Item(ref vaKey);
-                                A3 = this.PACKAGE_LIST.ToLower().Contains("," + sNodeName.ToLower() + ",");
+                                A3 = PACKAGE_LIST.ToLower().Contains("," + sNodeName.ToLower() + ",");
                                 if (A3)
                                 {
                                     tNames = new object[]
@@ -579,7 +579,7 @@ namespace TalleVo
                     }
                     // An id-reference child is stored on its own. The link to the parent goes
                     // through AddNewIDRef instead of a field on the new record.
-                    A3 = this.IDREF_LIST.ToLower().Contains("," + sMsg2.ToLower() + "." + vaNodeKeySplit[1].ToString().ToLower() + ",");
+                    A3 = IDREF_LIST.ToLower().Contains("," + sMsg2.ToLower() + "." + vaNodeKeySplit[1].ToString().ToLower() + ",");
                     if (A3)
                     {
                         sNodeID = this.NodeID(vaNodeKeySplit[1].ToString());
@@ -588,7 +588,7 @@ namespace TalleVo
                         rs = null;
                         vaKey = sNodeID;
                         rs = (ADODB.Recordset)((VBA._Collection)this.mcolNode).Item(ref vaKey);
-                        A3 = this.PACKAGE_LIST.ToLower().Contains("," + vaNodeKeySplit[1].ToString().ToLower() + ",");
+                        A3 = PACKAGE_LIST.ToLower().Contains("," + vaNodeKeySplit[1].ToString().ToLower() + ",");
                         if (A3)
                         {
                             tNames = new object[]
@@ -628,7 +628,7 @@ namespace TalleVo
                     {
                         // The child is a holder type, so a holder record under the parent is found
                         // or created first, and the child is added beneath it.
-                        A3 = this.NODE_HOLDER_LIST.ToLower().Contains("," + vaNodeKeySplit[1].ToString().ToLower() + ",");
+                        A3 = NODE_HOLDER_LIST.ToLower().Contains("," + vaNodeKeySplit[1].ToString().ToLower() + ",");
                         if (A3)
                         {
                             ((ADODB._Recordset)this.mrsNodeDef).Find("NodePath='" + vaNodeKeySplit[1].ToString() + "s'", 0, ADODB.SearchDirectionEnum.adSearchForward, ADODB.BookmarkEnum.adBookmarkFirst);
@@ -666,7 +666,7 @@ namespace TalleVo
                             {
                                 sMsg = "Error in NodeHolder. Cannot add record to NodeHolder. Cannot add new record.";
                                 sParentXSetID = (sNodeID + this.NextIDSequence());
-                                A3 = this.PACKAGE_LIST.ToLower().Contains("," + vaNodeKeySplit[1].ToString().ToLower() + ",");
+                                A3 = PACKAGE_LIST.ToLower().Contains("," + vaNodeKeySplit[1].ToString().ToLower() + ",");
                                 if (A3)
                                 {
                                     tNames = new object[]
@@ -709,7 +709,7 @@ namespace TalleVo
                             rs = null;
                             tKey1 = sNodeID;
                             rs = (ADODB.Recordset)((VBA._Collection)this.mcolNode).Item(ref tKey1);
-                            A3 = this.PACKAGE_LIST.ToLower().Contains("," + sNodeName.ToLower() + ",");
+                            A3 = PACKAGE_LIST.ToLower().Contains("," + sNodeName.ToLower() + ",");
                             if (A3)
                             {
                                 tNames = new object[]
@@ -778,7 +778,7 @@ namespace TalleVo
                                 rs = null;
                                 tKey2 = sNodeID;
                                 rs = (ADODB.Recordset)((VBA._Collection)this.mcolNode).Item(ref tKey2);
-                                A3 = this.PACKAGE_LIST.ToLower().Contains("," + sNodeName.ToLower() + ",");
+                                A3 = PACKAGE_LIST.ToLower().Contains("," + sNodeName.ToLower() + ",");
                                 if (A3)
                                 {
                                     tNames = new object[]
@@ -874,7 +874,7 @@ namespace TalleVo
 											this.msLOBFilterID,
 											sParentXSetID
 										};
-                                    ((ADODB._Recordset)rs).AddNew(tNames, tValues);
+                                    ((ADODB._Recordset)rs).AddNew(vaNames, vaValues);
                                     // sNodeID is switched to the package Locations node, so the
                                     // returned Fields belong to the recordset the records were
                                     // added to.
@@ -891,7 +891,7 @@ namespace TalleVo
                                     rs = (ADODB.Recordset)((VBA._Collection)this.mcolNode).Item(ref vaKey);
                                     // PKGRefXSetID is written only for package children while a
                                     // LOB filter id is set.
-                                    A3 = (this.PACKAGE_LIST.ToLower().Contains("," + sNodeName.ToLower() + ",") && !string.IsNullOrEmpty(this.msLOBFilterID));
+                                    A3 = (PACKAGE_LIST.ToLower().Contains("," + sNodeName.ToLower() + ",") && !string.IsNullOrEmpty(this.msLOBFilterID));
                                     if (A3)
                                     {
                                         tNames = new object[]

@@ -95,7 +95,7 @@ namespace TalleVo
                         // With a LOB filter active, the cross-reference cleanup below runs against
                         // the first XSetID returned by QueryLocationRef instead of the location's
                         // own XSetID.
-                        sXSetID = ((string[])QueryLocationRef(sXSetID, null))[0];
+                        sXSetID = QueryLocationRef(sXSetID, null)[0].ToString();
                     }
                 }
                 //take care of IDRef and ensure any additional rows with xsetid as id or idref are removed
@@ -154,7 +154,7 @@ namespace TalleVo
                 //check required system parameters
                 sMessage = "Error in sIDXSetID or sIDredXSetID. Cannot be found IDRef table. Cannot delete record";
                 //get recordset
-                object oKey = "1";
+                object oKey = msIDRefIndexKey;
                 ((Recordset)mcolNode.Item(ref oKey)).Filter = "IDXSetID=" + sIDXSetID + " AND IDrefXSetID=" + sIDRefXSetID;
                 if (((Recordset)mcolNode.Item(ref oKey)).EOF)
                 {
@@ -314,12 +314,10 @@ namespace TalleVo
         }    //end of Initialize
 
         //for IsDirty/equivalency check
-        internal bool GetCU(Collection colNode, bool bCUFlag)
+        internal bool GetCU(ref Collection colNode, bool bCUFlag)
         {
             try
             {
-                // colNode is passed by value, so this assignment is not seen by the caller; only
-                // the CU flag is returned.
                 colNode = mcolNode;
                 return mbCUFlag;
             }

@@ -517,7 +517,7 @@ namespace TalleVo
                         else
                         {
                             //its a LOBExtension object or just a link from another LOB or LOBExtension like touchpoints
-                            ((ADODB.Recordset)mcolNode.Item(ref vNode)).Filter = "IDXSetID=" + sReferenceXSetID + " AND IDredNodeName='" + sFilterArr[1].ToString() + "'";
+                            ((ADODB.Recordset)mcolNode.Item(ref vNode)).Filter = "IDXSetID=" + sReferenceXSetID + " AND IDRefNodeName='" + sFilterArr[1].ToString() + "'";
                         }
 
                         //Check to see if the reference exists in the LOBIndex

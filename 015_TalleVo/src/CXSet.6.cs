@@ -316,7 +316,7 @@ namespace TalleVo
                 // if view is TRUE then get the link list
                 if (mbVirtualView)
                 {
-                    sLinkList = mrsNodeDef.Fields["ChildNameList"].Value.ToString() ?? "";
+                    sLinkList = mrsNodeDef.Fields["LinkNameList"].Value.ToString() ?? "";
 
                 }
                 // Check Lists.
@@ -471,7 +471,7 @@ namespace TalleVo
         //
         //===============================================================================
 
-        public ADODB.Fields ChildRow(string sXSetID, string sChildName, long lRow, string sFilter)
+        public ADODB.Fields ChildRow(string sXSetID, string sChildName, long lRow, string sFilter = "")
         {
             ADODB.Recordset RS;
             ADODB.Recordset rsChildRow = new ADODB.RecordsetClass();
@@ -750,7 +750,7 @@ namespace TalleVo
                     }
                     else
                     {
-                        ((ADODB.Recordset)mcolNode.Item(ref sKey)).Filter = "IDXSetID=" + sIDXSetID + "AND IDRefNodeName='" + sNodeName + "'";
+                        ((ADODB.Recordset)mcolNode.Item(ref sKey)).Filter = "IDXSetID=" + sIDXSetID + " AND IDRefNodeName='" + sNodeName + "'";
                     }
                 }
                 else
@@ -1347,7 +1347,7 @@ namespace TalleVo
 
         public CXLink CreateXlink(string sRelations, object vFieldDefinition, object vReshapeName, object vReadOnly, object vParentXMark, object vRootXMark, object vFilter, object vMultiRoot)
         {
-            return CreateXlink(sRelations, vFieldDefinition, "", vReadOnly, "", "", "", vMultiRoot, "");
+            return CreateXlink(sRelations, vFieldDefinition, vReshapeName, vReadOnly, vParentXMark, vRootXMark, vFilter, vMultiRoot, "");
         }
 
 

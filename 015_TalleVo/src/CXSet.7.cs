@@ -149,8 +149,8 @@ namespace TalleVo
 
 
         /// <summary>
-        /// Runs one pass over the plan. Lines that resolve are applied, and the rest are queued in
-        /// row iPass + 1 of vProc. Returns true while lines remain queued.
+        /// Runs one pass over the plan. Lines that resolve are applied, and the rest are queued in the
+        /// other row of vProc. Returns true while lines remain queued.
         /// </summary>
         private bool ProcessExecutionPass(ref object[] vLine, ref System.Collections.Generic.Dictionary<string, string> colResolve, ref object[,] vProc, ref int iPass)
         {
@@ -176,7 +176,7 @@ namespace TalleVo
             {
                 // The first pass is recognised by an empty slot in vProc; it then walks every plan
                 // line by position instead of through the index list.
-                if (vProc[iPass, 0] == null)
+                if (vProc[iPass % 2, 0] == null)
                 {
                     bPrepass = true;
                 }
@@ -194,7 +194,7 @@ namespace TalleVo
                         {
                             // In later passes row iPass of vProc holds indexes into vLine of the
                             // lines deferred from the previous pass, not the lines themselves.
-                            sLine = vLine[Convert.ToInt32(vProc[iPass, i])].ToString();
+                            sLine = vLine[Convert.ToInt32(vProc[iPass % 2, i])].ToString();
                         }
 
 
@@ -255,11 +255,11 @@ namespace TalleVo
                                         {
                                             // The parent this add depends on has not been created
                                             // yet, so the line index is queued for the next pass.
-                                            vProc[iPass + 1, lActive] = i;
+                                            vProc[(iPass + 1) % 2, lActive] = i;
                                         }
                                         else
                                         {
-                                            vProc[iPass + 1, lActive] = vProc[iPass, i];
+                                            vProc[(iPass + 1) % 2, lActive] = vProc[iPass % 2, i];
                                         }
                                     }
                                 }
@@ -376,11 +376,11 @@ namespace TalleVo
 
                                                     if (bPrepass)
                                                     {
-                                                        vProc[iPass + 1, lActive] = i;
+                                                        vProc[(iPass + 1) % 2, lActive] = i;
                                                     }
                                                     else
                                                     {
-                                                        vProc[iPass + 1, lActive] = vProc[iPass, i];
+                                                        vProc[(iPass + 1) % 2, lActive] = vProc[iPass % 2, i];
                                                     }
                                                 }
                                             }
@@ -478,11 +478,11 @@ namespace TalleVo
 
                                     if (bPrepass)
                                     {
-                                        vProc[iPass + 1, lActive] = i;
+                                        vProc[(iPass + 1) % 2, lActive] = i;
                                     }
                                     else
                                     {
-                                        vProc[iPass + 1, lActive] = vProc[iPass, i];
+                                        vProc[(iPass + 1) % 2, lActive] = vProc[iPass % 2, i];
                                     }
                                 }
 
@@ -506,7 +506,7 @@ namespace TalleVo
 
                 // If every queued line was deferred again, no progress was made. A second stalled
                 // pass throws, so the loop cannot run forever.
-                if (lActive.Equals(vProc.GetUpperBound(1)))
+                if (lActive == vProc.GetUpperBound(1))
                 {
                     // No line could be resolved in this pass.
                     if (mbDeadLocked)
@@ -519,7 +519,7 @@ namespace TalleVo
 
                     for (i = 0; i <= vProc.GetUpperBound(1); i++)
                     {
-                        sLine = vLine[Convert.ToInt32(vProc[iPass, i])].ToString();
+                        sLine = vLine[Convert.ToInt32(vProc[iPass % 2, i])].ToString();
 
 
                         sOperation = sLine.Substring(0, 1);
@@ -543,7 +543,7 @@ namespace TalleVo
                                 if ("\n".Equals(msExecutionPlan.Substring(Convert.ToInt32(found - (2 + (9 - sXMark.Length))), 1)))
                                 {
                                     lActive++;
-                                    vProc[iPass + 1, lActive] = vProc[iPass, i];
+                                    vProc[(iPass + 1) % 2, lActive] = vProc[iPass % 2, i];
                                 }
                             }
                         }
@@ -554,7 +554,7 @@ namespace TalleVo
                                     if (null != Node(sElementName, ""))
                                     {
                                         lActive++;
-                                        vProc[iPass + 1, lActive] = vProc[iPass, i];
+                                        vProc[(iPass + 1) % 2, lActive] = vProc[iPass % 2, i];
                                     }
                             }
                         }
@@ -622,9 +622,7 @@ namespace TalleVo
 
                 for (int x = 0; x <= vRootIDArray.GetUpperBound(0); x++)
                 {
-                    // sBuffer and lStart are passed by value, so TraversePlan's writes never reach
-                    // the result here.
-                    TraversePlan(iSentry, lStart, sBuffer, vRootIDArray[x].ToString(), true);
+                    TraversePlan(ref iSentry, ref lStart, ref sBuffer, vRootIDArray[x].ToString(), true);
                 }
 
                 string sResult;
@@ -644,7 +642,7 @@ namespace TalleVo
         /// Writes an add line plus one update line per non-empty field for every record of a node,
         /// then recurses into the child nodes listed in ChildIDList.
         /// </summary>
-        private void TraversePlan(long lStart, long lTotalLen, string sBuffer, string sNodeID, bool bTopSet)
+        private void TraversePlan(ref long lStart, ref long lTotalLen, ref string sBuffer, string sNodeID, bool bTopSet)
         {
             try
             {
@@ -701,29 +699,29 @@ namespace TalleVo
 
 
                     lLinePosit = lStart;
-                    sBuffer.Remove(Convert.ToInt32(lStart) - 1, 1).Insert(Convert.ToInt32(lStart) - 1, "A");
+                    sBuffer = sBuffer.Remove(Convert.ToInt32(lStart) - 1, 1).Insert(Convert.ToInt32(lStart) - 1, "A");
                     lStart = lStart + 1;
 
                     // The record ID is right-aligned to 9 characters and followed by '#', which
                     // fills columns 1-10 of the add line.
-                    sBuffer.Remove(Convert.ToInt32(lStart) - 1, 10).Insert(Convert.ToInt32(lStart) - 1, String.Format("{0,9}#", node.Fields[0].Value.ToString()));
+                    sBuffer = sBuffer.Remove(Convert.ToInt32(lStart) - 1, 10).Insert(Convert.ToInt32(lStart) - 1, String.Format("{0,9}#", node.Fields[0].Value.ToString()));
                     
                     lStart = lStart + 10;
 
                     if (!bTopSet)
                     {
-                        sBuffer.Remove(Convert.ToInt32(lStart) - 1, 10).Insert(Convert.ToInt32(lStart) - 1, String.Format("{0,9}#", node.Fields[sParentSetCol].Value.ToString()));
+                        sBuffer = sBuffer.Remove(Convert.ToInt32(lStart) - 1, 10).Insert(Convert.ToInt32(lStart) - 1, String.Format("{0,9}#", node.Fields[sParentSetCol].Value.ToString()));
                     }
 
                     lStart = lStart + 15;
-                    sBuffer.Remove(Convert.ToInt32(lStart) - 1, 2).Insert(Convert.ToInt32(lStart) - 1, "\n");
-                    lStart = lStart + 2;
+                    sBuffer = sBuffer.Remove(Convert.ToInt32(lStart) - 1, 2).Insert(Convert.ToInt32(lStart) - 1, "\n");
+                    lStart = lStart + 1;
 
-                    iLineLen =Convert.ToInt32(lStart) -Convert.ToInt32(lLinePosit) - 2;
-                    sRefMark = sBuffer.Substring(Convert.ToInt32(lLinePosit), iLineLen);
+                    iLineLen =Convert.ToInt32(lStart) -Convert.ToInt32(lLinePosit) - 3;
+                    sRefMark = sBuffer.Substring(Convert.ToInt32(lLinePosit) - 1, iLineLen);
 
                     
-                    sRefMark.Remove(0, 1).Insert(0, "U");
+                    sRefMark = sRefMark.Remove(0, 1).Insert(0, "U");
 
 
                     // Add in Attributes or other child nodes
@@ -735,7 +733,7 @@ namespace TalleVo
                             {
                                 if (node.Fields[i].Type != DataTypeEnum.adChapter)
                                 {
-                                    vValue = node.Fields[i];
+                                    vValue = node.Fields[i].Value;
                                     if (string.IsNullOrEmpty(vValue.ToString()))
                                     {
                                         vValue = "null";
@@ -754,16 +752,16 @@ namespace TalleVo
                                         }
                                     }
 
-                                    sBuffer.Remove(Convert.ToInt32(lStart) - 1, iLineLen).Insert(Convert.ToInt32(lStart) - 1, sRefMark);
+                                    sBuffer = sBuffer.Remove(Convert.ToInt32(lStart) - 1, iLineLen).Insert(Convert.ToInt32(lStart) - 1, sRefMark);
                                     lStart = lStart + iLineLen;
-                                    sBuffer.Remove(Convert.ToInt32(lStart) - 1, 30).Insert(Convert.ToInt32(lStart) - 1, sOperator.PadRight(30));
+                                    sBuffer = sBuffer.Remove(Convert.ToInt32(lStart) - 1, 30).Insert(Convert.ToInt32(lStart) - 1, sOperator.PadRight(30));
                                     lStart = lStart + 30;
                                     vValue = vValue.ToString();
                                     iLength = vValue.ToString().Length;
-                                    sBuffer.Remove(Convert.ToInt32(lStart) - 1, iLength).Insert(Convert.ToInt32(lStart) - 1, vValue.ToString());
+                                    sBuffer = sBuffer.Remove(Convert.ToInt32(lStart) - 1, iLength).Insert(Convert.ToInt32(lStart) - 1, vValue.ToString());
                                     lStart = lStart + iLength;
-                                    sBuffer.Remove(Convert.ToInt32(lStart) - 1, 2).Insert(Convert.ToInt32(lStart) - 1, "\n");
-                                    lStart = lStart + 2;
+                                    sBuffer = sBuffer.Remove(Convert.ToInt32(lStart) - 1, 2).Insert(Convert.ToInt32(lStart) - 1, "\n");
+                                    lStart = lStart + 1;
                                 }
                             }
                         }
@@ -779,7 +777,7 @@ namespace TalleVo
                     vaChild = mrsNodeDef.Fields["ChildIDList"].Value.ToString().Split(',');
                     for (i = 0; i <= vaChild.GetUpperBound(0); i++)
                     {
-                        TraversePlan(lStart, lTotalLen, sBuffer, vaChild[i].ToString(), false);
+                        TraversePlan(ref lStart, ref lTotalLen, ref sBuffer, vaChild[i].ToString(), false);
                     }
                 }
             }

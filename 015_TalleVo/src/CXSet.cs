@@ -844,7 +844,7 @@ namespace TalleVo
                                 // A field name without a dot has no info[1]; the exception this
                                 // throws is swallowed, like any other failure setting a field.
                                 bindNote = info[1];
-                                ((nC as VBA.Collection).Item(bindNote) as ADODB.Field).Value = field.Value;
+                                nC[bindNote].Value = field.Value;
 
                             System.Diagnostics.Debug.Print("Added" + nC + "to" + field.Value);
                         }

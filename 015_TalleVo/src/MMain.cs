@@ -249,10 +249,10 @@ namespace TalleVo
             byte[][] arrDate = { null, null };
             
             // The date is stored as the integer MMddyyyy in 3 bytes. For example, 12312024 fits
-            // because 3 bytes hold at most 16777215. The time value hhmmss is at most 125959,
+            // because 3 bytes hold at most 16777215. The time value HHmmss is at most 235959,
             // which also fits in 3 bytes.
             var vByteDate = (byte[])NumToByteArray(Convert.ToInt32(dtDate.ToString("MMddyyyy")), 3);
-            var vByteTime = (byte[])NumToByteArray(Convert.ToInt32(dtDate.ToString("hhmmss")), 3);
+            var vByteTime = (byte[])NumToByteArray(Convert.ToInt32(dtDate.ToString("HHmmss")), 3);
 
             arrDate[0] = vByteDate;
             arrDate[1] = vByteTime;

@@ -1,0 +1,102 @@
+using System;
+using System.IO;
+using System.Text;
+using BRADATEC;
+using Xunit;
+
+public class CSISDBTests : IDisposable
+{
+    private readonly string msDir = Path.Combine(Path.GetTempPath(), "bradatec_" + Guid.NewGuid().ToString("N"));
+    private string Spec => Path.Combine(msDir, "archive.sdb");
+
+    public CSISDBTests() { Directory.CreateDirectory(msDir); }
+    public void Dispose() { Directory.Delete(msDir, true); }
+
+    private static long Add(CSISDB clsDB, string sName, string sText, bool bVersioned = false)
+    {
+        CSISDBDocument clsDocument = clsDB.NewDocument();
+        clsDocument.DocumentName = sName;
+        clsDocument.Description = "about " + sName;
+        clsDocument.BusinessID = "B-" + sName;
+        clsDocument.AddedBy = "tester";
+        clsDocument.Document = Encoding.ASCII.GetBytes(sText);
+        return clsDB.AddDocument(clsDocument, !bVersioned);
+    }
+
+    [Fact]
+    public void CreateAddReadFindAndReopen()
+    {
+        var clsDB = new CSISDB();
+        Assert.True(clsDB.CreateFile(Spec), clsDB.LastErrorDesc);
+        Assert.Equal(1, Add(clsDB, "a.txt", "first"));
+        Assert.Equal(2, Add(clsDB, "b.txt", "second"));
+        Assert.Equal(3, Add(clsDB, "A.TXT", "first again", true));
+
+        var clsReopened = new CSISDB();
+        Assert.True(clsReopened.OpenFile(Spec), clsReopened.LastErrorDesc);
+        Assert.Equal(3, clsReopened.ItemCount());
+        CSISDBDocument clsDocument = clsReopened.Document(2);
+        Assert.Equal("b.txt", clsDocument.DocumentName);
+        Assert.Equal("about b.txt", clsDocument.Description);
+        Assert.Equal("second", Encoding.ASCII.GetString(clsDocument.Document));
+        Assert.Equal(3, clsReopened.FindCurrentDocument("a.txt"));
+        Assert.Equal(0, clsReopened.FindCurrentDocument("missing.txt"));
+        Assert.StartsWith("0003", clsReopened.ItemInfo(1).Split(new[] { Environment.NewLine }, StringSplitOptions.None)[6]);
+        byte[] abtContents = null;
+        Assert.True(clsReopened.DocumentContents(3, ref abtContents));
+        Assert.Equal("first again", Encoding.ASCII.GetString(abtContents));
+        Assert.Equal(DateTime.Today, clsReopened.DateCreated.Date);
+    }
+
+    [Fact]
+    public void DeleteThenCompressKeepsTheOthers()
+    {
+        var clsDB = new CSISDB();
+        clsDB.CreateFile(Spec);
+        Add(clsDB, "a.txt", "first");
+        Add(clsDB, "b.txt", "second");
+        Add(clsDB, "c.txt", "third");
+        long lSize = new FileInfo(Spec).Length;
+
+        clsDB = new CSISDB();
+        clsDB.OpenFile(Spec);
+        Assert.True(clsDB.DeleteDocument(1), clsDB.LastErrorDesc);
+        Assert.True(clsDB.CompressTFile(), clsDB.LastErrorDesc);
+
+        var clsReopened = new CSISDB();
+        Assert.True(clsReopened.OpenFile(Spec), clsReopened.LastErrorDesc);
+        Assert.Equal(2, clsReopened.ItemCount());
+        Assert.Equal("second", Encoding.ASCII.GetString(clsReopened.Document(1).Document));
+        Assert.Equal("third", Encoding.ASCII.GetString(clsReopened.Document(2).Document));
+        // The next document goes in after the old end of file, beyond the moved ones.
+        Assert.Equal(3, Add(clsReopened, "d.txt", "fourth"));
+        Assert.True(new FileInfo(Spec).Length > lSize);
+    }
+
+    [Fact]
+    public void LockRefusesASecondCheckOut()
+    {
+        var clsDB = new CSISDB();
+        clsDB.CreateFile(Spec);
+        Add(clsDB, "a.txt", "first");
+        Assert.True(clsDB.LockDocument(1), clsDB.LastErrorDesc);
+        Assert.False(clsDB.LockDocument(1));
+        Assert.Contains("checked out", clsDB.LastErrorDesc);
+    }
+
+    [Fact]
+    public void SearchRaisesSearchFoundForEachMatch()
+    {
+        var clsDB = new CSISDB();
+        clsDB.CreateFile(Spec);
+        Add(clsDB, "a.txt", "no match here");
+        Add(clsDB, "b.txt", "the needle is here");
+        Add(clsDB, "c.txt", "another needle");
+        var lFound = new System.Collections.Generic.List<long>();
+        clsDB.SearchFound += e => lFound.Add(e.DocumentID);
+        Assert.True(clsDB.SearchContentsFor("needle", 0));
+        Assert.Equal(new long[] { 2, 3 }, lFound);
+        Assert.True(clsDB.DocumentContains(2, "needle"));
+        Assert.False(clsDB.DocumentContains(1, "needle"));
+    }
+}
