@@ -1334,9 +1334,9 @@ namespace TalleVo
 							strGroup = rsCU.Fields["RawData"].Value.ToString();
 							strGID = rsCU.Fields["GroupName"].Value.ToString();
 							object grpKey = strGID;
-							// New ID = group key + 5 characters taken from the XSetID, ending one
-							// character before its end. For example, "123456789" gives "45678".
-							strNGID = colCUName.Item(ref grpKey).ToString() + rsCU.Fields["XSetID"].Value.ToString().Substring(rsCU.Fields["XSetID"].Value.ToString().Length - 6, 5);
+							// New ID = group key + the last 5 characters (the sequence) of the XSetID.
+							// For example, "123456789" gives "56789".
+							strNGID = colCUName.Item(ref grpKey).ToString() + rsCU.Fields["XSetID"].Value.ToString().Substring(rsCU.Fields["XSetID"].Value.ToString().Length - 5, 5);
 							strPID = rsCU.Fields["refXSetID"].Value.ToString();
 							strXSetID = rsCU.Fields["XSetID"].Value.ToString();
 							string PKGRefXSETID = rsCU.Fields["PKGRefXSETID"].Value.ToString();
@@ -1531,7 +1531,7 @@ namespace TalleVo
 						while (rsGroup.EOF == false)
 						{
 							if (rsGroup.Fields[0].Value != null)
-								sNewID = msCUNodeID + rsGroup.Fields[0].Value.ToString().Substring(rsGroup.Fields[0].Value.ToString().Length - 6, 5);
+								sNewID = msCUNodeID + rsGroup.Fields[0].Value.ToString().Substring(rsGroup.Fields[0].Value.ToString().Length - 5, 5);
 							
 							rsCUDef.Filter = "GroupID='" + tmp2[i] + "'";
 							
@@ -1728,7 +1728,7 @@ namespace TalleVo
 					{
 						// The record ID is built the same way as in the ACORD path: CU node ID
 						// followed by 5 characters of the group row's XSetID.
-						sNewID = msCUNodeID + rsGroup.Fields[0].Value.ToString().Substring(rsGroup.Fields[0].Value.ToString().Length - 6, 5);
+						sNewID = msCUNodeID + rsGroup.Fields[0].Value.ToString().Substring(rsGroup.Fields[0].Value.ToString().Length - 5, 5);
 						// Add Header, RawData, and FieldID info
 						recordID = "<" + strTemp + ">";
 						
@@ -1831,7 +1831,7 @@ namespace TalleVo
 							object acolist = sChapter;
 							// A record whose GroupName is not in colCUName throws here and is
 							// skipped.
-							strGroup = colCUName.Item(ref acolist).ToString() + rsCU.Fields["XSetID"].Value.ToString().Substring(rsCU.Fields["XSetID"].Value.ToString().Length - 6, 5);
+							strGroup = colCUName.Item(ref acolist).ToString() + rsCU.Fields["XSetID"].Value.ToString().Substring(rsCU.Fields["XSetID"].Value.ToString().Length - 5, 5);
 						}
 						catch(Exception e)
 						{
@@ -2024,7 +2024,7 @@ namespace TalleVo
 				{
 					// Get the matched ID
 					strFromID = rsFromIndex.Fields["ID"].Value.ToString();
-					rsMatchIndex.Find("FromID=" + strFromID, 0, SearchDirectionEnum.adSearchForward, BookmarkEnum.adBookmarkCurrent);
+					rsMatchIndex.Find("FromID=" + strFromID, 0, SearchDirectionEnum.adSearchForward, BookmarkEnum.adBookmarkFirst);
 					FromRow = clsXSetFrom.Row(rsMatchIndex.Fields["FromID"].Value.ToString());
 					ToRow = clsXSetTo.Row(rsMatchIndex.Fields["ToID"].Value.ToString());
 					

@@ -335,9 +335,7 @@ namespace TalleVo
                 }
                 else
                 {
-                    // An empty list still returns one element holding "", because String.Split
-                    // never returns an empty array.
-                    vArr = "".Split(',');
+                    vArr = new object[0];
                 }
 
                 return vArr;

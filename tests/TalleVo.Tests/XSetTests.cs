@@ -1,0 +1,214 @@
+using System;
+using ADODB;
+using TalleVo;
+using Xunit;
+using static XSetFixture;
+
+public class XSetTests
+{
+    [Fact]
+    public void InitializeFromANodeDefinitionFolderAndCreateFromItsTemplate()
+    {
+        CXDB db = new CXDB();
+        CXSet template = Build(db);
+        string sDir = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "xdb" + Guid.NewGuid().ToString("N"));
+        System.IO.Directory.CreateDirectory(sDir);
+        NodeDef().Save(System.IO.Path.Combine(sDir, "NodeDef.xst"), PersistFormatEnum.adPersistADTG);
+        Assert.True(db.SaveXSet(template, System.IO.Path.Combine(sDir, "AUTOP.xsr")));
+
+        CXDB fromFolder = new CXDB();
+        Assert.True(fromFolder.Initialize(sDir));
+        CXSet xset = fromFolder.CreateXSet("AUTOP");
+        Assert.Null(fromFolder.CreateXSet("HOME"));
+        System.IO.Directory.Delete(sDir, true);
+        Assert.Equal("P-1", xset.Field(POLICY, "PolicyNumber").Value);
+        Assert.Equal("Bob", xset.Field(DRIVER2, "Name").Value);
+    }
+
+    [Fact]
+    public void BuildFromRecordsetsLoadsEveryChapterByNode()
+    {
+        CXSet xset = Build(new CXDB());
+        Assert.NotNull(xset);
+        Assert.Equal("AUTOP", xset.LOB);
+        Assert.Equal("P-1", xset.Field(POLICY, "PolicyNumber").Value);
+        Assert.Equal(2, xset.Node(POLICY + ".Driver", "").RecordCount);
+        Assert.Equal("Bob", xset.Field(DRIVER2, "Name").Value);
+    }
+
+    [Fact]
+    public void AddEditDeleteRowsAndReferences()
+    {
+        CXSet xset = Build(new CXDB());
+        string id = xset.AddNew(POLICY + ".Driver")["XSETID"].Value.ToString();
+        Assert.Equal("100200011", id);
+        Assert.Equal(POLICY, xset.ParentXSetID(id));
+        xset.Field(id, "Name").Value = "Cy";
+        Assert.Equal("Cy", xset.Row(id)["Name"].Value);
+
+        Assert.True(xset.AddNewIDRef(id, REMARK));
+        Assert.Single(xset.QueryIDRef("Remarks", id, ""));
+        Assert.True(xset.DeleteIDRef(id, REMARK));
+        Assert.Null(xset.QueryIDRef("", id, ""));
+
+        xset.AddNewIDRef(REMARK, id);
+        Assert.True(xset.Delete(id));
+        Assert.Equal(2, xset.Node(POLICY + ".Driver", "").RecordCount);
+        Assert.Null(xset.QueryIDRef("", REMARK, ""));
+        Assert.Throws<Exception>(() => xset.Delete(id));
+    }
+
+    [Fact]
+    public void AddRSInfoAddsOneRecordPerSegment()
+    {
+        CXSet xset = Build(new CXDB());
+        Recordset info = Open(new object[] { "Remarks.RemarkText", DataTypeEnum.adVarChar, 50 });
+        Row(info, "from info");
+        xset.AddRSInfo(info);
+        Assert.Equal("from info", xset.Field(xset.LastXSetID, "RemarkText").Value);
+    }
+
+    [Fact]
+    public void NavigateAndQuery()
+    {
+        CXSet xset = Build(new CXDB());
+        Assert.Equal("Policy.Driver", xset.NodePath(DRIVER1));
+        Assert.Equal("Driver", xset.NodeName(DRIVER2));
+        Assert.Equal(new object[] { "Driver" }, xset.ChildName("Policy"));
+        Assert.Equal("Bob", xset.ChildRow(POLICY, "Driver", 2)["Name"].Value);
+        Assert.Equal(1, xset.Child(POLICY, "Driver", "Age > 35").RecordCount);
+        Assert.Equal(new[] { DRIVER2 }, xset.Query("Policy.Driver", new[] { "", "Age > 35" }));
+        Assert.Equal("Ann", xset.Key(DRIVER1));
+    }
+
+    [Fact]
+    public void SaveToBytesAndFileThenLoadBack()
+    {
+        CXDB db = new CXDB();
+        CXSet xset = Build(db);
+        xset.AddNew(POLICY + ".Driver");
+        xset.TransDTS = new DateTime(2024, 5, 6, 15, 4, 5);
+
+        CXSet copy = db.BytesToXSet(db.XSetToBytes(xset));
+        Assert.Equal(3, copy.Node(POLICY + ".Driver", "").RecordCount);
+        Assert.Equal(xset.LastIDUsed, copy.LastIDUsed);
+        Assert.Equal(new DateTime(2024, 5, 6, 15, 4, 5), copy.TransDTS);
+
+        string sFile = System.IO.Path.GetTempFileName();
+        Assert.True(db.SaveXSet(copy, sFile));
+        CXSet opened = db.OpenXSet(sFile, "");
+        System.IO.File.Delete(sFile);
+        Assert.Equal("P-1", opened.Field(POLICY, "PolicyNumber").Value);
+        Assert.Equal("NY", opened.ControllingState);
+    }
+
+    [Fact]
+    public void GridViewThroughXLinkWritesBackToTheXSet()
+    {
+        CXSet xset = Build(new CXDB());
+        CXLink link = xset.CreateXlink(":Policy,Policy:Driver::1");
+        Recordset grid = new CXView().CreateRS(link, false, "PolicyNumber.1,Name.2", null);
+        Assert.Equal(1, grid.RecordCount);
+        Assert.Equal("P-1", grid.Fields["PolicyNumber"].Value);
+        Assert.Equal("Ann", grid.Fields["Name"].Value);
+
+        link.SetXSetField("Name", 2, "Zed");
+        Assert.Equal("Zed", xset.Field(DRIVER1, "Name").Value);
+    }
+
+    [Fact]
+    public void DisconnectedXLinkLogsChangesAsAPlan()
+    {
+        CXSet xset = Build(new CXDB());
+        CXLink link = xset.CreateXlink(":Policy,Policy:Driver::1");
+        new CXView().CreateRS(link, true, "Name.2", null);
+        link.SetXSetField("Name", 2, "Zed");
+        Assert.Equal("Ann", xset.Field(DRIVER1, "Name").Value);
+        Assert.Equal("U" + DRIVER1.PadLeft(9) + "#", link.ExecutionPlan.Substring(0, 11));
+        Assert.Contains("Name", link.ExecutionPlan);
+        Assert.EndsWith("Zed", link.ExecutionPlan);
+    }
+
+    [Fact]
+    public void CopyExecutionPlanRebuildsTheDataInAnotherXSetInAnyLineOrder()
+    {
+        CXSet source = Build(new CXDB());
+        CXSet target = Build(new CXDB());
+        foreach (string id in new[] { DRIVER1, DRIVER2, POLICY, REMARK })
+            target.Delete(id);
+
+        string[] vLines = source.CreateCopyExecutionPlan().Split('\n');
+        Assert.Equal("A" + POLICY + "#", vLines[0].TrimEnd());
+        // Children before parents: the lines resolve over three passes.
+        Array.Reverse(vLines);
+        Assert.True(target.Execute(string.Join("\n", vLines)));
+
+        Recordset policy = target.Node("Policy", "");
+        Assert.Equal(1, policy.RecordCount);
+        string sPolicy = policy.Fields["XSETID"].Value.ToString();
+        Assert.NotEqual(POLICY, sPolicy);
+        Assert.Equal("P-1", target.Field(sPolicy, "PolicyNumber").Value);
+        Recordset drivers = target.Node("1002", "");
+        drivers.Filter = "ParentXSETID=" + sPolicy;
+        Assert.Equal(2, drivers.RecordCount);
+        drivers.Filter = "ParentXSETID=" + sPolicy + " AND Name='Bob' AND Age=40";
+        Assert.Equal(1, drivers.RecordCount);
+    }
+
+    [Fact]
+    public void XLinkExecutionPlanCopiesTheLinkedRows()
+    {
+        CXSet source = Build(new CXDB());
+        CXSet target = Build(new CXDB());
+        foreach (string id in new[] { DRIVER1, DRIVER2, POLICY })
+            target.Delete(id);
+        Recordset links = Open(new object[] { "XLinkNodePath", DataTypeEnum.adVarChar, 200 });
+        Row(links, ":Policy,Policy:Driver::1");
+
+        Assert.True(target.Execute(source.CreateExecutionPlan(links)));
+        Recordset drivers = target.Node("1002", "");
+        drivers.Filter = "ParentXSETID=" + target.Node("Policy", "").Fields["XSETID"].Value + " AND Name='Ann'";
+        Assert.Equal(1, drivers.RecordCount);
+    }
+
+    [Fact]
+    public void CompareReportsChangedInsertedRowsAndNewReferences()
+    {
+        CXDB db = new CXDB();
+        CXSet from = Build(db);
+        CXSet to = Build(new CXDB());
+        to.Field(DRIVER2, "Name").Value = "Bo";
+        to.AddNew(POLICY + ".Driver");
+        to.AddNewIDRef(DRIVER1, REMARK);
+
+        string s = db.Compare(from, to);
+        Assert.Contains("UPDATE: |Policy.Policy|Driver.Policy.Driver    Name=Bo\n", s);
+        Assert.Contains("INSERT: |Policy.Policy|Driver.Policy.Driver\n", s);
+        Assert.Contains("INSERT: Driver: ANN - Remarks: HELLO", s);
+        Assert.DoesNotContain("DELETE", s);
+    }
+
+    [Fact]
+    public void CompanyUniqueRawDataConvertsToGroupFieldsAndBack()
+    {
+        CXDB db = new CXDB();
+        CXSet xset = Build(db, "A");
+        Recordset def = Open(new object[] { "GroupID", DataTypeEnum.adVarChar, 10, "FieldName", DataTypeEnum.adVarChar, 30,
+            "FieldType", DataTypeEnum.adSmallInt, 0, "FieldStart", DataTypeEnum.adInteger, 0, "FieldLength", DataTypeEnum.adInteger, 0,
+            "FieldDecimal", DataTypeEnum.adInteger, 0, "GroupLength", DataTypeEnum.adInteger, 0 });
+        Row(def, "GRP1", "Code", 4, 0, 2, 0, 6);
+        Row(def, "GRP1", "Amount", 1, 2, 4, 0, 6);
+        Assert.True(db.CreateCompanyUnique(xset, def));
+
+        Recordset group = xset.Node("GRP1", "");
+        Assert.Equal("900100005", group.Fields["XSetID"].Value.ToString());
+        Assert.Equal("AB", group.Fields["Code"].Value);
+        Assert.Equal(42m, Convert.ToDecimal(group.Fields["Amount"].Value));
+
+        group.Fields["Amount"].Value = 77;
+        group.Update();
+        CXSet saved = db.BytesToXSet(db.XSetToBytes(xset));
+        Assert.Equal(new string('H', 30) + "AB0077", saved.Field(CU, "RawData").Value);
+        Assert.Throws<Exception>(() => db.CreateCompanyUnique(xset, def));
+    }
+}
