@@ -36,6 +36,8 @@ namespace ZENNEZO
                         return "Error";
                     case enumExceptionSeverity.esDebug:
                         return "Debug";
+                    case enumExceptionSeverity.exFatal:
+                        return "Fatal";
                     default:
                         // Covers values outside the enum, such as the default of 0.
                         return "(Unknown)";

@@ -2270,7 +2270,7 @@ namespace GalbeNia
                     iCounter = 1;
                     while (!(rsConfig.EOF))
                     {
-                        iTemp = (int)rsConfig.Fields[RS_SEQ].Value;
+                        iTemp = Convert.ToInt32(rsConfig.Fields[RS_SEQ].Value);
                         if (iCounter % 2 == 1)
                         {
                             clsAL3.ValueSet(sAL3Key, sGroupName + String.Format("{0:00}", iTemp),
