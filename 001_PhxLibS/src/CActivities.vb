@@ -79,6 +79,12 @@ Public Class CActivities
 		eActivityDownload
 		eActivityUpload
 		eActivityProcessVendorNotesPayable
+		eReminder
+		Store
+		atProducerAssignment
+		' Names the policy engine and handlers use
+		atImport = eActivityImport
+		atContractImported = eActivityImport
 	End Enum
 
 	''' <summary>
@@ -90,6 +96,15 @@ Public Class CActivities
 		eActivityStatusSuccess
 		eActivityStatusFail
 		eActivityStatusWarning
+		' Names the policy engine and handlers use
+		asInProgress = eActivityStatusStarted
+		asSucceeded = eActivityStatusSuccess
+		acASCompleted = eActivityStatusSuccess
+		eComplete = eActivityStatusSuccess
+		Ready = eActivityStatusSuccess
+		asFailed = eActivityStatusFail
+		acASError = eActivityStatusFail
+		Failed = eActivityStatusFail
 	End Enum
 
 	Public Enum enumModuleTypes
@@ -104,6 +119,11 @@ Public Class CActivities
 		eModuleTypeValidationLicence
 		eModuleTypeAL3Import
 		eModuleTypeAL3Export
+		eClientNotes
+		LetterEditor
+		' Names the policy engine and handlers use
+		mtPolicy = eModuleTypeAL3Import
+		mtPolicyImportWB = eModuleTypeAL3Import
 	End Enum
 
 	Public Enum enumApplicationTypes
@@ -113,6 +133,12 @@ Public Class CActivities
 		eApplicationPartnerXForm
 		eApplicationPartnerLetterEditor
 		eApplicationPartnerServer
+		atIndividual
+		' Names the policy engine and handlers use
+		appPhx = eApplicationPartnerServer
+		BatchApplication = eApplicationPartnerServer
+		ecstrNotesApp = eApplicationPartnerXE
+		atPhxWorkstation = eApplicationPartnerXE
 	End Enum
 
 #End Region

@@ -97,7 +97,15 @@ ExitRoutine:
     Public Enum enumDecodeMethod
         dcry_SelfKeyDecode
         dcry_KeySupplied
+        ' Names the callers use for the ACL list, whose key is held in the string
+        pacl = dcry_SelfKeyDecode
+        [Default] = dcry_SelfKeyDecode
+        edmString = dcry_SelfKeyDecode
     End Enum
+
+    Public Function Decode(ByVal eCodeType As enumDecodeMethod, ByVal vValue As Object) As Object
+        Return Decode(eCodeType, vValue, Nothing)
+    End Function
 
     Public Function Decode(ByVal eCodeType As enumDecodeMethod, ByVal vValue As Object, ByVal vKey As Object, _
         ByVal ParamArray vOptions() As VariantType) As Object

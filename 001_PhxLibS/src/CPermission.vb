@@ -22,7 +22,21 @@ Public Class CPermission
     Public Enum ePermissionCheckType
         eHasAllPermissions = 0
         eHasAnyPermission = 1
+        pctSpecificRights = eHasAllPermissions
+        eContinueIfFail = eHasAllPermissions
     End Enum
+
+    ''' <summary>
+    ''' Read rights on the producer's profile: the producer's own address is used.
+    ''' </summary>
+    Public Enum ePermissionRightsType
+        prReadRights = ACLEnum.eACL_ProducerCSR_Use_Employee_Address
+    End Enum
+
+    ''' <summary>
+    ''' The letter editor's permission-check code for a write (any other code checks read access).
+    ''' </summary>
+    Public Const PERM_WRITE_CHECK As Integer = 1
 
     ''' <summary>
     ''' These values match the two-bit slot contents read by GetPermission. Granted is the bit that
@@ -32,6 +46,7 @@ Public Class CPermission
         ePerm_Unassigned = 0    'This permission has not been assigned
         ePerm_Denied = 1        'Permission Denied
         ePerm_Granted = 2       'Permission Granted
+        accAllowed = ePerm_Granted
     End Enum
 
     ''' Roles
@@ -381,6 +396,13 @@ Public Class CPermission
         eACL_Desktop_Unlock_Policy = 302
 
         eACL_ProducerCSR_Hide_SSN = 306
+
+        ' Names the handlers use
+        viewCommissions = eACL_Policy_View_Commissions
+        viewSSN = eACL_ProducerCSR_Hide_SSN
+        mskAccFIN = eACL_ProducerCSR_Hide_SSN
+        BU_LET = eACL_LetterEditor_Letter_Edit
+        BU_LET_READ = eACL_LetterEditor_Access
     End Enum
 #End Region
 

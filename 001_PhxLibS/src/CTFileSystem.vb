@@ -12,6 +12,7 @@ Public Class CTFileSystem
     tfclassPolicy = 3
     tfclassEmployee = 4
     tfclassClient = 5
+    tfOCDoc = tfclassPolicy
   End Enum
 
   Public Enum enumTFObjectTypes
@@ -34,6 +35,20 @@ Public Class CTFileSystem
     tfrefProspect = 16
     tfrefSubmission = 17
     tfrefMarketing = 18
+    ' Names the policy engine and handlers use
+    PolicyAl3 = tfrefFullImageAL3
+    PolicyPartialAL3 = tfrefPartialImageAL3
+    tfDiary = tfrefPartialImageAL3
+    PolicyChangesText = tfrefComparison
+    PolicyAppPDF = tfrefApplication
+    ACORDappfrm = tfrefApplication
+    IDCardsFileType = tfrefAutoIDCard
+    tfPolicy = tfrefPolicy
+    etfPolicy = tfrefPolicy
+    etfClaim = tfrefClaim
+    tfotClaimMng = tfrefClaim
+    etfCertificate = tfrefClaim
+    etfDocument = tfrefProfileDocument
   End Enum
 
   Public Enum enumTFPurgeCycles
@@ -42,6 +57,8 @@ Public Class CTFileSystem
     pcyclePermanent
     pcycleLogs
     pcycleCache
+    etfPCDefault = pcycleNormal
+    tfpcNever = pcyclePermanent
   End Enum
 
   Public Sub New(ByVal clsAgency As CAgency)

@@ -16,4 +16,11 @@ Public Enum enumPolicyActivityType
     ipFail = 3
     ipDebug = 4
     ipDPA = 5
+    paBillingActivity = 6
+    CompanyMessages = 7
+    ' Names the policy engine and handlers use
+    paGeneral = ipSuccess
+    paException = ipWarn
+    paImportingError = ipFail
+    eFailure = ipFail
 End Enum

@@ -35,5 +35,11 @@ Public Enum enumObjectTypes
     otAccounting = 28
     otComment = 29
     otPolicyAttachments = 30
+    CommandCenter = 31
+    ' Names the handlers use
+    eNote = otNote
+    Policy = otPolicy
+    FilePath = otFile
+    LetterTemplate = otLetter
 
 End Enum

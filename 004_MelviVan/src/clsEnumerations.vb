@@ -11,6 +11,8 @@ Public Enum enumSavePolicyFlags As Integer
 	GenerateChangeRequest = &H10
 	GenerateAutoIdCard = &H20
 	PrepareForUplink = &H40
+	UnlockWhenDone = UnlockPolicy
+	epCompare = GenerateCompare
 End Enum
 
 ''' <summary>
@@ -24,6 +26,7 @@ Public Enum enumLEMethods As Integer
 	efuncLE_MergeStructure
 	efuncLE_FinalStructure
 	efuncLE_UniqueDataFields
+	efuncMcpResolveIDList = efuncLE_ResolveList
 End Enum
 
 Public Enum enumAccountingMethods As Integer

@@ -6,4 +6,8 @@ Public Enum enumTypeOfSearches
 	efuncDSK_Search_Advanced
 	efuncDSK_Search_UniqueData
 	efuncDSK_Search_ListQuery
+	eSimple = efuncDSK_Search_Simple
+	eAdvance = efuncDSK_Search_Advanced
+	eUnique = efuncDSK_Search_UniqueData
+	eList = efuncDSK_Search_ListQuery
 End Enum

@@ -48,6 +48,9 @@ Partial Public Class CPolConfig
 		eptAL3Conversion
 		eptXFormAndPrint
 		eptXMLConversion
+		' Names the policy engine uses
+		None = eptAL3Conversion
+		eptXSET = eptXFormAndPrint
 	End Enum
 
 	' ******************************************************************************************

@@ -274,8 +274,9 @@ namespace ADODB
                 Column c = new Column { Name = rdr.GetName(i) };
                 c.Type = MapType(sTypeName, rdr.GetFieldType(i));
                 c.DefinedSize = IntOf(sr, "ColumnSize");
-                c.Precision = (byte)Math.Min(255, Math.Max(0, IntOf(sr, "NumericPrecision")));
-                c.NumericScale = (byte)Math.Min(255, Math.Max(0, IntOf(sr, "NumericScale")));
+                int iPrecision = IntOf(sr, "NumericPrecision"), iScale = IntOf(sr, "NumericScale");
+                c.Precision = (byte)(iPrecision > 0 && iPrecision <= 38 ? iPrecision : 0);
+                c.NumericScale = (byte)(iScale > 0 && iScale <= 38 ? iScale : 0);
                 int attrs = (int)FieldAttributeEnum.adFldUnknownUpdatable;
                 if (sr == null || !(sr["AllowDBNull"] is bool) || (bool)sr["AllowDBNull"])
                     attrs |= (int)FieldAttributeEnum.adFldIsNullable | (int)FieldAttributeEnum.adFldMayBeNull;

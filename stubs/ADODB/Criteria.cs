@@ -12,6 +12,11 @@ namespace ADODB
     {
         public abstract bool Match(Row r);
 
+        private static Exception Err(string message)
+        {
+            return new System.Runtime.InteropServices.COMException(message, unchecked((int)0x800A0BB9));
+        }
+
         /// <summary>The criteria for a Filter value, or null when the value lets every row through.</summary>
         public static Criteria ForFilter(object filter, RowData data)
         {
@@ -29,7 +34,7 @@ namespace ADODB
             }
             if (filter is Array)
                 return new BookmarkCriteria((Array)filter);
-            throw new ArgumentException("Filter cannot be opened.");
+            throw Err("Filter cannot be opened.");
         }
 
         public static Criteria Parse(string text, RowData data)
@@ -38,7 +43,7 @@ namespace ADODB
             Criteria c = p.ParseOr();
             p.SkipWs();
             if (p.Pos < text.Length)
-                throw new ArgumentException("Arguments are of the wrong type, are out of acceptable range, or are in conflict with one another. (criteria: " + text + ")");
+                throw Err("Arguments are of the wrong type, are out of acceptable range, or are in conflict with one another. (criteria: " + text + ")");
             return c;
         }
 
@@ -204,7 +209,7 @@ namespace ADODB
 
             private Exception Bad()
             {
-                return new ArgumentException("Arguments are of the wrong type, are out of acceptable range, or are in conflict with one another. (criteria: " + s + ")");
+                return Err("Arguments are of the wrong type, are out of acceptable range, or are in conflict with one another. (criteria: " + s + ")");
             }
 
             private Criteria ParseFactor()
@@ -222,7 +227,7 @@ namespace ADODB
                 string name = ParseName();
                 int col = data.ColumnIndex(name, false);
                 if (col < 0)
-                    throw new ArgumentException("Arguments are of the wrong type, are out of acceptable range, or are in conflict with one another. (field '" + name + "' not found)");
+                    throw Err("Arguments are of the wrong type, are out of acceptable range, or are in conflict with one another. (field '" + name + "' not found)");
                 SkipWs();
                 string op;
                 if (Keyword("LIKE")) op = "LIKE";

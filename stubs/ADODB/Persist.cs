@@ -44,7 +44,40 @@ namespace ADODB
             return ms.ToArray();
         }
 
+        // Chapter recordsets already written in this save (one child shared by several rows is
+        // written once and referred to after that), and those read back in this load.
+        [ThreadStatic] private static List<Recordset> stWritten;
+        [ThreadStatic] private static List<Recordset> stRead;
+
         private static void WriteData(BinaryWriter bw, RowData data, List<Row> rows)
+        {
+            bool bTop = stWritten == null;
+            if (bTop) stWritten = new List<Recordset>();
+            try
+            {
+                WriteDataCore(bw, data, rows);
+            }
+            finally
+            {
+                if (bTop) stWritten = null;
+            }
+        }
+
+        private static RowData ReadData(BinaryReader br)
+        {
+            bool bTop = stRead == null;
+            if (bTop) stRead = new List<Recordset>();
+            try
+            {
+                return ReadDataCore(br);
+            }
+            finally
+            {
+                if (bTop) stRead = null;
+            }
+        }
+
+        private static void WriteDataCore(BinaryWriter bw, RowData data, List<Row> rows)
         {
             bw.Write(data.Props.Count);
             foreach (KeyValuePair<string, object> kv in data.Props)
@@ -60,7 +93,7 @@ namespace ADODB
                     WriteValue(bw, r.Values[i], data.Columns[i]);
         }
 
-        private static RowData ReadData(BinaryReader br)
+        private static RowData ReadDataCore(BinaryReader br)
         {
             RowData d = new RowData();
             int n = br.ReadInt32();
@@ -137,6 +170,14 @@ namespace ADODB
             if (v is Recordset)
             {
                 Recordset child = (Recordset)v;
+                int iSeen = stWritten.IndexOf(child);
+                if (iSeen >= 0)
+                {
+                    bw.Write((byte)20);
+                    bw.Write(iSeen);
+                    return;
+                }
+                stWritten.Add(child);
                 bw.Write((byte)13);
                 if (child.State == 0)
                     WriteData(bw, RowData.FromColumns(child.Data.Columns), new List<Row>());
@@ -170,7 +211,13 @@ namespace ADODB
                 case 10: return br.ReadBoolean();
                 case 11: return DateTime.FromBinary(br.ReadInt64());
                 case 12: return br.ReadBytes(br.ReadInt32());
-                case 13: return Recordset.Child(ReadData(br));
+                case 13:
+                    int iSlot = stRead.Count;
+                    stRead.Add(null);
+                    Recordset child = Recordset.Child(ReadData(br));
+                    stRead[iSlot] = child;
+                    return child;
+                case 20: return stRead[br.ReadInt32()];
                 case 14: return br.ReadUInt16();
                 case 15: return br.ReadUInt32();
                 case 16: return br.ReadUInt64();
@@ -200,7 +247,8 @@ namespace ADODB
                 case DataTypeEnum.adDecimal: dbtype = "decimal"; return "number";
                 case DataTypeEnum.adBoolean: return "boolean";
                 case DataTypeEnum.adDBTimeStamp: dbtype = "timestamp"; return "dateTime";
-                case DataTypeEnum.adDate: case DataTypeEnum.adFileTime: return "dateTime";
+                case DataTypeEnum.adDate: dbtype = "variantdate"; return "dateTime";
+                case DataTypeEnum.adFileTime: dbtype = "filetime"; return "dateTime";
                 case DataTypeEnum.adDBDate: return "date";
                 case DataTypeEnum.adDBTime: return "time";
                 case DataTypeEnum.adChar: case DataTypeEnum.adVarChar: case DataTypeEnum.adLongVarChar: dbtype = "str"; return "string";
@@ -231,7 +279,10 @@ namespace ADODB
                     if (dbtype == "varnumeric") return DataTypeEnum.adVarNumeric;
                     return DataTypeEnum.adNumeric;
                 case "boolean": return DataTypeEnum.adBoolean;
-                case "dateTime": case "dateTime.tz": return dbtype == "timestamp" ? DataTypeEnum.adDBTimeStamp : DataTypeEnum.adDate;
+                case "dateTime": case "dateTime.tz":
+                    if (dbtype == "timestamp") return DataTypeEnum.adDBTimeStamp;
+                    if (dbtype == "filetime") return DataTypeEnum.adFileTime;
+                    return DataTypeEnum.adDate;
                 case "date": return DataTypeEnum.adDBDate;
                 case "time": case "time.tz": return DataTypeEnum.adDBTime;
                 case "string":
@@ -304,19 +355,47 @@ namespace ADODB
             w.WriteAttributeString("xmlns", "z", null, NS_Z);
             w.WriteStartElement("s", "Schema", NS_S);
             w.WriteAttributeString("id", "RowsetSchema");
-            w.WriteStartElement("s", "ElementType", NS_S);
-            w.WriteAttributeString("name", "row");
-            w.WriteAttributeString("content", "eltOnly");
-            if (data.Updatable)
-                w.WriteAttributeString("rs", "updatable", NS_RS, "true");
-            List<string> attrNames = new List<string>();
-            for (int i = 0; i < data.Columns.Count; i++)
+            WriteElementType(w, "row", data.Columns, data.Updatable);
+            w.WriteEndElement();
+            w.WriteStartElement("rs", "data", NS_RS);
+            WriteRows(w, null, data.Columns, rows);
+            w.WriteEndElement();
+            w.WriteEndElement();
+            w.Flush();
+            return ms.ToArray();
+        }
+
+        /// <summary>The XML names of the columns: the name itself, or cN when it is not a valid XML name.</summary>
+        private static List<string> XmlNames(List<Column> cols)
+        {
+            List<string> names = new List<string>();
+            for (int i = 0; i < cols.Count; i++)
             {
-                Column c = data.Columns[i];
-                string xmlName = XmlConvert.EncodeLocalName(c.Name);
-                if (xmlName != c.Name || attrNames.Contains(xmlName)) xmlName = "c" + i;
-                attrNames.Add(xmlName);
-                if (c.Type == DataTypeEnum.adChapter) continue;
+                string xmlName = XmlConvert.EncodeLocalName(cols[i].Name);
+                if (xmlName != cols[i].Name || names.Contains(xmlName)) xmlName = "c" + i;
+                names.Add(xmlName);
+            }
+            return names;
+        }
+
+        private static void WriteElementType(XmlTextWriter w, string name, List<Column> cols, bool bUpdatable)
+        {
+            w.WriteStartElement("s", "ElementType", NS_S);
+            w.WriteAttributeString("name", name);
+            w.WriteAttributeString("content", "eltOnly");
+            if (bUpdatable)
+                w.WriteAttributeString("rs", "updatable", NS_RS, "true");
+            List<string> attrNames = XmlNames(cols);
+            for (int i = 0; i < cols.Count; i++)
+            {
+                Column c = cols[i];
+                string xmlName = attrNames[i];
+                if (c.Type == DataTypeEnum.adChapter)
+                {
+                    // A chapter is a nested element type; its rows are nested in the parent row.
+                    WriteElementType(w, xmlName, c.ChildColumns ?? new List<Column>(), true);
+                    continue;
+                }
                 w.WriteStartElement("s", "AttributeType", NS_S);
                 w.WriteAttributeString("name", xmlName);
                 if (xmlName != c.Name) w.WriteAttributeString("rs", "name", NS_RS, c.Name);
@@ -341,8 +420,8 @@ namespace ADODB
                     w.WriteAttributeString("rs", "fixedlength", NS_RS, "true");
                 if ((c.Attributes & (int)FieldAttributeEnum.adFldLong) != 0)
                     w.WriteAttributeString("rs", "long", NS_RS, "true");
-                bool maybeNull = (c.Attributes & ((int)FieldAttributeEnum.adFldIsNullable | (int)FieldAttributeEnum.adFldMayBeNull)) != 0;
-                w.WriteAttributeString("rs", "maybenull", NS_RS, maybeNull ? "true" : "false");
+                if ((c.Attributes & ((int)FieldAttributeEnum.adFldIsNullable | (int)FieldAttributeEnum.adFldMayBeNull)) == 0)
+                    w.WriteAttributeString("rs", "maybenull", NS_RS, "false");
                 w.WriteEndElement();
                 w.WriteEndElement();
             }
@@ -350,23 +429,31 @@ namespace ADODB
             w.WriteAttributeString("type", "rs:rowbase");
             w.WriteEndElement();
             w.WriteEndElement();
-            w.WriteEndElement();
-            w.WriteStartElement("rs", "data", NS_RS);
+        }
+
+        private static void WriteRows(XmlTextWriter w, string elementName, List<Column> cols, List<Row> rows)
+        {
+            List<string> attrNames = XmlNames(cols);
             foreach (Row r in rows)
             {
-                w.WriteStartElement("z", "row", NS_Z);
-                for (int i = 0; i < data.Columns.Count; i++)
+                if (elementName == null)
+                    w.WriteStartElement("z", "row", NS_Z);
+                else
+                    w.WriteStartElement(elementName);
+                for (int i = 0; i < cols.Count; i++)
                 {
                     object v = r.Values[i];
                     if (v == null || v is DBNull || v is Recordset) continue;
-                    w.WriteAttributeString(attrNames[i], XmlValue(v, data.Columns[i]));
+                    w.WriteAttributeString(attrNames[i], XmlValue(v, cols[i]));
+                }
+                for (int i = 0; i < cols.Count; i++)
+                {
+                    Recordset child = r.Values[i] as Recordset;
+                    if (child != null && child.State != 0)
+                        WriteRows(w, attrNames[i], child.Data.Columns, child.Data.Rows.FindAll(x => x.State != RowState.Deleted));
                 }
                 w.WriteEndElement();
             }
-            w.WriteEndElement();
-            w.WriteEndElement();
-            w.Flush();
-            return ms.ToArray();
         }
 
         private static RowData LoadXml(byte[] bytes, out LockTypeEnum eLock)
@@ -386,10 +473,29 @@ namespace ADODB
             d.Updatable = et.GetAttribute("updatable", NS_RS) == "true";
             eLock = d.Updatable ? LockTypeEnum.adLockBatchOptimistic : LockTypeEnum.adLockReadOnly;
             List<string> xmlNames = new List<string>();
+            d.Columns = ReadElementType(et, nm, xmlNames);
+            foreach (XmlNode n in doc.SelectNodes("//rs:data/z:row | //rs:data/rs:insert/z:row", nm))
+                ReadRow((XmlElement)n, d, xmlNames, n.ParentNode.LocalName == "insert");
+            return d;
+        }
+
+        private static List<Column> ReadElementType(XmlElement et, XmlNamespaceManager nm, List<string> xmlNames)
+        {
+            List<Column> cols = new List<Column>();
             foreach (XmlNode n in et.ChildNodes)
             {
                 XmlElement at = n as XmlElement;
-                if (at == null || at.LocalName != "AttributeType" || at.NamespaceURI != NS_S) continue;
+                if (at == null || at.NamespaceURI != NS_S) continue;
+                if (at.LocalName == "ElementType")
+                {
+                    Column ch = new Column { Name = at.GetAttribute("name"), Type = DataTypeEnum.adChapter, DefinedSize = 4 };
+                    ch.Attributes = (int)FieldAttributeEnum.adFldIsChapter | (int)FieldAttributeEnum.adFldUpdatable;
+                    ch.ChildColumns = ReadElementType(at, nm, new List<string>());
+                    cols.Add(ch);
+                    xmlNames.Add(ch.Name);
+                    continue;
+                }
+                if (at.LocalName != "AttributeType") continue;
                 XmlElement dtEl = (XmlElement)at.SelectSingleNode("s:datatype", nm) ?? at;
                 Column c = new Column();
                 c.Name = at.HasAttribute("name", NS_RS) ? at.GetAttribute("name", NS_RS) : at.GetAttribute("name");
@@ -408,21 +514,33 @@ namespace ADODB
                 if (fixedLen) attrs |= (int)FieldAttributeEnum.adFldFixed;
                 if (isLong) attrs |= (int)FieldAttributeEnum.adFldLong;
                 c.Attributes = attrs;
-                d.Columns.Add(c);
+                cols.Add(c);
                 xmlNames.Add(at.GetAttribute("name"));
             }
-            foreach (XmlNode n in doc.SelectNodes("//rs:data/z:row | //rs:data/rs:insert/z:row", nm))
+            return cols;
+        }
+
+        private static void ReadRow(XmlElement re, RowData d, List<string> xmlNames, bool bNew)
+        {
+            Row row = d.NewRow(bNew);
+            for (int i = 0; i < d.Columns.Count; i++)
             {
-                XmlElement re = (XmlElement)n;
-                Row row = d.NewRow(n.ParentNode.LocalName == "insert");
-                for (int i = 0; i < d.Columns.Count; i++)
+                Column c = d.Columns[i];
+                if (c.Type == DataTypeEnum.adChapter)
                 {
-                    XmlAttribute a = re.GetAttributeNode(xmlNames[i]);
-                    if (a != null)
-                        row.Values[i] = ParseXmlValue(a.Value, d.Columns[i]);
+                    RowData cd = RowData.FromColumns(c.ChildColumns);
+                    cd.Props["Reshape Name"] = c.Name;
+                    List<string> childNames = XmlNames(cd.Columns);
+                    foreach (XmlNode n in re.ChildNodes)
+                        if (n is XmlElement && n.LocalName == xmlNames[i])
+                            ReadRow((XmlElement)n, cd, childNames, false);
+                    row.Values[i] = Recordset.Child(cd);
+                    continue;
                 }
+                XmlAttribute a = re.GetAttributeNode(xmlNames[i]);
+                if (a != null)
+                    row.Values[i] = ParseXmlValue(a.Value, c);
             }
-            return d;
         }
         #endregion
     }

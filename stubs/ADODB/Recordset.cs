@@ -27,6 +27,7 @@ namespace ADODB
         int State { get; }
         EditModeEnum EditMode { get; }
         Fields Fields { get; }
+        Field this[object Index] { get; }
         Properties Properties { get; }
         void AddNew([Optional] object FieldList, [Optional] object Values);
         void CancelUpdate();
@@ -46,8 +47,10 @@ namespace ADODB
         void Update([Optional] object Fields, [Optional] object Values);
         void UpdateBatch(AffectEnum AffectRecords = AffectEnum.adAffectAll);
         Recordset Clone(LockTypeEnum LockType = LockTypeEnum.adLockUnspecified);
+        Recordset NextRecordset();
         Recordset NextRecordset([Optional] ref object RecordsAffected);
         bool Supports(CursorOptionEnum CursorOptions);
+        bool StayInSync { get; set; }
         object get_Collect(object Index);
         void set_Collect(object Index, object value);
         void Find(string Criteria, [Optional, DefaultParameterValue(0)] int SkipRecords,
@@ -61,6 +64,7 @@ namespace ADODB
         private List<Row> mView = new List<Row>();
         private int miPos = -1;
         private int miVersion;
+        private int miMaxId;
         private bool mbOpen;
         private object mFilter = 0;
         private string msSort = "";
@@ -98,14 +102,16 @@ namespace ADODB
             get { return meLockType; }
             set
             {
+                // As in ADO, the lock type is fixed once the recordset is open.
+                if (mbOpen)
+                    return;
                 meLockType = value;
                 mbLockTypeSet = true;
-                if (mbOpen)
-                    Data.Updatable = value != LockTypeEnum.adLockReadOnly;
             }
         }
 
         public int CacheSize { get; set; } = 1;
+        public bool StayInSync { get; set; } = true;
         public int MaxRecords { get; set; }
 
         public object ActiveConnection
@@ -132,6 +138,12 @@ namespace ADODB
         public Fields Fields
         {
             get { return new Fields(this); }
+        }
+
+        /// <summary>rs("Name") is rs.Fields("Name"), as ADO's default member gives it.</summary>
+        public Field this[object Index]
+        {
+            get { return Fields[Index]; }
         }
 
         public Properties Properties
@@ -177,6 +189,7 @@ namespace ADODB
             else if (Source is Command)
             {
                 Command cmd = (Command)Source;
+                if (cmd.ActiveConnection == null) cmd.ActiveConnection = ActiveConnection;
                 mConnection = cmd.ActiveConnection;
                 List<RowData> sets = cmd.Run(null, false, out int _);
                 TakeResults(sets);
@@ -213,7 +226,7 @@ namespace ADODB
             mbOpen = true;
             mFilter = 0;
             msSort = "";
-            Rebuild(null);
+            Rebuild();
             miPos = 0;
         }
 
@@ -232,7 +245,7 @@ namespace ADODB
         {
             RowData d = Persist.Load(bytes, out LockTypeEnum eLock);
             Data = d;
-            if (!mbLockTypeSet || meLockType == LockTypeEnum.adLockReadOnly && eLock != LockTypeEnum.adLockReadOnly && !mbLockTypeSet)
+            if (!mbLockTypeSet)
                 meLockType = eLock;
             Data.Updatable = meLockType != LockTypeEnum.adLockReadOnly;
         }
@@ -246,6 +259,12 @@ namespace ADODB
             mView = new List<Row>();
             Data = RowData.FromColumns(Data.Columns);
             miPos = -1;
+        }
+
+        public Recordset NextRecordset()
+        {
+            object ra = null;
+            return NextRecordset(ref ra);
         }
 
         public Recordset NextRecordset([Optional] ref object RecordsAffected)
@@ -263,14 +282,14 @@ namespace ADODB
             rs.mPending = mPending;
             mPending = null;
             rs.mbOpen = true;
-            rs.Rebuild(null);
+            rs.Rebuild();
             rs.miPos = 0;
             return rs;
         }
 
         public void Requery(int Options = -1)
         {
-            Rebuild(null);
+            Rebuild();
             miPos = 0;
         }
 
@@ -285,7 +304,7 @@ namespace ADODB
             rs.mConnection = mConnection;
             rs.mSource = mSource;
             rs.mbOpen = true;
-            rs.Rebuild(null);
+            rs.Rebuild();
             rs.miPos = 0;
             return rs;
         }
@@ -317,21 +336,35 @@ namespace ADODB
                 throw new COMException("Operation is not allowed when the object is closed.", unchecked((int)0x800A0E78));
         }
 
-        /// <summary>Re-reads the view after another clone changed the shared rows.</summary>
+        /// <summary>
+        /// Follows changes that a clone made to the shared rows: rows deleted there leave the view
+        /// (unless current), rows added there join it at the end when they meet the filter.
+        /// </summary>
         private void Sync()
         {
-            if (miVersion != Data.Version)
+            if (miVersion == Data.Version)
+                return;
+            Row cur = CurrentRowOrNull();
+            HashSet<Row> live = new HashSet<Row>(Data.Rows);
+            for (int i = mView.Count - 1; i >= 0; i--)
             {
-                Row cur = CurrentRowOrNull();
-                int iOld = miPos;
-                Rebuild(null);
-                int i = cur == null ? -1 : mView.IndexOf(cur);
-                miPos = i >= 0 ? i : Math.Min(Math.Max(iOld, 0), mView.Count);
+                Row r = mView[i];
+                if (r == cur || r.State != RowState.Deleted && live.Contains(r))
+                    continue;
+                mView.RemoveAt(i);
+                if (i < miPos) miPos--;
             }
+            Criteria crit = Criteria.ForFilter(mFilter, Data);
+            foreach (Row r in Data.Rows)
+                if (r.Id > miMaxId && r.State != RowState.Deleted && (crit == null || crit.Match(r)))
+                    mView.Add(r);
+            if (miPos > mView.Count) miPos = mView.Count;
+            miMaxId = Data.NextId - 1;
+            miVersion = Data.Version;
         }
 
         /// <summary>Applies the filter and sort to the shared rows.</summary>
-        private void Rebuild(object filter)
+        private void Rebuild()
         {
             Criteria crit = Criteria.ForFilter(mFilter, Data);
             List<Row> view = new List<Row>();
@@ -342,6 +375,7 @@ namespace ADODB
                 view = Criteria.SortRows(view, msSort, Data);
             mView = view;
             miVersion = Data.Version;
+            miMaxId = Data.NextId - 1;
         }
 
         private Row CurrentRowOrNull()
@@ -544,7 +578,7 @@ namespace ADODB
                 if (f is FilterGroupEnum) f = (int)(FilterGroupEnum)f;
                 Criteria.ForFilter(f, Data);
                 mFilter = f;
-                Rebuild(null);
+                Rebuild();
                 miPos = 0;
             }
         }
@@ -556,11 +590,9 @@ namespace ADODB
             {
                 EndEdit();
                 CheckOpen();
-                Row cur = CurrentRowOrNull();
                 msSort = value ?? "";
-                Rebuild(null);
-                int i = cur == null ? -1 : mView.IndexOf(cur);
-                miPos = i >= 0 ? i : 0;
+                Rebuild();
+                miPos = 0;
             }
         }
 
@@ -620,7 +652,15 @@ namespace ADODB
             object v = r.Values[iCol];
             if (Data.Columns[iCol].Type == DataTypeEnum.adChapter && v is DBNull)
             {
-                Recordset child = NewChild(Data.Columns[iCol]);
+                Column col = Data.Columns[iCol];
+                if (col.ChildColumns == null)
+                    foreach (Row other in Data.Rows)
+                        if (other.Values[iCol] is Recordset)
+                        {
+                            col.ChildColumns = ((Recordset)other.Values[iCol]).Data.Columns.ConvertAll(x => x.Copy());
+                            break;
+                        }
+                Recordset child = NewChild(col);
                 r.Values[iCol] = child;
                 return child;
             }
@@ -642,7 +682,7 @@ namespace ADODB
             d.Updatable = true;
             child.meLockType = LockTypeEnum.adLockBatchOptimistic;
             child.mbOpen = true;
-            child.Rebuild(null);
+            child.Rebuild();
             child.miPos = 0;
             return child;
         }
@@ -669,7 +709,11 @@ namespace ADODB
             Row r = mEditRow ?? CurrentRow();
             object v;
             if (col.Type == DataTypeEnum.adChapter)
+            {
                 v = value ?? DBNull.Value;
+                if (v is Recordset && col.ChildColumns == null)
+                    col.ChildColumns = ((Recordset)v).Data.Columns.ConvertAll(x => x.Copy());
+            }
             else
             {
                 try
@@ -732,6 +776,7 @@ namespace ADODB
             Row r = Data.NewRow(true);
             mView.Add(r);
             miVersion = Data.Version;
+            miMaxId = r.Id;
             miPos = mView.Count - 1;
             mEditRow = r;
             mbEditNew = true;

@@ -30,7 +30,7 @@ namespace VBA
     {
     }
 
-    [ClassInterface(ClassInterfaceType.None)]
+    [ClassInterface(ClassInterfaceType.None), DefaultMember("Item")]
     public class CollectionClass : Collection
     {
         // VB error 457 (key already associated with an element), as a VBA HRESULT.
