@@ -267,7 +267,7 @@ Public Class CBuildXSETStream
             .Fields("LOBType").Value = clsXSet.LOBType
             .Fields("CompanyId").Value = clsXSet.CompanyID
             .Fields("NAICCode").Value = clsXSet.NAICCode
-            .Fields("LastXSETID").Value = clsXSet.LastXSetID
+            .Fields("LastXSETID").Value = clsXSet.LastIDUsed
             .Fields("TransStatus").Value = clsXSet.TransStatus
             .Fields("DatabaseKey").Value = clsXSet.DatabaseKey
             .Fields("XSETVersion").Value = clsXSet.XSetVersion
