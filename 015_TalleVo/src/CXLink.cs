@@ -375,7 +375,7 @@ namespace TalleVo
         /// </summary>
         public void SetFieldWithDeleteNullRow(string FieldName, int XCol, object NewValue)
         {
-            if (NewValue.Equals(null))
+            if (NewValue == null)
             {
                 if (string.IsNullOrEmpty(Convert.ToString(mrsXMark.Fields[XCol].Value)) || Convert.ToString(mrsXMark.Fields[XCol].Value).Length == 0)
                 {
