@@ -13,6 +13,9 @@ Public Enum enumSavePolicyFlags As Integer
 	PrepareForUplink = &H40
 	UnlockWhenDone = UnlockPolicy
 	epCompare = GenerateCompare
+	epInsert = CreateNewTerm
+	precSaveNewTranOnly = &H80
+	epSystemUser = &H100
 End Enum
 
 ''' <summary>

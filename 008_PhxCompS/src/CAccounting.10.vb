@@ -14,7 +14,6 @@ Partial Public Class CAccounting
     Implements IPhxHandler
 
 #Region " Declarations "
-    Private Property State As String
 #End Region
 
 #Region " SaveAutomatedEntries "

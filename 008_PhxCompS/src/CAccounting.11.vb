@@ -1,6 +1,5 @@
 Imports PhxLibS
 Imports ObvaNex
-Imports PhxCompS.BankRecFunctions
 Imports ADODB
 Imports System.Data.SqlClient
 
@@ -12,7 +11,6 @@ Partial Public Class CAccounting
   ''' <summary>
   ''' State appears in every error log line and is never sent to a procedure.
   ''' </summary>
-  Private Property State As String
 
 #End Region
 

@@ -10,7 +10,6 @@ Partial Public Class CAccounting
     ''' <summary>
     ''' Only used to add the client's state to error log lines.
     ''' </summary>
-    Private Property State As String
 
 #Region "Checks"
 

@@ -1,15 +1,10 @@
 Option Strict Off
 Option Explicit On
 
-Imports PhxLibS.CPhxError
 Imports PhxLibS.CPhxParam
 Imports System.Data.SqlClient
 Imports PhxLibS
-Imports PhxCompS.CAccounting.eMode
-Imports PhxCompS.CAccounting.eForm
 Imports MelviVan.CADOConverter
-Imports MelviVan.CSharedFuncs
-Imports PhxCompS.CStateMachine
 
 Partial Public Class CAccounting
     Implements IPhxHandler
@@ -225,8 +220,7 @@ Partial Public Class CAccounting
 
     ''' <summary>
     ''' Unlike the Private methods, this returns the RPCBag itself rather than a CPhxParam. On
-    ''' failure the bag comes back with no recordset, and the error text is placed in a CPhxParam
-    ''' that is not returned. The logged entry is the only record of what went wrong.
+    ''' failure the error is logged and thrown, and HandleCall returns it as an error param.
     ''' </summary>
     Public Function GetIssuedCheckList(ByVal iBank_ActChartOfAcctID As Integer, ByVal bOnlyChecksNeedingPrintedInd As Boolean, ByVal dtStartDt As Date, ByVal dtEndDt As Date) As MelviVan.CRPCBag
         Dim clsPhxParam As New CPhxParam
@@ -271,7 +265,7 @@ Partial Public Class CAccounting
 
         Catch ex As Exception
             mclsLog.LogError(String.Format("Exception raised while {0} for Bank_ActChartOfAcctID {1}. Client State is {2}", sCurrentProcedure, iBank_ActChartOfAcctID, State), ex)
-            clsPhxParam.SerializeErrorParam("Failed to retrieve Issued Check List.  This error has been logged on the server, please Contact Support.")
+            Throw New Exception("Failed to retrieve Issued Check List.  This error has been logged on the server, please Contact Support.")
         End Try
 
         GetIssuedCheckList = clsRPCBag
@@ -528,8 +522,7 @@ Partial Public Class CAccounting
         GetCurrentFiscalPeriodInfo = clsPhxParam
     End Function
     ''' <summary>
-    ''' Like GetIssuedCheckList, this returns the bag directly. A failure leaves the bag without a
-    ''' recordset, and the details are only in the log.
+    ''' Like GetIssuedCheckList, this returns the bag directly and throws a failure.
     ''' </summary>
     Public Function GetChartOfAccountTransactions(ByVal iActChartOfAcctID As Integer, ByVal dtStartDt As Date, ByVal dtEndDt As Date) As MelviVan.CRPCBag
         Dim clsPhxParam As New CPhxParam
@@ -568,7 +561,7 @@ Partial Public Class CAccounting
 
         Catch ex As Exception
             mclsLog.LogError(String.Format("Exception raised while {0} for ActChartOfAcctID {1}. Client State is {2}", sCurrentProcedure, iActChartOfAcctID, State), ex)
-            clsPhxParam.SerializeErrorParam("Failed to Retrieve Chart Of Account Transactions.  This error has been logged on the server, please Contact Support.")
+            Throw New Exception("Failed to Retrieve Chart Of Account Transactions.  This error has been logged on the server, please Contact Support.")
         End Try
 
         GetChartOfAccountTransactions = clsRPCBag

@@ -7,7 +7,6 @@ Partial Public Class CAccounting
     ''' Appended to every error log line as "Client State", so the logs show which client state the
     ''' failing request came from.
     ''' </summary>
-    Private Property State As String
 
 
 #Region "Month End Close"
@@ -288,7 +287,7 @@ Partial Public Class CAccounting
         Catch oExcept As Exception
 
             mclsLog.LogError(String.Format("Exception raised while {0} for VendorID {1}. Client State is {2}", strAction, iVendorID, Me.State), oExcept)
-            cphParam.SerializeErrorParam("Failed to Retrieve Vendor Screen Information.  This error has been logged on the server, please Contact Support.")
+            Throw New Exception("Failed to Retrieve Vendor Screen Information.  This error has been logged on the server, please Contact Support.")
 
         End Try
 
@@ -341,7 +340,7 @@ Partial Public Class CAccounting
         Catch oExcept As Exception
 
             mclsLog.LogError(String.Format("Exception raised while {0} for EntityID {1}. Client State is {2}", strAction, miEntityID, Me.State), oExcept)
-            cphParam.SerializeErrorParam("Failed to Retrieve Miscellaneous Checks.  This error has been logged on the server, please Contact Support.")
+            Throw New Exception("Failed to Retrieve Miscellaneous Checks.  This error has been logged on the server, please Contact Support.")
 
         End Try
 
@@ -390,7 +389,7 @@ Partial Public Class CAccounting
         Catch oExcept As Exception
 
             mclsLog.LogError(String.Format("Exception raised while {0} for EntityID {1}. Client State is {2}", strAction, miEntityID, Me.State), oExcept)
-            cphParam.SerializeErrorParam("Failed to Retrieve Miscellaneous Receipts.  This error has been logged on the server, please Contact Support.")
+            Throw New Exception("Failed to Retrieve Miscellaneous Receipts.  This error has been logged on the server, please Contact Support.")
 
         End Try
 
@@ -445,7 +444,7 @@ Partial Public Class CAccounting
         Catch oExcept As Exception
 
             mclsLog.LogError(String.Format("Exception raised while {0} for EmployeeID {1}. Client State is {2}", strAction, iEmployeeID, Me.State), oExcept)
-            cphParam.SerializeErrorParam("Failed to Retrieve Employee Checks.  This error has been logged on the server, please Contact Support.")
+            Throw New Exception("Failed to Retrieve Employee Checks.  This error has been logged on the server, please Contact Support.")
 
         End Try
 
@@ -504,7 +503,7 @@ Partial Public Class CAccounting
         Catch oExcept As Exception
 
             mclsLog.LogError(String.Format("Exception raised while {0} for Bank_ActChartOfAcctID {1}. Client State is {2}", strAction, iBank_ActChartOfAcctID, Me.State), oExcept)
-            cphParam.SerializeErrorParam("Failed to Retrieve Bank Screen Information.  This error has been logged on the server, please Contact Support.")
+            Throw New Exception("Failed to Retrieve Bank Screen Information.  This error has been logged on the server, please Contact Support.")
 
         End Try
 
@@ -581,7 +580,7 @@ Partial Public Class CAccounting
         Catch oExcept As Exception
 
             mclsLog.LogError(String.Format("Exception raised while {0} for CompanyID {1}. Client State is {2}", strAction, iCompanyID, Me.State), oExcept)
-            cphParam.SerializeErrorParam("Failed to Retrieve Company Reconciliation Data.  This error has been logged on the server, please Contact Support.")
+            Throw New Exception("Failed to Retrieve Company Reconciliation Data.  This error has been logged on the server, please Contact Support.")
 
         End Try
 

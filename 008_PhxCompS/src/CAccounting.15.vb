@@ -1,8 +1,6 @@
 Option Strict Off
 Option Explicit On
 
-Imports PhxLibS.PhxConstants
-Imports PhxLibS.PhxEnumerationsS
 Imports System.Data.SqlClient
 Imports MelviVan
 Imports PHXPolicyCfg
@@ -10,7 +8,6 @@ Imports PHXPolicyCfg
 Partial Public Class CAccounting
 	Implements PhxLibS.IPhxHandler
 
-	Private Property State As String
 
 	''' <summary>
 	''' Loads one receipt by ActARPaymentID and returns it as a serialized recordset. Any failure is
@@ -428,8 +425,7 @@ Partial Public Class CAccounting
 
 	''' <summary>
 	''' Public, and unlike the private methods it returns the CRPCBag itself rather than a
-	''' serialized param. On failure the error is logged and the bag is still returned; if the
-	''' failure came before AddRecordSet, it holds no recordset.
+	''' serialized param. On failure the error is logged and thrown.
 	''' </summary>
 	Public Function GetGeneralJournalEntries(ByVal dtStartDt As Date, ByVal dtEndDt As Date) As MelviVan.CRPCBag
 		Dim clsPhxParam As New PhxLibS.CPhxParam()
@@ -461,7 +457,7 @@ Partial Public Class CAccounting
 				sMsg, _
 				miEntityID, _
 				State), ex)
-			clsPhxParam.SerializeErrorParam("Failed to Retrieve the General Journal Entries.  This error has been logged on the server, please Contact Support.")
+			Throw New Exception("Failed to Retrieve the General Journal Entries.  This error has been logged on the server, please Contact Support.")
 		End Try
 
 		Return (rpcBag)
@@ -503,7 +499,7 @@ Partial Public Class CAccounting
 				sMsg, _
 				miEntityID, _
 				State), ex)
-			clsPhxParam.SerializeErrorParam("Failed to Retrieve the Journal Entries.  This error has been logged on the server, please Contact Support.")
+			Throw New Exception("Failed to Retrieve the Journal Entries.  This error has been logged on the server, please Contact Support.")
 		End Try
 
 		Return (rpcBag)
@@ -551,7 +547,7 @@ Partial Public Class CAccounting
 				sMsg, _
 				iBankAcctID, _
 				State), ex)
-			clsPhxParam.SerializeErrorParam("Failed to Retrieve the Receipt List.  This error has been logged on the server, please Contact Support.")
+			Throw New Exception("Failed to Retrieve the Receipt List.  This error has been logged on the server, please Contact Support.")
 		End Try
 
 		Return (rpcBag)

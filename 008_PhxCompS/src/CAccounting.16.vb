@@ -9,7 +9,6 @@ Partial Public Class CAccounting
     ''' Included in every log entry as the client state, to tie a server failure to the client's
     ''' situation.
     ''' </summary>
-    Private Property State As String
 
 #Region "Public Functions"
 
@@ -248,7 +247,7 @@ Partial Public Class CAccounting
 
         Catch e As Exception
             mclsLog.LogError(String.Format("Exception raised while {0} for ProducerID {1}. Client State is {2}", sStatus, iProducerID, State), e)
-            clsParam.SerializeErrorParam("Failed to Retrieve the Producer Reconciliation Data.  This error has been logged on the server, please Contact Support.")
+            Throw New Exception("Failed to Retrieve the Producer Reconciliation Data.  This error has been logged on the server, please Contact Support.")
         End Try
         ' This method returns the bag itself, not a serialized CPhxParam. When the query or
         ' conversion fails, the error text goes into the local clsParam. The caller then receives

@@ -8,7 +8,6 @@ Partial Public Class CAccounting
     ''' Read only when building error log text, so the log records the client's state at the time of
     ''' failure.
     ''' </summary>
-    Private Property State As String
 
 #Region "Accounting - Mark Accounts Inactive"
     Private Function MarkAccountsInactive() As PhxLibS.CPhxParam

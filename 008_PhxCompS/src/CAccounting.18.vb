@@ -8,7 +8,6 @@ Partial Public Class CAccounting
     ''' <summary>
     ''' Only read when logging a failure, to record what the client was doing at the time.
     ''' </summary>
-    Private Property State As String
 
 #Region "Any Producer Statements Needing Reconciled"
 

@@ -1,8 +1,6 @@
 Imports System.Data.SqlClient
 Imports MelviVan
-Imports PhxLibS.GlobalConstants
 Imports PhxPolEnv
-Imports PhxLibS.CErrors
 Imports ObvaNex
 
 
@@ -14,7 +12,6 @@ Partial Public Class CAccounting
     ''' Written into every error log entry so that the client state at the time of failure is
     ''' recorded.
     ''' </summary>
-    Private Property State As String
 #End Region
 
 #Region "Private Methods"

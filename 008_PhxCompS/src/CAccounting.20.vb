@@ -1,12 +1,10 @@
 Imports System.Data.SqlClient
 Imports PhxLibS
 Imports MelviVan.CADOConverter
-Imports MelviVan.CSqlParameters
 Imports ObvaNex
 
 Partial Public Class CAccounting : Implements PhxLibS.IPhxHandler
 
-    Private Property State As String
 
 #Region "Get Profile Information"
 

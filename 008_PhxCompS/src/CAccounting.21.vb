@@ -1,7 +1,5 @@
 Imports System.Data.SqlClient
 Imports MelviVan.CDatabase
-Imports MelviVan.CCustomConfigSettings
-Imports PhxLibS.CPAPIWebSvc
 
 Partial Public Class CAccounting
    Implements PhxLibS.IPhxHandler
@@ -12,7 +10,6 @@ Partial Public Class CAccounting
    ''' In this file State is read only when logging failures, to record the client's state next to
    ''' the error.
    ''' </summary>
-   Private Property State As String
 
 #Region "PROCESS MANAGER METHODS"
 

@@ -2,7 +2,6 @@ Option Strict On
 Option Explicit On 
 
 Imports PhxLibS
-Imports PhxCompS.EnumData
 
 Partial Public Class CAccounting
     Implements PhxLibS.IPhxHandler

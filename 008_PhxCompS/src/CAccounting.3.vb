@@ -12,7 +12,6 @@ Partial Public Class CAccounting
     ''' State appears in every failure log line, so the log shows the client state at the time
     ''' of the error.
     ''' </summary>
-    Private Property State As String
 
 
     ''' <summary>
@@ -208,7 +207,7 @@ Partial Public Class CAccounting
             End Try
         Catch ex As Exception
             mclsLog.LogError(String.Format("Exception raised while {0} for CompanyID {1}. Client State is {2}", sCurrentAction, iCompanyID, State), ex)
-            rc.SerializeErrorParam("Failed to retrieve Company Screen Information.  This error has been logged on the server, please Contact Support.")
+            Throw New Exception("Failed to retrieve Company Screen Information.  This error has been logged on the server, please Contact Support.")
         End Try
 
         Return objBag

@@ -12,7 +12,6 @@ Partial Public Class CAccounting
     ''' State is written into every logged error so the failure can be matched to the client's
     ''' state.
     ''' </summary>
-    Private Property State As String
 
 #Region "Vendor Bill Information"
 

@@ -6,7 +6,6 @@ Imports PhxLibS
 Imports PhxLibS.CPhxParam
 Imports MelviVan
 Imports MelviVan.CRPCBag
-Imports MelviVan.CCRC
 
 Partial Public Class CAccounting
   Implements IPhxHandler
@@ -17,7 +16,6 @@ Partial Public Class CAccounting
   ''' Appended to each error log line so the client's state at the time of failure can be read
   ''' next to the exception.
   ''' </summary>
-  Private Property State As String
 
 #End Region
 

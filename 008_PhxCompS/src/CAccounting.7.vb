@@ -11,7 +11,6 @@ Partial Public Class CAccounting
     ''' <summary>
     ''' State is only appended to failure logs as the client state. Nothing here reads it for logic.
     ''' </summary>
-    Private Property State As String
 #End Region
 
 #Region "Private Methods"

@@ -4,10 +4,6 @@ Option Explicit On
 Imports System.Data
 Imports System.Data.SqlClient
 Imports PhxLibS
-Imports VeltevikSqlInterop
-Imports PhxReFormS
-Imports PhxExcel
-Imports SISADOInterop
 Imports System.Environment
 
 Partial Public Class CAccounting

@@ -13,7 +13,6 @@ Partial Public Class CAccounting
 	''' Here State is only written into error logs as "Client State". It has no effect on what is
 	''' sent to the database.
 	''' </summary>
-	Private Property State() As String
 
 #End Region
 

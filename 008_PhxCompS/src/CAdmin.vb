@@ -327,7 +327,7 @@ Public Class CAdmin
         lobjCmd.CommandText = lstrSQL
         lstrNewID = CStr(mclsAgency.DatabaseProxy.ExecuteScalar(lobjCmd))
         lstrValues = New StringBuilder(String.Empty)
-        Return lstrValues.ToString
+        Return lstrNewID
     End Function
 
     Private Sub UpdateRow(ByVal strSectionName As String, ByVal astrColumns() As String)

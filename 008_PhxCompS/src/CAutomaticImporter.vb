@@ -3,7 +3,6 @@ Imports ObvaNex
 Imports MelviVan
 Imports System.Runtime.InteropServices.Marshal
 Imports System.Text
-Imports Interop.SISFTP
 Imports GalbeNia
 
 Public Class CAutomaticImporter

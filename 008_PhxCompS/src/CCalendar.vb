@@ -1,6 +1,5 @@
 Imports PhxLibS
 Imports PhxLibS.MPhxLibraryFunctions
-Imports PhxLibS.CPhxOccurence
 Imports ADODB
 Imports System.Runtime.InteropServices
 Imports System.Data.SqlClient

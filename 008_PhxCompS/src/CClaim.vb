@@ -3,7 +3,6 @@ Imports System.Runtime.InteropServices.Marshal
 Imports System.Text
 Imports PhxLibS
 Imports MelviVan
-Imports Interop.SISFTP
 
 Public Class CClaim
     Implements IPhxHandler
@@ -70,7 +69,7 @@ Public Class CClaim
                         clsRPCBag.AddByteArray(PhxPolenv.CPolicyUtility.SerializeXSet(CType(mclsAgency.PolicyConfig.getPolConfig, PHXPolicyCfg.CPolConfig), CXSet.CreateNewXSet(mclsAgency, sXSET, XSetName)))
 
                     Case enumMethodType.mtOpenClaimXSet
-                        XSetID = clsRPCBag.GetInteger()
+                        XSetID = clsRPCBag.GetLong()
                         clsRPCBag = New CRPCBag()
                         clsRPCBag.AddByteArray(PhxPolenv.CPolicyUtility.SerializeXSet(CType(mclsAgency.PolicyConfig.getPolConfig, PHXPolicyCfg.CPolConfig), OpenClaimXSet(XSetID)))
 
@@ -83,7 +82,7 @@ Public Class CClaim
                         Dim XSet As TalleVo.CXSet = clsXDB.BytesToXSet(clsRPCBag.GetByteArray())
                         ClaimXSetID = SaveClaimXSet(XSet, clsRPCBag.GetLong, clsRPCBag.GetString)
                         clsRPCBag = New CRPCBag
-                        clsRPCBag.AddInteger(ClaimXSetID)
+                        clsRPCBag.AddLong(ClaimXSetID)
 
                     Case Else
                         Throw New System.Exception("Not implemented MethodRef: " & clsMethod.ObjType * 1000 + clsMethod.MethodType)

@@ -336,10 +336,10 @@ Public Class CClient
 						clsPhxRV.SerializeRecordsetParam(GetEmailByType(CInt(.Params(2).DeSerializeParamData(False)), CStr(.Params(3).DeSerializeParamData(False)), CInt(.Params(4).DeSerializeParamData(False)), CBool(.Params(5).DeSerializeParamData(False))))
 
 					Case enumMethodType.mtSaveDocumentDescription
-						clsPhxRV.SerializeRecordsetParam(SaveDocumentDescription(CInt(.Params(2).DeSerializeParamData(False)), CInt(.Params(3).DeSerializeParamData(False)), CInt(.Params(4).DeSerializeParamData(False)), CStr(.Params(5).DeSerializeParamData(False))))
+						clsPhxRV.SerializeIntegerParam(SaveDocumentDescription(CInt(.Params(2).DeSerializeParamData(False)), CInt(.Params(3).DeSerializeParamData(False)), CInt(.Params(4).DeSerializeParamData(False)), CStr(.Params(5).DeSerializeParamData(False))))
 
 					Case enumMethodType.mtSaveDocumentHideInd
-						clsPhxRV.SerializeRecordsetParam(SaveDocumentHideInd(CInt(.Params(2).DeSerializeParamData(False)), CInt(.Params(3).DeSerializeParamData(False)), CStr(.Params(4).DeSerializeParamData(False))))
+						clsPhxRV.SerializeIntegerParam(SaveDocumentHideInd(CInt(.Params(2).DeSerializeParamData(False)), CInt(.Params(3).DeSerializeParamData(False)), CStr(.Params(4).DeSerializeParamData(False))))
 
 					Case enumMethodType.mtGetCertHolderList
 						clsPhxRV.SerializeRecordsetParam(GetCertHolderList(CInt(.Params(2).DeSerializeParamData(False)), CStr(.Params(3).DeSerializeParamData(False)), CInt(.Params(4).DeSerializeParamData(False)), CBool(.Params(5).DeSerializeParamData(False))))
@@ -493,7 +493,7 @@ Public Class CClient
 			clsProfile = New CProfile(mclsAgency, miEmployeeID)
 
 
-			Return clsProfile.GetProfileData(lEntityID, lProfileID, CProfile.enumResultsMode.rmDisplay)
+			Return clsProfile.GetProfileData(lEntityID, lProfileID, CProfile.enumResultsMode.rmDisplay)(1)
 
 
 		Catch ex As Exception

@@ -539,7 +539,7 @@ SkipRecord:
                                 objCurrentTransaction As SqlClient.SqlTransaction) As Boolean
 
         Dim clsTableSchema As CDBSchema.CDBSchemaTable
-        Dim eType As SqlClient.SqlDbType
+        Dim eType As SqlDbType
         Dim iFieldIndex As Integer = 0
         Dim fld As ADODB.Field
         Dim strField As String
@@ -619,7 +619,7 @@ SkipRecord:
 
                 eType = SQLType(fld.Type)
                 Select Case eType
-                    Case SqlClient.SqlDbType.Decimal, SqlClient.SqlDbType.Float, SqlClient.SqlDbType.Money, SqlClient.SqlDbType.SmallMoney
+                    Case SqlDbType.Decimal, SqlDbType.Float, SqlDbType.Money, SqlDbType.SmallMoney
                         param = mcmdUpdate.Parameters.Add("@" & strField, eType, fld.DefinedSize)
                         param.Precision = fld.Precision
                         param.Size = CInt(fld.NumericScale)
@@ -695,7 +695,7 @@ SkipRecord:
     Private Function PrepareINS(ByVal bPrepare As Boolean, objCurrentTransaction As SqlClient.SqlTransaction) As Boolean
 
         Dim clsTableSchema As CDBSchema.CDBSchemaTable
-        Dim eType As SqlClient.SqlDbType
+        Dim eType As SqlDbType
         Dim iFieldIndex As Integer = 0
         Dim fld As ADODB.Field
         Dim strField As String
@@ -750,7 +750,7 @@ SkipRecord:
                     eType = SQLType(fld.Type)
 
                     Select Case eType
-                        Case SqlClient.SqlDbType.Decimal, SqlClient.SqlDbType.Float, SqlClient.SqlDbType.Money, SqlClient.SqlDbType.SmallMoney
+                        Case SqlDbType.Decimal, SqlDbType.Float, SqlDbType.Money, SqlDbType.SmallMoney
                             param = mcmdInsert.Parameters.Add("@" & strField, eType, fld.DefinedSize)
                             param.Precision = fld.Precision
                             param.Size = CInt(fld.NumericScale)
@@ -910,34 +910,34 @@ SkipRecord:
     ''' text and binary types throw. Types not listed fall through and return 0, which is
     ''' BigInt.
     ''' </summary>
-    Private Function SQLType(ByVal eFieldType As ADODB.DataTypeEnum) As SqlClient.SqlDbType
+    Private Function SQLType(ByVal eFieldType As ADODB.DataTypeEnum) As SqlDbType
 
         Select Case eFieldType
             Case ADODB.DataTypeEnum.adArray  'max in length
-                Return SqlClient.SqlDbType.Image
+                Return SqlDbType.Image
             Case ADODB.DataTypeEnum.adBigInt
-                Return SqlClient.SqlDbType.BigInt
+                Return SqlDbType.BigInt
             Case ADODB.DataTypeEnum.adBinary
                 ' raiserror will be generated if the parameter is too long.
-                Return SqlClient.SqlDbType.Binary
+                Return SqlDbType.Binary
             Case ADODB.DataTypeEnum.adBoolean
-                Return SqlClient.SqlDbType.Bit
+                Return SqlDbType.Bit
             Case ADODB.DataTypeEnum.adBSTR
                 Throw New Exception("'BSTR' Column Type not supported")
             Case ADODB.DataTypeEnum.adChapter
                 Throw New Exception("'Chapter' Column Type not supported")
             Case ADODB.DataTypeEnum.adChar
-                Return SqlClient.SqlDbType.Char
+                Return SqlDbType.Char
             Case ADODB.DataTypeEnum.adCurrency
-                Return SqlClient.SqlDbType.Money
+                Return SqlDbType.Money
             Case ADODB.DataTypeEnum.adDate, ADODB.DataTypeEnum.adDBDate, ADODB.DataTypeEnum.adDBTime
-                Return SqlClient.SqlDbType.DateTime
+                Return SqlDbType.DateTime
             Case ADODB.DataTypeEnum.adDBTimeStamp
-                Return SqlClient.SqlDbType.DateTime
+                Return SqlDbType.DateTime
             Case ADODB.DataTypeEnum.adDecimal
-                Return SqlClient.SqlDbType.Decimal
+                Return SqlDbType.Decimal
             Case ADODB.DataTypeEnum.adDouble
-                Return SqlClient.SqlDbType.Float
+                Return SqlDbType.Float
             Case ADODB.DataTypeEnum.adEmpty
                 Throw New Exception("'Empty' Column Type not supported")
             Case ADODB.DataTypeEnum.adError
@@ -945,11 +945,11 @@ SkipRecord:
             Case ADODB.DataTypeEnum.adFileTime
                 Throw New Exception("'FileTime' Column Type not supported")
             Case ADODB.DataTypeEnum.adGUID
-                Return SqlClient.SqlDbType.UniqueIdentifier
+                Return SqlDbType.UniqueIdentifier
             Case ADODB.DataTypeEnum.adIDispatch
                 Throw New Exception("'IDispatch' Column Type not supported")
             Case ADODB.DataTypeEnum.adInteger
-                Return SqlClient.SqlDbType.Int
+                Return SqlDbType.Int
             Case ADODB.DataTypeEnum.adIUnknown
                 Throw New Exception("'IUnknown' Column Type not supported")
             Case ADODB.DataTypeEnum.adLongVarBinary
@@ -959,37 +959,37 @@ SkipRecord:
             Case ADODB.DataTypeEnum.adLongVarWChar
                 Throw New Exception("'LongVarWChar' Column Type not supported")
             Case ADODB.DataTypeEnum.adNumeric
-                Return SqlClient.SqlDbType.Decimal
+                Return SqlDbType.Decimal
             Case ADODB.DataTypeEnum.adPropVariant
                 Throw New Exception("'PropVariant' Column Type not supported")
             Case ADODB.DataTypeEnum.adSingle
-                Return SqlClient.SqlDbType.Real
+                Return SqlDbType.Real
             Case ADODB.DataTypeEnum.adSmallInt
-                Return SqlClient.SqlDbType.SmallInt
+                Return SqlDbType.SmallInt
             Case ADODB.DataTypeEnum.adTinyInt
-                Return SqlClient.SqlDbType.TinyInt
+                Return SqlDbType.TinyInt
             Case ADODB.DataTypeEnum.adUnsignedBigInt
-                Return SqlClient.SqlDbType.BigInt
+                Return SqlDbType.BigInt
             Case ADODB.DataTypeEnum.adUnsignedInt
-                Return SqlClient.SqlDbType.Int
+                Return SqlDbType.Int
             Case ADODB.DataTypeEnum.adUnsignedSmallInt
-                Return SqlClient.SqlDbType.SmallInt
+                Return SqlDbType.SmallInt
             Case ADODB.DataTypeEnum.adUnsignedTinyInt
-                Return SqlClient.SqlDbType.TinyInt
+                Return SqlDbType.TinyInt
             Case ADODB.DataTypeEnum.adUserDefined
                 Throw New Exception("'UserDefined' Column Type not supported")
             Case ADODB.DataTypeEnum.adVarBinary
-                Return SqlClient.SqlDbType.VarBinary
+                Return SqlDbType.VarBinary
             Case ADODB.DataTypeEnum.adVarChar
-                Return SqlClient.SqlDbType.VarChar
+                Return SqlDbType.VarChar
             Case ADODB.DataTypeEnum.adVariant
-                Return SqlClient.SqlDbType.Variant
+                Return SqlDbType.Variant
             Case ADODB.DataTypeEnum.adVarNumeric
                 Throw New Exception("'VarNumeric' Column Type not supported")
             Case ADODB.DataTypeEnum.adVarWChar
-                Return SqlClient.SqlDbType.NVarChar
+                Return SqlDbType.NVarChar
             Case ADODB.DataTypeEnum.adWChar
-                Return SqlClient.SqlDbType.NChar
+                Return SqlDbType.NChar
         End Select
 
     End Function

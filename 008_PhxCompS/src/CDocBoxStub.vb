@@ -3,7 +3,6 @@ Imports MelviVan
 Imports System.Data
 Imports System.Data.SqlClient
 Imports ADODB
-Imports SisXMLXSETConv
 ''' <summary>
 ''' Serves document box requests. The only method type handled returns the file list for an entity
 ''' as a recordset.

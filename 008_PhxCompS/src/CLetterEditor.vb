@@ -124,7 +124,7 @@ Public Class CLetterEditor
 
         Try
             clsTFile.Open("\Global\Config\LETTMPL.SDB")   ' Open the Letter template Db file
-            clsLetterTemplate = clsTFile.GetDocument(lDocID)
+            clsLetterTemplate = clsTFile.GetDocument(CInt(lDocID))
             abytTotalData = clsLetterTemplate.Data
             GetLetTemplate = abytTotalData
             clsTFile = Nothing

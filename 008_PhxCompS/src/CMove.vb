@@ -206,6 +206,14 @@ Public Class CMove
     End Sub
 
 	''' <summary>
+	''' What became of a source object that has no destination; RecordHistory takes it in the
+	''' destination ID's place.
+	''' </summary>
+	Public Enum enumHistoryActionType
+		Delete = 0
+	End Enum
+
+	''' <summary>
 	''' Records the history of the specified object being moved.
 	''' </summary>
 	Public Shared Sub RecordHistory(ByVal clsAgency As CAgency, ByVal iSourceObjectID As Integer, ByVal eSourceObjectType As enumObjectTypes, _

@@ -131,9 +131,9 @@ Public Class CMsgDownloadManager
                     Else
                         strFTPPwd = ""
                     End If
-                    ' The Working folder is resolved per agency and created if missing, so the
-                    ' download always has a local target.
-                    strDLLocalPath = clsAgency.ResolvePath(CST_MESSAGE_PATH & "\Working")
+                    ' The Messages folder is resolved per agency and created if missing, so the
+                    ' download always has a local target; CFTPDownload moves the files into Working.
+                    strDLLocalPath = clsAgency.ResolvePath(CST_MESSAGE_PATH)
                     If Not Directory.Exists(strDLLocalPath) Then
                         Directory.CreateDirectory(strDLLocalPath)
                     End If

@@ -3,11 +3,7 @@ Imports System.Data.SqlClient
 Imports System.Collections.Generic
 Imports System.Collections.ObjectModel
 Imports ADODB
-Imports PhxLibS.cConstants
-Imports MelviVan.cConstants
-Imports MelviVan.CDataAccess
 Imports MelviVan.CADOConverter
-Imports PhxLibS.CFileUtilities
 
 Public Class CReport
     Implements PhxLibS.IPhxHandler

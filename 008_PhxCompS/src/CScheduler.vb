@@ -3,7 +3,6 @@ Option Strict On
 
 Imports PhxLibS
 Imports system.Runtime.InteropServices
-Imports PhxLibS.PhxReq
 Imports MelviVan
 Imports System.Data.SqlClient
 Imports GalbeNia

@@ -175,7 +175,7 @@ Public Class CTemplateManager
                         sFilePath = CInt(ret.GetInteger())
                         clsAgy = mclsAgency
                         ret = New CRPCBag
-                        ret.AddBoolean(CheckLetterEditorPermission(CInt(sEntityID), CInt(sPermission), CInt(sFilePath), clsAgy))
+                        ret.AddBoolean(CheckLetterEditorPermission(CInt(sPermission), CInt(sEntityID), CInt(sFilePath), clsAgy))
                     Case Else
                         Throw New Exception("Not implemented MethodRef: " & ((.ObjType * 1000) + .MethodType))
                 End Select
@@ -575,7 +575,7 @@ Public Class CTemplateManager
 
             strACList = rsRoleandACL.Fields("ACList").Value
             lngRolelist = rsRoleandACL.Fields("RoleList").Value
-            strACList = encrypt.Decode(2, strACList)
+            strACList = encrypt.Decode(CEncryption.enumDecodeMethod.dcry_SelfKeyDecode, strACList, -1)
             perm.Load(strACList, lngRolelist)
 
             If permissionCheck = CPermission.PERM_WRITE_CHECK Then

@@ -9,7 +9,6 @@ Partial Public Class CAccounting
   ''' <summary>
   ''' Written into every error log entry so a failure can be matched to the client's state.
   ''' </summary>
-  Private Property State As String
 
 #Region "Select Methods"
 

@@ -1,8 +1,6 @@
 Option Explicit On
 
 Imports PhxLibS.CAgency
-Imports PhxLibS.CErrInfo
-Imports PhxLibS.CStringUtil
 Imports System.Text
 
 Public Class CAL3

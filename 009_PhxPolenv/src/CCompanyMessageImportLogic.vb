@@ -1,5 +1,4 @@
 Option Explicit On
-Imports ZenneZo = ZENNEZO
 Imports Sis_XSet = TalleVo
 
 

@@ -3,7 +3,6 @@ Option Explicit On
 Imports ZENNEZO
 Imports MelnoZa
 Imports GalbeNia
-Imports SISXSET = TalleVo
 
 <CLSCompliant(False)> Public Class CConversion
 
@@ -12,7 +11,7 @@ Imports SISXSET = TalleVo
                                      Optional ByVal sCompanyCode As String = "", _
                                      Optional ByVal iCompanyGroupProfileId As Integer = 0, _
                                      Optional ByVal eTransactionType As CAL3Config.enumTransactionType = CAL3Config.enumTransactionType.Policy, _
-                        Optional ByVal clsXSET As SISXSET.CXSet = Nothing) As SISXSET.CXSet
+                        Optional ByVal clsXSET As TalleVo.CXSet = Nothing) As TalleVo.CXSet
 
 
         'Desc: This Function will convert the given Source AL string into XSet and returns XSet
@@ -21,7 +20,7 @@ Imports SISXSET = TalleVo
 
         Dim clsAL3Struct As ZENNEZO.AL3 = New AL3
         Dim auAL3Struct() As Byte
-        Dim clsCodeList As CCodeList = New CCodeList
+        Dim clsCodeList As MelnoZa.CCodeList = New MelnoZa.CCodeList
         Dim clsAL3Cfg As CAL3Config
         Dim clsLOBInfo As JaltaVo.CLOBInfo
         Dim rsTbl As ADODB.Recordset
@@ -72,7 +71,7 @@ Imports SISXSET = TalleVo
                                      Optional ByVal sCompanyCode As String = "", _
                                      Optional ByVal iCompanyGroupProfileId As Integer = 0, _
                                      Optional ByVal eTransactionType As CAL3Config.enumTransactionType = CAL3Config.enumTransactionType.Policy, _
-                        Optional ByVal clsXSET As SISXSET.CXSet = Nothing) As SISXSET.CXSet
+                        Optional ByVal clsXSET As TalleVo.CXSet = Nothing) As TalleVo.CXSet
 
 
         'Desc: This Function will convert the given Source AL string into XSet and returns XSet
@@ -81,7 +80,7 @@ Imports SISXSET = TalleVo
 
         Dim clsAL3Struct As ZENNEZO.AL3 = New AL3
         Dim auAL3Struct() As Byte
-        Dim clsCodeList As CCodeList = New CCodeList
+        Dim clsCodeList As MelnoZa.CCodeList = New MelnoZa.CCodeList
         Dim clsAL3Cfg As CAL3Config
         Dim rsTbl As ADODB.Recordset
         Dim sLineOfBusiness As String = ""
@@ -118,7 +117,7 @@ Imports SISXSET = TalleVo
 
     End Function
 
-    Public Function ConvertXSetToAL3(ByVal clsConversionAL3 As IXSetToAL3Converter, ByRef clsXSET As SISXSet.CXSet, _
+    Public Function ConvertXSetToAL3(ByVal clsConversionAL3 As IXSetToAL3Converter, ByRef clsXSET As TalleVo.CXSet, _
                                      ByRef clsConfig As PHXPolicyCfg.CPolConfig, ByVal clsAgency As PhxLibS.CAgency, _
                                      Optional ByVal sCompanyCode As String = "") As String
 
@@ -128,7 +127,7 @@ Imports SISXSET = TalleVo
 
         Dim rsTemp As New ADODB.Recordset
         Dim auAL3Struct As Byte()
-        Dim clsCodeList As New CCodeList
+        Dim clsCodeList As New MelnoZa.CCodeList
         Dim clsAL3Struct As New AL3
         Dim clsAL3Hierarchy As New ADODB.Recordset
         Dim sLineOfBusiness As String

@@ -801,6 +801,9 @@ Public Class CHTMLGenerator
         eLossRunReport = 11
         eSubContact = 12
         eSummary = 13 'one single summary type for all profile classes
+        HTML_PROFILE_SUMMARY = eSummary
+        HTML_CLIENT_SNAPSHOT = eSnapshot
+        HTML_INDIVIDUAL = eIndividual
     End Enum
     Public Enum enumProfileClassType
         pctNone = 0

@@ -1,7 +1,7 @@
 Option Explicit On
 
 Imports BRADATEC
-Imports PhxLibS.CEnumerations
+Imports PhxPolenv.CEnumerations
 Imports ObvaNex
 Imports GalbeNia
 

@@ -5,9 +5,7 @@ Imports ADODB
 Imports Microsoft.VisualBasic
 Imports System.Data.SqlClient
 Imports PhxLibS
-Imports GalbeNia.CUtils
 Imports MelviVan.CDatabase
-Imports MelviVan.CUtilities
 Imports TalleVo
 Imports JaltaVo
 

@@ -1,7 +1,6 @@
 Option Strict Off
 Option Explicit On
 
-Imports PhxPolenv.Integration
 
 Partial Public Class CPolicy
 

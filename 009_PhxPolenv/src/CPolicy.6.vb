@@ -1,7 +1,6 @@
 Option Explicit On
 
 Imports System.Data.SqlClient
-Imports SISSystemUtilities
 Imports MelviVan
 Imports PhxLibS
 Imports ZENNEZO

@@ -4,7 +4,6 @@ Option Explicit On
 Imports System.Data.SqlClient
 Imports System.IO
 Imports JaltaVo.CXSETData
-Imports GalbeNia.CKeyConverter
 Imports MelnoZa.CCodeList
 
 Partial Public Class CPolicy

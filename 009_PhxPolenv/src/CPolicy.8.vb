@@ -209,14 +209,14 @@ Partial Public Class CPolicy
         clsPolicy.GetCompanyNAICID(lEntityID, _
                          lCompanyGroup, _
                          sNAICCd, _
-                         iCompanyNAICID, _
                          iMatchCompAgencyId, _
+                         iCompanyNAICID, _
                          strAMSClientNo)
 
         ' find for policy match
         clsPolicy.FindAlternateMatch(lEntityID, _
                          strPolNum, _
-                         iMatchCompAgencyId, _
+                         iCompanyNAICID, _
                          dtPolicyDate, _
                          "PCH", _
                          strCompanyCode, _
@@ -331,10 +331,10 @@ Partial Public Class CPolicy
 
             ' The last-name argument is read from the NameInfo row where the loop above stopped.
             ' The profile id returned here is the one used for the header below.
-            iLocalClientProfileID = clsPolicy.CreateNewClientProfile(mnEmployeeID, lEntityID, True, strCompanyCode, strPrimaryName, _
+            iLocalClientProfileID = clsPolicy.CreateNewClientProfile(miEmployeeId, lEntityID, True, strCompanyCode, strPrimaryName, _
                                                     iBranchID, iDivisionID, iDepartmentID, GetString(fldNAICCd.Fields("LName")), _
                                                     sAddr1, sAddr2, sCity, sState, sZip, sCounty, _
-                                                    sAgencyPhone, sAgencyPhoneExt, sBusPhone, sBusPhoneExt, sProdPhone, _
+                                                    sAgencyPhone, sAgencyPhoneExt, sBusPhone, sBusPhoneExt, sEmail, _
                                                     sFax, sFaxExt, sWebPage)
             bCreatedNewClient = True
         End If

@@ -5,7 +5,6 @@ Imports System.Text
 Imports ADODB
 Imports PhxLibS
 Imports System.Data.SqlClient
-Imports MelviVan.Extensions
 Imports MelviVan
 Imports ObvaNex
 Imports System.IO

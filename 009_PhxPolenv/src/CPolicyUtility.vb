@@ -1,7 +1,6 @@
 Option Explicit On
 Option Strict On
 Imports ADODB
-Imports PhxPolenv.PhxPolenvConst
 Imports System.Text
 Imports System.Runtime.InteropServices
 Imports System.IO
@@ -14,13 +13,25 @@ Public Class CPolicyUtility
     Private Const SQL_DOUBLE_QUOTE As String = "''"
 
     ''' <summary>
-    ''' The Win32 GetTempFileName that the Shared function of the same name calls. When uUnique is
-    ''' 0, Windows picks a unique name, creates the empty file and writes the full path into the
-    ''' buffer.
+    ''' Managed in place of the Win32 GetTempFileName that the Shared function of the same name
+    ''' calls: picks a unique name (up to 3 prefix characters, 4 hex digits, ".tmp"), creates the
+    ''' empty file and writes the full path into the buffer.
     ''' </summary>
-    Private Declare Function GetTempFileName Lib "kernel32.dll" Alias "GetTempFileName" _
+    Private Shared Function GetTempFileName _
         (ByVal lpPathName As String, ByVal lpPrefixString As String, _
         ByVal uUnique As UInt32, <Out()> ByVal lpTempFileName As System.Text.StringBuilder) As UInt32
+        Dim clsRandom As New Random
+        Do
+            Dim uNumber As UInt32 = CUInt(clsRandom.Next(1, &H10000))
+            Dim sFile As String = Path.Combine(lpPathName, lpPrefixString.Substring(0, Math.Min(3, lpPrefixString.Length)) & uNumber.ToString("X4") & ".tmp")
+            Try
+                File.Open(sFile, FileMode.CreateNew).Close()
+                lpTempFileName.Append(sFile)
+                Return uNumber
+            Catch ex As IOException When File.Exists(sFile)
+            End Try
+        Loop
+    End Function
 
     ' Check to see if an argument recordset is null. Throw an error if it is.
 

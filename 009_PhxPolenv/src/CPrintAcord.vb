@@ -622,7 +622,7 @@ Public Class CPrintAcord
                 Finally
                     ' The legacy XSET is a COM object released here and must not be used after
                     ' this point.
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(clsXSETLeg)
+                    If System.Runtime.InteropServices.Marshal.IsComObject(clsXSETLeg) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(clsXSETLeg)
                 End Try
 
 
@@ -715,7 +715,7 @@ Public Class CPrintAcord
 
                         ' Released before rethrowing, since the release after the loop is not
                         ' reached on this path.
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(clsXSETLeg)
+                        If System.Runtime.InteropServices.Marshal.IsComObject(clsXSETLeg) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(clsXSETLeg)
                         Throw New Exception("PHXPolEnv.PrintPolicy  " & ex.ToString & "  _   " & util.ErrorDescription)
                     End Try
 NextCPKGELOB:
@@ -788,7 +788,7 @@ NextCPKGELOB:
 
                     Catch ex As Exception
 
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(clsXSETLeg)
+                        If System.Runtime.InteropServices.Marshal.IsComObject(clsXSETLeg) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(clsXSETLeg)
                         Throw New Exception("PHXPolEnv.PrintPolicy  " & ex.ToString & "  _   " & util.ErrorDescription)
                     End Try
 NextLOB:
@@ -865,7 +865,7 @@ NextLOB:
                     Catch ex As Exception
 
 
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(clsXSETLeg)
+                        If System.Runtime.InteropServices.Marshal.IsComObject(clsXSETLeg) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(clsXSETLeg)
                         Throw New Exception("PHXPolEnv.PrintPolicy  " & ex.ToString & "  _   " & util.ErrorDescription)
                     End Try
 NextLOB2:
@@ -971,7 +971,7 @@ NextLOB2:
                 Finally
                     ' Released only after all cards, since every GenerateIDCard call uses the same
                     ' legacy XSET.
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(clsXSETLeg)
+                    If System.Runtime.InteropServices.Marshal.IsComObject(clsXSETLeg) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(clsXSETLeg)
                 End Try
 
 
@@ -995,7 +995,7 @@ NextLOB2:
 
                     Throw New Exception("PHXPolEnv.PrintPolicy  " & ex.ToString & "  _   " & util.ErrorDescription)
                 Finally
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(clsXSETLeg)
+                    If System.Runtime.InteropServices.Marshal.IsComObject(clsXSETLeg) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(clsXSETLeg)
                 End Try
         End Select
 

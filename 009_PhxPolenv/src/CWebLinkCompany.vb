@@ -362,7 +362,7 @@ Public Class CWebLinkCompany
 
         ' The loop runs backward because deleted entries are removed by index. Going forward would
         ' skip the entry after each removal. The indexes run from 1 to Count.
-        For iLoop As Integer = mclsFunctions.Count() To 1 Step -1
+        For iLoop As Integer = CInt(mclsFunctions.Count()) To 1 Step -1
             clsFunction = mclsFunctions.Item(iLoop)
             clsCmd = New SqlClient.SqlCommand("sPOL_UpdateWebLinkFunction")
 

@@ -10,4 +10,5 @@ Public Enum enumPolActivity
   paUpdatePolicy
   paWeblink
   paRating
+  NewBus = paCreatePolicy
 End Enum

@@ -6,4 +6,7 @@ Public Enum enumPolicyActivityType
   ipWarn
   ipFail
   ipDebug
+  ptWarning = ipWarn
+  ptError = ipFail
+  ptCriticalError = ipFail
 End Enum

@@ -1,0 +1,21 @@
+Option Strict On
+Option Explicit On
+
+Namespace My
+
+    ''' <summary>
+    ''' The project's settings class that MySettingsProperty hands out as My.Settings. The code
+    ''' reads no settings from it.
+    ''' </summary>
+    Partial Friend NotInheritable Class MySettings
+        Inherits Global.System.Configuration.ApplicationSettingsBase
+
+        Private Shared defaultInstance As MySettings = CType(Global.System.Configuration.ApplicationSettingsBase.Synchronized(New MySettings), MySettings)
+
+        Public Shared ReadOnly Property [Default]() As MySettings
+            Get
+                Return defaultInstance
+            End Get
+        End Property
+    End Class
+End Namespace
