@@ -1,0 +1,32 @@
+Imports PhxPolenv
+
+Public Class CHTMLGeneratorTests
+    Private Shared Function Recordset(ByVal sFields() As String, ByVal ParamArray oRows()() As Object) As ADODB.Recordset
+        Dim rs As New ADODB.Recordset
+        For Each sField As String In sFields
+            rs.Fields.Append(sField, ADODB.DataTypeEnum.adVarChar, 1000, ADODB.FieldAttributeEnum.adFldIsNullable)
+        Next
+        rs.Open()
+        For Each oRow As Object() In oRows
+            rs.AddNew(sFields, oRow)
+        Next
+        rs.UpdateBatch()
+        rs.MoveFirst()
+        Return rs
+    End Function
+
+    <Fact>
+    Public Sub CommentSectionRendersTheTemplateOncePerRecord()
+        Dim rsTemplates As ADODB.Recordset = Recordset({"TemplateName", "TemplateHTML", "FieldMapping", "RepeatingInd"},
+            New Object() {"CommentOnly", "<table class=^^_indention^^><tbody><tr><td>^^Comments^^</td><td>^^Notes^^</td></tr></tbody></table>", "Comments,Notes,CommentType,CommentLogo", "True"})
+        Dim rsComments As ADODB.Recordset = Recordset({"Comments", "Notes", "CommentType", "CommentLogo"},
+            New Object() {"Renewal due", "Call <client> & agent", "N", ""},
+            New Object() {"Paid", "", "N", ""})
+
+        Dim sHTML As String = New CHTMLGenerator().GenerateHTML(CHTMLGenerator.enumHTML.eComment, rsTemplates, rsComments, "", "Notes")
+
+        Assert.StartsWith("<HTML><HEAD>", sHTML)
+        Assert.Contains("<table class=Indent0><tr class=Row><td>Renewal due</td><td>Call &lt;client&gt; &amp; agent</td></tr><tr class=RowAlternate><td>Paid</td><td></td></tr>", sHTML)
+        Assert.EndsWith("</body></html>", sHTML)
+    End Sub
+End Class
