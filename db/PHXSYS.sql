@@ -1,0 +1,405 @@
+-- ===== BEGIN 001 PhxLibS / the start: system database (agencies, sessions, network logging) =====
+-- The system database of the server. Times are stored in UTC; session times are returned in the
+-- agency's time zone (TimeZone.Description holds a Windows time zone name).
+
+-- The database version; sSYS_GetDatabaseVersion must answer the server assembly's version
+-- (PhxLibS 1.0.0.0: Major 1, Minor 0, Build = the fourth part, 0).
+CREATE TABLE SYSVersion (
+    Major int NOT NULL,
+    Minor int NOT NULL,
+    Build int NOT NULL
+)
+GO
+
+INSERT INTO SYSVersion (Major, Minor, Build) VALUES (1, 0, 0)
+GO
+
+CREATE PROCEDURE sSYS_GetDatabaseVersion
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT Major, Minor, Build FROM SYSVersion
+END
+GO
+
+CREATE TABLE TimeZone (
+    TimeZoneID int NOT NULL PRIMARY KEY,
+    Description varchar(100) NOT NULL
+)
+GO
+
+INSERT INTO TimeZone (TimeZoneID, Description) VALUES (1, 'UTC')
+GO
+
+-- One row per agency mounted on this server. LicenseKey and CDKey hold the agency's keys (empty
+-- until the agency is licensed); Server is the database server of the agency database DBName.
+CREATE TABLE RegServers (
+    AgencyID int NOT NULL PRIMARY KEY,
+    AgencyName varchar(100) NOT NULL,
+    LicenseKey varchar(50) NOT NULL,
+    CDKey varchar(50) NOT NULL,
+    Server varchar(100) NULL,
+    DBName varchar(100) NOT NULL,
+    Sessions smallint NOT NULL,
+    DBConnections smallint NOT NULL,
+    TimeZoneID int NOT NULL
+)
+GO
+
+-- The agency a fresh install serves: its database is the catalog Agency on the SQL Server stand-in
+-- that the start runs on port 1433.
+INSERT INTO RegServers (AgencyID, AgencyName, LicenseKey, CDKey, Server, DBName, Sessions, DBConnections, TimeZoneID)
+VALUES (1, 'Agency', '', '', '127.0.0.1,1433', 'Agency', 5, 5, 1)
+GO
+
+-- One row per session. The client ID is SESSessionID * 65536 + CommCode.
+CREATE TABLE SESSession (
+    SESSessionID smallint NOT NULL PRIMARY KEY,
+    AgencyID int NOT NULL,
+    EmployeeID smallint NOT NULL,
+    UserName varchar(50) NULL,
+    StationName varchar(50) NULL,
+    StationCode varchar(50) NULL,
+    LicKeyKeyCode varchar(50) NULL,
+    CommCode smallint NOT NULL,
+    RemoteIP varchar(40) NULL,
+    SessionKey varchar(50) NULL,
+    SpecialRole varchar(50) NULL,
+    AssignedTime datetime NOT NULL,
+    LastUsedTime datetime NOT NULL,
+    CallCount int NOT NULL
+)
+GO
+
+-- A session with a special role may call only the (object type, method type) pairs listed here.
+CREATE TABLE SECSpecialRoleAccess (
+    SpecialRoleName varchar(50) NOT NULL,
+    ObjectType int NOT NULL,
+    MethodType int NOT NULL
+)
+GO
+
+-- One row per method of each request (the login request included).
+CREATE TABLE SYS_NetworkRequest (
+    SYSNetworkRequestID bigint IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    AgencyID int NOT NULL,
+    RequestSize int NOT NULL,
+    IsLoginRequest bit NOT NULL,
+    EmployeeID smallint NOT NULL,
+    ObjectType tinyint NOT NULL,
+    MethodType tinyint NOT NULL,
+    StationName varchar(50) NULL,
+    IPAddress varchar(40) NULL,
+    RequestTime datetime NOT NULL
+)
+GO
+
+-- One row per request answered, linked to the request row of its last method.
+CREATE TABLE SYS_NetworkStatistics (
+    SYSNetworkStatisticsID bigint IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    AgencyID int NOT NULL,
+    RequestSize int NOT NULL,
+    ResponseSize int NOT NULL,
+    ResponseTime int NOT NULL,
+    IsLoginRequest smallint NOT NULL,
+    Status smallint NOT NULL,
+    EmployeeID smallint NOT NULL,
+    ObjectType tinyint NOT NULL,
+    MethodType tinyint NOT NULL,
+    RequestParams varchar(200) NULL,
+    StationName varchar(50) NULL,
+    Atom int NOT NULL,
+    SYSNetworkRequestID bigint NOT NULL,
+    StatisticsTime datetime NOT NULL
+)
+GO
+
+-- Returns the new SYSNetworkRequestID.
+CREATE PROCEDURE sSYS_InsertNetworkRequest
+    @AgencyID int,
+    @RequestSize int,
+    @IsLoginRequest bit,
+    @EmployeeID smallint,
+    @ObjectType tinyint,
+    @MethodType tinyint,
+    @StationName varchar(50),
+    @IPAddress varchar(40)
+AS
+BEGIN
+    SET NOCOUNT ON
+    INSERT INTO SYS_NetworkRequest (AgencyID, RequestSize, IsLoginRequest, EmployeeID, ObjectType, MethodType,
+        StationName, IPAddress, RequestTime)
+    VALUES (@AgencyID, @RequestSize, @IsLoginRequest, @EmployeeID, @ObjectType, @MethodType,
+        @StationName, @IPAddress, GETUTCDATE())
+    SELECT CAST(SCOPE_IDENTITY() AS bigint)
+END
+GO
+
+CREATE PROCEDURE sSYS_InsertNetworkStatistics
+    @AgencyID int,
+    @RequestSize int,
+    @ResponseSize int,
+    @ResponseTime int,
+    @IsLoginRequest smallint,
+    @Status smallint,
+    @EmployeeID smallint,
+    @ObjectType tinyint,
+    @MethodType tinyint,
+    @RequestParams varchar(200),
+    @StationName varchar(50),
+    @Atom int,
+    @SYSNetworkRequestID bigint
+AS
+BEGIN
+    SET NOCOUNT ON
+    INSERT INTO SYS_NetworkStatistics (AgencyID, RequestSize, ResponseSize, ResponseTime, IsLoginRequest, Status,
+        EmployeeID, ObjectType, MethodType, RequestParams, StationName, Atom, SYSNetworkRequestID, StatisticsTime)
+    VALUES (@AgencyID, @RequestSize, @ResponseSize, @ResponseTime, @IsLoginRequest, @Status,
+        @EmployeeID, @ObjectType, @MethodType, @RequestParams, @StationName, @Atom, @SYSNetworkRequestID, GETUTCDATE())
+END
+GO
+
+-- Uses the session of a client ID: stamps LastUsedTime, counts the call and returns the session,
+-- or no row when no session has that ID and comm code.
+CREATE PROCEDURE sSES_UseSessionByIdAndCommCode
+    @SESSessionID smallint,
+    @CommCode smallint
+AS
+BEGIN
+    SET NOCOUNT ON
+    UPDATE SESSession SET LastUsedTime = GETUTCDATE(), CallCount = CallCount + 1
+    WHERE SESSessionID = @SESSessionID AND CommCode = @CommCode
+    SELECT SE.SESSessionID, SE.EmployeeID, SE.StationName, SE.StationCode, SE.LicKeyKeyCode, SE.CommCode, SE.AgencyID,
+        CAST(SE.AssignedTime AT TIME ZONE 'UTC' AT TIME ZONE TZ.Description AS datetime) AS AssignedTime,
+        CAST(SE.LastUsedTime AT TIME ZONE 'UTC' AT TIME ZONE TZ.Description AS datetime) AS LastUsedTime,
+        SE.CallCount, SE.UserName, SE.SessionKey, SE.SpecialRole
+    FROM SESSession SE
+    INNER JOIN RegServers RS ON RS.AgencyID = SE.AgencyID
+    INNER JOIN TimeZone TZ ON TZ.TimeZoneID = RS.TimeZoneID
+    WHERE SE.SESSessionID = @SESSessionID AND SE.CommCode = @CommCode
+END
+GO
+
+-- Uses the session that a licence key holds on a station (its own or its roaming station code) with
+-- the same special role; the caller compares the user itself. No row when there is none.
+CREATE PROCEDURE sSES_UseSessionByLicKey
+    @AgencyID int,
+    @LicKeyKeyCode varchar(50),
+    @StationCode varchar(50),
+    @RoamingCode varchar(50),
+    @UserName varchar(50),
+    @SpecialRole varchar(50)
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @SESSessionID smallint
+    SELECT TOP 1 @SESSessionID = SESSessionID FROM SESSession
+    WHERE AgencyID = @AgencyID AND LicKeyKeyCode = @LicKeyKeyCode
+        AND (StationCode = @StationCode OR StationCode = @RoamingCode)
+        AND ISNULL(SpecialRole, '') = ISNULL(@SpecialRole, '')
+    ORDER BY LastUsedTime DESC
+    IF @SESSessionID IS NULL RETURN 0
+    UPDATE SESSession SET LastUsedTime = GETUTCDATE(), CallCount = CallCount + 1 WHERE SESSessionID = @SESSessionID
+    SELECT SE.SESSessionID, SE.EmployeeID, SE.StationName, SE.StationCode, SE.LicKeyKeyCode, SE.CommCode, SE.AgencyID,
+        CAST(SE.AssignedTime AT TIME ZONE 'UTC' AT TIME ZONE TZ.Description AS datetime) AS AssignedTime,
+        CAST(SE.LastUsedTime AT TIME ZONE 'UTC' AT TIME ZONE TZ.Description AS datetime) AS LastUsedTime,
+        SE.CallCount, SE.UserName, SE.SessionKey, SE.SpecialRole
+    FROM SESSession SE
+    INNER JOIN RegServers RS ON RS.AgencyID = SE.AgencyID
+    INNER JOIN TimeZone TZ ON TZ.TimeZoneID = RS.TimeZoneID
+    WHERE SE.SESSessionID = @SESSessionID
+END
+GO
+
+-- Gives the lowest free session ID to a new session and returns it. With @EnforceMode 1 an agency
+-- whose sessions without a special role already fill RegServers.Sessions gets no row.
+CREATE PROCEDURE sSES_AssignNewSession
+    @EmployeeID smallint,
+    @StationName varchar(50),
+    @StationCode varchar(50),
+    @LicKeyKeyCode varchar(50),
+    @CommCode smallint,
+    @AgencyID int,
+    @UserName varchar(50),
+    @RemoteIP varchar(40),
+    @SessionKey varchar(50),
+    @SpecialRole varchar(50),
+    @EnforceMode bit
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @SESSessionID smallint
+    IF @EnforceMode = 1 AND (SELECT COUNT(*) FROM SESSession WHERE AgencyID = @AgencyID AND SpecialRole IS NULL)
+            >= (SELECT Sessions FROM RegServers WHERE AgencyID = @AgencyID)
+        RETURN 0
+    IF NOT EXISTS (SELECT 1 FROM SESSession WHERE SESSessionID = 1)
+        SET @SESSessionID = 1
+    ELSE
+        SELECT @SESSessionID = MIN(S.SESSessionID) + 1 FROM SESSession S
+        WHERE NOT EXISTS (SELECT 1 FROM SESSession N WHERE N.SESSessionID = S.SESSessionID + 1)
+    INSERT INTO SESSession (SESSessionID, AgencyID, EmployeeID, UserName, StationName, StationCode, LicKeyKeyCode,
+        CommCode, RemoteIP, SessionKey, SpecialRole, AssignedTime, LastUsedTime, CallCount)
+    VALUES (@SESSessionID, @AgencyID, @EmployeeID, @UserName, @StationName, @StationCode, @LicKeyKeyCode,
+        @CommCode, @RemoteIP, @SessionKey, @SpecialRole, GETUTCDATE(), GETUTCDATE(), 0)
+    SELECT SE.SESSessionID, SE.EmployeeID, SE.StationName, SE.StationCode, SE.LicKeyKeyCode, SE.CommCode, SE.AgencyID,
+        CAST(SE.AssignedTime AT TIME ZONE 'UTC' AT TIME ZONE TZ.Description AS datetime) AS AssignedTime,
+        CAST(SE.LastUsedTime AT TIME ZONE 'UTC' AT TIME ZONE TZ.Description AS datetime) AS LastUsedTime,
+        SE.CallCount, SE.UserName, SE.SessionKey, SE.SpecialRole
+    FROM SESSession SE
+    INNER JOIN RegServers RS ON RS.AgencyID = SE.AgencyID
+    INNER JOIN TimeZone TZ ON TZ.TimeZoneID = RS.TimeZoneID
+    WHERE SE.SESSessionID = @SESSessionID
+END
+GO
+
+-- Returns a row when the agency of the session holds more sessions without a special role than
+-- RegServers.Sessions allows.
+CREATE PROCEDURE sSES_GetExceededSession
+    @SessionKey varchar(50)
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT SE.SESSessionID FROM SESSession SE
+    INNER JOIN RegServers RS ON RS.AgencyID = SE.AgencyID
+    WHERE SE.SessionKey = @SessionKey
+        AND (SELECT COUNT(*) FROM SESSession X WHERE X.AgencyID = SE.AgencyID AND X.SpecialRole IS NULL) > RS.Sessions
+END
+GO
+
+CREATE PROCEDURE sSES_DropSessionById
+    @SESSessionID smallint
+AS
+BEGIN
+    SET NOCOUNT ON
+    DELETE FROM SESSession WHERE SESSessionID = @SESSessionID
+END
+GO
+
+CREATE PROCEDURE sSES_DropAgencySessions
+    @AgencyID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    DELETE FROM SESSession WHERE AgencyID = @AgencyID
+END
+GO
+-- ===== END 001 PhxLibS / the start =====
+
+-- ===== BEGIN 003 ObvaNex: Process Manager queue (PMRequest, PMWorkerServer, sPM_* procedures) =====
+-- Times are stored in UTC. Status holds enumRequestStatus: 1 Waiting, 2 Running, 4 Success,
+-- 8 Error, 16 Aborted, 32 NotReady.
+CREATE TABLE PMRequest (
+    PMRequestID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    AgencyID int NOT NULL,
+    BranchID int NOT NULL,
+    EmployeeID int NOT NULL,
+    FunctionName varchar(50) NOT NULL,
+    Priority int NOT NULL,
+    Status int NOT NULL,
+    StatusText varchar(256) NULL,
+    ParametersInFile bit NOT NULL,
+    Parameters image NULL,
+    ResultsInFile bit NOT NULL,
+    Results image NULL,
+    RequestTime datetime NOT NULL,
+    LastUpdateTime datetime NOT NULL,
+    StartTime datetime NULL,
+    FinishTime datetime NULL,
+    AssignedServer varchar(50) NULL
+)
+GO
+
+-- One row per Process Manager worker service.
+CREATE TABLE PMWorkerServer (
+    PMWorkerServerID int NOT NULL PRIMARY KEY,
+    Address varchar(50) NOT NULL,
+    ListenerPortNum int NOT NULL
+)
+GO
+
+-- Returns the new PMRequestID.
+CREATE PROCEDURE sPM_AddRequest
+    @AgencyID int,
+    @BranchID int,
+    @EmployeeID int,
+    @FunctionName varchar(50),
+    @Priority int,
+    @Parameters image,
+    @ParametersInFile bit,
+    @Results image,
+    @ResultsInFile bit,
+    @Status int,
+    @StatusText varchar(256)
+AS
+BEGIN
+    SET NOCOUNT ON
+    INSERT INTO PMRequest (AgencyID, BranchID, EmployeeID, FunctionName, Priority, Status, StatusText,
+        ParametersInFile, Parameters, ResultsInFile, Results, RequestTime, LastUpdateTime)
+    VALUES (@AgencyID, @BranchID, @EmployeeID, @FunctionName, @Priority, @Status, @StatusText,
+        @ParametersInFile, @Parameters, @ResultsInFile, @Results, GETUTCDATE(), GETUTCDATE())
+    SELECT CAST(SCOPE_IDENTITY() AS int)
+END
+GO
+
+-- Returns the PMRequestID, or no row when the request does not exist. A finished status
+-- (Success, Error, Aborted) stamps FinishTime; any other status clears it.
+CREATE PROCEDURE sPM_UpdateRequest
+    @PMRequestID int,
+    @Priority int,
+    @Results image,
+    @ResultsInFile bit,
+    @Status int,
+    @StatusText varchar(256)
+AS
+BEGIN
+    SET NOCOUNT ON
+    UPDATE PMRequest
+    SET Priority = @Priority, Results = @Results, ResultsInFile = @ResultsInFile, Status = @Status,
+        StatusText = @StatusText, LastUpdateTime = GETUTCDATE(),
+        FinishTime = CASE WHEN @Status IN (4, 8, 16) THEN GETUTCDATE() ELSE NULL END
+    WHERE PMRequestID = @PMRequestID
+    SELECT PMRequestID FROM PMRequest WHERE PMRequestID = @PMRequestID
+END
+GO
+
+-- Moves one Waiting request to Running. Returns 1 when it did, 0 when the request was not Waiting.
+CREATE PROCEDURE sPM_ReserveRequest
+    @PMRequestID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    UPDATE PMRequest
+    SET Status = 2, StartTime = GETUTCDATE(), LastUpdateTime = GETUTCDATE()
+    WHERE PMRequestID = @PMRequestID AND Status = 1
+    SELECT CAST(@@ROWCOUNT AS bit)
+END
+GO
+
+-- Moves the first Waiting request (highest Priority, then lowest PMRequestID) to Running on the
+-- given server. Returns its PMRequestID, or NULL when none is waiting.
+CREATE PROCEDURE sPM_ReserveNextPMRequest
+    @AssignedServer varchar(50)
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @PMRequestID int
+    SELECT TOP 1 @PMRequestID = PMRequestID FROM PMRequest WHERE Status = 1 ORDER BY Priority DESC, PMRequestID
+    UPDATE PMRequest
+    SET Status = 2, AssignedServer = @AssignedServer, StartTime = GETUTCDATE(), LastUpdateTime = GETUTCDATE()
+    WHERE PMRequestID = @PMRequestID AND Status = 1
+    IF @@ROWCOUNT = 0 SET @PMRequestID = NULL
+    SELECT @PMRequestID
+END
+GO
+
+-- Used when the registry value ProcessManagerSupportsSpecialTasks is 1. Nothing in the code tells
+-- the special tasks apart, so it reserves as sPM_ReserveNextPMRequest does.
+CREATE PROCEDURE sPM_ReserveNextRequest
+    @AssignedServer varchar(50)
+AS
+BEGIN
+    SET NOCOUNT ON
+    EXEC sPM_ReserveNextPMRequest @AssignedServer
+END
+GO
+-- ===== END 003 ObvaNex =====
