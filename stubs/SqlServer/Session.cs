@@ -271,6 +271,15 @@ namespace SqlServer
             finally { rpcMode = false; F = null; }
         }
 
+        // Mono's SqlClient sends a transaction name's length in bytes, not in characters.
+        static string TranName(TdsReader r)
+        {
+            int nb = r.U8();
+            string s = System.Text.Encoding.Unicode.GetString(r.B, r.P, nb);
+            r.P += nb;
+            return s;
+        }
+
         void TransactionManager(byte[] d)
         {
             var r = new TdsReader(d);
@@ -284,7 +293,7 @@ namespace SqlServer
                 {
                     case 5: // begin
                         {
-                            if (!r.Eof) { r.U8(); if (!r.Eof) r.BVarChar(); }
+                            if (!r.Eof) { r.U8(); if (!r.Eof) TranName(r); }
                             Tran("BEGIN", null);
                             tranId++;
                             w.EnvChangeBytes(8, BitConverter.GetBytes(tranId), new byte[0]);
@@ -292,7 +301,7 @@ namespace SqlServer
                         }
                     case 7: // commit
                         {
-                            string name = r.Eof ? "" : r.BVarChar();
+                            string name = r.Eof ? "" : TranName(r);
                             int flags = r.Eof ? 0 : r.U8();
                             if (TranCount > 1) TranCount = 1;
                             Tran("COMMIT", null);
@@ -302,7 +311,7 @@ namespace SqlServer
                         }
                     case 8: // rollback
                         {
-                            string name = r.Eof ? "" : r.BVarChar();
+                            string name = r.Eof ? "" : TranName(r);
                             int flags = r.Eof ? 0 : r.U8();
                             if (name.Length > 0) { Tran("ROLLBACK", name); break; }
                             Tran("ROLLBACK", null);
@@ -311,7 +320,7 @@ namespace SqlServer
                             break;
                         }
                     case 9: // save
-                        Tran("SAVE", r.BVarChar());
+                        Tran("SAVE", TranName(r));
                         break;
                     default:
                         throw new TSqlError(8509, "Distributed transactions are not supported.");
