@@ -94,6 +94,14 @@ namespace ADODB
                 || o is float || o is uint || o is ushort || o is ulong;
         }
 
+        /// <summary>Rows whose column equals the value (no rows for NULL): a parent row's chapter.</summary>
+        public static Criteria Chapter(int col, object value)
+        {
+            if (value == null || value is DBNull)
+                return new Logic { Left = new StateCriteria(), Right = new BookmarkCriteria(new int[0]), IsAnd = true };
+            return new Compare { Col = col, Op = "=", Value = value };
+        }
+
         private class StateCriteria : Criteria
         {
             public override bool Match(Row r)

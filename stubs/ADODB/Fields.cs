@@ -6,7 +6,11 @@ using System.Globalization;
 
 namespace ADODB
 {
-    /// <summary>One column of a rowset: its schema and (for chapters) the schema of its child rows.</summary>
+    /// <summary>
+    /// One column of a rowset. A chapter column (adChapter) holds the whole child rowset, shared by
+    /// all parent rows, and the relation that picks each parent row's chapter out of it: the child
+    /// column RelChild equals the parent column RelParent.
+    /// </summary>
     internal class Column
     {
         public string Name;
@@ -16,14 +20,37 @@ namespace ADODB
         public byte NumericScale;
         public int Attributes;
         public bool Optimize;
-        public List<Column> ChildColumns;
+        public RowData ChildData;
+        public string RelParent;
+        public string RelChild;
 
+        /// <summary>The same schema, with an empty child rowset for a chapter.</summary>
         public Column Copy()
         {
             Column c = (Column)MemberwiseClone();
-            if (ChildColumns != null)
-                c.ChildColumns = ChildColumns.ConvertAll(x => x.Copy());
+            if (ChildData != null)
+                c.ChildData = RowData.FromColumns(ChildData.Columns);
             return c;
+        }
+
+        /// <summary>
+        /// Takes the child rowset of a chapter. Without a shape command to name the relation, a child
+        /// column named "Parent" + a parent column's name (ParentXSetID for XSetID) relates the two.
+        /// </summary>
+        public void SetChild(RowData child, List<Column> parentColumns)
+        {
+            ChildData = child;
+            if (!(child.Props.TryGetValue("Reshape Name", out object sName) && Convert.ToString(sName).Length > 0))
+                child.Props["Reshape Name"] = Name;
+            RelParent = RelChild = null;
+            foreach (Column cc in child.Columns)
+                foreach (Column pc in parentColumns)
+                    if (pc.Type != DataTypeEnum.adChapter && string.Equals(cc.Name, "Parent" + pc.Name, StringComparison.OrdinalIgnoreCase))
+                    {
+                        RelParent = pc.Name;
+                        RelChild = cc.Name;
+                        return;
+                    }
         }
     }
 

@@ -44,40 +44,7 @@ namespace ADODB
             return ms.ToArray();
         }
 
-        // Chapter recordsets already written in this save (one child shared by several rows is
-        // written once and referred to after that), and those read back in this load.
-        [ThreadStatic] private static List<Recordset> stWritten;
-        [ThreadStatic] private static List<Recordset> stRead;
-
         private static void WriteData(BinaryWriter bw, RowData data, List<Row> rows)
-        {
-            bool bTop = stWritten == null;
-            if (bTop) stWritten = new List<Recordset>();
-            try
-            {
-                WriteDataCore(bw, data, rows);
-            }
-            finally
-            {
-                if (bTop) stWritten = null;
-            }
-        }
-
-        private static RowData ReadData(BinaryReader br)
-        {
-            bool bTop = stRead == null;
-            if (bTop) stRead = new List<Recordset>();
-            try
-            {
-                return ReadDataCore(br);
-            }
-            finally
-            {
-                if (bTop) stRead = null;
-            }
-        }
-
-        private static void WriteDataCore(BinaryWriter bw, RowData data, List<Row> rows)
         {
             bw.Write(data.Props.Count);
             foreach (KeyValuePair<string, object> kv in data.Props)
@@ -90,10 +57,10 @@ namespace ADODB
             bw.Write(rows.Count);
             foreach (Row r in rows)
                 for (int i = 0; i < data.Columns.Count; i++)
-                    WriteValue(bw, r.Values[i], data.Columns[i]);
+                    WriteValue(bw, data.Columns[i].Type == DataTypeEnum.adChapter ? DBNull.Value : r.Values[i]);
         }
 
-        private static RowData ReadDataCore(BinaryReader br)
+        private static RowData ReadData(BinaryReader br)
         {
             RowData d = new RowData();
             int n = br.ReadInt32();
@@ -116,8 +83,7 @@ namespace ADODB
 
         private static void WriteColumns(BinaryWriter bw, List<Column> cols)
         {
-            bw.Write(cols == null ? -1 : cols.Count);
-            if (cols == null) return;
+            bw.Write(cols.Count);
             foreach (Column c in cols)
             {
                 bw.Write(c.Name);
@@ -127,14 +93,19 @@ namespace ADODB
                 bw.Write(c.NumericScale);
                 bw.Write(c.Attributes);
                 bw.Write(c.Optimize);
-                WriteColumns(bw, c.ChildColumns);
+                bw.Write(c.ChildData != null);
+                if (c.ChildData != null)
+                {
+                    WriteData(bw, c.ChildData, c.ChildData.Rows.FindAll(r => r.State != RowState.Deleted));
+                    bw.Write(c.RelParent ?? "");
+                    bw.Write(c.RelChild ?? "");
+                }
             }
         }
 
         private static List<Column> ReadColumns(BinaryReader br)
         {
             int n = br.ReadInt32();
-            if (n < 0) return null;
             List<Column> cols = new List<Column>();
             for (int i = 0; i < n; i++)
             {
@@ -146,13 +117,19 @@ namespace ADODB
                 c.NumericScale = br.ReadByte();
                 c.Attributes = br.ReadInt32();
                 c.Optimize = br.ReadBoolean();
-                c.ChildColumns = ReadColumns(br);
+                if (br.ReadBoolean())
+                {
+                    c.ChildData = ReadData(br);
+                    c.RelParent = br.ReadString();
+                    c.RelChild = br.ReadString();
+                    if (c.RelParent.Length == 0) c.RelParent = c.RelChild = null;
+                }
                 cols.Add(c);
             }
             return cols;
         }
 
-        private static void WriteValue(BinaryWriter bw, object v, Column col)
+        private static void WriteValue(BinaryWriter bw, object v)
         {
             if (v == null || v is DBNull) { bw.Write((byte)0); return; }
             if (v is string) { bw.Write((byte)1); bw.Write((string)v); return; }
@@ -167,25 +144,6 @@ namespace ADODB
             if (v is bool) { bw.Write((byte)10); bw.Write((bool)v); return; }
             if (v is DateTime) { bw.Write((byte)11); bw.Write(((DateTime)v).ToBinary()); return; }
             if (v is byte[]) { bw.Write((byte)12); bw.Write(((byte[])v).Length); bw.Write((byte[])v); return; }
-            if (v is Recordset)
-            {
-                Recordset child = (Recordset)v;
-                int iSeen = stWritten.IndexOf(child);
-                if (iSeen >= 0)
-                {
-                    bw.Write((byte)20);
-                    bw.Write(iSeen);
-                    return;
-                }
-                stWritten.Add(child);
-                bw.Write((byte)13);
-                if (child.State == 0)
-                    WriteData(bw, RowData.FromColumns(child.Data.Columns), new List<Row>());
-                else
-                    WriteData(bw, child.Data, child.Data.Rows.FindAll(r => r.State != RowState.Deleted));
-                if (col.ChildColumns == null) col.ChildColumns = child.Data.Columns.ConvertAll(x => x.Copy());
-                return;
-            }
             if (v is ushort) { bw.Write((byte)14); bw.Write((ushort)v); return; }
             if (v is uint) { bw.Write((byte)15); bw.Write((uint)v); return; }
             if (v is ulong) { bw.Write((byte)16); bw.Write((ulong)v); return; }
@@ -211,13 +169,6 @@ namespace ADODB
                 case 10: return br.ReadBoolean();
                 case 11: return DateTime.FromBinary(br.ReadInt64());
                 case 12: return br.ReadBytes(br.ReadInt32());
-                case 13:
-                    int iSlot = stRead.Count;
-                    stRead.Add(null);
-                    Recordset child = Recordset.Child(ReadData(br));
-                    stRead[iSlot] = child;
-                    return child;
-                case 20: return stRead[br.ReadInt32()];
                 case 14: return br.ReadUInt16();
                 case 15: return br.ReadUInt32();
                 case 16: return br.ReadUInt64();
@@ -393,7 +344,7 @@ namespace ADODB
                 if (c.Type == DataTypeEnum.adChapter)
                 {
                     // A chapter is a nested element type; its rows are nested in the parent row.
-                    WriteElementType(w, xmlName, c.ChildColumns ?? new List<Column>(), true);
+                    WriteElementType(w, xmlName, c.ChildData != null ? c.ChildData.Columns : new List<Column>(), true);
                     continue;
                 }
                 w.WriteStartElement("s", "AttributeType", NS_S);
@@ -431,9 +382,12 @@ namespace ADODB
             w.WriteEndElement();
         }
 
+        /// <summary>Writes rows; a chapter's child rows are nested in their parent row (with no
+        /// relation, the whole child rowset is nested in the first parent row).</summary>
         private static void WriteRows(XmlTextWriter w, string elementName, List<Column> cols, List<Row> rows)
         {
             List<string> attrNames = XmlNames(cols);
+            bool bFirst = true;
             foreach (Row r in rows)
             {
                 if (elementName == null)
@@ -443,16 +397,25 @@ namespace ADODB
                 for (int i = 0; i < cols.Count; i++)
                 {
                     object v = r.Values[i];
-                    if (v == null || v is DBNull || v is Recordset) continue;
+                    if (v == null || v is DBNull || cols[i].Type == DataTypeEnum.adChapter) continue;
                     w.WriteAttributeString(attrNames[i], XmlValue(v, cols[i]));
                 }
                 for (int i = 0; i < cols.Count; i++)
                 {
-                    Recordset child = r.Values[i] as Recordset;
-                    if (child != null && child.State != 0)
-                        WriteRows(w, attrNames[i], child.Data.Columns, child.Data.Rows.FindAll(x => x.State != RowState.Deleted));
+                    Column c = cols[i];
+                    if (c.Type != DataTypeEnum.adChapter || c.ChildData == null) continue;
+                    List<Row> kids;
+                    if (c.RelParent == null)
+                        kids = bFirst ? c.ChildData.Rows.FindAll(x => x.State != RowState.Deleted) : new List<Row>();
+                    else
+                    {
+                        Criteria crit = Criteria.Chapter(c.ChildData.ColumnIndex(c.RelChild, true), r.Values[cols.FindIndex(x => string.Equals(x.Name, c.RelParent, StringComparison.OrdinalIgnoreCase))]);
+                        kids = c.ChildData.Rows.FindAll(x => x.State != RowState.Deleted && crit.Match(x));
+                    }
+                    WriteRows(w, attrNames[i], c.ChildData.Columns, kids);
                 }
                 w.WriteEndElement();
+                bFirst = false;
             }
         }
 
@@ -490,7 +453,10 @@ namespace ADODB
                 {
                     Column ch = new Column { Name = at.GetAttribute("name"), Type = DataTypeEnum.adChapter, DefinedSize = 4 };
                     ch.Attributes = (int)FieldAttributeEnum.adFldIsChapter | (int)FieldAttributeEnum.adFldUpdatable;
-                    ch.ChildColumns = ReadElementType(at, nm, new List<string>());
+                    RowData cd = new RowData();
+                    cd.Updatable = at.GetAttribute("updatable", NS_RS) == "true";
+                    cd.Columns = ReadElementType(at, nm, new List<string>());
+                    ch.ChildData = cd;
                     cols.Add(ch);
                     xmlNames.Add(ch.Name);
                     continue;
@@ -517,6 +483,9 @@ namespace ADODB
                 cols.Add(c);
                 xmlNames.Add(at.GetAttribute("name"));
             }
+            foreach (Column c in cols)
+                if (c.ChildData != null)
+                    c.SetChild(c.ChildData, cols);
             return cols;
         }
 
@@ -528,13 +497,10 @@ namespace ADODB
                 Column c = d.Columns[i];
                 if (c.Type == DataTypeEnum.adChapter)
                 {
-                    RowData cd = RowData.FromColumns(c.ChildColumns);
-                    cd.Props["Reshape Name"] = c.Name;
-                    List<string> childNames = XmlNames(cd.Columns);
+                    List<string> childNames = XmlNames(c.ChildData.Columns);
                     foreach (XmlNode n in re.ChildNodes)
                         if (n is XmlElement && n.LocalName == xmlNames[i])
-                            ReadRow((XmlElement)n, cd, childNames, false);
-                    row.Values[i] = Recordset.Child(cd);
+                            ReadRow((XmlElement)n, c.ChildData, childNames, false);
                     continue;
                 }
                 XmlAttribute a = re.GetAttributeNode(xmlNames[i]);

@@ -74,6 +74,11 @@ namespace ADODB
         private bool mbLockTypeSet;
         private CursorTypeEnum meCursorType = CursorTypeEnum.adOpenForwardOnly;
         private CursorLocationEnum meCursorLocation = CursorLocationEnum.adUseServer;
+        // For a chapter of a shaped recordset: the rows of the shared child rowset that belong to the
+        // parent row, and the child column that AddNew fills with the parent's key.
+        private Criteria mChapter;
+        private int miChapterCol = -1;
+        private object mChapterKey;
         private Row mEditRow;
         private bool mbEditNew;
         // Result sets after the first, buffered at Open for NextRecordset.
@@ -356,7 +361,7 @@ namespace ADODB
             }
             Criteria crit = Criteria.ForFilter(mFilter, Data);
             foreach (Row r in Data.Rows)
-                if (r.Id > miMaxId && r.State != RowState.Deleted && (crit == null || crit.Match(r)))
+                if (r.Id > miMaxId && r.State != RowState.Deleted && (crit == null || crit.Match(r)) && (mChapter == null || mChapter.Match(r)))
                     mView.Add(r);
             if (miPos > mView.Count) miPos = mView.Count;
             miMaxId = Data.NextId - 1;
@@ -369,7 +374,7 @@ namespace ADODB
             Criteria crit = Criteria.ForFilter(mFilter, Data);
             List<Row> view = new List<Row>();
             foreach (Row r in Data.Rows)
-                if (r.State != RowState.Deleted && (crit == null || crit.Match(r)))
+                if (r.State != RowState.Deleted && (crit == null || crit.Match(r)) && (mChapter == null || mChapter.Match(r)))
                     view.Add(r);
             if (!string.IsNullOrEmpty(msSort))
                 view = Criteria.SortRows(view, msSort, Data);
@@ -649,38 +654,26 @@ namespace ADODB
         #region Values and editing
         private object OutValue(Row r, int iCol)
         {
-            object v = r.Values[iCol];
-            if (Data.Columns[iCol].Type == DataTypeEnum.adChapter && v is DBNull)
-            {
-                Column col = Data.Columns[iCol];
-                if (col.ChildColumns == null)
-                    foreach (Row other in Data.Rows)
-                        if (other.Values[iCol] is Recordset)
-                        {
-                            col.ChildColumns = ((Recordset)other.Values[iCol]).Data.Columns.ConvertAll(x => x.Copy());
-                            break;
-                        }
-                Recordset child = NewChild(col);
-                r.Values[iCol] = child;
-                return child;
-            }
-            return v;
+            Column col = Data.Columns[iCol];
+            if (col.Type == DataTypeEnum.adChapter)
+                return Chapter(r, col);
+            return r.Values[iCol];
         }
 
-        private static Recordset NewChild(Column col)
+        /// <summary>The parent row's chapter: the child rows related to it, in a recordset of their own.</summary>
+        private Recordset Chapter(Row r, Column col)
         {
-            RowData d = RowData.FromColumns(col.ChildColumns);
-            d.Props["Reshape Name"] = col.Name;
-            return Child(d);
-        }
-
-        /// <summary>An open, updatable recordset over a chapter's rows.</summary>
-        internal static Recordset Child(RowData d)
-        {
+            if (col.ChildData == null)
+                col.SetChild(new RowData(), Data.Columns);
             Recordset child = new Recordset();
-            child.Data = d;
-            d.Updatable = true;
-            child.meLockType = LockTypeEnum.adLockBatchOptimistic;
+            child.Data = col.ChildData;
+            child.meLockType = child.Data.Updatable ? LockTypeEnum.adLockBatchOptimistic : LockTypeEnum.adLockReadOnly;
+            if (col.RelParent != null)
+            {
+                child.miChapterCol = col.ChildData.ColumnIndex(col.RelChild, true);
+                child.mChapterKey = r.Values[Data.ColumnIndex(col.RelParent, true)];
+                child.mChapter = Criteria.Chapter(child.miChapterCol, child.mChapterKey);
+            }
             child.mbOpen = true;
             child.Rebuild();
             child.miPos = 0;
@@ -706,24 +699,22 @@ namespace ADODB
                 throw new COMException("Current Recordset does not support updating. This may be a limitation of the provider, or of the selected locktype.", unchecked((int)0x800A0CB3));
             if ((col.Attributes & ((int)FieldAttributeEnum.adFldUpdatable | (int)FieldAttributeEnum.adFldUnknownUpdatable)) == 0)
                 throw new COMException("Field cannot be updated.", unchecked((int)0x80040E21));
-            Row r = mEditRow ?? CurrentRow();
-            object v;
             if (col.Type == DataTypeEnum.adChapter)
             {
-                v = value ?? DBNull.Value;
-                if (v is Recordset && col.ChildColumns == null)
-                    col.ChildColumns = ((Recordset)v).Data.Columns.ConvertAll(x => x.Copy());
+                // Assigning a recordset makes its rows the chapter's child rowset (for all parent rows).
+                if (value is Recordset)
+                    col.SetChild(((Recordset)value).Data, Data.Columns);
+                return;
             }
-            else
+            Row r = mEditRow ?? CurrentRow();
+            object v;
+            try
             {
-                try
-                {
-                    v = RowData.Coerce(value, col.Type);
-                }
-                catch (Exception e) when (e is FormatException || e is InvalidCastException || e is OverflowException)
-                {
-                    throw new COMException("Multiple-step operation generated errors. Check each status value.", unchecked((int)0x80040E21));
-                }
+                v = RowData.Coerce(value, col.Type);
+            }
+            catch (Exception e) when (e is FormatException || e is InvalidCastException || e is OverflowException)
+            {
+                throw new COMException("Multiple-step operation generated errors. Check each status value.", unchecked((int)0x80040E21));
             }
             if (r.State == RowState.Unchanged)
             {
@@ -780,6 +771,8 @@ namespace ADODB
             miPos = mView.Count - 1;
             mEditRow = r;
             mbEditNew = true;
+            if (miChapterCol >= 0 && !(mChapterKey is DBNull))
+                r.Values[miChapterCol] = RowData.Coerce(mChapterKey, Data.Columns[miChapterCol].Type);
             SetFieldValues(FieldList, Values);
             if (FieldList != null && !(FieldList is Missing))
                 EndEdit();
