@@ -14,7 +14,6 @@ Public Class AgencyFixture
 
     Public ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "PhxLibS.Tests." & Process.GetCurrentProcess().Id)
     Public ReadOnly Agency As CAgency
-    Private ReadOnly mbMadeKey As Boolean
 
     Public Sub New()
         Dim sCredentials As String = Path.Combine(Root, "cred")
@@ -25,9 +24,9 @@ Public Class AgencyFixture
             clsKey.SetValue("ServerCheckDBVersion", "0")
         End Using
 
-        ' A key pair the machine already holds is used as it is, never replaced.
-        mbMadeKey = Not CDBSecure.CheckEnvironmentKeyPair("")
-        If mbMadeKey Then CDBSecure.GenerateEnvironmentKeyPair()
+        ' A key pair the machine already holds is used as it is, never replaced; one made here stays,
+        ' as the server's start leaves it, since other test runs on the machine may share it.
+        If Not CDBSecure.CheckEnvironmentKeyPair("") Then CDBSecure.GenerateEnvironmentKeyPair()
         CDBSecure.ExportEnvironmentKeyPairToFile(Path.Combine(Root, "key.blob"))
         Using clsRSA As New RSACryptoServiceProvider
             clsRSA.ImportCspBlob(File.ReadAllBytes(Path.Combine(Root, "key.blob")))
@@ -39,7 +38,6 @@ Public Class AgencyFixture
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        If mbMadeKey Then CDBSecure.RemoveEnvironmentKeyPair()
         Directory.Delete(Root, True)
     End Sub
 
