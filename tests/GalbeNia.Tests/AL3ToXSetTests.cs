@@ -4,34 +4,13 @@ using ADODB;
 using MelnoZa;
 using TalleVo;
 using Xunit;
+using static GalbeNia.Tests.TestData;
 using ZENNEZO;
 
 namespace GalbeNia.Tests
 {
     public class AL3ToXSetTests
     {
-        private static readonly object M = Missing.Value;
-
-        private static Recordset Table(object[] aSpec, params object[][] aaRows)
-        {
-            Recordset rs = new Recordset();
-            for (int i = 0; i < aSpec.Length; i += 3)
-            {
-                rs.Fields.Append((string)aSpec[i], (DataTypeEnum)aSpec[i + 1], (int)aSpec[i + 2], FieldAttributeEnum.adFldIsNullable, M);
-            }
-            rs.Open(M, M, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockOptimistic, -1);
-            foreach (object[] aRow in aaRows)
-            {
-                rs.AddNew(M, M);
-                for (int i = 0; i < aRow.Length; i++)
-                {
-                    rs.Fields[i].Value = aRow[i];
-                }
-                rs.Update(M, M);
-            }
-            return rs;
-        }
-
         private static object[] NodeSpec(params object[] aExtra)
         {
             object[] a = { "XSetID", DataTypeEnum.adInteger, 0, "ParentXSetID", DataTypeEnum.adInteger, 0, "refXSetID", DataTypeEnum.adInteger, 0,
