@@ -11,16 +11,6 @@ namespace GalbeNia.Tests
 {
     public class AL3ToXSetTests
     {
-        private static object[] NodeSpec(params object[] aExtra)
-        {
-            object[] a = { "XSetID", DataTypeEnum.adInteger, 0, "ParentXSetID", DataTypeEnum.adInteger, 0, "refXSetID", DataTypeEnum.adInteger, 0,
-                           "PKGRefXSetID", DataTypeEnum.adInteger, 0, "LinkInd", DataTypeEnum.adBoolean, 0 };
-            object[] aSpec = new object[a.Length + aExtra.Length];
-            a.CopyTo(aSpec, 0);
-            aExtra.CopyTo(aSpec, a.Length);
-            return aSpec;
-        }
-
         // A personal auto policy data set: one PolicyInfo row (100100001) with the given Reason rows, and CompanyUnique.
         private static CXSet PolicyXSet(string sPolicyNumber, params object[][] aaReasons)
         {

@@ -12,16 +12,6 @@ namespace GalbeNia.Tests
 {
     public class CMainTests
     {
-        private static object[] NodeSpec(params object[] aExtra)
-        {
-            object[] a = { "XSetID", DataTypeEnum.adInteger, 0, "ParentXSetID", DataTypeEnum.adInteger, 0, "refXSetID", DataTypeEnum.adInteger, 0,
-                           "PKGRefXSetID", DataTypeEnum.adInteger, 0, "LinkInd", DataTypeEnum.adBoolean, 0 };
-            object[] aSpec = new object[a.Length + aExtra.Length];
-            a.CopyTo(aSpec, 0);
-            aExtra.CopyTo(aSpec, a.Length);
-            return aSpec;
-        }
-
         // A personal auto policy data set: one PolicyInfo row with two change reasons, and its package node.
         private static CXSet PolicyXSet()
         {

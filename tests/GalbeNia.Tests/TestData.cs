@@ -31,5 +31,16 @@ namespace GalbeNia.Tests
             }
             return rs;
         }
+
+        // The link columns every XSet node starts with, then the node's own name, type and size triples.
+        internal static object[] NodeSpec(params object[] aExtra)
+        {
+            object[] a = { "XSetID", DataTypeEnum.adInteger, 0, "ParentXSetID", DataTypeEnum.adInteger, 0, "refXSetID", DataTypeEnum.adInteger, 0,
+                           "PKGRefXSetID", DataTypeEnum.adInteger, 0, "LinkInd", DataTypeEnum.adBoolean, 0 };
+            object[] aSpec = new object[a.Length + aExtra.Length];
+            a.CopyTo(aSpec, 0);
+            aExtra.CopyTo(aSpec, a.Length);
+            return aSpec;
+        }
     }
 }
