@@ -159,6 +159,17 @@ BEGIN
 END
 GO
 
+-- A session row as CSessionManager reads it, its times in the agency's time zone.
+CREATE VIEW vSES_Session AS
+SELECT SE.SESSessionID, SE.EmployeeID, SE.StationName, SE.StationCode, SE.LicKeyKeyCode, SE.CommCode, SE.AgencyID,
+    CAST(SE.AssignedTime AT TIME ZONE 'UTC' AT TIME ZONE TZ.Description AS datetime) AS AssignedTime,
+    CAST(SE.LastUsedTime AT TIME ZONE 'UTC' AT TIME ZONE TZ.Description AS datetime) AS LastUsedTime,
+    SE.CallCount, SE.UserName, SE.SessionKey, SE.SpecialRole
+FROM SESSession SE
+INNER JOIN RegServers RS ON RS.AgencyID = SE.AgencyID
+INNER JOIN TimeZone TZ ON TZ.TimeZoneID = RS.TimeZoneID
+GO
+
 -- Uses the session of a client ID: stamps LastUsedTime, counts the call and returns the session,
 -- or no row when no session has that ID and comm code.
 CREATE PROCEDURE sSES_UseSessionByIdAndCommCode
@@ -169,14 +180,7 @@ BEGIN
     SET NOCOUNT ON
     UPDATE SESSession SET LastUsedTime = GETUTCDATE(), CallCount = CallCount + 1
     WHERE SESSessionID = @SESSessionID AND CommCode = @CommCode
-    SELECT SE.SESSessionID, SE.EmployeeID, SE.StationName, SE.StationCode, SE.LicKeyKeyCode, SE.CommCode, SE.AgencyID,
-        CAST(SE.AssignedTime AT TIME ZONE 'UTC' AT TIME ZONE TZ.Description AS datetime) AS AssignedTime,
-        CAST(SE.LastUsedTime AT TIME ZONE 'UTC' AT TIME ZONE TZ.Description AS datetime) AS LastUsedTime,
-        SE.CallCount, SE.UserName, SE.SessionKey, SE.SpecialRole
-    FROM SESSession SE
-    INNER JOIN RegServers RS ON RS.AgencyID = SE.AgencyID
-    INNER JOIN TimeZone TZ ON TZ.TimeZoneID = RS.TimeZoneID
-    WHERE SE.SESSessionID = @SESSessionID AND SE.CommCode = @CommCode
+    SELECT * FROM vSES_Session WHERE SESSessionID = @SESSessionID AND CommCode = @CommCode
 END
 GO
 
@@ -200,14 +204,7 @@ BEGIN
     ORDER BY LastUsedTime DESC
     IF @SESSessionID IS NULL RETURN 0
     UPDATE SESSession SET LastUsedTime = GETUTCDATE(), CallCount = CallCount + 1 WHERE SESSessionID = @SESSessionID
-    SELECT SE.SESSessionID, SE.EmployeeID, SE.StationName, SE.StationCode, SE.LicKeyKeyCode, SE.CommCode, SE.AgencyID,
-        CAST(SE.AssignedTime AT TIME ZONE 'UTC' AT TIME ZONE TZ.Description AS datetime) AS AssignedTime,
-        CAST(SE.LastUsedTime AT TIME ZONE 'UTC' AT TIME ZONE TZ.Description AS datetime) AS LastUsedTime,
-        SE.CallCount, SE.UserName, SE.SessionKey, SE.SpecialRole
-    FROM SESSession SE
-    INNER JOIN RegServers RS ON RS.AgencyID = SE.AgencyID
-    INNER JOIN TimeZone TZ ON TZ.TimeZoneID = RS.TimeZoneID
-    WHERE SE.SESSessionID = @SESSessionID
+    SELECT * FROM vSES_Session WHERE SESSessionID = @SESSessionID
 END
 GO
 
@@ -241,14 +238,7 @@ BEGIN
         CommCode, RemoteIP, SessionKey, SpecialRole, AssignedTime, LastUsedTime, CallCount)
     VALUES (@SESSessionID, @AgencyID, @EmployeeID, @UserName, @StationName, @StationCode, @LicKeyKeyCode,
         @CommCode, @RemoteIP, @SessionKey, @SpecialRole, GETUTCDATE(), GETUTCDATE(), 0)
-    SELECT SE.SESSessionID, SE.EmployeeID, SE.StationName, SE.StationCode, SE.LicKeyKeyCode, SE.CommCode, SE.AgencyID,
-        CAST(SE.AssignedTime AT TIME ZONE 'UTC' AT TIME ZONE TZ.Description AS datetime) AS AssignedTime,
-        CAST(SE.LastUsedTime AT TIME ZONE 'UTC' AT TIME ZONE TZ.Description AS datetime) AS LastUsedTime,
-        SE.CallCount, SE.UserName, SE.SessionKey, SE.SpecialRole
-    FROM SESSession SE
-    INNER JOIN RegServers RS ON RS.AgencyID = SE.AgencyID
-    INNER JOIN TimeZone TZ ON TZ.TimeZoneID = RS.TimeZoneID
-    WHERE SE.SESSessionID = @SESSessionID
+    SELECT * FROM vSES_Session WHERE SESSessionID = @SESSessionID
 END
 GO
 
