@@ -1,5 +1,6 @@
 // Stands in for Microsoft SQL Server: the server program. Listens on 127.0.0.1 (one thread per connection) and keeps each
-// database (catalog) as one SQLite file in the data folder, created from the schema scripts (PHXSYS.sql, Agency.sql) when new.
+// database (catalog) as one SQLite file in the data folder, created from the schema scripts (PHXSYS.sql, or Agency.sql and
+// each Agency.*.sql in name order) when new.
 //   usage: SqlServer.exe PORT DATADIR [DBSCRIPTDIR]
 using System;
 using System.Collections.Concurrent;
@@ -111,11 +112,16 @@ namespace SqlServer
                 if (File.Exists(tmp)) File.Delete(tmp);
                 using (var c = Connect(tmp, false))
                 {
+                    // PHXSYS.sql makes the system catalog; any other gets Agency.sql, then each Agency.*.sql in name order.
                     string script = null;
                     if (ScriptDir != null && !SystemDbs.Contains(name))
                     {
-                        string f = Path.Combine(ScriptDir, name.Equals("PHXSYS", StringComparison.OrdinalIgnoreCase) ? "PHXSYS.sql" : "Agency.sql");
+                        bool system = name.Equals("PHXSYS", StringComparison.OrdinalIgnoreCase);
+                        string f = Path.Combine(ScriptDir, system ? "PHXSYS.sql" : "Agency.sql");
                         if (File.Exists(f)) script = File.ReadAllText(f);
+                        if (script != null && !system)
+                            foreach (var area in Directory.GetFiles(ScriptDir, "Agency.*.sql").OrderBy(a => a, StringComparer.Ordinal))
+                                script += "\nGO\n" + File.ReadAllText(area);
                     }
                     if (script != null)
                     {
