@@ -29,7 +29,8 @@ CREATE TABLE Enterprise (
     InstallPWD varchar(50) NULL,
     CDKey varchar(50) NULL,
     LicenseKey varchar(50) NULL,
-    DefaultHomePath varchar(255) NULL
+    DefaultHomePath varchar(255) NULL,
+    ProfileID int NULL
 )
 GO
 
@@ -49,9 +50,14 @@ GO
 CREATE TABLE Employee (
     EmployeeID smallint IDENTITY(1,1) NOT NULL PRIMARY KEY,
     UserName varchar(50) NOT NULL,
-    Password varchar(50) NULL
+    Password varchar(50) NULL,
+    ProfileID int NULL,
+    EntityID int NULL,
+    BranchID int NULL,
+    Signature_TFDocumentID int NULL
 )
 GO
+
 
 -- Returns the user's ID and password hash, or no row for an unknown user.
 CREATE PROCEDURE sSYS_Login
@@ -101,3 +107,149 @@ BEGIN
 END
 GO
 -- ===== END 001 PhxLibS / the start =====
+-- ===== BEGIN shared tables: the parties, the agency's structure and the policies =====
+-- Used by several areas; each area adds the columns its procedures need to these definitions.
+
+-- Every party is a Profile: ProfileClassID is 008 CProfile's enumProfileClassType (1 client, 2 contact,
+-- 3 individual, 4 vendor, 5 bank, 6 company group, 7 employee, 8 contact individual, 9 client individual,
+-- 10 branch, 11 entity, 12 enterprise, 13 company NAIC, 14 sub-contact); ProfileTypeID one of the class's
+-- types (ProfileType). An individual, contact or sub-contact names its client in ParentProfileID.
+CREATE TABLE ProfileType (
+    ProfileTypeID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    ProfileClassID int NOT NULL,
+    Description varchar(50) NOT NULL
+)
+GO
+
+CREATE TABLE Profile (
+    ProfileID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    ProfileClassID int NOT NULL,
+    ProfileTypeID int NULL,
+    ParentProfileID int NULL,
+    EntityID int NULL,
+    Code varchar(20) NULL,
+    Name varchar(100) NULL,
+    FName varchar(50) NULL,
+    MName varchar(50) NULL,
+    LName varchar(50) NULL,
+    Email varchar(100) NULL
+)
+GO
+
+CREATE TABLE Address (
+    AddressID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    ProfileID int NOT NULL,
+    AddressTypeID int NULL,
+    Addr1 varchar(100) NULL,
+    Addr2 varchar(100) NULL,
+    City varchar(50) NULL,
+    State varchar(2) NULL,
+    ZipCode varchar(10) NULL,
+    County varchar(50) NULL
+)
+GO
+
+-- The employee's name is its profile's.
+CREATE VIEW vSYS_Employee AS
+SELECT E.EmployeeID, E.UserName, E.ProfileID, E.EntityID, E.BranchID,
+    COALESCE(P.Name, LTRIM(RTRIM(COALESCE(P.FName, '') + ' ' + COALESCE(P.LName, '')))) AS FullName
+FROM Employee E LEFT JOIN Profile P ON P.ProfileID = E.ProfileID
+GO
+
+CREATE TABLE Phone (
+    PhoneID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    ProfileID int NOT NULL,
+    PhoneTypeID int NULL,
+    Phone varchar(20) NULL,
+    Ext varchar(10) NULL
+)
+GO
+
+-- The agency's structure: entities (agency locations), their branches, departments and divisions.
+CREATE TABLE Entity (
+    EntityID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    ProfileID int NULL
+)
+GO
+
+CREATE TABLE Branch (
+    BranchID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    EntityID int NOT NULL,
+    ProfileID int NULL
+)
+GO
+
+CREATE TABLE Department (
+    DepartmentID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    Description varchar(50) NOT NULL
+)
+GO
+
+CREATE TABLE Division (
+    DivisionID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    Description varchar(50) NOT NULL
+)
+GO
+
+CREATE TABLE State (
+    StateCode varchar(2) NOT NULL PRIMARY KEY,
+    StateName varchar(50) NOT NULL
+)
+GO
+
+CREATE VIEW vSYS_State AS SELECT StateCode, StateName FROM State
+GO
+
+-- Insurance companies (by NAIC code) and the groups they are downloaded under.
+CREATE TABLE CompanyGroup (
+    CompanyGroupID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    ProfileID int NULL,
+    CSETName varchar(50) NULL
+)
+GO
+
+CREATE VIEW vSYS_CompanyGroup AS SELECT CompanyGroupID, ProfileID, CSETName FROM CompanyGroup
+GO
+
+CREATE TABLE CompanyNAIC (
+    CompanyNAICID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    ProfileID int NULL,
+    CompanyGroupID int NULL,
+    NAICCode varchar(10) NULL
+)
+GO
+
+-- Lines of business, and the policies of clients (one row per policy; its versions in PolTracking).
+CREATE TABLE PolLOB (
+    PolLOBID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    LOBCd varchar(10) NOT NULL,
+    LOBDescription varchar(100) NULL,
+    WebInd bit NOT NULL DEFAULT 0
+)
+GO
+
+CREATE TABLE Policy (
+    PolicyID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    Client_ProfileID int NOT NULL,
+    EntityID int NULL,
+    BranchID int NULL,
+    PolLOBID int NULL,
+    CompanyNAICID int NULL,
+    PolicyNo varchar(25) NULL,
+    POLState varchar(2) NULL,
+    EffDt datetime NULL,
+    ExpDt datetime NULL,
+    Premium money NULL,
+    Prod_EmployeeID int NULL,
+    CSR_EmployeeID int NULL
+)
+GO
+
+CREATE TABLE PolTracking (
+    PolTrackingID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    PolicyID int NOT NULL,
+    TrnTS datetime NOT NULL,
+    TrnEffTS datetime NULL
+)
+GO
+-- ===== END shared tables =====
