@@ -1,5 +1,6 @@
 using System;
-using System.Runtime.InteropServices;
+using System.Collections.Generic;
+using Microsoft.Win32;
 
 
 
@@ -85,13 +86,78 @@ namespace MelviNor
 			HK_Undefined = 0
 		}
 
-		//Registry Import
-		[DllImport("advapi32", EntryPoint="RegCloseKey", CharSet=CharSet.Ansi, SetLastError=true, ExactSpelling=true)]
-		private static extern int RegCloseKey(int hKey);
-		[DllImport("advapi32", EntryPoint="RegOpenKeyExA", CharSet=CharSet.Ansi, SetLastError=true, ExactSpelling=true)]
-		private static extern int RegOpenKeyEx(int hKey, string lpSubKey, int ulOptions, int samDesired, int phkResult);
-		[DllImport("advapi32", EntryPoint="RegQueryValueExA", CharSet=CharSet.Ansi, SetLastError=true, ExactSpelling=true)]
-		private static extern int RegQueryValueEx(int hKey, string lpValueName, int lpReserved, int lpType, string lpData, int lpcbData);
+		//Registry calls, on the framework's Microsoft.Win32.Registry (advapi32 is not on every platform):
+		//a handle numbers an open RegistryKey.
+		private const int ERROR_FILE_NOT_FOUND = 2;
+		private static readonly Dictionary<int, RegistryKey> mcolKeys = new Dictionary<int, RegistryKey>();
+		private static int mlLastHandle;
+
+		private static int RegCloseKey(int hKey)
+		{
+			lock (mcolKeys)
+			{
+				RegistryKey clsKey;
+				if (!mcolKeys.TryGetValue(hKey, out clsKey)) return ERROR_FILE_NOT_FOUND;
+				mcolKeys.Remove(hKey);
+				clsKey.Close();
+				return ERROR_SUCCESS;
+			}
+		}
+		private static int RegOpenKeyEx(int hKey, string lpSubKey, int ulOptions, int samDesired, ref int phkResult)
+		{
+			RegistryKey clsRoot;
+			switch ((enumRegHKValue) hKey)
+			{
+				case enumRegHKValue.HK_ClassesRoot: clsRoot = Registry.ClassesRoot; break;
+				case enumRegHKValue.HK_CurrentUser: clsRoot = Registry.CurrentUser; break;
+				case enumRegHKValue.HK_LocalMachine: clsRoot = Registry.LocalMachine; break;
+				case enumRegHKValue.HK_Users: clsRoot = Registry.Users; break;
+				case enumRegHKValue.HK_CurrentConfig: clsRoot = Registry.CurrentConfig; break;
+				default: return ERROR_FILE_NOT_FOUND;
+			}
+			RegistryKey clsKey = clsRoot.OpenSubKey(lpSubKey, (samDesired & (KEY_SET_VALUE | KEY_CREATE_SUB_KEY)) != 0);
+			if (clsKey == null) return ERROR_FILE_NOT_FOUND;
+			lock (mcolKeys)
+			{
+				phkResult = ++mlLastHandle;
+				mcolKeys[phkResult] = clsKey;
+			}
+			return ERROR_SUCCESS;
+		}
+		private static int RegQueryValueEx(int hKey, string lpValueName, int lpReserved, ref int lpType, ref string lpData, ref int lpcbData)
+		{
+			RegistryKey clsKey;
+			lock (mcolKeys)
+				if (!mcolKeys.TryGetValue(hKey, out clsKey)) return ERROR_FILE_NOT_FOUND;
+			object oValue = clsKey.GetValue(lpValueName.TrimEnd('\0'), null, RegistryValueOptions.DoNotExpandEnvironmentNames);
+			if (oValue == null) return ERROR_FILE_NOT_FOUND;
+			switch (clsKey.GetValueKind(lpValueName.TrimEnd('\0')))
+			{
+				case RegistryValueKind.DWord:
+					lpType = REG_DWORD;
+					int iValue = (int) oValue;
+					lpData = new string(new char[] { (char) (iValue & 0xFF), (char) ((iValue >> 8) & 0xFF), (char) ((iValue >> 16) & 0xFF), (char) ((iValue >> 24) & 0xFF) });
+					break;
+				case RegistryValueKind.MultiString:
+					lpType = REG_MULTI_SZ;
+					lpData = string.Join("\0", (string[]) oValue) + "\0\0";
+					break;
+				case RegistryValueKind.Binary:
+					lpType = REG_BINARY;
+					lpData = new string(Array.ConvertAll((byte[]) oValue, b => (char) b));
+					break;
+				case RegistryValueKind.ExpandString:
+					lpType = REG_EXPAND_SZ;
+					lpData = oValue + "\0";
+					break;
+				default:
+					lpType = REG_SZ;
+					lpData = oValue + "\0";
+					break;
+			}
+			lpcbData = lpData.Length;
+			return ERROR_SUCCESS;
+		}
 		
 		//Registry Value Types
 		public enum enumRegValueTypes 
@@ -111,7 +177,7 @@ namespace MelviNor
 		/// <summary>
 		/// Static, so every CRegistry instance shares this one handle; -1 means no key is open.
 		/// </summary>
-		private static int mlhKEY; //I know this should not be used
+		private static int mlhKEY = -1; //I know this should not be used
 		private enumRegHKValue meKeyType;
 		private enumRegAccess meAccessRights;
 		
@@ -131,7 +197,7 @@ namespace MelviNor
 				lReturn = RegCloseKey(mlhKEY);
 			}
 			
-			lReturn = RegOpenKeyEx((int) eHKey, sKeyName, 0, (int) meAccessRights, mlhKEY);
+			lReturn = RegOpenKeyEx((int) eHKey, sKeyName, 0, (int) meAccessRights, ref mlhKEY);
 			
 			if(lReturn != ERROR_SUCCESS)
 			{
@@ -175,11 +241,11 @@ namespace MelviNor
 			// and selects the key's default value.
 			if(sValueName.Length == 0)
 			{
-				lReturn = RegQueryValueEx(mlhKEY, Convert.ToChar(0).ToString(), 0, lValueType, sBuffer, lBufferSize);
+				lReturn = RegQueryValueEx(mlhKEY, Convert.ToChar(0).ToString(), 0, ref lValueType, ref sBuffer, ref lBufferSize);
 			}
 			else
 			{
-				lReturn = RegQueryValueEx(mlhKEY, sValueName, 0, lValueType, sBuffer, lBufferSize);
+				lReturn = RegQueryValueEx(mlhKEY, sValueName, 0, ref lValueType, ref sBuffer, ref lBufferSize);
 			}
 
 			if(lReturn != ERROR_SUCCESS)
@@ -201,9 +267,9 @@ namespace MelviNor
 					// with a double null.
 					if(lBufferSize > 0)
 					{
-						if (Convert.ToInt32(sBuffer.Substring(lBufferSize-1).Substring(0,1)) == 0 )
+						if (sBuffer[lBufferSize-1] == 0)
 							lBufferSize--;
-						if (Convert.ToInt32(sBuffer.Substring(lBufferSize-1).Substring(0,1)) == 0 )
+						if (sBuffer[lBufferSize-1] == 0)
 							lBufferSize--;
 						BackValue = sBuffer.Substring(0, lBufferSize);
 					}
@@ -217,9 +283,9 @@ namespace MelviNor
 					eValueType = enumRegValueTypes.regTypeString;
 					if(lBufferSize > 0)
 					{
-						if (Convert.ToInt32(sBuffer.Substring(lBufferSize-1).Substring(0,1)) == 0 )
+						if (sBuffer[lBufferSize-1] == 0)
 							lBufferSize--;
-						BackValue = sBuffer.Substring(lBufferSize-1);
+						BackValue = sBuffer.Substring(0, lBufferSize);
 					}
 					else
 					{
@@ -228,15 +294,15 @@ namespace MelviNor
 					break;
 				case REG_DWORD_LITTLE_ENDIAN:
 					eValueType = enumRegValueTypes.regTypeDWord;
-					for(i = 0; i == 4; i++)
-						sBinary = ("0" + Convert.ToInt32(sBuffer.Substring(i - 1, 1)).ToString()).Substring(("0" + Convert.ToInt32(sBuffer.Substring(i - 1, 1)).ToString()).Length - 3, 2) + sBinary;
-					BackValue = Convert.ToInt32("0x" + sBinary);
+					for(i = 1; i <= 4; i++)
+						sBinary = ((int) sBuffer[i - 1]).ToString("X2") + sBinary;
+					BackValue = Convert.ToInt32(sBinary, 16);
 					break;
 				case REG_DWORD_BIG_ENDIAN:
 					eValueType = enumRegValueTypes.regTypeDWord;
-					for(i = 0; i == 4; i++)
-						sBinary = sBinary + ("0" + Convert.ToInt32(sBuffer.Substring(i - 1, 1)).ToString()).Substring(("0" + Convert.ToInt32(sBuffer.Substring(i - 1, 1)).ToString()).Length - 3, 2);
-					BackValue = Convert.ToInt32("0x" + sBinary);
+					for(i = 1; i <= 4; i++)
+						sBinary = sBinary + ((int) sBuffer[i - 1]).ToString("X2");
+					BackValue = Convert.ToInt32(sBinary, 16);
 					break;
 				// Any other stored type throws.
 				default:
