@@ -634,6 +634,7 @@ namespace BRADATEC
 			int lngNewBlockPos;
 			int ilngCheckedOut = 0;
 			int intIdx = 0;
+			var colNewIndex = new System.Collections.Generic.Dictionary<int, int>(); // old index -> new index of each moved leaf
 
 			try
 			{
@@ -682,6 +683,7 @@ namespace BRADATEC
 								// Once a gap exists, each live leaf is copied into the next lower
 								// target slot.
 								lngTargetIdx ++;
+								colNewIndex[lngIndexIdx] = lngTargetIdx;
 								this.muaEntries[lngTargetIdx].uIndexData = typEntry.uIndexData;
 								//if this entry wasn't on the base page
 								if(this.muaEntries[lngTargetIdx].lPageNumber > lngPageIdx)
@@ -722,6 +724,10 @@ namespace BRADATEC
 					}
 					for(lngIndexIdx = 1; lngIndexIdx <= lngTargetIdx; lngIndexIdx ++)
 					{
+						// A version link (the check-out field naming the next version's index) follows its moved leaf.
+						int lngLink;
+						if(int.TryParse(this.muaEntries[lngIndexIdx].uIndexData.sCheckOutID, out lngLink) && colNewIndex.ContainsKey(lngLink))
+							this.muaEntries[lngIndexIdx].uIndexData.sCheckOutID = string.Format("{0:0000}", colNewIndex[lngLink]);
 						byte[] baseData = this.ToByteArray(this.muaEntries[lngIndexIdx].uIndexData);
 						fs.WriteAt(baseData, this.muaEntries[lngIndexIdx].lEntryPos, INDEX_ENTRY_LENGTH);
 					}

@@ -305,8 +305,10 @@ public class CSISDB
         try
         {
             using var TFile = CTFileIO.Open(FileSpec, System.IO.FileMode.Open, System.IO.FileAccess.ReadWrite);
-            // Deletion is attempted only while the container is flagged open; otherwise a lock
-            // error is reported.
+            // The delete flags the container open and changed, as DocumentContains does, so the
+            // CloseFile after it rewrites the modified date and instance count.
+            mbFileOpen = true;
+            mbUpdateFile = true;
             if (mbFileOpen)
             {
                 if (Refresh())

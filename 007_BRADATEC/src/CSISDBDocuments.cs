@@ -192,7 +192,7 @@ namespace BRADATEC
                     Byte[] abtDocument;
 
                     newDocument.DocumentPosition = lPosition;
-                    newDocument.BusinessID = oNew.sBusinessID;
+                    newDocument.BusinessID = oNew.sBusinessID.TrimEnd();
                     newDocument.Created = oNew.dtDocumentCreated;
                     newDocument.DocumentName = oNew.sFilename.TrimEnd();
                     newDocument.Size = (int)oNew.lDocumentSize;

@@ -74,6 +74,46 @@ public class CSISDBTests : IDisposable
     }
 
     [Fact]
+    public void AddThenDeleteOnOneObjectTakes()
+    {
+        var clsDB = new CSISDB();
+        clsDB.CreateFile(Spec);
+        Add(clsDB, "a.txt", "first");
+        Add(clsDB, "b.txt", "second");
+        Assert.True(clsDB.DeleteDocument(1), clsDB.LastErrorDesc);
+        Assert.True(clsDB.CompressTFile(), clsDB.LastErrorDesc);
+        Assert.Equal(1, clsDB.ItemCount());
+    }
+
+    [Fact]
+    public void BusinessIDReadsBackAsStored()
+    {
+        var clsDB = new CSISDB();
+        clsDB.CreateFile(Spec);
+        Add(clsDB, "a.txt", "first");
+        Assert.Equal("B-a.txt", clsDB.Document(1).BusinessID);
+    }
+
+    [Fact]
+    public void CompressRenumbersTheVersionLinksOfMovedEntries()
+    {
+        var clsDB = new CSISDB();
+        clsDB.CreateFile(Spec);
+        Add(clsDB, "a.txt", "first");
+        Add(clsDB, "b.txt", "second");
+        Add(clsDB, "a.txt", "first again", true);
+        clsDB = new CSISDB();
+        clsDB.OpenFile(Spec);
+        Assert.True(clsDB.DeleteDocument(2), clsDB.LastErrorDesc);
+        Assert.True(clsDB.CompressTFile(), clsDB.LastErrorDesc);
+
+        var clsReopened = new CSISDB();
+        clsReopened.OpenFile(Spec);
+        Assert.StartsWith("0002", clsReopened.ItemInfo(1).Split(new[] { Environment.NewLine }, StringSplitOptions.None)[6]);
+        Assert.Equal(2, clsReopened.FindCurrentDocument("a.txt"));
+    }
+
+    [Fact]
     public void LockRefusesASecondCheckOut()
     {
         var clsDB = new CSISDB();

@@ -98,6 +98,20 @@ Public Class CSISDBArchiveTests
     End Sub
 
     <Fact>
+    Public Sub CompatibilityPathDeletesWhatItAdded()
+        CSISDBArchive.UseCOMFallback = True
+        Dim clsArchive As CSISDBArchive = CSISDBArchive.CreateArchive(ArchivePath, 2)
+        clsArchive.AddDocument(NewDocument("a.txt", "first"))
+        clsArchive.AddDocument(NewDocument("b.txt", "second"))
+        clsArchive.DeleteDocument(1)
+
+        CSISDBArchive.UseCOMFallback = False
+        clsArchive = CSISDBArchive.OpenArchive(ArchivePath)
+        Assert.True(clsArchive.GetDocumentInfo(1).Deleted)
+        Assert.False(clsArchive.GetDocumentInfo(2).Deleted)
+    End Sub
+
+    <Fact>
     Public Sub BRADATECReadsTheV2WritersFile()
         Dim clsArchive As CSISDBArchive = CSISDBArchive.CreateArchive(ArchivePath, 2)
         clsArchive.AddDocument(NewDocument("a.txt", "first"))
