@@ -318,10 +318,9 @@ Imports System.Text
             'store the data in the bag byte array
             lLength = clsBag.InternalData(baBuffer, enumRPCBagModes.rpbModeRead)
 
-            'write array length first 
+            'write array length first (AddByteArray counts the array's length)
             AddByteArray(baBuffer)
 
-            mlLength += lLength
             Return True
         End If
     End Function

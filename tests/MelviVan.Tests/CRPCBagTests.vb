@@ -40,6 +40,19 @@ Public Class CRPCBagTests
     End Sub
 
     <Fact>
+    Public Sub NestedBagIsCountedOnce()
+        Dim clsInner As New CRPCBag
+        clsInner.AddString(New String("x"c, 95))
+        Dim clsBag As New CRPCBag
+        clsBag.AddPropertyBag(clsInner)
+
+        Dim baData() As Byte = Nothing
+        clsBag.InternalData(baData, CRPCBag.enumRPCBagModes.ForSerialization)
+        Assert.Equal(103L, clsBag.DataLength)
+        Assert.Equal(103, baData.Length)
+    End Sub
+
+    <Fact>
     Public Sub ReadingPastTheEndThrows()
         Dim clsBag As New CRPCBag(New Byte() {0, 0, 0, 9, 65})
         Assert.Throws(Of Exception)(Function() clsBag.GetString())

@@ -54,4 +54,18 @@ Public Class CProcessManagerTests
         Assert.Equal(baXSet, clsStored.Parameters.GetByteArray())
         Assert.Null(clsStored.Parameters.GetRecordSet())
     End Sub
+
+    <Fact>
+    Public Sub ParametersUnderTheThresholdStayInTheDatabase()
+        Dim clsInner As New CRPCBag
+        clsInner.AddString(New String("x"c, 2496))
+        Dim clsRequest As CRequest = CRequestBuilder.CreateDesktopPMRequest(6, 1, 2, "SELECT 1")
+        clsRequest.Parameters.AddPropertyBag(clsInner)
+        Dim iId As Integer = mclsManager.AddRequest(clsRequest, True)
+
+        Assert.False(File.Exists(Path.Combine(msDataPath, "Request_" & iId & "_Parameters.dat")))
+        Dim clsStored As CRequest = mclsManager.GetRequestById(iId)
+        Assert.Equal("SELECT 1", clsStored.Parameters.GetString())
+        Assert.Equal(2496, clsStored.Parameters.GetPropertyBag().GetString().Length)
+    End Sub
 End Class
