@@ -690,12 +690,10 @@ Public Class CHTMLTemplate
             sReply = clsFooter.ToString
 
         Catch e As Exception
-
+            sReply = sFooter
         End Try
 
         rs = Nothing
-
-        sReply = sFooter
 
         Return sReply
 

@@ -29,4 +29,17 @@ Public Class CHTMLGeneratorTests
         Assert.Contains("<table class=Indent0><tr class=Row><td>Renewal due</td><td>Call &lt;client&gt; &amp; agent</td></tr><tr class=RowAlternate><td>Paid</td><td></td></tr>", sHTML)
         Assert.EndsWith("</body></html>", sHTML)
     End Sub
+
+    <Fact>
+    Public Sub FooterTokensAreFilledFromTheFirstRecord()
+        Dim rsTemplates As ADODB.Recordset = Recordset({"TemplateName", "TemplateHTML", "FieldMapping", "RepeatingInd"},
+            New Object() {"CommentOnly", "<table><tbody><tr><td>^^Comments^^</td></tr></tbody><tfoot>^^Notes^^</tfoot></table>", "Comments,Notes,CommentType,CommentLogo", "True"})
+        Dim rsComments As ADODB.Recordset = Recordset({"Comments", "Notes", "CommentType", "CommentLogo"},
+            New Object() {"Renewal due", "first note", "N", ""},
+            New Object() {"Paid", "second note", "N", ""})
+
+        Dim sHTML As String = New CHTMLGenerator().GenerateHTML(CHTMLGenerator.enumHTML.eComment, rsTemplates, rsComments, "", "Notes")
+
+        Assert.Contains("<tfoot>first note</tfoot>", sHTML)
+    End Sub
 End Class
