@@ -166,7 +166,7 @@ Public Class CCodeList
 
         If mclsBRADATECIndexes.TryGetValue(sItemName, nBRADATECIndex) Then
             ' The archive is opened again on every cache hit.
-            sPolCodeSDBPath = mclsAgency.ResolvePath("\GLOBAL\CONFIG\POLCODES.SDB")
+            sPolCodeSDBPath = mclsAgency.ResolvePath("\Global\Config\POLCODES.SDB")
             cls = BelnoBex.CSISDBArchive.OpenArchive(sPolCodeSDBPath)
             clsDoc = cls.GetDocument(nBRADATECIndex)
             rs = MelviVan.CADOConverter.AdtgBytesToRecordset(clsDoc.Contents)
@@ -187,7 +187,7 @@ Public Class CCodeList
         dicts = New Dictionary(Of String, Integer)
 
         rs = New ADODB.Recordset
-        rs.Open(mclsAgency.ResolvePath("\GLOBAL\CONFIG\CacheDBDef_POLCODES.adtg"))
+        rs.Open(mclsAgency.ResolvePath("\Global\Config\CacheDBDef_POLCODES.adtg"))
         Do While rs.EOF = False
             sItemName = rs.Fields("ItemName").Value
             ' When an ItemName appears more than once, the first row's index is kept.
@@ -290,7 +290,7 @@ Public Class CCodeList
         Try
             ' The file is opened once, before any query row is read, because every branch below
             ' reads its documents by TFileId.
-            cls.Open("global\data\CODE.TFL")
+            cls.Open("Global\Data\CODE.TFL")
         Catch ex As Exception
             Throw New Exception("CCodeList.CreateNewPolicy: Unable to open the  XFORM TFILE:" & vbNewLine _
                 & ex.ToString)

@@ -190,7 +190,7 @@ Public Class CXForm
 
     Try
       ' If the form file cannot be opened, no document is read.
-      sdbf.Open("global\data\XFORM.TFL")
+      sdbf.Open("Global\Data\XFORM.TFL")
     Catch ex As Exception
       Throw New Exception("CXform.GetXFormConfig: Unable to open the XFORM TFILE:" + vbNewLine + ex.ToString, ex)
     End Try
