@@ -194,8 +194,9 @@ namespace ZENNEZO
                     moStream.StreamSeek(moStream.Position - (lChars - lCol));
                     msData = mclsLineBuffer.GetBuffer();
 
-                    // Checks the next two characters for a line break, or for nulls at the end of
-                    // data, and positions the stream at the start of the next group.
+                    // The seek above lands on the group's last character, so the next two characters
+                    // are it and what follows: a line break, nulls at the end of data, or the next
+                    // group. Each branch positions the stream at the start of the next group.
                     while (true)
                     {
                         moStream.Read(ref sLen, 0, 2);
@@ -215,7 +216,7 @@ namespace ZENNEZO
                             }
                             else if (sLen.Contains('\n') && !sLen.Contains('\r'))
                             {
-                                moStream.StreamSeek(moStream.Position - 1);
+                                moStream.StreamSeek(moStream.Position);
                                 bRet = true;
                                 goto Finished;
                             }

@@ -30,6 +30,21 @@ namespace ZENNEZO.Tests
         }
 
         [Fact]
+        public void ReadsAFileWhoseLinesEndInLFAlone()
+        {
+            CAL3Reader clsReader = new CAL3Reader();
+            clsReader.OpenString(Group("1MHG", 20) + "\n" + Group("5BPI", 15, 8, "ab") + "\n" + Group("2TRG", 15) + "\n");
+
+            Assert.True(clsReader.MoveFirst());
+            Assert.True(clsReader.MoveNext());
+            Assert.Equal("5BPI", clsReader.Group);
+            Assert.Equal("ab", clsReader.GetNiceField(8, 2));
+            Assert.True(clsReader.MoveNext());
+            Assert.Equal("2TRG", clsReader.Group);
+            Assert.False(clsReader.MoveNext());
+        }
+
+        [Fact]
         public void StopsAtAShortTrailerAndAtAGroupCutShort()
         {
             CAL3Reader clsReader = new CAL3Reader();
