@@ -1990,14 +1990,14 @@ namespace ZENNEZO
                                     { sTemp = (intPrevious.Trim() + sValue); }
                                     break;
                                 case 4:
-                                    // For a 4-character value the result goes into sYear and sTemp
-                                    // stays "", so the TryParse below fails and the value is
-                                    // returned as null.
+                                    // Four characters are MMyy (as ValueSet writes them) with the same
+                                    // 50 pivot; the date is the first of the month.
                                     sYear = sValue.Substring(2, 2);
                                     if (Convert.ToInt32(sYear) > Convert.ToInt32(PIVOT_YEAR))
-                                    { sYear = ((Convert.ToInt32(intPrevious) - 1).ToString().Trim() + sValue); }
+                                    { sYear = ((Convert.ToInt32(intPrevious) - 1).ToString().Trim() + sYear); }
                                     else
                                     { sYear = (intPrevious.Trim() + sYear); }
+                                    sTemp = sYear + "/" + sValue.Substring(0, 2) + "/01";
                                     break;
                                 case 6:
                                     // Six digits are taken as yyMMdd with the same 50 pivot. For

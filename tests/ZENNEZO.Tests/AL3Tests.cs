@@ -16,6 +16,7 @@ namespace ZENNEZO.Tests
             new object[] { "5BPI", "03", 66, 6, 4, 0, 130 },
             new object[] { "5BPI", "37", 100, 8, 2, 0, 130 },
             new object[] { "5BPI", "10", 110, 12, 3, 2, 130 },
+            new object[] { "5BPI", "38", 123, 4, 2, 0, 130 },
             new object[] { "5BIS", "01", 31, 60, 4, 0, 100 },
             new object[] { "2TRG", "25", 168, 3, 4, 0, 220 },
         };
@@ -45,8 +46,7 @@ namespace ZENNEZO.Tests
                 Trailer());
         }
 
-        [Fact]
-        public void ParsesTypedValuesAddsAGroupAndSavesBackToText()
+        private static AL3 Parsed(string sText)
         {
             ADODB.Stream clsStream = new ADODB.Stream();
             clsStream.Type = StreamTypeEnum.adTypeBinary;
@@ -54,9 +54,16 @@ namespace ZENNEZO.Tests
             Definition().Save(clsStream, PersistFormatEnum.adPersistXML);
             clsStream.Position = 0;
             AL3 clsAL3 = new AL3();
-            clsAL3.DataBuffer = Policy("HOME");
+            clsAL3.DataBuffer = sText;
             clsAL3.SetAL3DefinitionBytes((byte[])clsStream.Read(-1));
             clsAL3.ParseAL3String();
+            return clsAL3;
+        }
+
+        [Fact]
+        public void ParsesTypedValuesAddsAGroupAndSavesBackToText()
+        {
+            AL3 clsAL3 = Parsed(Policy("HOME"));
 
             Assert.Equal("HOME", clsAL3.LOB);
             Assert.Equal("NY", clsAL3.ControllingState);
@@ -83,6 +90,15 @@ namespace ZENNEZO.Tests
             Assert.Equal("1MHG 2TRG 5BPI 5BIS 9BIS 5BIS 3MTG ", sGroups);
             Assert.Equal("5BIS100   B100025BPIF10001    CACME WIDGETS", sData.TrimEnd());
             Assert.Contains("POL-10", sSaved);
+        }
+
+        [Fact]
+        public void AMonthAndYearDateReadsBackAsWritten()
+        {
+            AL3 clsAL3 = Parsed(Policy("HOME"));
+
+            clsAL3.ValueSet("F15BPI0001", "5BPI38", "07/01/2024");
+            Assert.Equal(new DateTime(2024, 7, 1), clsAL3.GetDate("F15BPI0001", "5BPI38"));
         }
 
         [Fact]
