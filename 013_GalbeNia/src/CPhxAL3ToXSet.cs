@@ -43,12 +43,10 @@ namespace GalbeNia
 			VBA.Collection colBaseXSetIDs = clsTransaction.GetBaseXSETIDS(clsXSet);
 			// The mapping and the code list were loaded for the base line of business when there is one.
 			string sLOB = (sBaseLOB ?? "").Length > 0 ? sBaseLOB : clsXSet.LOB;
-			string sKey;
-
 			// Each converted group leaves its XSetID in the AL3 reference list under its key, where
 			// its child groups find the row they belong to.
 			clsAL3.ClearReference();
-			while ((sKey = clsAL3.GetNextGroupKey()) != "")
+			foreach (string sKey in GroupKeysParentsFirst(clsAL3))
 			{
 				string sGroup = sKey.Substring(2, 4);
 				try
@@ -113,6 +111,42 @@ namespace GalbeNia
 				mclsExceptions.Add(clsAL3Errors.Item(i));
 			}
 			return mclsExceptions.Count == 0;
+		}
+
+		/// <summary>
+		/// The message's group keys, each after its parent's. The AL3 model's sort puts a group next
+		/// to its parent group, but a grandchild whose parent reference sorts lower comes before its
+		/// parent; such a key waits until its parent has been taken.
+		/// </summary>
+		private static List<string> GroupKeysParentsFirst(AL3 clsAL3)
+		{
+			List<string> aPending = new List<string>();
+			string sKey;
+			while ((sKey = clsAL3.GetNextGroupKey()) != "")
+			{
+				aPending.Add(sKey);
+			}
+			List<string> aKeys = new List<string>();
+			while (aPending.Count > 0)
+			{
+				int iPending = aPending.Count;
+				foreach (string sPending in aPending.ToArray())
+				{
+					string sParentKey = clsAL3.Parent(sPending);
+					if (sParentKey == sPending || !aPending.Contains(sParentKey))
+					{
+						aPending.Remove(sPending);
+						aKeys.Add(sPending);
+					}
+				}
+				// A loop of parent references: the rest keep their order.
+				if (aPending.Count == iPending)
+				{
+					aKeys.AddRange(aPending);
+					aPending.Clear();
+				}
+			}
+			return aKeys;
 		}
 
 		/// <summary>

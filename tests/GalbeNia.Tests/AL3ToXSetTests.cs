@@ -62,7 +62,11 @@ namespace GalbeNia.Tests
             {
                 sAL3 += Record("5CSI", "G1000" + (i + 2), "F15BPI0001", 60, asReasons[i]);
             }
-            sAL3 += Record("6ABC", "G10009", "F15BPI0001", 45, "COMPANY DATA");
+            return Parsed(sAL3 + Record("6ABC", "G10009", "F15BPI0001", 45, "COMPANY DATA"));
+        }
+
+        private static AL3 Parsed(string sAL3)
+        {
             Recordset rsDef = Table(new object[] { "GroupID", DataTypeEnum.adVarChar, 4, "Seq", DataTypeEnum.adVarChar, 3,
                     "FieldDef", DataTypeEnum.adInteger, 0, "GroupLength", DataTypeEnum.adInteger, 0 },
                 new object[] { "5BPI", "01", (31 << 18) | (25 << 8) | (4 << 4), 100 },
@@ -177,6 +181,23 @@ namespace GalbeNia.Tests
             Assert.Equal("New driver", rsReasons.Fields["ReasonDesc"].Value);
             rsReasons.Filter = "ReasonCd = 'R1'";
             Assert.Equal(0, rsReasons.RecordCount);
+        }
+
+        [Fact]
+        public void AGroupWhoseKeySortsBeforeItsParentsStillHangsUnderIt()
+        {
+            // The reason's prefix B1 sorts the group under it (sort key B15CSI...) before the reason (F15BPI...).
+            AL3 clsAL3 = Parsed(Record("2TRG", "", "", 40, "") + Record("5BPI", "F10001", "", 100, "PA-77".PadRight(25) + "NBS20240315     AUTOP")
+                + Record("5CSI", "B10002", "F15BPI0001", 60, "R1 Moved") + Record("6ABC", "B10009", "B15CSI0002", 45, "COMPANY DATA"));
+            CXSet clsXSet = PolicyXSet("");
+
+            Assert.True(new CPhxAL3ToXSet().Convert(clsAL3, "", clsXSet, Mapping(), StatusCodes(), Config()));
+
+            Recordset rsReasons = clsXSet.SuperNode("PolicyInfo.Reason");
+            Assert.Equal(1, rsReasons.RecordCount);
+            Recordset rsUnique = clsXSet.Node("CompanyUnique", "");
+            Assert.Equal(1, rsUnique.RecordCount);
+            Assert.Equal(rsReasons.Fields["XSetID"].Value.ToString(), rsUnique.Fields["refXSetID"].Value.ToString());
         }
 
         [Fact]
