@@ -78,7 +78,7 @@ namespace TalleVo
 					// Fire off when a calling programme passes the NodeDef file path.
 					// The Template path is assumed to be in a close working directory.
 					
-					if ((vNodeDef.ToString().Substring(vNodeDef.ToString().Length - 2, 1) != "\\"))
+					if ((vNodeDef.ToString().Substring(vNodeDef.ToString().Length - 1, 1) != "\\"))
 						{ msTemplatePath = vNodeDef + "\\"; }
 					else
 						{ msTemplatePath  = vNodeDef.ToString(); }
@@ -1424,18 +1424,19 @@ namespace TalleVo
 						switch (sValue.ToString().Length)
 						{
 							case 4 :
-								sValue = Convert.ToDateTime(sValue.ToString().Substring(0, 2) + "/20" + sValue.ToString().Substring(sValue.ToString().Length - 3, 2));
+								// MMyy
+								sValue = Convert.ToDateTime("20" + sValue.ToString().Substring(2, 2) + "/" + sValue.ToString().Substring(0, 2) + "/01");
 								break;
 							case 6 :
-								// Check to see what century we're in ... 1910 or 2010?
+								// yyMMdd. Check to see what century we're in ... 1910 or 2010?
 								if (Convert.ToInt32(sValue.ToString().Substring(0, 2)) > 10)
-									sValue = Convert.ToDateTime("19" + sValue.ToString().Substring(0, 2) + "/" + sValue.ToString().Substring(3, 2) + "/" + sValue.ToString().Substring(sValue.ToString().Length - 3, 2));
+									sValue = Convert.ToDateTime("19" + sValue.ToString().Substring(0, 2) + "/" + sValue.ToString().Substring(2, 2) + "/" + sValue.ToString().Substring(sValue.ToString().Length - 2, 2));
 								else
-									sValue = Convert.ToDateTime("20" + sValue.ToString().Substring(0, 2) + "/" + sValue.ToString().Substring(3, 2) + "/" + sValue.ToString().Substring(sValue.ToString().Length - 3, 2));
+									sValue = Convert.ToDateTime("20" + sValue.ToString().Substring(0, 2) + "/" + sValue.ToString().Substring(2, 2) + "/" + sValue.ToString().Substring(sValue.ToString().Length - 2, 2));
 								break;
 							case 8 :
-								// Change to mm/dd/yy format
-								sValue = Convert.ToDateTime(sValue.ToString().Substring(0, 4) + "/" + sValue.ToString().Substring(5, 2) + "/" + sValue.ToString().Substring(sValue.ToString().Length - 3, 2));
+								// yyyyMMdd
+								sValue = Convert.ToDateTime(sValue.ToString().Substring(0, 4) + "/" + sValue.ToString().Substring(4, 2) + "/" + sValue.ToString().Substring(sValue.ToString().Length - 2, 2));
 								break;
 						}
 						break;
@@ -1621,9 +1622,9 @@ namespace TalleVo
 						// Date
 						if (DateTime.TryParse(sValue + string.Empty, out t))
 						{
-							string sDate = String.Format("{0:yyyyMMdd}", t);
-							// Keeps the rightmost iLen characters of yyyyMMdd; iLen 6 gives
-							// yyMMdd.
+							// A 4-character field takes MMyy, as it is read; otherwise keeps the rightmost
+							// iLen characters of yyyyMMdd (iLen 6 gives yyMMdd).
+							string sDate = String.Format(iLen == 4 ? "{0:MMyy}" : "{0:yyyyMMdd}", t);
 							sValue = sDate.Substring(sDate.Length - ((int) iLen), ((int) iLen));
 
 						}
@@ -1662,7 +1663,9 @@ namespace TalleVo
 
 					case 5 :
 						// Bool
-						if ((bool) sValue)
+						// The field's column is a small integer (or a Boolean): nonzero or "True" is yes.
+						bool bValue;
+						if (bool.TryParse(sValue.ToString(), out bValue) ? bValue : Convert.ToDouble(sValue) != 0)
 							sValue = "Y";
 						else
 							sValue = "N";

@@ -32,7 +32,7 @@ internal static class XSetFixture
     }
 
     /// <summary>Builds the XSet the way the program does: recordsets in, bytes out and back.</summary>
-    public static CXSet Build(CXDB db, string sSourceType = "S")
+    public static CXSet Build(CXDB db, string sSourceType = "S", string sCompanyUniqueData = "AB0042")
     {
         Assert(db.Initialize(NodeDef()));
         VBA.Collection col = db.CreateVBACollection();
@@ -54,7 +54,7 @@ internal static class XSetFixture
         Recordset idref = Node("IDNodeName", DataTypeEnum.adVarChar, 30, "IdXSETID", DataTypeEnum.adInteger, 0,
             "IDRefNodeName", DataTypeEnum.adVarChar, 30, "IdRefXSETID", DataTypeEnum.adInteger, 0);
         Recordset cu = Node("GroupName", DataTypeEnum.adVarChar, 30, "RawData", DataTypeEnum.adVarChar, 200);
-        Row(cu, CU, DBNull.Value, POLICY, 0, false, "GRP1", new string('H', 30) + "AB0042");
+        Row(cu, CU, DBNull.Value, POLICY, 0, false, "GRP1", new string('H', 30) + sCompanyUniqueData);
 
         foreach (var pair in new object[][] { new object[] { policy, "Policy" }, new object[] { remarks, "Remarks" },
                                               new object[] { idref, "IdRef" }, new object[] { cu, "CompanyUnique" } })

@@ -11,16 +11,18 @@ public class XSetTests
     {
         CXDB db = new CXDB();
         CXSet template = Build(db);
-        string sDir = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "xdb" + Guid.NewGuid().ToString("N"));
+        // A folder of one letter, named as the product names folders (MONO_IOMAP maps the backslash).
+        string sRoot = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "xdb" + Guid.NewGuid().ToString("N"));
+        string sDir = System.IO.Path.Combine(sRoot, "q");
         System.IO.Directory.CreateDirectory(sDir);
         NodeDef().Save(System.IO.Path.Combine(sDir, "NodeDef.xst"), PersistFormatEnum.adPersistADTG);
         Assert.True(db.SaveXSet(template, System.IO.Path.Combine(sDir, "AUTOP.xsr")));
 
         CXDB fromFolder = new CXDB();
-        Assert.True(fromFolder.Initialize(sDir));
+        Assert.True(fromFolder.Initialize(sRoot + "\\q"));
         CXSet xset = fromFolder.CreateXSet("AUTOP");
         Assert.Null(fromFolder.CreateXSet("HOME"));
-        System.IO.Directory.Delete(sDir, true);
+        System.IO.Directory.Delete(sRoot, true);
         Assert.Equal("P-1", xset.Field(POLICY, "PolicyNumber").Value);
         Assert.Equal("Bob", xset.Field(DRIVER2, "Name").Value);
     }
@@ -210,5 +212,29 @@ public class XSetTests
         CXSet saved = db.BytesToXSet(db.XSetToBytes(xset));
         Assert.Equal(new string('H', 30) + "AB0077", saved.Field(CU, "RawData").Value);
         Assert.Throws<Exception>(() => db.CreateCompanyUnique(xset, def));
+    }
+
+    [Fact]
+    public void CompanyUniqueDatesAndYesNoFieldsReadAndSaveAsStored()
+    {
+        CXDB db = new CXDB();
+        CXSet xset = Build(db, "A", "0724" + "100315" + "20240316" + "Y");
+        Recordset def = Open(new object[] { "GroupID", DataTypeEnum.adVarChar, 10, "FieldName", DataTypeEnum.adVarChar, 30,
+            "FieldType", DataTypeEnum.adSmallInt, 0, "FieldStart", DataTypeEnum.adInteger, 0, "FieldLength", DataTypeEnum.adInteger, 0,
+            "FieldDecimal", DataTypeEnum.adInteger, 0, "GroupLength", DataTypeEnum.adInteger, 0 });
+        Row(def, "GRP1", "MonthYear", 2, 0, 4, 0, 19);
+        Row(def, "GRP1", "Short", 2, 4, 6, 0, 19);
+        Row(def, "GRP1", "Long", 2, 10, 8, 0, 19);
+        Row(def, "GRP1", "Flag", 5, 18, 1, 0, 19);
+        Assert.True(db.CreateCompanyUnique(xset, def));
+
+        Recordset group = xset.Node("GRP1", "");
+        Assert.Equal(new DateTime(2024, 7, 1), group.Fields["MonthYear"].Value);
+        Assert.Equal(new DateTime(2010, 3, 15), group.Fields["Short"].Value);
+        Assert.Equal(new DateTime(2024, 3, 16), group.Fields["Long"].Value);
+        Assert.True(Convert.ToBoolean(group.Fields["Flag"].Value));
+
+        CXSet saved = db.BytesToXSet(db.XSetToBytes(xset));
+        Assert.Equal(new string('H', 30) + "0724" + "100315" + "20240316" + "Y", saved.Field(CU, "RawData").Value);
     }
 }
