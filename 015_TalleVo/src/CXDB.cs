@@ -1703,9 +1703,9 @@ namespace TalleVo
 				object tofind = msCUNodeID;
 				rsCUGroup = (ADODB.Recordset) colNode.Item(ref tofind);
 
-				// Create header/CU Lists
-				tmp1 = sCUIDs.Substring(2).Split(',');
-				tmp2 = sCUChapters.Substring(2).Split(',');
+				// Create header/CU Lists (built with a leading and a trailing separator)
+				tmp1 = sCUIDs.Substring(1, sCUIDs.Length - 2).Split(',');
+				tmp2 = sCUChapters.Substring(1, sCUChapters.Length - 2).Split(',');
 
 				//Count thru each definition
 				for (int i = 0; i <= int.Parse(tmp1.GetUpperBound(0).ToString()); i++) 

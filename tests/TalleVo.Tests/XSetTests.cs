@@ -215,6 +215,25 @@ public class XSetTests
     }
 
     [Fact]
+    public void CompanyUniqueXmlConvertsToGroupFieldsAndBack()
+    {
+        CXDB db = new CXDB();
+        CXSet xset = Build(db, "X", "<GRP1><Code>AB</Code></GRP1>");
+        Recordset def = Open(new object[] { "GroupID", DataTypeEnum.adVarChar, 10, "FieldName", DataTypeEnum.adVarChar, 30,
+            "FieldType", DataTypeEnum.adSmallInt, 0, "FieldStart", DataTypeEnum.adInteger, 0, "FieldLength", DataTypeEnum.adInteger, 0,
+            "FieldDecimal", DataTypeEnum.adInteger, 0, "GroupLength", DataTypeEnum.adInteger, 0 });
+        Row(def, "GRP1", "Code", 4, 0, 2, 0, 2);
+        Assert.True(db.CreateCompanyUnique(xset, def));
+        Recordset group = xset.Node("GRP1", "");
+        Assert.Equal("AB", group.Fields["Code"].Value);
+
+        group.Fields["Code"].Value = "CD";
+        group.Update();
+        CXSet saved = db.BytesToXSet(db.XSetToBytes(xset));
+        Assert.Contains("<Code>CD</Code>", saved.Node("CompanyUnique", "").Fields["RawData"].Value.ToString());
+    }
+
+    [Fact]
     public void CompanyUniqueDatesAndYesNoFieldsReadAndSaveAsStored()
     {
         CXDB db = new CXDB();
