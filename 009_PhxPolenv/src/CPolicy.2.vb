@@ -215,7 +215,7 @@ Partial Public Class CPolicy
         ' When no identifier is found, the plan runs unchanged.
         If sLOB.Length > 0 Then
             sPlan = sPlan.Replace(sLOB, sSliceID)
-            sPlan = sPlan.Replace("A" & sSliceID & "#               " & vbNewLine, "") 'if we add a row and dont replace we leave a line of # out of the file and cxset doesnt like that.
+            sPlan = sPlan.Replace("A" & sSliceID & "#               " & vbLf, "") 'if we add a row and dont replace we leave a line of # out of the file and cxset doesnt like that.
             sPlan = sPlan.Replace(sSliceID & "#", sSliceID & " ") 'if we padded the LOB as being replaced with extra spaces this could happen. trim them.
         End If
 

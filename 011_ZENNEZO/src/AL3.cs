@@ -1642,10 +1642,9 @@ namespace ZENNEZO
                     
                     while (!mrsData.EOF)
                     {
-                        // The skip argument is varRecordcount - 1, taken from the last matching
-                        // bookmark. This assumes bookmarks are sequential integers, because of the
-                        // (int) cast below.
-                        mrsData.Find("Parent LIKE '" + strParent + "%'", 0, SearchDirectionEnum.adSearchForward, varRecordcount - 1);
+                        // Searches from the current row: the row itself first, then, after a match
+                        // without data, from the row after it (MoveNext below).
+                        mrsData.Find("Parent LIKE '" + strParent + "%'", 0, SearchDirectionEnum.adSearchForward, BookmarkEnum.adBookmarkCurrent);
                         if (!mrsData.EOF)
                         {
                             // Any child longer than 30 characters counts as having data, even if

@@ -102,6 +102,19 @@ namespace ZENNEZO.Tests
         }
 
         [Fact]
+        public void SaveEndsWhenNoChildRowHasData()
+        {
+            AL3 clsAL3 = Parsed(Lines(Header("C1", "1"), Transaction("PCH", "3", "P"),
+                Group("5BPI", 130, 11, "F10001", 31, "POL-9", 72, "HOME"),
+                Group("5BIS", 30, 11, "B10001", 17, "5BPIF10001"),
+                Trailer()));
+
+            var tskSave = System.Threading.Tasks.Task.Run(() => clsAL3.SaveString("", ""));
+            Assert.True(tskSave.Wait(10000));
+            Assert.Contains("POL-9", tskSave.Result);
+        }
+
+        [Fact]
         public void OpenAL3FileTakesLineOfBusinessAndStateFromTheFile()
         {
             string sFile = TempFile(Policy("FLOOD"));
