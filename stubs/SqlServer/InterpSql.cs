@@ -41,6 +41,14 @@ namespace SqlServer
                         return;
                     }
                 case "GRANT": case "DENY": case "REVOKE": case "WAITFOR": return;
+                case "BACKUP": // BACKUP DATABASE name TO DISK = 'file': a copy of the catalog's file, made by SQLite
+                    {
+                        string file = Conv.ToStr(Eval(t.GetRange(6, 1)));
+                        System.IO.File.Delete(file);
+                        using (var c = Server.Open(t[2].K == TK.Var ? Conv.ToStr(Eval(t.GetRange(2, 1))) : t[2].Text))
+                        using (var cmd = new SqliteCommand("VACUUM INTO @f", c)) { cmd.Parameters.AddWithValue("@f", file); cmd.ExecuteNonQuery(); }
+                        return;
+                    }
             }
             throw new TSqlError(102, "Incorrect syntax near '" + (t.Count > 0 ? t[0].Text : "") + "'.");
         }

@@ -147,7 +147,7 @@ namespace SqlServer
         static readonly HashSet<string> StartKw = new HashSet<string>(StringComparer.OrdinalIgnoreCase) {
             "SELECT","INSERT","UPDATE","DELETE","DECLARE","SET","IF","ELSE","WHILE","BEGIN","END","RETURN","EXEC","EXECUTE",
             "PRINT","RAISERROR","THROW","CREATE","DROP","ALTER","TRUNCATE","USE","COMMIT","ROLLBACK","SAVE","BREAK","CONTINUE",
-            "WITH","MERGE","KILL","OPEN","FETCH","CLOSE","DEALLOCATE","GOTO","WAITFOR","GRANT","DENY","REVOKE" };
+            "WITH","MERGE","KILL","BACKUP","OPEN","FETCH","CLOSE","DEALLOCATE","GOTO","WAITFOR","GRANT","DENY","REVOKE" };
 
         readonly List<Tok> t; int i;
         public Parser(List<Tok> toks) { t = toks; }
