@@ -104,13 +104,13 @@ Public Class CBackupRestoreHelper
         'get registry key to try
         Dim sReg As String = GetDatabaseTempDBDir()
         ' Nothing only happens when the registry key itself is missing. A missing value gives "",
-        ' which combines into the relative path "Partner XE Backup\", resolved against the working
-        ' directory.
+        ' which combines into the relative path "Partner XE Backup" and a separator, resolved
+        ' against the working directory.
         If sReg Is Nothing Then
             Throw New Exception("CBackupRestoreHelper.DBBackupDirectoryPath: no registry key for database temp directory.")
         Else
-            ' The trailing backslash lets callers append a file name directly.
-            sRetVal = Path.Combine(sReg, "Partner XE Backup\")
+            ' The trailing separator lets callers append a file name directly.
+            sRetVal = Path.Combine(sReg, BACKUP_DIR & Path.DirectorySeparatorChar)
         End If
 
         'attempt to check for existence of the directory.
@@ -134,7 +134,7 @@ Public Class CBackupRestoreHelper
         If sReg Is Nothing Then
             Throw New Exception("CBackupRestoreHelper.RemoteBackupDirectoryPath: no registry key for server temp directory.")
         Else
-            sRetVal = Path.Combine(sReg, "Partner XE Backup\")
+            sRetVal = Path.Combine(sReg, BACKUP_DIR & Path.DirectorySeparatorChar)
         End If
 
         'attempt to check for existence of the directory.
