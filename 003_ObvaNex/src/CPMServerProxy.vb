@@ -65,6 +65,7 @@ Friend Class CPMServerProxy
     msAddress = sAddress
     miPortNum = iPortNum
     miProxyTimeout = CServerSettings.ProcessManagerProxyTimeout
+    mclsRemoteServer = CType(Activator.GetObject(GetType(IPMServer), "tcp://" & sAddress & ":" & iPortNum & "/PMServer.rem"), IPMServer)
   End Sub
 
   Public Sub ReleaseQueue() Implements IPMServer.ReleaseQueue
