@@ -307,6 +307,11 @@ CREATE TABLE PMWorkerServer (
 )
 GO
 
+-- The service on this machine (ProcessManager.exe): it finds its row by the registry value
+-- ProcessManagerListenerAddress and serves on its port, where the server's CPMServerProxy reaches it.
+INSERT INTO PMWorkerServer (PMWorkerServerID, Address, ListenerPortNum) VALUES (1, '127.0.0.1', 8501)
+GO
+
 -- Returns the new PMRequestID.
 CREATE PROCEDURE sPM_AddRequest
     @AgencyID int,
