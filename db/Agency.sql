@@ -30,7 +30,8 @@ CREATE TABLE Enterprise (
     CDKey varchar(50) NULL,
     LicenseKey varchar(50) NULL,
     DefaultHomePath varchar(255) NULL,
-    ProfileID int NULL
+    ProfileID int NULL,
+    ReminderDays smallint NOT NULL DEFAULT 0
 )
 GO
 
@@ -253,3 +254,125 @@ CREATE TABLE PolTracking (
 )
 GO
 -- ===== END shared tables =====
+-- ===== BEGIN shared: notes, to-do lists and reminders (008 CNotes and CCalendar; the desktop, marketing and the
+-- policy imports read and copy notes too) =====
+
+-- Note types. The code reads 'Client' and 'Prospect' by description; NoteTypeCd is the one-letter code
+-- the note list is filtered on.
+CREATE TABLE NoteType (
+    NoteTypeID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    NoteTypeCd char(1) NULL,
+    NoteTypeDescription varchar(50) NOT NULL
+)
+GO
+
+INSERT INTO NoteType (NoteTypeCd, NoteTypeDescription) VALUES ('C', 'Client')
+INSERT INTO NoteType (NoteTypeCd, NoteTypeDescription) VALUES ('P', 'Prospect')
+GO
+
+-- Titles of to-do lists (by source), each with the steps a new list of that title starts with.
+CREATE TABLE NoteTitle (
+    NoteTitleID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    EntityID int NOT NULL,
+    Title varchar(80) NOT NULL,
+    NoteSteps int NULL,
+    Source int NULL
+)
+GO
+
+CREATE TABLE NoteStepTemplate (
+    NoteStepTemplateID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    NoteTitleID int NOT NULL,
+    StepDescription varchar(50) NULL,
+    SortOrder tinyint NULL
+)
+GO
+
+-- A note or to-do list (NoteTitleID set) of a party (OwnerID: a client's or prospect's ProfileID, a company
+-- group ...), about RefID (the owner itself, a policy ...).
+CREATE TABLE Note (
+    NoteID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    EntityID int NULL,
+    NoteTitleID int NULL,
+    OwnerID int NULL,
+    RefID int NULL,
+    NoteTypeID int NULL,
+    NoteSubType varchar(10) NULL,
+    SubTitle varchar(80) NULL,
+    AllowClearOnDownload int NOT NULL DEFAULT 0,
+    Added_EmployeeID int NULL,
+    AddedTS datetime NOT NULL,
+    Updated_EmployeeID int NULL,
+    UpdatedTS datetime NULL
+)
+GO
+
+-- The steps of a to-do list: StatusID 1 completed, 2 open.
+CREATE TABLE NoteStep (
+    NoteStepID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    NoteID int NOT NULL,
+    NoteStepTemplateID int NULL,
+    StepDescription varchar(50) NULL,
+    StatusID tinyint NOT NULL DEFAULT 2,
+    Comments varchar(255) NULL,
+    SortOrder tinyint NULL,
+    CompletedTS datetime NULL
+)
+GO
+
+-- The employees a note is assigned to, each with a reminder: an appointment on the employee's calendar
+-- (the employees notified of an appointment are assigned to the appointment's note).
+CREATE TABLE NoteAssignment (
+    NoteAssignmentID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    NoteID int NOT NULL,
+    Assigned_EmployeeID int NOT NULL,
+    AppointmentID int NULL,
+    ReminderDesc varchar(80) NULL,
+    PriorityInd tinyint NOT NULL DEFAULT 0,
+    AssignTS datetime NULL
+)
+GO
+
+-- The note's history: its text and what was done to it (NoteActionTypeID 1 assigned employees, 6 text).
+CREATE TABLE NoteHistory (
+    NoteHistoryID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    NoteID int NOT NULL,
+    Added_EmployeeID int NULL,
+    NoteActionTypeID int NULL,
+    Content varchar(5000) NULL,
+    AddedTS datetime NOT NULL
+)
+GO
+-- ===== END shared: notes =====
+-- ===== BEGIN shared: unique data and unique coverage codes =====
+
+-- The unique data fields an entity defines, and each party's values of them (008 CProfile saves a party's
+-- unique data; the letter editor merges it).
+CREATE TABLE UniqueDataField (
+    UniqueDataFieldID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    EntityID int NOT NULL,
+    FieldName varchar(50) NOT NULL,
+    SortOrder int NULL
+)
+GO
+
+CREATE TABLE ProfileUniqueData (
+    ProfileUniqueDataID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    ProfileID int NOT NULL,
+    UniqueDataFieldID int NOT NULL,
+    FieldValue varchar(255) NULL
+)
+GO
+
+-- A company's own coverage codes by line of business and state, with their descriptions (008 CTemplateManager
+-- keeps them; 009's policy summaries look the descriptions up through sPOL_LookupCovDesc).
+CREATE TABLE UniqueCovCd (
+    UniqueCovCdID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    LOBCd varchar(10) NOT NULL,
+    CovCd varchar(10) NOT NULL,
+    CovDesc varchar(100) NULL,
+    CompanyProfileID int NOT NULL DEFAULT 0,
+    StateCd varchar(2) NULL
+)
+GO
+-- ===== END shared: unique data and unique coverage codes =====
