@@ -953,7 +953,7 @@ Public Class CCalendar
 
                             drEmployees = GetEmployees(CInt(.Fields(FLD_NAME_APPOINTMENTID).Value), True)
                             Try
-                                .Fields("AttendeesList").Value = BuildEmployeesList(drEmployees, "ProfileID", iNoteID, FLD_NAME_APPOINTMENTID)
+                                .Fields("AttendeesList").Value = BuildEmployeesList(drEmployees, "EmployeeID", iNoteID, FLD_NAME_APPOINTMENTID)
                             Finally
                                 If Not (drEmployees Is Nothing) Then drEmployees.Dispose()
                             End Try
