@@ -64,6 +64,183 @@ Public Class NotesTests
         Assert.Equal("Notes Client One", ServerFixture.Rows(CallOK(iClientID, NOTES, 12, iClient, "Client").DeSerializeParamData())(0)("Caption"))
     End Sub
 
+    <Fact>
+    Public Sub ToDoListTitleIsSavedAndListedWithItsTemplateSteps()
+        Dim iClientID As Integer = mclsServer.AddSession(1302, NewEmployee("Tia Titles"), "NOTES2")
+
+        Dim clsSaved = ServerFixture.Rows(CallOK(iClientID, NOTES, 7, "1", "Quote follow-up", 1).DeSerializeParamData())
+        Dim iTitleID As Integer = CInt(clsSaved(0)("NoteTitleID"))
+        mclsServer.Execute("Agency", "INSERT INTO NoteStepTemplate (NoteTitleID, StepDescription, SortOrder) VALUES " & _
+            "(@ID, 'Send the quote', 2), (@ID, 'Ask for the renewal date', 1)", "@ID", iTitleID)
+
+        ' The handler saves titles of source 3.
+        Assert.Contains(iTitleID, ServerFixture.Rows(CallOK(iClientID, NOTES, 6, 1, 3).DeSerializeParamData()).Select(Function(r) CInt(r("NoteTitleID"))))
+        Assert.Equal({"Ask for the renewal date", "Send the quote"}, _
+                     ServerFixture.Rows(CallOK(iClientID, NOTES, 10, 1, 0, iTitleID).DeSerializeParamData()).Select(Function(r) CStr(r("Steps"))))
+    End Sub
+
+    <Fact>
+    Public Sub MessageIsConvertedToAClientNoteAndCopiedToAnotherClient()
+        Dim iEmployee As Short = NewEmployee("Cora Converter")
+        Dim iClientID As Integer = mclsServer.AddSession(1303, iEmployee, "NOTES3")
+        Dim iClient As Integer = NewProfile(1, "Convert Client")
+        Dim iOtherClient As Integer = NewProfile(1, "Copy Client")
+        Dim iNoteID As Integer = NewNote(0, "Rate change notice", "Rates go up in May.")
+        mclsServer.Execute("Agency", "INSERT INTO NoteStep (NoteID, StepDescription, StatusID, SortOrder) VALUES (@ID, 'Tell the client', 2, 1)", "@ID", iNoteID)
+
+        Dim clsBag As CRPCBag = LongsBag(1, iNoteID, NoteTypeID("Client"), iClient, iClient)
+        clsBag.AddString("Converted from a message")
+        Assert.True(ServerFixture.Bag(CallOK(iClientID, NOTES, 4, clsBag)).GetBoolean())
+        Assert.Equal({iNoteID}, ServerFixture.Rows(CallOK(iClientID, NOTES, 1, 1, iClient, "C").DeSerializeParamData()).Select(Function(r) CInt(r("NoteID"))))
+
+        Dim iCopyID As Integer = CInt(CallOK(iClientID, NOTES, 15, 1, iNoteID, iOtherClient, iOtherClient, NoteTypeID("Client"), CInt(iEmployee)).DeSerializeParamData())
+        Dim clsCopy = ServerFixture.Rows(CallOK(iClientID, NOTES, 1, 1, iOtherClient, "C").DeSerializeParamData())
+        Assert.Equal({iCopyID & ":Rate change notice"}, clsCopy.Select(Function(r) r("NoteID") & ":" & CStr(r("SubTitle"))))
+        Dim colCopy As Collection = ServerFixture.Bag(CallOK(iClientID, NOTES, 2, LongsBag(1, iCopyID))).GetRSCollection()
+        Assert.Equal({"Tell the client"}, ServerFixture.Rows(colCopy(3)).Select(Function(r) CStr(r("Steps"))))
+        Assert.Equal({"Rates go up in May.", "Converted from a message"}, ServerFixture.Rows(colCopy(4)).Select(Function(r) CStr(r("Content"))))
+
+        ' There is no note to copy: no new note.
+        Assert.Equal(0, CInt(CallOK(iClientID, NOTES, 15, 1, 999999, iOtherClient, iOtherClient, NoteTypeID("Client"), CInt(iEmployee)).DeSerializeParamData()))
+    End Sub
+
+    <Fact>
+    Public Sub CompanyMessageIsReadWithItsCompanyAndText()
+        Dim iClientID As Integer = mclsServer.AddSession(1304, NewEmployee("Mia Messages"), "NOTES4")
+        Dim iGroupID As Integer = CInt(mclsServer.Row("Agency", "INSERT INTO CompanyGroup (ProfileID) VALUES (@P); SELECT CAST(SCOPE_IDENTITY() AS int) AS ID", _
+            "@P", NewProfile(6, "Harbor Mutual Group"))("ID"))
+        Dim iNoteID As Integer = NewNote(iGroupID, "Underwriting guidelines", "New guidelines apply from June.")
+
+        Dim colMessage As Collection = ServerFixture.Bag(CallOK(iClientID, NOTES, 8, LongsBag(1, iNoteID))).GetRSCollection()
+
+        Dim clsHeader As Dictionary(Of String, Object) = ServerFixture.Rows(colMessage(1))(0)
+        Assert.Equal("Harbor Mutual Group: Underwriting guidelines", clsHeader("CompanyName") & ": " & clsHeader("SubTitle"))
+        Assert.Equal({"New guidelines apply from June."}, ServerFixture.Rows(colMessage(2)).Select(Function(r) CStr(r("Content"))))
+    End Sub
+
+    <Fact>
+    Public Sub EmployeeNotifiedOfAnAppointmentHasItAsANoteReminderUntilItIsRemoved()
+        Dim iOwner As Short = NewEmployee("Oscar Organizer")
+        Dim iNotified As Short = NewEmployee("Nina Notified")
+        Dim dtStart As Date = Date.Today.AddDays(2).AddHours(12)
+        Dim saAdded() As String = CStr(CallOK(mclsServer.AddSession(1305, iOwner, "NOTES5"), CALENDAR, 5, _
+            Appointment(iOwner, dtStart, "Renewal review", sNotified:=CStr(iNotified))).DeSerializeParamData()).Split(":"c)
+        Dim iAppointmentID As Integer = CInt(saAdded(0)), iNoteID As Integer = CInt(saAdded(2))
+        Dim iClientID As Integer = mclsServer.AddSession(1306, iNotified, "NOTES6")
+
+        Dim clsReminders = ServerFixture.Rows(CallOK(iClientID, NOTES, 14, 1, CInt(iNotified), dtStart.AddDays(1).ToString("MM/dd/yyyy")).DeSerializeParamData())
+        Assert.Equal({iNoteID & ":Renewal review"}, clsReminders.Select(Function(r) r("NoteID") & ":" & CStr(r("ReminderDesc"))))
+        Assert.Empty(ServerFixture.Rows(CallOK(iClientID, NOTES, 14, 1, CInt(iNotified), dtStart.AddDays(-1).ToString("MM/dd/yyyy")).DeSerializeParamData()))
+        Assert.Equal(iNoteID, CInt(ServerFixture.Rows(CallOK(iClientID, NOTES, 9, 0, iAppointmentID, CInt(iNotified)).DeSerializeParamData())(0)("NoteID")))
+
+        Assert.True(ServerFixture.Bag(CallOK(iClientID, NOTES, 5, LongsBag(1, iNoteID))).GetBoolean())
+        Assert.Empty(ServerFixture.Rows(CallOK(iClientID, NOTES, 14, 1, CInt(iNotified), dtStart.AddDays(1).ToString("MM/dd/yyyy")).DeSerializeParamData()))
+        Assert.IsType(Of Date)(mclsServer.Row("Agency", "SELECT DeletedDt FROM CALAppointment WHERE AppointmentID = @ID", "@ID", iAppointmentID)("DeletedDt"))
+
+        mclsServer.Execute("Agency", "UPDATE Enterprise SET ReminderDays = 3")
+        Assert.Equal(3, CInt(CallOK(iClientID, NOTES, 13, 1, 0).DeSerializeParamData()))
+    End Sub
+
+#End Region
+
+#Region " Calendar "
+
+    <Fact>
+    Public Sub AppointmentAddedForTomorrowIsFetchedForThatDayWithItsAttendee()
+        Dim iOwner As Short = NewEmployee("Paula Planner")
+        Dim iAttendee As Short = NewEmployee("Andy Attendee")
+        Dim iOwnerClient As Integer = mclsServer.AddSession(1310, iOwner, "CAL1")
+        Dim iAttendeeClient As Integer = mclsServer.AddSession(1311, iAttendee, "CAL2")
+        Dim dtDay As Date = Date.Today.AddDays(1)
+
+        Dim iAppointmentID As Integer = CInt(CStr(CallOK(iOwnerClient, CALENDAR, 5, _
+            Appointment(iOwner, dtDay.AddHours(12), "Quarterly review", CStr(iAttendee))).DeSerializeParamData()).Split(":"c)(0))
+
+        For Each iClientID As Integer In {iOwnerClient, iAttendeeClient}
+            Dim clsDay = ServerFixture.Rows(CallOK(iClientID, CALENDAR, 3, DateBytes(dtDay), DateBytes(dtDay.AddDays(1).AddSeconds(-1))).DeSerializeParamData())
+            Assert.Equal({iAppointmentID & ":Quarterly review:" & iAttendee}, _
+                         clsDay.Select(Function(r) r("AppointmentID") & ":" & CStr(r("Title")) & ":" & CStr(r("AttendeesList"))))
+        Next
+        Assert.Empty(ServerFixture.Rows(CallOK(iOwnerClient, CALENDAR, 3, DateBytes(dtDay.AddDays(1)), DateBytes(dtDay.AddDays(2))).DeSerializeParamData()))
+        Assert.Equal({iAppointmentID}, ServerFixture.Rows(CallOK(iAttendeeClient, CALENDAR, 10, CInt(iAttendee), DateBytes(dtDay), _
+            DateBytes(dtDay.AddDays(1))).DeSerializeParamData()).Select(Function(r) CInt(r("AppointmentID"))))
+    End Sub
+
+    <Fact>
+    Public Sub MeetingIsChangedThenDeclinedByItsAttendeeAndDeleted()
+        Dim iOwner As Short = NewEmployee("Marta Mover")
+        Dim iAttendee As Short = NewEmployee("Dan Decliner")
+        Dim iOwnerClient As Integer = mclsServer.AddSession(1312, iOwner, "CAL3")
+        Dim iAttendeeClient As Integer = mclsServer.AddSession(1313, iAttendee, "CAL4")
+        Dim dtDay As Date = Date.Today.AddDays(3)
+        Dim iAppointmentID As Integer = CInt(CStr(CallOK(iOwnerClient, CALENDAR, 5, _
+            Appointment(iOwner, dtDay.AddHours(9), "Kickoff", CStr(iAttendee))).DeSerializeParamData()).Split(":"c)(0))
+
+        ' Moved to the afternoon with the attendees as fetched.
+        Dim clsFetched As Dictionary(Of String, Object) = ServerFixture.Rows(CallOK(iOwnerClient, CALENDAR, 9, iAppointmentID).DeSerializeParamData())(0)
+        Dim clsChange As New CCalendar.CCalendarAppointment With {.Serialized = Appointment(iOwner, dtDay.AddHours(14), "Kickoff (moved)", CStr(clsFetched("AttendeesList")))}
+        clsChange.AppointmentID = iAppointmentID
+        CallOK(iOwnerClient, CALENDAR, 4, clsChange.Serialized)
+        Assert.Equal({"Kickoff (moved):" & iAttendee}, DayOf(iAttendeeClient, dtDay).Select(Function(r) CStr(r("Title")) & ":" & CStr(r("AttendeesList"))))
+
+        Assert.True(CBool(CallOK(iAttendeeClient, CALENDAR, 11, iAppointmentID).DeSerializeParamData()))
+        Assert.Empty(DayOf(iAttendeeClient, dtDay))
+        Assert.Equal({""}, DayOf(iOwnerClient, dtDay).Select(Function(r) CStr(r("AttendeesList"))))
+
+        CallOK(iOwnerClient, CALENDAR, 6, iAppointmentID)
+        Assert.Empty(DayOf(iOwnerClient, dtDay))
+    End Sub
+
+    <Fact>
+    Public Sub RecurringAppointmentIsListedWithItsRecurrenceAndReminderUntilItNoLongerRecurs()
+        Dim iOwner As Short = NewEmployee("Rita Repeat")
+        Dim iClientID As Integer = mclsServer.AddSession(1314, iOwner, "CAL5")
+        Dim dtStart As Date = Date.Today.AddDays(1).AddHours(12)
+        Dim clsAppointment As New CCalendar.CCalendarAppointment With {.Serialized = Appointment(iOwner, dtStart, "Weekly standup")}
+        With clsAppointment
+            .Reoccurring = True
+            .PatternCode = CCalendar.CCalendarAppointment.enumCalPatternCode.calRepeatWeekly
+            .Every = 1
+            .EndDate = Date.Today.AddDays(60)
+            .ReminderCode = CCalendar.CCalendarAppointment.enumCalReminderCode.calReminderDays
+            .ReminderValue = 1
+        End With
+
+        Dim saAdded() As String = CStr(CallOK(iClientID, CALENDAR, 5, clsAppointment.Serialized).DeSerializeParamData()).Split(":"c)
+        Dim iAppointmentID As Integer = CInt(saAdded(0))
+
+        Assert.Equal({saAdded(1) & ":1:1"}, ServerFixture.Rows(CallOK(iClientID, CALENDAR, 2).DeSerializeParamData()) _
+                     .Select(Function(r) r("RecurrenceID") & ":" & r("PatternCde") & ":" & r("Every")))
+        Assert.Equal({iAppointmentID}, ServerFixture.Rows(CallOK(iClientID, CALENDAR, 1).DeSerializeParamData()).Select(Function(r) CInt(r("AppointmentID"))))
+        Assert.Equal({iAppointmentID}, DayOf(iClientID, dtStart.Date.AddDays(7)).Select(Function(r) CInt(r("AppointmentID"))))
+
+        clsAppointment.AppointmentID = iAppointmentID
+        clsAppointment.RecurrenceID = CInt(saAdded(1))
+        clsAppointment.Reoccurring = False
+        CallOK(iClientID, CALENDAR, 4, clsAppointment.Serialized)
+        Assert.Empty(ServerFixture.Rows(CallOK(iClientID, CALENDAR, 2).DeSerializeParamData()))
+        Assert.Empty(DayOf(iClientID, dtStart.Date.AddDays(7)))
+    End Sub
+
+    <Fact>
+    Public Sub AppointmentIsFetchedByTheNoteOfItsNotifiedEmployeesAndByThatNotesClient()
+        Dim iOwner As Short = NewEmployee("Nadia Notifier")
+        Dim iNotified As Short = NewEmployee("Otto Other")
+        Dim iClientID As Integer = mclsServer.AddSession(1315, iOwner, "CAL6")
+        Dim saAdded() As String = CStr(CallOK(iClientID, CALENDAR, 5, _
+            Appointment(iOwner, Date.Today.AddDays(4).AddHours(10), "Claim visit", sNotified:=CStr(iNotified))).DeSerializeParamData()).Split(":"c)
+        Dim iNoteID As Integer = CInt(saAdded(2))
+
+        Dim clsByNote = ServerFixture.Rows(CallOK(iClientID, CALENDAR, 8, iNoteID).DeSerializeParamData())
+        Assert.Equal({saAdded(0) & ":" & iNotified & ":" & iNoteID}, _
+                     clsByNote.Select(Function(r) r("AppointmentID") & ":" & CStr(r("NotifiedOthersList")) & ":" & r("NoteID")))
+
+        ' The note made a client's note.
+        Dim iClient As Integer = NewProfile(1, "Visited Client")
+        mclsServer.Execute("Agency", "UPDATE Note SET OwnerID = @Client WHERE NoteID = @ID", "@Client", iClient, "@ID", iNoteID)
+        Assert.Equal({CInt(saAdded(0))}, ServerFixture.Rows(CallOK(iClientID, CALENDAR, 7, iClient).DeSerializeParamData()).Select(Function(r) CInt(r("AppointmentID"))))
+    End Sub
+
 #End Region
 
 #Region " Helpers "
@@ -78,6 +255,35 @@ Public Class NotesTests
     Private Function NewProfile(ByVal iClass As Integer, ByVal sName As String) As Integer
         Return CInt(mclsServer.Row("Agency", "INSERT INTO Profile (ProfileClassID, Name) VALUES (@Class, @Name); " & _
             "SELECT CAST(SCOPE_IDENTITY() AS int) AS ID", "@Class", iClass, "@Name", sName)("ID"))
+    End Function
+
+    ''' <summary>A note of the owner (a company group, or none) with its text, added as the policy imports add messages.</summary>
+    Private Function NewNote(ByVal iOwnerID As Integer, ByVal sSubTitle As String, ByVal sText As String) As Integer
+        Dim iNoteID As Integer = CInt(mclsServer.Row("Agency", "INSERT INTO Note (EntityID, OwnerID, SubTitle, AddedTS) VALUES (1, @Owner, @Sub, GETUTCDATE()); " & _
+            "SELECT CAST(SCOPE_IDENTITY() AS int) AS ID", "@Owner", iOwnerID, "@Sub", sSubTitle)("ID"))
+        mclsServer.Execute("Agency", "INSERT INTO NoteHistory (NoteID, NoteActionTypeID, Content, AddedTS) VALUES (@ID, 6, @Text, GETUTCDATE())", _
+            "@ID", iNoteID, "@Text", sText)
+        Return iNoteID
+    End Function
+
+    ''' <summary>An appointment packet of the owner: a meeting when it has attendees, notifying others when named.</summary>
+    Private Shared Function Appointment(ByVal iOwner As Integer, ByVal dtStart As Date, ByVal sTitle As String, _
+            Optional ByVal sAttendees As String = "", Optional ByVal sNotified As String = "") As Byte()
+        Dim clsAppointment As New CCalendar.CCalendarAppointment With {.EmployeeID = iOwner, .CreatedBy = iOwner, .StartDate = dtStart, _
+            .Duration = 60, .Title = sTitle, .Description = "", .Location = "", .AttendeesList = sAttendees, .MeetingInd = sAttendees <> "", _
+            .NotifiedOthersList = sNotified, .NotifiedOthers = sNotified <> ""}
+        Return clsAppointment.Serialized
+    End Function
+
+    Private Shared Function DateBytes(ByVal dtValue As Date) As Byte()
+        Dim bytaDate(5) As Byte
+        CPhxCommUtil.DateToBytes(dtValue, bytaDate, 0)
+        Return bytaDate
+    End Function
+
+    ''' <summary>The session employee's appointments of the day.</summary>
+    Private Function DayOf(ByVal iClientID As Integer, ByVal dtDay As Date) As List(Of Dictionary(Of String, Object))
+        Return ServerFixture.Rows(CallOK(iClientID, CALENDAR, 3, DateBytes(dtDay), DateBytes(dtDay.AddDays(1).AddSeconds(-1))).DeSerializeParamData())
     End Function
 
     Private Function NoteTypeID(ByVal sDescription As String) As Integer
