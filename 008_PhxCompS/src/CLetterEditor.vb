@@ -575,7 +575,7 @@ NextInt:
             Next iLoop1
             If Not bCallUniqueData Then Return bSuccess
             If sResolveID = "" Then sResolveID = "C"
-            sCurResolveID = "EXEC sLE_GetUniqueData " & CStr(iEntityID) & ",sLevel," & NumericIDList(sResolveIDList)
+            sCurResolveID = "EXEC sLE_GetUniqueData " & CStr(iEntityID) & ",'" & sResolveID & "','" & NumericIDList(sResolveIDList) & "'"
             'Get the resolved fields
             rsTemp = mclsAgency.DatabaseProxy.OpenADORecordset(sCurResolveID, False)
             If rsTemp.EOF Then Return bSuccess
