@@ -441,7 +441,7 @@ Public Class CTemplateManager
             .Parameters(.Parameters.Count - 1).Value = sCatagory
         End With
 
-        mclsAgency.DatabaseProxy.ExecuteNonQuery(cmd)
+        iReturn = mclsAgency.DatabaseProxy.ExecuteScalar(cmd)
         Return iReturn
     End Function
 
