@@ -1005,7 +1005,7 @@ END
 GO
 
 -- The parties of a class (C client, I individual, K contact, B bank, V vendor, G company group, N company,
--- SK sub-contact) in the ID list (and in the search list, when given), by ID.
+-- SK sub-contact) in the ID list (and in the search list, when there is one), by ID.
 CREATE PROCEDURE sLE_Profile
     @EntityID int,
     @ProfileClass varchar(2),
@@ -1017,7 +1017,7 @@ BEGIN
     SELECT P.ProfileID AS ID, P.*
     FROM vLE_Profile P
     WHERE ',' + REPLACE(@IDList, ' ', '') + ',' LIKE '%,' + CAST(P.ProfileID AS varchar(10)) + ',%'
-        AND (@SearchList IS NULL OR ',' + REPLACE(@SearchList, ' ', '') + ',' LIKE '%,' + CAST(P.ProfileID AS varchar(10)) + ',%')
+        AND (COALESCE(@SearchList, '') = '' OR ',' + REPLACE(@SearchList, ' ', '') + ',' LIKE '%,' + CAST(P.ProfileID AS varchar(10)) + ',%')
         AND ((@ProfileClass = 'C' AND P.ProfileClassID = 1) OR (@ProfileClass = 'I' AND P.ProfileClassID IN (3, 8, 9))
             OR (@ProfileClass = 'K' AND P.ProfileClassID = 2) OR (@ProfileClass = 'B' AND P.ProfileClassID = 5)
             OR (@ProfileClass = 'V' AND P.ProfileClassID = 4) OR (@ProfileClass = 'G' AND P.ProfileClassID = 6)
@@ -1025,7 +1025,7 @@ BEGIN
 END
 GO
 
--- The policies in the ID list (and in the search list, when given), by ID, with the latest version (the server
+-- The policies in the ID list (and in the search list, when there is one), by ID, with the latest version (the server
 -- fills LastChanges from its comparison).
 CREATE PROCEDURE sLE_Policy
     @EntityID int,
@@ -1042,11 +1042,11 @@ BEGIN
         LEFT JOIN PolLOB L ON L.PolLOBID = PO.PolLOBID
         LEFT JOIN vLE_Profile C ON C.ProfileID = PO.Client_ProfileID
     WHERE ',' + REPLACE(@IDList, ' ', '') + ',' LIKE '%,' + CAST(PO.PolicyID AS varchar(10)) + ',%'
-        AND (@SearchList IS NULL OR ',' + REPLACE(@SearchList, ' ', '') + ',' LIKE '%,' + CAST(PO.PolicyID AS varchar(10)) + ',%')
+        AND (COALESCE(@SearchList, '') = '' OR ',' + REPLACE(@SearchList, ' ', '') + ',' LIKE '%,' + CAST(PO.PolicyID AS varchar(10)) + ',%')
 END
 GO
 
--- The policy claims (PolClaim, of the claims area) in the ID list (and in the search list, when given), by ID,
+-- The policy claims (PolClaim, of the claims area) in the ID list (and in the search list, when there is one), by ID,
 -- with their policy.
 CREATE PROCEDURE sLE_Claim
     @EntityID int,
@@ -1061,7 +1061,7 @@ BEGIN
         LEFT JOIN Policy PO ON PO.PolicyID = PT.PolicyID
         LEFT JOIN vLE_Profile C ON C.ProfileID = PO.Client_ProfileID
     WHERE ',' + REPLACE(@IDList, ' ', '') + ',' LIKE '%,' + CAST(PC.PolClaimID AS varchar(10)) + ',%'
-        AND (@SearchList IS NULL OR ',' + REPLACE(@SearchList, ' ', '') + ',' LIKE '%,' + CAST(PC.PolClaimID AS varchar(10)) + ',%')
+        AND (COALESCE(@SearchList, '') = '' OR ',' + REPLACE(@SearchList, ' ', '') + ',' LIKE '%,' + CAST(PC.PolClaimID AS varchar(10)) + ',%')
 END
 GO
 

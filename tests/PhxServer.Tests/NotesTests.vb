@@ -11,6 +11,9 @@ Public Class NotesTests
 
     Private Const NOTES As Integer = 5
     Private Const CALENDAR As Integer = 9
+    Private Const LETTERS As Integer = 6
+    Private Const COVER_TEMPLATES As Integer = 18
+    Private Const TEMPLATES As Integer = 39
 
     Private ReadOnly mclsServer As ServerFixture
 
@@ -243,6 +246,175 @@ Public Class NotesTests
 
 #End Region
 
+#Region " Letter editor "
+
+    <Fact>
+    Public Sub LetterEditorListsTheEntitysCategoriesAndTemplates()
+        Dim iClientID As Integer = mclsServer.AddSession(1320, NewEmployee("Lena Letters"), "LE1")
+        Dim iCategoryID As Integer = CInt(mclsServer.Row("Agency", "INSERT INTO LECategory (EntityID, Category) VALUES (20, 'Renewals'); " & _
+            "SELECT CAST(SCOPE_IDENTITY() AS int) AS ID")("ID"))
+        mclsServer.Execute("Agency", "INSERT INTO LETemplate (EntityID, CategoryID, FileName, ActiveInd) VALUES " & _
+            "(20, @C, 'renewal-notice.let', 1), (21, @C, 'other-entity.let', 1)", "@C", iCategoryID)
+
+        Assert.Equal({"Renewals"}, ServerFixture.Rows(CallOK(iClientID, LETTERS, 1, 20).DeSerializeParamData()).Select(Function(r) CStr(r("Category"))))
+        Assert.Equal({"Renewals/renewal-notice.let"}, ServerFixture.Rows(CallOK(iClientID, LETTERS, 2, 20).DeSerializeParamData()) _
+                     .Select(Function(r) CStr(r("Category")) & "/" & CStr(r("FileName"))))
+    End Sub
+
+    <Fact>
+    Public Sub LettersOfTwoClientsResolveToTheirGeneralClientAndUniqueDataFields()
+        Dim iEmployee As Short = NewEmployee("Walt Writer")
+        Dim iClientID As Integer = mclsServer.AddSession(1321, iEmployee, "LE2")
+        Dim iFirst As Integer = NewProfile(1, "Birch Bakery"), iSecond As Integer = NewProfile(1, "Cedar Cafe")
+        Dim iFieldID As Integer = CInt(mclsServer.Row("Agency", "INSERT INTO UniqueDataField (EntityID, FieldName) VALUES (24, 'Pet Name'); " & _
+            "SELECT CAST(SCOPE_IDENTITY() AS int) AS ID")("ID"))
+        mclsServer.Execute("Agency", "INSERT INTO ProfileUniqueData (ProfileID, UniqueDataFieldID, FieldValue) VALUES (@P, @F, 'Rex')", "@P", iFirst, "@F", iFieldID)
+
+        Dim rsMerge As ADODB.Recordset = CallOK(iClientID, LETTERS, 4, 24, "7", "LET-1321", "", "C", iFirst & "," & iSecond).DeSerializeParamData()
+        Assert.Equal({"1:1:" & iFirst, "1:2:" & iSecond}, ServerFixture.Rows(rsMerge).Select(Function(r) r("DocBreak") & ":" & r("LetParam") & ":" & r("ClientID")))
+        rsMerge.MoveFirst()
+        Dim rsLetter As ADODB.Recordset = Recordset({"DocBreak", "LetParam", "SeqNum", "AccessID", "FieldName", "FieldValue"}, _
+            {1, 1, 1, "sLE_GeneralField~General", "EmployeeName", ""}, {1, 1, 2, "sLE_Profile~Client", "Name", ""}, _
+            {1, 1, 3, "sLE_GetUniqueData~", "Pet Name", ""})
+
+        Dim clsFields = ServerFixture.Rows(CallOK(iClientID, LETTERS, 5, 24, CInt(iEmployee), rsLetter, rsMerge, "Client", "").DeSerializeParamData())
+
+        Dim Field = Function(iLetter As Integer, sName As String) clsFields.Single(Function(r) CInt(r("LetParam")) = iLetter AndAlso CStr(r("FieldName")) = sName)("FieldValue")
+        Assert.Equal({"Walt Writer", "Birch Bakery", "Rex"}, {CStr(Field(1, "EmployeeName")), CStr(Field(1, "Name")), CStr(Field(1, "Pet Name"))})
+        Assert.Equal({"Walt Writer", "Cedar Cafe"}, {CStr(Field(2, "EmployeeName")), CStr(Field(2, "Name"))})
+    End Sub
+
+    <Fact>
+    Public Sub InputTagsAreAddedAndDeleted()
+        Dim iClientID As Integer = mclsServer.AddSession(1322, NewEmployee("Ivan Input"), "LE3")
+
+        CallOK(iClientID, LETTERS, 8, 25, "A~0~Due date~|~A~0~Policy number")
+        Dim clsTags = ServerFixture.Rows(CallOK(iClientID, LETTERS, 7, 25).DeSerializeParamData())
+        Assert.Equal({"Due date", "Policy number"}, clsTags.Select(Function(r) CStr(r("InputTag"))))
+
+        CallOK(iClientID, LETTERS, 8, 25, "D~" & clsTags(0)("InputTagsID") & "~Due date")
+        Assert.Equal({"Policy number"}, ServerFixture.Rows(CallOK(iClientID, LETTERS, 7, 25).DeSerializeParamData()).Select(Function(r) CStr(r("InputTag"))))
+    End Sub
+
+    <Fact>
+    Public Sub UniqueDataFieldsOfTheEntityAreListed()
+        Dim iClientID As Integer = mclsServer.AddSession(1323, NewEmployee("Uma Unique"), "LE4")
+        mclsServer.Execute("Agency", "INSERT INTO UniqueDataField (EntityID, FieldName, SortOrder) VALUES (26, 'Shoe Size', 2), (26, 'Birthday', 1), (27, 'Other', 1)")
+
+        Assert.Equal({"Birthday", "Shoe Size"}, ServerFixture.Rows(CallOK(iClientID, LETTERS, 9, 26).DeSerializeParamData()).Select(Function(r) CStr(r("FieldName"))))
+    End Sub
+
+    <Fact>
+    Public Sub MailingListOfPoliciesResolvesToTheirClientsOrProducersWithAddresses()
+        Dim iProducer As Short = NewEmployee("Pete Producer")
+        Dim iClientID As Integer = mclsServer.AddSession(1324, iProducer, "LE5")
+        Dim iClient As Integer = NewProfile(1, "Maple Motors")
+        mclsServer.Execute("Agency", "INSERT INTO Address (ProfileID, Addr1, City, State, ZipCode) VALUES (@P, '9 Elm Rd', 'Dover', 'DE', '19901')", "@P", iClient)
+        Dim sPolicies As String = String.Join(",", {"ML-1", "ML-2"}.Select(Function(sNo) CStr(mclsServer.Row("Agency", _
+            "INSERT INTO Policy (Client_ProfileID, PolicyNo, Prod_EmployeeID) VALUES (@C, @No, @E); SELECT CAST(SCOPE_IDENTITY() AS int) AS ID", _
+            "@C", iClient, "@No", sNo, "@E", CInt(iProducer))("ID"))))
+
+        Dim clsList = ServerFixture.Rows(CallOK(iClientID, LETTERS, 10, 1, "Client", "P", sPolicies).DeSerializeParamData())
+        Assert.Equal({"Maple Motors, 9 Elm Rd, Dover DE 19901"}, _
+                     clsList.Select(Function(r) CStr(r("Name")) & ", " & CStr(r("Addr1")) & ", " & CStr(r("City")) & " " & CStr(r("State")) & " " & CStr(r("ZipCode"))))
+        Assert.Equal({"Pete Producer"}, ServerFixture.Rows(CallOK(iClientID, LETTERS, 10, 1, "Producer", "P", sPolicies).DeSerializeParamData()) _
+                     .Select(Function(r) CStr(r("Name"))))
+    End Sub
+
+#End Region
+
+#Region " Template manager, coverage templates, doc box "
+
+    <Fact>
+    Public Sub TemplateIsAddedListedAndChangedOnlyByTheEmployeeHoldingItsLock()
+        Dim iHolder As Short = NewEmployee("Hank Holder")
+        Dim iHolderClient As Integer = mclsServer.AddSession(1330, iHolder, "TM1")
+        Dim iOtherClient As Integer = mclsServer.AddSession(1331, NewEmployee("Olive Other"), "TM2")
+
+        Dim iCategoryID As Integer = ServerFixture.Bag(CallOK(iHolderClient, TEMPLATES, 5, TemplateBag(22, "Claims"))).GetLong()
+        Assert.Equal(iCategoryID, CInt(mclsServer.Row("Agency", "SELECT CategoryID FROM LECategory WHERE EntityID = 22 AND Category = 'Claims'")("CategoryID")))
+        Dim iDocID As Integer = ServerFixture.Bag(CallOK(iHolderClient, TEMPLATES, 3, TemplateBag(22, 0, iCategoryID, "claim-ack.let", True))).GetLong()
+        Assert.Equal({iDocID & ":claim-ack.let"}, TemplateList(iHolderClient, 22, iCategoryID).Select(Function(r) r("DocID") & ":" & CStr(r("FileName"))))
+
+        Assert.True(ServerFixture.Bag(CallOK(iHolderClient, TEMPLATES, 2, TemplateBag(22, iDocID, True))).GetBoolean())
+        Assert.False(ServerFixture.Bag(CallOK(iOtherClient, TEMPLATES, 2, TemplateBag(22, iDocID, False))).GetBoolean())
+        Assert.Equal(-1, ServerFixture.Bag(CallOK(iOtherClient, TEMPLATES, 3, TemplateBag(22, iDocID, iCategoryID, "hijack.let", True))).GetLong())
+        Assert.Equal(iDocID, ServerFixture.Bag(CallOK(iHolderClient, TEMPLATES, 3, TemplateBag(22, iDocID, iCategoryID, "claim-ack-2.let", True))).GetLong())
+        Assert.Equal({"claim-ack-2.let:" & iHolder}, TemplateList(iHolderClient, 22, 0).Select(Function(r) CStr(r("FileName")) & ":" & r("Locked_EmployeeID")))
+        Assert.True(ServerFixture.Bag(CallOK(iOtherClient, TEMPLATES, 15, TemplateBag(22, "claim-ack-2.let"))).GetBoolean())
+        Assert.False(ServerFixture.Bag(CallOK(iOtherClient, TEMPLATES, 15, TemplateBag(22, "claim-ack.let"))).GetBoolean())
+
+        Assert.True(ServerFixture.Bag(CallOK(iHolderClient, TEMPLATES, 4, TemplateBag(22, iDocID))).GetBoolean())
+        Assert.Empty(TemplateList(iHolderClient, 22, 0))
+    End Sub
+
+    <Fact>
+    Public Sub AgencyTemplatesAreMovedIntoTheEntitiesFoldersOnce()
+        Dim iClientID As Integer = mclsServer.AddSession(1332, NewEmployee("Max Mover"), "TM3")
+        mclsServer.Execute("Agency", "INSERT INTO XESetting (Path, Value) VALUES ('MultiEntity\LE\MoveAgencyTemplates', '0')")
+
+        Assert.True(ServerFixture.Bag(CallOK(iClientID, TEMPLATES, 6, TemplateBag(1))).GetBoolean())
+        Assert.Equal("1", mclsServer.Row("Agency", "SELECT Value FROM XESetting WHERE Path = 'MultiEntity\LE\MoveAgencyTemplates'")("Value"))
+    End Sub
+
+    <Fact>
+    Public Sub UniqueCoverageCodeIsSavedFoundChangedDescribedAndDeleted()
+        Dim iClientID As Integer = mclsServer.AddSession(1333, NewEmployee("Cody Codes"), "TM4")
+        Dim iLOBID As Integer = CInt(mclsServer.Row("Agency", "INSERT INTO PolLOB (LOBCd, LOBDescription) VALUES ('UCLOB', 'Unique codes line'); " & _
+            "SELECT CAST(SCOPE_IDENTITY() AS int) AS ID")("ID"))
+
+        Dim iCodeID As Integer = ServerFixture.Bag(CallOK(iClientID, TEMPLATES, 10, TemplateBag(1, "UCLOB", "RSA", "Roadside", 501, "OH"))).GetLong()
+        Assert.Equal({iCodeID & ":RSA"}, ServerFixture.Rows(ServerFixture.Bag(CallOK(iClientID, TEMPLATES, 13, TemplateBag(1, iLOBID, "OH", 501))).GetRecordSet()) _
+                     .Select(Function(r) r("UniqueCovCdID") & ":" & CStr(r("CovCd"))))
+        Assert.True(ServerFixture.Bag(CallOK(iClientID, TEMPLATES, 11, TemplateBag(1, iCodeID, "RSA", "Roadside assistance"))).GetBoolean())
+        Assert.Equal("Roadside assistance", ServerFixture.Bag(CallOK(iClientID, TEMPLATES, 14, TemplateBag(1, "RSA"))).GetString())
+
+        Assert.True(ServerFixture.Bag(CallOK(iClientID, TEMPLATES, 9, TemplateBag(1, iCodeID))).GetBoolean())
+        Assert.Empty(ServerFixture.Rows(ServerFixture.Bag(CallOK(iClientID, TEMPLATES, 12, TemplateBag(1, "UCLOB", "OH", 501))).GetRecordSet()))
+    End Sub
+
+    <Fact>
+    Public Sub CoverageTemplateIsAddedCopiedChangedAndDeleted()
+        Dim iClientID As Integer = mclsServer.AddSession(1334, NewEmployee("Vera Verify"), "CT1")
+        Dim iLOBID As Integer = CInt(mclsServer.Row("Agency", "INSERT INTO PolLOB (LOBCd, LOBDescription) VALUES ('CTLOB', 'Template line'); " & _
+            "SELECT CAST(SCOPE_IDENTITY() AS int) AS ID")("ID"))
+        Dim iCompany As Integer = NewProfile(13, "Template Insurance Co")
+
+        Dim iTemplateID As Integer = CInt(CallOK(iClientID, COVER_TEMPLATES, 3, "Standard auto", iLOBID, "TX", iCompany, _
+            Recordset({"CovCd", "LimitAmt1", "LimitAmt2", "DeductibleAmt"}, {"BI", 100000D, 300000D, 0D}, {"COLL", 0D, 0D, 500D})).DeSerializeParamData())
+        Assert.Equal({"BI:100000:300000:0", "COLL:0:0:500"}, Coverages(iClientID, iTemplateID))
+
+        Dim iCopyID As Integer = CInt(CallOK(iClientID, COVER_TEMPLATES, 6, iTemplateID, "Standard auto (any company)", 0).DeSerializeParamData())
+        Assert.Equal(Coverages(iClientID, iTemplateID), Coverages(iClientID, iCopyID))
+        Assert.Equal({"Standard auto", "Standard auto (any company)"}, TemplatesOf(iClientID, iLOBID, iCompany, 0))
+        Assert.Equal({"Standard auto (any company)"}, TemplatesOf(iClientID, iLOBID, NewProfile(13, "Another Co"), 0))
+        Assert.Equal(2, TemplatesOf(iClientID, iLOBID, 0, 1).Length)
+
+        Assert.Equal(iTemplateID, CInt(CallOK(iClientID, COVER_TEMPLATES, 4, iTemplateID, iCompany, "Premium auto", _
+            Recordset({"CovCd", "LimitAmt1", "LimitAmt2", "DeductibleAmt"}, {"BI", 250000D, 500000D, 0D})).DeSerializeParamData()))
+        Assert.Equal({"BI:250000:500000:0"}, Coverages(iClientID, iTemplateID))
+
+        CallOK(iClientID, COVER_TEMPLATES, 5, iTemplateID)
+        Assert.Equal({"Standard auto (any company)"}, TemplatesOf(iClientID, iLOBID, iCompany, 0))
+        ' There is no template to copy: no new template.
+        Assert.Equal(0, CInt(CallOK(iClientID, COVER_TEMPLATES, 6, iTemplateID, "Gone", 0).DeSerializeParamData()))
+    End Sub
+
+    <Fact>
+    Public Sub DocBoxListsTheEntitysFilesOrOneByName()
+        Dim iClientID As Integer = mclsServer.AddSession(1335, NewEmployee("Dora Docs"), "DOC1")
+        mclsServer.Execute("Agency", "INSERT INTO DocBox (EntityID, FileName) VALUES (23, 'scan-b.pdf'), (23, 'scan-a.pdf'), (28, 'elsewhere.pdf')")
+
+        Assert.Equal({"scan-a.pdf", "scan-b.pdf"}, DocBox(iClientID, "", "A"))
+        Assert.Equal({"scan-b.pdf"}, DocBox(iClientID, "scan-b.pdf", "F"))
+
+        ' The handler serves the file list only.
+        Dim clsReply As ServerFixture.CReply = mclsServer.Send(iClientID, False, ServerFixture.Method(32, 5, TemplateBag(23)))
+        Assert.Contains("Not implemented MethodRef: 32005", ServerFixture.ErrorText(clsReply.Methods(0).Params(1)))
+    End Sub
+
+#End Region
+
 #Region " Helpers "
 
     ''' <summary>An employee of entity 1 with a profile of the name; returns its ID.</summary>
@@ -296,6 +468,40 @@ Public Class NotesTests
         Dim clsReply As ServerFixture.CReply = mclsServer.Send(iClientID, False, ServerFixture.Method(iObjType, iMethodType, oaValues))
         Assert.True(clsReply.MessageType = 100, If(clsReply.MessageType = 100, "", ServerFixture.ErrorText(clsReply.Methods(0).Params(1))))
         Return clsReply.Methods(0).Params(2)
+    End Function
+
+    ''' <summary>A template manager bag: the entity, then each value (Integer as a long, Boolean, String).</summary>
+    Private Shared Function TemplateBag(ByVal ParamArray oaValues() As Object) As CRPCBag
+        Dim clsBag As New CRPCBag
+        For Each oValue As Object In oaValues
+            If TypeOf oValue Is Boolean Then
+                clsBag.AddBoolean(CBool(oValue))
+            ElseIf TypeOf oValue Is String Then
+                clsBag.AddString(CStr(oValue))
+            Else
+                clsBag.AddLong(CInt(oValue))
+            End If
+        Next
+        Return clsBag
+    End Function
+
+    Private Function TemplateList(ByVal iClientID As Integer, ByVal iEntityID As Integer, ByVal iCategoryID As Integer) As List(Of Dictionary(Of String, Object))
+        Return ServerFixture.Rows(ServerFixture.Bag(CallOK(iClientID, TEMPLATES, 1, TemplateBag(iEntityID, iCategoryID, True))).GetRecordSet())
+    End Function
+
+    Private Function Coverages(ByVal iClientID As Integer, ByVal iTemplateID As Integer) As String()
+        Return ServerFixture.Rows(CallOK(iClientID, COVER_TEMPLATES, 2, iTemplateID).DeSerializeParamData()) _
+            .Select(Function(r) String.Join(":", CStr(r("CovCd")), CDec(r("LimitAmt1")).ToString("0"), CDec(r("LimitAmt2")).ToString("0"), CDec(r("DeductibleAmt")).ToString("0"))).ToArray()
+    End Function
+
+    Private Function TemplatesOf(ByVal iClientID As Integer, ByVal iLOBID As Integer, ByVal iCompany As Integer, ByVal iAllCompanies As Integer) As String()
+        Return ServerFixture.Rows(CallOK(iClientID, COVER_TEMPLATES, 1, iLOBID, "TX", iCompany, iAllCompanies, 0).DeSerializeParamData()) _
+            .Select(Function(r) CStr(r("Name"))).ToArray()
+    End Function
+
+    Private Function DocBox(ByVal iClientID As Integer, ByVal sFileName As String, ByVal sMode As String) As String()
+        Return ServerFixture.Rows(ServerFixture.Bag(CallOK(iClientID, 32, 1, TemplateBag(23, sFileName, sMode))).GetRecordSet()) _
+            .Select(Function(r) CStr(r("FileName"))).ToArray()
     End Function
 
     Private Shared Function LongsBag(ByVal ParamArray iaValues() As Integer) As CRPCBag
