@@ -7,6 +7,7 @@ Imports System.Threading
 Imports MelviVan
 Imports Mono.Unix
 Imports Mono.Unix.Native
+Imports ObvaNex
 Imports PhxLibS
 
 ''' <summary>
@@ -62,6 +63,9 @@ Module Program
         Dim clsThread As New Thread(Sub() Listen(clsListener))
         clsThread.IsBackground = True
         clsThread.Start()
+        Dim clsTasks As New Thread(AddressOf RunTaskManagers)
+        clsTasks.IsBackground = True
+        clsTasks.Start()
         Console.WriteLine("listening on http://127.0.0.1:" & iPort & "/ (database server " & sDBServer & ")")
 
         ' Ctrl+C or a TERM signal stops the server.
@@ -115,6 +119,66 @@ Module Program
             clsContext.Response.Close()
         End Try
     End Sub
+
+#Region " The task managers "
+
+    ''' <summary>
+    ''' The unattended work that the agency factory serves (CAgencies.Load): every two seconds the
+    ''' scheduled task and the marketing task that have come due are queued for the Process Manager
+    ''' (its requests wait in the queue while no service is online). A scheduled task's run is
+    ''' recorded; a marketing task is marked in process.
+    ''' </summary>
+    Private Sub RunTaskManagers()
+        Dim clsFactory As New CAgencyFactory
+        Dim clsScheduler As New CSchedulerTaskManager(clsFactory)
+        Dim clsMarketing As New CMarketingTaskManager(clsFactory)
+        Do
+            Try
+                Dim clsTask As CSchedulerTask = clsScheduler.GetDueTask()
+                If clsTask IsNot Nothing Then
+                    Dim clsRequest As CRequest = CRequestBuilder.CreateRequest(clsTask.AgencyID, 0, 0, clsTask.ClassName)
+                    clsRequest.Parameters.AddString(clsTask.InitParameters)
+                    clsScheduler.SetLastRunTime(clsTask, clsFactory.ProcessManager.AddRequest(clsRequest, True))
+                End If
+                ' With no agency enabled the manager answers a blank task (TaskID 0).
+                Dim clsMktTask As CMarketingTask = clsMarketing.GetDueMarketingTask()
+                If clsMktTask IsNot Nothing AndAlso clsMktTask.TaskID <> 0 Then
+                    clsFactory.ProcessManager.AddRequest(MarketingRequest(clsMktTask), True)
+                    Call New PhxCompS.CSystem(clsFactory.GetAgency(clsMktTask.AgencyID)).SetTaskAsInProcess(clsMktTask.TaskID)
+                End If
+            Catch ex As Exception
+                Console.Error.WriteLine("task managers: " & ex.ToString())
+            End Try
+            Thread.Sleep(2000)
+        Loop
+    End Sub
+
+    ''' <summary>The request of the Process Manager task that a marketing task names.</summary>
+    Private Function MarketingRequest(ByVal t As CMarketingTask) As CRequest
+        Select Case t.ClassName
+            Case "SELRENORTasks.CSendEmailTask"
+                Return CRequestBuilder.CreateSendEmailRequest(t.AgencyID, 0, t.EmployeeID, t.TaskID, t.EntityID, t.Name, _
+                    t.RolodexValueList, t.TFDocumentList, t.Subject, t.ReplyToAddress, t.CC, t.BCC, t.CustomText, t.EmployeeID, _
+                    t.TaskType, t.Title, t.TemplateID)
+            Case "SELRENORTasks.CSendTextMessageTask"
+                Return CRequestBuilder.CreateSendTextMessageRequest(t.AgencyID, 0, t.EmployeeID, t.TaskID, t.CustomText, _
+                    t.RolodexValueList, t.PhoneNo_EmployeeID, t.EmployeeID, t.TaskType, t.Title)
+            Case "SELRENORTasks.CCreateLetterTask"
+                Return CRequestBuilder.CreateCreateLetterRequest(t.AgencyID, 0, t.EmployeeID, t.TaskID, t.EmployeeID, t.OwnerIDList, _
+                    t.TaskType, t.Title, t.TemplateID)
+            Case "SELRENORTasks.CCreateNotesTask"
+                Return CRequestBuilder.CreateNotesRequest(t.AgencyID, 0, t.EmployeeID, t.TaskID, t.OwnerIDList, t.EmployeeID, _
+                    t.EmployeeName, t.SendDt, t.Name, t.CustomText, t.CustomTitle, t.TaskType, t.Title, t.StartDt, t.LastRemindedDt, _
+                    t.ReoccurringInd, t.PatternCde, t.DayFlags, t.IterationCde, t.IntervalCde, t.DayNo, t.MonthNo, t.Every, t.ReminderDesc)
+            Case Else
+                Return CRequestBuilder.CreateToDoListsRequest(t.AgencyID, 0, t.EmployeeID, t.TaskID, t.OwnerIDList, t.NoteTitleID, _
+                    t.EmployeeID, t.EmployeeName, t.SendDt, t.Name, t.CustomText, t.CustomTitle, t.TaskType, t.Title, t.StartDt, _
+                    t.LastRemindedDt, t.ReoccurringInd, t.PatternCde, t.DayFlags, t.IterationCde, t.IntervalCde, t.DayNo, t.MonthNo, _
+                    t.Every, t.ReminderDesc)
+        End Select
+    End Function
+
+#End Region
 
 #Region " What a fresh machine lacks "
 
