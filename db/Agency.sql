@@ -132,7 +132,39 @@ CREATE TABLE Profile (
     FName varchar(50) NULL,
     MName varchar(50) NULL,
     LName varchar(50) NULL,
-    Email varchar(100) NULL
+    Email varchar(100) NULL,
+    ProfileStatusID int NULL,
+    MktImportHistoryID int NULL
+)
+GO
+
+-- The profile classes: the ids are enumProfileClassType's, which the code uses as fixed ids.
+CREATE TABLE ProfileClass (
+    ProfileClassID int NOT NULL PRIMARY KEY,
+    Description varchar(50) NOT NULL
+)
+GO
+
+INSERT INTO ProfileClass (ProfileClassID, Description) VALUES (1, 'Client')
+INSERT INTO ProfileClass (ProfileClassID, Description) VALUES (2, 'Contact')
+INSERT INTO ProfileClass (ProfileClassID, Description) VALUES (3, 'Individual')
+INSERT INTO ProfileClass (ProfileClassID, Description) VALUES (4, 'Vendor')
+INSERT INTO ProfileClass (ProfileClassID, Description) VALUES (5, 'Bank')
+INSERT INTO ProfileClass (ProfileClassID, Description) VALUES (6, 'Company Group')
+INSERT INTO ProfileClass (ProfileClassID, Description) VALUES (7, 'Employee')
+INSERT INTO ProfileClass (ProfileClassID, Description) VALUES (8, 'Contact Individual')
+INSERT INTO ProfileClass (ProfileClassID, Description) VALUES (9, 'Client Individual')
+INSERT INTO ProfileClass (ProfileClassID, Description) VALUES (10, 'Branch')
+INSERT INTO ProfileClass (ProfileClassID, Description) VALUES (11, 'Entity')
+INSERT INTO ProfileClass (ProfileClassID, Description) VALUES (12, 'Enterprise')
+INSERT INTO ProfileClass (ProfileClassID, Description) VALUES (13, 'Company NAIC')
+INSERT INTO ProfileClass (ProfileClassID, Description) VALUES (14, 'Sub-Contact')
+GO
+
+-- The statuses a profile can have (prospect, active ...).
+CREATE TABLE ProfileStatus (
+    ProfileStatusID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    Description varchar(50) NOT NULL
 )
 GO
 
@@ -241,7 +273,8 @@ CREATE TABLE Policy (
     ExpDt datetime NULL,
     Premium money NULL,
     Prod_EmployeeID int NULL,
-    CSR_EmployeeID int NULL
+    CSR_EmployeeID int NULL,
+    StatusCode varchar(10) NULL
 )
 GO
 
@@ -250,6 +283,181 @@ CREATE TABLE PolTracking (
     PolicyID int NOT NULL,
     TrnTS datetime NOT NULL,
     TrnEffTS datetime NULL
+)
+GO
+
+-- Claims of a policy version; PolClaimTrackingID names the claim's current tracking row, whose
+-- XSetHeaderID holds the claim form's XSet.
+CREATE TABLE PolClaim (
+    PolClaimID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    PolTrackingID int NOT NULL,
+    PolClaimTrackingID int NULL,
+    ClaimNo varchar(30) NULL,
+    LossDt datetime NULL,
+    Description varchar(255) NULL,
+    WIPInd bit NOT NULL DEFAULT 0
+)
+GO
+
+CREATE TABLE PolClaimTracking (
+    PolClaimTrackingID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    PolClaimID int NULL,
+    XSetHeaderID int NULL
+)
+GO
+
+CREATE TABLE PolClaimContact (
+    PolClaimContactID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    PolClaimID int NOT NULL,
+    ContactName varchar(100) NULL,
+    ContactType varchar(30) NULL,
+    Phone varchar(20) NULL
+)
+GO
+
+CREATE TABLE PolClaimPayment (
+    PolClaimPaymentID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    PolClaimID int NOT NULL,
+    PaymentDt datetime NULL,
+    Payee varchar(100) NULL,
+    Amount money NULL
+)
+GO
+
+CREATE TABLE PolClaimPaymentDetail (
+    PolClaimPaymentDetailID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    PolClaimPaymentID int NOT NULL,
+    Coverage varchar(5) NULL,
+    Amount money NULL
+)
+GO
+
+-- Certificates of insurance of a client, their forms (templates), holders' contacts and versions.
+CREATE TABLE CertificateForm (
+    CertificateFormID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    ClientID int NULL,
+    FormName varchar(100) NOT NULL,
+    TFDocumentID int NULL,
+    XSetHeaderID int NULL
+)
+GO
+
+CREATE TABLE CertificateContact (
+    CertificateContactID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    ContactName varchar(100) NULL
+)
+GO
+
+CREATE TABLE Certificate (
+    CertificateID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    ClientID int NULL,
+    CertificateFormID int NOT NULL,
+    CertHolderID int NULL,
+    CertificateContactID int NULL,
+    CertificateTrackingID int NULL,
+    TFDocumentID int NULL,
+    Template bit NULL
+)
+GO
+
+CREATE TABLE CertificateTracking (
+    CertificateTrackingID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    CertificateID int NOT NULL,
+    Added_EmployeeID int NULL,
+    XSetHeaderID int NULL
+)
+GO
+
+-- Notes of an owner (a client's ProfileID); a company message is a note shown to everyone until
+-- it is cleared.
+CREATE TABLE Note (
+    NoteID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    EntityID int NULL,
+    OwnerID int NULL,
+    RefID int NULL,
+    NoteTypeID int NULL,
+    Title varchar(255) NULL,
+    NoteText varchar(max) NULL,
+    CompanyMsgInd bit NOT NULL DEFAULT 0,
+    Added_EmployeeID smallint NULL,
+    AddedDt datetime NULL,
+    Cleared_EmployeeID smallint NULL,
+    ClearedDt datetime NULL
+)
+GO
+
+-- The documents of the TFile store (ObjectType is CTFileSystem.enumTFObjectTypes).
+CREATE TABLE TFDocument (
+    TFDocumentID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    FileName varchar(255) NULL,
+    DocDesc varchar(255) NULL,
+    Ext varchar(20) NULL,
+    OwnerID int NULL,
+    ObjectType tinyint NULL,
+    ObjectTypeID int NULL,
+    VersionRefID int NULL,
+    EmployeeID smallint NULL,
+    FolderDt datetime NULL,
+    LastPrintedDt datetime NULL
+)
+GO
+
+-- Marketing tasks that come due at SendDt (made from a campaign's to-do steps; run by the Process
+-- Manager task that ClassName names). Status: 0 waiting, 1 in process, 2 processed.
+CREATE TABLE MktTask (
+    MktTaskID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    EntityID int NOT NULL,
+    MarketingListID int NULL,
+    MarketingListToDoStepID int NULL,
+    TaskType varchar(1) NOT NULL,
+    ProcessName varchar(50) NOT NULL,
+    ClassName varchar(100) NOT NULL,
+    SendDt datetime NOT NULL,
+    OwnerIDList varchar(max) NOT NULL,
+    EmployeeID smallint NULL,
+    Name varchar(100) NULL,
+    Title varchar(100) NULL,
+    CustomTitle varchar(100) NULL,
+    CustomText varchar(1000) NULL,
+    NoteTitleID int NULL,
+    Subject varchar(255) NULL,
+    ReplyToAddress varchar(100) NULL,
+    CC varchar(255) NULL,
+    BCC varchar(255) NULL,
+    RolodexValueList varchar(max) NULL,
+    TFDocumentList varchar(255) NULL,
+    PhoneNo_EmployeeID smallint NULL,
+    TemplateID int NULL,
+    StartDt datetime NULL,
+    LastRemindedDt datetime NULL,
+    ReoccurringInd bit NULL,
+    PatternCde smallint NULL,
+    DayFlags tinyint NULL,
+    IterationCde tinyint NULL,
+    IntervalCde tinyint NULL,
+    DayNo tinyint NULL,
+    MonthNo tinyint NULL,
+    Every tinyint NULL,
+    ReminderDesc varchar(255) NULL,
+    Status tinyint NOT NULL DEFAULT 0,
+    ProcessedDt datetime NULL
+)
+GO
+
+-- Open receivable items of clients (invoices and the like), by posting group.
+CREATE TABLE ActAROpen (
+    ActAROpenID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    EntityID int NULL,
+    ActBranchID int NULL,
+    Client_ProfileID int NOT NULL,
+    Producer_EmployeeID int NULL,
+    PostGroup int NULL,
+    TrnDt datetime NOT NULL,
+    DueDt datetime NULL,
+    InvNo varchar(20) NULL,
+    Description varchar(255) NULL,
+    Amount money NOT NULL,
+    Balance money NOT NULL
 )
 GO
 -- ===== END shared tables =====
