@@ -393,3 +393,64 @@ BEGIN
 END
 GO
 -- ===== END 003 ObvaNex =====
+
+-- ===== BEGIN the scheduler: the central schedules (001 PhxLibS CSchedulerTaskManager / CSchedulerTask) =====
+-- The scheduler searches the system database first (its tasks have AgencyID 0), then each agency's;
+-- the tables and sSCH_GetScheduledTasks are those of Agency.Marketing.sql.
+CREATE TABLE SCHProcesses (
+    SCHProcessesID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    ProcessName varchar(50) NOT NULL,
+    ClassName varchar(100) NOT NULL,
+    InitParameters varchar(1000) NULL
+)
+GO
+
+CREATE TABLE SCHRecurrence (
+    SCHRecurrenceID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    PatternCde tinyint NOT NULL,
+    DayFlags tinyint NOT NULL,
+    IterationCde tinyint NOT NULL,
+    IntervalCde tinyint NOT NULL,
+    DayNo tinyint NOT NULL,
+    MonthNo tinyint NOT NULL,
+    Every tinyint NOT NULL
+)
+GO
+
+CREATE TABLE SCHSchedules (
+    SCHSchedulesID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    SCHProcessesID int NOT NULL,
+    EnterpriseID int NOT NULL,
+    EmployeeID smallint NOT NULL,
+    ProcessType bit NOT NULL,
+    StartTime datetime NOT NULL,
+    RecurrenceIndicator bit NOT NULL,
+    SCHRecurrenceID int NULL,
+    StartDt datetime NULL,
+    EndDt datetime NULL
+)
+GO
+
+CREATE TABLE SCHProcessHistory (
+    SCHProcessHistoryID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    SCHProcessesID int NOT NULL,
+    RunTime datetime NOT NULL,
+    PMRequestID int NULL
+)
+GO
+
+CREATE PROCEDURE sSCH_GetScheduledTasks
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT S.SCHSchedulesID, S.SCHProcessesID, P.ProcessName, P.ClassName, ISNULL(P.InitParameters, '') AS InitParameters,
+        S.EmployeeID, S.StartTime, S.StartDt, S.EndDt, S.SCHRecurrenceID, R.PatternCde, R.DayFlags, R.IterationCde,
+        R.IntervalCde, R.DayNo, R.MonthNo, R.Every,
+        (SELECT MAX(H.RunTime) FROM SCHProcessHistory H WHERE H.SCHProcessesID = S.SCHProcessesID) AS LastRunTime
+    FROM SCHSchedules S
+    INNER JOIN SCHProcesses P ON P.SCHProcessesID = S.SCHProcessesID
+    LEFT JOIN SCHRecurrence R ON R.SCHRecurrenceID = S.SCHRecurrenceID
+    ORDER BY S.SCHSchedulesID
+END
+GO
+-- ===== END the scheduler =====
