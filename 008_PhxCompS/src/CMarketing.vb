@@ -550,7 +550,7 @@ Public Class CMarketing : Implements IPhxHandler
 
             '****  execute the command
             sSQL = "Executing SQL"
-            If mclsAgency.DatabaseProxy.ExecuteNonQuery(objCmd) = 0 Then
+            If mclsAgency.DatabaseProxy.ExecuteNonQuery(objCmd) > 0 Then
                 bReturnFromTry = True
             End If
 
@@ -666,7 +666,7 @@ Public Class CMarketing : Implements IPhxHandler
 
             '****  execute the command
             sSQL = "Executing SQL"
-            If mclsAgency.DatabaseProxy.ExecuteNonQuery(objCmd) = 0 Then
+            If mclsAgency.DatabaseProxy.ExecuteNonQuery(objCmd) > 0 Then
                 bReturnFromTry = True
             End If
 

@@ -171,6 +171,7 @@ Public Class CScheduler
         Try
             lEntID = clsBag.GetLong()
             rsTemp = CType(clsBag.GetRecordSet(), ADODB.Recordset)
+            clsBag = New CRPCBag    'the reply, also when no row is modified
             'loop through all the records in the recordset
             Do While rsTemp.EOF = False
                
