@@ -135,6 +135,15 @@ Public Class MarketingTests
     End Sub
 
     <Fact>
+    Public Sub CampaignAddOfTheRecordsetsAddsAnEmptyCampaignToTheEntity()
+        Dim iClient As Integer = mclsServer.AddSession(1408, 48, "MKT8")
+        Dim rs As ADODB.Recordset = Schedule(1, 0, 0, 0, Date.Today, False)
+
+        Assert.True(Bag(Call30(iClient, 4, 1408, rs, rs, rs, rs, rs)).GetBoolean())
+        Assert.Equal(1, CInt(mclsServer.Row("Agency", "SELECT COUNT(*) AS N FROM MarketingList WHERE EntityID = 1408")("N")))
+    End Sub
+
+    <Fact>
     Public Sub UnknownMarketingMethodIsRefused()
         Dim iClient As Integer = mclsServer.AddSession(1407, 47, "MKT7")
         Assert.Contains("Not implemented MethodRef: 30099", ServerFixture.ErrorText(Call30(iClient, 99, 1407)))
