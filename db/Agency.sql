@@ -54,7 +54,9 @@ CREATE TABLE Employee (
     ProfileID int NULL,
     EntityID int NULL,
     BranchID int NULL,
-    Signature_TFDocumentID int NULL
+    Signature_TFDocumentID int NULL,
+    SigPassword varchar(50) NULL,
+    Settings varchar(max) NULL
 )
 GO
 
@@ -132,7 +134,16 @@ CREATE TABLE Profile (
     FName varchar(50) NULL,
     MName varchar(50) NULL,
     LName varchar(50) NULL,
-    Email varchar(100) NULL
+    Email varchar(100) NULL,
+    Web varchar(100) NULL,
+    Salutation varchar(20) NULL,
+    Title varchar(50) NULL,
+    DOB datetime NULL,
+    TaxID varchar(20) NULL,
+    Relation varchar(50) NULL,
+    LicenseNo varchar(30) NULL,
+    UpdatedBy int NULL,
+    UpdatedTS datetime NULL
 )
 GO
 
@@ -145,7 +156,8 @@ CREATE TABLE Address (
     City varchar(50) NULL,
     State varchar(2) NULL,
     ZipCode varchar(10) NULL,
-    County varchar(50) NULL
+    County varchar(50) NULL,
+    Description varchar(255) NULL
 )
 GO
 
@@ -156,12 +168,50 @@ SELECT E.EmployeeID, E.UserName, E.ProfileID, E.EntityID, E.BranchID,
 FROM Employee E LEFT JOIN Profile P ON P.ProfileID = E.ProfileID
 GO
 
+-- A profile's phone numbers and further e-mail and web addresses (its "Rollodex"), each by the
+-- kind (Type) its user names it: 'Phone', 'Fax', 'E-mail' ...; its main e-mail is Profile.Email.
 CREATE TABLE Phone (
     PhoneID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
     ProfileID int NOT NULL,
     PhoneTypeID int NULL,
-    Phone varchar(20) NULL,
-    Ext varchar(10) NULL
+    Phone varchar(100) NULL,
+    Ext varchar(10) NULL,
+    Type varchar(50) NULL,
+    Description varchar(255) NULL
+)
+GO
+
+-- A client's settings: one row per client profile (ProfileClassID 1), with its producer and CSR.
+CREATE TABLE Client (
+    ProfileID int NOT NULL PRIMARY KEY,
+    ClientTypeID int NULL,
+    OpenDt datetime NULL,
+    CloseDt datetime NULL,
+    AccountNo varchar(50) NULL,
+    UseGLAcct int NULL,
+    ActPayTermsListID int NULL,
+    ActInvMessageListID int NULL,
+    Prod_EmployeeID int NULL,
+    CSR_EmployeeID int NULL,
+    BranchID int NULL,
+    DivisionID int NULL,
+    DepartmentID int NULL,
+    Prospect bit NOT NULL DEFAULT 0
+)
+GO
+
+-- The user-defined fields of profiles (unique data) and their values.
+CREATE TABLE UniqueDataField (
+    UniqueDataFieldID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    Description varchar(50) NOT NULL
+)
+GO
+
+CREATE TABLE UniqueData (
+    UniqueDataID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    ProfileID int NOT NULL,
+    UniqueDataFieldID int NOT NULL,
+    Value varchar(255) NULL
 )
 GO
 
@@ -250,6 +300,126 @@ CREATE TABLE PolTracking (
     PolicyID int NOT NULL,
     TrnTS datetime NOT NULL,
     TrnEffTS datetime NULL
+)
+GO
+
+-- Claims of a policy version, and the notes, documents and history rows kept on clients, policies,
+-- claims and other objects (ObjectTypeID/NoteTypeID: 001 PhxLibS enumObjectTypes, 1 client,
+-- 5 claim, 16 policy ...; TFDocument.ObjectTypeID: CTFileSystem.enumTFObjectTypes).
+CREATE TABLE PolClaim (
+    PolClaimID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    PolTrackingID int NOT NULL,
+    PolClaimTrackingID int NULL,
+    ClaimCode varchar(25) NULL,
+    Status varchar(20) NULL,
+    LossDt datetime NULL,
+    LossDesc varchar(255) NULL,
+    ReportDt datetime NULL
+)
+GO
+
+CREATE TABLE Note (
+    NoteID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    EntityID int NULL,
+    OwnerID int NULL,
+    RefID int NULL,
+    NoteTypeID int NULL,
+    NoteTitleID int NULL,
+    SubTitle varchar(80) NULL,
+    UpdatedDate datetime NULL,
+    UpdatedBy int NULL
+)
+GO
+
+CREATE TABLE NoteAssignedEmployee (
+    NoteID int NOT NULL,
+    EmployeeID int NOT NULL,
+    ReminderDate datetime NULL,
+    AssignTs datetime NULL
+)
+GO
+
+CREATE TABLE TFDocument (
+    TFDocumentID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    OwnerID int NULL,
+    ObjectTypeID int NULL,
+    Filename varchar(255) NULL,
+    DocDesc varchar(255) NULL,
+    TFCategoryID int NULL,
+    Filed datetime NULL,
+    LastUpdated datetime NULL,
+    LastUpdatedBy int NULL,
+    HideInd bit NOT NULL DEFAULT 0
+)
+GO
+
+CREATE TABLE History (
+    HistoryID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    ProfileID int NULL,
+    ObjectID int NULL,
+    ObjectTypeID int NULL,
+    DestObjectID int NULL,
+    DestObjectTypeID int NULL,
+    Description varchar(255) NULL,
+    EmployeeID int NULL,
+    HistoryTS datetime NOT NULL
+)
+GO
+
+-- Certificates of insurance a client issues to its certificate holders (profiles), on a form;
+-- a form with a ClientID is that client's template.
+CREATE TABLE CertificateForm (
+    CertificateFormID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    FormName varchar(100) NULL,
+    ClientID int NULL,
+    TFDocumentID int NULL,
+    XSetHeaderID int NULL
+)
+GO
+
+CREATE TABLE Certificate (
+    CertificateID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    ClientID int NOT NULL,
+    CertHolderID int NULL,
+    CertificateFormID int NULL,
+    Policies varchar(500) NULL,
+    PolicyIDs varchar(500) NULL,
+    DescriptionOfOperation varchar(5000) NULL,
+    IssueDate datetime NULL,
+    CancellationDays int NULL,
+    AdditionalInsured bit NULL,
+    SpecialFields varchar(4000) NULL,
+    Description varchar(500) NULL,
+    DateAdded datetime NULL,
+    AddedBy varchar(50) NULL,
+    TFDocumentID int NULL,
+    CertHolderDisplayAddress varchar(64) NULL,
+    CertHolderFullAddress varchar(250) NULL,
+    ContactName varchar(200) NULL,
+    SignatureID varchar(200) NULL,
+    Signature_TFDocumentID int NULL,
+    Contact_EmployeeID int NULL,
+    Attention varchar(60) NULL,
+    Retired bit NOT NULL DEFAULT 0,
+    Template bit NULL,
+    CertificateTrackingID int NULL
+)
+GO
+
+-- Access lists: the permission items (by ordinal position in an ACList) and, per employee and
+-- branch, the encoded ACList and the role bits (RoleList) of 001 CPermission.
+CREATE TABLE SecACLItem (
+    OrdinalPos int NOT NULL PRIMARY KEY,
+    Description varchar(100) NOT NULL
+)
+GO
+
+CREATE TABLE SecEmployeeBranch (
+    EmployeeID int NOT NULL,
+    BranchID int NOT NULL,
+    ACList varchar(255) NULL,
+    RoleList int NOT NULL DEFAULT 0,
+    PRIMARY KEY (EmployeeID, BranchID)
 )
 GO
 -- ===== END shared tables =====
