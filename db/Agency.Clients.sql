@@ -707,8 +707,8 @@ BEGIN
 END
 GO
 
--- The address book: the result sets the mask asks for, in this order: 1 the profiles (as
--- sCLN_ProfProfileGet), 2 their addresses, 4 their phone, e-mail and web rows, 8 their unique data.
+-- The address book: the result sets the mask asks for (CClient's flags), in this order: 1 the
+-- profiles (as sCLN_ProfProfileGet), 2 their addresses, 4 their phone, e-mail and web rows.
 CREATE PROCEDURE sCLN_AddressBookGet
     @EntityID int,
     @ProfileID int,
@@ -732,10 +732,6 @@ BEGIN
     IF @Getflag & 4 = 4
         SELECT RollodexID, ProfileID, Type, Value, Ext, Description
         FROM vCLN_Rollodex WHERE ProfileID IN (SELECT ProfileID FROM @Sel) ORDER BY ProfileID, RollodexID
-    IF @Getflag & 8 = 8
-        SELECT U.UniqueDataID, U.ProfileID, U.UniqueDataFieldID, F.Description, U.Value
-        FROM UniqueData U JOIN UniqueDataField F ON F.UniqueDataFieldID = U.UniqueDataFieldID
-        WHERE U.ProfileID IN (SELECT ProfileID FROM @Sel) ORDER BY U.ProfileID, F.Description
 END
 GO
 
