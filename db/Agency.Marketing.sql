@@ -1344,29 +1344,6 @@ BEGIN
 END
 GO
 
--- The mailing address of each profile of the list (comma-separated ProfileIDs): of the address
--- types preferred first, second and third, the first it has, else its first address.
-CREATE PROCEDURE sSYS_SelMailingLabelAddressInfo
-    @EntityID int,
-    @ProfileIDList text,
-    @UserPref1 int,
-    @UserPref2 int,
-    @UserPref3 int
-AS
-BEGIN
-    SET NOCOUNT ON
-    DECLARE @F TABLE (Pos int, Value varchar(max))
-    INSERT INTO @F (Pos, Value) EXEC sMKT_SplitList @ProfileIDList, ','
-    SELECT P.ProfileID, P.Name, A.AddressTypeID, A.Addr1, A.Addr2, A.City, A.State, A.ZipCode
-    FROM @F F
-    INNER JOIN Profile P ON P.ProfileID = CAST(F.Value AS int)
-    LEFT JOIN Address A ON A.AddressID = (SELECT TOP 1 A2.AddressID FROM Address A2 WHERE A2.ProfileID = P.ProfileID
-        ORDER BY CASE A2.AddressTypeID WHEN @UserPref1 THEN 1 WHEN @UserPref2 THEN 2 WHEN @UserPref3 THEN 3 ELSE 4 END, A2.AddressID)
-    WHERE F.Value <> ''
-    ORDER BY F.Pos
-END
-GO
-
 CREATE PROCEDURE sSYS_SelMailingInfo
     @EntityID int,
     @MailingType varchar(10)
@@ -1648,7 +1625,7 @@ BEGIN
         SELECT PO.PolicyID, PO.PolicyNo, L.LOBCd, PO.EffDt, PO.ExpDt, PO.Premium, PO.StatusCode, PO.Client_ProfileID, P.Name
         FROM Policy PO LEFT JOIN PolLOB L ON L.PolLOBID = PO.PolLOBID LEFT JOIN Profile P ON P.ProfileID = PO.Client_ProfileID
         WHERE PO.PolicyID = @ViewID
-        SELECT C.PolClaimID, C.ClaimNo, C.LossDt, C.Description, C.WIPInd
+        SELECT C.PolClaimID, C.ClaimCode, C.LossDt, C.LossDesc, C.WIPInd
         FROM PolClaim C INNER JOIN PolTracking T ON T.PolTrackingID = C.PolTrackingID WHERE T.PolicyID = @ViewID ORDER BY C.LossDt
     END
     ELSE IF @ViewType = 'NOTE'
@@ -1706,7 +1683,7 @@ BEGIN
     FROM Policy PO LEFT JOIN PolLOB L ON L.PolLOBID = PO.PolLOBID
     WHERE PO.Client_ProfileID = @ProfileID AND (PO.ExpDt IS NULL OR PO.ExpDt >= DATEADD(day, DATEDIFF(day, 0, GETDATE()), 0))
     ORDER BY PO.EffDt DESC
-    SELECT C.PolClaimID, T.PolicyID, C.ClaimNo, C.LossDt, C.Description, C.WIPInd
+    SELECT C.PolClaimID, T.PolicyID, C.ClaimCode, C.LossDt, C.LossDesc, C.WIPInd
     FROM PolClaim C
     INNER JOIN PolTracking T ON T.PolTrackingID = C.PolTrackingID
     INNER JOIN Policy PO ON PO.PolicyID = T.PolicyID
@@ -1744,7 +1721,7 @@ CREATE PROCEDURE sPOL_GetClaims
 AS
 BEGIN
     SET NOCOUNT ON
-    SELECT C.PolClaimID, C.PolTrackingID, T.PolicyID, C.PolClaimTrackingID, C.ClaimNo, C.LossDt, C.Description, C.WIPInd
+    SELECT C.PolClaimID, C.PolTrackingID, T.PolicyID, C.PolClaimTrackingID, C.ClaimCode, C.LossDt, C.LossDesc, C.WIPInd
     FROM PolClaim C INNER JOIN PolTracking T ON T.PolTrackingID = C.PolTrackingID
     WHERE (@ClaimID <> 0 AND C.PolClaimID = @ClaimID) OR (@ClaimID = 0 AND T.PolicyID = @PolicyID)
     ORDER BY C.LossDt, C.PolClaimID

@@ -55,7 +55,9 @@ CREATE TABLE Employee (
     ProfileID int NULL,
     EntityID int NULL,
     BranchID int NULL,
-    Signature_TFDocumentID int NULL
+    Signature_TFDocumentID int NULL,
+    SigPassword varchar(50) NULL,
+    Settings varchar(max) NULL
 )
 GO
 
@@ -135,7 +137,16 @@ CREATE TABLE Profile (
     LName varchar(50) NULL,
     Email varchar(100) NULL,
     ProfileStatusID int NULL,
-    MktImportHistoryID int NULL
+    MktImportHistoryID int NULL,
+    Web varchar(100) NULL,
+    Salutation varchar(20) NULL,
+    Title varchar(50) NULL,
+    DOB datetime NULL,
+    TaxID varchar(20) NULL,
+    Relation varchar(50) NULL,
+    LicenseNo varchar(30) NULL,
+    UpdatedBy int NULL,
+    UpdatedTS datetime NULL
 )
 GO
 
@@ -178,7 +189,8 @@ CREATE TABLE Address (
     City varchar(50) NULL,
     State varchar(2) NULL,
     ZipCode varchar(10) NULL,
-    County varchar(50) NULL
+    County varchar(50) NULL,
+    Description varchar(255) NULL
 )
 GO
 
@@ -189,12 +201,35 @@ SELECT E.EmployeeID, E.UserName, E.ProfileID, E.EntityID, E.BranchID,
 FROM Employee E LEFT JOIN Profile P ON P.ProfileID = E.ProfileID
 GO
 
+-- A profile's phone numbers and further e-mail and web addresses (its "Rollodex"), each by the
+-- kind (Type) its user names it: 'Phone', 'Fax', 'E-mail' ...; its main e-mail is Profile.Email.
 CREATE TABLE Phone (
     PhoneID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
     ProfileID int NOT NULL,
     PhoneTypeID int NULL,
-    Phone varchar(20) NULL,
-    Ext varchar(10) NULL
+    Phone varchar(100) NULL,
+    Ext varchar(10) NULL,
+    Type varchar(50) NULL,
+    Description varchar(255) NULL
+)
+GO
+
+-- A client's settings: one row per client profile (ProfileClassID 1), with its producer and CSR.
+CREATE TABLE Client (
+    ProfileID int NOT NULL PRIMARY KEY,
+    ClientTypeID int NULL,
+    OpenDt datetime NULL,
+    CloseDt datetime NULL,
+    AccountNo varchar(50) NULL,
+    UseGLAcct int NULL,
+    ActPayTermsListID int NULL,
+    ActInvMessageListID int NULL,
+    Prod_EmployeeID int NULL,
+    CSR_EmployeeID int NULL,
+    BranchID int NULL,
+    DivisionID int NULL,
+    DepartmentID int NULL,
+    Prospect bit NOT NULL DEFAULT 0
 )
 GO
 
@@ -288,14 +323,18 @@ CREATE TABLE PolTracking (
 GO
 
 -- Claims of a policy version; PolClaimTrackingID names the claim's current tracking row, whose
--- XSetHeaderID holds the claim form's XSet.
+-- XSetHeaderID holds the claim form's XSet. The notes, documents and history rows kept on clients,
+-- policies, claims and other objects name them by ObjectTypeID/NoteTypeID (001 PhxLibS enumObjectTypes,
+-- 1 client, 5 claim, 16 policy ...; TFDocument.ObjectTypeID: CTFileSystem.enumTFObjectTypes).
 CREATE TABLE PolClaim (
     PolClaimID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
     PolTrackingID int NOT NULL,
     PolClaimTrackingID int NULL,
-    ClaimNo varchar(30) NULL,
+    ClaimCode varchar(25) NULL,
+    Status varchar(20) NULL,
     LossDt datetime NULL,
-    Description varchar(255) NULL,
+    LossDesc varchar(255) NULL,
+    ReportDt datetime NULL,
     WIPInd bit NOT NULL DEFAULT 0
 )
 GO
@@ -307,9 +346,11 @@ CREATE TABLE PolClaimTracking (
 )
 GO
 
+-- The contacts (adjusters, witnesses ...) involved in a claim: a contact profile or a name.
 CREATE TABLE PolClaimContact (
     PolClaimContactID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
     PolClaimID int NOT NULL,
+    Contact_ProfileID int NULL,
     ContactName varchar(100) NULL,
     ContactType varchar(30) NULL,
     Phone varchar(20) NULL
@@ -333,11 +374,46 @@ CREATE TABLE PolClaimPaymentDetail (
 )
 GO
 
--- Certificates of insurance of a client, their forms (templates), holders' contacts and versions.
+-- The documents of the TFile store (ObjectType is CTFileSystem.enumTFObjectTypes).
+CREATE TABLE TFDocument (
+    TFDocumentID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    FileName varchar(255) NULL,
+    DocDesc varchar(255) NULL,
+    Ext varchar(20) NULL,
+    OwnerID int NULL,
+    ObjectType tinyint NULL,
+    ObjectTypeID int NULL,
+    VersionRefID int NULL,
+    TFCategoryID int NULL,
+    EmployeeID smallint NULL,
+    FolderDt datetime NULL,
+    LastUpdated datetime NULL,
+    LastUpdatedBy int NULL,
+    LastPrintedDt datetime NULL,
+    HideInd bit NOT NULL DEFAULT 0
+)
+GO
+
+-- What was done to an object (moves, deletes ...), by whom and when.
+CREATE TABLE History (
+    HistoryID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    ProfileID int NULL,
+    ObjectID int NULL,
+    ObjectTypeID int NULL,
+    DestObjectID int NULL,
+    DestObjectTypeID int NULL,
+    Description varchar(255) NULL,
+    EmployeeID int NULL,
+    HistoryTS datetime NOT NULL
+)
+GO
+
+-- Certificates of insurance a client issues to its certificate holders (profiles), on a form (a form with
+-- a ClientID is that client's template), with the holders' contacts and the certificates' versions.
 CREATE TABLE CertificateForm (
     CertificateFormID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    FormName varchar(100) NULL,
     ClientID int NULL,
-    FormName varchar(100) NOT NULL,
     TFDocumentID int NULL,
     XSetHeaderID int NULL
 )
@@ -351,13 +427,31 @@ GO
 
 CREATE TABLE Certificate (
     CertificateID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
-    ClientID int NULL,
-    CertificateFormID int NOT NULL,
+    ClientID int NOT NULL,
     CertHolderID int NULL,
+    CertificateFormID int NULL,
     CertificateContactID int NULL,
-    CertificateTrackingID int NULL,
+    Policies varchar(500) NULL,
+    PolicyIDs varchar(500) NULL,
+    DescriptionOfOperation varchar(5000) NULL,
+    IssueDate datetime NULL,
+    CancellationDays int NULL,
+    AdditionalInsured bit NULL,
+    SpecialFields varchar(4000) NULL,
+    Description varchar(500) NULL,
+    DateAdded datetime NULL,
+    AddedBy varchar(50) NULL,
     TFDocumentID int NULL,
-    Template bit NULL
+    CertHolderDisplayAddress varchar(64) NULL,
+    CertHolderFullAddress varchar(250) NULL,
+    ContactName varchar(200) NULL,
+    SignatureID varchar(200) NULL,
+    Signature_TFDocumentID int NULL,
+    Contact_EmployeeID int NULL,
+    Attention varchar(60) NULL,
+    Retired bit NOT NULL DEFAULT 0,
+    Template bit NULL,
+    CertificateTrackingID int NULL
 )
 GO
 
@@ -366,22 +460,6 @@ CREATE TABLE CertificateTracking (
     CertificateID int NOT NULL,
     Added_EmployeeID int NULL,
     XSetHeaderID int NULL
-)
-GO
-
--- The documents of the TFile store (ObjectType is CTFileSystem.enumTFObjectTypes).
-CREATE TABLE TFDocument (
-    TFDocumentID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
-    FileName varchar(255) NULL,
-    DocDesc varchar(255) NULL,
-    Ext varchar(20) NULL,
-    OwnerID int NULL,
-    ObjectType tinyint NULL,
-    ObjectTypeID int NULL,
-    VersionRefID int NULL,
-    EmployeeID smallint NULL,
-    FolderDt datetime NULL,
-    LastPrintedDt datetime NULL
 )
 GO
 
@@ -441,6 +519,23 @@ CREATE TABLE ActAROpen (
     Description varchar(255) NULL,
     Amount money NOT NULL,
     Balance money NOT NULL
+)
+GO
+
+-- Access lists: the permission items (by ordinal position in an ACList) and, per employee and
+-- branch, the encoded ACList and the role bits (RoleList) of 001 CPermission.
+CREATE TABLE SecACLItem (
+    OrdinalPos int NOT NULL PRIMARY KEY,
+    Description varchar(100) NOT NULL
+)
+GO
+
+CREATE TABLE SecEmployeeBranch (
+    EmployeeID int NOT NULL,
+    BranchID int NOT NULL,
+    ACList varchar(255) NULL,
+    RoleList int NOT NULL DEFAULT 0,
+    PRIMARY KEY (EmployeeID, BranchID)
 )
 GO
 -- ===== END shared tables =====

@@ -319,7 +319,7 @@ Public Class MarketingTests
         mclsServer.Execute("Agency", "INSERT INTO PolClaimPaymentDetail (PolClaimPaymentID, Coverage, Amount) VALUES (@ID, 'COLL', 800), (@ID, 'RREIM', 100)", "@ID", iPaymentID)
 
         Assert.Equal("L-1", Rows(Send(iClient, 29, 10, 1425, iPolicyID)).Single()("PolicyNo"))
-        Assert.Equal("C-1425", Rows(Send(iClient, 29, 11, 1425, 0, iPolicyID)).Single()("ClaimNo"))
+        Assert.Equal("C-1425", Rows(Send(iClient, 29, 11, 1425, 0, iPolicyID)).Single()("ClaimCode"))
         Assert.Equal("Adjuster", Rows(Send(iClient, 29, 12, 1425, 0, iClaimID)).Single()("ContactName"))
         Assert.Equal("Body shop", Rows(Send(iClient, 29, 13, 1425, 0, iClaimID)).Single()("Payee"))
         Assert.Equal(800D, CDec(Rows(Send(iClient, 29, 14, 1425, iPaymentID, "COLL")).Single()("Amount")))
@@ -512,9 +512,9 @@ Public Class MarketingTests
 
     Private Function AddClaim(ByVal iPolicyID As Integer, ByVal sClaimNo As String) As Integer
         mclsServer.Execute("Agency", "INSERT INTO PolTracking (PolicyID, TrnTS) VALUES (@ID, GETDATE())", "@ID", iPolicyID)
-        mclsServer.Execute("Agency", "INSERT INTO PolClaim (PolTrackingID, ClaimNo, LossDt) SELECT MAX(PolTrackingID), @No, GETDATE() FROM PolTracking " & _
+        mclsServer.Execute("Agency", "INSERT INTO PolClaim (PolTrackingID, ClaimCode, LossDt) SELECT MAX(PolTrackingID), @No, GETDATE() FROM PolTracking " & _
             "WHERE PolicyID = @ID", "@ID", iPolicyID, "@No", sClaimNo)
-        Return CInt(mclsServer.Row("Agency", "SELECT PolClaimID FROM PolClaim WHERE ClaimNo = @No", "@No", sClaimNo)("PolClaimID"))
+        Return CInt(mclsServer.Row("Agency", "SELECT PolClaimID FROM PolClaim WHERE ClaimCode = @No", "@No", sClaimNo)("PolClaimID"))
     End Function
 
     ''' <summary>A report (in a category of its own) of the select statement; returns its RptReportListID.</summary>
