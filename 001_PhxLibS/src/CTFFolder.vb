@@ -455,7 +455,8 @@ Public Class CTFFolder
 
             Dim clsDocList As CTFDocuments = DocumentList()
 
-            For Each clsTFDoc As CTFDocument In clsDocList
+            For Each oEntry As DictionaryEntry In clsDocList
+                Dim clsTFDoc As CTFDocument = CType(oEntry.Value, CTFDocument)
                 'First, if an immediate flag set then we moved everything immediately upon loading. 
                 'If it wasn't moved immediately then we moved everything into the Media Directory.
                 If clsTFDoc.TFIndexID = Nothing Then
