@@ -392,8 +392,8 @@ Public Class CTFDocument
     End Sub
 ''' <summary>
 ''' The field order here is the wire format, and the setter must read exactly the same sequence and
-''' types. Contents are packed from the field, so contents not yet loaded go out as held, without a
-''' load. TFCategoryID, LastPrintedDate and LastUpdatedBy are not packed.
+''' types. Contents are packed from the field, so contents not yet loaded go out as held (none as an
+''' empty array), without a load. TFCategoryID, LastPrintedDate and LastUpdatedBy are not packed.
 ''' </summary>
 Public Property RPCData() As CRPCBag
         Get
@@ -417,7 +417,7 @@ Public Property RPCData() As CRPCBag
             oData.AddLong(mePurgeCycle)
             oData.AddDate(mdtFolderDate)
             oData.AddLong(mlTFIndexID)
-            oData.AddByteArray(mbaContents)
+            oData.AddByteArray(If(mbaContents, New Byte() {}))
 
             RPCData = oData
 
