@@ -199,7 +199,7 @@ Public Class CTFileRequest
                         adoCommand.CommandText = "sTF_FetchTFileFor"
 
                         AddParam(adoCommand, "@TFDocumentID", ADODB.DataTypeEnum.adInteger, 4) = CType(.Params(2).DeSerializeParamData, Integer)
-                        AddParam(adoCommand, "@TFItemID", ADODB.DataTypeEnum.adInteger, 4) = CType(.Params(2).DeSerializeParamData, Integer)
+                        AddParam(adoCommand, "@TFItemID", ADODB.DataTypeEnum.adInteger, 4) = CType(.Params(3).DeSerializeParamData, Integer)
                         AddParam(adoCommand, "@OwnerID", ADODB.DataTypeEnum.adInteger, 4) = CType(.Params(4).DeSerializeParamData, Integer)
                         AddParam(adoCommand, "@ObjectType", ADODB.DataTypeEnum.adTinyInt, 1) = CType(.Params(5).DeSerializeParamData, Byte)
                         AddParam(adoCommand, "@ObjectTypeID", ADODB.DataTypeEnum.adInteger, 4) = CType(.Params(6).DeSerializeParamData, Integer)
