@@ -54,7 +54,8 @@ CREATE TABLE Employee (
     ProfileID int NULL,
     EntityID int NULL,
     BranchID int NULL,
-    Signature_TFDocumentID int NULL
+    Signature_TFDocumentID int NULL,
+    HouseAccount bit NOT NULL DEFAULT 0
 )
 GO
 
@@ -251,5 +252,240 @@ CREATE TABLE PolTracking (
     TrnTS datetime NOT NULL,
     TrnEffTS datetime NULL
 )
+GO
+-- The document store (TFile): documents (TFDocument) filed as versions (TFItem) into dated folders
+-- (TFFolder) of a purge cycle (008's enumTFPurgeCycles: 0 normal, 1 policy, 2 permanent, 3 logs,
+-- 4 cache), each folder on a storage medium (TFMedia: a path on the server). A version kept in its
+-- folder's archive has the archive's index in TFileIndex; NULL while it lies in the media directory.
+-- Documents belong to an owner (OwnerID, e.g. a client's ProfileID) and refer to an object of the owner
+-- (ObjectType, ObjectTypeID, e.g. 3 and a PolicyID); TFObjectType names the class of each object type.
+CREATE TABLE TFMedia (
+    TFMediaID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    MediaName varchar(50) NOT NULL,
+    Path varchar(255) NOT NULL,
+    IsDefault bit NOT NULL DEFAULT 0
+)
+GO
+
+CREATE TABLE TFFolder (
+    TFFolderID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    PurgeCycle tinyint NOT NULL,
+    FolderDt datetime NOT NULL,
+    TFMediaID int NOT NULL,
+    ClosedDt datetime NULL
+)
+GO
+
+CREATE TABLE TFGroup (
+    TFGroupID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    GroupName varchar(255) NOT NULL
+)
+GO
+
+CREATE TABLE TFCategory (
+    TFCategoryID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    Description varchar(100) NOT NULL,
+    Archived bit NOT NULL DEFAULT 0
+)
+GO
+
+-- 001 CTFileSystem's enumTFObjectTypes and the class (enumTFObjectClass: 1 vendor, 2 claim, 3 policy,
+-- 4 employee, 5 client) whose object each type's ObjectTypeID names.
+CREATE TABLE TFObjectType (
+    ObjectType tinyint NOT NULL PRIMARY KEY,
+    Description varchar(50) NOT NULL,
+    ClassType tinyint NOT NULL
+)
+GO
+
+INSERT INTO TFObjectType (ObjectType, Description, ClassType) VALUES (0, 'Client', 5)
+INSERT INTO TFObjectType (ObjectType, Description, ClassType) VALUES (1, 'Vendor', 1)
+INSERT INTO TFObjectType (ObjectType, Description, ClassType) VALUES (2, 'Claim', 2)
+INSERT INTO TFObjectType (ObjectType, Description, ClassType) VALUES (3, 'Policy', 3)
+INSERT INTO TFObjectType (ObjectType, Description, ClassType) VALUES (4, 'Comparison', 3)
+INSERT INTO TFObjectType (ObjectType, Description, ClassType) VALUES (5, 'Application', 3)
+INSERT INTO TFObjectType (ObjectType, Description, ClassType) VALUES (6, 'Change Request', 3)
+INSERT INTO TFObjectType (ObjectType, Description, ClassType) VALUES (7, 'Auto ID Card', 3)
+INSERT INTO TFObjectType (ObjectType, Description, ClassType) VALUES (8, 'Employee Documents', 4)
+INSERT INTO TFObjectType (ObjectType, Description, ClassType) VALUES (9, 'Full Image AL3', 3)
+INSERT INTO TFObjectType (ObjectType, Description, ClassType) VALUES (10, 'Partial Image AL3', 3)
+INSERT INTO TFObjectType (ObjectType, Description, ClassType) VALUES (11, 'Profile Document', 5)
+INSERT INTO TFObjectType (ObjectType, Description, ClassType) VALUES (12, 'Policy Document', 3)
+INSERT INTO TFObjectType (ObjectType, Description, ClassType) VALUES (13, 'Claim Document', 2)
+INSERT INTO TFObjectType (ObjectType, Description, ClassType) VALUES (14, 'Contact', 5)
+INSERT INTO TFObjectType (ObjectType, Description, ClassType) VALUES (15, 'Individual', 5)
+INSERT INTO TFObjectType (ObjectType, Description, ClassType) VALUES (16, 'Prospect', 5)
+INSERT INTO TFObjectType (ObjectType, Description, ClassType) VALUES (17, 'Submission', 3)
+INSERT INTO TFObjectType (ObjectType, Description, ClassType) VALUES (18, 'Marketing', 5)
+GO
+
+CREATE TABLE TFDocument (
+    TFDocumentID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    FileName varchar(255) NOT NULL,
+    DocDesc varchar(255) NOT NULL,
+    Ext varchar(20) NOT NULL,
+    TFGroupID int NULL,
+    OwnerID int NOT NULL,
+    ObjectType tinyint NOT NULL,
+    ObjectTypeID int NULL,
+    VersionRefID int NULL,
+    TFCategoryID int NULL,
+    Curr_TFItemID int NULL,
+    LockedBy_EmployeeID smallint NULL,
+    LastUpdatedDt datetime NOT NULL,
+    LastUpdatedBy_EmployeeID smallint NULL,
+    LastPrintedDt datetime NULL
+)
+GO
+
+-- The versions of the documents: Previous_TFItemID links each to the one it replaced.
+CREATE TABLE TFItem (
+    TFItemID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    TFDocumentID int NOT NULL,
+    TFFolderID int NOT NULL,
+    Previous_TFItemID int NULL,
+    EmployeeID smallint NOT NULL,
+    FiledDt datetime NOT NULL,
+    TFileIndex int NULL,
+    FileSize int NOT NULL
+)
+GO
+
+-- One row per version with its document, folder and medium, as the document store's readers take
+-- them (a missing group, object or archive index reads 0).
+CREATE VIEW vTF_Document AS
+SELECT D.TFDocumentID, D.FileName, D.DocDesc, D.Ext, D.OwnerID, D.ObjectType, ISNULL(D.ObjectTypeID, 0) AS ObjectTypeID,
+    ISNULL(D.TFGroupID, 0) AS TFGroupID, ISNULL(G.GroupName, '') AS GroupName, F.PurgeCycle, D.LockedBy_EmployeeID,
+    D.LastUpdatedDt, (SELECT COUNT(*) FROM TFItem V WHERE V.TFDocumentID = D.TFDocumentID) AS VersionCount,
+    I.TFItemID, I.TFFolderID, F.FolderDt, I.FiledDt, I.EmployeeID, ISNULL(I.TFileIndex, 0) AS TFileIndex, F.ClosedDt,
+    F.TFMediaID, M.MediaName, M.Path, D.Curr_TFItemID, D.VersionRefID, I.Previous_TFItemID, I.FileSize,
+    D.TFCategoryID, D.LastPrintedDt, OT.ClassType
+FROM TFItem I
+INNER JOIN TFDocument D ON D.TFDocumentID = I.TFDocumentID
+INNER JOIN TFFolder F ON F.TFFolderID = I.TFFolderID
+INNER JOIN TFMedia M ON M.TFMediaID = F.TFMediaID
+LEFT JOIN TFGroup G ON G.TFGroupID = D.TFGroupID
+LEFT JOIN TFObjectType OT ON OT.ObjectType = D.ObjectType
+GO
+
+-- The activity log: one row per activity of a user in a module of an application (001 CActivities'
+-- enums), children naming their parent in ParentActivityID (0 for none). A download or import logs
+-- what it did with each policy, claim and company message in the rows below under its activity.
+CREATE TABLE LOGActivity (
+    ActivityID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    ParentActivityID int NOT NULL DEFAULT 0,
+    ActivityType smallint NOT NULL,
+    StartTime datetime NULL,
+    EndTime datetime NULL,
+    UserID int NOT NULL,
+    Status smallint NOT NULL,
+    Description varchar(4000) NULL,
+    ModuleID smallint NOT NULL,
+    ApplicationID smallint NOT NULL,
+    ObjectID int NULL,
+    ObjectType smallint NULL,
+    ModuleName varchar(100) NULL
+)
+GO
+
+-- PolicyActivityType is 001's enumPolicyActivityType (1 success, 2 warning, 3 failure, 4 debug, 5 DPA,
+-- 6 billing, 7 company message).
+CREATE TABLE LOGPolicyActivity (
+    PolicyActivityID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    ActivityID int NOT NULL,
+    PolicyStatus varchar(50) NULL,
+    PolicyNumber varchar(50) NULL,
+    TransactionType varchar(20) NULL,
+    InsuredName varchar(100) NULL,
+    EffectiveDate datetime NULL,
+    ExpirationDate datetime NULL,
+    MatchStatus int NULL,
+    TransactionEffectiveDate datetime NULL,
+    CompanyNAICID int NULL,
+    PolicyTrackingID int NULL,
+    NetChangePremium money NULL,
+    FileName varchar(255) NULL,
+    ErrorDescription varchar(4000) NULL,
+    MessageNumber int NULL,
+    TransactionNumber int NULL,
+    PolicyActivityType smallint NOT NULL,
+    CompanyGroupProfileID int NULL,
+    ContractNo varchar(50) NULL,
+    ProdSubCode varchar(50) NULL
+)
+GO
+
+CREATE TABLE LOGClaimActivity (
+    ClaimActivityID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    ActivityID int NOT NULL,
+    ClaimCd varchar(50) NULL,
+    CoClaimCd varchar(50) NULL,
+    LossDt datetime NULL,
+    ReportDt datetime NULL,
+    PolicyNumber varchar(50) NULL,
+    InsuredName varchar(100) NULL,
+    MatchStatus int NULL,
+    CompanyNAICID int NULL,
+    PolTrackingID int NULL,
+    PolClaimTrackingID int NULL,
+    FileName varchar(255) NULL,
+    ClaimActivityType smallint NOT NULL,
+    ErrorDescription varchar(4000) NULL,
+    CompanyGroupProfileID int NULL,
+    BusinessPurposeTCd varchar(20) NULL
+)
+GO
+
+CREATE TABLE LOGEDocMsgActivity (
+    EDocMsgActivityID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    ActivityID int NOT NULL,
+    PolClaimID int NULL,
+    ClaimCode varchar(50) NULL,
+    CoClaimCd varchar(50) NULL,
+    LossDt datetime NULL,
+    PolicyNumber varchar(50) NULL,
+    InsuredName varchar(100) NULL,
+    CompanyNAICID int NULL,
+    PolTrackingID int NULL,
+    FileName varchar(255) NULL,
+    EDocMsgActivityType smallint NOT NULL,
+    ErrorDescription varchar(4000) NULL,
+    CompanyGroupProfileID int NULL,
+    RemarkText varchar(4000) NULL,
+    NoteID int NULL
+)
+GO
+
+-- Application settings: one value per path at a context level (001 CAppSettings'
+-- enumAppSettingContextLevel: 1 default, 2 application, 4 enterprise, 8 branch, 16 machine, 32 user) and
+-- the key of that context (the enterprise, branch or employee ID; -1 for the defaults).
+CREATE TABLE XESetting (
+    XESettingID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    ContextLevel int NOT NULL,
+    ContextKey int NOT NULL,
+    Path varchar(255) NOT NULL,
+    Value varchar(4000) NOT NULL
+)
+GO
+
+-- An employee's permissions in a branch: ACList holds the permission slots (001 CPermission), in the
+-- encoded form that CEncryption.Decode reads; RoleList the role bits.
+CREATE TABLE SECEmployeeBranchPermission (
+    EmployeeID smallint NOT NULL,
+    BranchID int NOT NULL,
+    ACList varchar(1000) NOT NULL,
+    RoleList int NOT NULL
+)
+GO
+
+-- Read by 001 CPermission.GetACLs and 008 CACL. No row when the employee has none in the branch.
+CREATE PROCEDURE sSEC_EmployeeBranchPermissions_Get
+    @BranchID int,
+    @EmployeeID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT ACList, RoleList FROM SECEmployeeBranchPermission WHERE BranchID = @BranchID AND EmployeeID = @EmployeeID
+END
 GO
 -- ===== END shared tables =====

@@ -275,6 +275,39 @@ END
 GO
 -- ===== END 001 PhxLibS / the start =====
 
+-- ===== BEGIN 001 PhxLibS: the agency's licence key and the server manager's network statistics =====
+-- Serves 001_PhxLibS/src/cLicense.vb (CLicense) and ServerManager.vb (CServerManager).
+
+-- Stores an agency's new licence key and the number of sessions it allows.
+CREATE PROCEDURE sSYS_LicenseUpdateAgencyKey
+    @AgencyID int,
+    @LicenseKey varchar(50),
+    @SessionCount int
+AS
+BEGIN
+    SET NOCOUNT ON
+    UPDATE RegServers SET LicenseKey = @LicenseKey, Sessions = @SessionCount WHERE AgencyID = @AgencyID
+END
+GO
+
+-- An agency's requests answered between two times: their number, average response time (ms), request and
+-- response bytes, and the number that did not fully succeed (status other than 100).
+CREATE PROCEDURE sp_GetNetworkStatistics
+    @AgencyId int,
+    @StartDate datetime,
+    @EndDate datetime
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT CAST(COUNT(*) AS float) AS Requests, CAST(ISNULL(AVG(CAST(ResponseTime AS float)), 0) AS float) AS AverageResponseTime,
+        CAST(ISNULL(SUM(RequestSize), 0) AS float) AS RequestBytes, CAST(ISNULL(SUM(ResponseSize), 0) AS float) AS ResponseBytes,
+        CAST(ISNULL(SUM(CASE WHEN Status <> 100 THEN 1 ELSE 0 END), 0) AS float) AS Failures
+    FROM SYS_NetworkStatistics
+    WHERE AgencyID = @AgencyId AND StatisticsTime BETWEEN @StartDate AND @EndDate
+END
+GO
+-- ===== END 001 PhxLibS: licence key and network statistics =====
+
 -- ===== BEGIN 003 ObvaNex: Process Manager queue (PMRequest, PMWorkerServer, sPM_* procedures) =====
 -- Times are stored in UTC. Status holds enumRequestStatus: 1 Waiting, 2 Running, 4 Success,
 -- 8 Error, 16 Aborted, 32 NotReady.
