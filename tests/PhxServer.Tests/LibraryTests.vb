@@ -150,6 +150,250 @@ Public Class LibraryTests
 
 #End Region
 
+#Region " Server files and archives "
+
+    <Fact>
+    Public Sub FileSavedInTheAgencyFolderIsFetchedBackAndDeleted()
+        Dim iClientID As Integer = Session(1610)
+        Dim sFile As String = "Library\Files\saved.bin"
+        Dim bytaContents() As Byte = Contents(5000, 12)
+
+        Assert.Equal(-1, Result(iClientID, 3, 1, sFile, bytaContents, True).DeSerializeParamData())
+
+        Assert.Equal(bytaContents, File.ReadAllBytes(Path.Combine(mclsServer.AgencyFolder, "Library", "Files", "saved.bin")))
+        Assert.Equal(bytaContents, Result(iClientID, 3, 2, sFile).DeSerializeParamData())
+        Assert.True(CBool(Result(iClientID, 3, 7, sFile).DeSerializeParamData()))
+        Assert.Equal(-1, Result(iClientID, 3, 3, sFile, True).DeSerializeParamData())
+        Assert.False(CBool(Result(iClientID, 3, 7, sFile).DeSerializeParamData()))
+    End Sub
+
+    <Fact>
+    Public Sub DocumentAddedToAnArchiveInTheAgencyFolderIsReadByNameAndIndexAndDeleted()
+        Dim iClientID As Integer = Session(1611)
+        Dim sArchive As String = "Library\Archives\letters.sdb"
+        Dim bytaContents() As Byte = Contents(2000, 13)
+        Directory.CreateDirectory(Path.Combine(mclsServer.AgencyFolder, "Library", "Archives"))
+
+        Assert.Equal(1, Result(iClientID, 13, 7, sArchive).DeSerializeParamData())
+        Dim iIndex As Integer = CInt(Result(iClientID, 13, 4, sArchive, "clerk", DayBytes(#1/6/2031#), 3, "letter.doc", "1611:1", _
+            "a letter", bytaContents).DeSerializeParamData())
+
+        Assert.Equal(bytaContents, Result(iClientID, 13, 1, sArchive, "letter.doc").DeSerializeParamData())
+        Assert.Equal(bytaContents, Result(iClientID, 13, 1, sArchive, iIndex).DeSerializeParamData())
+        Assert.Equal(-1, Result(iClientID, 13, 5, sArchive, iIndex, 1).DeSerializeParamData())
+        Dim clsArchive As BelnoBex.CSISDBArchive = BelnoBex.CSISDBArchive.OpenArchive(Path.Combine(mclsServer.AgencyFolder, "Library", "Archives", "letters.sdb"))
+        Assert.True(clsArchive.GetDocumentInfo(iIndex).Deleted)
+    End Sub
+
+#End Region
+
+#Region " Application settings "
+
+    <Fact>
+    Public Sub SettingSavedForAnEmployeeAndForTheAgencyIsReadBack()
+        Dim iClientID As Integer = Session(1612)
+        Const SETTING As String = "Library\Tests\Colour"
+
+        Result(iClientID, 17, 2, SETTING, CAppSettings.enumAppSettingContextLevel.clUser, 1612, "blue")
+        Result(iClientID, 17, 2, SETTING, CAppSettings.enumAppSettingContextLevel.clEnterprise, 1, "green")
+        Result(iClientID, 17, 2, SETTING, CAppSettings.enumAppSettingContextLevel.clUser, 1612, "red")
+
+        Assert.Equal("+red", Result(iClientID, 17, 1, SETTING, CAppSettings.enumAppSettingContextLevel.clUser, 1612).DeSerializeParamData())
+        Assert.Equal("+green", Result(iClientID, 17, 1, SETTING, CAppSettings.enumAppSettingContextLevel.clEnterprise, 1).DeSerializeParamData())
+        Dim clsAll As CRPCBag = ServerFixture.Bag(Result(iClientID, 17, 4, 1, 0, 1612))
+        Dim clsValues As New List(Of String)
+        For i As Integer = 1 To clsAll.GetLong()
+            Dim sContext As String = clsAll.GetLong() & ":" & clsAll.GetLong()
+            Dim sPath As String = clsAll.GetString()
+            Dim sValue As String = clsAll.GetString()
+            If sPath = SETTING Then clsValues.Add(sContext & "=" & sValue)
+        Next
+        Assert.Equal({"4:1=green", "32:1612=red"}, clsValues)
+    End Sub
+
+    <Fact>
+    Public Sub SettingReadTellsAnEmptyValueFromAMissingOrDeletedOne()
+        Dim iClientID As Integer = Session(1613)
+        Const SETTING As String = "Library\Tests\Empty"
+        Dim eUser As CAppSettings.enumAppSettingContextLevel = CAppSettings.enumAppSettingContextLevel.clUser
+
+        Assert.Equal("-", Result(iClientID, 17, 1, SETTING, eUser, 1613).DeSerializeParamData())
+        Result(iClientID, 17, 2, SETTING, eUser, 1613, "")
+        Assert.Equal("+", Result(iClientID, 17, 1, SETTING, eUser, 1613).DeSerializeParamData())
+        Result(iClientID, 17, 3, SETTING, eUser, 1613)
+        Assert.Equal("-", Result(iClientID, 17, 1, SETTING, eUser, 1613).DeSerializeParamData())
+    End Sub
+
+#End Region
+
+#Region " Licence "
+
+    <Fact>
+    Public Sub LicenceKeyIsReadAndAKeyTheChecksRefuseIsNotSaved()
+        Dim iClientID As Integer = Session(1614)
+
+        Assert.False(CBool(Result(iClientID, 34, 6, "ABCDEFG-HIJKLMN-OPQRSTU").DeSerializeParamData()))
+
+        Assert.Equal("", mclsServer.Row("PHXSYS", "SELECT LicenseKey FROM RegServers WHERE AgencyID = 1")("LicenseKey"))
+        Assert.Equal("", Result(iClientID, 34, 7).DeSerializeParamData())
+    End Sub
+
+    <Fact>
+    Public Sub SlotsAreReadFromTheAgencyAndNoneIsFreeWithoutALicence()
+        Dim iClientID As Integer = Session(1615)
+        mclsServer.Execute("Agency", "INSERT INTO LICKEY (SlotNo, StationCode, MachineName, Value) VALUES (7, 'ST1615', 'PC-1615', '')")
+
+        Dim clsSlots As CRPCBag = ServerFixture.Bag(Result(iClientID, 34, 3))
+        Dim clsMachines As New List(Of String)
+        For i As Integer = 1 To clsSlots.GetInteger()
+            clsMachines.Add(New CSlot(clsSlots.GetPropertyBag()).FixedName)
+        Next
+        Assert.Contains("PC-1615", clsMachines)
+        Assert.Equal(CInt(mclsServer.Row("Agency", "SELECT COUNT(*) AS N FROM LICKEY")("N")), clsMachines.Count)
+        Assert.False(CBool(Result(iClientID, 34, 2).DeSerializeParamData()))
+    End Sub
+
+#End Region
+
+#Region " Activities "
+
+    <Fact>
+    Public Sub ActivitiesLoggedUnderAParentAreListedThere()
+        Dim iClientID As Integer = Session(1620)
+        Dim iParentID As Integer = LogActivity(iClientID, 0, "01/06/2031 10:00:00", 1620, CActivities.enumActivityStatus.eActivityStatusSuccess, "download", 1)
+        Dim iChildID As Integer = LogActivity(iClientID, iParentID, "01/06/2031 10:01:00", 1620, CActivities.enumActivityStatus.eActivityStatusFail, "import failed", 10)
+
+        Assert.Equal({"download"}, Descriptions(Result(iClientID, 19, 1, "01/06/2031", "01/07/2031", 1620, 0, 0, 0)))
+        Assert.Equal({"import failed"}, Descriptions(Result(iClientID, 19, 1, "01/06/2031", "01/07/2031", 1620, 0, 0, iParentID)))
+        Assert.Equal({"download", "import failed"}, Descriptions(Result(iClientID, 19, 6, "01/06/2031", "01/07/2031", 1620, 0, 0, 0)))
+        Assert.Equal(2, CInt(mclsServer.Row("Agency", "SELECT Status FROM LOGActivity WHERE ActivityID = @ID", "@ID", iChildID)("Status")))
+    End Sub
+
+    <Fact>
+    Public Sub SaveOfErrorsOnlyLogsTheFailedActivitiesAndGivesTheOthersNoID()
+        Dim iClientID As Integer = Session(1621)
+        Dim rsActivities As New ADODB.Recordset
+        For Each sField As String In {"ParentActivityID", "ActivityType", "UserId", "Status", "ModuleID", "ApplicationID", "ObjectID", "ObjectType", "ActivityID"}
+            rsActivities.Fields.Append(sField, ADODB.DataTypeEnum.adInteger)
+        Next
+        rsActivities.Fields.Append("StartTime", ADODB.DataTypeEnum.adDate)
+        rsActivities.Fields.Append("EndTime", ADODB.DataTypeEnum.adDate)
+        rsActivities.Fields.Append("Description", ADODB.DataTypeEnum.adVarChar, 100)
+        rsActivities.Open()
+        For Each oaRow As Object() In {New Object() {CActivities.enumActivityStatus.eActivityStatusSuccess, "fine"}, _
+                                       New Object() {CActivities.enumActivityStatus.eActivityStatusFail, "broken"}}
+            rsActivities.AddNew()
+            For Each sField As String In {"ParentActivityID", "ActivityType", "ModuleID", "ApplicationID", "ObjectID", "ObjectType", "ActivityID"}
+                rsActivities.Fields(sField).Value = 0
+            Next
+            rsActivities.Fields("UserId").Value = 1621
+            rsActivities.Fields("Status").Value = CInt(oaRow(0))
+            rsActivities.Fields("Description").Value = oaRow(1)
+            rsActivities.Fields("StartTime").Value = #1/7/2031 9:00:00 AM#
+            rsActivities.Fields("EndTime").Value = #1/7/2031 9:01:00 AM#
+            rsActivities.Update()
+        Next
+        rsActivities.MoveFirst()
+
+        Dim clsSaved As List(Of Dictionary(Of String, Object)) = ServerFixture.Rows(CType(Result(iClientID, 19, 2, 1, rsActivities).DeSerializeParamData(), ADODB.Recordset))
+
+        Assert.Equal(0, CInt(clsSaved(0)("ActivityID")))
+        Dim clsLogged As Dictionary(Of String, Object) = mclsServer.Row("Agency", "SELECT * FROM LOGActivity WHERE UserID = 1621")
+        Assert.Equal({CInt(clsSaved(1)("ActivityID")), 2}, {CInt(clsLogged("ActivityID")), CInt(clsLogged("Status"))})
+        Assert.Equal("broken", clsLogged("Description"))
+        Assert.Equal(1, CInt(mclsServer.Row("Agency", "SELECT COUNT(*) AS N FROM LOGActivity WHERE UserID = 1621")("N")))
+    End Sub
+
+    <Fact>
+    Public Sub CommunicationHistoryReadsADownloadsPoliciesAndExceptions()
+        Dim iClientID As Integer = Session(1622)
+        Dim iDownloadID As Integer = LogActivity(iClientID, 0, "01/08/2031 09:00:00", 1622, CActivities.enumActivityStatus.eActivityStatusSuccess, "download", 1)
+        ' Each policy of the download logged with its type (InsertPolicyActivity, method 4).
+        For Each oaRow As Object() In {New Object() {"P-1622-IN", 1}, New Object() {"P-1622-WARN", 2}, New Object() {"P-1622-DPA", 5}}
+            Result(iClientID, 19, 4, iDownloadID, "", oaRow(0), 0, "Insured", "01/08/2031", "0", "01/08/2031", "0", 0, 0, "", oaRow(1))
+        Next
+
+        Dim clsParam As CPhxParam = Result(iClientID, 19, 7, 0, 0, "01/08/2031 00:00:00", "01/08/2031 23:59:59", 0)
+
+        Dim clsLists As New List(Of List(Of Dictionary(Of String, Object)))
+        Dim iOffset As Integer = 6
+        Do While iOffset < clsParam.PLength
+            Dim iLength As Integer = CPhxCommUtil.BytesToNumber(clsParam.Param, iOffset, 4)
+            Dim bytaRecordset(iLength - 1) As Byte
+            Array.Copy(clsParam.Param, iOffset + 4, bytaRecordset, 0, iLength)
+            clsLists.Add(ServerFixture.Rows(CADOConverter.AdtgBytesToRecordset(bytaRecordset)))
+            iOffset += 4 + iLength
+        Loop
+        ' Sessions, ExceptionList, Companies, PolicyFileList, CommissionList, CompanyMessages, DPAList, ClaimFileList
+        Assert.Equal(8, clsLists.Count)
+        Assert.Contains(iDownloadID, clsLists(0).Select(Function(r) CInt(r("ActivityID"))))
+        For Each oaList As Object() In {New Object() {1, "P-1622-WARN"}, New Object() {3, "P-1622-IN"}, New Object() {6, "P-1622-DPA"}}
+            Assert.Equal({CStr(oaList(1))}, clsLists(CInt(oaList(0))).Where(Function(r) CInt(r("ActivityID")) = iDownloadID).Select(Function(r) CStr(r("PolicyNumber"))))
+        Next
+    End Sub
+
+    ''' <summary>Logs an activity of a minute (InsertActivity) and returns its ID.</summary>
+    Private Function LogActivity(ByVal iClientID As Integer, ByVal iParentID As Integer, ByVal sStart As String, ByVal iUserID As Integer, _
+            ByVal eStatus As CActivities.enumActivityStatus, ByVal sDescription As String, ByVal iModuleID As Integer) As Integer
+        Return CInt(Result(iClientID, 19, 3, iParentID, CActivities.enumActivityTypes.eActivityDownload, sStart, CStr(CDate(sStart).AddMinutes(1)), _
+            iUserID, eStatus, sDescription, iModuleID, CActivities.enumApplicationTypes.eApplicationPartnerServer, 0, 0).DeSerializeParamData())
+    End Function
+
+    Private Shared Function Descriptions(ByVal clsParam As CPhxParam) As String()
+        Return ServerFixture.Rows(CType(clsParam.DeSerializeParamData(), ADODB.Recordset)).Select(Function(r) CStr(r("Description"))).ToArray()
+    End Function
+
+#End Region
+
+#Region " Permissions "
+
+    <Fact>
+    Public Sub EmployeesBranchPermissionsGrantWhatTheirSlotsHold()
+        Dim iClientID As Integer = Session(1623)
+        ' Character 43 holds the slots of permissions 169 to 172: 2 grants the first (letter editor access)
+        ' and leaves the third (letter edit) unassigned.
+        mclsServer.Execute("Agency", "INSERT INTO SECEmployeeBranchPermission (EmployeeID, BranchID, ACList, RoleList) VALUES (1623, 1623, @ACList, 0)", _
+            "@ACList", EncodedACList(New String("@"c, 42) & Chr(2)))
+
+        ' The template manager's letter editor check (object 39, method 16): read 0, write 1.
+        Assert.Equal({True, False, False}, {LetterEditorPermission(iClientID, 1623, 0), LetterEditorPermission(iClientID, 1623, 1), _
+                                            LetterEditorPermission(iClientID, 1624, 0)})
+    End Sub
+
+    Private Function LetterEditorPermission(ByVal iClientID As Integer, ByVal iEmployeeID As Short, ByVal iCheck As Short) As Boolean
+        Dim clsRequest As New CRPCBag
+        clsRequest.AddLong(1623)
+        clsRequest.AddString("1623")
+        clsRequest.AddInteger(iCheck)
+        clsRequest.AddInteger(iEmployeeID)
+        Return ServerFixture.Bag(Result(iClientID, 39, 16, clsRequest)).GetBoolean()
+    End Function
+
+    ''' <summary>
+    ''' A permission list in the self-keyed form that CEncryption.Decode reads, with key 0: the length
+    ''' around the key digits, and each byte as a pair of hex digits, one from the front and its mirror
+    ''' from the back (the high one in front on every other byte), with the byte sum in the middle.
+    ''' </summary>
+    Private Shared Function EncodedACList(ByVal sACList As String) As String
+        Const HEX_DIGITS As String = "0123456789ABCDEF"
+        Dim iLength As Integer = sACList.Length
+        Dim caWord(2 * iLength + 1) As Char
+        Dim iSum As Integer = 0
+        For i As Integer = 0 To iLength - 1
+            Dim iByte As Integer = AscW(sACList(i))
+            iSum += iByte
+            Dim iFront As Integer = If(i Mod 2 = 0, iByte \ 16, iByte Mod 16)
+            Dim iBack As Integer = If(i Mod 2 = 0, iByte Mod 16, iByte \ 16)
+            caWord(i) = HEX_DIGITS(iFront)
+            caWord(caWord.Length - 1 - i) = HEX_DIGITS(iBack)
+        Next
+        caWord(iLength) = HEX_DIGITS((iSum And &HFF) \ 16)
+        caWord(iLength + 1) = HEX_DIGITS(iSum And 15)
+        Return HEX_DIGITS(iLength Mod 16) & "0" & New String(caWord) & "0" & HEX_DIGITS(iLength \ 16)
+    End Function
+
+#End Region
+
 #Region " Helpers "
 
     Private Function Session(ByVal iSessionID As Short) As Integer
