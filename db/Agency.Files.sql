@@ -361,7 +361,7 @@ BEGIN
     FROM vLOG_PolicyActivity V LEFT JOIN Profile P ON P.ProfileID = V.CompanyGroupProfileID
     WHERE V.CompanyGroupProfileID IS NOT NULL AND V.StartTime BETWEEN @dtStartDate AND @dtEndDate
         AND (@EntityId = 0 OR V.EntityID = @EntityId) AND (@iCompanyID = 0 OR V.CompanyGroupProfileID = @iCompanyID)
-    ORDER BY P.Name
+    ORDER BY CompanyName
 END
 GO
 

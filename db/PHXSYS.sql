@@ -290,8 +290,9 @@ BEGIN
 END
 GO
 
--- An agency's requests answered between two times: their number, average response time (ms), request and
--- response bytes, and the number that did not fully succeed (status other than 100).
+-- An agency's requests answered between two local times (the rows are stamped in UTC): their number,
+-- average response time (ms), request and response bytes, and the number that did not fully succeed
+-- (status other than 100).
 CREATE PROCEDURE sp_GetNetworkStatistics
     @AgencyId int,
     @StartDate datetime,
@@ -299,6 +300,10 @@ CREATE PROCEDURE sp_GetNetworkStatistics
 AS
 BEGIN
     SET NOCOUNT ON
+    DECLARE @Offset int
+    SET @Offset = DATEDIFF(minute, GETDATE(), GETUTCDATE())
+    SET @StartDate = DATEADD(minute, @Offset, @StartDate)
+    SET @EndDate = DATEADD(minute, @Offset, @EndDate)
     SELECT CAST(COUNT(*) AS float) AS Requests, CAST(ISNULL(AVG(CAST(ResponseTime AS float)), 0) AS float) AS AverageResponseTime,
         CAST(ISNULL(SUM(RequestSize), 0) AS float) AS RequestBytes, CAST(ISNULL(SUM(ResponseSize), 0) AS float) AS ResponseBytes,
         CAST(ISNULL(SUM(CASE WHEN Status <> 100 THEN 1 ELSE 0 END), 0) AS float) AS Failures
