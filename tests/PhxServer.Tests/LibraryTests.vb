@@ -239,19 +239,39 @@ Public Class LibraryTests
     End Sub
 
     <Fact>
-    Public Sub SlotsAreReadFromTheAgencyAndNoneIsFreeWithoutALicence()
+    Public Sub SlotsAreReadAndSavedWithTheirIDsAndNoneIsFreeWithoutALicence()
         Dim iClientID As Integer = Session(1615)
         mclsServer.Execute("Agency", "INSERT INTO LICKEY (SlotNo, StationCode, MachineName, Value) VALUES (7, 'ST1615', 'PC-1615', '')")
 
-        Dim clsSlots As CRPCBag = ServerFixture.Bag(Result(iClientID, 34, 3))
-        Dim clsMachines As New List(Of String)
-        For i As Integer = 1 To clsSlots.GetInteger()
-            clsMachines.Add(New CSlot(clsSlots.GetPropertyBag()).FixedName)
+        Dim clsSlots As List(Of CSlot) = Slots(iClientID)
+        Assert.Contains("PC-1615", clsSlots.Select(Function(s) s.FixedName))
+        Assert.Equal(CInt(mclsServer.Row("Agency", "SELECT COUNT(*) AS N FROM LICKEY")("N")), clsSlots.Count)
+
+        ' Saved back with a new slot: the slots keep their IDs, the new one gets its own.
+        clsSlots.Add(New CSlot(0, 8, "ST1616", "", "PC-1616", "", ""))
+        Dim clsSave As New CRPCBag
+        clsSave.AddInteger(CShort(clsSlots.Count))
+        For Each clsSlot As CSlot In clsSlots
+            clsSave.AddPropertyBag(clsSlot.RPCData)
         Next
-        Assert.Contains("PC-1615", clsMachines)
-        Assert.Equal(CInt(mclsServer.Row("Agency", "SELECT COUNT(*) AS N FROM LICKEY")("N")), clsMachines.Count)
+        Assert.True(CBool(Result(iClientID, 34, 5, clsSave).DeSerializeParamData()))
+        Dim clsSaved As List(Of CSlot) = Slots(iClientID)
+        Assert.Equal(clsSlots.Select(Function(s) s.FixedName).OrderBy(Function(s) s), clsSaved.Select(Function(s) s.FixedName).OrderBy(Function(s) s))
+        Assert.Equal(clsSlots.Where(Function(s) s.LicenseID > 0).Select(Function(s) s.LicenseID & s.FixedName).OrderBy(Function(s) s), _
+                     clsSaved.Where(Function(s) s.FixedName <> "PC-1616").Select(Function(s) s.LicenseID & s.FixedName).OrderBy(Function(s) s))
+
         Assert.False(CBool(Result(iClientID, 34, 2).DeSerializeParamData()))
     End Sub
+
+    ''' <summary>The agency's licence slots (GetAllSlots).</summary>
+    Private Function Slots(ByVal iClientID As Integer) As List(Of CSlot)
+        Dim clsBag As CRPCBag = ServerFixture.Bag(Result(iClientID, 34, 3))
+        Dim clsSlots As New List(Of CSlot)
+        For i As Integer = 1 To clsBag.GetInteger()
+            clsSlots.Add(New CSlot(clsBag.GetPropertyBag()))
+        Next
+        Return clsSlots
+    End Function
 
 #End Region
 
