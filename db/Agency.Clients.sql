@@ -1162,18 +1162,18 @@ CREATE PROCEDURE sCLN_GetDocumentList
 AS
 BEGIN
     SET NOCOUNT ON
-    SELECT D.TFDocumentID, D.OwnerID, D.ObjectTypeID, D.Filename, D.DocDesc, D.TFCategoryID, D.FolderDt, D.LastUpdated,
-        D.HideInd, COALESCE(PO.PolicyNo, CL.PolicyNo) AS PolicyNo, CL.ClaimCode
+    SELECT D.TFDocumentID, D.OwnerID, D.ObjectType, D.ObjectTypeID, D.FileName, D.DocDesc, D.TFCategoryID, V.FolderDt,
+        D.LastUpdatedDt, D.HideInd, COALESCE(PO.PolicyNo, CL.PolicyNo) AS PolicyNo, CL.ClaimCode
     FROM TFDocument D
-    LEFT JOIN Policy PO ON D.ObjectTypeID IN (3, 12) AND PO.PolicyID = D.OwnerID
-    LEFT JOIN vCLN_Claim CL ON D.ObjectTypeID IN (2, 13) AND CL.PolClaimID = D.OwnerID
-    WHERE ((D.OwnerID = @RefID AND D.ObjectTypeID IN (0, 1, 8, 11, 14))
-        OR (@ProfileType = 'C' AND (PO.Client_ProfileID = @RefID OR CL.ProfileID = @RefID)))
+    LEFT JOIN vTF_Document V ON V.TFItemID = D.Curr_TFItemID
+    LEFT JOIN Policy PO ON D.ObjectType IN (3, 12) AND PO.PolicyID = D.ObjectTypeID
+    LEFT JOIN vCLN_Claim CL ON D.ObjectType IN (2, 13) AND CL.PolClaimID = D.ObjectTypeID
+    WHERE D.OwnerID = @RefID AND (@ProfileType = 'C' OR D.ObjectType IN (0, 1, 8, 11, 14))
       AND (@ShowHidden = 1 OR D.HideInd = 0)
-      AND (@StartDt IS NULL OR D.FolderDt >= @StartDt)
-      AND (@EndDt IS NULL OR D.FolderDt <= @EndDt)
+      AND (@StartDt IS NULL OR V.FolderDt >= @StartDt)
+      AND (@EndDt IS NULL OR V.FolderDt <= @EndDt)
       AND (COALESCE(@TFCategoryID, 0) = 0 OR D.TFCategoryID = @TFCategoryID)
-    ORDER BY D.FolderDt DESC
+    ORDER BY V.FolderDt DESC
 END
 GO
 
@@ -1186,7 +1186,7 @@ CREATE PROCEDURE sCLN_SaveDocumentDescription
 AS
 BEGIN
     SET NOCOUNT ON
-    UPDATE TFDocument SET DocDesc = @Description, LastUpdated = GETDATE(), LastUpdatedBy = @EmployeeID
+    UPDATE TFDocument SET DocDesc = @Description, LastUpdatedDt = GETUTCDATE(), LastUpdatedBy_EmployeeID = @EmployeeID
     WHERE TFDocumentID = @TFDocumentID
     SELECT @@ROWCOUNT
 END
@@ -1211,7 +1211,7 @@ BEGIN
     BEGIN
         IF @Row <> ''
         BEGIN
-            UPDATE TFDocument SET HideInd = CAST(dbo.fCLN_Item(@Row, '~', 2) AS int), LastUpdated = GETDATE(), LastUpdatedBy = @EmployeeID
+            UPDATE TFDocument SET HideInd = CAST(dbo.fCLN_Item(@Row, '~', 2) AS int), LastUpdatedDt = GETUTCDATE(), LastUpdatedBy_EmployeeID = @EmployeeID
             WHERE TFDocumentID = CAST(dbo.fCLN_Item(@Row, '~', 1) AS int)
             SET @Count = @Count + @@ROWCOUNT
         END
@@ -1377,7 +1377,7 @@ BEGIN
     IF EXISTS (SELECT 1 FROM Policy WHERE Client_ProfileID = @ClientID)
         OR EXISTS (SELECT 1 FROM Certificate WHERE ClientID = @ClientID)
         OR EXISTS (SELECT 1 FROM Note WHERE OwnerID = @ClientID)
-        OR EXISTS (SELECT 1 FROM TFDocument WHERE OwnerID = @ClientID AND ObjectTypeID IN (0, 11))
+        OR EXISTS (SELECT 1 FROM TFDocument WHERE OwnerID = @ClientID AND ObjectType IN (0, 11))
         SET @ClientDelete = 0
     ELSE
         SET @ClientDelete = 1
@@ -1396,7 +1396,7 @@ BEGIN
     UNION ALL
     SELECT 18, NoteID, SubTitle FROM Note WHERE OwnerID = @ClientId
     UNION ALL
-    SELECT 6, TFDocumentID, DocDesc FROM TFDocument WHERE OwnerID = @ClientId AND ObjectTypeID IN (0, 11)
+    SELECT 6, TFDocumentID, DocDesc FROM TFDocument WHERE OwnerID = @ClientId AND ObjectType IN (0, 11)
 END
 GO
 
@@ -1758,7 +1758,9 @@ BEGIN
     UPDATE Policy SET Client_ProfileID = @TargetProfileID WHERE Client_ProfileID = @SourceProfileID
     UPDATE Note SET OwnerID = @TargetProfileID, RefID = CASE WHEN NoteTypeID = 1 THEN @TargetProfileID ELSE RefID END
     WHERE OwnerID = @SourceProfileID
-    UPDATE TFDocument SET OwnerID = @TargetProfileID WHERE OwnerID = @SourceProfileID AND ObjectTypeID IN (0, 11)
+    UPDATE TFDocument SET OwnerID = @TargetProfileID,
+        ObjectTypeID = CASE WHEN ObjectType IN (0, 11) AND ObjectTypeID = @SourceProfileID THEN @TargetProfileID ELSE ObjectTypeID END
+    WHERE OwnerID = @SourceProfileID
     UPDATE Certificate SET ClientID = @TargetProfileID WHERE ClientID = @SourceProfileID
     UPDATE Profile SET ParentProfileID = @TargetProfileID WHERE ParentProfileID = @SourceProfileID
     IF @CommentFlag <> 0
@@ -1815,9 +1817,11 @@ AS
 BEGIN
     SET NOCOUNT ON
     EXEC sPOL_RecordHistory @TFDocumentID, 6, @TargetObjectID, @TargetObjectTypeID, @EmployeeID
-    UPDATE TFDocument SET OwnerID = @TargetObjectID,
-        ObjectTypeID = CASE @TargetObjectTypeID WHEN 1 THEN 0 WHEN 16 THEN 3 WHEN 5 THEN 2 WHEN 17 THEN 14 ELSE 11 END,
-        LastUpdated = GETDATE(), LastUpdatedBy = @EmployeeID
+    UPDATE TFDocument SET ObjectTypeID = @TargetObjectID,
+        ObjectType = CASE @TargetObjectTypeID WHEN 1 THEN 0 WHEN 16 THEN 3 WHEN 5 THEN 2 WHEN 17 THEN 14 ELSE 11 END,
+        OwnerID = CASE @TargetObjectTypeID WHEN 16 THEN (SELECT Client_ProfileID FROM Policy WHERE PolicyID = @TargetObjectID)
+            WHEN 5 THEN (SELECT ProfileID FROM vCLN_Claim WHERE PolClaimID = @TargetObjectID) ELSE @TargetObjectID END,
+        LastUpdatedDt = GETUTCDATE(), LastUpdatedBy_EmployeeID = @EmployeeID
     WHERE TFDocumentID = @TFDocumentID
 END
 GO
@@ -1878,7 +1882,7 @@ BEGIN
         UPDATE PolClaim SET PolTrackingID = @PolTrackingID
         WHERE PolTrackingID IN (SELECT PolTrackingID FROM PolTracking WHERE PolicyID = @SourcePolicyID)
     UPDATE Note SET RefID = @TargetPolicyID, OwnerID = @Owner WHERE NoteTypeID = 16 AND RefID = @SourcePolicyID
-    UPDATE TFDocument SET OwnerID = @TargetPolicyID WHERE ObjectTypeID IN (3, 12) AND OwnerID = @SourcePolicyID
+    UPDATE TFDocument SET ObjectTypeID = @TargetPolicyID, OwnerID = @Owner WHERE ObjectType IN (3, 12) AND ObjectTypeID = @SourcePolicyID
     EXEC sPOL_RecordHistory @SourcePolicyID, 30, @TargetPolicyID, 16, @EmployeeID
 END
 GO
@@ -2154,17 +2158,6 @@ END
 GO
 
 -- ===== Access lists (CACL) =====
-
--- The employee's encoded access list and role bits in the branch.
-CREATE PROCEDURE sSEC_EmployeeBranchPermissions_Get
-    @BranchID int,
-    @EmployeeID int
-AS
-BEGIN
-    SET NOCOUNT ON
-    SELECT ACList, RoleList FROM SecEmployeeBranch WHERE BranchID = @BranchID AND EmployeeID = @EmployeeID
-END
-GO
 
 -- The employee's default branch in the entity: its own branch when that is of the entity, else
 -- the first branch of the entity it has an access list in.

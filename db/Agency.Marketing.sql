@@ -1631,8 +1631,9 @@ BEGIN
     ELSE IF @ViewType = 'NOTE'
         EXEC sNOTE_GetNoteContent @EntityID, @ViewID
     ELSE IF @ViewType = 'DOCUMENT'
-        SELECT TFDocumentID, FileName, DocDesc, OwnerID, ObjectType, ObjectTypeID, EmployeeID, FolderDt, LastPrintedDt
-        FROM TFDocument WHERE TFDocumentID = @ViewID
+        SELECT D.TFDocumentID, D.FileName, D.DocDesc, D.OwnerID, D.ObjectType, D.ObjectTypeID, V.EmployeeID, V.FolderDt,
+            D.LastPrintedDt
+        FROM TFDocument D LEFT JOIN vTF_Document V ON V.TFItemID = D.Curr_TFItemID WHERE D.TFDocumentID = @ViewID
     ELSE
         RAISERROR('Unknown view type.', 16, 1)
 END

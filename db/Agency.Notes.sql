@@ -1159,15 +1159,6 @@ GO
 
 -- ===== Template manager (CTemplateManager) =====
 
--- The agency's settings by path (MultiEntity\LE\MoveAgencyTemplates: 0 the agency's templates are still to be
--- moved into the entities' folders, -1 being moved, 1 moved).
-CREATE TABLE XESetting (
-    XESettingID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
-    Path varchar(255) NOT NULL,
-    Value varchar(255) NULL
-)
-GO
-
 -- Adds a category to the entity (once) and returns its ID.
 CREATE PROCEDURE sTM_AddCategory
     @EntityID int,

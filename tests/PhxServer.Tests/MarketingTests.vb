@@ -348,7 +348,7 @@ Public Class MarketingTests
     <Fact>
     Public Sub DocumentPrintIsStampedAndLookupTableListsItsRows()
         Dim iClient As Integer = mclsServer.AddSession(1427, 68, "DSK8")
-        mclsServer.Execute("Agency", "INSERT INTO TFDocument (FileName, OwnerID) VALUES ('Print1427.pdf', 1427)")
+        mclsServer.Execute("Agency", "INSERT INTO TFDocument (FileName, DocDesc, Ext, OwnerID, ObjectType, LastUpdatedDt) VALUES ('Print1427.pdf', '', 'pdf', 1427, 0, GETUTCDATE())")
         Dim iDocumentID As Integer = CInt(mclsServer.Row("Agency", "SELECT TFDocumentID FROM TFDocument WHERE FileName = 'Print1427.pdf'")("TFDocumentID"))
 
         Assert.True(Bag(Send(iClient, 29, 32, 1427, iDocumentID)).GetBoolean())

@@ -351,7 +351,7 @@ Public Class NotesTests
     <Fact>
     Public Sub AgencyTemplatesAreMovedIntoTheEntitiesFoldersOnce()
         Dim iClientID As Integer = mclsServer.AddSession(1332, NewEmployee("Max Mover"), "TM3")
-        mclsServer.Execute("Agency", "INSERT INTO XESetting (Path, Value) VALUES ('MultiEntity\LE\MoveAgencyTemplates', '0')")
+        mclsServer.Execute("Agency", "INSERT INTO XESetting (ContextLevel, ContextKey, Path, Value) VALUES (0, 0, 'MultiEntity\LE\MoveAgencyTemplates', '0')")
 
         Assert.True(ServerFixture.Bag(CallOK(iClientID, TEMPLATES, 6, TemplateBag(1))).GetBoolean())
         Assert.Equal("1", mclsServer.Row("Agency", "SELECT Value FROM XESetting WHERE Path = 'MultiEntity\LE\MoveAgencyTemplates'")("Value"))
