@@ -30,7 +30,11 @@ CREATE TABLE Enterprise (
     CDKey varchar(50) NULL,
     LicenseKey varchar(50) NULL,
     DefaultHomePath varchar(255) NULL,
-    ProfileID int NULL
+    ProfileID int NULL,
+    VendorID varchar(50) NULL,
+    FTP_UID varchar(50) NULL,
+    FTP_PWD varchar(50) NULL,
+    CRMUsers int NOT NULL DEFAULT 0
 )
 GO
 
@@ -54,7 +58,11 @@ CREATE TABLE Employee (
     ProfileID int NULL,
     EntityID int NULL,
     BranchID int NULL,
-    Signature_TFDocumentID int NULL
+    Signature_TFDocumentID int NULL,
+    DepartmentID int NULL,
+    DivisionID int NULL,
+    CRMUserInd bit NOT NULL DEFAULT 0,
+    InactiveInd bit NOT NULL DEFAULT 0
 )
 GO
 
@@ -168,7 +176,8 @@ GO
 -- The agency's structure: entities (agency locations), their branches, departments and divisions.
 CREATE TABLE Entity (
     EntityID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
-    ProfileID int NULL
+    ProfileID int NULL,
+    LogoFileName varchar(100) NULL
 )
 GO
 
@@ -181,13 +190,15 @@ GO
 
 CREATE TABLE Department (
     DepartmentID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
-    Description varchar(50) NOT NULL
+    Description varchar(50) NOT NULL,
+    EntityID int NULL
 )
 GO
 
 CREATE TABLE Division (
     DivisionID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
-    Description varchar(50) NOT NULL
+    Description varchar(50) NOT NULL,
+    EntityID int NULL
 )
 GO
 
@@ -204,7 +215,11 @@ GO
 CREATE TABLE CompanyGroup (
     CompanyGroupID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
     ProfileID int NULL,
-    CSETName varchar(50) NULL
+    CSETName varchar(50) NULL,
+    GroupType varchar(1) NULL,
+    SystemGroupInd bit NOT NULL DEFAULT 0,
+    ProgressiveInd bit NOT NULL DEFAULT 0,
+    IconFileName varchar(100) NULL
 )
 GO
 
@@ -215,7 +230,9 @@ CREATE TABLE CompanyNAIC (
     CompanyNAICID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
     ProfileID int NULL,
     CompanyGroupID int NULL,
-    NAICCode varchar(10) NULL
+    NAICCode varchar(10) NULL,
+    CompanyType varchar(1) NULL,
+    EntityID int NULL
 )
 GO
 
@@ -250,6 +267,31 @@ CREATE TABLE PolTracking (
     PolicyID int NOT NULL,
     TrnTS datetime NOT NULL,
     TrnEffTS datetime NULL
+)
+GO
+
+-- Claims of a policy version; PolClaimTrackingID names the claim's current tracking row, whose
+-- XSetHeaderID holds the claim form's XSet.
+CREATE TABLE PolClaim (
+    PolClaimID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    PolTrackingID int NOT NULL,
+    PolClaimTrackingID int NULL,
+    ClaimNo varchar(30) NULL,
+    LossDt datetime NULL,
+    Description varchar(255) NULL,
+    WIPInd bit NOT NULL DEFAULT 0
+)
+GO
+CREATE TABLE PolClaimTracking (
+    PolClaimTrackingID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    PolClaimID int NULL,
+    XSetHeaderID int NULL
+)
+GO
+
+CREATE TABLE ProfileStatus (
+    ProfileStatusID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    Description varchar(50) NOT NULL
 )
 GO
 -- ===== END shared tables =====
