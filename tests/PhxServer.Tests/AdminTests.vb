@@ -99,6 +99,140 @@ Public Class AdminTests
         Assert.Single(Rows(20, 1, 1502, "StatusCodes", ""))
     End Sub
 
+    <Fact>
+    Public Sub IvansAccountsAreKeyedByTheEntityTheRowNames()
+        Dim sID As String = CStr(Result(20, 3, 0, "IVANSSettings", "A~1503~0~ACC1503~USR~secret", ""))
+        Result(20, 3, 0, "IVANSSettings", "U~1503~" & sID & "~ACC1503~USR2~secret", "")
+        Assert.Equal("USR2", CStr(Rows(20, 2, 1503, "IVANSSettings", "").Single()("UserID")))
+        Result(20, 3, 0, "IVANSSettings", "D~1503~" & sID, "")
+        Assert.Empty(Rows(20, 2, 1503, "IVANSSettings", ""))
+    End Sub
+
+    <Fact>
+    Public Sub SettingsOfAnEmployeeAreKeptAndRead()
+        Result(20, 17, 1504, "C1;C2", "P1", "", "L9", "", "I4")
+        Dim clsRow As Dictionary(Of String, Object) = Rows(20, 16, 1504).Single()
+        Assert.Equal({"C1;C2", "P1", "L9", "I4"}, {CStr(clsRow("ClientAccessed")), CStr(clsRow("PolicyAccessed")), _
+            CStr(clsRow("ClaimAccessed")), CStr(clsRow("IndividualAccessed"))})
+
+        mclsServer.Execute("Agency", "INSERT INTO EmployeeRole (EntityID, EmployeeID, OrdinalPos) VALUES (1504, 1504, 3)")
+        Assert.True(CBool(Result(20, 19, 1504, 1504, 3)))
+        Assert.False(CBool(Result(20, 19, 1504, 1504, 4)))
+
+        mclsServer.Execute("Agency", "INSERT INTO SYSFeature (FeatureIndex, Enabled) VALUES (1504, 1)")
+        Assert.Equal(1, CInt(Result(20, 15, 0, 1504)))
+        Assert.Equal(0, CInt(Result(20, 15, 0, 1505)))
+    End Sub
+
+    <Fact>
+    Public Sub CompanyGroupAndWritingCompanyAreMadeFromProfiles()
+        mclsServer.Execute("Agency", "INSERT INTO Profile (ProfileClassID, Code, Name) VALUES (6, 'G1506', 'Group 1506')")
+        mclsServer.Execute("Agency", "INSERT INTO Profile (ProfileClassID, Code, Name) VALUES (13, '15060', 'Writer 1506')")
+        Dim iGroupProfileID As Integer = CInt(Scalar("SELECT ProfileID FROM Profile WHERE Code = 'G1506'"))
+        Dim iNAICProfileID As Integer = CInt(Scalar("SELECT ProfileID FROM Profile WHERE Code = '15060'"))
+
+        Dim iGroupID As Integer = CInt(Result(20, 9, 1506, "G", iGroupProfileID, 1))
+        Assert.Equal(iGroupID, CInt(Result(20, 9, 1506, "G", iGroupProfileID, 1)))
+        Dim iCompanyID As Integer = CInt(Result(20, 10, 1506, "W", iNAICProfileID, iGroupProfileID, 1))
+
+        Dim clsRow As Dictionary(Of String, Object) = Rows(20, 2, 1506, "WritingCompany", "").Single()
+        Assert.Equal({iCompanyID, iGroupID, iGroupProfileID}, {CInt(clsRow("CompanyNAICID")), CInt(clsRow("CompanyGroupID")), CInt(clsRow("Group_ProfileID"))})
+        Assert.Equal("Writer 1506", CStr(clsRow("Name")))
+    End Sub
+
+    <Fact>
+    Public Sub AgencySessionsAreListedAndDropped()
+        Dim iClientID As Integer = mclsServer.AddSession(1599, 7, "ADMINSESSIONS")
+        Dim clsReply As ServerFixture.CReply = mclsServer.Send(iClientID, False, ServerFixture.Method(20, 13))
+        Dim clsRows As List(Of Dictionary(Of String, Object)) = ServerFixture.Rows(CType(clsReply.Methods(0).Params(2).DeSerializeParamData(), ADODB.Recordset))
+        Dim sKey As String = CStr(clsRows.Single(Function(r) CStr(r("StationName")) = "ADMINSESSIONS")("SessionKey"))
+
+        Result(20, 14, sKey)
+        Assert.Null(mclsServer.Row("PHXSYS", "SELECT * FROM SESSession WHERE SESSessionID = 1599"))
+    End Sub
+
+    <Fact>
+    Public Sub VendorCodesOfTheTransformationProductsComeAsXml()
+        Result(20, 3, 1507, "TransformStation", "A~0~P1~V1~|~A~0~P1~V2~|~A~0~P3~V9", "")
+        Assert.Equal("<Products><Product><ProductID>P1</ProductID><Product></Product><VDC>V1;V2</VDC></Product>" & _
+            "<Product><ProductID>P2</ProductID><Product></Product><VDC></VDC></Product></Products>", _
+            CStr(Result(20, 7, 1507, "P1|P2")))
+    End Sub
+
+    <Fact>
+    Public Sub UnknownSectionIsRefusedWithItsProcedureName()
+        Assert.Contains("sADM_Nothing_GET", ErrorOf(20, 2, 1508, "Nothing", ""))
+    End Sub
+
+#End Region
+
+#Region " CSystem (38): system information "
+
+    <Fact>
+    Public Sub EntityUserAndLookupInformationAreRead()
+        Result(20, 3, 0, "Entity", "A~0~E1510~Entity 1510", "")
+        Dim iEntityID As Integer = CInt(Scalar("SELECT EntityID FROM vADM_Entity WHERE Code = 'E1510'"))
+        Result(20, 3, iEntityID, "Branch", "A~0~B1~Main branch", "")
+        Dim iBranchID As Integer = CInt(Rows(20, 2, iEntityID, "Branch", "").Single()("BranchID"))
+        Result(20, 3, iEntityID, "Employee", "A~0~user1510~Ann~Lee~~" & iBranchID & "~0~0", "")
+
+        Assert.Equal("Entity 1510", CStr(Rows(38, 3, iEntityID).Single()("Name")))
+        Dim clsUser As Dictionary(Of String, Object) = Rows(38, 2, "user1510").Single()
+        Assert.Equal({"Ann Lee", "Entity 1510", "Main branch"}, {CStr(clsUser("FullName")), CStr(clsUser("EntityName")), CStr(clsUser("BranchName"))})
+        Assert.Equal("Main branch", CStr(Rows(38, 1, iEntityID, "Branches").Single()("Description")))
+    End Sub
+
+    <Fact>
+    Public Sub AcordFormsOfAGroupAreListedForAStateAndFilledFromAPolicy()
+        Dim sFormA As String = CStr(Result(20, 3, 0, "Forms", "A~0~ACORD 25~Certificate~~acord25.tpl", ""))
+        Dim sFormB As String = CStr(Result(20, 3, 0, "Forms", "A~0~ACORD 80~Homeowner~TX~acord80.tpl", ""))
+        Result(20, 3, 0, "Forms", "A~0~ACORD 90~Homeowner~OK~acord90.tpl", "")
+        Result(20, 3, 0, "FormGroup", "A~0~Group 1511", sFormA & "~" & sFormB)
+        Assert.Equal({"ACORD 25", "ACORD 80"}, Rows(38, 4, "TX", "Group 1511").Select(Function(r) CStr(r("FormName"))).ToArray())
+        Assert.Equal({"ACORD 25"}, Rows(38, 4, "OK", "Group 1511").Select(Function(r) CStr(r("FormName"))).ToArray())
+
+        mclsServer.Execute("Agency", "INSERT INTO Profile (ProfileClassID, Name) VALUES (1, 'Client 1511')")
+        mclsServer.Execute("Agency", "INSERT INTO Policy (Client_ProfileID, PolicyNo) SELECT ProfileID, 'POL1511' FROM Profile WHERE Name = 'Client 1511'")
+        Dim iPolicyID As Integer = CInt(Scalar("SELECT PolicyID FROM Policy WHERE PolicyNo = 'POL1511'"))
+        Dim sInfo As String = CStr(Result(38, 5, iPolicyID, True, "acord25.tpl", False, 0, 0, "", "", 0))
+        Assert.Contains("<PolicyNo>POL1511</PolicyNo>", sInfo)
+        Assert.Contains("<Insured>Client 1511</Insured>", sInfo)
+    End Sub
+
+    <Fact>
+    Public Sub LookupOfATableWithoutAListIsRefused()
+        Assert.Contains("sSYS_LookupTables_Nothing", ErrorOf(38, 1, 1, "Nothing"))
+    End Sub
+
+#End Region
+
+#Region " CCacheDB (10): the client cache database "
+
+    <Fact>
+    Public Sub CachedItemsAreDefinedServedAndStamped()
+        mclsServer.Execute("Agency", "INSERT INTO State (StateCode, StateName) VALUES ('QZ', 'State 1512')")
+        mclsServer.Execute("Agency", "INSERT INTO SYSCacheDBItem (DBName, ItemName, DataType, Source, LastUpdateTS) VALUES " & _
+            "('C1512', 'States', 3, 'EXEC sSYS_LookupTables @EntityID, ''States''', '2001-01-01'), " & _
+            "('C1512', 'Me', 3, 'EXEC sADM_LastAccessed_GET @EmployeeID', '2001-01-01')")
+        mclsServer.Execute("Agency", "INSERT INTO EmployeeLastAccessed (EmployeeID, ClientAccessed) VALUES (1512, 'C7')")
+
+        Assert.Equal({"Me", "States"}, Rows(10, 4, "C1512").Select(Function(r) CStr(r("ItemName"))).ToArray())
+        Assert.Contains(Rows(10, 3), Function(r) CStr(r("DBName")) = "C1512" AndAlso CStr(r("ItemName")) = "States")
+        Assert.Equal("State 1512", CStr(Rows(10, 1, 1512, 1, "C1512:States", "Agency").Single(Function(r) CStr(r("StateCode")) = "QZ")("StateName")))
+        Assert.Equal("C7", CStr(Rows(10, 1, 1, 1512, "C1512:Me", "AGENCY").Single()("ClientAccessed")))
+
+        Assert.Equal(1, CInt(Result(10, 2, "C1512:Me")))
+        Assert.True(CDate(Scalar("SELECT LastUpdateTS FROM SYSCacheDBItem WHERE ItemName = 'Me'")).Year > 2001)
+    End Sub
+
+    <Theory>
+    <InlineData("C1513:States", "Other", "CacheDB Call Routing Error: Expected Agency 'Other', got 'Agency'")>
+    <InlineData("C1513:None", "Agency", "Not implemented MethodRef: 10001")>
+    <InlineData("States", "Agency", "Method Failure: (Fetching CacheDB : States) CCacheDB: ")>
+    Public Sub CacheItemOfAnotherAgencyOrUnknownIsRefused(ByVal sItem As String, ByVal sAgency As String, ByVal sError As String)
+        Assert.Contains(sError, ErrorOf(10, 1, 1513, 1, sItem, sAgency))
+    End Sub
+
 #End Region
 
 End Class
