@@ -235,4 +235,81 @@ Public Class AdminTests
 
 #End Region
 
+#Region " CDBTableUpdates (25) and CClaim (35): table updates and claims "
+
+    ''' <summary>A recordset of the named fields (Integer values as adInteger, others as adVarChar) with one row each.</summary>
+    Private Shared Function Table(ByVal saFields() As String, ByVal ParamArray oaRows()() As Object) As ADODB.Recordset
+        Dim rs As New ADODB.Recordset
+        For i As Integer = 0 To saFields.Length - 1
+            If TypeOf oaRows(0)(i) Is Integer Then
+                rs.Fields.Append(saFields(i), ADODB.DataTypeEnum.adInteger, 4, ADODB.FieldAttributeEnum.adFldIsNullable, Reflection.Missing.Value)
+            Else
+                rs.Fields.Append(saFields(i), ADODB.DataTypeEnum.adVarChar, 255, ADODB.FieldAttributeEnum.adFldIsNullable, Reflection.Missing.Value)
+            End If
+        Next
+        rs.Open(Reflection.Missing.Value, Reflection.Missing.Value, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockBatchOptimistic, -1)
+        For Each oaRow As Object() In oaRows
+            rs.AddNew(saFields, oaRow)
+        Next
+        rs.MoveFirst()
+        Return rs
+    End Function
+
+    ''' <summary>The bag of one table's update: name, key, foreign key, hard delete, its rows and its children.</summary>
+    Private Shared Function TableUpdate(ByVal sName As String, ByVal sPK As String, ByVal sFK As String, ByVal rs As ADODB.Recordset, ByVal ParamArray clsaChildren() As CRPCBag) As CRPCBag
+        Dim clsBag As New CRPCBag
+        clsBag.AddString(sName)
+        clsBag.AddString(sPK)
+        clsBag.AddString(sFK)
+        clsBag.AddBoolean(True)
+        clsBag.AddRecordSet(rs)
+        clsBag.AddPropertyBag(Bag(New Object() {clsaChildren.Length}.Concat(clsaChildren).ToArray()))
+        Return clsBag
+    End Function
+
+    <Fact>
+    Public Sub ClaimWithItsTrackingRowIsAddedThenChangedWithComments()
+        ' A new claim (key -1, insert flag 1) and its tracking row, whose foreign key -1 names the new claim.
+        Dim clsClaim As CRPCBag = TableUpdate("PolClaim", "PolClaimID", "", _
+            Table({"PolClaimID", "PolTrackingID", "ClaimNo", "Description", "COMMENTS", "SIS_MODFLAG"}, New Object() {-1, 1520, "CL1520", "Hail", "First notice", 1}), _
+            TableUpdate("PolClaimTracking", "PolClaimTrackingID", "PolClaimID", _
+                Table({"PolClaimTrackingID", "PolClaimID", "SIS_MODFLAG"}, New Object() {-1, -1, 1})))
+        ' Without a transaction: the stand-in locks its whole database file in one, and the comment is filed on
+        ' another connection.
+        Dim clsReply As CRPCBag = ServerFixture.Bag(Send(25, 1, Bag(1, clsClaim, False)).Methods(0).Params(2))
+
+        Dim clsRow As Dictionary(Of String, Object) = mclsServer.Row("Agency", "SELECT C.PolClaimID, T.PolClaimTrackingID FROM PolClaim C " & _
+            "INNER JOIN PolClaimTracking T ON T.PolClaimID = C.PolClaimID WHERE C.ClaimNo = 'CL1520'")
+        Dim iClaimID As Integer = CInt(clsRow("PolClaimID"))
+        Assert.Equal("First notice", Scalar("SELECT Comment FROM CLNComment WHERE ItemType = 'L' AND ItemID = @ID", "@ID", iClaimID))
+
+        ' The reply names the new keys: PolClaim -1 became the claim's ID.
+        Assert.Equal(1, clsReply.GetLong())
+        clsReply = clsReply.GetPropertyBag()
+        Assert.Equal({"PolClaim", "PolClaimID"}, {clsReply.GetString(), clsReply.GetString()})
+        clsReply.GetString() : clsReply.GetBoolean() : clsReply.GetPropertyBag()
+        Dim clsKeys As CRPCBag = clsReply.GetPropertyBag()
+        Assert.Equal(1, clsKeys.GetLong())
+        clsKeys = clsKeys.GetPropertyBag()
+        Assert.Equal({-1, iClaimID}, {clsKeys.GetLong(), clsKeys.GetLong()})
+
+        ' Changed (flag 0) with another comment.
+        clsClaim = TableUpdate("PolClaim", "PolClaimID", "", Table({"PolClaimID", "Description", "COMMENTS", "SIS_MODFLAG"}, New Object() {iClaimID, "Hail and wind", "Adjuster called", 0}))
+        Send(25, 1, Bag(1, clsClaim, False))
+        Assert.Equal("Hail and wind", Scalar("SELECT Description FROM PolClaim WHERE PolClaimID = @ID", "@ID", iClaimID))
+        Assert.Equal(2, CInt(Scalar("SELECT COUNT(*) FROM CLNComment WHERE ItemType = 'L' AND ItemID = @ID", "@ID", iClaimID)))
+    End Sub
+
+    <Fact>
+    Public Sub UpdateOfAMissingRowFailsTheWholeTransaction()
+        Dim clsClaim As CRPCBag = TableUpdate("PolClaim", "PolClaimID", "", _
+            Table({"PolClaimID", "PolTrackingID", "ClaimNo", "SIS_MODFLAG"}, New Object() {-1, 1521, "CL1521", 1}, New Object() {-99, 1521, "CL1521B", 0}))
+        Dim clsReply As ServerFixture.CReply = Send(25, 1, Bag(1, clsClaim, True))
+        Assert.Equal(200, clsReply.MessageType)
+        Assert.Contains("Update failed on PK=-99", ServerFixture.ErrorText(clsReply.Methods(0).Params(1)))
+        Assert.Null(Scalar("SELECT PolClaimID FROM PolClaim WHERE ClaimNo = 'CL1521'"))
+    End Sub
+
+#End Region
+
 End Class
