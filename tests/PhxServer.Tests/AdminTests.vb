@@ -312,4 +312,95 @@ Public Class AdminTests
 
 #End Region
 
+#Region " CWebLinkSetup (33) and CWebLink (28): web links "
+
+    ''' <summary>A web-link function as CWebLinkFunction.RPCData packs it (new, with the given key, description and transaction type).</summary>
+    Private Shared Function WebLinkFunction(ByVal iID As Integer, ByVal sKey As String, ByVal sDescription As String, ByVal sTransactionType As String) As CRPCBag
+        Dim clsBag As New CRPCBag
+        clsBag.AddLong(iID) : clsBag.AddString("") : clsBag.AddByte(0) : clsBag.AddBoolean(False) : clsBag.AddByte(0) : clsBag.AddString("")
+        clsBag.AddString(sKey) : clsBag.AddString(sDescription) : clsBag.AddString("") : clsBag.AddBoolean(True)
+        clsBag.AddString(sTransactionType) : clsBag.AddString("policy={PolicyNo}") : clsBag.AddString("") : clsBag.AddBoolean(False)
+        For i As Integer = 1 To 7 : clsBag.AddString("") : Next
+        clsBag.AddByte(1) : clsBag.AddString("") : clsBag.AddString("") : clsBag.AddString("") : clsBag.AddByte(0)
+        clsBag.AddString("") : clsBag.AddInteger(0) : clsBag.AddString("") : clsBag.AddString("") : clsBag.AddLong(0) : clsBag.AddString("")
+        clsBag.AddLong(0) : clsBag.AddString("") : clsBag.AddString("") : clsBag.AddDate(Date.Today) : clsBag.AddDate(Date.Today)
+        clsBag.AddLong(enumFunctionStatusNew) : clsBag.AddBoolean(False)
+        Return clsBag
+    End Function
+
+    Private Const enumFunctionStatusNew As Integer = 2
+
+    <Fact>
+    Public Sub WebLinkSetupIsSavedWithItsFunctionAndReadBack()
+        Result(20, 3, 0, "CompanyGroup", "A~0~WL1530~Web group 1530", "")
+        Dim clsGroup As Dictionary(Of String, Object) = Rows(20, 2, 0, "CompanyGroup", "Code = 'WL1530'").Single()
+        Dim iGroupID As Integer = CInt(clsGroup("CompanyGroupID"))
+
+        Dim clsCompany As CRPCBag = Bag(0, iGroupID, "https://carrier.example/agents", 1, True, 0, "pw", True, 0, 1530, _
+            Bag(1, WebLinkFunction(0, "QUOTE", "Quote", "RQ")))
+        Dim clsSaved As CRPCBag = ServerFixture.Bag(Send(33, 2, Bag(clsCompany)).Methods(0).Params(2)).GetPropertyBag()
+        Dim iWebLinkID As Integer = clsSaved.GetLong()
+        Assert.True(iWebLinkID > 0)
+        Assert.Equal(1, CInt(Scalar("SELECT Functions FROM WebLinkSysConfiguration WHERE Group_ProfileID = @ID", "@ID", clsGroup("Group_ProfileID"))))
+
+        Dim clsRead As CRPCBag = ServerFixture.Bag(Send(33, 1, Bag(iGroupID, 1530)).Methods(0).Params(2)).GetPropertyBag()
+        Assert.Equal({iWebLinkID, iGroupID}, {clsRead.GetLong(), clsRead.GetLong()})
+        Assert.Equal("https://carrier.example/agents", clsRead.GetString())
+        Assert.Equal(1, clsRead.GetLong())
+        Assert.True(clsRead.GetBoolean())
+        clsRead.GetLong() : clsRead.GetString() : clsRead.GetBoolean()
+        Assert.Equal(CInt(clsGroup("Group_ProfileID")), clsRead.GetLong())
+        clsRead.GetLong()
+        Dim clsFunctions As CRPCBag = clsRead.GetPropertyBag()
+        Assert.Equal(1, clsFunctions.GetLong())
+        Dim clsFunction As CRPCBag = clsFunctions.GetPropertyBag()
+        Assert.True(clsFunction.GetLong() > 0)
+        clsFunction.GetString() : clsFunction.GetByte() : clsFunction.GetBoolean() : clsFunction.GetByte() : clsFunction.GetString()
+        Assert.Equal({"QUOTE", "Quote"}, {clsFunction.GetString(), clsFunction.GetString()})
+    End Sub
+
+    <Fact>
+    Public Sub WebLinkOfAPolicyIsOfferedLaunchedAndLogged()
+        mclsServer.Execute("Agency", "INSERT INTO Profile (ProfileClassID, Code, Name) VALUES (6, 'WL1531', 'Web group 1531')")
+        mclsServer.Execute("Agency", "INSERT INTO CompanyGroup (ProfileID, CSETName) SELECT ProfileID, Code FROM Profile WHERE Code = 'WL1531'")
+        Dim clsGroup As Dictionary(Of String, Object) = mclsServer.Row("Agency", "SELECT CompanyGroupID, ProfileID FROM CompanyGroup WHERE CSETName = 'WL1531'")
+        mclsServer.Execute("Agency", "INSERT INTO CompanyNAIC (CompanyGroupID, NAICCode) VALUES (@G, '15310')", "@G", clsGroup("CompanyGroupID"))
+        Dim iNAICID As Integer = CInt(Scalar("SELECT CompanyNAICID FROM CompanyNAIC WHERE NAICCode = '15310'"))
+        mclsServer.Execute("Agency", "INSERT INTO Policy (Client_ProfileID, EntityID, CompanyNAICID, PolicyNo) VALUES (0, 1531, @N, 'WL1531A'), (0, 1532, @N, 'WL1531B')", "@N", iNAICID)
+        Dim iPolicyID As Integer = CInt(Scalar("SELECT PolicyID FROM Policy WHERE PolicyNo = 'WL1531A'"))
+        Dim iOtherPolicyID As Integer = CInt(Scalar("SELECT PolicyID FROM Policy WHERE PolicyNo = 'WL1531B'"))
+        mclsServer.Execute("Agency", "INSERT INTO CompanyWebLink (CompanyGroupID, EntityID, URL, Active) VALUES (@G, 1531, 'https://carrier.example/1531', 1)", "@G", clsGroup("CompanyGroupID"))
+        mclsServer.Execute("Agency", "INSERT INTO CompanyWebLinkFn (CompanyWebLinkID, FunctionKey, FunctionDesc, TransactionType) " & _
+            "SELECT CompanyWebLinkID, 'INQ', 'Inquiry', 'IQ' FROM CompanyWebLink WHERE URL = 'https://carrier.example/1531'")
+
+        Assert.True(ServerFixture.Bag(Send(28, 2, Bag(iPolicyID)).Methods(0).Params(2)).GetBoolean())
+        Assert.False(ServerFixture.Bag(Send(28, 2, Bag(iOtherPolicyID)).Methods(0).Params(2)).GetBoolean())
+        Assert.True(ServerFixture.Bag(Send(28, 1, Bag(iNAICID, "IQ")).Methods(0).Params(2)).GetBoolean())
+        Assert.Equal("https://carrier.example/1531", ServerFixture.Bag(Send(28, 8, Bag(iPolicyID)).Methods(0).Params(2)).GetString())
+
+        Dim clsList As CRPCBag = ServerFixture.Bag(Send(28, 5, Bag(iPolicyID)).Methods(0).Params(2)).GetPropertyBag()
+        Assert.Equal(1, clsList.GetLong())
+        Dim clsFunction As CRPCBag = clsList.GetPropertyBag()
+        Dim iFunctionID As Integer = clsFunction.GetLong()
+        For i As Integer = 1 To 6 : If i = 2 OrElse i = 4 Then clsFunction.GetByte() Else If i = 3 Then clsFunction.GetBoolean() Else clsFunction.GetString()
+        Next
+        Assert.Equal("Inquiry", clsFunction.GetString())
+
+        ' The employee's login on the group's site: saved, then read for the policy.
+        Dim clsUser As New CRPCBag
+        clsUser.AddLong(0) : clsUser.AddLong(CInt(clsGroup("ProfileID"))) : clsUser.AddInteger(1531) : clsUser.AddString("agent1531")
+        clsUser.AddString("pw") : clsUser.AddString("")
+        Assert.True(ServerFixture.Bag(Send(28, 9, Bag(clsUser)).Methods(0).Params(2)).GetBoolean())
+        Dim clsRequest As New CRPCBag
+        clsRequest.AddInteger(1531) : clsRequest.AddLong(iPolicyID)
+        Dim clsRead As CRPCBag = ServerFixture.Bag(Send(28, 7, clsRequest).Methods(0).Params(2)).GetPropertyBag()
+        clsRead.GetLong() : clsRead.GetLong() : clsRead.GetInteger()
+        Assert.Equal("agent1531", clsRead.GetString())
+
+        Assert.True(ServerFixture.Bag(Send(28, 10, Bag(iPolicyID, WebLinkFunction(iFunctionID, "INQ", "Inquiry", "IQ"), True)).Methods(0).Params(2)).GetBoolean())
+        Assert.Equal("Inquiry", Scalar("SELECT Description FROM WebLinkLog WHERE PolicyID = @ID AND Success = 1", "@ID", iPolicyID))
+    End Sub
+
+#End Region
+
 End Class
