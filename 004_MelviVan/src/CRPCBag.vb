@@ -436,6 +436,8 @@ Imports System.Text
 
             If mlLength > 0 Then
                 baData = mbaBuffer
+            Else
+                baData = New Byte() {}
             End If
         Else
             'set up the read state 
