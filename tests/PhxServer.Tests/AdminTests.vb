@@ -403,4 +403,71 @@ Public Class AdminTests
 
 #End Region
 
+#Region " CTransformationStation (36) "
+
+    <Fact>
+    Public Sub TransformationStationKeepsTheVendorIDAndLogsItsRequests()
+        Assert.True(ServerFixture.Bag(Send(36, 4, Bag("VENDOR1535")).Methods(0).Params(2)).GetBoolean())
+        Assert.Equal("VENDOR1535", ServerFixture.Bag(Send(36, 3, Bag(0)).Methods(0).Params(2)).GetString())
+
+        Assert.True(ServerFixture.Bag(Send(36, 1, Bag(1535, "Quote request", False)).Methods(0).Params(2)).GetBoolean())
+        Dim clsRow As Dictionary(Of String, Object) = mclsServer.Row("Agency", "SELECT * FROM TSLog WHERE PolicyID = 1535")
+        Assert.Equal({"Quote request", "False", "1"}, {CStr(clsRow("Description")), CStr(CBool(clsRow("Success"))), CStr(clsRow("EmployeeID"))})
+    End Sub
+
+#End Region
+
+#Region " CProcessStatus (15) and CAutomaticImporter (23): requests of the Process Manager "
+
+    ''' <summary>Queues a request in PHXSYS as 003's CProcessManager does (no worker service takes it here).</summary>
+    Private Function Queue(ByVal clsRequest As ObvaNex.CRequest, ByVal sResults As String) As Integer
+        Dim clsManager As New ObvaNex.CProcessManager(New CDatabase("sa", "test", mclsServer.DBServer, "PHXSYS"), mclsServer.Root)
+        clsRequest.Results.AddString(sResults)
+        Return clsManager.AddRequest(clsRequest, True)
+    End Function
+
+    ''' <summary>A method whose state (its first param) is the text given.</summary>
+    Private Function SendWithState(ByVal sState As String, ByVal iObjType As Integer, ByVal iMethod As Integer, ByVal ParamArray oaValues() As Object) As ServerFixture.CReply
+        Dim clsMethod As CPhxMethod = ServerFixture.Method(iObjType, iMethod, oaValues)
+        clsMethod.Params(1).SerializeStringParam(sState)
+        Dim iSession As Short = CShort(Interlocked.Increment(miSession))
+        Return mclsServer.Send(mclsServer.AddSession(iSession, 1, "ADMIN" & iSession), False, clsMethod)
+    End Function
+
+    <Fact>
+    Public Sub ProcessStatusReportsAbortsRequeuesAndGivesResults()
+        Dim sID As String = CStr(Queue(ObvaNex.CRequestBuilder.CreateDesktopPMRequest(1, 1, 1540, "SELECT 1540"), "1540 done"))
+
+        Assert.Equal("0,", Result(15, 1, sID))
+        Assert.Equal("1", Result(15, 3, sID))
+        Assert.Equal("4,Request was aborted before it was started", Result(15, 1, sID))
+        Assert.Equal("1540 done", ServerFixture.Bag(Send(15, 2, sID).Methods(0).Params(2)).GetString())
+        Assert.Equal("1", Result(15, 4, sID))
+        Assert.Equal("0,Request was aborted before it was started", Result(15, 1, sID))
+        Assert.Equal("0", Result(15, 4, sID))
+    End Sub
+
+    <Fact>
+    Public Sub ProcessStatusOfANonNumericRequestIsNone()
+        Assert.Equal("-1,", Result(15, 1, "x"))
+        Assert.Equal("0", Result(15, 3, "x"))
+        Assert.Equal(0, ServerFixture.Bag(Send(15, 2, "x").Methods(0).Params(2)).DataLength)
+    End Sub
+
+    <Fact>
+    Public Sub PendingDownloadIsReportedListedCancelledAndBlocksAnother()
+        Dim iID As Integer = Queue(ObvaNex.CRequestBuilder.CreateDownloadRequest(1, 0, 1541), "A1541.al3;B1541.al3")
+        Try
+            Assert.Contains("A download is already pending", ErrorOf(23, 2, 1541))
+            Dim clsStatus As CRPCBag = ServerFixture.Bag(Send(23, 3, Bag(iID)).Methods(0).Params(2))
+            Assert.Equal(CInt(ObvaNex.enumRequestStatus.Waiting), clsStatus.GetLong())
+            Assert.Equal("A1541.al3;B1541.al3", SendWithState(CStr(iID), 23, 4).Methods(0).Params(2).DeSerializeParamData())
+        Finally
+            Assert.Equal(1, SendWithState(CStr(iID), 23, 5).Methods(0).Params(2).DeSerializeParamData())
+        End Try
+        Assert.Equal(CInt(ObvaNex.enumRequestStatus.Aborted), ServerFixture.Bag(Send(23, 3, Bag(iID)).Methods(0).Params(2)).GetLong())
+    End Sub
+
+#End Region
+
 End Class
