@@ -4,6 +4,9 @@
 // OpenConnection takes "key=value" pairs separated by ';': server, username, password,
 // directory (the remote folder to read when GetFiles is given none) and move files (true: each
 // downloaded file is deleted from the server, so the files are moved rather than copied).
+// The server may name a port ("host:port"). A host that the registry value
+// HKLM\SOFTWARE\SISFTP\Hosts\<host> names is reached at the address (and port) that value holds
+// instead: the setting that points a host fixed in the code (a vendor's server) at this machine.
 // GetFiles downloads every file of the remote folder whose name matches the mask (* and ?, any
 // letter case) into the local folder.
 using System;
@@ -42,7 +45,10 @@ namespace SISFTP
             settings.TryGetValue("password", out string password);
             try
             {
-                client = new FtpClient(server, user ?? "", password ?? "");
+                server = Microsoft.Win32.Registry.GetValue(@"HKEY_LOCAL_MACHINE\SOFTWARE\SISFTP\Hosts", server ?? "", null) as string ?? server;
+                int colon = (server ?? "").LastIndexOf(':');
+                client = new FtpClient(colon > 0 ? server.Substring(0, colon) : server, user ?? "", password ?? "");
+                if (colon > 0) client.Port = int.Parse(server.Substring(colon + 1));
                 client.Connect();
                 return client.IsConnected;
             }
