@@ -24,7 +24,8 @@ namespace Transman
         {
             try
             {
-                string home = AppDomain.CurrentDomain.BaseDirectory;
+                // The folder of the program, also when it is started by a path written with backslashes.
+                string home = Path.GetDirectoryName(typeof(Program).Assembly.Location.Replace('\\', Path.DirectorySeparatorChar));
                 var sections = new List<KeyValuePair<string, Dictionary<string, string>>>();
                 foreach (string file in Directory.GetFiles(Path.Combine(home, "Data", "Config"), "*.tmc"))
                     ReadConfig(file, sections);
