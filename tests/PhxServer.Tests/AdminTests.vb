@@ -1,5 +1,8 @@
 Imports System.Threading
+Imports FubarDev.FtpServer
+Imports FubarDev.FtpServer.FileSystem.DotNet
 Imports MelviVan
+Imports Microsoft.Extensions.DependencyInjection
 Imports PhxLibS
 
 ''' <summary>
@@ -466,6 +469,127 @@ Public Class AdminTests
             Assert.Equal(1, SendWithState(CStr(iID), 23, 5).Methods(0).Params(2).DeSerializeParamData())
         End Try
         Assert.Equal(CInt(ObvaNex.enumRequestStatus.Aborted), ServerFixture.Bag(Send(23, 3, Bag(iID)).Methods(0).Params(2)).GetLong())
+    End Sub
+
+#End Region
+
+#Region " Downloads: AL3 and message files over FTP, IVANS through the Transfer Manager "
+
+    ''' <summary>Receives the download's status texts.</summary>
+    Private Class CStatusNotify
+        Implements ITaskStatusNotify
+        Public ReadOnly Texts As New List(Of String)
+        Public ReadOnly Property AbortRequests As Integer Implements ITaskStatusNotify.AbortRequests
+            Get
+                Return 0
+            End Get
+        End Property
+        Public Sub UpdateStatus(ByVal sStatus As String) Implements ITaskStatusNotify.UpdateStatus
+            Texts.Add(sStatus)
+        End Sub
+    End Class
+
+    ''' <summary>The agency's home folder (set when the agency has none yet).</summary>
+    Private Function AgencyHome() As String
+        mclsServer.Execute("Agency", "UPDATE Enterprise SET DefaultHomePath = @Path WHERE DefaultHomePath IS NULL", "@Path", Path.Combine(mclsServer.Root, "home"))
+        Return CStr(Scalar("SELECT DefaultHomePath FROM Enterprise"))
+    End Function
+
+    ''' <summary>The seeded agency as the download task mounts it, on the started server's database.</summary>
+    Private Function Agency() As CAgency
+        Return New CAgency(1, "Agency", "", "", mclsServer.DBServer, "Agency", 5, 5, AppDomain.CurrentDomain.BaseDirectory, Nothing, Nothing, "UTC")
+    End Function
+
+    ''' <summary>An FTP server on a free port of this machine serving the folder to anonymous users.</summary>
+    Private Shared Function StartFtpServer(ByVal sRoot As String, ByRef iPort As Integer) As ServiceProvider
+        Dim clsPort As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        clsPort.Start()
+        Dim iFree As Integer = CType(clsPort.LocalEndpoint, Net.IPEndPoint).Port
+        clsPort.Stop()
+        iPort = iFree
+        Dim clsServices As New ServiceCollection()
+        clsServices.Configure(Of DotNetFileSystemOptions)(Sub(o) o.RootPath = sRoot)
+        clsServices.Configure(Of FtpServerOptions)(Sub(o)
+                                                      o.ServerAddress = "127.0.0.1"
+                                                      o.Port = iFree
+                                                  End Sub)
+        clsServices.AddFtpServer(Sub(b) b.UseDotNetFileSystem().EnableAnonymousAuthentication())
+        Dim clsProvider As ServiceProvider = clsServices.BuildServiceProvider()
+        clsProvider.GetRequiredService(Of IFtpServerHost)().StartAsync(CancellationToken.None).Wait()
+        Return clsProvider
+    End Function
+
+    <Fact>
+    Public Sub TwoAL3FilesOfACompanyAreDownloadedFromItsFtpServerIntoTheDownloadFolder()
+        Dim sHome As String = AgencyHome()
+        Dim sFtpRoot As String = Path.Combine(mclsServer.Root, "ftp1550")
+        Directory.CreateDirectory(Path.Combine(sFtpRoot, "al3"))
+        File.WriteAllText(Path.Combine(sFtpRoot, "al3", "A1550.al3"), "1MHG first")
+        File.WriteAllText(Path.Combine(sFtpRoot, "al3", "B1550.al3"), "1MHG second")
+        Result(20, 3, 1550, "CompanyGroup", "A~0~FT1550~FTP group 1550", "")
+        Dim iGroupProfileID As Integer = CInt(Rows(20, 2, 0, "CompanyGroup", "Code = 'FT1550'").Single()("Group_ProfileID"))
+
+        Dim iPort As Integer
+        Using clsFtp As ServiceProvider = StartFtpServer(sFtpRoot, iPort)
+            Result(20, 3, 1550, "FTPSettings", "A~0~" & iGroupProfileID & "~FTP~127.0.0.1:" & iPort & "~anonymous~test@agency.example~al3", "")
+            Try
+                Assert.Equal(PhxCompS.enumDownloadResult.eDownloadSuccess, New PhxCompS.CDownloadManager().Download(Agency(), Nothing, 0, New CStatusNotify))
+            Finally
+                mclsServer.Execute("Agency", "DELETE FROM FTPSetting WHERE EntityID = 1550")
+            End Try
+        End Using
+
+        Dim sCompany As String = Path.Combine(sHome, "Download", "FT1550")
+        Assert.Equal({"A1550.al3", "B1550.al3"}, Directory.GetFiles(Path.Combine(sCompany, "Working")).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f).ToArray())
+        Assert.Equal("1MHG second", File.ReadAllText(Path.Combine(sCompany, "Archive", Date.Today.ToString("yyyyMMdd"), "B1550.al3")))
+        Assert.Empty(Directory.GetFiles(Path.Combine(sFtpRoot, "al3")))
+    End Sub
+
+    <Fact>
+    Public Sub MessageFilesAreDownloadedFromTheVendorsFtpServer()
+        Dim sHome As String = AgencyHome()
+        Dim sFtpRoot As String = Path.Combine(mclsServer.Root, "ftp1551")
+        Directory.CreateDirectory(Path.Combine(sFtpRoot, "SISTSK"))
+        File.WriteAllText(Path.Combine(sFtpRoot, "SISTSK", "M1551.msg"), "message")
+        File.WriteAllText(Path.Combine(sFtpRoot, "SISTSK", "readme.txt"), "not a message")
+
+        Dim iPort As Integer
+        Using clsFtp As ServiceProvider = StartFtpServer(sFtpRoot, iPort)
+            Microsoft.Win32.Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\SISFTP\Hosts", "ftp.vendor.example", "127.0.0.1:" & iPort)
+            mclsServer.Execute("Agency", "UPDATE Enterprise SET FTP_UID = 'anonymous', FTP_PWD = 'test@agency.example'")
+            Try
+                Assert.Equal(PhxCompS.enumDownloadResult.eDownloadSuccess, New PhxCompS.CMsgDownloadManager().Download(Agency(), Nothing))
+            Finally
+                mclsServer.Execute("Agency", "UPDATE Enterprise SET FTP_UID = NULL, FTP_PWD = NULL")
+            End Try
+        End Using
+
+        Assert.Equal({"M1551.msg"}, Directory.GetFiles(Path.Combine(sHome, "Download", "Messages", "Working")).Select(Function(f) Path.GetFileName(f)).ToArray())
+        Assert.Equal({"readme.txt"}, Directory.GetFiles(Path.Combine(sFtpRoot, "SISTSK")).Select(Function(f) Path.GetFileName(f)).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub IvansMailboxFilesAreReceivedAndSortedIntoCompanyFolders()
+        Dim sHome As String = AgencyHome()
+        Dim sTM As String = Path.Combine(mclsServer.Root, "tm1552")
+        Directory.CreateDirectory(Path.Combine(sTM, "Data", "Config"))
+        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Transman.exe"), Path.Combine(sTM, "Transman.exE"))
+        Dim sInbox As String = Path.Combine(sTM, "Data", "Mailbox", "ACC1552.U1552", "AIDOWN", "IV1552")
+        Directory.CreateDirectory(sInbox)
+        File.WriteAllText(Path.Combine(sInbox, "P1.txt"), "1MHG ivans")
+        Microsoft.Win32.Registry.SetValue("HKEY_LOCAL_MACHINE\Software\IVANS\TM.NET", "Path", sTM)
+        mclsServer.Execute("Agency", "INSERT INTO IVANSSetting (EntityID, Account, UserID, Password) VALUES (1552, 'ACC1552', 'U1552', 'pw'), (1552, 'ACC1553', '', 'pw')")
+        Try
+            Assert.Equal(PhxCompS.enumDownloadResult.eDownloadSuccess, New PhxCompS.CDownloadManager().Download(Agency(), Nothing, 0, New CStatusNotify))
+        Finally
+            mclsServer.Execute("Agency", "DELETE FROM IVANSSetting WHERE EntityID = 1552")
+        End Try
+
+        Assert.Equal("1MHG ivans", File.ReadAllText(Path.Combine(sHome, "Download", "IV1552", "Working", "IV1552.P1.txt.dat")))
+        ' Only the account with a whole login is configured.
+        Dim sConfig As String = File.ReadAllText(Path.Combine(sTM, "Data", "Config", "PartnerXE.tmc"))
+        Assert.Contains("Account = ACC1552", sConfig)
+        Assert.DoesNotContain("ACC1553", sConfig)
     End Sub
 
 #End Region
