@@ -167,6 +167,53 @@ Public Class AdminTests
         Assert.Contains("sADM_Nothing_GET", ErrorOf(20, 2, 1508, "Nothing", ""))
     End Sub
 
+    <Fact>
+    Public Sub CompanyGroupFlagsAndContractsAreRead()
+        Result(20, 3, 1560, "CompanyGroup", "A~0~PG1560~Progressive 1560", "")
+        Dim iProfileID As Integer = CInt(Rows(20, 2, 0, "CompanyGroup", "Code = 'PG1560'").Single()("Group_ProfileID"))
+        Assert.Equal(0, CInt(Result(20, 5, 0, iProfileID)))
+        mclsServer.Execute("Agency", "UPDATE CompanyGroup SET ProgressiveInd = 1, SystemGroupInd = 1 WHERE ProfileID = @ID", "@ID", iProfileID)
+        Assert.Equal(-1, CInt(Result(20, 5, 0, iProfileID)))
+        Assert.True(CBool(Rows(20, 12, iProfileID).Single()("SystemGroupInd")))
+
+        mclsServer.Execute("Agency", "INSERT INTO CompanyContract (EntityID, Group_ProfileID, ContractNo) VALUES (1560, @ID, 'K2'), (1560, @ID, 'K1'), (1561, @ID, 'K3')", "@ID", iProfileID)
+        Assert.Equal({"K1", "K2"}, Rows(20, 1, 1560, "sqlCompanyContractNoID", CStr(iProfileID)).Select(Function(r) CStr(r("Description"))).ToArray())
+        Assert.Equal({"K3"}, Rows(20, 1, 1561, "sqlCompanyContracts", "").Select(Function(r) CStr(r("ContractNo"))).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub UsersOfAnEntityAreGivenForSyncWithTheirProfilesAndCrmCount()
+        Result(20, 3, 1562, "Employee", "A~0~sync1562~Sam~Ode~so@agency~0~0~0", "")
+        Dim clsEmployee As Dictionary(Of String, Object) = Rows(20, 2, 1562, "Employee", "").Single()
+        Assert.Equal("<SyncUsers><User><EmployeeID>" & CStr(clsEmployee("EmployeeID")) & "</EmployeeID><UserName>sync1562</UserName>" & _
+            "<FullName>Sam Ode</FullName><Email>so@agency</Email></User></SyncUsers>", Result(20, 6, 1562))
+        Assert.Equal(CInt(clsEmployee("ProfileID")), Result(20, 8, 0, True, CInt(clsEmployee("EmployeeID"))))
+        Assert.Equal(CInt(clsEmployee("ProfileID")), Result(20, 8, 0, False, CInt(clsEmployee("ProfileID"))))
+        Assert.Equal(0, Result(20, 8, 0, True, 29999))
+
+        ' More CRM users than the agency holds.
+        Assert.True(CBool(Result(20, 18)))
+        mclsServer.Execute("Agency", "UPDATE Employee SET CRMUserInd = 1 WHERE UserName = 'sync1562'")
+        Try
+            Assert.False(CBool(Result(20, 18)))
+        Finally
+            mclsServer.Execute("Agency", "UPDATE Employee SET CRMUserInd = 0 WHERE UserName = 'sync1562'")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ValidationFindsTheRowsThatAlreadyHoldAValue()
+        Result(20, 3, 1563, "CauseOfLoss", "A~0~HAIL~Hail~|~A~0~FIRE~Fire", "")
+        Assert.Equal("Hail", CStr(Rows(20, 4, 1563, "CauseOfLoss", "Code = 'HAIL'").Single()("Description")))
+        Assert.Empty(Rows(20, 4, 1563, "CauseOfLoss", "Code = 'WIND'"))
+    End Sub
+
+    <Fact>
+    Public Sub LogoThatIsNoImageFileIsRefused()
+        AgencyHome()
+        Assert.Contains("File 'none1564.png' does not appear to be a valid image file", ErrorOf(20, 3, 1564, "EntityAgencyLogo", "none1564.png", ""))
+    End Sub
+
 #End Region
 
 #Region " CSystem (38): system information "
@@ -469,6 +516,17 @@ Public Class AdminTests
             Assert.Equal(1, SendWithState(CStr(iID), 23, 5).Methods(0).Params(2).DeSerializeParamData())
         End Try
         Assert.Equal(CInt(ObvaNex.enumRequestStatus.Aborted), ServerFixture.Bag(Send(23, 3, Bag(iID)).Methods(0).Params(2)).GetLong())
+    End Sub
+
+    <Fact>
+    Public Sub UploadedFileIsMovedIntoTheWorkingFolderUnderATimeStamp()
+        Dim sHome As String = AgencyHome()
+        Directory.CreateDirectory(Path.Combine(sHome, "Upload1542"))
+        File.WriteAllText(Path.Combine(sHome, "Upload1542", "policy.al3"), "1MHG upload")
+
+        Assert.Equal(-1, Result(23, 1, "Upload1542\policy.al3"))
+        Assert.Equal("1MHG upload", File.ReadAllText(Directory.GetFiles(Path.Combine(sHome, "Upload1542", "Working"), "*_policy.al3").Single()))
+        Assert.False(File.Exists(Path.Combine(sHome, "Upload1542", "policy.al3")))
     End Sub
 
 #End Region
