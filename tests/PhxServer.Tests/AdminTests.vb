@@ -10,13 +10,13 @@ Imports PhxLibS
 ''' (CSystem, 38), the client cache database (CCacheDB, 10), table updates (CDBTableUpdates, 25), web links
 ''' (CWebLink, 28; CWebLinkSetup, 33), claims (CClaim, 35), the transformation station (36), the automatic
 ''' importer (23), process status (15) and the downloads. Each test works on rows of its own entity
-''' (1500-1599) and sessions 1500-1599.
+''' (1500-1599); they share session 1500 (1599 is dropped by its test).
 ''' </summary>
 <Collection("Server")>
 Public Class AdminTests
 
     Private ReadOnly mclsServer As ServerFixture
-    Private Shared miSession As Integer = 1499
+    Private Shared miClientID As Integer
 
     Public Sub New(ByVal clsServer As ServerFixture)
         mclsServer = clsServer
@@ -24,11 +24,15 @@ Public Class AdminTests
 
 #Region " Helpers "
 
-    ''' <summary>Sends one method in a session of its own (employee 1) and returns the reply.</summary>
+    ''' <summary>The client ID of the tests' session (1500, employee 1), put in on first use.</summary>
+    Private Function ClientID() As Integer
+        If miClientID = 0 Then miClientID = mclsServer.AddSession(1500, 1, "ADMIN")
+        Return miClientID
+    End Function
+
+    ''' <summary>Sends one method in the tests' session and returns the reply.</summary>
     Private Function Send(ByVal iObjType As Integer, ByVal iMethod As Integer, ByVal ParamArray oaValues() As Object) As ServerFixture.CReply
-        Dim iSession As Short = CShort(Interlocked.Increment(miSession))
-        Dim iClientID As Integer = mclsServer.AddSession(iSession, 1, "ADMIN" & iSession)
-        Return mclsServer.Send(iClientID, False, ServerFixture.Method(iObjType, iMethod, oaValues))
+        Return mclsServer.Send(ClientID(), False, ServerFixture.Method(iObjType, iMethod, oaValues))
     End Function
 
     ''' <summary>The result of a method answered without error.</summary>
@@ -480,8 +484,7 @@ Public Class AdminTests
     Private Function SendWithState(ByVal sState As String, ByVal iObjType As Integer, ByVal iMethod As Integer, ByVal ParamArray oaValues() As Object) As ServerFixture.CReply
         Dim clsMethod As CPhxMethod = ServerFixture.Method(iObjType, iMethod, oaValues)
         clsMethod.Params(1).SerializeStringParam(sState)
-        Dim iSession As Short = CShort(Interlocked.Increment(miSession))
-        Return mclsServer.Send(mclsServer.AddSession(iSession, 1, "ADMIN" & iSession), False, clsMethod)
+        Return mclsServer.Send(ClientID(), False, clsMethod)
     End Function
 
     <Fact>
