@@ -29,32 +29,11 @@ CREATE TABLE ProfileLink (
 )
 GO
 
--- The comment of an item: ItemType is a profile class code, 'P' policy or 'L' claim.
-CREATE TABLE Comment (
-    CommentID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
-    ItemID int NOT NULL,
-    ItemType varchar(2) NOT NULL,
-    Comments varchar(4000) NULL,
-    AutoOpen int NULL,
-    UpdatedBy int NULL,
-    UpdatedTS datetime NULL
-)
-GO
-
 CREATE TABLE ZipCode (
     ZipCode varchar(10) NOT NULL PRIMARY KEY,
     City varchar(50) NOT NULL,
     State varchar(2) NOT NULL,
     County varchar(50) NULL
-)
-GO
-
--- The contract numbers an agency holds with a company (group or NAIC profile).
-CREATE TABLE CompanyContract (
-    CompanyContractID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
-    ProfileID int NOT NULL,
-    ContractNo varchar(25) NULL,
-    SubCode varchar(25) NULL
 )
 GO
 
@@ -997,7 +976,7 @@ BEGIN
     BEGIN
         SELECT 'Notes' AS Notes, NoteID, NoteType, RefType, RefID, NoteTitle, ReminderDate, LastUpdated, RefDisplayName, AssignedTo
         FROM vCLN_Note WHERE OwnerID = @ProfileID ORDER BY ReminderDate
-        SELECT CompanyContractID, ProfileID, ContractNo, SubCode FROM CompanyContract WHERE ProfileID = @ProfileID
+        SELECT CompanyContractID, Group_ProfileID AS ProfileID, ContractNo, SubCode FROM CompanyContract WHERE Group_ProfileID = @ProfileID
     END
 END
 GO

@@ -31,7 +31,11 @@ CREATE TABLE Enterprise (
     LicenseKey varchar(50) NULL,
     DefaultHomePath varchar(255) NULL,
     ProfileID int NULL,
-    ReminderDays smallint NOT NULL DEFAULT 0
+    ReminderDays smallint NOT NULL DEFAULT 0,
+    VendorID varchar(50) NULL,
+    FTP_UID varchar(50) NULL,
+    FTP_PWD varchar(50) NULL,
+    CRMUsers int NOT NULL DEFAULT 0
 )
 GO
 
@@ -58,7 +62,11 @@ CREATE TABLE Employee (
     Signature_TFDocumentID int NULL,
     SigPassword varchar(50) NULL,
     Settings varchar(max) NULL,
-    HouseAccount bit NOT NULL DEFAULT 0
+    HouseAccount bit NOT NULL DEFAULT 0,
+    DepartmentID int NULL,
+    DivisionID int NULL,
+    CRMUserInd bit NOT NULL DEFAULT 0,
+    InactiveInd bit NOT NULL DEFAULT 0
 )
 GO
 
@@ -237,7 +245,8 @@ GO
 -- The agency's structure: entities (agency locations), their branches, departments and divisions.
 CREATE TABLE Entity (
     EntityID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
-    ProfileID int NULL
+    ProfileID int NULL,
+    LogoFileName varchar(100) NULL
 )
 GO
 
@@ -250,13 +259,15 @@ GO
 
 CREATE TABLE Department (
     DepartmentID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
-    Description varchar(50) NOT NULL
+    Description varchar(50) NOT NULL,
+    EntityID int NULL
 )
 GO
 
 CREATE TABLE Division (
     DivisionID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
-    Description varchar(50) NOT NULL
+    Description varchar(50) NOT NULL,
+    EntityID int NULL
 )
 GO
 
@@ -273,7 +284,11 @@ GO
 CREATE TABLE CompanyGroup (
     CompanyGroupID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
     ProfileID int NULL,
-    CSETName varchar(50) NULL
+    CSETName varchar(50) NULL,
+    GroupType varchar(1) NULL,
+    SystemGroupInd bit NOT NULL DEFAULT 0,
+    ProgressiveInd bit NOT NULL DEFAULT 0,
+    IconFileName varchar(100) NULL
 )
 GO
 
@@ -284,7 +299,9 @@ CREATE TABLE CompanyNAIC (
     CompanyNAICID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
     ProfileID int NULL,
     CompanyGroupID int NULL,
-    NAICCode varchar(10) NULL
+    NAICCode varchar(10) NULL,
+    CompanyType varchar(1) NULL,
+    EntityID int NULL
 )
 GO
 
@@ -746,6 +763,28 @@ BEGIN
     SET NOCOUNT ON
     SELECT ACList, RoleList FROM SecEmployeeBranch WHERE BranchID = @BranchID AND EmployeeID = @EmployeeID
 END
+GO
+-- The comment of an item (one per item): ItemType is a profile class code, 'P' policy or 'L' claim.
+CREATE TABLE Comment (
+    CommentID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    ItemID int NOT NULL,
+    ItemType varchar(2) NOT NULL,
+    Comments varchar(4000) NULL,
+    AutoOpen int NULL,
+    UpdatedBy int NULL,
+    UpdatedTS datetime NULL
+)
+GO
+
+-- The contract numbers an entity holds with a company (its group's or NAIC's profile).
+CREATE TABLE CompanyContract (
+    CompanyContractID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    EntityID int NULL,
+    Group_ProfileID int NOT NULL,
+    ContractNo varchar(30) NULL,
+    SubCode varchar(25) NULL,
+    Description varchar(100) NULL
+)
 GO
 -- ===== END shared tables =====
 -- ===== BEGIN shared: notes, to-do lists and reminders (008 CNotes and CCalendar; the desktop, marketing and the
