@@ -1,0 +1,1724 @@
+-- ===== Accounting: 008 PhxCompS CAccounting (object 11) =====
+-- Serves the accounting handler, one partial class over 008_PhxCompS/src/CAccounting.vb and its pieces.
+-- Part one: CAccounting.vb, CAccounting.3.vb … CAccounting.11.vb and cAccounting.4.vb. Part two
+-- (CAccounting.2.vb, .12 … .22) adds its procedures to this script and reuses these tables.
+--
+-- Conventions of the accounting area
+-- * Every table carries the EntityID (the agency location) that the handler reads first from each request;
+--   every procedure works within @EntityID.
+-- * Parties are profiles: ClientID, VendorID, CompanyID (the insurance company), BankID are Profile.ProfileID;
+--   ProducerID, SalesPersonID, EmployeeID are Employee.EmployeeID. TrnPartyType names the kind of party:
+--   'C' client, 'V' vendor, 'E' employee, 'I' insurance company, 'M' miscellaneous (no party).
+-- * Amounts are money. In the general ledger a debit is a positive Amount and a credit a negative one.
+-- * ActBranchID, ActDivisionID, ActDepartmentID are Branch, Division and Department IDs (0 or NULL: none).
+-- * Grid data (@GridData, @GridData1, @GridData2, @RecData, @OverdueBalanceData, @LatePaymentsData) is the
+--   text of a grid of the client screen, as its clipboard text: one line per row (a row ends with CHAR(13);
+--   an LF is ignored), the cells of a row separated by CHAR(9). sACT_GridRows splits it into RowNo and the
+--   cells C1 … C10 (NULL when empty); each procedure names the columns it reads. Dates are written
+--   yyyy-mm-dd, flags 1 or 0.
+-- * Codes: ActChartOfAcct.AssetTypeRef 'AS' asset, 'BK' bank account (an asset the bank screens use),
+--   'LI' liability, 'EQ' equity, 'IN' income, 'EX' expense; BalTypeRef 'DR' or 'CR' (its normal balance).
+--   ActGLTransaction.TrnTypeRef: 'JE' journal entry, 'IN' invoice, 'DB' direct bill entry, 'DA' direct
+--   advance, 'RC' receipt, 'DP' deposit, 'CK' check, 'BL' vendor bill, 'NP' note payable, 'MD'
+--   miscellaneous deposit, 'MW' miscellaneous withdrawal, 'BT' bank transfer, 'FC' finance charges,
+--   'BB' beginning balances, 'RV' reversal of another transaction (OrigGLTransactionID).
+--   ActARSale.InvTypeRef: 'IN' invoice, 'DB' direct bill entry, 'DA' direct advance.
+--   ActAROpen.TypeRef: 'IN' an invoice's receivable, 'BB' client beginning balance, 'FC' finance charge.
+--   ActAEList.AETypeRef: 'AE' automated (recurring) journal entry, 'WH' an employee's check (payroll)
+--   template with its withholdings, 'VA' a vendor's expense allocation.
+-- * The control accounts the postings use are system defaults (ActSystemDefault, DefaultID → an
+--   ActChartOfAcctID): 1 accounts receivable, 2 accounts payable, 3 premium payable (to companies),
+--   4 commission income, 5 producer commission payable, 6 producer commission expense, 7 undeposited
+--   funds (receipts not yet deposited), 8 finance charge income, 9 retained earnings, 10 direct bill
+--   commission receivable, 11 fee income, 12 MVR (motor vehicle report) fees, 13 miscellaneous expense.
+--   Finance charges: 21 annual rate in percent, 22 minimum charge, 23 grace days after the due date,
+--   24 late payment charge.
+
+-- ===== Tables =====
+
+-- The agency's accounting settings that the general and sales defaults screens keep, by DefaultID
+-- (see above); DefaultGroup 'General' or 'Sales'.
+CREATE TABLE ActSystemDefault (
+    EntityID int NOT NULL,
+    DefaultID int NOT NULL,
+    DefaultGroup varchar(10) NOT NULL,
+    DefaultValue varchar(255) NULL,
+    PRIMARY KEY (EntityID, DefaultID)
+)
+GO
+
+-- The financials settings of an entity: when direct bill, agency bill and payables post, and whether
+-- direct bill and producer statements are reconciled.
+CREATE TABLE ActEntitySetup (
+    EntityID int NOT NULL PRIMARY KEY,
+    DirectBillPost smallint NULL,
+    DirectBillProducer smallint NULL,
+    AgencyBillPost smallint NULL,
+    AgencyBillProducer smallint NULL,
+    PayablePost smallint NULL,
+    ReconDBill bit NOT NULL DEFAULT 0,
+    ReconProd bit NOT NULL DEFAULT 0
+)
+GO
+
+-- The chart of accounts. A bank account ('BK') names its bank (BankID, a bank profile), its account
+-- and transit numbers and the next check number.
+CREATE TABLE ActChartOfAcct (
+    ActChartOfAcctID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    EntityID int NOT NULL,
+    AcctNo int NOT NULL,
+    AcctName varchar(60) NOT NULL,
+    AssetTypeRef char(2) NOT NULL,
+    BalTypeRef char(2) NOT NULL,
+    ReportingGrp varchar(30) NULL,
+    ActiveInd bit NOT NULL DEFAULT 1,
+    LockedInd bit NOT NULL DEFAULT 0,
+    ReportingLevel int NULL,
+    BankID int NULL,
+    BankAcctNo varchar(20) NULL,
+    TransitNo varchar(9) NULL,
+    NextChkNo int NULL,
+    Note varchar(200) NULL,
+    EditEmployeeID int NULL
+)
+GO
+
+-- Accounting periods of the fiscal years; a closed period takes no more postings.
+CREATE TABLE ActPeriod (
+    ActPeriodID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    EntityID int NOT NULL,
+    FiscalYear int NOT NULL,
+    PeriodNo int NOT NULL,
+    StartDt datetime NOT NULL,
+    EndDt datetime NOT NULL,
+    ClosedInd bit NOT NULL DEFAULT 0
+)
+GO
+
+-- The budget of an account, per period.
+CREATE TABLE ActBudget (
+    ActBudgetID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    EntityID int NOT NULL,
+    ActChartOfAcctID int NOT NULL,
+    ActPeriodID int NOT NULL,
+    Amount money NOT NULL
+)
+GO
+
+-- General ledger beginning balances as entered (saved), before they are posted as a 'BB' transaction.
+CREATE TABLE ActGLBegBalance (
+    EntityID int NOT NULL,
+    ActChartOfAcctID int NOT NULL,
+    Amount money NOT NULL,
+    PRIMARY KEY (EntityID, ActChartOfAcctID)
+)
+GO
+
+-- The general ledger: one transaction per posting, its lines in ActGLDetail (they sum to zero).
+-- A reversal ('RV') names the transaction it reverses, which is then marked ReversedInd.
+CREATE TABLE ActGLTransaction (
+    ActGLTransactionID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    EntityID int NOT NULL,
+    TrnTypeRef char(2) NOT NULL,
+    TrnDt datetime NOT NULL,
+    Description varchar(255) NULL,
+    Reference varchar(50) NULL,
+    OrigGLTransactionID int NULL,
+    ReversedInd bit NOT NULL DEFAULT 0,
+    EmployeeID int NULL,
+    EnteredDt datetime NOT NULL
+)
+GO
+
+CREATE TABLE ActGLDetail (
+    ActGLDetailID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    ActGLTransactionID int NOT NULL,
+    ActChartOfAcctID int NOT NULL,
+    Amount money NOT NULL,
+    ActBranchID int NULL,
+    ActDivisionID int NULL,
+    ActDepartmentID int NULL,
+    Description varchar(255) NULL
+)
+GO
+
+-- Bank reconciliations of a bank account: at most one not yet posted (saved work) per account.
+CREATE TABLE ActBankRec (
+    ActBankRecID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    EntityID int NOT NULL,
+    Bank_ActChartOfAcctID int NOT NULL,
+    StatementDt datetime NOT NULL,
+    StatementBalance money NOT NULL,
+    PostedInd bit NOT NULL DEFAULT 0,
+    PostDt datetime NULL,
+    EmployeeID int NULL
+)
+GO
+
+-- What went into or out of a bank account (positive in, negative out): deposits 'DP', checks 'CK',
+-- miscellaneous deposits 'MD', withdrawals 'MW' and transfers 'BT'. ActBankRecID is the
+-- reconciliation that cleared it (saved or posted).
+CREATE TABLE ActBankTransaction (
+    ActBankTransactionID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    EntityID int NOT NULL,
+    Bank_ActChartOfAcctID int NOT NULL,
+    TrnTypeRef char(2) NOT NULL,
+    TrnDt datetime NOT NULL,
+    RefNo varchar(20) NULL,
+    Description varchar(255) NULL,
+    Amount money NOT NULL,
+    ActGLTransactionID int NULL,
+    ActBankRecID int NULL,
+    VoidInd bit NOT NULL DEFAULT 0,
+    EmployeeID int NULL
+)
+GO
+
+-- Lists kept on the accounting set-up screens.
+CREATE TABLE ActPymtTermList (
+    ActPymtTermListID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    EntityID int NOT NULL,
+    Description varchar(50) NOT NULL,
+    DueDays int NULL,
+    DiscountPct money NULL,
+    DiscountDays int NULL,
+    ActiveInd bit NOT NULL DEFAULT 1
+)
+GO
+
+CREATE TABLE ActPayTypeList (
+    ActPayTypeListID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    EntityID int NOT NULL,
+    Description varchar(50) NOT NULL,
+    ActiveInd bit NOT NULL DEFAULT 1
+)
+GO
+
+-- Invoice messages and (CampaignInd) marketing campaign messages printed on invoices.
+CREATE TABLE ActInvMessageList (
+    ActInvMessageListID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    EntityID int NOT NULL,
+    CampaignInd bit NOT NULL DEFAULT 0,
+    Message varchar(255) NOT NULL,
+    ActiveInd bit NOT NULL DEFAULT 1
+)
+GO
+
+-- Transaction types (TrnType, a short code) with their sub types; BillTypeRef 'AB' agency bill,
+-- 'DB' direct bill or blank (either). ACORD transaction types (TrnType of a download, e.g. NBS)
+-- are linked to a transaction type in ActAcordTrnLink.
+CREATE TABLE ActTransactionList (
+    ActTransactionListID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    EntityID int NOT NULL,
+    TrnType varchar(3) NOT NULL,
+    Description varchar(50) NOT NULL,
+    BillTypeRef char(2) NULL,
+    ActiveInd bit NOT NULL DEFAULT 1
+)
+GO
+
+CREATE TABLE ActTrnSubTypeList (
+    ActTrnSubTypeListID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    EntityID int NOT NULL,
+    ActTransactionListID int NOT NULL,
+    Description varchar(50) NOT NULL,
+    ActiveInd bit NOT NULL DEFAULT 1
+)
+GO
+
+CREATE TABLE ActAcordTrnLink (
+    ActAcordTrnLinkID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    EntityID int NOT NULL,
+    ActTransactionListID int NOT NULL,
+    TrnType varchar(3) NOT NULL,
+    Description varchar(50) NULL
+)
+GO
+
+-- Automated entry lists (see AETypeRef) and their lines: an account with an amount or a percent
+-- (Pct, of a gross amount or a bill), a prompt flag (the amount is asked for when used) and the
+-- branch, division and department.
+CREATE TABLE ActAEList (
+    ActAEListID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    EntityID int NOT NULL,
+    AETypeRef char(2) NOT NULL,
+    Description varchar(50) NULL,
+    EmployeeID int NULL,
+    VendorID int NULL,
+    DurationDt datetime NULL
+)
+GO
+
+CREATE TABLE ActAEDetail (
+    ActAEDetailID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    ActAEListID int NOT NULL,
+    ActChartOfAcctID int NOT NULL,
+    Amount money NULL,
+    Pct money NULL,
+    PromptInd bit NOT NULL DEFAULT 0,
+    ActBranchID int NULL,
+    ActDivisionID int NULL,
+    ActDepartmentID int NULL,
+    Description varchar(50) NULL
+)
+GO
+
+-- Set-up of vendors, companies and bank accounts.
+CREATE TABLE ActVendorSetup (
+    EntityID int NOT NULL,
+    VendorID int NOT NULL,
+    ActPymtTermListID int NULL,
+    AccountNo varchar(30) NULL,
+    PRIMARY KEY (EntityID, VendorID)
+)
+GO
+
+CREATE TABLE ActCompanySetup (
+    EntityID int NOT NULL,
+    CompanyID int NOT NULL,
+    LifeAndHealth_ActChartOfAcctID int NULL,
+    PRIMARY KEY (EntityID, CompanyID)
+)
+GO
+
+-- The agency's commission percent from a company, by transaction type, sub type, line of business,
+-- bill type and company product (a NULL or 0 matches any).
+CREATE TABLE ActCompanyCommDefault (
+    ActCompanyCommDefaultID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    EntityID int NOT NULL,
+    CompanyID int NOT NULL,
+    ActTransactionListID int NULL,
+    ActTrnSubTypeListID int NULL,
+    PolLOBID int NULL,
+    BillType char(2) NULL,
+    CompanyProduct varchar(20) NULL,
+    CommPct money NOT NULL
+)
+GO
+
+-- A producer's share (percent of the agency commission) by company, transaction type, line of
+-- business and term type ('N' new, 'R' renewal).
+CREATE TABLE ActEmployeeCommDefault (
+    ActEmployeeCommDefaultID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    EntityID int NOT NULL,
+    EmployeeID int NOT NULL,
+    CompanyID int NULL,
+    ActTransactionListID int NULL,
+    PolLOBID int NULL,
+    TermType char(1) NULL,
+    CommPct money NOT NULL
+)
+GO
+
+-- Check layouts of a bank account (RPXName, the report the client prints with).
+CREATE TABLE ActCheckTemplate (
+    ActCheckTemplateID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    EntityID int NOT NULL,
+    Bank_ActChartOfAcctID int NOT NULL,
+    Description varchar(50) NULL,
+    RPXName varchar(50) NOT NULL,
+    DefaultInd bit NOT NULL DEFAULT 0
+)
+GO
+
+-- The bank account each process (e.g. Receipts, Checks, Payroll) uses by default.
+CREATE TABLE ActDefaultBankAcct (
+    EntityID int NOT NULL,
+    Process varchar(20) NOT NULL,
+    Bank_ActChartOfAcctID int NOT NULL,
+    PRIMARY KEY (EntityID, Process)
+)
+GO
+
+-- Sales: invoices ('IN'), direct bill entries ('DB') and direct advances ('DA'), with their lines.
+-- Invoices of one pay plan share an InstallmentGrp. A direct bill entry records the premium billed by
+-- the company (DBPremiumAmt) and the commission due to the agency (TotalCommAmt); DBRec… is its
+-- direct bill reconciliation (saved selection, amount, post group).
+CREATE TABLE ActARSale (
+    ActARSaleID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    EntityID int NOT NULL,
+    InvTypeRef char(2) NOT NULL,
+    ClientID int NULL,
+    InvNo varchar(10) NULL,
+    TrnDt datetime NOT NULL,
+    DueDt datetime NULL,
+    PostDt datetime NULL,
+    InstallmentGrp int NULL,
+    Amount money NOT NULL,
+    ProducerID int NULL,
+    SalesPersonID int NULL,
+    CompanyID int NULL,
+    PolTrackingID int NULL,
+    BillTo varchar(500) NULL,
+    InvMessageListID int NULL,
+    InvMessageListID_Campaign int NULL,
+    SpecialCd varchar(10) NULL,
+    InvDescription varchar(255) NULL,
+    Note varchar(500) NULL,
+    ActTransactionListID int NULL,
+    ActTrnSubTypeListID int NULL,
+    DBPremiumAmt money NULL,
+    TotalCommAmt money NULL,
+    PolLOBID int NULL,
+    CoProduct varchar(4) NULL,
+    PolDBillLineItemID int NULL,
+    BulkDB_ActBranchID int NULL,
+    BulkDB_ActDivisionID int NULL,
+    BulkDB_ActDepartmentID int NULL,
+    TermType char(1) NULL,
+    PrintedInd bit NOT NULL DEFAULT 0,
+    DBRecSavedInd bit NOT NULL DEFAULT 0,
+    DBRecAmt money NULL,
+    DBRecPostGrp int NULL,
+    DBRecPostDt datetime NULL,
+    ActGLTransactionID int NULL,
+    EmployeeID int NULL,
+    EnteredDt datetime NOT NULL
+)
+GO
+
+-- The lines of an invoice: the policy version, transaction type and company, the amount billed,
+-- the agency's commission in it and the producer's share. ACRec… is the account current
+-- (agency bill) reconciliation with the company.
+CREATE TABLE ActARSaleDetail (
+    ActARSaleDetailID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    ActARSaleID int NOT NULL,
+    PolTrackingID int NULL,
+    ActTransactionListID int NULL,
+    CompanyID int NULL,
+    Description varchar(255) NULL,
+    Amount money NOT NULL,
+    CommAmt money NULL,
+    ProducerCommAmt money NULL,
+    ACRecSavedInd bit NOT NULL DEFAULT 0,
+    ACRecPostGrp int NULL
+)
+GO
+
+-- What a client owes: an invoice's receivable, a beginning balance or a finance charge. What is
+-- still owed is Amount less what ActARApply applied to it.
+CREATE TABLE ActAROpen (
+    ActAROpenID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    EntityID int NOT NULL,
+    ClientID int NOT NULL,
+    TypeRef char(2) NOT NULL,
+    ActARSaleID int NULL,
+    InvNo varchar(10) NULL,
+    TrnDt datetime NOT NULL,
+    DueDt datetime NULL,
+    Amount money NOT NULL,
+    Description varchar(255) NULL,
+    PolTrackingID int NULL,
+    ActGLTransactionID int NULL,
+    EmployeeID int NULL,
+    EnteredDt datetime NOT NULL
+)
+GO
+
+-- Receipts: money received from a party (CheckNo is the payer's check or document number), held in
+-- the undeposited funds until a deposit (ActBankTransactionID) takes it to a bank account. UnapplyAmt
+-- is the part not applied to anything (a credit). The MVR, Misc, DBill and OI slots carry amounts
+-- received for those accounts rather than for the client's items.
+CREATE TABLE ActARPayment (
+    ActARPaymentID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    EntityID int NOT NULL,
+    TrnPartyID int NULL,
+    TrnPartyType char(1) NOT NULL,
+    CheckNo varchar(20) NULL,
+    TrnDt datetime NOT NULL,
+    ReceiptAmt money NOT NULL,
+    UnapplyAmt money NOT NULL DEFAULT 0,
+    Bank_ActChartOfAcctID int NULL,
+    Payer varchar(100) NULL,
+    ActPayTypeListID int NULL,
+    AltAddress varchar(255) NULL,
+    MVR_ActChartOfAcctID int NULL,
+    MVRAmt money NULL,
+    MVR_ActBranchID int NULL,
+    MVR_ActDivisionID int NULL,
+    MVR_ActDepartmentID int NULL,
+    Misc_ActChartOfAcctID int NULL,
+    MiscAmt money NULL,
+    Misc_ActBranchID int NULL,
+    Misc_ActDivisionID int NULL,
+    Misc_ActDepartmentID int NULL,
+    DBill_ActChartOfAcctID int NULL,
+    DBillAmt money NULL,
+    DBill_ActBranchID int NULL,
+    DBill_ActDivisionID int NULL,
+    DBill_ActDepartmentID int NULL,
+    OI_ActChartOfAcctID int NULL,
+    OIAmt money NULL,
+    OI_ActBranchID int NULL,
+    OI_ActDivisionID int NULL,
+    OI_ActDepartmentID int NULL,
+    Note varchar(255) NULL,
+    ActBankTransactionID int NULL,
+    NSFInd bit NOT NULL DEFAULT 0,
+    NSFDt datetime NULL,
+    ActGLTransactionID int NULL,
+    EmployeeID int NULL,
+    EnteredDt datetime NOT NULL
+)
+GO
+
+-- What was applied to a client's open item: from a receipt (ActARPaymentID) and, when a client
+-- journal entry moved the credit, that entry (ActClientJournalEntryID).
+CREATE TABLE ActARApply (
+    ActARApplyID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    EntityID int NOT NULL,
+    ActAROpenID int NOT NULL,
+    ActARPaymentID int NULL,
+    ActClientJournalEntryID int NULL,
+    Amount money NOT NULL,
+    ApplyDt datetime NOT NULL
+)
+GO
+
+-- Client journal entries: an amount moved from one client item (FromTypeRef 'PY' a receipt's credit,
+-- 'AO' an open item) to another ('AO' an open item of ToClientID).
+CREATE TABLE ActClientJournalEntry (
+    ActClientJournalEntryID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    EntityID int NOT NULL,
+    FromClientID int NOT NULL,
+    FromTypeRef char(2) NOT NULL,
+    FromID int NOT NULL,
+    ToClientID int NULL,
+    ToTypeRef char(2) NOT NULL,
+    ToTypeID int NOT NULL,
+    Amount money NOT NULL,
+    Description varchar(255) NULL,
+    PostDt datetime NOT NULL,
+    EmployeeID int NULL
+)
+GO
+
+-- Producer commissions owed on sales, reconciled (saved, then posted under a PostGrp) with the producer.
+CREATE TABLE ActProducerComm (
+    ActProducerCommID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    EntityID int NOT NULL,
+    ProducerID int NOT NULL,
+    ActARSaleID int NOT NULL,
+    Amount money NOT NULL,
+    RecSavedInd bit NOT NULL DEFAULT 0,
+    PostGrp int NULL,
+    PostDt datetime NULL,
+    PostEmployeeID int NULL
+)
+GO
+
+-- Direct bill commission statements downloaded from companies, one row per policy line, until they
+-- are entered as direct bill entries (ActARSaleID).
+CREATE TABLE PolDBillLineItem (
+    PolDBillLineItemID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    EntityID int NOT NULL,
+    CompanyID int NULL,
+    ClientID int NULL,
+    PolicyNo varchar(25) NULL,
+    PolTrackingID int NULL,
+    TrnDt datetime NULL,
+    PremiumAmt money NULL,
+    CommAmt money NULL,
+    ProcessedInd bit NOT NULL DEFAULT 0,
+    ActARSaleID int NULL
+)
+GO
+
+-- Vendor bills (payables), their expense lines, and the checks that pay them.
+CREATE TABLE ActAPOpen (
+    ActAPOpenID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    EntityID int NOT NULL,
+    VendorID int NOT NULL,
+    InvNo varchar(50) NULL,
+    TrnDt datetime NOT NULL,
+    DueDt datetime NULL,
+    Description varchar(255) NULL,
+    Note varchar(500) NULL,
+    ActPymtTermListID int NULL,
+    BillAmt money NOT NULL,
+    ActRepeatingBillID int NULL,
+    ActGLTransactionID int NULL,
+    EmployeeID int NULL,
+    EnteredDt datetime NOT NULL
+)
+GO
+
+CREATE TABLE ActAPOpenDetail (
+    ActAPOpenDetailID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    ActAPOpenID int NOT NULL,
+    ActChartOfAcctID int NOT NULL,
+    Amount money NOT NULL,
+    ActBranchID int NULL,
+    ActDivisionID int NULL,
+    ActDepartmentID int NULL,
+    Description varchar(255) NULL
+)
+GO
+
+-- Checks: paid from a bank account to a party, distributed to the bills it pays (ActAPApply), the
+-- fixed MVR, Misc, DBill (direct bill) and OI (other income) slots, and lines of its own
+-- (ActAPPaymentDetail); what is left goes to the party's control account.
+CREATE TABLE ActAPPayment (
+    ActAPPaymentID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    EntityID int NOT NULL,
+    Bank_ActChartOfAcctID int NOT NULL,
+    CheckNo varchar(20) NOT NULL,
+    TrnPartyID int NULL,
+    TrnPartyType char(1) NOT NULL,
+    TrnDt datetime NOT NULL,
+    CheckAmt money NOT NULL,
+    PymtClassRefID int NULL,
+    MVR_ActChartOfAcctID int NULL,
+    MVRAmt money NULL,
+    MVR_ActBranchID int NULL,
+    MVR_ActDivisionID int NULL,
+    MVR_ActDepartmentID int NULL,
+    Misc_ActChartOfAcctID int NULL,
+    MiscAmt money NULL,
+    Misc_ActBranchID int NULL,
+    Misc_ActDivisionID int NULL,
+    Misc_ActDepartmentID int NULL,
+    Payee varchar(100) NULL,
+    AltAddress varchar(255) NULL,
+    Memo varchar(100) NULL,
+    Note varchar(500) NULL,
+    BillMethodRef char(2) NULL,
+    DBill_ActChartOfAcctID int NULL,
+    DBillAmt money NULL,
+    DBill_ActBranchID int NULL,
+    DBill_ActDivisionID int NULL,
+    DBill_ActDepartmentID int NULL,
+    OI_ActChartOfAcctID int NULL,
+    OIAmt money NULL,
+    OI_ActBranchID int NULL,
+    OI_ActDivisionID int NULL,
+    OI_ActDepartmentID int NULL,
+    FromReconciliationInd bit NOT NULL DEFAULT 0,
+    PrintedInd bit NOT NULL DEFAULT 0,
+    VoidInd bit NOT NULL DEFAULT 0,
+    VoidDt datetime NULL,
+    ActBankTransactionID int NULL,
+    ActGLTransactionID int NULL,
+    EmployeeID int NULL,
+    EnteredDt datetime NOT NULL
+)
+GO
+
+CREATE TABLE ActAPApply (
+    ActAPApplyID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    ActAPPaymentID int NOT NULL,
+    ActAPOpenID int NOT NULL,
+    Amount money NOT NULL
+)
+GO
+
+CREATE TABLE ActAPPaymentDetail (
+    ActAPPaymentDetailID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    ActAPPaymentID int NOT NULL,
+    ActChartOfAcctID int NOT NULL,
+    Amount money NOT NULL,
+    ActBranchID int NULL,
+    ActDivisionID int NULL,
+    ActDepartmentID int NULL,
+    Description varchar(255) NULL
+)
+GO
+
+-- A bill that repeats (on its pay plan) from a bill entered once (ActAPOpenID), paid automatically
+-- from a bank account when AutoPayInd.
+CREATE TABLE ActRepeatingBill (
+    ActRepeatingBillID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    EntityID int NOT NULL,
+    ActAPOpenID int NOT NULL,
+    EntryDt datetime NOT NULL,
+    BillAmt money NOT NULL,
+    PayPlanID int NULL,
+    ActiveInd bit NOT NULL DEFAULT 1,
+    EndDt datetime NULL,
+    AutoPayInd bit NOT NULL DEFAULT 0,
+    BankAcctID int NULL,
+    PymtClassID int NULL,
+    ChkMemo varchar(100) NULL,
+    EmployeeID int NULL
+)
+GO
+
+-- Notes payable to a vendor (e.g. for a farm asset): the asset and long-term liability accounts, the
+-- note and payment amounts on its pay plan; EndDt once ended.
+CREATE TABLE ActNotePayable (
+    ActNotePayableID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    EntityID int NOT NULL,
+    VendorID int NOT NULL,
+    NCAssetAcctID int NOT NULL,
+    LTLiabilityAcctID int NOT NULL,
+    Description varchar(30) NULL,
+    NoteAmt money NOT NULL,
+    PaymentAmt money NULL,
+    NoteNo varchar(20) NULL,
+    PayPlanID int NULL,
+    NextDueDt datetime NULL,
+    Remarks varchar(255) NULL,
+    AutoPayInd bit NOT NULL DEFAULT 0,
+    BankAcctID int NULL,
+    PymtClassID int NULL,
+    ChkMemo varchar(100) NULL,
+    EndDt datetime NULL,
+    ActGLTransactionID int NULL,
+    EmployeeID int NULL,
+    EnteredDt datetime NOT NULL
+)
+GO
+
+-- ===== Helpers shared by the accounting procedures =====
+
+-- A profile's name: its Name, else its first and last names.
+CREATE VIEW vACT_Profile AS
+SELECT P.ProfileID, P.ProfileClassID, P.Code,
+    COALESCE(P.Name, LTRIM(RTRIM(COALESCE(P.FName, '') + ' ' + COALESCE(P.LName, '')))) AS FullName
+FROM Profile P
+GO
+
+-- A profile's first address.
+CREATE VIEW vACT_ProfileAddress AS
+SELECT A.ProfileID, A.Addr1, A.Addr2, A.City, A.State, A.ZipCode
+FROM Address A
+WHERE A.AddressID = (SELECT MIN(A2.AddressID) FROM Address A2 WHERE A2.ProfileID = A.ProfileID)
+GO
+
+-- The account a system default names (see the DefaultIDs above), or NULL.
+CREATE FUNCTION dbo.fACT_DefaultAcct (@EntityID int, @DefaultID int) RETURNS int
+AS
+BEGIN
+    DECLARE @ID int
+    SELECT @ID = CAST(DefaultValue AS int) FROM ActSystemDefault
+    WHERE EntityID = @EntityID AND DefaultID = @DefaultID AND DefaultValue <> ''
+    RETURN @ID
+END
+GO
+
+-- A numeric system default, or 0.
+CREATE FUNCTION dbo.fACT_DefaultAmt (@EntityID int, @DefaultID int) RETURNS money
+AS
+BEGIN
+    DECLARE @Amt money
+    SET @Amt = 0
+    SELECT @Amt = CAST(DefaultValue AS money) FROM ActSystemDefault
+    WHERE EntityID = @EntityID AND DefaultID = @DefaultID AND DefaultValue <> ''
+    RETURN @Amt
+END
+GO
+
+-- 1 when the date falls in a closed accounting period.
+CREATE FUNCTION dbo.fACT_IsClosedDate (@EntityID int, @Dt datetime) RETURNS bit
+AS
+BEGIN
+    DECLARE @Closed bit
+    SET @Closed = 0
+    IF EXISTS (SELECT 1 FROM ActPeriod WHERE EntityID = @EntityID AND ClosedInd = 1
+               AND @Dt >= StartDt AND @Dt < DATEADD(day, 1, EndDt))
+        SET @Closed = 1
+    RETURN @Closed
+END
+GO
+
+-- A grid flag cell: 1 for 1, -1 or True.
+CREATE FUNCTION dbo.fACT_Flag (@Value varchar(255)) RETURNS bit
+AS
+BEGIN
+    DECLARE @Flag bit
+    SET @Flag = 0
+    IF @Value IN ('1', '-1', 'True', 'true', 'TRUE') SET @Flag = 1
+    RETURN @Flag
+END
+GO
+
+-- What is still owed on a client's open item.
+CREATE FUNCTION dbo.fACT_AROpenBalance (@ActAROpenID int) RETURNS money
+AS
+BEGIN
+    DECLARE @Balance money
+    SELECT @Balance = O.Amount - ISNULL((SELECT SUM(P.Amount) FROM ActARApply P WHERE P.ActAROpenID = O.ActAROpenID), 0)
+    FROM ActAROpen O WHERE O.ActAROpenID = @ActAROpenID
+    RETURN @Balance
+END
+GO
+
+-- What is still owed on a vendor bill.
+CREATE FUNCTION dbo.fACT_APOpenBalance (@ActAPOpenID int) RETURNS money
+AS
+BEGIN
+    DECLARE @Balance money
+    SELECT @Balance = O.BillAmt - ISNULL((SELECT SUM(A.Amount) FROM ActAPApply A
+        JOIN ActAPPayment P ON P.ActAPPaymentID = A.ActAPPaymentID
+        WHERE A.ActAPOpenID = O.ActAPOpenID AND P.VoidInd = 0), 0)
+    FROM ActAPOpen O WHERE O.ActAPOpenID = @ActAPOpenID
+    RETURN @Balance
+END
+GO
+
+-- A GL account's balance (debits less credits) up to and including a date.
+CREATE FUNCTION dbo.fACT_AcctBalance (@ActChartOfAcctID int, @ThruDt datetime) RETURNS money
+AS
+BEGIN
+    DECLARE @Balance money
+    SELECT @Balance = ISNULL(SUM(D.Amount), 0) FROM ActGLDetail D
+    JOIN ActGLTransaction T ON T.ActGLTransactionID = D.ActGLTransactionID
+    WHERE D.ActChartOfAcctID = @ActChartOfAcctID AND T.TrnDt < DATEADD(day, 1, @ThruDt)
+    RETURN @Balance
+END
+GO
+
+-- Splits grid data (see the conventions above) into one row per grid row: RowNo, then the cells
+-- C1 … C10, NULL where a cell is empty. Callers take the rows with
+--     INSERT INTO #Grid EXEC sACT_GridRows @GridData
+CREATE PROCEDURE sACT_GridRows
+    @GridData text
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @Cells TABLE (RowNo int, ColNo int, Value varchar(255))
+    DECLARE @Rest varchar(max), @Line varchar(max), @At int, @RowNo int, @ColNo int
+    SET @Rest = REPLACE(CAST(ISNULL(@GridData, '') AS varchar(max)), CHAR(10), '') + CHAR(13)
+    SET @RowNo = 0
+    WHILE LEN(@Rest) > 0
+    BEGIN
+        SET @At = CHARINDEX(CHAR(13), @Rest)
+        SET @Line = SUBSTRING(@Rest, 1, @At - 1)
+        SET @Rest = SUBSTRING(@Rest, @At + 1, 2147483647)
+        IF LEN(@Line) > 0
+        BEGIN
+            SET @RowNo = @RowNo + 1
+            SET @ColNo = 0
+            SET @Line = @Line + CHAR(9)
+            WHILE LEN(@Line) > 0
+            BEGIN
+                SET @At = CHARINDEX(CHAR(9), @Line)
+                SET @ColNo = @ColNo + 1
+                INSERT INTO @Cells (RowNo, ColNo, Value) VALUES (@RowNo, @ColNo, LTRIM(RTRIM(SUBSTRING(@Line, 1, @At - 1))))
+                SET @Line = SUBSTRING(@Line, @At + 1, 2147483647)
+            END
+        END
+    END
+    SELECT RowNo,
+        MAX(CASE WHEN ColNo = 1 THEN NULLIF(Value, '') END) AS C1,
+        MAX(CASE WHEN ColNo = 2 THEN NULLIF(Value, '') END) AS C2,
+        MAX(CASE WHEN ColNo = 3 THEN NULLIF(Value, '') END) AS C3,
+        MAX(CASE WHEN ColNo = 4 THEN NULLIF(Value, '') END) AS C4,
+        MAX(CASE WHEN ColNo = 5 THEN NULLIF(Value, '') END) AS C5,
+        MAX(CASE WHEN ColNo = 6 THEN NULLIF(Value, '') END) AS C6,
+        MAX(CASE WHEN ColNo = 7 THEN NULLIF(Value, '') END) AS C7,
+        MAX(CASE WHEN ColNo = 8 THEN NULLIF(Value, '') END) AS C8,
+        MAX(CASE WHEN ColNo = 9 THEN NULLIF(Value, '') END) AS C9,
+        MAX(CASE WHEN ColNo = 10 THEN NULLIF(Value, '') END) AS C10
+    FROM @Cells GROUP BY RowNo ORDER BY RowNo
+END
+GO
+
+-- Writes a general ledger transaction from the lines the caller put in #GL (ActChartOfAcctID, Amount,
+-- ActBranchID, ActDivisionID, ActDepartmentID, Description); lines of no amount are left out. Refuses
+-- (an error, return 1, nothing written) a date in a closed period, a line whose account is not one
+-- of the entity's, and lines that do not balance.
+CREATE PROCEDURE sACT_GL_Write
+    @EntityID int,
+    @TrnTypeRef char(2),
+    @TrnDt datetime,
+    @Description varchar(255),
+    @Reference varchar(50),
+    @EmployeeID int,
+    @OrigGLTransactionID int,
+    @ActGLTransactionID int OUTPUT
+AS
+BEGIN
+    SET NOCOUNT ON
+    DELETE FROM #GL WHERE ISNULL(Amount, 0) = 0
+    IF dbo.fACT_IsClosedDate(@EntityID, @TrnDt) = 1
+    BEGIN
+        RAISERROR('The date falls in a closed accounting period.', 16, 1)
+        RETURN 1
+    END
+    IF EXISTS (SELECT 1 FROM #GL G WHERE NOT EXISTS (SELECT 1 FROM ActChartOfAcct A
+               WHERE A.ActChartOfAcctID = G.ActChartOfAcctID AND A.EntityID = @EntityID))
+    BEGIN
+        RAISERROR('An account of the entry is not in the chart of accounts (is its default account set up?).', 16, 1)
+        RETURN 1
+    END
+    IF ABS(ISNULL((SELECT SUM(Amount) FROM #GL), 0)) > 0.005
+    BEGIN
+        RAISERROR('The entry does not balance: its debits and credits differ.', 16, 1)
+        RETURN 1
+    END
+    INSERT INTO ActGLTransaction (EntityID, TrnTypeRef, TrnDt, Description, Reference, OrigGLTransactionID, EmployeeID, EnteredDt)
+    VALUES (@EntityID, @TrnTypeRef, @TrnDt, @Description, @Reference, NULLIF(@OrigGLTransactionID, 0), @EmployeeID, GETDATE())
+    SET @ActGLTransactionID = SCOPE_IDENTITY()
+    INSERT INTO ActGLDetail (ActGLTransactionID, ActChartOfAcctID, Amount, ActBranchID, ActDivisionID, ActDepartmentID, Description)
+    SELECT @ActGLTransactionID, ActChartOfAcctID, Amount, NULLIF(ActBranchID, 0), NULLIF(ActDivisionID, 0), NULLIF(ActDepartmentID, 0), Description
+    FROM #GL
+    RETURN 0
+END
+GO
+
+-- Reverses a posted transaction: a 'RV' transaction dated @TrnDt with its lines negated; the original
+-- is marked ReversedInd. Refuses one already reversed and a date in a closed period (return 1).
+CREATE PROCEDURE sACT_GL_Reverse
+    @EntityID int,
+    @OrigGLTransactionID int,
+    @TrnDt datetime,
+    @EmployeeID int,
+    @ActGLTransactionID int OUTPUT
+AS
+BEGIN
+    SET NOCOUNT ON
+    IF NOT EXISTS (SELECT 1 FROM ActGLTransaction WHERE ActGLTransactionID = @OrigGLTransactionID AND EntityID = @EntityID AND ReversedInd = 0)
+    BEGIN
+        RAISERROR('The transaction is not posted or has already been reversed.', 16, 1)
+        RETURN 1
+    END
+    IF dbo.fACT_IsClosedDate(@EntityID, @TrnDt) = 1
+    BEGIN
+        RAISERROR('The date falls in a closed accounting period.', 16, 1)
+        RETURN 1
+    END
+    INSERT INTO ActGLTransaction (EntityID, TrnTypeRef, TrnDt, Description, Reference, OrigGLTransactionID, EmployeeID, EnteredDt)
+    SELECT EntityID, 'RV', @TrnDt, 'Reversal: ' + ISNULL(Description, ''), Reference, ActGLTransactionID, @EmployeeID, GETDATE()
+    FROM ActGLTransaction WHERE ActGLTransactionID = @OrigGLTransactionID
+    SET @ActGLTransactionID = SCOPE_IDENTITY()
+    INSERT INTO ActGLDetail (ActGLTransactionID, ActChartOfAcctID, Amount, ActBranchID, ActDivisionID, ActDepartmentID, Description)
+    SELECT @ActGLTransactionID, ActChartOfAcctID, -Amount, ActBranchID, ActDivisionID, ActDepartmentID, Description
+    FROM ActGLDetail WHERE ActGLTransactionID = @OrigGLTransactionID
+    UPDATE ActGLTransaction SET ReversedInd = 1 WHERE ActGLTransactionID = @OrigGLTransactionID
+    RETURN 0
+END
+GO
+
+-- Removes the transaction of a document that is deleted or rewritten. Refuses (return 1) one dated
+-- in a closed period.
+CREATE PROCEDURE sACT_GL_Delete
+    @EntityID int,
+    @ActGLTransactionID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @TrnDt datetime
+    SELECT @TrnDt = TrnDt FROM ActGLTransaction WHERE ActGLTransactionID = @ActGLTransactionID AND EntityID = @EntityID
+    IF @TrnDt IS NULL RETURN 0
+    IF dbo.fACT_IsClosedDate(@EntityID, @TrnDt) = 1
+    BEGIN
+        RAISERROR('The transaction is dated in a closed accounting period.', 16, 1)
+        RETURN 1
+    END
+    DELETE FROM ActGLDetail WHERE ActGLTransactionID = @ActGLTransactionID
+    DELETE FROM ActGLTransaction WHERE ActGLTransactionID = @ActGLTransactionID
+    RETURN 0
+END
+GO
+
+-- ===== Set-up: chart of accounts, lists, defaults, periods, budgets (CAccounting.6, .9, .10, .3, cAccounting.4) =====
+
+-- Adds an account; refuses an account number the entity already has.
+CREATE PROCEDURE sACT_ChartOfAcct_Add
+    @EntityID int,
+    @AcctNo int,
+    @AcctName varchar(60),
+    @AssetTypeRef char(2),
+    @BalTypeRef char(2),
+    @ReportingGrp varchar(30),
+    @ActiveInd bit,
+    @LockedInd bit,
+    @ReportingLevel int,
+    @BankID int,
+    @BankAcctNo varchar(20),
+    @TransitNo varchar(9),
+    @NextChkNo int,
+    @Note varchar(200),
+    @ActChartOfAcctID int OUTPUT
+AS
+BEGIN
+    SET NOCOUNT ON
+    IF EXISTS (SELECT 1 FROM ActChartOfAcct WHERE EntityID = @EntityID AND AcctNo = @AcctNo)
+    BEGIN
+        RAISERROR('Account number %d already exists.', 16, 1, @AcctNo)
+        RETURN 1
+    END
+    INSERT INTO ActChartOfAcct (EntityID, AcctNo, AcctName, AssetTypeRef, BalTypeRef, ReportingGrp, ActiveInd, LockedInd,
+        ReportingLevel, BankID, BankAcctNo, TransitNo, NextChkNo, Note)
+    VALUES (@EntityID, @AcctNo, @AcctName, @AssetTypeRef, @BalTypeRef, @ReportingGrp, @ActiveInd, @LockedInd,
+        @ReportingLevel, NULLIF(@BankID, 0), @BankAcctNo, @TransitNo, @NextChkNo, @Note)
+    SET @ActChartOfAcctID = SCOPE_IDENTITY()
+END
+GO
+
+-- Edits an account (its asset and balance types stay); refuses a number another account has.
+CREATE PROCEDURE sACT_ChartOfAcct_Edit
+    @EntityID int,
+    @ActChartOfAcctID int,
+    @AcctNo int,
+    @AcctName varchar(60),
+    @ReportingGrp varchar(30),
+    @ActiveInd bit,
+    @LockedInd bit,
+    @BankID int,
+    @BankAcctNo varchar(20),
+    @TransitNo varchar(9),
+    @NextChkNo int,
+    @Note varchar(200),
+    @EmployeeID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    IF EXISTS (SELECT 1 FROM ActChartOfAcct WHERE EntityID = @EntityID AND AcctNo = @AcctNo AND ActChartOfAcctID <> @ActChartOfAcctID)
+    BEGIN
+        RAISERROR('Account number %d already exists.', 16, 1, @AcctNo)
+        RETURN 1
+    END
+    UPDATE ActChartOfAcct SET AcctNo = @AcctNo, AcctName = @AcctName, ReportingGrp = @ReportingGrp, ActiveInd = @ActiveInd,
+        LockedInd = @LockedInd, BankID = NULLIF(@BankID, 0), BankAcctNo = @BankAcctNo, TransitNo = @TransitNo,
+        NextChkNo = @NextChkNo, Note = @Note, EditEmployeeID = @EmployeeID
+    WHERE ActChartOfAcctID = @ActChartOfAcctID AND EntityID = @EntityID
+END
+GO
+
+-- Deletes an account with its budget and beginning balance; refuses one that has postings.
+CREATE PROCEDURE sACT_ChartOfAcct_Del
+    @EntityID int,
+    @ActChartOfAcctID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    IF EXISTS (SELECT 1 FROM ActGLDetail WHERE ActChartOfAcctID = @ActChartOfAcctID)
+    BEGIN
+        RAISERROR('The account has postings and cannot be deleted.', 16, 1)
+        RETURN 1
+    END
+    DELETE FROM ActBudget WHERE ActChartOfAcctID = @ActChartOfAcctID AND EntityID = @EntityID
+    DELETE FROM ActGLBegBalance WHERE ActChartOfAcctID = @ActChartOfAcctID AND EntityID = @EntityID
+    DELETE FROM ActChartOfAcct WHERE ActChartOfAcctID = @ActChartOfAcctID AND EntityID = @EntityID
+END
+GO
+
+-- One account, with its bank's name.
+CREATE PROCEDURE sACT_frmAddGLAcct_SelGLAcct
+    @EntityID int,
+    @ActChartOfAcctID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT A.ActChartOfAcctID, A.AcctNo, A.AcctName, A.AssetTypeRef, A.BalTypeRef, A.ReportingGrp, A.ActiveInd, A.LockedInd,
+        A.ReportingLevel, A.BankID, B.FullName AS BankName, A.BankAcctNo, A.TransitNo, A.NextChkNo, A.Note
+    FROM ActChartOfAcct A LEFT JOIN vACT_Profile B ON B.ProfileID = A.BankID
+    WHERE A.ActChartOfAcctID = @ActChartOfAcctID AND A.EntityID = @EntityID
+END
+GO
+
+-- A bank account: the account with its bank and balance, its check templates, and the processes
+-- that use it by default.
+CREATE PROCEDURE sACT_frmBank_SelBankInfo
+    @EntityID int,
+    @ActChartOfAcctID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT A.ActChartOfAcctID, A.AcctNo, A.AcctName, A.BankID, B.FullName AS BankName, A.BankAcctNo, A.TransitNo,
+        A.NextChkNo, A.ActiveInd, A.Note, CAST(dbo.fACT_AcctBalance(A.ActChartOfAcctID, '9000-12-31') AS money) AS Balance
+    FROM ActChartOfAcct A LEFT JOIN vACT_Profile B ON B.ProfileID = A.BankID
+    WHERE A.ActChartOfAcctID = @ActChartOfAcctID AND A.EntityID = @EntityID
+    SELECT ActCheckTemplateID, Description, RPXName, DefaultInd FROM ActCheckTemplate
+    WHERE Bank_ActChartOfAcctID = @ActChartOfAcctID AND EntityID = @EntityID ORDER BY ActCheckTemplateID
+    SELECT Process FROM ActDefaultBankAcct WHERE Bank_ActChartOfAcctID = @ActChartOfAcctID AND EntityID = @EntityID ORDER BY Process
+END
+GO
+
+-- A bank account's check templates: grid C1 ActCheckTemplateID (empty for a new one), C2 Description,
+-- C3 RPXName, C4 DefaultInd. Templates not in the grid are removed.
+CREATE PROCEDURE sACT_BankAcctSetup_Post
+    @EntityID int,
+    @Bank_ActChartOfAcctID int,
+    @GridData text
+AS
+BEGIN
+    SET NOCOUNT ON
+    CREATE TABLE #Grid (RowNo int, C1 varchar(255), C2 varchar(255), C3 varchar(255), C4 varchar(255), C5 varchar(255), C6 varchar(255), C7 varchar(255), C8 varchar(255), C9 varchar(255), C10 varchar(255))
+    INSERT INTO #Grid EXEC sACT_GridRows @GridData
+    DELETE FROM ActCheckTemplate WHERE EntityID = @EntityID AND Bank_ActChartOfAcctID = @Bank_ActChartOfAcctID
+        AND ActCheckTemplateID NOT IN (SELECT CAST(C1 AS int) FROM #Grid WHERE C1 IS NOT NULL)
+    UPDATE T SET Description = G.C2, RPXName = G.C3, DefaultInd = dbo.fACT_Flag(G.C4)
+    FROM ActCheckTemplate T JOIN #Grid G ON CAST(G.C1 AS int) = T.ActCheckTemplateID
+    WHERE T.EntityID = @EntityID AND T.Bank_ActChartOfAcctID = @Bank_ActChartOfAcctID
+    INSERT INTO ActCheckTemplate (EntityID, Bank_ActChartOfAcctID, Description, RPXName, DefaultInd)
+    SELECT @EntityID, @Bank_ActChartOfAcctID, C2, C3, dbo.fACT_Flag(C4) FROM #Grid WHERE ISNULL(CAST(C1 AS int), 0) = 0
+END
+GO
+
+-- A vendor's terms and account number with the agency, and its default expense allocation (kept as the
+-- vendor's first 'VA' list): grid C1 ActChartOfAcctID, C2 Pct, C3 ActBranchID, C4 ActDivisionID,
+-- C5 ActDepartmentID, C6 Description.
+CREATE PROCEDURE sACT_VendorAcctSetup_Post
+    @EntityID int,
+    @VendorID int,
+    @ActPymtTermListID int,
+    @AccountNo varchar(30),
+    @GridData text
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @ActAEListID int
+    CREATE TABLE #Grid (RowNo int, C1 varchar(255), C2 varchar(255), C3 varchar(255), C4 varchar(255), C5 varchar(255), C6 varchar(255), C7 varchar(255), C8 varchar(255), C9 varchar(255), C10 varchar(255))
+    INSERT INTO #Grid EXEC sACT_GridRows @GridData
+    IF EXISTS (SELECT 1 FROM ActVendorSetup WHERE EntityID = @EntityID AND VendorID = @VendorID)
+        UPDATE ActVendorSetup SET ActPymtTermListID = NULLIF(@ActPymtTermListID, 0), AccountNo = @AccountNo
+        WHERE EntityID = @EntityID AND VendorID = @VendorID
+    ELSE
+        INSERT INTO ActVendorSetup (EntityID, VendorID, ActPymtTermListID, AccountNo)
+        VALUES (@EntityID, @VendorID, NULLIF(@ActPymtTermListID, 0), @AccountNo)
+    SELECT @ActAEListID = MIN(ActAEListID) FROM ActAEList WHERE EntityID = @EntityID AND VendorID = @VendorID AND AETypeRef = 'VA'
+    IF @ActAEListID IS NULL
+    BEGIN
+        INSERT INTO ActAEList (EntityID, AETypeRef, Description, VendorID) VALUES (@EntityID, 'VA', 'Default', @VendorID)
+        SET @ActAEListID = SCOPE_IDENTITY()
+    END
+    DELETE FROM ActAEDetail WHERE ActAEListID = @ActAEListID
+    INSERT INTO ActAEDetail (ActAEListID, ActChartOfAcctID, Pct, ActBranchID, ActDivisionID, ActDepartmentID, Description)
+    SELECT @ActAEListID, CAST(C1 AS int), CAST(C2 AS money), CAST(C3 AS int), CAST(C4 AS int), CAST(C5 AS int), C6 FROM #Grid
+END
+GO
+
+-- A company's life and health GL account.
+CREATE PROCEDURE sACT_CompanyGLAcctDefaultsSetup_Post
+    @EntityID int,
+    @CompanyID int,
+    @LifeAndHealth_ActChartOfAcctID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    IF EXISTS (SELECT 1 FROM ActCompanySetup WHERE EntityID = @EntityID AND CompanyID = @CompanyID)
+        UPDATE ActCompanySetup SET LifeAndHealth_ActChartOfAcctID = NULLIF(@LifeAndHealth_ActChartOfAcctID, 0)
+        WHERE EntityID = @EntityID AND CompanyID = @CompanyID
+    ELSE
+        INSERT INTO ActCompanySetup (EntityID, CompanyID, LifeAndHealth_ActChartOfAcctID)
+        VALUES (@EntityID, @CompanyID, NULLIF(@LifeAndHealth_ActChartOfAcctID, 0))
+END
+GO
+
+-- A company's commission defaults, replaced by the grid: C1 ActTransactionListID, C2 ActTrnSubTypeListID,
+-- C3 PolLOBID, C4 BillType, C5 CompanyProduct, C6 CommPct.
+CREATE PROCEDURE sACT_CompanyCommDefaultsSetup_Post
+    @EntityID int,
+    @CompanyID int,
+    @GridData text
+AS
+BEGIN
+    SET NOCOUNT ON
+    CREATE TABLE #Grid (RowNo int, C1 varchar(255), C2 varchar(255), C3 varchar(255), C4 varchar(255), C5 varchar(255), C6 varchar(255), C7 varchar(255), C8 varchar(255), C9 varchar(255), C10 varchar(255))
+    INSERT INTO #Grid EXEC sACT_GridRows @GridData
+    DELETE FROM ActCompanyCommDefault WHERE EntityID = @EntityID AND CompanyID = @CompanyID
+    INSERT INTO ActCompanyCommDefault (EntityID, CompanyID, ActTransactionListID, ActTrnSubTypeListID, PolLOBID, BillType, CompanyProduct, CommPct)
+    SELECT @EntityID, @CompanyID, CAST(C1 AS int), CAST(C2 AS int), CAST(C3 AS int), C4, C5, CAST(ISNULL(C6, '0') AS money) FROM #Grid
+END
+GO
+
+-- A producer's commission defaults, replaced by the grid: C1 CompanyID, C2 ActTransactionListID,
+-- C3 PolLOBID, C4 TermType, C5 CommPct.
+CREATE PROCEDURE sACT_EmployeeCommDefaultsSetup_Post
+    @EntityID int,
+    @CommDfltEmployeeID int,
+    @GridData text
+AS
+BEGIN
+    SET NOCOUNT ON
+    CREATE TABLE #Grid (RowNo int, C1 varchar(255), C2 varchar(255), C3 varchar(255), C4 varchar(255), C5 varchar(255), C6 varchar(255), C7 varchar(255), C8 varchar(255), C9 varchar(255), C10 varchar(255))
+    INSERT INTO #Grid EXEC sACT_GridRows @GridData
+    DELETE FROM ActEmployeeCommDefault WHERE EntityID = @EntityID AND EmployeeID = @CommDfltEmployeeID
+    INSERT INTO ActEmployeeCommDefault (EntityID, EmployeeID, CompanyID, ActTransactionListID, PolLOBID, TermType, CommPct)
+    SELECT @EntityID, @CommDfltEmployeeID, CAST(C1 AS int), CAST(C2 AS int), CAST(C3 AS int), C4, CAST(ISNULL(C5, '0') AS money) FROM #Grid
+END
+GO
+
+-- An employee's check template ('WH' list; @ActAEListID 0 adds one) and its withholdings, replaced by the
+-- grid: C1 ActChartOfAcctID, C2 Description, C3 Amount, C4 Pct (of the gross), C5 PromptInd.
+CREATE PROCEDURE sACT_EmployeeCheckWithholdings_Post
+    @EntityID int,
+    @ChkWHEmployeeID int,
+    @ActAEListID int,
+    @Description varchar(50),
+    @GridData text
+AS
+BEGIN
+    SET NOCOUNT ON
+    CREATE TABLE #Grid (RowNo int, C1 varchar(255), C2 varchar(255), C3 varchar(255), C4 varchar(255), C5 varchar(255), C6 varchar(255), C7 varchar(255), C8 varchar(255), C9 varchar(255), C10 varchar(255))
+    INSERT INTO #Grid EXEC sACT_GridRows @GridData
+    IF ISNULL(@ActAEListID, 0) = 0
+    BEGIN
+        INSERT INTO ActAEList (EntityID, AETypeRef, Description, EmployeeID) VALUES (@EntityID, 'WH', @Description, @ChkWHEmployeeID)
+        SET @ActAEListID = SCOPE_IDENTITY()
+    END
+    ELSE
+        UPDATE ActAEList SET Description = @Description, EmployeeID = @ChkWHEmployeeID WHERE ActAEListID = @ActAEListID AND EntityID = @EntityID
+    DELETE FROM ActAEDetail WHERE ActAEListID = @ActAEListID
+    INSERT INTO ActAEDetail (ActAEListID, ActChartOfAcctID, Description, Amount, Pct, PromptInd)
+    SELECT @ActAEListID, CAST(C1 AS int), C2, CAST(C3 AS money), CAST(C4 AS money), dbo.fACT_Flag(C5) FROM #Grid
+END
+GO
+
+-- Deletes an employee's check template with its withholdings.
+CREATE PROCEDURE sACT_EmployeeCheckWithholdings_Del
+    @EntityID int,
+    @ActAEListID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    DELETE FROM ActAEDetail WHERE ActAEListID IN (SELECT ActAEListID FROM ActAEList WHERE ActAEListID = @ActAEListID AND EntityID = @EntityID)
+    DELETE FROM ActAEList WHERE ActAEListID = @ActAEListID AND EntityID = @EntityID
+END
+GO
+
+-- Saves an automated (recurring) journal entry ('AE' list; @ActAEListID 0 adds one) that runs until
+-- @DurationDt: grid C1 ActChartOfAcctID, C2 Amount (debit positive), C3 ActBranchID, C4 ActDivisionID,
+-- C5 ActDepartmentID, C6 Description.
+CREATE PROCEDURE sACT_AutomatedEntries_Save
+    @EntityID int,
+    @ActAEListID int,
+    @Description varchar(50),
+    @DurationDt datetime,
+    @GridData text
+AS
+BEGIN
+    SET NOCOUNT ON
+    CREATE TABLE #Grid (RowNo int, C1 varchar(255), C2 varchar(255), C3 varchar(255), C4 varchar(255), C5 varchar(255), C6 varchar(255), C7 varchar(255), C8 varchar(255), C9 varchar(255), C10 varchar(255))
+    INSERT INTO #Grid EXEC sACT_GridRows @GridData
+    IF ISNULL(@ActAEListID, 0) = 0
+    BEGIN
+        INSERT INTO ActAEList (EntityID, AETypeRef, Description, DurationDt) VALUES (@EntityID, 'AE', @Description, @DurationDt)
+        SET @ActAEListID = SCOPE_IDENTITY()
+    END
+    ELSE
+        UPDATE ActAEList SET Description = @Description, DurationDt = @DurationDt WHERE ActAEListID = @ActAEListID AND EntityID = @EntityID
+    DELETE FROM ActAEDetail WHERE ActAEListID = @ActAEListID
+    INSERT INTO ActAEDetail (ActAEListID, ActChartOfAcctID, Amount, ActBranchID, ActDivisionID, ActDepartmentID, Description)
+    SELECT @ActAEListID, CAST(C1 AS int), CAST(ISNULL(C2, '0') AS money), CAST(C3 AS int), CAST(C4 AS int), CAST(C5 AS int), C6 FROM #Grid
+END
+GO
+
+-- The accounting periods: grid C1 ActPeriodID (empty for a new one), C2 FiscalYear, C3 PeriodNo,
+-- C4 StartDt, C5 EndDt, C6 ClosedInd.
+CREATE PROCEDURE sACT_AccountingPeriods_Save
+    @EntityID int,
+    @GridData text
+AS
+BEGIN
+    SET NOCOUNT ON
+    CREATE TABLE #Grid (RowNo int, C1 varchar(255), C2 varchar(255), C3 varchar(255), C4 varchar(255), C5 varchar(255), C6 varchar(255), C7 varchar(255), C8 varchar(255), C9 varchar(255), C10 varchar(255))
+    INSERT INTO #Grid EXEC sACT_GridRows @GridData
+    UPDATE P SET FiscalYear = CAST(G.C2 AS int), PeriodNo = CAST(G.C3 AS int), StartDt = CONVERT(datetime, G.C4),
+        EndDt = CONVERT(datetime, G.C5), ClosedInd = dbo.fACT_Flag(G.C6)
+    FROM ActPeriod P JOIN #Grid G ON CAST(G.C1 AS int) = P.ActPeriodID
+    WHERE P.EntityID = @EntityID
+    INSERT INTO ActPeriod (EntityID, FiscalYear, PeriodNo, StartDt, EndDt, ClosedInd)
+    SELECT @EntityID, CAST(C2 AS int), CAST(C3 AS int), CONVERT(datetime, C4), CONVERT(datetime, C5), dbo.fACT_Flag(C6)
+    FROM #Grid WHERE ISNULL(CAST(C1 AS int), 0) = 0
+END
+GO
+
+-- The general defaults: grid C1 DefaultID, C2 value (see the DefaultIDs above).
+CREATE PROCEDURE sACT_GeneralDefaults_Save
+    @EntityID int,
+    @GridData text
+AS
+BEGIN
+    SET NOCOUNT ON
+    CREATE TABLE #Grid (RowNo int, C1 varchar(255), C2 varchar(255), C3 varchar(255), C4 varchar(255), C5 varchar(255), C6 varchar(255), C7 varchar(255), C8 varchar(255), C9 varchar(255), C10 varchar(255))
+    INSERT INTO #Grid EXEC sACT_GridRows @GridData
+    DELETE FROM ActSystemDefault WHERE EntityID = @EntityID AND DefaultID IN (SELECT CAST(C1 AS int) FROM #Grid)
+    INSERT INTO ActSystemDefault (EntityID, DefaultID, DefaultGroup, DefaultValue)
+    SELECT @EntityID, CAST(C1 AS int), 'General', C2 FROM #Grid
+END
+GO
+
+-- The sales defaults: grid C1 DefaultID, C2 value.
+CREATE PROCEDURE sACT_SalesDefaults_Save
+    @EntityID int,
+    @GridData text
+AS
+BEGIN
+    SET NOCOUNT ON
+    CREATE TABLE #Grid (RowNo int, C1 varchar(255), C2 varchar(255), C3 varchar(255), C4 varchar(255), C5 varchar(255), C6 varchar(255), C7 varchar(255), C8 varchar(255), C9 varchar(255), C10 varchar(255))
+    INSERT INTO #Grid EXEC sACT_GridRows @GridData
+    DELETE FROM ActSystemDefault WHERE EntityID = @EntityID AND DefaultID IN (SELECT CAST(C1 AS int) FROM #Grid)
+    INSERT INTO ActSystemDefault (EntityID, DefaultID, DefaultGroup, DefaultValue)
+    SELECT @EntityID, CAST(C1 AS int), 'Sales', C2 FROM #Grid
+END
+GO
+
+CREATE PROCEDURE sACT_Financials_Save
+    @EntityID int,
+    @DirectBillPost smallint,
+    @DirectBillProducer smallint,
+    @AgencyBillPost smallint,
+    @AgencyBillProducer smallint,
+    @PayablePost smallint,
+    @ReconDBill bit,
+    @ReconProd bit
+AS
+BEGIN
+    SET NOCOUNT ON
+    DELETE FROM ActEntitySetup WHERE EntityID = @EntityID
+    INSERT INTO ActEntitySetup (EntityID, DirectBillPost, DirectBillProducer, AgencyBillPost, AgencyBillProducer, PayablePost, ReconDBill, ReconProd)
+    VALUES (@EntityID, @DirectBillPost, @DirectBillProducer, @AgencyBillPost, @AgencyBillProducer, @PayablePost, @ReconDBill, @ReconProd)
+END
+GO
+
+-- The general ledger beginning balances as entered: grid C1 ActChartOfAcctID, C2 Amount (debit positive).
+CREATE PROCEDURE sACT_GLBegBalances_Save
+    @EntityID int,
+    @GridData text
+AS
+BEGIN
+    SET NOCOUNT ON
+    CREATE TABLE #Grid (RowNo int, C1 varchar(255), C2 varchar(255), C3 varchar(255), C4 varchar(255), C5 varchar(255), C6 varchar(255), C7 varchar(255), C8 varchar(255), C9 varchar(255), C10 varchar(255))
+    INSERT INTO #Grid EXEC sACT_GridRows @GridData
+    DELETE FROM ActGLBegBalance WHERE EntityID = @EntityID
+    INSERT INTO ActGLBegBalance (EntityID, ActChartOfAcctID, Amount)
+    SELECT @EntityID, CAST(C1 AS int), CAST(C2 AS money) FROM #Grid WHERE C2 IS NOT NULL
+END
+GO
+
+-- The lists of the set-up screens. Each grid is the whole list: rows with an ID are updated, rows
+-- without one added, and entries left out of the grid made inactive (documents still name them).
+
+-- Payment terms: C1 ActPymtTermListID, C2 Description, C3 DueDays, C4 DiscountPct, C5 DiscountDays, C6 ActiveInd.
+CREATE PROCEDURE sACT_PaymentTerms_Post
+    @EntityID int,
+    @GridData text
+AS
+BEGIN
+    SET NOCOUNT ON
+    CREATE TABLE #Grid (RowNo int, C1 varchar(255), C2 varchar(255), C3 varchar(255), C4 varchar(255), C5 varchar(255), C6 varchar(255), C7 varchar(255), C8 varchar(255), C9 varchar(255), C10 varchar(255))
+    INSERT INTO #Grid EXEC sACT_GridRows @GridData
+    UPDATE ActPymtTermList SET ActiveInd = 0 WHERE EntityID = @EntityID
+        AND ActPymtTermListID NOT IN (SELECT CAST(C1 AS int) FROM #Grid WHERE C1 IS NOT NULL)
+    UPDATE L SET Description = G.C2, DueDays = CAST(G.C3 AS int), DiscountPct = CAST(G.C4 AS money), DiscountDays = CAST(G.C5 AS int),
+        ActiveInd = dbo.fACT_Flag(G.C6)
+    FROM ActPymtTermList L JOIN #Grid G ON CAST(G.C1 AS int) = L.ActPymtTermListID
+    WHERE L.EntityID = @EntityID
+    INSERT INTO ActPymtTermList (EntityID, Description, DueDays, DiscountPct, DiscountDays, ActiveInd)
+    SELECT @EntityID, C2, CAST(C3 AS int), CAST(C4 AS money), CAST(C5 AS int), dbo.fACT_Flag(C6) FROM #Grid WHERE ISNULL(CAST(C1 AS int), 0) = 0
+END
+GO
+
+-- Payment types: C1 ActPayTypeListID, C2 Description, C3 ActiveInd.
+CREATE PROCEDURE sACT_PaymentTypes_Post
+    @EntityID int,
+    @GridData text
+AS
+BEGIN
+    SET NOCOUNT ON
+    CREATE TABLE #Grid (RowNo int, C1 varchar(255), C2 varchar(255), C3 varchar(255), C4 varchar(255), C5 varchar(255), C6 varchar(255), C7 varchar(255), C8 varchar(255), C9 varchar(255), C10 varchar(255))
+    INSERT INTO #Grid EXEC sACT_GridRows @GridData
+    UPDATE ActPayTypeList SET ActiveInd = 0 WHERE EntityID = @EntityID
+        AND ActPayTypeListID NOT IN (SELECT CAST(C1 AS int) FROM #Grid WHERE C1 IS NOT NULL)
+    UPDATE L SET Description = G.C2, ActiveInd = dbo.fACT_Flag(G.C3)
+    FROM ActPayTypeList L JOIN #Grid G ON CAST(G.C1 AS int) = L.ActPayTypeListID
+    WHERE L.EntityID = @EntityID
+    INSERT INTO ActPayTypeList (EntityID, Description, ActiveInd)
+    SELECT @EntityID, C2, dbo.fACT_Flag(C3) FROM #Grid WHERE ISNULL(CAST(C1 AS int), 0) = 0
+END
+GO
+
+-- Campaign messages (invoice messages with CampaignInd): C1 ActInvMessageListID, C2 Message, C3 ActiveInd.
+CREATE PROCEDURE sACT_CampaignTypes_Post
+    @EntityID int,
+    @GridData text
+AS
+BEGIN
+    SET NOCOUNT ON
+    CREATE TABLE #Grid (RowNo int, C1 varchar(255), C2 varchar(255), C3 varchar(255), C4 varchar(255), C5 varchar(255), C6 varchar(255), C7 varchar(255), C8 varchar(255), C9 varchar(255), C10 varchar(255))
+    INSERT INTO #Grid EXEC sACT_GridRows @GridData
+    UPDATE ActInvMessageList SET ActiveInd = 0 WHERE EntityID = @EntityID AND CampaignInd = 1
+        AND ActInvMessageListID NOT IN (SELECT CAST(C1 AS int) FROM #Grid WHERE C1 IS NOT NULL)
+    UPDATE L SET Message = G.C2, ActiveInd = dbo.fACT_Flag(G.C3)
+    FROM ActInvMessageList L JOIN #Grid G ON CAST(G.C1 AS int) = L.ActInvMessageListID
+    WHERE L.EntityID = @EntityID AND L.CampaignInd = 1
+    INSERT INTO ActInvMessageList (EntityID, CampaignInd, Message, ActiveInd)
+    SELECT @EntityID, 1, C2, dbo.fACT_Flag(C3) FROM #Grid WHERE ISNULL(CAST(C1 AS int), 0) = 0
+END
+GO
+
+-- Invoice messages: C1 ActInvMessageListID, C2 Message, C3 ActiveInd.
+CREATE PROCEDURE sACT_InvoiceMessageTypes_Post
+    @EntityID int,
+    @GridData text
+AS
+BEGIN
+    SET NOCOUNT ON
+    CREATE TABLE #Grid (RowNo int, C1 varchar(255), C2 varchar(255), C3 varchar(255), C4 varchar(255), C5 varchar(255), C6 varchar(255), C7 varchar(255), C8 varchar(255), C9 varchar(255), C10 varchar(255))
+    INSERT INTO #Grid EXEC sACT_GridRows @GridData
+    UPDATE ActInvMessageList SET ActiveInd = 0 WHERE EntityID = @EntityID AND CampaignInd = 0
+        AND ActInvMessageListID NOT IN (SELECT CAST(C1 AS int) FROM #Grid WHERE C1 IS NOT NULL)
+    UPDATE L SET Message = G.C2, ActiveInd = dbo.fACT_Flag(G.C3)
+    FROM ActInvMessageList L JOIN #Grid G ON CAST(G.C1 AS int) = L.ActInvMessageListID
+    WHERE L.EntityID = @EntityID AND L.CampaignInd = 0
+    INSERT INTO ActInvMessageList (EntityID, CampaignInd, Message, ActiveInd)
+    SELECT @EntityID, 0, C2, dbo.fACT_Flag(C3) FROM #Grid WHERE ISNULL(CAST(C1 AS int), 0) = 0
+END
+GO
+
+-- Transaction types: C1 ActTransactionListID, C2 TrnType, C3 Description, C4 BillTypeRef, C5 ActiveInd.
+CREATE PROCEDURE sACT_TransactionList_Post
+    @EntityID int,
+    @GridData text
+AS
+BEGIN
+    SET NOCOUNT ON
+    CREATE TABLE #Grid (RowNo int, C1 varchar(255), C2 varchar(255), C3 varchar(255), C4 varchar(255), C5 varchar(255), C6 varchar(255), C7 varchar(255), C8 varchar(255), C9 varchar(255), C10 varchar(255))
+    INSERT INTO #Grid EXEC sACT_GridRows @GridData
+    UPDATE ActTransactionList SET ActiveInd = 0 WHERE EntityID = @EntityID
+        AND ActTransactionListID NOT IN (SELECT CAST(C1 AS int) FROM #Grid WHERE C1 IS NOT NULL)
+    UPDATE L SET TrnType = G.C2, Description = G.C3, BillTypeRef = G.C4, ActiveInd = dbo.fACT_Flag(G.C5)
+    FROM ActTransactionList L JOIN #Grid G ON CAST(G.C1 AS int) = L.ActTransactionListID
+    WHERE L.EntityID = @EntityID
+    INSERT INTO ActTransactionList (EntityID, TrnType, Description, BillTypeRef, ActiveInd)
+    SELECT @EntityID, C2, C3, C4, dbo.fACT_Flag(C5) FROM #Grid WHERE ISNULL(CAST(C1 AS int), 0) = 0
+END
+GO
+
+-- Transaction sub types: C1 ActTrnSubTypeListID, C2 ActTransactionListID, C3 Description, C4 ActiveInd.
+CREATE PROCEDURE sACT_TrnSubTypeList_Post
+    @EntityID int,
+    @GridData text
+AS
+BEGIN
+    SET NOCOUNT ON
+    CREATE TABLE #Grid (RowNo int, C1 varchar(255), C2 varchar(255), C3 varchar(255), C4 varchar(255), C5 varchar(255), C6 varchar(255), C7 varchar(255), C8 varchar(255), C9 varchar(255), C10 varchar(255))
+    INSERT INTO #Grid EXEC sACT_GridRows @GridData
+    UPDATE ActTrnSubTypeList SET ActiveInd = 0 WHERE EntityID = @EntityID
+        AND ActTrnSubTypeListID NOT IN (SELECT CAST(C1 AS int) FROM #Grid WHERE C1 IS NOT NULL)
+    UPDATE L SET ActTransactionListID = CAST(G.C2 AS int), Description = G.C3, ActiveInd = dbo.fACT_Flag(G.C4)
+    FROM ActTrnSubTypeList L JOIN #Grid G ON CAST(G.C1 AS int) = L.ActTrnSubTypeListID
+    WHERE L.EntityID = @EntityID
+    INSERT INTO ActTrnSubTypeList (EntityID, ActTransactionListID, Description, ActiveInd)
+    SELECT @EntityID, CAST(C2 AS int), C3, dbo.fACT_Flag(C4) FROM #Grid WHERE ISNULL(CAST(C1 AS int), 0) = 0
+END
+GO
+
+-- The ACORD transaction types linked to a transaction type, replaced by the grid: C1 TrnType (the
+-- ACORD code), C2 Description.
+CREATE PROCEDURE sACT_AcordTrnLinking_Post
+    @EntityID int,
+    @ActTransactionListID int,
+    @GridData text
+AS
+BEGIN
+    SET NOCOUNT ON
+    CREATE TABLE #Grid (RowNo int, C1 varchar(255), C2 varchar(255), C3 varchar(255), C4 varchar(255), C5 varchar(255), C6 varchar(255), C7 varchar(255), C8 varchar(255), C9 varchar(255), C10 varchar(255))
+    INSERT INTO #Grid EXEC sACT_GridRows @GridData
+    DELETE FROM ActAcordTrnLink WHERE EntityID = @EntityID AND ActTransactionListID = @ActTransactionListID
+    INSERT INTO ActAcordTrnLink (EntityID, ActTransactionListID, TrnType, Description)
+    SELECT @EntityID, @ActTransactionListID, C1, C2 FROM #Grid WHERE C1 IS NOT NULL
+END
+GO
+
+-- The ACORD transaction types linked to a transaction type.
+CREATE PROCEDURE sACT_frmTrnLink_LoadData
+    @EntityID int,
+    @ActTransactionListID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT L.ActAcordTrnLinkID, L.ActTransactionListID, T.TrnType AS TransactionType, L.TrnType, L.Description
+    FROM ActAcordTrnLink L JOIN ActTransactionList T ON T.ActTransactionListID = L.ActTransactionListID
+    WHERE L.EntityID = @EntityID AND L.ActTransactionListID = @ActTransactionListID
+    ORDER BY L.TrnType
+END
+GO
+
+-- 1 when the ACORD transaction type is already linked to another transaction type.
+CREATE PROCEDURE sACT_DoesAcordTrnLinkAlreadyExist
+    @EntityID int,
+    @ActTransactionListID int,
+    @TrnType varchar(3),
+    @Result bit OUTPUT
+AS
+BEGIN
+    SET NOCOUNT ON
+    SET @Result = 0
+    IF EXISTS (SELECT 1 FROM ActAcordTrnLink WHERE EntityID = @EntityID AND TrnType = @TrnType AND ActTransactionListID <> @ActTransactionListID)
+        SET @Result = 1
+END
+GO
+
+-- An account's budget per period: grid C1 ActPeriodID, C2 Amount.
+CREATE PROCEDURE sACT_Budget_Post
+    @EntityID int,
+    @ActChartOfAcctID int,
+    @GridData text
+AS
+BEGIN
+    SET NOCOUNT ON
+    CREATE TABLE #Grid (RowNo int, C1 varchar(255), C2 varchar(255), C3 varchar(255), C4 varchar(255), C5 varchar(255), C6 varchar(255), C7 varchar(255), C8 varchar(255), C9 varchar(255), C10 varchar(255))
+    INSERT INTO #Grid EXEC sACT_GridRows @GridData
+    DELETE FROM ActBudget WHERE EntityID = @EntityID AND ActChartOfAcctID = @ActChartOfAcctID
+        AND ActPeriodID IN (SELECT CAST(C1 AS int) FROM #Grid)
+    INSERT INTO ActBudget (EntityID, ActChartOfAcctID, ActPeriodID, Amount)
+    SELECT @EntityID, @ActChartOfAcctID, CAST(C1 AS int), CAST(ISNULL(C2, '0') AS money) FROM #Grid
+END
+GO
+
+-- An account's budget for the fiscal year that starts on @FiscalStartDt: each period with its budget
+-- and what was posted to the account in it.
+CREATE PROCEDURE sACT_frmBudget_LoadBudget
+    @EntityID int,
+    @ActChartOfAcctID int,
+    @FiscalStartDt datetime
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @FiscalYear int
+    SELECT @FiscalYear = FiscalYear FROM ActPeriod WHERE EntityID = @EntityID AND @FiscalStartDt >= StartDt AND @FiscalStartDt < DATEADD(day, 1, EndDt)
+    SELECT ActChartOfAcctID, AcctNo, AcctName FROM ActChartOfAcct WHERE ActChartOfAcctID = @ActChartOfAcctID AND EntityID = @EntityID
+    SELECT P.ActPeriodID, P.FiscalYear, P.PeriodNo, P.StartDt, P.EndDt,
+        CAST(ISNULL((SELECT SUM(B.Amount) FROM ActBudget B WHERE B.ActPeriodID = P.ActPeriodID AND B.ActChartOfAcctID = @ActChartOfAcctID), 0) AS money) AS BudgetAmt,
+        CAST(ISNULL((SELECT SUM(D.Amount) FROM ActGLDetail D JOIN ActGLTransaction T ON T.ActGLTransactionID = D.ActGLTransactionID
+            WHERE D.ActChartOfAcctID = @ActChartOfAcctID AND T.TrnDt >= P.StartDt AND T.TrnDt < DATEADD(day, 1, P.EndDt)), 0) AS money) AS ActualAmt
+    FROM ActPeriod P WHERE P.EntityID = @EntityID AND P.FiscalYear = @FiscalYear
+    ORDER BY P.PeriodNo
+END
+GO
+
+-- An account's balances: the account, then each period with what was posted in it and the balance at
+-- its end.
+CREATE PROCEDURE sACT_frmBalance_LoadBalances
+    @EntityID int,
+    @ActChartOfAcctID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT ActChartOfAcctID, AcctNo, AcctName, AssetTypeRef, BalTypeRef,
+        CAST(dbo.fACT_AcctBalance(ActChartOfAcctID, '9000-12-31') AS money) AS Balance
+    FROM ActChartOfAcct WHERE ActChartOfAcctID = @ActChartOfAcctID AND EntityID = @EntityID
+    SELECT P.ActPeriodID, P.FiscalYear, P.PeriodNo, P.StartDt, P.EndDt,
+        CAST(ISNULL((SELECT SUM(D.Amount) FROM ActGLDetail D JOIN ActGLTransaction T ON T.ActGLTransactionID = D.ActGLTransactionID
+            WHERE D.ActChartOfAcctID = @ActChartOfAcctID AND T.TrnDt >= P.StartDt AND T.TrnDt < DATEADD(day, 1, P.EndDt)), 0) AS money) AS NetChange,
+        CAST(dbo.fACT_AcctBalance(@ActChartOfAcctID, P.EndDt) AS money) AS EndingBalance
+    FROM ActPeriod P WHERE P.EntityID = @EntityID
+    ORDER BY P.StartDt
+END
+GO
+
+-- A company: its profile and GL set-up, then its commission defaults.
+CREATE PROCEDURE sACT_frmCompany_SelCompanyInfo
+    @EntityID int,
+    @CompanyID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT P.ProfileID AS CompanyID, P.Code, P.FullName AS CompanyName, S.LifeAndHealth_ActChartOfAcctID, A.AcctNo AS LifeAndHealthAcctNo
+    FROM vACT_Profile P
+    LEFT JOIN ActCompanySetup S ON S.CompanyID = P.ProfileID AND S.EntityID = @EntityID
+    LEFT JOIN ActChartOfAcct A ON A.ActChartOfAcctID = S.LifeAndHealth_ActChartOfAcctID
+    WHERE P.ProfileID = @CompanyID
+    SELECT C.ActCompanyCommDefaultID, C.ActTransactionListID, T.Description AS TransactionType, C.ActTrnSubTypeListID,
+        C.PolLOBID, C.BillType, C.CompanyProduct, C.CommPct
+    FROM ActCompanyCommDefault C LEFT JOIN ActTransactionList T ON T.ActTransactionListID = C.ActTransactionListID
+    WHERE C.EntityID = @EntityID AND C.CompanyID = @CompanyID
+    ORDER BY C.ActCompanyCommDefaultID
+END
+GO
+
+-- A vendor: its profile and set-up, its default expense allocation, and its unpaid bills.
+CREATE PROCEDURE sACT_frmVendor_SelVendorInfo
+    @EntityID int,
+    @VendorID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT P.ProfileID AS VendorID, P.Code, P.FullName AS VendorName, S.ActPymtTermListID, T.Description AS PaymentTerm, S.AccountNo
+    FROM vACT_Profile P
+    LEFT JOIN ActVendorSetup S ON S.VendorID = P.ProfileID AND S.EntityID = @EntityID
+    LEFT JOIN ActPymtTermList T ON T.ActPymtTermListID = S.ActPymtTermListID
+    WHERE P.ProfileID = @VendorID
+    SELECT L.ActAEListID, L.Description AS Allocation, D.ActChartOfAcctID, A.AcctNo, A.AcctName, D.Pct,
+        D.ActBranchID, D.ActDivisionID, D.ActDepartmentID, D.Description
+    FROM ActAEList L JOIN ActAEDetail D ON D.ActAEListID = L.ActAEListID
+    LEFT JOIN ActChartOfAcct A ON A.ActChartOfAcctID = D.ActChartOfAcctID
+    WHERE L.EntityID = @EntityID AND L.VendorID = @VendorID AND L.AETypeRef = 'VA'
+    ORDER BY L.ActAEListID, D.ActAEDetailID
+    SELECT ActAPOpenID, InvNo, TrnDt, DueDt, Description, BillAmt, CAST(dbo.fACT_APOpenBalance(ActAPOpenID) AS money) AS Balance
+    FROM ActAPOpen WHERE EntityID = @EntityID AND VendorID = @VendorID AND dbo.fACT_APOpenBalance(ActAPOpenID) <> 0
+    ORDER BY DueDt, ActAPOpenID
+END
+GO
+
+-- An employee: the employee, its commission defaults, and its check templates with their withholdings.
+CREATE PROCEDURE sACT_frmEmployee_SelEmployeeInfo
+    @EntityID int,
+    @EmployeeID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT EmployeeID, UserName, FullName, ProfileID, BranchID FROM vSYS_Employee WHERE EmployeeID = @EmployeeID
+    SELECT C.ActEmployeeCommDefaultID, C.CompanyID, P.FullName AS CompanyName, C.ActTransactionListID, C.PolLOBID, C.TermType, C.CommPct
+    FROM ActEmployeeCommDefault C LEFT JOIN vACT_Profile P ON P.ProfileID = C.CompanyID
+    WHERE C.EntityID = @EntityID AND C.EmployeeID = @EmployeeID
+    ORDER BY C.ActEmployeeCommDefaultID
+    SELECT L.ActAEListID, L.Description AS Template, D.ActChartOfAcctID, A.AcctName, D.Description, D.Amount, D.Pct, D.PromptInd
+    FROM ActAEList L LEFT JOIN ActAEDetail D ON D.ActAEListID = L.ActAEListID
+    LEFT JOIN ActChartOfAcct A ON A.ActChartOfAcctID = D.ActChartOfAcctID
+    WHERE L.EntityID = @EntityID AND L.EmployeeID = @EmployeeID AND L.AETypeRef = 'WH'
+    ORDER BY L.ActAEListID, D.ActAEDetailID
+END
+GO
+
+-- The account set-up screen for one party (@LoadID, of @TrnPartyType): a vendor ('V') with its
+-- allocation, an employee ('E') with its commission defaults or, for @ExtraParameter 'WH', its check
+-- templates, a company ('I') with its set-up and commission defaults, a bank account ('B') with its
+-- check templates.
+CREATE PROCEDURE sACT_frmAcctSetup_LoadSetupData
+    @EntityID int,
+    @LoadID int,
+    @TrnPartyType char(1),
+    @ExtraParameter varchar(3)
+AS
+BEGIN
+    SET NOCOUNT ON
+    IF @TrnPartyType = 'V'
+    BEGIN
+        SELECT P.ProfileID AS VendorID, P.FullName AS VendorName, S.ActPymtTermListID, S.AccountNo
+        FROM vACT_Profile P LEFT JOIN ActVendorSetup S ON S.VendorID = P.ProfileID AND S.EntityID = @EntityID
+        WHERE P.ProfileID = @LoadID
+        SELECT D.ActChartOfAcctID, D.Pct, D.ActBranchID, D.ActDivisionID, D.ActDepartmentID, D.Description
+        FROM ActAEList L JOIN ActAEDetail D ON D.ActAEListID = L.ActAEListID
+        WHERE L.EntityID = @EntityID AND L.VendorID = @LoadID AND L.AETypeRef = 'VA'
+            AND L.ActAEListID = (SELECT MIN(L2.ActAEListID) FROM ActAEList L2 WHERE L2.EntityID = @EntityID AND L2.VendorID = @LoadID AND L2.AETypeRef = 'VA')
+        ORDER BY D.ActAEDetailID
+    END
+    ELSE IF @TrnPartyType = 'E'
+    BEGIN
+        SELECT EmployeeID, FullName FROM vSYS_Employee WHERE EmployeeID = @LoadID
+        IF @ExtraParameter = 'WH'
+            SELECT L.ActAEListID, L.Description AS Template, D.ActChartOfAcctID, D.Description, D.Amount, D.Pct, D.PromptInd
+            FROM ActAEList L LEFT JOIN ActAEDetail D ON D.ActAEListID = L.ActAEListID
+            WHERE L.EntityID = @EntityID AND L.EmployeeID = @LoadID AND L.AETypeRef = 'WH'
+            ORDER BY L.ActAEListID, D.ActAEDetailID
+        ELSE
+            SELECT CompanyID, ActTransactionListID, PolLOBID, TermType, CommPct FROM ActEmployeeCommDefault
+            WHERE EntityID = @EntityID AND EmployeeID = @LoadID ORDER BY ActEmployeeCommDefaultID
+    END
+    ELSE IF @TrnPartyType = 'I'
+    BEGIN
+        SELECT P.ProfileID AS CompanyID, P.FullName AS CompanyName, S.LifeAndHealth_ActChartOfAcctID
+        FROM vACT_Profile P LEFT JOIN ActCompanySetup S ON S.CompanyID = P.ProfileID AND S.EntityID = @EntityID
+        WHERE P.ProfileID = @LoadID
+        SELECT ActTransactionListID, ActTrnSubTypeListID, PolLOBID, BillType, CompanyProduct, CommPct FROM ActCompanyCommDefault
+        WHERE EntityID = @EntityID AND CompanyID = @LoadID ORDER BY ActCompanyCommDefaultID
+    END
+    ELSE IF @TrnPartyType = 'B'
+    BEGIN
+        SELECT ActChartOfAcctID, AcctNo, AcctName, BankID, BankAcctNo, TransitNo, NextChkNo FROM ActChartOfAcct
+        WHERE ActChartOfAcctID = @LoadID AND EntityID = @EntityID
+        SELECT ActCheckTemplateID, Description, RPXName, DefaultInd FROM ActCheckTemplate
+        WHERE Bank_ActChartOfAcctID = @LoadID AND EntityID = @EntityID ORDER BY ActCheckTemplateID
+    END
+    ELSE
+        RAISERROR('Unknown party type %s.', 16, 1, @TrnPartyType)
+END
+GO
+
+-- The accounting tools screen, one tab: TERMS, PAYTYPES, MESSAGES, CAMPAIGNS, TRNTYPES (with the sub
+-- types), PERIODS, GENERAL and SALES (defaults), FINANCIAL, BEGBAL (GL beginning balances), AE (the
+-- automated entries, with the lines of @ActAEListID).
+CREATE PROCEDURE sACT_frmTool_SelSetupInfo
+    @EntityID int,
+    @Tab varchar(10),
+    @ActAEListID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    IF @Tab = 'TERMS'
+        SELECT ActPymtTermListID, Description, DueDays, DiscountPct, DiscountDays, ActiveInd FROM ActPymtTermList
+        WHERE EntityID = @EntityID ORDER BY Description
+    ELSE IF @Tab = 'PAYTYPES'
+        SELECT ActPayTypeListID, Description, ActiveInd FROM ActPayTypeList WHERE EntityID = @EntityID ORDER BY Description
+    ELSE IF @Tab = 'MESSAGES' OR @Tab = 'CAMPAIGNS'
+        SELECT ActInvMessageListID, Message, ActiveInd FROM ActInvMessageList
+        WHERE EntityID = @EntityID AND CampaignInd = CASE WHEN @Tab = 'CAMPAIGNS' THEN 1 ELSE 0 END ORDER BY Message
+    ELSE IF @Tab = 'TRNTYPES'
+    BEGIN
+        SELECT ActTransactionListID, TrnType, Description, BillTypeRef, ActiveInd FROM ActTransactionList
+        WHERE EntityID = @EntityID ORDER BY TrnType
+        SELECT ActTrnSubTypeListID, ActTransactionListID, Description, ActiveInd FROM ActTrnSubTypeList
+        WHERE EntityID = @EntityID ORDER BY ActTransactionListID, Description
+    END
+    ELSE IF @Tab = 'PERIODS'
+        SELECT ActPeriodID, FiscalYear, PeriodNo, StartDt, EndDt, ClosedInd FROM ActPeriod WHERE EntityID = @EntityID ORDER BY StartDt
+    ELSE IF @Tab = 'GENERAL' OR @Tab = 'SALES'
+        SELECT DefaultID, DefaultValue FROM ActSystemDefault
+        WHERE EntityID = @EntityID AND DefaultGroup = CASE WHEN @Tab = 'SALES' THEN 'Sales' ELSE 'General' END ORDER BY DefaultID
+    ELSE IF @Tab = 'FINANCIAL'
+        SELECT DirectBillPost, DirectBillProducer, AgencyBillPost, AgencyBillProducer, PayablePost, ReconDBill, ReconProd
+        FROM ActEntitySetup WHERE EntityID = @EntityID
+    ELSE IF @Tab = 'BEGBAL'
+        SELECT A.ActChartOfAcctID, A.AcctNo, A.AcctName, A.BalTypeRef, B.Amount
+        FROM ActChartOfAcct A LEFT JOIN ActGLBegBalance B ON B.ActChartOfAcctID = A.ActChartOfAcctID AND B.EntityID = @EntityID
+        WHERE A.EntityID = @EntityID ORDER BY A.AcctNo
+    ELSE IF @Tab = 'AE'
+    BEGIN
+        SELECT ActAEListID, Description, DurationDt FROM ActAEList WHERE EntityID = @EntityID AND AETypeRef = 'AE' ORDER BY Description
+        SELECT D.ActAEDetailID, D.ActChartOfAcctID, A.AcctNo, A.AcctName, D.Amount, D.ActBranchID, D.ActDivisionID, D.ActDepartmentID, D.Description
+        FROM ActAEDetail D JOIN ActAEList L ON L.ActAEListID = D.ActAEListID
+        LEFT JOIN ActChartOfAcct A ON A.ActChartOfAcctID = D.ActChartOfAcctID
+        WHERE L.EntityID = @EntityID AND D.ActAEListID = @ActAEListID ORDER BY D.ActAEDetailID
+    END
+    ELSE
+        RAISERROR('Unknown tab %s.', 16, 1, @Tab)
+END
+GO
+
+-- The entries of a drop-down list by name (ID, Description): PaymentTerms, PaymentTypes,
+-- InvoiceMessages, CampaignTypes, TransactionTypes, TrnSubTypes, ChartOfAccounts, BankAccounts,
+-- AutomatedEntries, Vendors, Banks, Branches, Divisions, Departments, Employees. Inactive entries are
+-- left out but for @InactiveListID (the one a record still names).
+CREATE PROCEDURE sACT_ComboBoxLoadList
+    @EntityID int,
+    @ListName varchar(100),
+    @InactiveListID int,
+    @EmployeeID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    CREATE TABLE #List (ID int, Description varchar(255), ActiveInd bit)
+    IF @ListName = 'PaymentTerms'
+        INSERT INTO #List SELECT ActPymtTermListID, Description, ActiveInd FROM ActPymtTermList WHERE EntityID = @EntityID
+    ELSE IF @ListName = 'PaymentTypes'
+        INSERT INTO #List SELECT ActPayTypeListID, Description, ActiveInd FROM ActPayTypeList WHERE EntityID = @EntityID
+    ELSE IF @ListName = 'InvoiceMessages' OR @ListName = 'CampaignTypes'
+        INSERT INTO #List SELECT ActInvMessageListID, Message, ActiveInd FROM ActInvMessageList
+        WHERE EntityID = @EntityID AND CampaignInd = CASE WHEN @ListName = 'CampaignTypes' THEN 1 ELSE 0 END
+    ELSE IF @ListName = 'TransactionTypes'
+        INSERT INTO #List SELECT ActTransactionListID, TrnType + ' - ' + Description, ActiveInd FROM ActTransactionList WHERE EntityID = @EntityID
+    ELSE IF @ListName = 'TrnSubTypes'
+        INSERT INTO #List SELECT ActTrnSubTypeListID, Description, ActiveInd FROM ActTrnSubTypeList WHERE EntityID = @EntityID
+    ELSE IF @ListName = 'ChartOfAccounts'
+        INSERT INTO #List SELECT ActChartOfAcctID, CAST(AcctNo AS varchar(12)) + ' - ' + AcctName, ActiveInd FROM ActChartOfAcct WHERE EntityID = @EntityID
+    ELSE IF @ListName = 'BankAccounts'
+        INSERT INTO #List SELECT ActChartOfAcctID, CAST(AcctNo AS varchar(12)) + ' - ' + AcctName, ActiveInd FROM ActChartOfAcct
+        WHERE EntityID = @EntityID AND AssetTypeRef = 'BK'
+    ELSE IF @ListName = 'AutomatedEntries'
+        INSERT INTO #List SELECT ActAEListID, Description, 1 FROM ActAEList WHERE EntityID = @EntityID AND AETypeRef = 'AE'
+    ELSE IF @ListName = 'Vendors'
+        INSERT INTO #List SELECT ProfileID, FullName, 1 FROM vACT_Profile WHERE ProfileClassID = 4
+    ELSE IF @ListName = 'Banks'
+        INSERT INTO #List SELECT ProfileID, FullName, 1 FROM vACT_Profile WHERE ProfileClassID = 5
+    ELSE IF @ListName = 'Branches'
+        INSERT INTO #List SELECT B.BranchID, P.FullName, 1 FROM Branch B LEFT JOIN vACT_Profile P ON P.ProfileID = B.ProfileID WHERE B.EntityID = @EntityID
+    ELSE IF @ListName = 'Divisions'
+        INSERT INTO #List SELECT DivisionID, Description, 1 FROM Division
+    ELSE IF @ListName = 'Departments'
+        INSERT INTO #List SELECT DepartmentID, Description, 1 FROM Department
+    ELSE IF @ListName = 'Employees'
+        INSERT INTO #List SELECT EmployeeID, FullName, 1 FROM vSYS_Employee
+    ELSE
+    BEGIN
+        RAISERROR('Unknown list %s.', 16, 1, @ListName)
+        RETURN 1
+    END
+    SELECT ID, Description FROM #List WHERE ActiveInd = 1 OR ID = @InactiveListID ORDER BY Description
+END
+GO

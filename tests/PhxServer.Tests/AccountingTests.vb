@@ -1,0 +1,254 @@
+Imports System.Globalization
+Imports MelviVan
+Imports PhxLibS
+
+''' <summary>
+''' The accounting handler (object 11), part one (CAccounting.vb, .3 … .11, cAccounting.4): each job sent
+''' as a request packet of a session to the started server, on rows the test put in. Each test works in
+''' an entity of its own (its session number), so the tests share the agency database without meeting.
+''' </summary>
+<Collection("Server")>
+Public Class AccountingTests
+
+    Private Const OBJTYPE As Integer = 11
+    Private ReadOnly mclsServer As ServerFixture
+
+    Public Sub New(ByVal clsServer As ServerFixture)
+        mclsServer = clsServer
+    End Sub
+
+#Region " Helpers "
+
+    ''' <summary>A session (number 1000-1099) of employee 7 that works in the entity of the same number.</summary>
+    Private Class CAcct
+        Public ReadOnly Entity As Integer
+        Private ReadOnly miClientID As Integer
+        Private ReadOnly mclsServer As ServerFixture
+
+        Public Sub New(ByVal clsServer As ServerFixture, ByVal iSession As Short)
+            mclsServer = clsServer
+            Entity = iSession
+            miClientID = clsServer.AddSession(iSession, 7, "ACCT" & iSession)
+        End Sub
+
+        ''' <summary>
+        ''' Sends one method with the entity and then the values in its bag (Integer as a long, Short as
+        ''' an integer, Decimal as its text) and returns the handler's result.
+        ''' </summary>
+        Public Function Result(ByVal iMethodType As Integer, ByVal ParamArray oaValues() As Object) As CPhxParam
+            Dim clsBag As New CRPCBag
+            clsBag.AddLong(Entity)
+            For Each oValue As Object In oaValues
+                If TypeOf oValue Is Integer Then
+                    clsBag.AddLong(CInt(oValue))
+                ElseIf TypeOf oValue Is Short Then
+                    clsBag.AddInteger(CShort(oValue))
+                ElseIf TypeOf oValue Is Decimal Then
+                    clsBag.AddString(CDec(oValue).ToString(CultureInfo.InvariantCulture))
+                ElseIf TypeOf oValue Is Date Then
+                    clsBag.AddDate(CDate(oValue))
+                ElseIf TypeOf oValue Is Boolean Then
+                    clsBag.AddBoolean(CBool(oValue))
+                Else
+                    clsBag.AddString(CStr(oValue))
+                End If
+            Next
+            Dim clsReply As ServerFixture.CReply = mclsServer.Send(miClientID, False, ServerFixture.Method(OBJTYPE, iMethodType, clsBag))
+            Assert.Equal(100, clsReply.MessageType)
+            Return clsReply.Methods(0).Params(2)
+        End Function
+
+        ''' <summary>The bag of a method that succeeds.</summary>
+        Public Function Bag(ByVal iMethodType As Integer, ByVal ParamArray oaValues() As Object) As CRPCBag
+            Dim clsResult As CPhxParam = Result(iMethodType, oaValues)
+            If clsResult.PType = MPhxDefs.enumcommParamType.paramError Then
+                Throw New Xunit.Sdk.XunitException("Method " & iMethodType & ": " & ServerFixture.ErrorText(clsResult))
+            End If
+            Return ServerFixture.Bag(clsResult)
+        End Function
+
+        ''' <summary>The error text of a method that fails.</summary>
+        Public Function Fails(ByVal iMethodType As Integer, ByVal ParamArray oaValues() As Object) As String
+            Return ServerFixture.ErrorText(Result(iMethodType, oaValues))
+        End Function
+
+        ''' <summary>The result sets of a loader (their count, then the recordsets), each as its rows.</summary>
+        Public Function Sets(ByVal iMethodType As Integer, ByVal ParamArray oaValues() As Object) As List(Of List(Of Dictionary(Of String, Object)))
+            Dim clsBag As CRPCBag = Bag(iMethodType, oaValues)
+            Dim iCount As Integer = clsBag.GetInteger()
+            Dim clsSets As New List(Of List(Of Dictionary(Of String, Object)))
+            For Each rs As ADODB.Recordset In clsBag.GetRSCollection()
+                clsSets.Add(ServerFixture.Rows(rs))
+            Next
+            Assert.Equal(iCount, clsSets.Count)
+            Return clsSets
+        End Function
+
+        ''' <summary>The rows of a loader that returns one recordset.</summary>
+        Public Function Rows(ByVal iMethodType As Integer, ByVal ParamArray oaValues() As Object) As List(Of Dictionary(Of String, Object))
+            Return ServerFixture.Rows(CType(Bag(iMethodType, oaValues).GetRecordSet(), ADODB.Recordset))
+        End Function
+
+        ''' <summary>Runs SQL on the agency database with @EntityID set to this entity.</summary>
+        Public Sub Execute(ByVal sSQL As String, ByVal ParamArray oaNamesAndValues() As Object)
+            mclsServer.Execute("Agency", sSQL, {"@EntityID", CObj(Entity)}.Concat(oaNamesAndValues).ToArray())
+        End Sub
+
+        ''' <summary>The first value of a query with @EntityID set to this entity.</summary>
+        Public Function Value(ByVal sSQL As String, ByVal ParamArray oaNamesAndValues() As Object) As Object
+            Dim clsRow As Dictionary(Of String, Object) = mclsServer.Row("Agency", sSQL, {"@EntityID", CObj(Entity)}.Concat(oaNamesAndValues).ToArray())
+            Return If(clsRow Is Nothing, Nothing, clsRow.Values.First())
+        End Function
+
+        ''' <summary>Adds an account of the entity and returns its ID.</summary>
+        Public Function Account(ByVal iAcctNo As Integer, ByVal sName As String, ByVal sAssetTypeRef As String) As Integer
+            Execute("INSERT INTO ActChartOfAcct (EntityID, AcctNo, AcctName, AssetTypeRef, BalTypeRef, NextChkNo) " & _
+                "VALUES (@EntityID, @AcctNo, @AcctName, @Type, 'DR', 101)", "@AcctNo", iAcctNo, "@AcctName", sName, "@Type", sAssetTypeRef)
+            Return CInt(Value("SELECT ActChartOfAcctID FROM ActChartOfAcct WHERE EntityID = @EntityID AND AcctNo = @AcctNo", "@AcctNo", iAcctNo))
+        End Function
+
+        ''' <summary>
+        ''' The ledger a posting needs: a bank account and the control accounts of the system defaults
+        ''' (1 receivable, 2 payable, 3 premium payable, 4 commission income, 5/6 producer commission
+        ''' payable/expense, 7 undeposited funds, 8 finance charge income, 10 direct bill receivable, 11 fees,
+        ''' 13 miscellaneous expense), by name.
+        ''' </summary>
+        Public Function Ledger() As Dictionary(Of String, Integer)
+            Dim clsLedger As New Dictionary(Of String, Integer)
+            clsLedger("Bank") = Account(1010, "Checking", "BK")
+            For Each oaDefault As Object() In {New Object() {1, 1200, "Receivable", "AS"}, New Object() {2, 2000, "Payable", "LI"}, _
+                    New Object() {3, 2100, "PremiumPayable", "LI"}, New Object() {4, 4000, "Commission", "IN"}, _
+                    New Object() {5, 2200, "ProducerPayable", "LI"}, New Object() {6, 6100, "ProducerExpense", "EX"}, _
+                    New Object() {7, 1100, "Undeposited", "AS"}, New Object() {8, 4100, "FinanceCharges", "IN"}, _
+                    New Object() {10, 1300, "DirectBill", "AS"}, New Object() {11, 4200, "Fees", "IN"}, New Object() {13, 6900, "Misc", "EX"}}
+                clsLedger(CStr(oaDefault(2))) = Account(CInt(oaDefault(1)), CStr(oaDefault(2)), CStr(oaDefault(3)))
+                Execute("INSERT INTO ActSystemDefault (EntityID, DefaultID, DefaultGroup, DefaultValue) VALUES (@EntityID, @ID, 'General', @Value)", _
+                    "@ID", oaDefault(0), "@Value", CStr(clsLedger(CStr(oaDefault(2)))))
+            Next
+            Return clsLedger
+        End Function
+
+        ''' <summary>An account's balance in the general ledger.</summary>
+        Public Function Balance(ByVal iActChartOfAcctID As Integer) As Decimal
+            Return CDec(Value("SELECT CAST(ISNULL(SUM(Amount), 0) AS money) AS B FROM ActGLDetail WHERE ActChartOfAcctID = @ID", "@ID", iActChartOfAcctID))
+        End Function
+
+        ''' <summary>Adds a profile of the class and returns its ID.</summary>
+        Public Function Profile(ByVal iProfileClassID As Integer, ByVal sName As String) As Integer
+            Execute("INSERT INTO Profile (ProfileClassID, Name, EntityID) VALUES (@Class, @Name, @EntityID)", "@Class", iProfileClassID, "@Name", sName)
+            Return CInt(Value("SELECT MAX(ProfileID) FROM Profile WHERE Name = @Name", "@Name", sName))
+        End Function
+    End Class
+
+    ''' <summary>Grid data: the rows' cells joined by tabs, the rows ended by carriage returns.</summary>
+    Private Shared Function Grid(ByVal ParamArray oaRows As Object()()) As String
+        Return String.Concat(oaRows.Select(Function(oaRow) String.Join(vbTab, oaRow.Select(Function(o) Convert.ToString(o, CultureInfo.InvariantCulture))) & vbCr))
+    End Function
+
+#End Region
+
+#Region " Set-up "
+
+    <Fact>
+    Public Sub ChartOfAccountsAreAddedEditedReadAndDeleted()
+        Dim clsAcct As New CAcct(mclsServer, 1001)
+        Dim iBank As Integer = clsAcct.Profile(5, "First Bank 1001")
+
+        Dim iID As Integer = clsAcct.Bag(39, 1010, "Operating", "BK", "DR", "Cash", True, False, 1, iBank, "778899", "123456789", 5001, "main").GetLong()
+        Dim clsRow As Dictionary(Of String, Object) = clsAcct.Rows(87, iID).Single()
+        Assert.Equal({"Operating", "First Bank 1001", "778899"}, {clsRow("AcctName"), clsRow("BankName"), clsRow("BankAcctNo")})
+
+        Assert.True(clsAcct.Bag(40, iID, 1011, "Operating Account", "Cash", True, True, iBank, "778899", "123456789", 5005, "renamed").GetBoolean())
+        clsRow = clsAcct.Rows(87, iID).Single()
+        Assert.Equal({1011, 5005}, {CInt(clsRow("AcctNo")), CInt(clsRow("NextChkNo"))})
+        Assert.Equal("Operating Account", clsRow("AcctName"))
+
+        Assert.Contains("Failed to Add Chart Of Account", clsAcct.Fails(39, 1011, "Again", "AS", "DR", "", True, False, 1, 0, "", "", 0, ""))
+
+        Assert.True(clsAcct.Bag(41, iID).GetBoolean())
+        Assert.Empty(clsAcct.Rows(87, iID))
+    End Sub
+
+
+    <Theory>
+    <InlineData(79, "PaymentTerms", "TERMS", "", "30|0|0")>
+    <InlineData(80, "PaymentTypes", "PAYTYPES", "", "")>
+    <InlineData(81, "CampaignTypes", "CAMPAIGNS", "", "")>
+    <InlineData(82, "InvoiceMessages", "MESSAGES", "", "")>
+    <InlineData(83, "TransactionTypes", "TRNTYPES", "NBS", "AB")>
+    <InlineData(84, "TrnSubTypes", "", "7", "")>
+    Public Sub ListIsPostedAsAWholeAndLeftOutEntriesTurnInactive(ByVal iMethodType As Integer, ByVal sListName As String, ByVal sTab As String, _
+            ByVal sBefore As String, ByVal sAfter As String)
+        Dim clsAcct As New CAcct(mclsServer, CShort(1002 + iMethodType - 79))
+        Dim oaNew = Function(sDesc As String) {""}.Concat(sBefore.Split("|"c).Where(Function(s) s <> "")).Concat({sDesc}) _
+            .Concat(sAfter.Split("|"c).Where(Function(s) s <> "")).Concat({"1"}).Cast(Of Object).ToArray()
+        Assert.True(clsAcct.Bag(iMethodType, Grid(oaNew("Alpha"), oaNew("Beta"))).GetBoolean())
+
+        Dim clsList As List(Of Dictionary(Of String, Object)) = clsAcct.Rows(89, sListName, 0)
+        Assert.Equal(2, clsList.Count)
+        Assert.EndsWith("Alpha", CStr(clsList(0)("Description")))
+        Dim iAlpha As Integer = CInt(clsList(0)("ID")), iBeta As Integer = CInt(clsList(1)("ID"))
+        If sTab <> "" Then Assert.Equal(2, clsAcct.Sets(29, sTab, 0)(0).Count)
+
+        Dim oaAlpha As Object() = oaNew("Alpha")
+        oaAlpha(0) = iAlpha
+        clsAcct.Bag(iMethodType, Grid(oaAlpha))
+        Assert.Equal({iAlpha}, clsAcct.Rows(89, sListName, 0).Select(Function(r) CInt(r("ID"))))
+        Assert.Equal({iAlpha, iBeta}, clsAcct.Rows(89, sListName, iBeta).Select(Function(r) CInt(r("ID"))))
+    End Sub
+
+    <Fact>
+    Public Sub AcordTransactionTypesAreLinkedToOneTransactionTypeEach()
+        Dim clsAcct As New CAcct(mclsServer, 1008)
+        clsAcct.Bag(83, Grid({"", "NEW", "New business", "AB", 1}, {"", "REN", "Renewal", "AB", 1}))
+        Dim iNew As Integer = CInt(clsAcct.Value("SELECT ActTransactionListID FROM ActTransactionList WHERE EntityID = @EntityID AND TrnType = 'NEW'"))
+        Dim iRenewal As Integer = CInt(clsAcct.Value("SELECT ActTransactionListID FROM ActTransactionList WHERE EntityID = @EntityID AND TrnType = 'REN'"))
+
+        Assert.True(clsAcct.Bag(38, iNew, Grid({"NBS", "New business"}, {"REI", "Reissue"})).GetBoolean())
+
+        Assert.Equal({"NBS", "REI"}, clsAcct.Rows(85, iNew).Select(Function(r) CStr(r("TrnType"))))
+        Assert.True(clsAcct.Bag(86, iRenewal, "NBS").GetBoolean())
+        Assert.False(clsAcct.Bag(86, iNew, "NBS").GetBoolean())
+        Assert.False(clsAcct.Bag(86, iRenewal, "RWL").GetBoolean())
+    End Sub
+
+    <Fact>
+    Public Sub DefaultsAndFinancialSettingsAreSavedAndShownOnTheirTabs()
+        Dim clsAcct As New CAcct(mclsServer, 1009)
+
+        clsAcct.Bag(74, Grid({1, "1200"}, {9, "3900"}))
+        clsAcct.Bag(75, Grid({21, "18"}))
+        clsAcct.Bag(74, Grid({9, "3950"}))
+        clsAcct.Bag(76, 1, 2, 3, 4, 5, True, False)
+
+        Assert.Equal({"1:1200", "9:3950"}, clsAcct.Sets(29, "GENERAL", 0)(0).Select(Function(r) r("DefaultID") & ":" & CStr(r("DefaultValue"))))
+        Assert.Equal({"21:18"}, clsAcct.Sets(29, "SALES", 0)(0).Select(Function(r) r("DefaultID") & ":" & CStr(r("DefaultValue"))))
+        Dim clsFinancial As Dictionary(Of String, Object) = clsAcct.Sets(29, "FINANCIAL", 0)(0).Single()
+        Assert.Equal({3, 5}, {CInt(clsFinancial("AgencyBillPost")), CInt(clsFinancial("PayablePost"))})
+        Assert.True(CBool(clsFinancial("ReconDBill")))
+        Assert.False(CBool(clsFinancial("ReconProd")))
+    End Sub
+
+    <Fact>
+    Public Sub BudgetIsPostedPerPeriodAndLoadedWithWhatWasPosted()
+        Dim clsAcct As New CAcct(mclsServer, 1010)
+        Dim iRent As Integer = clsAcct.Account(6000, "Rent", "EX")
+        clsAcct.Bag(73, Grid({"", 2024, 1, "2024-01-01", "2024-01-31", 0}, {"", 2024, 2, "2024-02-01", "2024-02-29", 0}, _
+                             {"", 2025, 1, "2025-01-01", "2025-01-31", 0}))
+        Dim clsPeriods As List(Of Dictionary(Of String, Object)) = clsAcct.Sets(29, "PERIODS", 0)(0)
+        Assert.Equal(3, clsPeriods.Count)
+        clsAcct.Execute("INSERT INTO ActGLTransaction (EntityID, TrnTypeRef, TrnDt, EnteredDt) VALUES (@EntityID, 'JE', '2024-02-10', GETDATE())")
+        clsAcct.Execute("INSERT INTO ActGLDetail (ActGLTransactionID, ActChartOfAcctID, Amount) " & _
+            "SELECT MAX(ActGLTransactionID), @Rent, 450 FROM ActGLTransaction WHERE EntityID = @EntityID", "@Rent", iRent)
+
+        Assert.True(clsAcct.Bag(46, iRent, Grid({clsPeriods(0)("ActPeriodID"), "500"}, {clsPeriods(1)("ActPeriodID"), "400"})).GetBoolean())
+
+        Dim clsBudget As List(Of Dictionary(Of String, Object)) = clsAcct.Sets(9, iRent, #1/1/2024#)(1)
+        Assert.Equal({"1:500:0", "2:400:450"}, clsBudget.Select(Function(r) r("PeriodNo") & ":" & CDec(r("BudgetAmt")) & ":" & CDec(r("ActualAmt"))))
+        Dim clsBalances As List(Of Dictionary(Of String, Object)) = clsAcct.Sets(10, iRent)(1)
+        Assert.Equal({0D, 450D, 450D}, clsBalances.Select(Function(r) CDec(r("EndingBalance"))))
+    End Sub
+
+#End Region
+
+End Class
