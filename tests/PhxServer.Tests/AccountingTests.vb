@@ -140,6 +140,11 @@ Public Class AccountingTests
         End Function
     End Class
 
+    ''' <summary>An amount as text without trailing zeros.</summary>
+    Private Shared Function Amt(ByVal oValue As Object) As String
+        Return CDec(oValue).ToString("0.##", CultureInfo.InvariantCulture)
+    End Function
+
     ''' <summary>Grid data: the rows' cells joined by tabs, the rows ended by carriage returns.</summary>
     Private Shared Function Grid(ByVal ParamArray oaRows As Object()()) As String
         Return String.Concat(oaRows.Select(Function(oaRow) String.Join(vbTab, oaRow.Select(Function(o) Convert.ToString(o, CultureInfo.InvariantCulture))) & vbCr))
@@ -244,9 +249,92 @@ Public Class AccountingTests
         Assert.True(clsAcct.Bag(46, iRent, Grid({clsPeriods(0)("ActPeriodID"), "500"}, {clsPeriods(1)("ActPeriodID"), "400"})).GetBoolean())
 
         Dim clsBudget As List(Of Dictionary(Of String, Object)) = clsAcct.Sets(9, iRent, #1/1/2024#)(1)
-        Assert.Equal({"1:500:0", "2:400:450"}, clsBudget.Select(Function(r) r("PeriodNo") & ":" & CDec(r("BudgetAmt")) & ":" & CDec(r("ActualAmt"))))
+        Assert.Equal({"1:500:0", "2:400:450"}, clsBudget.Select(Function(r) r("PeriodNo") & ":" & Amt(r("BudgetAmt")) & ":" & Amt(r("ActualAmt"))))
         Dim clsBalances As List(Of Dictionary(Of String, Object)) = clsAcct.Sets(10, iRent)(1)
         Assert.Equal({0D, 450D, 450D}, clsBalances.Select(Function(r) CDec(r("EndingBalance"))))
+    End Sub
+
+    <Fact>
+    Public Sub VendorSetUpKeepsTermsAccountNumberAndExpenseAllocation()
+        Dim clsAcct As New CAcct(mclsServer, 1011)
+        Dim iVendor As Integer = clsAcct.Profile(4, "Office Supply 1011")
+        Dim iSupplies As Integer = clsAcct.Account(6200, "Supplies", "EX"), iPostage As Integer = clsAcct.Account(6210, "Postage", "EX")
+        clsAcct.Bag(79, Grid({"", "Net 30", 30, 0, 0, 1}))
+        Dim iTerm As Integer = CInt(clsAcct.Rows(89, "PaymentTerms", 0).Single()("ID"))
+
+        clsAcct.Bag(69, iVendor, iTerm, "AC-55", Grid({iSupplies, 100, "", "", "", "All"}))
+        clsAcct.Bag(69, iVendor, iTerm, "AC-56", Grid({iSupplies, 60, "", "", "", "Paper"}, {iPostage, 40, "", "", "", "Stamps"}))
+
+        Dim clsVendor As List(Of List(Of Dictionary(Of String, Object))) = clsAcct.Sets(15, iVendor)
+        Assert.Equal({"Office Supply 1011", "Net 30", "AC-56"}, {clsVendor(0)(0)("VendorName"), clsVendor(0)(0)("PaymentTerm"), clsVendor(0)(0)("AccountNo")})
+        Assert.Equal({"Supplies:60", "Postage:40"}, clsVendor(1).Select(Function(r) r("AcctName") & ":" & Amt(r("Pct"))))
+        Assert.Equal({iSupplies, iPostage}, clsAcct.Sets(26, iVendor, "V", "")(1).Select(Function(r) CInt(r("ActChartOfAcctID"))))
+    End Sub
+
+    <Fact>
+    Public Sub CompanySetUpKeepsItsGLAccountAndCommissionDefaults()
+        Dim clsAcct As New CAcct(mclsServer, 1012)
+        Dim iCompany As Integer = clsAcct.Profile(13, "Mutual 1012")
+        Dim iLife As Integer = clsAcct.Account(4300, "Life commission", "IN")
+
+        clsAcct.Bag(71, iCompany, iLife)
+        clsAcct.Bag(72, iCompany, Grid({"", "", "", "AB", "", "12.5"}, {"", "", "", "DB", "", "10"}))
+
+        Dim clsCompany As List(Of List(Of Dictionary(Of String, Object))) = clsAcct.Sets(18, iCompany)
+        Assert.Equal(4300, CInt(clsCompany(0).Single()("LifeAndHealthAcctNo")))
+        Assert.Equal({"AB:12.5", "DB:10"}, clsCompany(1).Select(Function(r) CStr(r("BillType")) & ":" & Amt(r("CommPct"))))
+        Assert.Equal(iLife, CInt(clsAcct.Sets(26, iCompany, "I", "")(0).Single()("LifeAndHealth_ActChartOfAcctID")))
+    End Sub
+
+    <Fact>
+    Public Sub EmployeeSetUpKeepsCommissionDefaultsAndCheckTemplates()
+        Dim clsAcct As New CAcct(mclsServer, 1013)
+        Dim iProfile As Integer = clsAcct.Profile(7, "Pat Producer 1013")
+        clsAcct.Execute("INSERT INTO Employee (UserName, ProfileID) VALUES ('pat1013', @ProfileID)", "@ProfileID", iProfile)
+        Dim iEmployee As Integer = CInt(clsAcct.Value("SELECT EmployeeID FROM Employee WHERE UserName = 'pat1013'"))
+        Dim iCompany As Integer = clsAcct.Profile(13, "Mutual 1013")
+        Dim iTax As Integer = clsAcct.Account(2300, "Tax withheld", "LI")
+
+        clsAcct.Bag(68, iEmployee, Grid({iCompany, "", "", "N", 40}, {iCompany, "", "", "R", 30}))
+        clsAcct.Bag(66, iEmployee, 0, "Weekly", Grid({iTax, "Federal tax", "", 10, 0}))
+        clsAcct.Bag(66, iEmployee, 0, "Bonus", Grid({iTax, "Federal tax", "", 25, 1}))
+
+        Dim clsEmployee As List(Of List(Of Dictionary(Of String, Object))) = clsAcct.Sets(16, iEmployee)
+        Assert.Equal("Pat Producer 1013", clsEmployee(0).Single()("FullName"))
+        Assert.Equal({"N:40", "R:30"}, clsEmployee(1).Select(Function(r) CStr(r("TermType")) & ":" & Amt(r("CommPct"))))
+        Assert.Equal({"Weekly:10", "Bonus:25"}, clsEmployee(2).Select(Function(r) CStr(r("Template")) & ":" & Amt(r("Pct"))))
+
+        clsAcct.Bag(67, CInt(clsEmployee(2)(0)("ActAEListID")))
+        Assert.Equal({"Bonus"}, clsAcct.Sets(26, iEmployee, "E", "WH")(1).Select(Function(r) CStr(r("Template"))))
+    End Sub
+
+    <Fact>
+    Public Sub BankAccountSetUpKeepsItsCheckTemplates()
+        Dim clsAcct As New CAcct(mclsServer, 1014)
+        Dim iBank As Integer = clsAcct.Account(1010, "Checking", "BK")
+
+        clsAcct.Bag(70, iBank, Grid({"", "Standard", "check.rpx", 1}, {"", "Voucher", "voucher.rpx", 0}))
+        Dim clsTemplates As List(Of Dictionary(Of String, Object)) = clsAcct.Sets(17, iBank)(1)
+        Assert.Equal({"check.rpx", "voucher.rpx"}, clsTemplates.Select(Function(r) CStr(r("RPXName"))))
+
+        clsAcct.Bag(70, iBank, Grid({clsTemplates(1)("ActCheckTemplateID"), "Voucher", "voucher2.rpx", 1}))
+        Assert.Equal({"voucher2.rpx"}, clsAcct.Sets(26, iBank, "B", "")(1).Select(Function(r) CStr(r("RPXName"))))
+    End Sub
+
+    <Fact>
+    Public Sub AutomatedEntriesAndGLBeginningBalancesAreSaved()
+        Dim clsAcct As New CAcct(mclsServer, 1015)
+        Dim iRent As Integer = clsAcct.Account(6000, "Rent", "EX"), iBank As Integer = clsAcct.Account(1010, "Checking", "BK")
+
+        clsAcct.Bag(77, 0, "Monthly rent", #12/31/2025#, Grid({iRent, 1000, "", "", "", "Rent"}, {iBank, -1000, "", "", "", "Paid"}))
+        Dim iList As Integer = CInt(clsAcct.Sets(29, "AE", 0)(0).Single()("ActAEListID"))
+        clsAcct.Bag(77, iList, "Monthly rent", #12/31/2026#, Grid({iRent, 1100, "", "", "", "Rent"}, {iBank, -1100, "", "", "", "Paid"}))
+        Dim clsTab As List(Of List(Of Dictionary(Of String, Object))) = clsAcct.Sets(29, "AE", iList)
+        Assert.Equal(#12/31/2026#, CDate(clsTab(0).Single()("DurationDt")))
+        Assert.Equal({1100D, -1100D}, clsTab(1).Select(Function(r) CDec(r("Amount"))))
+
+        clsAcct.Bag(78, Grid({iBank, 5000}, {iRent, 250}))
+        Assert.Equal({"1010:5000", "6000:250"}, clsAcct.Sets(29, "BEGBAL", 0)(0).Select(Function(r) r("AcctNo") & ":" & Amt(r("Amount"))))
     End Sub
 
 #End Region
