@@ -1722,3 +1722,340 @@ BEGIN
     SELECT ID, Description FROM #List WHERE ActiveInd = 1 OR ID = @InactiveListID ORDER BY Description
 END
 GO
+
+-- ===== Invoices (CAccounting.8, .7, .3, cAccounting.4) =====
+
+-- The invoice number a new invoice gets when none is given: one above the highest numeric one.
+CREATE FUNCTION dbo.fACT_NextInvNo (@EntityID int) RETURNS varchar(10)
+AS
+BEGIN
+    DECLARE @Last int
+    SELECT @Last = MAX(CAST(InvNo AS int)) FROM ActARSale WHERE EntityID = @EntityID AND ISNUMERIC(InvNo) = 1
+    RETURN CAST(ISNULL(@Last, 0) + 1 AS varchar(10))
+END
+GO
+
+-- Adds an invoice: the sale, its lines (grid C1 PolTrackingID, C2 ActTransactionListID, C3 CompanyID,
+-- C4 Description, C5 Amount, C6 CommAmt (the agency's commission), C7 ProducerCommAmt), the client's
+-- receivable and the producer's commission, posted on @PostDt: receivable debited with the amount,
+-- commission income credited with the commission, premium payable with the rest, and the producer's
+-- commission expensed against producer commission payable. An empty @InvNo takes the next number; a
+-- number already used, or a closed period, is refused.
+CREATE PROCEDURE sACT_Invoice_Add
+    @EntityID int,
+    @TrnDt datetime,
+    @DueDt datetime,
+    @InvNo varchar(10),
+    @PostDt datetime,
+    @InstallmentGrp int,
+    @Amount money,
+    @ClientID int,
+    @EmployeeID int,
+    @ProducerID int,
+    @InvTypeRef char(2),
+    @BillTo varchar(500),
+    @InvMessageListID int,
+    @InvMessageListID_Campaign int,
+    @SpecialCd varchar(10),
+    @InvDescription varchar(255),
+    @Note varchar(500),
+    @GridData text,
+    @ActAROpenID int OUTPUT,
+    @ActARSaleID int OUTPUT
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @rc int, @GLID int, @CommAmt money, @ProdAmt money
+    SET @InvNo = ISNULL(NULLIF(LTRIM(RTRIM(@InvNo)), ''), dbo.fACT_NextInvNo(@EntityID))
+    IF EXISTS (SELECT 1 FROM ActARSale WHERE EntityID = @EntityID AND InvNo = @InvNo)
+    BEGIN
+        RAISERROR('Invoice number %s has already been used.', 16, 1, @InvNo)
+        RETURN 1
+    END
+    CREATE TABLE #Grid (RowNo int, C1 varchar(255), C2 varchar(255), C3 varchar(255), C4 varchar(255), C5 varchar(255), C6 varchar(255), C7 varchar(255), C8 varchar(255), C9 varchar(255), C10 varchar(255))
+    INSERT INTO #Grid EXEC sACT_GridRows @GridData
+    SELECT @CommAmt = ISNULL(SUM(CAST(C6 AS money)), 0), @ProdAmt = ISNULL(SUM(CAST(C7 AS money)), 0) FROM #Grid
+    IF ISNULL(@ProducerID, 0) = 0 SET @ProdAmt = 0
+    CREATE TABLE #GL (ActChartOfAcctID int, Amount money, ActBranchID int, ActDivisionID int, ActDepartmentID int, Description varchar(255))
+    INSERT INTO #GL (ActChartOfAcctID, Amount) VALUES (dbo.fACT_DefaultAcct(@EntityID, 1), @Amount)
+    INSERT INTO #GL (ActChartOfAcctID, Amount) VALUES (dbo.fACT_DefaultAcct(@EntityID, 4), -@CommAmt)
+    INSERT INTO #GL (ActChartOfAcctID, Amount) VALUES (dbo.fACT_DefaultAcct(@EntityID, 3), @CommAmt - @Amount)
+    INSERT INTO #GL (ActChartOfAcctID, Amount) VALUES (dbo.fACT_DefaultAcct(@EntityID, 6), @ProdAmt)
+    INSERT INTO #GL (ActChartOfAcctID, Amount) VALUES (dbo.fACT_DefaultAcct(@EntityID, 5), -@ProdAmt)
+    SET @PostDt = ISNULL(@PostDt, @TrnDt)
+    EXEC @rc = sACT_GL_Write @EntityID, 'IN', @PostDt, @InvDescription, @InvNo, @EmployeeID, 0, @GLID OUTPUT
+    IF @rc <> 0 RETURN 1
+    INSERT INTO ActARSale (EntityID, InvTypeRef, ClientID, InvNo, TrnDt, DueDt, PostDt, InstallmentGrp, Amount, ProducerID, BillTo,
+        InvMessageListID, InvMessageListID_Campaign, SpecialCd, InvDescription, Note, ActGLTransactionID, EmployeeID, EnteredDt)
+    VALUES (@EntityID, ISNULL(NULLIF(@InvTypeRef, ''), 'IN'), @ClientID, @InvNo, @TrnDt, @DueDt, @PostDt, NULLIF(@InstallmentGrp, 0), @Amount,
+        NULLIF(@ProducerID, 0), @BillTo, NULLIF(@InvMessageListID, 0), NULLIF(@InvMessageListID_Campaign, 0), @SpecialCd, @InvDescription,
+        @Note, @GLID, @EmployeeID, GETDATE())
+    SET @ActARSaleID = SCOPE_IDENTITY()
+    INSERT INTO ActARSaleDetail (ActARSaleID, PolTrackingID, ActTransactionListID, CompanyID, Description, Amount, CommAmt, ProducerCommAmt)
+    SELECT @ActARSaleID, CAST(C1 AS int), CAST(C2 AS int), CAST(C3 AS int), C4, CAST(ISNULL(C5, '0') AS money), CAST(C6 AS money), CAST(C7 AS money)
+    FROM #Grid ORDER BY RowNo
+    INSERT INTO ActAROpen (EntityID, ClientID, TypeRef, ActARSaleID, InvNo, TrnDt, DueDt, Amount, Description, PolTrackingID, ActGLTransactionID, EmployeeID, EnteredDt)
+    SELECT @EntityID, @ClientID, 'IN', @ActARSaleID, @InvNo, @TrnDt, @DueDt, @Amount, @InvDescription,
+        (SELECT MIN(CAST(C1 AS int)) FROM #Grid), @GLID, @EmployeeID, GETDATE()
+    SET @ActAROpenID = SCOPE_IDENTITY()
+    IF @ProdAmt <> 0
+        INSERT INTO ActProducerComm (EntityID, ProducerID, ActARSaleID, Amount) VALUES (@EntityID, @ProducerID, @ActARSaleID, @ProdAmt)
+END
+GO
+
+-- Edits the invoice @CurrentActARSaleID with the fields and lines of sACT_Invoice_Add, posting it anew.
+-- Refuses an invoice number another invoice has, less than has been paid on it, and an invoice or date
+-- in a closed period.
+CREATE PROCEDURE sACT_Invoice_Edit
+    @EntityID int,
+    @TrnDt datetime,
+    @DueDt datetime,
+    @InvNo varchar(10),
+    @PostDt datetime,
+    @InstallmentGrp int,
+    @Amount money,
+    @CurrentActARSaleID int,
+    @ClientID int,
+    @EmployeeID int,
+    @ProducerID int,
+    @InvTypeRef char(2),
+    @BillTo varchar(500),
+    @InvMessageListID int,
+    @InvMessageListID_Campaign int,
+    @SpecialCd varchar(10),
+    @InvDescription varchar(255),
+    @Note varchar(500),
+    @GridData text,
+    @ActAROpenID int OUTPUT,
+    @ActARSaleID int OUTPUT
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @rc int, @GLID int, @OldGLID int, @OldPostDt datetime, @CommAmt money, @ProdAmt money, @Paid money
+    SELECT @OldGLID = ActGLTransactionID, @OldPostDt = PostDt FROM ActARSale
+    WHERE ActARSaleID = @CurrentActARSaleID AND EntityID = @EntityID AND InvTypeRef NOT IN ('DB', 'DA')
+    IF @OldPostDt IS NULL
+    BEGIN
+        RAISERROR('Invoice %d was not found.', 16, 1, @CurrentActARSaleID)
+        RETURN 1
+    END
+    IF EXISTS (SELECT 1 FROM ActARSale WHERE EntityID = @EntityID AND InvNo = @InvNo AND ActARSaleID <> @CurrentActARSaleID)
+    BEGIN
+        RAISERROR('Invoice number %s has already been used.', 16, 1, @InvNo)
+        RETURN 1
+    END
+    SELECT @Paid = ISNULL(SUM(P.Amount), 0) FROM ActARApply P JOIN ActAROpen O ON O.ActAROpenID = P.ActAROpenID
+    WHERE O.ActARSaleID = @CurrentActARSaleID
+    IF @Paid > @Amount
+    BEGIN
+        RAISERROR('More has been paid on the invoice than its new amount.', 16, 1)
+        RETURN 1
+    END
+    IF dbo.fACT_IsClosedDate(@EntityID, @OldPostDt) = 1
+    BEGIN
+        RAISERROR('The invoice is posted in a closed accounting period.', 16, 1)
+        RETURN 1
+    END
+    CREATE TABLE #Grid (RowNo int, C1 varchar(255), C2 varchar(255), C3 varchar(255), C4 varchar(255), C5 varchar(255), C6 varchar(255), C7 varchar(255), C8 varchar(255), C9 varchar(255), C10 varchar(255))
+    INSERT INTO #Grid EXEC sACT_GridRows @GridData
+    SELECT @CommAmt = ISNULL(SUM(CAST(C6 AS money)), 0), @ProdAmt = ISNULL(SUM(CAST(C7 AS money)), 0) FROM #Grid
+    IF ISNULL(@ProducerID, 0) = 0 SET @ProdAmt = 0
+    CREATE TABLE #GL (ActChartOfAcctID int, Amount money, ActBranchID int, ActDivisionID int, ActDepartmentID int, Description varchar(255))
+    INSERT INTO #GL (ActChartOfAcctID, Amount) VALUES (dbo.fACT_DefaultAcct(@EntityID, 1), @Amount)
+    INSERT INTO #GL (ActChartOfAcctID, Amount) VALUES (dbo.fACT_DefaultAcct(@EntityID, 4), -@CommAmt)
+    INSERT INTO #GL (ActChartOfAcctID, Amount) VALUES (dbo.fACT_DefaultAcct(@EntityID, 3), @CommAmt - @Amount)
+    INSERT INTO #GL (ActChartOfAcctID, Amount) VALUES (dbo.fACT_DefaultAcct(@EntityID, 6), @ProdAmt)
+    INSERT INTO #GL (ActChartOfAcctID, Amount) VALUES (dbo.fACT_DefaultAcct(@EntityID, 5), -@ProdAmt)
+    SET @PostDt = ISNULL(@PostDt, @TrnDt)
+    EXEC @rc = sACT_GL_Write @EntityID, 'IN', @PostDt, @InvDescription, @InvNo, @EmployeeID, 0, @GLID OUTPUT
+    IF @rc <> 0 RETURN 1
+    EXEC sACT_GL_Delete @EntityID, @OldGLID
+    SET @ActARSaleID = @CurrentActARSaleID
+    UPDATE ActARSale SET InvTypeRef = ISNULL(NULLIF(@InvTypeRef, ''), 'IN'), ClientID = @ClientID, InvNo = @InvNo, TrnDt = @TrnDt,
+        DueDt = @DueDt, PostDt = @PostDt, InstallmentGrp = NULLIF(@InstallmentGrp, 0), Amount = @Amount, ProducerID = NULLIF(@ProducerID, 0),
+        BillTo = @BillTo, InvMessageListID = NULLIF(@InvMessageListID, 0), InvMessageListID_Campaign = NULLIF(@InvMessageListID_Campaign, 0),
+        SpecialCd = @SpecialCd, InvDescription = @InvDescription, Note = @Note, ActGLTransactionID = @GLID, EmployeeID = @EmployeeID
+    WHERE ActARSaleID = @ActARSaleID
+    DELETE FROM ActARSaleDetail WHERE ActARSaleID = @ActARSaleID
+    INSERT INTO ActARSaleDetail (ActARSaleID, PolTrackingID, ActTransactionListID, CompanyID, Description, Amount, CommAmt, ProducerCommAmt)
+    SELECT @ActARSaleID, CAST(C1 AS int), CAST(C2 AS int), CAST(C3 AS int), C4, CAST(ISNULL(C5, '0') AS money), CAST(C6 AS money), CAST(C7 AS money)
+    FROM #Grid ORDER BY RowNo
+    UPDATE ActAROpen SET ClientID = @ClientID, InvNo = @InvNo, TrnDt = @TrnDt, DueDt = @DueDt, Amount = @Amount, Description = @InvDescription,
+        PolTrackingID = (SELECT MIN(CAST(C1 AS int)) FROM #Grid), ActGLTransactionID = @GLID
+    WHERE ActARSaleID = @ActARSaleID
+    SELECT @ActAROpenID = MIN(ActAROpenID) FROM ActAROpen WHERE ActARSaleID = @ActARSaleID
+    DELETE FROM ActProducerComm WHERE ActARSaleID = @ActARSaleID AND PostGrp IS NULL
+    IF @ProdAmt <> 0
+        INSERT INTO ActProducerComm (EntityID, ProducerID, ActARSaleID, Amount) VALUES (@EntityID, @ProducerID, @ActARSaleID, @ProdAmt)
+END
+GO
+
+-- Deletes an invoice with its lines, receivable, producer commission and posting. Refuses one that has
+-- been paid on or is posted in a closed period.
+CREATE PROCEDURE sACT_Invoice_Del
+    @EntityID int,
+    @ActARSaleID int,
+    @EmployeeID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @rc int, @GLID int
+    IF EXISTS (SELECT 1 FROM ActARApply P JOIN ActAROpen O ON O.ActAROpenID = P.ActAROpenID WHERE O.ActARSaleID = @ActARSaleID)
+    BEGIN
+        RAISERROR('Payments have been applied to the invoice; it cannot be deleted.', 16, 1)
+        RETURN 1
+    END
+    SELECT @GLID = ActGLTransactionID FROM ActARSale WHERE ActARSaleID = @ActARSaleID AND EntityID = @EntityID
+    EXEC @rc = sACT_GL_Delete @EntityID, @GLID
+    IF @rc <> 0 RETURN 1
+    DELETE FROM ActProducerComm WHERE ActARSaleID = @ActARSaleID AND EntityID = @EntityID
+    DELETE FROM ActAROpen WHERE ActARSaleID = @ActARSaleID AND EntityID = @EntityID
+    DELETE FROM ActARSaleDetail WHERE ActARSaleID IN (SELECT ActARSaleID FROM ActARSale WHERE ActARSaleID = @ActARSaleID AND EntityID = @EntityID)
+    DELETE FROM ActARSale WHERE ActARSaleID = @ActARSaleID AND EntityID = @EntityID
+END
+GO
+
+-- An invoice: its header with the client, producer and balance, its lines, and what has been paid on it.
+CREATE PROCEDURE sACT_frmCLInv_SelInvoiceInfo
+    @EntityID int,
+    @ActARSaleID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT S.ActARSaleID, O.ActAROpenID, S.InvNo, S.InvTypeRef, S.ClientID, C.FullName AS ClientName, S.TrnDt, S.DueDt, S.PostDt,
+        S.InstallmentGrp, S.Amount, CAST(ISNULL(dbo.fACT_AROpenBalance(O.ActAROpenID), 0) AS money) AS Balance, S.ProducerID,
+        E.FullName AS ProducerName, S.BillTo, S.InvMessageListID, S.InvMessageListID_Campaign, S.SpecialCd, S.InvDescription, S.Note,
+        S.PrintedInd, S.ActGLTransactionID
+    FROM ActARSale S
+    LEFT JOIN ActAROpen O ON O.ActAROpenID = (SELECT MIN(O2.ActAROpenID) FROM ActAROpen O2 WHERE O2.ActARSaleID = S.ActARSaleID)
+    LEFT JOIN vACT_Profile C ON C.ProfileID = S.ClientID
+    LEFT JOIN vSYS_Employee E ON E.EmployeeID = S.ProducerID
+    WHERE S.ActARSaleID = @ActARSaleID AND S.EntityID = @EntityID
+    SELECT D.ActARSaleDetailID, D.PolTrackingID, P.PolicyNo, D.ActTransactionListID, T.TrnType, D.CompanyID, C.FullName AS CompanyName,
+        D.Description, D.Amount, D.CommAmt, D.ProducerCommAmt
+    FROM ActARSaleDetail D JOIN ActARSale S ON S.ActARSaleID = D.ActARSaleID
+    LEFT JOIN PolTracking PT ON PT.PolTrackingID = D.PolTrackingID
+    LEFT JOIN Policy P ON P.PolicyID = PT.PolicyID
+    LEFT JOIN ActTransactionList T ON T.ActTransactionListID = D.ActTransactionListID
+    LEFT JOIN vACT_Profile C ON C.ProfileID = D.CompanyID
+    WHERE D.ActARSaleID = @ActARSaleID AND S.EntityID = @EntityID
+    ORDER BY D.ActARSaleDetailID
+    SELECT A.ActARApplyID, A.ActARPaymentID, R.CheckNo, R.TrnDt AS ReceiptDt, A.ApplyDt, A.Amount
+    FROM ActARApply A JOIN ActAROpen O ON O.ActAROpenID = A.ActAROpenID
+    LEFT JOIN ActARPayment R ON R.ActARPaymentID = A.ActARPaymentID
+    WHERE O.ActARSaleID = @ActARSaleID AND O.EntityID = @EntityID
+    ORDER BY A.ActARApplyID
+END
+GO
+
+-- The defaults of a new invoice for a client (or the client of the policy version @PolTrackingID): the
+-- bill-to name and address, the policy's producer, the next invoice number, today's date and a due date
+-- @UserPref3 days on, the invoice message @UserPref1 and campaign message @UserPref2; then the line
+-- of the policy version, with the commission of the company's and producer's defaults.
+CREATE PROCEDURE sACT_frmCLInv_NewInvoiceDefaults
+    @EntityID int,
+    @PolTrackingID int,
+    @ClientID int,
+    @InvTypeRef char(2),
+    @UserPref1 int,
+    @UserPref2 int,
+    @UserPref3 int
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @Today datetime, @ProducerID int, @CompanyID int, @PolLOBID int, @Premium money, @PolicyNo varchar(25), @CommPct money, @ProdPct money
+    SET @Today = CONVERT(datetime, CONVERT(varchar(10), GETDATE(), 120))
+    SELECT @ClientID = CASE WHEN ISNULL(@ClientID, 0) = 0 THEN P.Client_ProfileID ELSE @ClientID END, @ProducerID = P.Prod_EmployeeID,
+        @CompanyID = N.ProfileID, @PolLOBID = P.PolLOBID, @Premium = P.Premium, @PolicyNo = P.PolicyNo
+    FROM PolTracking T JOIN Policy P ON P.PolicyID = T.PolicyID LEFT JOIN CompanyNAIC N ON N.CompanyNAICID = P.CompanyNAICID
+    WHERE T.PolTrackingID = @PolTrackingID
+    SELECT @CommPct = MAX(CommPct) FROM ActCompanyCommDefault WHERE EntityID = @EntityID AND CompanyID = @CompanyID
+        AND ISNULL(PolLOBID, 0) IN (0, ISNULL(@PolLOBID, 0)) AND ISNULL(BillType, 'AB') IN ('AB', '')
+    SELECT @ProdPct = MAX(CommPct) FROM ActEmployeeCommDefault WHERE EntityID = @EntityID AND EmployeeID = @ProducerID
+        AND ISNULL(CompanyID, 0) IN (0, ISNULL(@CompanyID, 0)) AND ISNULL(PolLOBID, 0) IN (0, ISNULL(@PolLOBID, 0))
+    SELECT C.ProfileID AS ClientID, C.FullName AS ClientName,
+        C.FullName + ISNULL(CHAR(13) + A.Addr1, '') + ISNULL(CHAR(13) + A.Addr2, '') + ISNULL(CHAR(13) + A.City + ', ' + A.State + ' ' + A.ZipCode, '') AS BillTo,
+        @ProducerID AS ProducerID, E.FullName AS ProducerName, ISNULL(NULLIF(@InvTypeRef, ''), 'IN') AS InvTypeRef, dbo.fACT_NextInvNo(@EntityID) AS InvNo,
+        @Today AS TrnDt, DATEADD(day, ISNULL(@UserPref3, 0), @Today) AS DueDt, @Today AS PostDt,
+        NULLIF(@UserPref1, 0) AS InvMessageListID, M.Message AS InvMessage, NULLIF(@UserPref2, 0) AS InvMessageListID_Campaign, CM.Message AS CampaignMessage
+    FROM vACT_Profile C
+    LEFT JOIN vACT_ProfileAddress A ON A.ProfileID = C.ProfileID
+    LEFT JOIN vSYS_Employee E ON E.EmployeeID = @ProducerID
+    LEFT JOIN ActInvMessageList M ON M.ActInvMessageListID = @UserPref1
+    LEFT JOIN ActInvMessageList CM ON CM.ActInvMessageListID = @UserPref2
+    WHERE C.ProfileID = @ClientID
+    SELECT @PolTrackingID AS PolTrackingID, @PolicyNo AS PolicyNo, @CompanyID AS CompanyID, C.FullName AS CompanyName,
+        'Policy ' + @PolicyNo AS Description, @Premium AS Amount,
+        CAST(ROUND(@Premium * ISNULL(@CommPct, 0) / 100, 2) AS money) AS CommAmt,
+        CAST(ROUND(@Premium * ISNULL(@CommPct, 0) / 100 * ISNULL(@ProdPct, 0) / 100, 2) AS money) AS ProducerCommAmt
+    FROM PolTracking T LEFT JOIN vACT_Profile C ON C.ProfileID = @CompanyID
+    WHERE T.PolTrackingID = @PolTrackingID
+END
+GO
+
+-- An invoice to print: the agency (with @UseAgencyBillingAddress the entity's address, else the address
+-- of the producer's branch), the client, the invoice with its messages and balance; then its lines.
+CREATE PROCEDURE sRPT_Invoice
+    @EntityID int,
+    @ActARSaleID int,
+    @UseAgencyBillingAddress bit
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @AgencyProfileID int
+    SELECT @AgencyProfileID = ProfileID FROM Entity WHERE EntityID = @EntityID
+    IF ISNULL(@UseAgencyBillingAddress, 0) = 0
+        SELECT @AgencyProfileID = ISNULL(B.ProfileID, @AgencyProfileID) FROM ActARSale S
+        JOIN Employee E ON E.EmployeeID = S.ProducerID JOIN Branch B ON B.BranchID = E.BranchID
+        WHERE S.ActARSaleID = @ActARSaleID
+    SELECT G.FullName AS AgencyName, GA.Addr1 AS AgencyAddr1, GA.Addr2 AS AgencyAddr2, GA.City AS AgencyCity, GA.State AS AgencyState,
+        GA.ZipCode AS AgencyZipCode, S.ActARSaleID, S.InvNo, S.InvTypeRef, S.TrnDt, S.DueDt, S.ClientID, C.FullName AS ClientName, S.BillTo,
+        S.Amount, CAST(ISNULL(dbo.fACT_AROpenBalance(O.ActAROpenID), 0) AS money) AS Balance, E.FullName AS ProducerName,
+        M.Message AS InvMessage, CM.Message AS CampaignMessage, S.InvDescription, S.SpecialCd
+    FROM ActARSale S
+    LEFT JOIN ActAROpen O ON O.ActAROpenID = (SELECT MIN(O2.ActAROpenID) FROM ActAROpen O2 WHERE O2.ActARSaleID = S.ActARSaleID)
+    LEFT JOIN vACT_Profile G ON G.ProfileID = @AgencyProfileID
+    LEFT JOIN vACT_ProfileAddress GA ON GA.ProfileID = @AgencyProfileID
+    LEFT JOIN vACT_Profile C ON C.ProfileID = S.ClientID
+    LEFT JOIN vSYS_Employee E ON E.EmployeeID = S.ProducerID
+    LEFT JOIN ActInvMessageList M ON M.ActInvMessageListID = S.InvMessageListID
+    LEFT JOIN ActInvMessageList CM ON CM.ActInvMessageListID = S.InvMessageListID_Campaign
+    WHERE S.ActARSaleID = @ActARSaleID AND S.EntityID = @EntityID
+    SELECT D.ActARSaleDetailID, P.PolicyNo, T.Description AS TransactionType, C.FullName AS CompanyName, D.Description, D.Amount, D.CommAmt
+    FROM ActARSaleDetail D JOIN ActARSale S ON S.ActARSaleID = D.ActARSaleID
+    LEFT JOIN PolTracking PT ON PT.PolTrackingID = D.PolTrackingID
+    LEFT JOIN Policy P ON P.PolicyID = PT.PolicyID
+    LEFT JOIN ActTransactionList T ON T.ActTransactionListID = D.ActTransactionListID
+    LEFT JOIN vACT_Profile C ON C.ProfileID = D.CompanyID
+    WHERE D.ActARSaleID = @ActARSaleID AND S.EntityID = @EntityID
+    ORDER BY D.ActARSaleDetailID
+END
+GO
+
+CREATE PROCEDURE sACT_frmGridView_MarkInvoiceAsPrinted
+    @EntityID int,
+    @ActARSaleID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    UPDATE ActARSale SET PrintedInd = 1 WHERE ActARSaleID = @ActARSaleID AND EntityID = @EntityID
+END
+GO
+
+-- The pay plan of an invoice: the invoices of its installment group (or the invoice alone), by due date,
+-- with what is still owed on each.
+CREATE PROCEDURE sACT_frmPayPlan_LoadPayPlan
+    @EntityID int,
+    @ActARSaleID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @Grp int
+    SELECT @Grp = InstallmentGrp FROM ActARSale WHERE ActARSaleID = @ActARSaleID AND EntityID = @EntityID
+    SELECT S.ActARSaleID, O.ActAROpenID, S.InstallmentGrp, S.InvNo, S.TrnDt, S.DueDt, S.Amount,
+        CAST(ISNULL(dbo.fACT_AROpenBalance(O.ActAROpenID), 0) AS money) AS Balance
+    FROM ActARSale S LEFT JOIN ActAROpen O ON O.ActARSaleID = S.ActARSaleID
+    WHERE S.EntityID = @EntityID AND (S.ActARSaleID = @ActARSaleID OR (@Grp IS NOT NULL AND S.InstallmentGrp = @Grp))
+    ORDER BY S.DueDt, S.ActARSaleID
+END
+GO

@@ -133,6 +133,14 @@ Public Class AccountingTests
             Return CDec(Value("SELECT CAST(ISNULL(SUM(Amount), 0) AS money) AS B FROM ActGLDetail WHERE ActChartOfAcctID = @ID", "@ID", iActChartOfAcctID))
         End Function
 
+        ''' <summary>Adds an invoice (method 59) of the client and returns its receivable and sale IDs.</summary>
+        Public Function Invoice(ByVal iClientID As Integer, ByVal sInvNo As String, ByVal dtPostDt As Date, ByVal dAmount As Decimal, _
+                ByVal sGrid As String, Optional ByVal iInstallmentGrp As Integer = 0, Optional ByVal iProducerID As Integer = 0) As Integer()
+            Dim clsBag As CRPCBag = Bag(59, dtPostDt, dtPostDt.AddDays(30), sInvNo, dtPostDt, iInstallmentGrp, dAmount, iClientID, iProducerID, _
+                "IN", "Bill to", 0, 0, "", "Invoice " & sInvNo, "", sGrid)
+            Return {clsBag.GetLong(), clsBag.GetLong()}
+        End Function
+
         ''' <summary>Adds a profile of the class and returns its ID.</summary>
         Public Function Profile(ByVal iProfileClassID As Integer, ByVal sName As String) As Integer
             Execute("INSERT INTO Profile (ProfileClassID, Name, EntityID) VALUES (@Class, @Name, @EntityID)", "@Class", iProfileClassID, "@Name", sName)
@@ -335,6 +343,98 @@ Public Class AccountingTests
 
         clsAcct.Bag(78, Grid({iBank, 5000}, {iRent, 250}))
         Assert.Equal({"1010:5000", "6000:250"}, clsAcct.Sets(29, "BEGBAL", 0)(0).Select(Function(r) r("AcctNo") & ":" & Amt(r("Amount"))))
+    End Sub
+
+#End Region
+
+#Region " Invoices "
+
+    <Fact>
+    Public Sub InvoiceIsAddedPostedReadPrintedEditedAndDeleted()
+        Dim clsAcct As New CAcct(mclsServer, 1016)
+        Dim clsLedger As Dictionary(Of String, Integer) = clsAcct.Ledger()
+        Dim iClient As Integer = clsAcct.Profile(1, "Client 1016"), iCompany As Integer = clsAcct.Profile(13, "Mutual 1016")
+        Dim iAgency As Integer = clsAcct.Profile(11, "Agency 1016")
+        clsAcct.Execute("INSERT INTO Entity (EntityID, ProfileID) VALUES (@EntityID, @ProfileID)", "@ProfileID", iAgency)
+        clsAcct.Execute("INSERT INTO Address (ProfileID, Addr1, City, State, ZipCode) VALUES (@ProfileID, '1 Main St', 'Springfield', 'IL', '62701')", "@ProfileID", iAgency)
+
+        Dim iaIDs As Integer() = clsAcct.Invoice(iClient, "", #3/10/2024#, 1200D, Grid({"", "", iCompany, "Auto policy", 1000, 150, 0}, {"", "", iCompany, "Home policy", 200, 20, 0}))
+
+        Dim clsInvoice As List(Of List(Of Dictionary(Of String, Object))) = clsAcct.Sets(12, iaIDs(1))
+        Dim clsHeader As Dictionary(Of String, Object) = clsInvoice(0).Single()
+        Assert.Equal({"1", "Client 1016"}, {clsHeader("InvNo"), clsHeader("ClientName")})
+        Assert.Equal({iaIDs(0), 1200, 1200}, {CInt(clsHeader("ActAROpenID")), CInt(clsHeader("Amount")), CInt(clsHeader("Balance"))})
+        Assert.Equal({"Auto policy:1000", "Home policy:200"}, clsInvoice(1).Select(Function(r) r("Description") & ":" & Amt(r("Amount"))))
+        Assert.Equal({1200D, -170D, -1030D}, {clsAcct.Balance(clsLedger("Receivable")), clsAcct.Balance(clsLedger("Commission")), clsAcct.Balance(clsLedger("PremiumPayable"))})
+
+        Dim clsPrint As List(Of List(Of Dictionary(Of String, Object))) = clsAcct.Sets(11, iaIDs(1), True)
+        Assert.Equal({"Agency 1016", "1 Main St", "Client 1016"}, {clsPrint(0)(0)("AgencyName"), clsPrint(0)(0)("AgencyAddr1"), clsPrint(0)(0)("ClientName")})
+        Assert.Equal(2, clsPrint(1).Count)
+        clsAcct.Bag(51, iaIDs(1))
+        Assert.True(CBool(clsAcct.Sets(12, iaIDs(1))(0)(0)("PrintedInd")))
+
+        Dim clsEdit As CRPCBag = clsAcct.Bag(60, #3/10/2024#, #4/10/2024#, "1", #3/12/2024#, 0, 1000D, iaIDs(1), iClient, 0, "IN", "Bill to", 0, 0, "", _
+            "Invoice 1", "", Grid({"", "", iCompany, "Auto policy", 1000, 100, 0}))
+        Assert.Equal(iaIDs, {clsEdit.GetLong(), clsEdit.GetLong()})
+        Assert.Equal({1000D, -100D, -900D}, {clsAcct.Balance(clsLedger("Receivable")), clsAcct.Balance(clsLedger("Commission")), clsAcct.Balance(clsLedger("PremiumPayable"))})
+        Assert.Single(clsAcct.Sets(12, iaIDs(1))(1))
+
+        clsAcct.Bag(61, iaIDs(1))
+        Assert.Empty(clsAcct.Sets(12, iaIDs(1))(0))
+        Assert.Equal(0D, clsAcct.Balance(clsLedger("Receivable")))
+    End Sub
+
+    <Fact>
+    Public Sub InvoiceRefusesAUsedNumberAClosedPeriodAndDeletingWhatHasBeenPaid()
+        Dim clsAcct As New CAcct(mclsServer, 1017)
+        clsAcct.Ledger()
+        Dim iClient As Integer = clsAcct.Profile(1, "Client 1017")
+        clsAcct.Bag(73, Grid({"", 2024, 1, "2024-01-01", "2024-01-31", 1}, {"", 2024, 2, "2024-02-01", "2024-02-29", 0}))
+        Dim iaIDs As Integer() = clsAcct.Invoice(iClient, "A-1", #2/5/2024#, 100D, Grid({"", "", "", "Fee", 100, 0, 0}))
+
+        Assert.Contains("Failed to Add an Invoice", clsAcct.Fails(59, #2/5/2024#, #3/5/2024#, "A-1", #2/5/2024#, 0, 50D, iClient, 0, "IN", "", 0, 0, "", "", "", ""))
+        Assert.Contains("Failed to Add an Invoice", clsAcct.Fails(59, #1/5/2024#, #2/5/2024#, "A-2", #1/5/2024#, 0, 50D, iClient, 0, "IN", "", 0, 0, "", "", "", ""))
+        Assert.Null(clsAcct.Value("SELECT ActARSaleID FROM ActARSale WHERE EntityID = @EntityID AND InvNo = 'A-2'"))
+
+        clsAcct.Execute("INSERT INTO ActARApply (EntityID, ActAROpenID, Amount, ApplyDt) VALUES (@EntityID, @ID, 40, GETDATE())", "@ID", iaIDs(0))
+        Assert.Contains("Failed to Delete an Invoice", clsAcct.Fails(61, iaIDs(1)))
+        Assert.Contains("Failed to Edit an Invoice", clsAcct.Fails(60, #2/5/2024#, #3/5/2024#, "A-1", #2/5/2024#, 0, 30D, iaIDs(1), iClient, 0, "IN", "", _
+            0, 0, "", "", "", ""))
+        Assert.Equal(60D, CDec(clsAcct.Sets(12, iaIDs(1))(0)(0)("Balance")))
+    End Sub
+
+    <Fact>
+    Public Sub NewInvoiceDefaultsComeFromThePolicyAndTheCommissionDefaults()
+        Dim clsAcct As New CAcct(mclsServer, 1018)
+        Dim iClient As Integer = clsAcct.Profile(1, "Client 1018"), iCompany As Integer = clsAcct.Profile(13, "Mutual 1018")
+        clsAcct.Execute("INSERT INTO Address (ProfileID, Addr1, City, State, ZipCode) VALUES (@ProfileID, '9 Elm St', 'Salem', 'OR', '97301')", "@ProfileID", iClient)
+        clsAcct.Execute("INSERT INTO CompanyNAIC (ProfileID, NAICCode) VALUES (@ProfileID, '1018')", "@ProfileID", iCompany)
+        clsAcct.Execute("INSERT INTO Policy (Client_ProfileID, CompanyNAICID, PolicyNo, Premium, Prod_EmployeeID) " & _
+            "SELECT @Client, CompanyNAICID, 'P-1018', 800, 7 FROM CompanyNAIC WHERE NAICCode = '1018'", "@Client", iClient)
+        clsAcct.Execute("INSERT INTO PolTracking (PolicyID, TrnTS) SELECT PolicyID, GETDATE() FROM Policy WHERE PolicyNo = 'P-1018'")
+        Dim iPolTracking As Integer = CInt(clsAcct.Value("SELECT PolTrackingID FROM PolTracking T JOIN Policy P ON P.PolicyID = T.PolicyID WHERE P.PolicyNo = 'P-1018'"))
+        clsAcct.Bag(72, iCompany, Grid({"", "", "", "AB", "", 15}))
+        clsAcct.Bag(68, 7, Grid({iCompany, "", "", "N", 50}))
+
+        Dim clsDefaults As List(Of List(Of Dictionary(Of String, Object))) = clsAcct.Sets(22, iPolTracking, 0, "IN", 0S, 0S, 20S)
+        Dim clsHeader As Dictionary(Of String, Object) = clsDefaults(0).Single()
+        Assert.Equal(iClient, CInt(clsHeader("ClientID")))
+        Assert.Equal("Client 1018" & vbCr & "9 Elm St" & vbCr & "Salem, OR 97301", clsHeader("BillTo"))
+        Assert.Equal(20, (CDate(clsHeader("DueDt")) - CDate(clsHeader("TrnDt"))).Days)
+        Dim clsLine As Dictionary(Of String, Object) = clsDefaults(1).Single()
+        Assert.Equal({"P-1018", "800", "120", "60"}, {clsLine("PolicyNo"), Amt(clsLine("Amount")), Amt(clsLine("CommAmt")), Amt(clsLine("ProducerCommAmt"))})
+    End Sub
+
+    <Fact>
+    Public Sub PayPlanListsTheInvoicesOfAnInstallmentGroup()
+        Dim clsAcct As New CAcct(mclsServer, 1019)
+        clsAcct.Ledger()
+        Dim iClient As Integer = clsAcct.Profile(1, "Client 1019")
+        Dim iaFirst As Integer() = clsAcct.Invoice(iClient, "", #1/15/2024#, 300D, Grid({"", "", "", "1 of 2", 300, 0, 0}), 5)
+        clsAcct.Invoice(iClient, "", #2/15/2024#, 300D, Grid({"", "", "", "2 of 2", 300, 0, 0}), 5)
+        clsAcct.Invoice(iClient, "", #2/15/2024#, 75D, Grid({"", "", "", "other", 75, 0, 0}))
+
+        Assert.Equal({"1", "2"}, clsAcct.Sets(13, iaFirst(1))(0).Select(Function(r) CStr(r("InvNo"))))
     End Sub
 
 #End Region
