@@ -568,6 +568,7 @@ CREATE TABLE ActAPPayment (
     TrnDt datetime NOT NULL,
     CheckAmt money NOT NULL,
     PymtClassRefID int NULL,
+    PymtClassRef char(2) NULL,
     MVR_ActChartOfAcctID int NULL,
     MVRAmt money NULL,
     MVR_ActBranchID int NULL,
@@ -2057,5 +2058,411 @@ BEGIN
     FROM ActARSale S LEFT JOIN ActAROpen O ON O.ActARSaleID = S.ActARSaleID
     WHERE S.EntityID = @EntityID AND (S.ActARSaleID = @ActARSaleID OR (@Grp IS NOT NULL AND S.InstallmentGrp = @Grp))
     ORDER BY S.DueDt, S.ActARSaleID
+END
+GO
+
+-- ===== Receipts, deposits and miscellaneous bank transactions (CAccounting.3, .5, .6, .7, .8, .10) =====
+
+-- A new receipt from a party: the party with its unapplied credit, then what it can be applied to
+-- (a client's open items, or a company's direct bill entries not yet reconciled); the items whose IDs
+-- are in @RecData (grid C1) are applied in full.
+CREATE PROCEDURE sACT_frmReceipt_NewReceiptDetails
+    @EntityID int,
+    @TrnPartyType char(1),
+    @TrnPartyID int,
+    @RecData varchar(8000)
+AS
+BEGIN
+    SET NOCOUNT ON
+    CREATE TABLE #Grid (RowNo int, C1 varchar(255), C2 varchar(255), C3 varchar(255), C4 varchar(255), C5 varchar(255), C6 varchar(255), C7 varchar(255), C8 varchar(255), C9 varchar(255), C10 varchar(255))
+    INSERT INTO #Grid EXEC sACT_GridRows @RecData
+    SELECT @TrnPartyType AS TrnPartyType, P.ProfileID AS TrnPartyID, P.FullName AS PartyName, A.Addr1, A.Addr2, A.City, A.State, A.ZipCode,
+        CAST(ISNULL((SELECT SUM(R.UnapplyAmt) FROM ActARPayment R WHERE R.EntityID = @EntityID AND R.TrnPartyID = P.ProfileID
+            AND R.TrnPartyType = @TrnPartyType AND R.NSFInd = 0), 0) AS money) AS UnappliedCredit
+    FROM vACT_Profile P LEFT JOIN vACT_ProfileAddress A ON A.ProfileID = P.ProfileID
+    WHERE P.ProfileID = @TrnPartyID
+    IF @TrnPartyType = 'C'
+        SELECT O.ActAROpenID, O.ActARSaleID, O.TypeRef, O.InvNo, O.TrnDt, O.DueDt, O.Description, O.Amount,
+            CAST(dbo.fACT_AROpenBalance(O.ActAROpenID) AS money) AS Balance,
+            CAST(CASE WHEN O.ActAROpenID IN (SELECT CAST(C1 AS int) FROM #Grid) THEN dbo.fACT_AROpenBalance(O.ActAROpenID) ELSE 0 END AS money) AS ApplyAmt
+        FROM ActAROpen O
+        WHERE O.EntityID = @EntityID AND O.ClientID = @TrnPartyID AND dbo.fACT_AROpenBalance(O.ActAROpenID) <> 0
+        ORDER BY O.DueDt, O.ActAROpenID
+    ELSE IF @TrnPartyType = 'I'
+        SELECT S.ActARSaleID, S.ClientID, C.FullName AS ClientName, S.TrnDt, S.DBPremiumAmt, S.TotalCommAmt,
+            CAST(CASE WHEN S.ActARSaleID IN (SELECT CAST(C1 AS int) FROM #Grid) THEN S.TotalCommAmt ELSE 0 END AS money) AS ApplyAmt
+        FROM ActARSale S LEFT JOIN vACT_Profile C ON C.ProfileID = S.ClientID
+        WHERE S.EntityID = @EntityID AND S.InvTypeRef = 'DB' AND S.CompanyID = @TrnPartyID AND S.DBRecPostGrp IS NULL
+        ORDER BY S.TrnDt, S.ActARSaleID
+END
+GO
+
+-- A receipt: the receipt with its party and deposit, what it was applied to, and the lines of its
+-- posting (@ActGLTransactionID, or the receipt's own when 0).
+CREATE PROCEDURE sACT_frmReceipt_LoadReceiptDetails
+    @EntityID int,
+    @TrnPartyType char(1),
+    @TrnPartyID int,
+    @ActARPaymentID int,
+    @ActGLTransactionID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT R.ActARPaymentID, R.TrnPartyType, R.TrnPartyID, P.FullName AS PartyName, R.CheckNo, R.TrnDt, R.ReceiptAmt, R.UnapplyAmt,
+        R.Bank_ActChartOfAcctID, R.Payer, R.ActPayTypeListID, T.Description AS PayType, R.AltAddress, R.MVR_ActChartOfAcctID, R.MVRAmt,
+        R.Misc_ActChartOfAcctID, R.MiscAmt, R.DBill_ActChartOfAcctID, R.DBillAmt, R.OI_ActChartOfAcctID, R.OIAmt, R.Note,
+        R.ActBankTransactionID, B.TrnDt AS DepositDt, R.NSFInd, R.NSFDt, R.ActGLTransactionID
+    FROM ActARPayment R
+    LEFT JOIN vACT_Profile P ON P.ProfileID = R.TrnPartyID
+    LEFT JOIN ActPayTypeList T ON T.ActPayTypeListID = R.ActPayTypeListID
+    LEFT JOIN ActBankTransaction B ON B.ActBankTransactionID = R.ActBankTransactionID
+    WHERE R.ActARPaymentID = @ActARPaymentID AND R.EntityID = @EntityID
+    SELECT A.ActARApplyID, A.ActAROpenID, O.InvNo, O.TypeRef, O.DueDt, O.Amount AS ItemAmt, A.Amount AS AppliedAmt,
+        CAST(dbo.fACT_AROpenBalance(O.ActAROpenID) AS money) AS Balance
+    FROM ActARApply A JOIN ActAROpen O ON O.ActAROpenID = A.ActAROpenID
+    WHERE A.ActARPaymentID = @ActARPaymentID AND A.EntityID = @EntityID
+    ORDER BY A.ActARApplyID
+    SELECT D.ActGLDetailID, D.ActChartOfAcctID, C.AcctNo, C.AcctName, D.Amount, D.ActBranchID, D.ActDivisionID, D.ActDepartmentID, D.Description
+    FROM ActGLDetail D JOIN ActGLTransaction T ON T.ActGLTransactionID = D.ActGLTransactionID
+    JOIN ActChartOfAcct C ON C.ActChartOfAcctID = D.ActChartOfAcctID
+    WHERE T.EntityID = @EntityID AND T.ActGLTransactionID = CASE WHEN ISNULL(@ActGLTransactionID, 0) = 0
+        THEN (SELECT R.ActGLTransactionID FROM ActARPayment R WHERE R.ActARPaymentID = @ActARPaymentID) ELSE @ActGLTransactionID END
+    ORDER BY D.ActGLDetailID
+END
+GO
+
+-- A receipt to print: the agency, the receipt and who paid it; then what it was applied to.
+CREATE PROCEDURE sRPT_Receipt
+    @EntityID int,
+    @ActARPaymentID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT G.FullName AS AgencyName, GA.Addr1 AS AgencyAddr1, GA.Addr2 AS AgencyAddr2, GA.City AS AgencyCity, GA.State AS AgencyState,
+        GA.ZipCode AS AgencyZipCode, R.ActARPaymentID, R.TrnDt, ISNULL(NULLIF(R.Payer, ''), P.FullName) AS Payer, PA.Addr1, PA.Addr2,
+        PA.City, PA.State, PA.ZipCode, R.CheckNo, T.Description AS PayType, R.ReceiptAmt, R.UnapplyAmt, R.Note
+    FROM ActARPayment R
+    LEFT JOIN Entity N ON N.EntityID = R.EntityID
+    LEFT JOIN vACT_Profile G ON G.ProfileID = N.ProfileID
+    LEFT JOIN vACT_ProfileAddress GA ON GA.ProfileID = N.ProfileID
+    LEFT JOIN vACT_Profile P ON P.ProfileID = R.TrnPartyID
+    LEFT JOIN vACT_ProfileAddress PA ON PA.ProfileID = R.TrnPartyID
+    LEFT JOIN ActPayTypeList T ON T.ActPayTypeListID = R.ActPayTypeListID
+    WHERE R.ActARPaymentID = @ActARPaymentID AND R.EntityID = @EntityID
+    SELECT O.InvNo, O.Description, O.DueDt, A.Amount AS AppliedAmt, CAST(dbo.fACT_AROpenBalance(O.ActAROpenID) AS money) AS Balance
+    FROM ActARApply A JOIN ActAROpen O ON O.ActAROpenID = A.ActAROpenID
+    WHERE A.ActARPaymentID = @ActARPaymentID AND A.EntityID = @EntityID
+    ORDER BY A.ActARApplyID
+END
+GO
+
+-- Deposits receipts (grid C1 ActARPaymentID) into a bank account: one bank transaction of their total,
+-- posted from the undeposited funds to the bank. Refuses a receipt already deposited or returned NSF.
+CREATE PROCEDURE sACT_Deposit_Post
+    @EntityID int,
+    @Bank_ActChartOfAcctID int,
+    @TrnDt datetime,
+    @GridData text,
+    @ActBankTransactionID int OUTPUT
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @rc int, @GLID int, @Total money, @Count int
+    CREATE TABLE #Grid (RowNo int, C1 varchar(255), C2 varchar(255), C3 varchar(255), C4 varchar(255), C5 varchar(255), C6 varchar(255), C7 varchar(255), C8 varchar(255), C9 varchar(255), C10 varchar(255))
+    INSERT INTO #Grid EXEC sACT_GridRows @GridData
+    IF EXISTS (SELECT 1 FROM #Grid G LEFT JOIN ActARPayment R ON R.ActARPaymentID = CAST(G.C1 AS int) AND R.EntityID = @EntityID
+               WHERE R.ActARPaymentID IS NULL OR R.ActBankTransactionID IS NOT NULL OR R.NSFInd = 1)
+    BEGIN
+        RAISERROR('A receipt of the deposit is unknown, already deposited or returned NSF.', 16, 1)
+        RETURN 1
+    END
+    SELECT @Total = ISNULL(SUM(ReceiptAmt), 0), @Count = COUNT(*) FROM ActARPayment WHERE ActARPaymentID IN (SELECT CAST(C1 AS int) FROM #Grid)
+    IF @Count = 0
+    BEGIN
+        RAISERROR('The deposit has no receipts.', 16, 1)
+        RETURN 1
+    END
+    CREATE TABLE #GL (ActChartOfAcctID int, Amount money, ActBranchID int, ActDivisionID int, ActDepartmentID int, Description varchar(255))
+    INSERT INTO #GL (ActChartOfAcctID, Amount) VALUES (@Bank_ActChartOfAcctID, @Total)
+    INSERT INTO #GL (ActChartOfAcctID, Amount) VALUES (dbo.fACT_DefaultAcct(@EntityID, 7), -@Total)
+    EXEC @rc = sACT_GL_Write @EntityID, 'DP', @TrnDt, 'Deposit', NULL, NULL, 0, @GLID OUTPUT
+    IF @rc <> 0 RETURN 1
+    INSERT INTO ActBankTransaction (EntityID, Bank_ActChartOfAcctID, TrnTypeRef, TrnDt, Description, Amount, ActGLTransactionID)
+    VALUES (@EntityID, @Bank_ActChartOfAcctID, 'DP', @TrnDt, 'Deposit', @Total, @GLID)
+    SET @ActBankTransactionID = SCOPE_IDENTITY()
+    UPDATE ActARPayment SET ActBankTransactionID = @ActBankTransactionID, Bank_ActChartOfAcctID = @Bank_ActChartOfAcctID
+    WHERE ActARPaymentID IN (SELECT CAST(C1 AS int) FROM #Grid)
+END
+GO
+
+-- Takes a deposit back: its receipts are undeposited again and its posting removed. Refuses a deposit
+-- a posted bank reconciliation cleared, or one in a closed period.
+CREATE PROCEDURE sACT_Deposit_UnPost
+    @EntityID int,
+    @ActBankTransactionID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @rc int, @GLID int
+    IF EXISTS (SELECT 1 FROM ActBankTransaction B JOIN ActBankRec R ON R.ActBankRecID = B.ActBankRecID
+               WHERE B.ActBankTransactionID = @ActBankTransactionID AND R.PostedInd = 1)
+    BEGIN
+        RAISERROR('The deposit has been reconciled and cannot be unposted.', 16, 1)
+        RETURN 1
+    END
+    SELECT @GLID = ActGLTransactionID FROM ActBankTransaction
+    WHERE ActBankTransactionID = @ActBankTransactionID AND EntityID = @EntityID AND TrnTypeRef = 'DP'
+    IF @GLID IS NULL
+    BEGIN
+        RAISERROR('Deposit %d was not found.', 16, 1, @ActBankTransactionID)
+        RETURN 1
+    END
+    EXEC @rc = sACT_GL_Delete @EntityID, @GLID
+    IF @rc <> 0 RETURN 1
+    UPDATE ActARPayment SET ActBankTransactionID = NULL WHERE ActBankTransactionID = @ActBankTransactionID AND EntityID = @EntityID
+    DELETE FROM ActBankTransaction WHERE ActBankTransactionID = @ActBankTransactionID
+END
+GO
+
+-- A deposit slip: the bank account and the deposit, then its receipts.
+CREATE PROCEDURE sRPT_BankDeposit
+    @EntityID int,
+    @ActBankTransactionID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT B.ActBankTransactionID, B.TrnDt, B.Amount, A.AcctNo, A.AcctName, K.FullName AS BankName, A.BankAcctNo, A.TransitNo,
+        (SELECT COUNT(*) FROM ActARPayment R WHERE R.ActBankTransactionID = B.ActBankTransactionID) AS ReceiptCount
+    FROM ActBankTransaction B JOIN ActChartOfAcct A ON A.ActChartOfAcctID = B.Bank_ActChartOfAcctID
+    LEFT JOIN vACT_Profile K ON K.ProfileID = A.BankID
+    WHERE B.ActBankTransactionID = @ActBankTransactionID AND B.EntityID = @EntityID
+    SELECT R.ActARPaymentID, R.TrnDt, R.CheckNo, ISNULL(NULLIF(R.Payer, ''), P.FullName) AS Payer, T.Description AS PayType, R.ReceiptAmt
+    FROM ActARPayment R LEFT JOIN vACT_Profile P ON P.ProfileID = R.TrnPartyID
+    LEFT JOIN ActPayTypeList T ON T.ActPayTypeListID = R.ActPayTypeListID
+    WHERE R.ActBankTransactionID = @ActBankTransactionID AND R.EntityID = @EntityID
+    ORDER BY R.ActARPaymentID
+END
+GO
+
+-- A deposit into a bank account from a GL account (e.g. interest): the bank debited, the account credited.
+CREATE PROCEDURE sACT_MiscDeposit_Post
+    @EntityID int,
+    @TrnDt datetime,
+    @RefNo varchar(20),
+    @Bank_ActChartOfAcctID int,
+    @Amount money,
+    @Description varchar(20),
+    @GL_ActChartOfAcctID int,
+    @EmployeeID int,
+    @ActBranchID int,
+    @ActDivisionID int,
+    @ActDepartmentID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @rc int, @GLID int
+    CREATE TABLE #GL (ActChartOfAcctID int, Amount money, ActBranchID int, ActDivisionID int, ActDepartmentID int, Description varchar(255))
+    INSERT INTO #GL (ActChartOfAcctID, Amount, Description) VALUES (@Bank_ActChartOfAcctID, @Amount, @Description)
+    INSERT INTO #GL (ActChartOfAcctID, Amount, ActBranchID, ActDivisionID, ActDepartmentID, Description)
+    VALUES (@GL_ActChartOfAcctID, -@Amount, @ActBranchID, @ActDivisionID, @ActDepartmentID, @Description)
+    EXEC @rc = sACT_GL_Write @EntityID, 'MD', @TrnDt, @Description, @RefNo, @EmployeeID, 0, @GLID OUTPUT
+    IF @rc <> 0 RETURN 1
+    INSERT INTO ActBankTransaction (EntityID, Bank_ActChartOfAcctID, TrnTypeRef, TrnDt, RefNo, Description, Amount, ActGLTransactionID, EmployeeID)
+    VALUES (@EntityID, @Bank_ActChartOfAcctID, 'MD', @TrnDt, @RefNo, @Description, @Amount, @GLID, @EmployeeID)
+END
+GO
+
+-- A withdrawal from a bank account to a GL account (e.g. bank charges): the account debited, the bank credited.
+CREATE PROCEDURE sACT_MiscWithdrawal_Post
+    @EntityID int,
+    @TrnDt datetime,
+    @RefNo varchar(20),
+    @Bank_ActChartOfAcctID int,
+    @Amount money,
+    @Description varchar(20),
+    @GL_ActChartOfAcctID int,
+    @EmployeeID int,
+    @ActBranchID int,
+    @ActDivisionID int,
+    @ActDepartmentID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @rc int, @GLID int
+    CREATE TABLE #GL (ActChartOfAcctID int, Amount money, ActBranchID int, ActDivisionID int, ActDepartmentID int, Description varchar(255))
+    INSERT INTO #GL (ActChartOfAcctID, Amount, Description) VALUES (@Bank_ActChartOfAcctID, -@Amount, @Description)
+    INSERT INTO #GL (ActChartOfAcctID, Amount, ActBranchID, ActDivisionID, ActDepartmentID, Description)
+    VALUES (@GL_ActChartOfAcctID, @Amount, @ActBranchID, @ActDivisionID, @ActDepartmentID, @Description)
+    EXEC @rc = sACT_GL_Write @EntityID, 'MW', @TrnDt, @Description, @RefNo, @EmployeeID, 0, @GLID OUTPUT
+    IF @rc <> 0 RETURN 1
+    INSERT INTO ActBankTransaction (EntityID, Bank_ActChartOfAcctID, TrnTypeRef, TrnDt, RefNo, Description, Amount, ActGLTransactionID, EmployeeID)
+    VALUES (@EntityID, @Bank_ActChartOfAcctID, 'MW', @TrnDt, @RefNo, @Description, -@Amount, @GLID, @EmployeeID)
+END
+GO
+
+-- A transfer between two bank accounts: one posting and a bank transaction on each side.
+CREATE PROCEDURE sACT_MiscBankTransfer_Post
+    @EntityID int,
+    @TrnDt datetime,
+    @RefNo varchar(20),
+    @FromBank_ActChartOfAcctID int,
+    @Amount money,
+    @Description varchar(20),
+    @ToBank_ActChartOfAcctID int,
+    @EmployeeID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @rc int, @GLID int
+    CREATE TABLE #GL (ActChartOfAcctID int, Amount money, ActBranchID int, ActDivisionID int, ActDepartmentID int, Description varchar(255))
+    INSERT INTO #GL (ActChartOfAcctID, Amount, Description) VALUES (@FromBank_ActChartOfAcctID, -@Amount, @Description)
+    INSERT INTO #GL (ActChartOfAcctID, Amount, Description) VALUES (@ToBank_ActChartOfAcctID, @Amount, @Description)
+    EXEC @rc = sACT_GL_Write @EntityID, 'BT', @TrnDt, @Description, @RefNo, @EmployeeID, 0, @GLID OUTPUT
+    IF @rc <> 0 RETURN 1
+    INSERT INTO ActBankTransaction (EntityID, Bank_ActChartOfAcctID, TrnTypeRef, TrnDt, RefNo, Description, Amount, ActGLTransactionID, EmployeeID)
+    VALUES (@EntityID, @FromBank_ActChartOfAcctID, 'BT', @TrnDt, @RefNo, @Description, -@Amount, @GLID, @EmployeeID)
+    INSERT INTO ActBankTransaction (EntityID, Bank_ActChartOfAcctID, TrnTypeRef, TrnDt, RefNo, Description, Amount, ActGLTransactionID, EmployeeID)
+    VALUES (@EntityID, @ToBank_ActChartOfAcctID, 'BT', @TrnDt, @RefNo, @Description, @Amount, @GLID, @EmployeeID)
+END
+GO
+
+-- Unposts a miscellaneous deposit, withdrawal or transfer: its posting is reversed on @TrnDt and its
+-- bank transactions voided (with reversing bank transactions where a posted reconciliation cleared them).
+CREATE PROCEDURE sACT_MiscTransaction_Unpost
+    @EntityID int,
+    @OrigGLTransactionID int,
+    @EmployeeID int,
+    @TrnDt datetime
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @rc int, @GLID int
+    IF NOT EXISTS (SELECT 1 FROM ActGLTransaction WHERE ActGLTransactionID = @OrigGLTransactionID AND EntityID = @EntityID AND TrnTypeRef IN ('MD', 'MW', 'BT'))
+    BEGIN
+        RAISERROR('Transaction %d is not a miscellaneous bank transaction.', 16, 1, @OrigGLTransactionID)
+        RETURN 1
+    END
+    EXEC @rc = sACT_GL_Reverse @EntityID, @OrigGLTransactionID, @TrnDt, @EmployeeID, @GLID OUTPUT
+    IF @rc <> 0 RETURN 1
+    INSERT INTO ActBankTransaction (EntityID, Bank_ActChartOfAcctID, TrnTypeRef, TrnDt, RefNo, Description, Amount, ActGLTransactionID, VoidInd, EmployeeID)
+    SELECT B.EntityID, B.Bank_ActChartOfAcctID, B.TrnTypeRef, @TrnDt, B.RefNo, 'Reversal: ' + ISNULL(B.Description, ''), -B.Amount, @GLID,
+        CASE WHEN R.PostedInd = 1 THEN 0 ELSE 1 END, @EmployeeID
+    FROM ActBankTransaction B LEFT JOIN ActBankRec R ON R.ActBankRecID = B.ActBankRecID
+    WHERE B.ActGLTransactionID = @OrigGLTransactionID
+    UPDATE ActBankTransaction SET VoidInd = 1 WHERE ActGLTransactionID = @OrigGLTransactionID
+END
+GO
+
+-- A miscellaneous bank transaction: the bank side and the posting's other side (account and branch,
+-- division, department), and whether it was voided or reconciled.
+CREATE PROCEDURE sACT_frmBankTrn_SelMiscTrnDetails
+    @EntityID int,
+    @ActBankTransactionID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT B.ActBankTransactionID, B.TrnTypeRef, B.TrnDt, B.RefNo, B.Description, B.Amount, B.Bank_ActChartOfAcctID, A.AcctName AS BankAcctName,
+        B.ActGLTransactionID, D.ActChartOfAcctID AS GL_ActChartOfAcctID, G.AcctNo AS GLAcctNo, G.AcctName AS GLAcctName, D.ActBranchID,
+        D.ActDivisionID, D.ActDepartmentID, B.VoidInd, CAST(CASE WHEN R.PostedInd = 1 THEN 1 ELSE 0 END AS bit) AS ReconciledInd
+    FROM ActBankTransaction B
+    JOIN ActChartOfAcct A ON A.ActChartOfAcctID = B.Bank_ActChartOfAcctID
+    LEFT JOIN ActGLDetail D ON D.ActGLDetailID = (SELECT MIN(D2.ActGLDetailID) FROM ActGLDetail D2
+        WHERE D2.ActGLTransactionID = B.ActGLTransactionID AND D2.ActChartOfAcctID <> B.Bank_ActChartOfAcctID)
+    LEFT JOIN ActChartOfAcct G ON G.ActChartOfAcctID = D.ActChartOfAcctID
+    LEFT JOIN ActBankRec R ON R.ActBankRecID = B.ActBankRecID
+    WHERE B.ActBankTransactionID = @ActBankTransactionID AND B.EntityID = @EntityID
+END
+GO
+
+-- A direct advance: a client pays the agency a direct bill policy's premium (@Amount) and a fee, which
+-- the agency advances to the policy's company. Posts, in one transaction, the client's sale ('DA') of
+-- amount and fee (receivable against premium payable and fee income); unless @PymtNotReceivedInd, the
+-- client's receipt (@RcptDocID) applied to it (undeposited funds against receivable); and with
+-- @IssueCheckInd the check (@ChkDocID) to the company from @Bank_ActChartOfAcctID (premium payable
+-- against the bank). Refuses a check number already used on the bank account and a closed period.
+CREATE PROCEDURE sACT_DirectAdvance_Post
+    @EntityID int,
+    @ClientID int,
+    @PolTrackingID int,
+    @EmployeeID int,
+    @TrnDt datetime,
+    @Amount money,
+    @Fee money,
+    @Note varchar(50),
+    @PymtNotReceivedInd bit,
+    @RcptDocID varchar(20),
+    @ActPayTypeListID int,
+    @Deposit_ActChartOfAcctID int,
+    @ActInvMessageListID int,
+    @IssueCheckInd bit,
+    @ChkDocID varchar(20),
+    @PymtClassRef char(2),
+    @Bank_ActChartOfAcctID int,
+    @Memo varchar(100),
+    @ActARSaleID int OUTPUT,
+    @ActARPaymentID int OUTPUT
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @rc int, @GLID int, @Total money, @CompanyID int, @PolicyNo varchar(25), @AROpenID int, @APPaymentID int
+    SET @Total = @Amount + ISNULL(@Fee, 0)
+    SELECT @CompanyID = N.ProfileID, @PolicyNo = P.PolicyNo
+    FROM PolTracking T JOIN Policy P ON P.PolicyID = T.PolicyID LEFT JOIN CompanyNAIC N ON N.CompanyNAICID = P.CompanyNAICID
+    WHERE T.PolTrackingID = @PolTrackingID
+    IF @IssueCheckInd = 1 AND EXISTS (SELECT 1 FROM ActAPPayment WHERE EntityID = @EntityID AND Bank_ActChartOfAcctID = @Bank_ActChartOfAcctID AND CheckNo = @ChkDocID)
+    BEGIN
+        RAISERROR('Check number %s has already been used.', 16, 1, @ChkDocID)
+        RETURN 1
+    END
+    CREATE TABLE #GL (ActChartOfAcctID int, Amount money, ActBranchID int, ActDivisionID int, ActDepartmentID int, Description varchar(255))
+    INSERT INTO #GL (ActChartOfAcctID, Amount) VALUES (dbo.fACT_DefaultAcct(@EntityID, 1), @Total)
+    INSERT INTO #GL (ActChartOfAcctID, Amount) VALUES (dbo.fACT_DefaultAcct(@EntityID, 3), -@Amount)
+    INSERT INTO #GL (ActChartOfAcctID, Amount) VALUES (dbo.fACT_DefaultAcct(@EntityID, 11), -ISNULL(@Fee, 0))
+    IF ISNULL(@PymtNotReceivedInd, 0) = 0
+    BEGIN
+        INSERT INTO #GL (ActChartOfAcctID, Amount) VALUES (dbo.fACT_DefaultAcct(@EntityID, 7), @Total)
+        INSERT INTO #GL (ActChartOfAcctID, Amount) VALUES (dbo.fACT_DefaultAcct(@EntityID, 1), -@Total)
+    END
+    IF @IssueCheckInd = 1
+    BEGIN
+        INSERT INTO #GL (ActChartOfAcctID, Amount) VALUES (dbo.fACT_DefaultAcct(@EntityID, 3), @Amount)
+        INSERT INTO #GL (ActChartOfAcctID, Amount) VALUES (@Bank_ActChartOfAcctID, -@Amount)
+    END
+    EXEC @rc = sACT_GL_Write @EntityID, 'DA', @TrnDt, 'Direct advance', @PolicyNo, @EmployeeID, 0, @GLID OUTPUT
+    IF @rc <> 0 RETURN 1
+    INSERT INTO ActARSale (EntityID, InvTypeRef, ClientID, InvNo, TrnDt, DueDt, PostDt, Amount, CompanyID, PolTrackingID, InvMessageListID,
+        InvDescription, Note, ActGLTransactionID, EmployeeID, EnteredDt)
+    VALUES (@EntityID, 'DA', @ClientID, dbo.fACT_NextInvNo(@EntityID), @TrnDt, @TrnDt, @TrnDt, @Total, @CompanyID, NULLIF(@PolTrackingID, 0),
+        NULLIF(@ActInvMessageListID, 0), 'Direct advance ' + ISNULL(@PolicyNo, ''), @Note, @GLID, @EmployeeID, GETDATE())
+    SET @ActARSaleID = SCOPE_IDENTITY()
+    INSERT INTO ActARSaleDetail (ActARSaleID, PolTrackingID, CompanyID, Description, Amount, CommAmt)
+    VALUES (@ActARSaleID, NULLIF(@PolTrackingID, 0), @CompanyID, 'Premium', @Amount, 0)
+    IF ISNULL(@Fee, 0) <> 0
+        INSERT INTO ActARSaleDetail (ActARSaleID, Description, Amount, CommAmt) VALUES (@ActARSaleID, 'Fee', @Fee, 0)
+    INSERT INTO ActAROpen (EntityID, ClientID, TypeRef, ActARSaleID, InvNo, TrnDt, DueDt, Amount, Description, PolTrackingID, ActGLTransactionID, EmployeeID, EnteredDt)
+    SELECT @EntityID, @ClientID, 'IN', @ActARSaleID, InvNo, @TrnDt, @TrnDt, @Total, InvDescription, NULLIF(@PolTrackingID, 0), @GLID, @EmployeeID, GETDATE()
+    FROM ActARSale WHERE ActARSaleID = @ActARSaleID
+    SET @AROpenID = SCOPE_IDENTITY()
+    SET @ActARPaymentID = NULL
+    IF ISNULL(@PymtNotReceivedInd, 0) = 0
+    BEGIN
+        INSERT INTO ActARPayment (EntityID, TrnPartyID, TrnPartyType, CheckNo, TrnDt, ReceiptAmt, UnapplyAmt, Bank_ActChartOfAcctID, ActPayTypeListID,
+            Note, ActGLTransactionID, EmployeeID, EnteredDt)
+        VALUES (@EntityID, @ClientID, 'C', @RcptDocID, @TrnDt, @Total, 0, NULLIF(@Deposit_ActChartOfAcctID, 0), NULLIF(@ActPayTypeListID, 0),
+            @Note, @GLID, @EmployeeID, GETDATE())
+        SET @ActARPaymentID = SCOPE_IDENTITY()
+        INSERT INTO ActARApply (EntityID, ActAROpenID, ActARPaymentID, Amount, ApplyDt) VALUES (@EntityID, @AROpenID, @ActARPaymentID, @Total, @TrnDt)
+    END
+    IF @IssueCheckInd = 1
+    BEGIN
+        INSERT INTO ActAPPayment (EntityID, Bank_ActChartOfAcctID, CheckNo, TrnPartyID, TrnPartyType, TrnDt, CheckAmt, PymtClassRef, Payee, Memo,
+            BillMethodRef, ActGLTransactionID, EmployeeID, EnteredDt)
+        SELECT @EntityID, @Bank_ActChartOfAcctID, @ChkDocID, @CompanyID, 'I', @TrnDt, @Amount, @PymtClassRef, FullName, @Memo, 'DB', @GLID, @EmployeeID, GETDATE()
+        FROM (SELECT 1 AS One) X LEFT JOIN vACT_Profile P ON P.ProfileID = @CompanyID
+        SET @APPaymentID = SCOPE_IDENTITY()
+        INSERT INTO ActBankTransaction (EntityID, Bank_ActChartOfAcctID, TrnTypeRef, TrnDt, RefNo, Description, Amount, ActGLTransactionID, EmployeeID)
+        VALUES (@EntityID, @Bank_ActChartOfAcctID, 'CK', @TrnDt, @ChkDocID, 'Direct advance ' + ISNULL(@PolicyNo, ''), -@Amount, @GLID, @EmployeeID)
+        UPDATE ActAPPayment SET ActBankTransactionID = SCOPE_IDENTITY() WHERE ActAPPaymentID = @APPaymentID
+    END
 END
 GO

@@ -141,6 +141,14 @@ Public Class AccountingTests
             Return {clsBag.GetLong(), clsBag.GetLong()}
         End Function
 
+        ''' <summary>Puts in a client's receipt (as part two's receipt entry would) and returns its ID.</summary>
+        Public Function Receipt(ByVal iClientID As Integer, ByVal sCheckNo As String, ByVal dAmount As Decimal, Optional ByVal dUnapplied As Decimal = 0D) As Integer
+            Execute("INSERT INTO ActARPayment (EntityID, TrnPartyID, TrnPartyType, CheckNo, TrnDt, ReceiptAmt, UnapplyAmt, EnteredDt) " & _
+                "VALUES (@EntityID, @Client, 'C', @CheckNo, '2024-03-01', @Amount, @Unapplied, GETDATE())", _
+                "@Client", iClientID, "@CheckNo", sCheckNo, "@Amount", dAmount, "@Unapplied", dUnapplied)
+            Return CInt(Value("SELECT MAX(ActARPaymentID) FROM ActARPayment WHERE EntityID = @EntityID"))
+        End Function
+
         ''' <summary>Adds a profile of the class and returns its ID.</summary>
         Public Function Profile(ByVal iProfileClassID As Integer, ByVal sName As String) As Integer
             Execute("INSERT INTO Profile (ProfileClassID, Name, EntityID) VALUES (@Class, @Name, @EntityID)", "@Class", iProfileClassID, "@Name", sName)
@@ -435,6 +443,99 @@ Public Class AccountingTests
         clsAcct.Invoice(iClient, "", #2/15/2024#, 75D, Grid({"", "", "", "other", 75, 0, 0}))
 
         Assert.Equal({"1", "2"}, clsAcct.Sets(13, iaFirst(1))(0).Select(Function(r) CStr(r("InvNo"))))
+    End Sub
+
+#End Region
+
+#Region " Receipts and deposits "
+
+    <Fact>
+    Public Sub DepositTakesReceiptsToTheBankPrintsItsSlipAndIsUnposted()
+        Dim clsAcct As New CAcct(mclsServer, 1020)
+        Dim clsLedger As Dictionary(Of String, Integer) = clsAcct.Ledger()
+        Dim iClient As Integer = clsAcct.Profile(1, "Client 1020")
+        Dim iFirst As Integer = clsAcct.Receipt(iClient, "chk 11", 150D), iSecond As Integer = clsAcct.Receipt(iClient, "chk 12", 75.5D)
+
+        Dim iDeposit As Integer = clsAcct.Bag(52, clsLedger("Bank"), #3/2/2024#, Grid({iFirst}, {iSecond})).GetLong()
+        Assert.Equal({225.5D, -225.5D}, {clsAcct.Balance(clsLedger("Bank")), clsAcct.Balance(clsLedger("Undeposited"))})
+        Dim clsSlip As List(Of List(Of Dictionary(Of String, Object))) = clsAcct.Sets(3, iDeposit)
+        Assert.Equal({"225.5", "2", "Checking"}, {Amt(clsSlip(0)(0)("Amount")), CStr(clsSlip(0)(0)("ReceiptCount")), CStr(clsSlip(0)(0)("AcctName"))})
+        Assert.Equal({"chk 11", "chk 12"}, clsSlip(1).Select(Function(r) CStr(r("CheckNo"))))
+        Assert.Contains("Failed to Post Deposit", clsAcct.Fails(52, clsLedger("Bank"), #3/2/2024#, Grid({iFirst})))
+
+        clsAcct.Bag(53, iDeposit)
+        Assert.Equal(0D, clsAcct.Balance(clsLedger("Bank")))
+        Assert.True(clsAcct.Bag(52, clsLedger("Bank"), #3/3/2024#, Grid({iFirst})).GetLong() > iDeposit)
+        Assert.Equal(150D, clsAcct.Balance(clsLedger("Bank")))
+    End Sub
+
+    <Fact>
+    Public Sub ReceiptIsShownAndPrintedWithWhatItPaid()
+        Dim clsAcct As New CAcct(mclsServer, 1021)
+        clsAcct.Ledger()
+        Dim iClient As Integer = clsAcct.Profile(1, "Client 1021")
+        Dim iaPaid As Integer() = clsAcct.Invoice(iClient, "", #2/1/2024#, 400D, Grid({"", "", "", "Auto", 400, 0, 0}))
+        Dim iaOpen As Integer() = clsAcct.Invoice(iClient, "", #2/2/2024#, 90D, Grid({"", "", "", "Fee", 90, 0, 0}))
+        Dim iReceipt As Integer = clsAcct.Receipt(iClient, "chk 21", 250D)
+        clsAcct.Execute("INSERT INTO ActARApply (EntityID, ActAROpenID, ActARPaymentID, Amount, ApplyDt) VALUES (@EntityID, @Open, @Receipt, 250, '2024-03-01')", _
+            "@Open", iaPaid(0), "@Receipt", iReceipt)
+
+        Dim clsNew As List(Of List(Of Dictionary(Of String, Object))) = clsAcct.Sets(23, "C", iClient, Grid({iaOpen(0)}))
+        Assert.Equal("Client 1021", clsNew(0).Single()("PartyName"))
+        Assert.Equal({"150:0", "90:90"}, clsNew(1).Select(Function(r) Amt(r("Balance")) & ":" & Amt(r("ApplyAmt"))))
+
+        Dim clsDetails As List(Of List(Of Dictionary(Of String, Object))) = clsAcct.Sets(21, "C", iClient, iReceipt, 0)
+        Assert.Equal("chk 21", clsDetails(0).Single()("CheckNo"))
+        Assert.Equal({"250:150"}, clsDetails(1).Select(Function(r) Amt(r("AppliedAmt")) & ":" & Amt(r("Balance"))))
+
+        Dim clsPrint As List(Of List(Of Dictionary(Of String, Object))) = clsAcct.Sets(2, iReceipt)
+        Assert.Equal({"Client 1021", "250"}, {CStr(clsPrint(0)(0)("Payer")), Amt(clsPrint(0)(0)("ReceiptAmt"))})
+        Assert.Equal("1", clsPrint(1).Single()("InvNo"))
+    End Sub
+
+    <Fact>
+    Public Sub MiscellaneousBankTransactionsPostAndUnpost()
+        Dim clsAcct As New CAcct(mclsServer, 1022)
+        Dim iBank As Integer = clsAcct.Account(1010, "Checking", "BK"), iSavings As Integer = clsAcct.Account(1020, "Savings", "BK")
+        Dim iInterest As Integer = clsAcct.Account(4500, "Interest", "IN"), iCharges As Integer = clsAcct.Account(6500, "Bank charges", "EX")
+
+        clsAcct.Bag(42, #3/5/2024#, "INT", iBank, 100D, "Interest", iInterest, 0, 0, 0)
+        clsAcct.Bag(43, #3/6/2024#, "FEE", iBank, 30D, "Service charge", iCharges, 0, 0, 0)
+        clsAcct.Bag(44, #3/7/2024#, "TRF", iBank, 50D, "To savings", iSavings)
+        Assert.Equal({20D, 50D, -100D, 30D}, {clsAcct.Balance(iBank), clsAcct.Balance(iSavings), clsAcct.Balance(iInterest), clsAcct.Balance(iCharges)})
+
+        Dim iDeposit As Integer = CInt(clsAcct.Value("SELECT ActBankTransactionID FROM ActBankTransaction WHERE EntityID = @EntityID AND TrnTypeRef = 'MD'"))
+        Dim clsDetails As Dictionary(Of String, Object) = clsAcct.Rows(88, iDeposit).Single()
+        Assert.Equal({"Interest", "INT", "100"}, {CStr(clsDetails("GLAcctName")), CStr(clsDetails("RefNo")), Amt(clsDetails("Amount"))})
+
+        clsAcct.Bag(45, CInt(clsDetails("ActGLTransactionID")), #3/8/2024#)
+        Assert.Equal({-80D, 0D}, {clsAcct.Balance(iBank), clsAcct.Balance(iInterest)})
+        Assert.True(CBool(clsAcct.Rows(88, iDeposit).Single()("VoidInd")))
+        Assert.Contains("Failed to UnPost a Miscellaneous Transaction", clsAcct.Fails(45, CInt(clsDetails("ActGLTransactionID")), #3/8/2024#))
+    End Sub
+
+    <Fact>
+    Public Sub DirectAdvanceSellsReceivesAndAdvancesThePremiumToTheCompany()
+        Dim clsAcct As New CAcct(mclsServer, 1023)
+        Dim clsLedger As Dictionary(Of String, Integer) = clsAcct.Ledger()
+        Dim iClient As Integer = clsAcct.Profile(1, "Client 1023"), iCompany As Integer = clsAcct.Profile(13, "Mutual 1023")
+        clsAcct.Execute("INSERT INTO CompanyNAIC (ProfileID, NAICCode) VALUES (@ProfileID, '1023')", "@ProfileID", iCompany)
+        clsAcct.Execute("INSERT INTO Policy (Client_ProfileID, CompanyNAICID, PolicyNo) SELECT @Client, CompanyNAICID, 'P-1023' FROM CompanyNAIC WHERE NAICCode = '1023'", "@Client", iClient)
+        clsAcct.Execute("INSERT INTO PolTracking (PolicyID, TrnTS) SELECT PolicyID, GETDATE() FROM Policy WHERE PolicyNo = 'P-1023'")
+        Dim iPolTracking As Integer = CInt(clsAcct.Value("SELECT PolTrackingID FROM PolTracking T JOIN Policy P ON P.PolicyID = T.PolicyID WHERE P.PolicyNo = 'P-1023'"))
+
+        Dim clsBag As CRPCBag = clsAcct.Bag(57, iClient, iPolTracking, #3/9/2024#, 500D, 25D, "advance", False, "rcpt 1", 0, clsLedger("Bank"), 0, _
+            True, "3001", "DB", clsLedger("Bank"), "premium")
+        Dim iReceipt As Integer = clsBag.GetLong(), iSale As Integer = clsBag.GetLong()
+
+        Assert.Equal({0D, 0D, -25D, 525D, -500D}, {clsAcct.Balance(clsLedger("Receivable")), clsAcct.Balance(clsLedger("PremiumPayable")), _
+            clsAcct.Balance(clsLedger("Fees")), clsAcct.Balance(clsLedger("Undeposited")), clsAcct.Balance(clsLedger("Bank"))})
+        Assert.Equal("Mutual 1023", clsAcct.Value("SELECT Payee FROM ActAPPayment WHERE EntityID = @EntityID AND CheckNo = '3001'"))
+        Assert.Equal({"525:0"}, clsAcct.Sets(12, iSale)(0).Select(Function(r) Amt(r("Amount")) & ":" & Amt(r("Balance"))))
+        Assert.Equal(525D, CDec(clsAcct.Sets(21, "C", iClient, iReceipt, 0)(0).Single()("ReceiptAmt")))
+
+        Assert.Contains("Failed to Post a Direct Advance", clsAcct.Fails(57, iClient, iPolTracking, #3/9/2024#, 100D, 0D, "", True, "", 0, 0, 0, _
+            True, "3001", "DB", clsLedger("Bank"), ""))
     End Sub
 
 #End Region
