@@ -2466,3 +2466,573 @@ BEGIN
     END
 END
 GO
+
+-- ===== Checks, vendor bills, repeating bills and notes payable (CAccounting.3, .5, .6, .7, .8, .11) =====
+
+-- Whether a check number is already used on a bank account.
+CREATE FUNCTION dbo.fACT_CheckNoUsed (@EntityID int, @Bank_ActChartOfAcctID int, @CheckNo varchar(20)) RETURNS bit
+AS
+BEGIN
+    DECLARE @Used bit
+    SET @Used = 0
+    IF EXISTS (SELECT 1 FROM ActAPPayment WHERE EntityID = @EntityID AND Bank_ActChartOfAcctID = @Bank_ActChartOfAcctID AND CheckNo = @CheckNo)
+        SET @Used = 1
+    RETURN @Used
+END
+GO
+
+CREATE PROCEDURE sACT_HasCheckNumberAlreadyBeenUsed
+    @EntityID int,
+    @Bank_ActChartOfAcctID int,
+    @CheckNo varchar(20),
+    @Result bit OUTPUT
+AS
+BEGIN
+    SET NOCOUNT ON
+    SET @Result = dbo.fACT_CheckNoUsed(@EntityID, @Bank_ActChartOfAcctID, @CheckNo)
+END
+GO
+
+-- Adds a check from a bank account to a party (@TrnPartyType). It pays the bills of @GridData1 (C1
+-- ActAPOpenID, C2 Amount) and is distributed to the MVR, Misc, DBill and OI slots and to the lines of
+-- @GridData2 (C1 ActChartOfAcctID, C2 Amount, C3 ActBranchID, C4 ActDivisionID, C5 ActDepartmentID,
+-- C6 Description); the rest goes to the party's control account (client: receivable, vendor: payable,
+-- company: premium payable, employee: producer commission payable, else miscellaneous expense). The
+-- bank is credited with the check amount and its next check number moves on. An empty @CheckNo takes
+-- the bank's next number; a number already used is refused, or with @Resequence replaced by the next
+-- free one. A closed period is refused.
+CREATE PROCEDURE sACT_Check_Add
+    @EntityID int,
+    @EmployeeID int,
+    @CheckNo varchar(20),
+    @TrnPartyID int,
+    @TrnPartyType char(1),
+    @TrnDt datetime,
+    @CheckAmt money,
+    @Bank_ActChartOfAcctID int,
+    @PymtClassRefID int,
+    @MVR_ActChartOfAcctID int,
+    @MVRAmt money,
+    @MVR_ActBranchID int,
+    @MVR_ActDivisionID int,
+    @MVR_ActDepartmentID int,
+    @Misc_ActChartOfAcctID int,
+    @MiscAmt money,
+    @Misc_ActBranchID int,
+    @Misc_ActDivisionID int,
+    @Misc_ActDepartmentID int,
+    @Payee varchar(100),
+    @AltAddress varchar(255),
+    @Memo varchar(100),
+    @Note varchar(500),
+    @BillMethodRef char(2),
+    @DBill_ActChartOfAcctID int,
+    @DBillAmt money,
+    @DBill_ActBranchID int,
+    @DBill_ActDivisionID int,
+    @DBill_ActDepartmentID int,
+    @OI_ActChartOfAcctID int,
+    @OIAmt money,
+    @OI_ActBranchID int,
+    @OI_ActDivisionID int,
+    @OI_ActDepartmentID int,
+    @GridData1 text,
+    @GridData2 text,
+    @FromReconciliation bit,
+    @Resequence bit,
+    @ActAPPaymentID int OUTPUT
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @rc int, @GLID int, @Next int, @Rest money
+    SELECT @Next = ISNULL(NextChkNo, 1) FROM ActChartOfAcct WHERE ActChartOfAcctID = @Bank_ActChartOfAcctID AND EntityID = @EntityID
+    IF @Next IS NULL
+    BEGIN
+        RAISERROR('Bank account %d was not found.', 16, 1, @Bank_ActChartOfAcctID)
+        RETURN 1
+    END
+    SET @CheckNo = NULLIF(LTRIM(RTRIM(@CheckNo)), '')
+    IF @CheckNo IS NOT NULL AND dbo.fACT_CheckNoUsed(@EntityID, @Bank_ActChartOfAcctID, @CheckNo) = 1 AND ISNULL(@Resequence, 0) = 0
+    BEGIN
+        RAISERROR('Check number %s has already been used.', 16, 1, @CheckNo)
+        RETURN 1
+    END
+    IF @CheckNo IS NULL OR dbo.fACT_CheckNoUsed(@EntityID, @Bank_ActChartOfAcctID, @CheckNo) = 1
+    BEGIN
+        WHILE dbo.fACT_CheckNoUsed(@EntityID, @Bank_ActChartOfAcctID, CAST(@Next AS varchar(20))) = 1 SET @Next = @Next + 1
+        SET @CheckNo = CAST(@Next AS varchar(20))
+    END
+    CREATE TABLE #Grid1 (RowNo int, C1 varchar(255), C2 varchar(255), C3 varchar(255), C4 varchar(255), C5 varchar(255), C6 varchar(255), C7 varchar(255), C8 varchar(255), C9 varchar(255), C10 varchar(255))
+    INSERT INTO #Grid1 EXEC sACT_GridRows @GridData1
+    CREATE TABLE #Grid2 (RowNo int, C1 varchar(255), C2 varchar(255), C3 varchar(255), C4 varchar(255), C5 varchar(255), C6 varchar(255), C7 varchar(255), C8 varchar(255), C9 varchar(255), C10 varchar(255))
+    INSERT INTO #Grid2 EXEC sACT_GridRows @GridData2
+    CREATE TABLE #GL (ActChartOfAcctID int, Amount money, ActBranchID int, ActDivisionID int, ActDepartmentID int, Description varchar(255))
+    INSERT INTO #GL (ActChartOfAcctID, Amount) VALUES (@Bank_ActChartOfAcctID, -@CheckAmt)
+    INSERT INTO #GL (ActChartOfAcctID, Amount) SELECT dbo.fACT_DefaultAcct(@EntityID, 2), ISNULL(SUM(CAST(C2 AS money)), 0) FROM #Grid1
+    INSERT INTO #GL VALUES (@MVR_ActChartOfAcctID, @MVRAmt, @MVR_ActBranchID, @MVR_ActDivisionID, @MVR_ActDepartmentID, 'MVR')
+    INSERT INTO #GL VALUES (@Misc_ActChartOfAcctID, @MiscAmt, @Misc_ActBranchID, @Misc_ActDivisionID, @Misc_ActDepartmentID, 'Miscellaneous')
+    INSERT INTO #GL VALUES (@DBill_ActChartOfAcctID, @DBillAmt, @DBill_ActBranchID, @DBill_ActDivisionID, @DBill_ActDepartmentID, 'Direct bill')
+    INSERT INTO #GL VALUES (@OI_ActChartOfAcctID, @OIAmt, @OI_ActBranchID, @OI_ActDivisionID, @OI_ActDepartmentID, 'Other')
+    INSERT INTO #GL SELECT CAST(C1 AS int), CAST(C2 AS money), CAST(C3 AS int), CAST(C4 AS int), CAST(C5 AS int), C6 FROM #Grid2
+    SELECT @Rest = -SUM(ISNULL(Amount, 0)) FROM #GL
+    INSERT INTO #GL (ActChartOfAcctID, Amount) VALUES (dbo.fACT_DefaultAcct(@EntityID,
+        CASE @TrnPartyType WHEN 'C' THEN 1 WHEN 'V' THEN 2 WHEN 'I' THEN 3 WHEN 'E' THEN 5 ELSE 13 END), @Rest)
+    EXEC @rc = sACT_GL_Write @EntityID, 'CK', @TrnDt, @Payee, @CheckNo, @EmployeeID, 0, @GLID OUTPUT
+    IF @rc <> 0 RETURN 1
+    INSERT INTO ActAPPayment (EntityID, Bank_ActChartOfAcctID, CheckNo, TrnPartyID, TrnPartyType, TrnDt, CheckAmt, PymtClassRefID,
+        MVR_ActChartOfAcctID, MVRAmt, MVR_ActBranchID, MVR_ActDivisionID, MVR_ActDepartmentID, Misc_ActChartOfAcctID, MiscAmt, Misc_ActBranchID,
+        Misc_ActDivisionID, Misc_ActDepartmentID, Payee, AltAddress, Memo, Note, BillMethodRef, DBill_ActChartOfAcctID, DBillAmt, DBill_ActBranchID,
+        DBill_ActDivisionID, DBill_ActDepartmentID, OI_ActChartOfAcctID, OIAmt, OI_ActBranchID, OI_ActDivisionID, OI_ActDepartmentID,
+        FromReconciliationInd, ActGLTransactionID, EmployeeID, EnteredDt)
+    VALUES (@EntityID, @Bank_ActChartOfAcctID, @CheckNo, NULLIF(@TrnPartyID, 0), @TrnPartyType, @TrnDt, @CheckAmt, NULLIF(@PymtClassRefID, 0),
+        NULLIF(@MVR_ActChartOfAcctID, 0), @MVRAmt, NULLIF(@MVR_ActBranchID, 0), NULLIF(@MVR_ActDivisionID, 0), NULLIF(@MVR_ActDepartmentID, 0),
+        NULLIF(@Misc_ActChartOfAcctID, 0), @MiscAmt, NULLIF(@Misc_ActBranchID, 0), NULLIF(@Misc_ActDivisionID, 0), NULLIF(@Misc_ActDepartmentID, 0),
+        @Payee, @AltAddress, @Memo, @Note, @BillMethodRef, NULLIF(@DBill_ActChartOfAcctID, 0), @DBillAmt, NULLIF(@DBill_ActBranchID, 0),
+        NULLIF(@DBill_ActDivisionID, 0), NULLIF(@DBill_ActDepartmentID, 0), NULLIF(@OI_ActChartOfAcctID, 0), @OIAmt, NULLIF(@OI_ActBranchID, 0),
+        NULLIF(@OI_ActDivisionID, 0), NULLIF(@OI_ActDepartmentID, 0), ISNULL(@FromReconciliation, 0), @GLID, @EmployeeID, GETDATE())
+    SET @ActAPPaymentID = SCOPE_IDENTITY()
+    INSERT INTO ActAPApply (ActAPPaymentID, ActAPOpenID, Amount)
+    SELECT @ActAPPaymentID, CAST(C1 AS int), CAST(ISNULL(C2, '0') AS money) FROM #Grid1 WHERE C1 IS NOT NULL
+    INSERT INTO ActAPPaymentDetail (ActAPPaymentID, ActChartOfAcctID, Amount, ActBranchID, ActDivisionID, ActDepartmentID, Description)
+    SELECT @ActAPPaymentID, CAST(C1 AS int), CAST(ISNULL(C2, '0') AS money), CAST(C3 AS int), CAST(C4 AS int), CAST(C5 AS int), C6 FROM #Grid2
+    INSERT INTO ActBankTransaction (EntityID, Bank_ActChartOfAcctID, TrnTypeRef, TrnDt, RefNo, Description, Amount, ActGLTransactionID, EmployeeID)
+    VALUES (@EntityID, @Bank_ActChartOfAcctID, 'CK', @TrnDt, @CheckNo, @Payee, -@CheckAmt, @GLID, @EmployeeID)
+    UPDATE ActAPPayment SET ActBankTransactionID = SCOPE_IDENTITY() WHERE ActAPPaymentID = @ActAPPaymentID
+    IF ISNUMERIC(@CheckNo) = 1 AND CHARINDEX('.', @CheckNo) = 0
+        UPDATE ActChartOfAcct SET NextChkNo = CAST(@CheckNo AS int) + 1
+        WHERE ActChartOfAcctID = @Bank_ActChartOfAcctID AND ISNULL(NextChkNo, 0) <= CAST(@CheckNo AS int)
+END
+GO
+
+-- A new check to a party: the payee with its address and the bank account of the 'Checks' process with
+-- its next number, and the amount (@FromRecAmount from a reconciliation, an employee's gross less the
+-- template's withholdings, else what is preselected); then what it can pay: a vendor's unpaid bills, a
+-- client's unapplied credits, a company's agency bill premium (@CompanyType 'AB'), or the withholding
+-- lines of the employee's check template @ActAEListID. Items whose IDs are in @RecData (C1) are paid in full.
+CREATE PROCEDURE sACT_frmCheck_NewCheckDetails
+    @EntityID int,
+    @TrnPartyType char(1),
+    @TrnPartyID int,
+    @CompanyType varchar(2),
+    @EmployeeGrossAmt money,
+    @ActAEListID int,
+    @RecData varchar(8000),
+    @FromReconciliation bit,
+    @FromRecAmount money
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @Bank int, @Amount money
+    CREATE TABLE #Grid (RowNo int, C1 varchar(255), C2 varchar(255), C3 varchar(255), C4 varchar(255), C5 varchar(255), C6 varchar(255), C7 varchar(255), C8 varchar(255), C9 varchar(255), C10 varchar(255))
+    INSERT INTO #Grid EXEC sACT_GridRows @RecData
+    CREATE TABLE #Items (ItemID int, Reference varchar(50), TrnDt datetime, DueDt datetime, Description varchar(255), ItemAmt money, Balance money,
+        PayAmt money, ActChartOfAcctID int, PromptInd bit)
+    IF @TrnPartyType = 'V'
+        INSERT INTO #Items (ItemID, Reference, TrnDt, DueDt, Description, ItemAmt, Balance)
+        SELECT ActAPOpenID, InvNo, TrnDt, DueDt, Description, BillAmt, dbo.fACT_APOpenBalance(ActAPOpenID) FROM ActAPOpen
+        WHERE EntityID = @EntityID AND VendorID = @TrnPartyID AND dbo.fACT_APOpenBalance(ActAPOpenID) <> 0
+    ELSE IF @TrnPartyType = 'C'
+        INSERT INTO #Items (ItemID, Reference, TrnDt, Description, ItemAmt, Balance)
+        SELECT ActARPaymentID, CheckNo, TrnDt, Note, ReceiptAmt, UnapplyAmt FROM ActARPayment
+        WHERE EntityID = @EntityID AND TrnPartyType = 'C' AND TrnPartyID = @TrnPartyID AND UnapplyAmt > 0 AND NSFInd = 0
+    ELSE IF @TrnPartyType = 'I' AND @CompanyType = 'AB'
+        INSERT INTO #Items (ItemID, Reference, TrnDt, DueDt, Description, ItemAmt, Balance)
+        SELECT D.ActARSaleDetailID, S.InvNo, S.TrnDt, S.DueDt, D.Description, D.Amount, D.Amount - ISNULL(D.CommAmt, 0)
+        FROM ActARSaleDetail D JOIN ActARSale S ON S.ActARSaleID = D.ActARSaleID
+        WHERE S.EntityID = @EntityID AND D.CompanyID = @TrnPartyID AND S.InvTypeRef = 'IN' AND D.ACRecPostGrp IS NULL
+    ELSE IF @TrnPartyType = 'E'
+        INSERT INTO #Items (ItemID, Description, ActChartOfAcctID, PromptInd, Balance)
+        SELECT D.ActAEDetailID, D.Description, D.ActChartOfAcctID, D.PromptInd,
+            -CASE WHEN ISNULL(D.Pct, 0) <> 0 THEN ROUND(ISNULL(@EmployeeGrossAmt, 0) * D.Pct / 100, 2) ELSE ISNULL(D.Amount, 0) END
+        FROM ActAEDetail D JOIN ActAEList L ON L.ActAEListID = D.ActAEListID
+        WHERE L.ActAEListID = @ActAEListID AND L.EntityID = @EntityID
+    UPDATE #Items SET PayAmt = CASE WHEN @TrnPartyType = 'E' OR ItemID IN (SELECT CAST(C1 AS int) FROM #Grid) THEN Balance ELSE 0 END
+    SET @Amount = CASE WHEN @FromReconciliation = 1 THEN @FromRecAmount
+        WHEN @TrnPartyType = 'E' THEN ISNULL(@EmployeeGrossAmt, 0) + ISNULL((SELECT SUM(PayAmt) FROM #Items), 0)
+        ELSE ISNULL((SELECT SUM(PayAmt) FROM #Items), 0) END
+    SELECT @Bank = Bank_ActChartOfAcctID FROM ActDefaultBankAcct WHERE EntityID = @EntityID AND Process = 'Checks'
+    SELECT @TrnPartyType AS TrnPartyType, @TrnPartyID AS TrnPartyID, P.FullName AS Payee, A.Addr1, A.Addr2, A.City, A.State, A.ZipCode,
+        @Bank AS Bank_ActChartOfAcctID, B.AcctName AS BankAcctName, B.NextChkNo, CAST(@Amount AS money) AS CheckAmt
+    FROM (SELECT 1 AS One) X
+    LEFT JOIN vACT_Profile P ON P.ProfileID = @TrnPartyID AND @TrnPartyType <> 'E'
+    LEFT JOIN vACT_ProfileAddress A ON A.ProfileID = P.ProfileID
+    LEFT JOIN ActChartOfAcct B ON B.ActChartOfAcctID = @Bank
+    SELECT ItemID, Reference, TrnDt, DueDt, Description, ActChartOfAcctID, PromptInd, CAST(ItemAmt AS money) AS ItemAmt,
+        CAST(Balance AS money) AS Balance, CAST(PayAmt AS money) AS PayAmt
+    FROM #Items ORDER BY DueDt, TrnDt, ItemID
+END
+GO
+
+-- A check: the check with its payee, bank and whether a posted reconciliation cleared it; the bills it
+-- paid; its own distribution lines; and the lines of its posting (@ActGLTransactionID, or its own when 0).
+CREATE PROCEDURE sACT_frmCheck_LoadCheckDetails
+    @EntityID int,
+    @TrnPartyType char(1),
+    @TrnPartyID int,
+    @ActAPPaymentID int,
+    @ActGLTransactionID int,
+    @BilMethodRef varchar(2)
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT C.ActAPPaymentID, C.CheckNo, C.TrnPartyType, C.TrnPartyID, ISNULL(NULLIF(C.Payee, ''), P.FullName) AS Payee, C.TrnDt, C.CheckAmt,
+        C.Bank_ActChartOfAcctID, A.AcctName AS BankAcctName, C.PymtClassRefID, C.MVR_ActChartOfAcctID, C.MVRAmt, C.Misc_ActChartOfAcctID,
+        C.MiscAmt, C.DBill_ActChartOfAcctID, C.DBillAmt, C.OI_ActChartOfAcctID, C.OIAmt, C.AltAddress, C.Memo, C.Note, C.BillMethodRef,
+        C.PrintedInd, C.VoidInd, C.VoidDt, C.ActGLTransactionID, CAST(CASE WHEN R.PostedInd = 1 THEN 1 ELSE 0 END AS bit) AS ReconciledInd
+    FROM ActAPPayment C
+    JOIN ActChartOfAcct A ON A.ActChartOfAcctID = C.Bank_ActChartOfAcctID
+    LEFT JOIN vACT_Profile P ON P.ProfileID = C.TrnPartyID
+    LEFT JOIN ActBankTransaction B ON B.ActBankTransactionID = C.ActBankTransactionID
+    LEFT JOIN ActBankRec R ON R.ActBankRecID = B.ActBankRecID
+    WHERE C.ActAPPaymentID = @ActAPPaymentID AND C.EntityID = @EntityID
+    SELECT Y.ActAPApplyID, Y.ActAPOpenID, O.InvNo, O.Description, O.BillAmt, Y.Amount AS PaidAmt, CAST(dbo.fACT_APOpenBalance(O.ActAPOpenID) AS money) AS Balance
+    FROM ActAPApply Y JOIN ActAPOpen O ON O.ActAPOpenID = Y.ActAPOpenID
+    WHERE Y.ActAPPaymentID = @ActAPPaymentID AND O.EntityID = @EntityID
+    ORDER BY Y.ActAPApplyID
+    SELECT D.ActAPPaymentDetailID, D.ActChartOfAcctID, A.AcctNo, A.AcctName, D.Amount, D.ActBranchID, D.ActDivisionID, D.ActDepartmentID, D.Description
+    FROM ActAPPaymentDetail D JOIN ActChartOfAcct A ON A.ActChartOfAcctID = D.ActChartOfAcctID
+    WHERE D.ActAPPaymentID = @ActAPPaymentID AND A.EntityID = @EntityID
+    ORDER BY D.ActAPPaymentDetailID
+    SELECT D.ActGLDetailID, D.ActChartOfAcctID, A.AcctNo, A.AcctName, D.Amount, D.Description
+    FROM ActGLDetail D JOIN ActChartOfAcct A ON A.ActChartOfAcctID = D.ActChartOfAcctID
+    WHERE A.EntityID = @EntityID AND D.ActGLTransactionID = CASE WHEN ISNULL(@ActGLTransactionID, 0) = 0
+        THEN (SELECT C.ActGLTransactionID FROM ActAPPayment C WHERE C.ActAPPaymentID = @ActAPPaymentID) ELSE @ActGLTransactionID END
+    ORDER BY D.ActGLDetailID
+END
+GO
+
+-- A check to print: the check with payee and address (its alternate address, else the party's), the
+-- agency, the bank and the print preferences the client sent; then its stub (the bills it paid and its
+-- distribution lines).
+CREATE PROCEDURE sRPT_Check
+    @EntityID int,
+    @ActAPPaymentID int,
+    @UserPref1 int,
+    @UserPref2 int,
+    @UserPref3 int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT C.ActAPPaymentID, C.CheckNo, C.TrnDt, C.CheckAmt, ISNULL(NULLIF(C.Payee, ''), P.FullName) AS Payee,
+        CASE WHEN ISNULL(C.AltAddress, '') <> '' THEN C.AltAddress
+            ELSE ISNULL(PA.Addr1, '') + ISNULL(CHAR(13) + PA.Addr2, '') + ISNULL(CHAR(13) + PA.City + ', ' + PA.State + ' ' + PA.ZipCode, '') END AS PayeeAddress,
+        C.Memo, G.FullName AS AgencyName, GA.Addr1 AS AgencyAddr1, GA.City AS AgencyCity, GA.State AS AgencyState, GA.ZipCode AS AgencyZipCode,
+        K.FullName AS BankName, A.BankAcctNo, A.TransitNo, A.AcctName AS BankAcctName, C.VoidInd,
+        @UserPref1 AS UserPref1, @UserPref2 AS UserPref2, @UserPref3 AS UserPref3
+    FROM ActAPPayment C
+    JOIN ActChartOfAcct A ON A.ActChartOfAcctID = C.Bank_ActChartOfAcctID
+    LEFT JOIN vACT_Profile K ON K.ProfileID = A.BankID
+    LEFT JOIN vACT_Profile P ON P.ProfileID = C.TrnPartyID
+    LEFT JOIN vACT_ProfileAddress PA ON PA.ProfileID = C.TrnPartyID
+    LEFT JOIN Entity N ON N.EntityID = C.EntityID
+    LEFT JOIN vACT_Profile G ON G.ProfileID = N.ProfileID
+    LEFT JOIN vACT_ProfileAddress GA ON GA.ProfileID = N.ProfileID
+    WHERE C.ActAPPaymentID = @ActAPPaymentID AND C.EntityID = @EntityID
+    SELECT O.InvNo AS Reference, O.Description, Y.Amount
+    FROM ActAPApply Y JOIN ActAPOpen O ON O.ActAPOpenID = Y.ActAPOpenID
+    WHERE Y.ActAPPaymentID = @ActAPPaymentID AND O.EntityID = @EntityID
+    UNION ALL
+    SELECT CAST(A.AcctNo AS varchar(12)), ISNULL(D.Description, A.AcctName), D.Amount
+    FROM ActAPPaymentDetail D JOIN ActChartOfAcct A ON A.ActChartOfAcctID = D.ActChartOfAcctID
+    WHERE D.ActAPPaymentID = @ActAPPaymentID AND A.EntityID = @EntityID
+END
+GO
+
+CREATE PROCEDURE sACT_frmCheckList_MarkCheckAsPrinted
+    @EntityID int,
+    @ActAPPaymentID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    UPDATE ActAPPayment SET PrintedInd = 1 WHERE ActAPPaymentID = @ActAPPaymentID AND EntityID = @EntityID
+END
+GO
+
+-- Adds a vendor bill with its expense lines (grid C1 ActChartOfAcctID, C2 Amount, C3 ActBranchID,
+-- C4 ActDivisionID, C5 ActDepartmentID, C6 Description), posted on @TrnDt: the lines debited (what they
+-- leave of the bill to miscellaneous expense), payable credited. A closed period is refused.
+CREATE PROCEDURE sACT_Bill_Add
+    @EntityID int,
+    @TrnDt datetime,
+    @DueDt datetime,
+    @VendorID int,
+    @InvNo varchar(50),
+    @Description varchar(255),
+    @Note varchar(500),
+    @ActPymtTermListID int,
+    @BillAmt money,
+    @EmployeeID int,
+    @GridData text,
+    @ActAPOpenID int OUTPUT
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @rc int, @GLID int
+    CREATE TABLE #Grid (RowNo int, C1 varchar(255), C2 varchar(255), C3 varchar(255), C4 varchar(255), C5 varchar(255), C6 varchar(255), C7 varchar(255), C8 varchar(255), C9 varchar(255), C10 varchar(255))
+    INSERT INTO #Grid EXEC sACT_GridRows @GridData
+    CREATE TABLE #GL (ActChartOfAcctID int, Amount money, ActBranchID int, ActDivisionID int, ActDepartmentID int, Description varchar(255))
+    INSERT INTO #GL SELECT CAST(C1 AS int), CAST(ISNULL(C2, '0') AS money), CAST(C3 AS int), CAST(C4 AS int), CAST(C5 AS int), C6 FROM #Grid
+    INSERT INTO #GL (ActChartOfAcctID, Amount) SELECT dbo.fACT_DefaultAcct(@EntityID, 13), @BillAmt - ISNULL(SUM(Amount), 0) FROM #GL
+    INSERT INTO #GL (ActChartOfAcctID, Amount) VALUES (dbo.fACT_DefaultAcct(@EntityID, 2), -@BillAmt)
+    EXEC @rc = sACT_GL_Write @EntityID, 'BL', @TrnDt, @Description, @InvNo, @EmployeeID, 0, @GLID OUTPUT
+    IF @rc <> 0 RETURN 1
+    INSERT INTO ActAPOpen (EntityID, VendorID, InvNo, TrnDt, DueDt, Description, Note, ActPymtTermListID, BillAmt, ActGLTransactionID, EmployeeID, EnteredDt)
+    VALUES (@EntityID, @VendorID, @InvNo, @TrnDt, @DueDt, @Description, @Note, NULLIF(@ActPymtTermListID, 0), @BillAmt, @GLID, @EmployeeID, GETDATE())
+    SET @ActAPOpenID = SCOPE_IDENTITY()
+    INSERT INTO ActAPOpenDetail (ActAPOpenID, ActChartOfAcctID, Amount, ActBranchID, ActDivisionID, ActDepartmentID, Description)
+    SELECT @ActAPOpenID, CAST(C1 AS int), CAST(ISNULL(C2, '0') AS money), CAST(C3 AS int), CAST(C4 AS int), CAST(C5 AS int), C6 FROM #Grid
+END
+GO
+
+-- Edits a vendor bill with the fields and lines of sACT_Bill_Add, posting it anew. Refuses less than has
+-- been paid on it and a bill or date in a closed period.
+CREATE PROCEDURE sACT_Bill_Edit
+    @EntityID int,
+    @TrnDt datetime,
+    @DueDt datetime,
+    @VendorID int,
+    @InvNo varchar(50),
+    @Description varchar(255),
+    @Note varchar(500),
+    @ActPymtTermListID int,
+    @BillAmt money,
+    @EmployeeID int,
+    @GridData text,
+    @ActAPOpenID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @rc int, @GLID int, @OldGLID int, @OldDt datetime
+    SELECT @OldGLID = ActGLTransactionID, @OldDt = TrnDt FROM ActAPOpen WHERE ActAPOpenID = @ActAPOpenID AND EntityID = @EntityID
+    IF @OldDt IS NULL
+    BEGIN
+        RAISERROR('Bill %d was not found.', 16, 1, @ActAPOpenID)
+        RETURN 1
+    END
+    IF @BillAmt < (SELECT BillAmt FROM ActAPOpen WHERE ActAPOpenID = @ActAPOpenID) - dbo.fACT_APOpenBalance(@ActAPOpenID)
+    BEGIN
+        RAISERROR('More has been paid on the bill than its new amount.', 16, 1)
+        RETURN 1
+    END
+    IF dbo.fACT_IsClosedDate(@EntityID, @OldDt) = 1
+    BEGIN
+        RAISERROR('The bill is posted in a closed accounting period.', 16, 1)
+        RETURN 1
+    END
+    CREATE TABLE #Grid (RowNo int, C1 varchar(255), C2 varchar(255), C3 varchar(255), C4 varchar(255), C5 varchar(255), C6 varchar(255), C7 varchar(255), C8 varchar(255), C9 varchar(255), C10 varchar(255))
+    INSERT INTO #Grid EXEC sACT_GridRows @GridData
+    CREATE TABLE #GL (ActChartOfAcctID int, Amount money, ActBranchID int, ActDivisionID int, ActDepartmentID int, Description varchar(255))
+    INSERT INTO #GL SELECT CAST(C1 AS int), CAST(ISNULL(C2, '0') AS money), CAST(C3 AS int), CAST(C4 AS int), CAST(C5 AS int), C6 FROM #Grid
+    INSERT INTO #GL (ActChartOfAcctID, Amount) SELECT dbo.fACT_DefaultAcct(@EntityID, 13), @BillAmt - ISNULL(SUM(Amount), 0) FROM #GL
+    INSERT INTO #GL (ActChartOfAcctID, Amount) VALUES (dbo.fACT_DefaultAcct(@EntityID, 2), -@BillAmt)
+    EXEC @rc = sACT_GL_Write @EntityID, 'BL', @TrnDt, @Description, @InvNo, @EmployeeID, 0, @GLID OUTPUT
+    IF @rc <> 0 RETURN 1
+    EXEC sACT_GL_Delete @EntityID, @OldGLID
+    UPDATE ActAPOpen SET VendorID = @VendorID, InvNo = @InvNo, TrnDt = @TrnDt, DueDt = @DueDt, Description = @Description, Note = @Note,
+        ActPymtTermListID = NULLIF(@ActPymtTermListID, 0), BillAmt = @BillAmt, ActGLTransactionID = @GLID, EmployeeID = @EmployeeID
+    WHERE ActAPOpenID = @ActAPOpenID
+    DELETE FROM ActAPOpenDetail WHERE ActAPOpenID = @ActAPOpenID
+    INSERT INTO ActAPOpenDetail (ActAPOpenID, ActChartOfAcctID, Amount, ActBranchID, ActDivisionID, ActDepartmentID, Description)
+    SELECT @ActAPOpenID, CAST(C1 AS int), CAST(ISNULL(C2, '0') AS money), CAST(C3 AS int), CAST(C4 AS int), CAST(C5 AS int), C6 FROM #Grid
+END
+GO
+
+-- Deletes a vendor bill with its lines, posting and repeating schedule. Refuses a bill a check paid and
+-- one in a closed period.
+CREATE PROCEDURE sACT_Bill_Del
+    @EntityID int,
+    @ActAPOpenID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @rc int, @GLID int
+    IF EXISTS (SELECT 1 FROM ActAPApply Y JOIN ActAPPayment P ON P.ActAPPaymentID = Y.ActAPPaymentID WHERE Y.ActAPOpenID = @ActAPOpenID AND P.VoidInd = 0)
+    BEGIN
+        RAISERROR('A check has paid the bill; it cannot be deleted.', 16, 1)
+        RETURN 1
+    END
+    SELECT @GLID = ActGLTransactionID FROM ActAPOpen WHERE ActAPOpenID = @ActAPOpenID AND EntityID = @EntityID
+    EXEC @rc = sACT_GL_Delete @EntityID, @GLID
+    IF @rc <> 0 RETURN 1
+    DELETE FROM ActRepeatingBill WHERE ActAPOpenID = @ActAPOpenID AND EntityID = @EntityID
+    DELETE FROM ActAPOpenDetail WHERE ActAPOpenID IN (SELECT ActAPOpenID FROM ActAPOpen WHERE ActAPOpenID = @ActAPOpenID AND EntityID = @EntityID)
+    DELETE FROM ActAPOpen WHERE ActAPOpenID = @ActAPOpenID AND EntityID = @EntityID
+END
+GO
+
+-- A vendor bill: the bill with its vendor, terms, balance and repeating schedule; its lines; the checks
+-- that paid it.
+CREATE PROCEDURE sACT_frmVenBill_SelVenBillInfo
+    @EntityID int,
+    @ActAPOpenID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT O.ActAPOpenID, O.VendorID, V.FullName AS VendorName, O.InvNo, O.TrnDt, O.DueDt, O.Description, O.Note, O.ActPymtTermListID,
+        T.Description AS PaymentTerm, O.BillAmt, CAST(dbo.fACT_APOpenBalance(O.ActAPOpenID) AS money) AS Balance,
+        (SELECT MAX(R.ActRepeatingBillID) FROM ActRepeatingBill R WHERE R.ActAPOpenID = O.ActAPOpenID) AS ActRepeatingBillID, O.ActGLTransactionID
+    FROM ActAPOpen O LEFT JOIN vACT_Profile V ON V.ProfileID = O.VendorID
+    LEFT JOIN ActPymtTermList T ON T.ActPymtTermListID = O.ActPymtTermListID
+    WHERE O.ActAPOpenID = @ActAPOpenID AND O.EntityID = @EntityID
+    SELECT D.ActAPOpenDetailID, D.ActChartOfAcctID, A.AcctNo, A.AcctName, D.Amount, D.ActBranchID, D.ActDivisionID, D.ActDepartmentID, D.Description
+    FROM ActAPOpenDetail D JOIN ActAPOpen O ON O.ActAPOpenID = D.ActAPOpenID
+    LEFT JOIN ActChartOfAcct A ON A.ActChartOfAcctID = D.ActChartOfAcctID
+    WHERE D.ActAPOpenID = @ActAPOpenID AND O.EntityID = @EntityID
+    ORDER BY D.ActAPOpenDetailID
+    SELECT P.ActAPPaymentID, P.CheckNo, P.TrnDt, Y.Amount, P.VoidInd
+    FROM ActAPApply Y JOIN ActAPPayment P ON P.ActAPPaymentID = Y.ActAPPaymentID
+    WHERE Y.ActAPOpenID = @ActAPOpenID AND P.EntityID = @EntityID
+    ORDER BY P.TrnDt, P.ActAPPaymentID
+END
+GO
+
+-- Makes a bill repeat on a pay plan from @EntryDt (until @EndDt), paid automatically when @AutoPayInd.
+CREATE PROCEDURE sACT_RepeatingBill_Add
+    @EntityID int,
+    @EntryDt datetime,
+    @ActAPOpenID int,
+    @BillAmt money,
+    @PayPlanID int,
+    @ActiveInd bit,
+    @EndDt datetime,
+    @AutoPayInd bit,
+    @BankAcctID int,
+    @PymtClassID int,
+    @ChkMemo varchar(100),
+    @EmployeeID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    INSERT INTO ActRepeatingBill (EntityID, ActAPOpenID, EntryDt, BillAmt, PayPlanID, ActiveInd, EndDt, AutoPayInd, BankAcctID, PymtClassID, ChkMemo, EmployeeID)
+    VALUES (@EntityID, @ActAPOpenID, @EntryDt, @BillAmt, NULLIF(@PayPlanID, 0), @ActiveInd, @EndDt, @AutoPayInd, NULLIF(@BankAcctID, 0),
+        NULLIF(@PymtClassID, 0), @ChkMemo, @EmployeeID)
+    UPDATE ActAPOpen SET ActRepeatingBillID = SCOPE_IDENTITY() WHERE ActAPOpenID = @ActAPOpenID AND EntityID = @EntityID
+END
+GO
+
+-- Edits a repeating bill's schedule and payment (its bill and amount stay).
+CREATE PROCEDURE sACT_RepeatingBill_Edit
+    @EntityID int,
+    @ActRepeatingBillID int,
+    @PayPlanID int,
+    @ActiveInd bit,
+    @EndDt datetime,
+    @AutoPayInd bit,
+    @BankAcctID int,
+    @PymtClassID int,
+    @ChkMemo varchar(100),
+    @EmployeeID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    UPDATE ActRepeatingBill SET PayPlanID = NULLIF(@PayPlanID, 0), ActiveInd = @ActiveInd, EndDt = @EndDt, AutoPayInd = @AutoPayInd,
+        BankAcctID = NULLIF(@BankAcctID, 0), PymtClassID = NULLIF(@PymtClassID, 0), ChkMemo = @ChkMemo, EmployeeID = @EmployeeID
+    WHERE ActRepeatingBillID = @ActRepeatingBillID AND EntityID = @EntityID
+END
+GO
+
+-- Adds a note payable to a vendor, posted on @CurrentSystemDt: the asset debited and the long-term
+-- liability credited with the note's amount.
+CREATE PROCEDURE sACT_NotePayable_Add
+    @EntityID int,
+    @VendorID int,
+    @NCAssetAcctID int,
+    @LTLiabilityAcctID int,
+    @Description varchar(30),
+    @NoteAmt money,
+    @PaymentAmt money,
+    @NoteNo varchar(20),
+    @PayPlanID int,
+    @NextDueDt datetime,
+    @Remarks varchar(255),
+    @AutoPayInd bit,
+    @CurrentSystemDt datetime,
+    @BankAcctID int,
+    @PymtClassID int,
+    @ChkMemo varchar(100),
+    @EmployeeID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @rc int, @GLID int
+    CREATE TABLE #GL (ActChartOfAcctID int, Amount money, ActBranchID int, ActDivisionID int, ActDepartmentID int, Description varchar(255))
+    INSERT INTO #GL (ActChartOfAcctID, Amount) VALUES (@NCAssetAcctID, @NoteAmt)
+    INSERT INTO #GL (ActChartOfAcctID, Amount) VALUES (@LTLiabilityAcctID, -@NoteAmt)
+    EXEC @rc = sACT_GL_Write @EntityID, 'NP', @CurrentSystemDt, @Description, @NoteNo, @EmployeeID, 0, @GLID OUTPUT
+    IF @rc <> 0 RETURN 1
+    INSERT INTO ActNotePayable (EntityID, VendorID, NCAssetAcctID, LTLiabilityAcctID, Description, NoteAmt, PaymentAmt, NoteNo, PayPlanID, NextDueDt,
+        Remarks, AutoPayInd, BankAcctID, PymtClassID, ChkMemo, ActGLTransactionID, EmployeeID, EnteredDt)
+    VALUES (@EntityID, @VendorID, @NCAssetAcctID, @LTLiabilityAcctID, @Description, @NoteAmt, @PaymentAmt, @NoteNo, NULLIF(@PayPlanID, 0), @NextDueDt,
+        @Remarks, @AutoPayInd, NULLIF(@BankAcctID, 0), NULLIF(@PymtClassID, 0), @ChkMemo, @GLID, @EmployeeID, @CurrentSystemDt)
+END
+GO
+
+-- Edits a note payable; its posting is written anew on its first date with the new amount and accounts.
+-- Refuses an ended note and one posted in a closed period.
+CREATE PROCEDURE sACT_NotePayable_Edit
+    @EntityID int,
+    @ActNotePayableID int,
+    @VendorID int,
+    @NCAssetAcctID int,
+    @LTLiabilityAcctID int,
+    @Description varchar(30),
+    @NoteAmt money,
+    @PaymentAmt money,
+    @NoteNo varchar(20),
+    @PayPlanID int,
+    @NextDueDt datetime,
+    @Remarks varchar(255),
+    @AutoPayInd bit,
+    @CurrentSystemDt datetime,
+    @BankAcctID int,
+    @PymtClassID int,
+    @ChkMemo varchar(100),
+    @EmployeeID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @rc int, @GLID int, @OldGLID int, @PostDt datetime
+    SELECT @OldGLID = N.ActGLTransactionID, @PostDt = ISNULL(T.TrnDt, N.EnteredDt) FROM ActNotePayable N
+    LEFT JOIN ActGLTransaction T ON T.ActGLTransactionID = N.ActGLTransactionID
+    WHERE N.ActNotePayableID = @ActNotePayableID AND N.EntityID = @EntityID AND N.EndDt IS NULL
+    IF @PostDt IS NULL
+    BEGIN
+        RAISERROR('Note payable %d was not found or has ended.', 16, 1, @ActNotePayableID)
+        RETURN 1
+    END
+    IF dbo.fACT_IsClosedDate(@EntityID, @PostDt) = 1
+    BEGIN
+        RAISERROR('The note is posted in a closed accounting period.', 16, 1)
+        RETURN 1
+    END
+    CREATE TABLE #GL (ActChartOfAcctID int, Amount money, ActBranchID int, ActDivisionID int, ActDepartmentID int, Description varchar(255))
+    INSERT INTO #GL (ActChartOfAcctID, Amount) VALUES (@NCAssetAcctID, @NoteAmt)
+    INSERT INTO #GL (ActChartOfAcctID, Amount) VALUES (@LTLiabilityAcctID, -@NoteAmt)
+    EXEC @rc = sACT_GL_Write @EntityID, 'NP', @PostDt, @Description, @NoteNo, @EmployeeID, 0, @GLID OUTPUT
+    IF @rc <> 0 RETURN 1
+    EXEC sACT_GL_Delete @EntityID, @OldGLID
+    UPDATE ActNotePayable SET VendorID = @VendorID, NCAssetAcctID = @NCAssetAcctID, LTLiabilityAcctID = @LTLiabilityAcctID, Description = @Description,
+        NoteAmt = @NoteAmt, PaymentAmt = @PaymentAmt, NoteNo = @NoteNo, PayPlanID = NULLIF(@PayPlanID, 0), NextDueDt = @NextDueDt, Remarks = @Remarks,
+        AutoPayInd = @AutoPayInd, BankAcctID = NULLIF(@BankAcctID, 0), PymtClassID = NULLIF(@PymtClassID, 0), ChkMemo = @ChkMemo,
+        ActGLTransactionID = @GLID, EmployeeID = @EmployeeID
+    WHERE ActNotePayableID = @ActNotePayableID
+END
+GO
+
+-- Ends a note payable on @CurrentSystemDt; refuses one already ended.
+CREATE PROCEDURE sACT_NotePayable_End
+    @EntityID int,
+    @ActNotePayableID int,
+    @EmployeeID int,
+    @CurrentSystemDt datetime
+AS
+BEGIN
+    SET NOCOUNT ON
+    IF NOT EXISTS (SELECT 1 FROM ActNotePayable WHERE ActNotePayableID = @ActNotePayableID AND EntityID = @EntityID AND EndDt IS NULL)
+    BEGIN
+        RAISERROR('Note payable %d was not found or has already ended.', 16, 1, @ActNotePayableID)
+        RETURN 1
+    END
+    UPDATE ActNotePayable SET EndDt = @CurrentSystemDt, EmployeeID = @EmployeeID WHERE ActNotePayableID = @ActNotePayableID
+END
+GO

@@ -149,6 +149,13 @@ Public Class AccountingTests
             Return CInt(Value("SELECT MAX(ActARPaymentID) FROM ActARPayment WHERE EntityID = @EntityID"))
         End Function
 
+        ''' <summary>Adds a check (method 101) from the bank to a party and returns its ID.</summary>
+        Public Function Check(ByVal iBank As Integer, ByVal sCheckNo As String, ByVal sPartyType As String, ByVal iPartyID As Integer, _
+                ByVal dtTrnDt As Date, ByVal dAmount As Decimal, ByVal sGrid1 As String, ByVal sGrid2 As String, Optional ByVal bResequence As Boolean = False) As Integer
+            Return Bag(101, sCheckNo, iPartyID, sPartyType, dtTrnDt, dAmount, iBank, 0, 0, 0D, 0, 0, 0, 0, 0D, 0, 0, 0, "Payee " & iPartyID, "", "memo", "", _
+                "", 0, 0D, 0, 0, 0, 0, 0D, 0, 0, 0, sGrid1, sGrid2, False, bResequence).GetLong()
+        End Function
+
         ''' <summary>Adds a profile of the class and returns its ID.</summary>
         Public Function Profile(ByVal iProfileClassID As Integer, ByVal sName As String) As Integer
             Execute("INSERT INTO Profile (ProfileClassID, Name, EntityID) VALUES (@Class, @Name, @EntityID)", "@Class", iProfileClassID, "@Name", sName)
@@ -536,6 +543,105 @@ Public Class AccountingTests
 
         Assert.Contains("Failed to Post a Direct Advance", clsAcct.Fails(57, iClient, iPolTracking, #3/9/2024#, 100D, 0D, "", True, "", 0, 0, 0, _
             True, "3001", "DB", clsLedger("Bank"), ""))
+    End Sub
+
+#End Region
+
+#Region " Checks and vendor bills "
+
+    <Fact>
+    Public Sub VendorBillIsPaidByACheckThatIsShownAndPrinted()
+        Dim clsAcct As New CAcct(mclsServer, 1024)
+        Dim clsLedger As Dictionary(Of String, Integer) = clsAcct.Ledger()
+        Dim iVendor As Integer = clsAcct.Profile(4, "Office Supply 1024"), iSupplies As Integer = clsAcct.Account(6200, "Supplies", "EX")
+
+        Dim iBill As Integer = clsAcct.Bag(33, #3/1/2024#, #3/31/2024#, iVendor, "V-77", "Paper", "", 0, 300D, Grid({iSupplies, 300, "", "", "", "Paper"})).GetLong()
+        clsAcct.Bag(34, #3/1/2024#, #3/31/2024#, iVendor, "V-77", "Paper and toner", "", 0, 320D, Grid({iSupplies, 320, "", "", "", "Paper"}), iBill)
+        Dim clsBill As List(Of List(Of Dictionary(Of String, Object))) = clsAcct.Sets(5, iBill)
+        Assert.Equal({"Office Supply 1024", "320", "320"}, {CStr(clsBill(0)(0)("VendorName")), Amt(clsBill(0)(0)("BillAmt")), Amt(clsBill(0)(0)("Balance"))})
+        Assert.Equal({320D, -320D}, {clsAcct.Balance(iSupplies), clsAcct.Balance(clsLedger("Payable"))})
+
+        Dim clsNew As List(Of List(Of Dictionary(Of String, Object))) = clsAcct.Sets(25, "V", iVendor, "", 0D, 0, Grid({iBill}), False, 0D)
+        Assert.Equal({"320", "320"}, {Amt(clsNew(0)(0)("CheckAmt")), Amt(clsNew(1).Single()("PayAmt"))})
+        Assert.False(clsAcct.Bag(58, clsLedger("Bank"), "101").GetBoolean())
+
+        Dim iCheck As Integer = clsAcct.Check(clsLedger("Bank"), "101", "V", iVendor, #3/15/2024#, 320D, Grid({iBill, 320}), "")
+        Assert.True(clsAcct.Bag(58, clsLedger("Bank"), "101").GetBoolean())
+        Assert.Equal({-320D, 0D}, {clsAcct.Balance(clsLedger("Bank")), clsAcct.Balance(clsLedger("Payable"))})
+        Assert.Equal(0D, CDec(clsAcct.Sets(5, iBill)(0)(0)("Balance")))
+        Assert.Equal("101", clsAcct.Sets(24, "V", iVendor, iCheck, 0, "")(0).Single()("CheckNo"))
+        Assert.Equal({"V-77:320"}, clsAcct.Sets(24, "V", iVendor, iCheck, 0, "")(1).Select(Function(r) r("InvNo") & ":" & Amt(r("PaidAmt"))))
+
+        Dim clsPrint As List(Of List(Of Dictionary(Of String, Object))) = clsAcct.Sets(4, iCheck, 1S, 0S, 0S)
+        Assert.Equal({"Payee " & iVendor, "320"}, {CStr(clsPrint(0)(0)("Payee")), Amt(clsPrint(0)(0)("CheckAmt"))})
+        Assert.Equal("V-77", clsPrint(1).Single()("Reference"))
+        clsAcct.Bag(47, iCheck)
+        Assert.True(CBool(clsAcct.Sets(24, "V", iVendor, iCheck, 0, "")(0)(0)("PrintedInd")))
+        Assert.Contains("Failed to Delete Vendor Bill", clsAcct.Fails(35, iBill))
+    End Sub
+
+    <Fact>
+    Public Sub CheckNumberAlreadyUsedIsRefusedOrResequencedAndAClosedPeriodIsRefused()
+        Dim clsAcct As New CAcct(mclsServer, 1025)
+        Dim clsLedger As Dictionary(Of String, Integer) = clsAcct.Ledger()
+        Dim iClient As Integer = clsAcct.Profile(1, "Client 1025")
+        clsAcct.Check(clsLedger("Bank"), "101", "C", iClient, #3/15/2024#, 10D, "", "")
+        clsAcct.Check(clsLedger("Bank"), "102", "C", iClient, #3/15/2024#, 10D, "", "")
+
+        Assert.Contains("Failed to Add Check", ServerFixture.ErrorText(clsAcct.Result(101, "101", iClient, "C", #3/15/2024#, 10D, clsLedger("Bank"), 0, 0, 0D, _
+            0, 0, 0, 0, 0D, 0, 0, 0, "", "", "", "", "", 0, 0D, 0, 0, 0, 0, 0D, 0, 0, 0, "", "", False, False)))
+        Dim iResequenced As Integer = clsAcct.Check(clsLedger("Bank"), "101", "C", iClient, #3/15/2024#, 10D, "", "", True)
+        Dim iNext As Integer = clsAcct.Check(clsLedger("Bank"), "", "C", iClient, #3/15/2024#, 10D, "", "")
+        Assert.Equal({"103", "104"}, {CStr(clsAcct.Value("SELECT CheckNo FROM ActAPPayment WHERE ActAPPaymentID = @ID", "@ID", iResequenced)), _
+            CStr(clsAcct.Value("SELECT CheckNo FROM ActAPPayment WHERE ActAPPaymentID = @ID", "@ID", iNext))})
+        Assert.Equal(40D, clsAcct.Balance(clsLedger("Receivable")))
+
+        clsAcct.Bag(73, Grid({"", 2024, 3, "2024-03-01", "2024-03-31", 1}))
+        Assert.Contains("Failed to Add Check", ServerFixture.ErrorText(clsAcct.Result(101, "200", iClient, "C", #3/20/2024#, 10D, clsLedger("Bank"), 0, 0, 0D, _
+            0, 0, 0, 0, 0D, 0, 0, 0, "", "", "", "", "", 0, 0D, 0, 0, 0, 0, 0D, 0, 0, 0, "", "", False, False)))
+        Assert.False(clsAcct.Bag(58, clsLedger("Bank"), "200").GetBoolean())
+    End Sub
+
+    <Fact>
+    Public Sub EmployeeCheckTakesItsTemplatesWithholdings()
+        Dim clsAcct As New CAcct(mclsServer, 1026)
+        Dim clsLedger As Dictionary(Of String, Integer) = clsAcct.Ledger()
+        Dim iTax As Integer = clsAcct.Account(2300, "Tax withheld", "LI"), iWages As Integer = clsAcct.Account(6300, "Wages", "EX")
+        clsAcct.Bag(66, 7, 0, "Weekly", Grid({iTax, "Federal tax", "", 10, 0}))
+        Dim iTemplate As Integer = CInt(clsAcct.Sets(16, 7)(2)(0)("ActAEListID"))
+
+        Dim clsNew As List(Of List(Of Dictionary(Of String, Object))) = clsAcct.Sets(25, "E", 7, "", 1000D, iTemplate, "", False, 0D)
+        Assert.Equal("900", Amt(clsNew(0)(0)("CheckAmt")))
+        Dim clsTax As Dictionary(Of String, Object) = clsNew(1).Single()
+        Assert.Equal({iTax, -100}, {CInt(clsTax("ActChartOfAcctID")), CInt(clsTax("PayAmt"))})
+
+        clsAcct.Check(clsLedger("Bank"), "", "E", 7, #3/15/2024#, 900D, "", Grid({iWages, 1000, "", "", "", "Gross"}, {iTax, -100, "", "", "", "Federal tax"}))
+        Assert.Equal({-900D, 1000D, -100D}, {clsAcct.Balance(clsLedger("Bank")), clsAcct.Balance(iWages), clsAcct.Balance(iTax)})
+    End Sub
+
+    <Fact>
+    Public Sub RepeatingBillAndNotePayableAreKept()
+        Dim clsAcct As New CAcct(mclsServer, 1027)
+        Dim clsLedger As Dictionary(Of String, Integer) = clsAcct.Ledger()
+        Dim iVendor As Integer = clsAcct.Profile(4, "Farm Credit 1027")
+        Dim iLand As Integer = clsAcct.Account(1500, "Land", "AS"), iLoan As Integer = clsAcct.Account(2500, "Land loan", "LI")
+        Dim iBill As Integer = clsAcct.Bag(33, #3/1/2024#, #3/31/2024#, iVendor, "Rent", "Rent", "", 0, 1000D, Grid({clsLedger("Misc"), 1000, "", "", "", ""})).GetLong()
+
+        clsAcct.Bag(36, #3/1/2024#, iBill, 1000D, 1, True, #12/31/2024#, False, 0, 0, "")
+        Dim iRepeating As Integer = CInt(clsAcct.Sets(5, iBill)(0)(0)("ActRepeatingBillID"))
+        clsAcct.Bag(37, iRepeating, 2, True, #6/30/2025#, True, clsLedger("Bank"), 0, "rent")
+        Assert.True(CBool(clsAcct.Value("SELECT AutoPayInd FROM ActRepeatingBill WHERE ActRepeatingBillID = @ID", "@ID", iRepeating)))
+        Assert.Equal(#6/30/2025#, CDate(clsAcct.Value("SELECT EndDt FROM ActRepeatingBill WHERE ActRepeatingBillID = @ID", "@ID", iRepeating)))
+
+        clsAcct.Bag(31, iVendor, iLand, iLoan, "North field", 50000D, 2500D, "N-1", 1, #4/1/2024#, "", False, #3/1/2024#, clsLedger("Bank"), 0, "loan")
+        Dim iNote As Integer = CInt(clsAcct.Value("SELECT ActNotePayableID FROM ActNotePayable WHERE EntityID = @EntityID"))
+        Assert.Equal({50000D, -50000D}, {clsAcct.Balance(iLand), clsAcct.Balance(iLoan)})
+        clsAcct.Bag(32, iNote, iVendor, iLand, iLoan, "North field", 45000D, 2500D, "N-1", 1, #4/1/2024#, "", False, #3/5/2024#, clsLedger("Bank"), 0, "loan")
+        Assert.Equal({45000D, -45000D}, {clsAcct.Balance(iLand), clsAcct.Balance(iLoan)})
+
+        clsAcct.Bag(30, iNote, #3/20/2024#)
+        Assert.Equal(#3/20/2024#, CDate(clsAcct.Value("SELECT EndDt FROM ActNotePayable WHERE ActNotePayableID = @ID", "@ID", iNote)))
+        Assert.Contains("Failed to End Vendor Note Payable", clsAcct.Fails(30, iNote, #3/21/2024#))
     End Sub
 
 #End Region
