@@ -3036,3 +3036,861 @@ BEGIN
     UPDATE ActNotePayable SET EndDt = @CurrentSystemDt, EmployeeID = @EmployeeID WHERE ActNotePayableID = @ActNotePayableID
 END
 GO
+
+-- ===== Journal entries and the general ledger (CAccounting.7, cAccounting.4) =====
+
+-- Posts a journal entry (grid C1 ActChartOfAcctID, C2 Debit, C3 Credit, C4 ActBranchID, C5 ActDivisionID,
+-- C6 ActDepartmentID, C7 Description); lines on bank accounts also go to the bank's transactions. With
+-- @ActGLTransactionID the entry replaces that journal entry. Refuses an entry that does not balance, a
+-- closed period, and replacing an entry reversed or cleared by a posted bank reconciliation.
+CREATE PROCEDURE sACT_JE_Post
+    @EntityID int,
+    @ActGLTransactionID int,
+    @TrnDt datetime,
+    @Description varchar(75),
+    @Reference varchar(50),
+    @EmployeeID int,
+    @GridData text
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @rc int, @GLID int, @OldDt datetime
+    IF ISNULL(@ActGLTransactionID, 0) <> 0
+    BEGIN
+        SELECT @OldDt = TrnDt FROM ActGLTransaction
+        WHERE ActGLTransactionID = @ActGLTransactionID AND EntityID = @EntityID AND TrnTypeRef = 'JE' AND ReversedInd = 0
+        IF @OldDt IS NULL OR EXISTS (SELECT 1 FROM ActBankTransaction B JOIN ActBankRec R ON R.ActBankRecID = B.ActBankRecID
+                                     WHERE B.ActGLTransactionID = @ActGLTransactionID AND R.PostedInd = 1)
+        BEGIN
+            RAISERROR('Journal entry %d cannot be changed: it is not a posted journal entry, or it has been reversed or reconciled.', 16, 1, @ActGLTransactionID)
+            RETURN 1
+        END
+        IF dbo.fACT_IsClosedDate(@EntityID, @OldDt) = 1
+        BEGIN
+            RAISERROR('The journal entry is posted in a closed accounting period.', 16, 1)
+            RETURN 1
+        END
+    END
+    CREATE TABLE #Grid (RowNo int, C1 varchar(255), C2 varchar(255), C3 varchar(255), C4 varchar(255), C5 varchar(255), C6 varchar(255), C7 varchar(255), C8 varchar(255), C9 varchar(255), C10 varchar(255))
+    INSERT INTO #Grid EXEC sACT_GridRows @GridData
+    CREATE TABLE #GL (ActChartOfAcctID int, Amount money, ActBranchID int, ActDivisionID int, ActDepartmentID int, Description varchar(255))
+    INSERT INTO #GL SELECT CAST(C1 AS int), CAST(ISNULL(C2, '0') AS money) - CAST(ISNULL(C3, '0') AS money), CAST(C4 AS int), CAST(C5 AS int), CAST(C6 AS int), C7
+    FROM #Grid ORDER BY RowNo
+    EXEC @rc = sACT_GL_Write @EntityID, 'JE', @TrnDt, @Description, @Reference, @EmployeeID, 0, @GLID OUTPUT
+    IF @rc <> 0 RETURN 1
+    IF ISNULL(@ActGLTransactionID, 0) <> 0
+    BEGIN
+        DELETE FROM ActBankTransaction WHERE ActGLTransactionID = @ActGLTransactionID AND EntityID = @EntityID
+        EXEC sACT_GL_Delete @EntityID, @ActGLTransactionID
+    END
+    INSERT INTO ActBankTransaction (EntityID, Bank_ActChartOfAcctID, TrnTypeRef, TrnDt, RefNo, Description, Amount, ActGLTransactionID, EmployeeID)
+    SELECT @EntityID, D.ActChartOfAcctID, 'JE', @TrnDt, LEFT(@Reference, 20), ISNULL(D.Description, @Description), D.Amount, @GLID, @EmployeeID
+    FROM ActGLDetail D JOIN ActChartOfAcct A ON A.ActChartOfAcctID = D.ActChartOfAcctID
+    WHERE D.ActGLTransactionID = @GLID AND A.AssetTypeRef = 'BK'
+END
+GO
+
+-- Unposts a journal entry: it is reversed on @TrnDt and its bank transactions voided (with reversing
+-- bank transactions where a posted reconciliation cleared them).
+CREATE PROCEDURE sACT_JE_UnPost
+    @EntityID int,
+    @OrigGLTransactionID int,
+    @EmployeeID int,
+    @TrnDt datetime
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @rc int, @GLID int
+    IF NOT EXISTS (SELECT 1 FROM ActGLTransaction WHERE ActGLTransactionID = @OrigGLTransactionID AND EntityID = @EntityID AND TrnTypeRef = 'JE')
+    BEGIN
+        RAISERROR('Transaction %d is not a journal entry.', 16, 1, @OrigGLTransactionID)
+        RETURN 1
+    END
+    EXEC @rc = sACT_GL_Reverse @EntityID, @OrigGLTransactionID, @TrnDt, @EmployeeID, @GLID OUTPUT
+    IF @rc <> 0 RETURN 1
+    INSERT INTO ActBankTransaction (EntityID, Bank_ActChartOfAcctID, TrnTypeRef, TrnDt, RefNo, Description, Amount, ActGLTransactionID, VoidInd, EmployeeID)
+    SELECT B.EntityID, B.Bank_ActChartOfAcctID, B.TrnTypeRef, @TrnDt, B.RefNo, 'Reversal: ' + ISNULL(B.Description, ''), -B.Amount, @GLID,
+        CASE WHEN R.PostedInd = 1 THEN 0 ELSE 1 END, @EmployeeID
+    FROM ActBankTransaction B LEFT JOIN ActBankRec R ON R.ActBankRecID = B.ActBankRecID
+    WHERE B.ActGLTransactionID = @OrigGLTransactionID
+    UPDATE ActBankTransaction SET VoidInd = 1 WHERE ActGLTransactionID = @OrigGLTransactionID
+END
+GO
+
+-- One general ledger transaction: its header with who posted it, then its lines as debits and credits.
+CREATE PROCEDURE sACT_frmEntryDetail_SelTransaction
+    @EntityID int,
+    @ActGLTransactionID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT T.ActGLTransactionID, T.TrnTypeRef, T.TrnDt, T.Description, T.Reference, T.OrigGLTransactionID, T.ReversedInd, T.EmployeeID,
+        E.FullName AS EmployeeName, T.EnteredDt
+    FROM ActGLTransaction T LEFT JOIN vSYS_Employee E ON E.EmployeeID = T.EmployeeID
+    WHERE T.ActGLTransactionID = @ActGLTransactionID AND T.EntityID = @EntityID
+    SELECT D.ActGLDetailID, D.ActChartOfAcctID, A.AcctNo, A.AcctName,
+        CAST(CASE WHEN D.Amount > 0 THEN D.Amount ELSE 0 END AS money) AS Debit, CAST(CASE WHEN D.Amount < 0 THEN -D.Amount ELSE 0 END AS money) AS Credit,
+        D.ActBranchID, D.ActDivisionID, D.ActDepartmentID, D.Description
+    FROM ActGLDetail D JOIN ActGLTransaction T ON T.ActGLTransactionID = D.ActGLTransactionID
+    JOIN ActChartOfAcct A ON A.ActChartOfAcctID = D.ActChartOfAcctID
+    WHERE D.ActGLTransactionID = @ActGLTransactionID AND T.EntityID = @EntityID
+    ORDER BY D.ActGLDetailID
+END
+GO
+
+-- ===== Bank reconciliation (CAccounting.10, cAccounting.4) =====
+
+-- The reconciliation of a bank account as it stands: the account with its book balance, the last posted
+-- statement and the saved (not posted) reconciliation; then the deposits and the withdrawals no posted
+-- reconciliation has cleared (ClearedInd: cleared by the saved one).
+CREATE PROCEDURE sACT_frmRecon_SelBankReconciliation
+    @EntityID int,
+    @ActChartOfAcctID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @SavedID int
+    SELECT @SavedID = MAX(ActBankRecID) FROM ActBankRec WHERE EntityID = @EntityID AND Bank_ActChartOfAcctID = @ActChartOfAcctID AND PostedInd = 0
+    SELECT A.ActChartOfAcctID, A.AcctNo, A.AcctName, CAST(dbo.fACT_AcctBalance(A.ActChartOfAcctID, '9000-12-31') AS money) AS BookBalance,
+        L.ActBankRecID AS LastActBankRecID, L.StatementDt AS LastStatementDt, ISNULL(L.StatementBalance, 0) AS LastStatementBalance,
+        S.ActBankRecID, S.StatementDt, S.StatementBalance
+    FROM ActChartOfAcct A
+    LEFT JOIN ActBankRec L ON L.ActBankRecID = (SELECT MAX(R.ActBankRecID) FROM ActBankRec R
+        WHERE R.EntityID = @EntityID AND R.Bank_ActChartOfAcctID = @ActChartOfAcctID AND R.PostedInd = 1)
+    LEFT JOIN ActBankRec S ON S.ActBankRecID = @SavedID
+    WHERE A.ActChartOfAcctID = @ActChartOfAcctID AND A.EntityID = @EntityID
+    SELECT B.ActBankTransactionID, B.TrnTypeRef, B.TrnDt, B.RefNo, B.Description, B.Amount,
+        CAST(CASE WHEN B.ActBankRecID = @SavedID THEN 1 ELSE 0 END AS bit) AS ClearedInd
+    FROM ActBankTransaction B LEFT JOIN ActBankRec R ON R.ActBankRecID = B.ActBankRecID
+    WHERE B.EntityID = @EntityID AND B.Bank_ActChartOfAcctID = @ActChartOfAcctID AND B.Amount > 0 AND ISNULL(R.PostedInd, 0) = 0
+        AND (B.VoidInd = 0 OR B.ActBankRecID IS NOT NULL)
+    ORDER BY B.TrnDt, B.ActBankTransactionID
+    SELECT B.ActBankTransactionID, B.TrnTypeRef, B.TrnDt, B.RefNo, B.Description, CAST(-B.Amount AS money) AS Amount,
+        CAST(CASE WHEN B.ActBankRecID = @SavedID THEN 1 ELSE 0 END AS bit) AS ClearedInd
+    FROM ActBankTransaction B LEFT JOIN ActBankRec R ON R.ActBankRecID = B.ActBankRecID
+    WHERE B.EntityID = @EntityID AND B.Bank_ActChartOfAcctID = @ActChartOfAcctID AND B.Amount < 0 AND ISNULL(R.PostedInd, 0) = 0
+        AND (B.VoidInd = 0 OR B.ActBankRecID IS NOT NULL)
+    ORDER BY B.TrnDt, B.ActBankTransactionID
+END
+GO
+
+-- A reconciliation (posted or saved): its statement and account, then the deposits and the withdrawals
+-- it cleared.
+CREATE PROCEDURE sACT_frmRecon_LoadBankReconciliation
+    @EntityID int,
+    @ActBankRecID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT R.ActBankRecID, R.Bank_ActChartOfAcctID, A.AcctNo, A.AcctName, R.StatementDt, R.StatementBalance, R.PostedInd, R.PostDt, R.EmployeeID,
+        E.FullName AS EmployeeName
+    FROM ActBankRec R JOIN ActChartOfAcct A ON A.ActChartOfAcctID = R.Bank_ActChartOfAcctID
+    LEFT JOIN vSYS_Employee E ON E.EmployeeID = R.EmployeeID
+    WHERE R.ActBankRecID = @ActBankRecID AND R.EntityID = @EntityID
+    SELECT ActBankTransactionID, TrnTypeRef, TrnDt, RefNo, Description, Amount FROM ActBankTransaction
+    WHERE ActBankRecID = @ActBankRecID AND EntityID = @EntityID AND Amount > 0 ORDER BY TrnDt, ActBankTransactionID
+    SELECT ActBankTransactionID, TrnTypeRef, TrnDt, RefNo, Description, CAST(-Amount AS money) AS Amount FROM ActBankTransaction
+    WHERE ActBankRecID = @ActBankRecID AND EntityID = @EntityID AND Amount < 0 ORDER BY TrnDt, ActBankTransactionID
+END
+GO
+
+-- Saves the reconciliation of a bank account in progress: its statement, and which of the deposits
+-- (@GridData1) and withdrawals (@GridData2) are cleared (grids: C1 ActBankTransactionID, C2 ClearedInd).
+CREATE PROCEDURE sACT_BankReconciliation_Save
+    @EntityID int,
+    @Bank_ActChartOfAcctID int,
+    @StatementDt datetime,
+    @StatementBalance money,
+    @GridData1 text,
+    @GridData2 text
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @RecID int
+    SELECT @RecID = MAX(ActBankRecID) FROM ActBankRec WHERE EntityID = @EntityID AND Bank_ActChartOfAcctID = @Bank_ActChartOfAcctID AND PostedInd = 0
+    IF @RecID IS NULL
+    BEGIN
+        INSERT INTO ActBankRec (EntityID, Bank_ActChartOfAcctID, StatementDt, StatementBalance) VALUES (@EntityID, @Bank_ActChartOfAcctID, @StatementDt, @StatementBalance)
+        SET @RecID = SCOPE_IDENTITY()
+    END
+    ELSE
+        UPDATE ActBankRec SET StatementDt = @StatementDt, StatementBalance = @StatementBalance WHERE ActBankRecID = @RecID
+    CREATE TABLE #Grid (RowNo int, C1 varchar(255), C2 varchar(255), C3 varchar(255), C4 varchar(255), C5 varchar(255), C6 varchar(255), C7 varchar(255), C8 varchar(255), C9 varchar(255), C10 varchar(255))
+    INSERT INTO #Grid EXEC sACT_GridRows @GridData1
+    INSERT INTO #Grid EXEC sACT_GridRows @GridData2
+    UPDATE B SET ActBankRecID = CASE WHEN dbo.fACT_Flag(G.C2) = 1 THEN @RecID ELSE NULL END
+    FROM ActBankTransaction B JOIN #Grid G ON CAST(G.C1 AS int) = B.ActBankTransactionID
+    WHERE B.EntityID = @EntityID AND B.Bank_ActChartOfAcctID = @Bank_ActChartOfAcctID
+        AND (B.ActBankRecID IS NULL OR B.ActBankRecID = @RecID)
+END
+GO
+
+-- Posts the reconciliation of a bank account: saved as sACT_BankReconciliation_Save does, then closed
+-- (posted by @EmployeeID); what it cleared no longer shows as outstanding.
+CREATE PROCEDURE sACT_BankReconciliation_Post
+    @EntityID int,
+    @Bank_ActChartOfAcctID int,
+    @StatementDt datetime,
+    @StatementBalance money,
+    @EmployeeID int,
+    @GridData1 text,
+    @GridData2 text
+AS
+BEGIN
+    SET NOCOUNT ON
+    EXEC sACT_BankReconciliation_Save @EntityID, @Bank_ActChartOfAcctID, @StatementDt, @StatementBalance, @GridData1, @GridData2
+    UPDATE ActBankRec SET PostedInd = 1, PostDt = GETDATE(), EmployeeID = @EmployeeID
+    WHERE EntityID = @EntityID AND Bank_ActChartOfAcctID = @Bank_ActChartOfAcctID AND PostedInd = 0
+END
+GO
+
+-- Drops the saved (not posted) reconciliation of a bank account and what it had cleared.
+CREATE PROCEDURE sACT_BankReconciliation_Clear
+    @EntityID int,
+    @Bank_ActChartOfAcctID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    UPDATE ActBankTransaction SET ActBankRecID = NULL WHERE EntityID = @EntityID AND ActBankRecID IN
+        (SELECT ActBankRecID FROM ActBankRec WHERE EntityID = @EntityID AND Bank_ActChartOfAcctID = @Bank_ActChartOfAcctID AND PostedInd = 0)
+    DELETE FROM ActBankRec WHERE EntityID = @EntityID AND Bank_ActChartOfAcctID = @Bank_ActChartOfAcctID AND PostedInd = 0
+END
+GO
+
+-- ===== Direct bill (CAccounting.8, .9, .3) =====
+
+-- Adds a direct bill entry: the premium the company billed the client and the commission due to the
+-- agency, with up to five producers' shares, posted on @TrnDt (direct bill commission receivable against
+-- commission income, the producers' shares expensed against producer commission payable). The
+-- downloaded statement line @PolDBillLineItemID, if any, is tied to it. A closed period is refused.
+CREATE PROCEDURE sACT_DirectBill_Add
+    @EntityID int,
+    @TrnDt datetime,
+    @SalesPersonID int,
+    @ClientID int,
+    @CompanyID int,
+    @EmployeeID int,
+    @ActTransactionListID int,
+    @ActTrnSubTypeListID int,
+    @DBPremiumAmt money,
+    @PolTrackingID int,
+    @Note varchar(500),
+    @ActInvMessageListID int,
+    @TotalCommAmt money,
+    @ProducerID1 int,
+    @ProducerAmt1 money,
+    @ProducerID2 int,
+    @ProducerAmt2 money,
+    @ProducerID3 int,
+    @ProducerAmt3 money,
+    @ProducerID4 int,
+    @ProducerAmt4 money,
+    @ProducerID5 int,
+    @ProducerAmt5 money,
+    @PolLOBID smallint,
+    @CoProduct varchar(4),
+    @PolDBillLineItemID int,
+    @BulkDB_ActBranchID int,
+    @BulkDB_ActDivisionID int,
+    @BulkDB_ActDepartmentID int,
+    @TermType char(1)
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @rc int, @GLID int, @SaleID int
+    CREATE TABLE #Prod (ProducerID int, Amount money)
+    INSERT INTO #Prod VALUES (@ProducerID1, @ProducerAmt1)
+    INSERT INTO #Prod VALUES (@ProducerID2, @ProducerAmt2)
+    INSERT INTO #Prod VALUES (@ProducerID3, @ProducerAmt3)
+    INSERT INTO #Prod VALUES (@ProducerID4, @ProducerAmt4)
+    INSERT INTO #Prod VALUES (@ProducerID5, @ProducerAmt5)
+    DELETE FROM #Prod WHERE ISNULL(ProducerID, 0) = 0 OR ISNULL(Amount, 0) = 0
+    CREATE TABLE #GL (ActChartOfAcctID int, Amount money, ActBranchID int, ActDivisionID int, ActDepartmentID int, Description varchar(255))
+    INSERT INTO #GL (ActChartOfAcctID, Amount) VALUES (dbo.fACT_DefaultAcct(@EntityID, 10), @TotalCommAmt)
+    INSERT INTO #GL VALUES (dbo.fACT_DefaultAcct(@EntityID, 4), -@TotalCommAmt, @BulkDB_ActBranchID, @BulkDB_ActDivisionID, @BulkDB_ActDepartmentID, NULL)
+    INSERT INTO #GL (ActChartOfAcctID, Amount) SELECT dbo.fACT_DefaultAcct(@EntityID, 6), ISNULL(SUM(Amount), 0) FROM #Prod
+    INSERT INTO #GL (ActChartOfAcctID, Amount) SELECT dbo.fACT_DefaultAcct(@EntityID, 5), -ISNULL(SUM(Amount), 0) FROM #Prod
+    EXEC @rc = sACT_GL_Write @EntityID, 'DB', @TrnDt, 'Direct bill', NULL, @EmployeeID, 0, @GLID OUTPUT
+    IF @rc <> 0 RETURN 1
+    INSERT INTO ActARSale (EntityID, InvTypeRef, ClientID, TrnDt, PostDt, Amount, SalesPersonID, CompanyID, PolTrackingID, Note, InvMessageListID,
+        ActTransactionListID, ActTrnSubTypeListID, DBPremiumAmt, TotalCommAmt, PolLOBID, CoProduct, PolDBillLineItemID, BulkDB_ActBranchID,
+        BulkDB_ActDivisionID, BulkDB_ActDepartmentID, TermType, ActGLTransactionID, EmployeeID, EnteredDt)
+    VALUES (@EntityID, 'DB', @ClientID, @TrnDt, @TrnDt, ISNULL(@DBPremiumAmt, 0), NULLIF(@SalesPersonID, 0), @CompanyID, NULLIF(@PolTrackingID, 0), @Note,
+        NULLIF(@ActInvMessageListID, 0), NULLIF(@ActTransactionListID, 0), NULLIF(@ActTrnSubTypeListID, 0), @DBPremiumAmt, @TotalCommAmt,
+        NULLIF(@PolLOBID, 0), @CoProduct, NULLIF(@PolDBillLineItemID, 0), NULLIF(@BulkDB_ActBranchID, 0), NULLIF(@BulkDB_ActDivisionID, 0),
+        NULLIF(@BulkDB_ActDepartmentID, 0), @TermType, @GLID, @EmployeeID, GETDATE())
+    SET @SaleID = SCOPE_IDENTITY()
+    INSERT INTO ActProducerComm (EntityID, ProducerID, ActARSaleID, Amount) SELECT @EntityID, ProducerID, @SaleID, Amount FROM #Prod
+    UPDATE PolDBillLineItem SET ActARSaleID = @SaleID WHERE PolDBillLineItemID = @PolDBillLineItemID AND EntityID = @EntityID
+END
+GO
+
+-- Edits a direct bill entry with the fields of sACT_DirectBill_Add, posting it anew. Refuses an entry
+-- already reconciled with the company, one whose producer shares were reconciled, and a closed period.
+CREATE PROCEDURE sACT_DirectBill_Edit
+    @EntityID int,
+    @TrnDt datetime,
+    @SalesPersonID int,
+    @ClientID int,
+    @CompanyID int,
+    @EmployeeID int,
+    @ActTransactionListID int,
+    @ActTrnSubTypeListID int,
+    @DBPremiumAmt money,
+    @PolTrackingID int,
+    @Note varchar(500),
+    @ActInvMessageListID int,
+    @TotalCommAmt money,
+    @ProducerID1 int,
+    @ProducerAmt1 money,
+    @ProducerID2 int,
+    @ProducerAmt2 money,
+    @ProducerID3 int,
+    @ProducerAmt3 money,
+    @ProducerID4 int,
+    @ProducerAmt4 money,
+    @ProducerID5 int,
+    @ProducerAmt5 money,
+    @PolLOBID smallint,
+    @CoProduct varchar(4),
+    @ActARSaleID int,
+    @BulkDB_ActBranchID int,
+    @BulkDB_ActDivisionID int,
+    @BulkDB_ActDepartmentID int,
+    @TermType char(1)
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @rc int, @GLID int, @OldGLID int, @OldDt datetime
+    SELECT @OldGLID = ActGLTransactionID, @OldDt = PostDt FROM ActARSale
+    WHERE ActARSaleID = @ActARSaleID AND EntityID = @EntityID AND InvTypeRef = 'DB' AND DBRecPostGrp IS NULL
+    IF @OldDt IS NULL OR EXISTS (SELECT 1 FROM ActProducerComm WHERE ActARSaleID = @ActARSaleID AND PostGrp IS NOT NULL)
+    BEGIN
+        RAISERROR('Direct bill entry %d cannot be changed: it was not found or has been reconciled.', 16, 1, @ActARSaleID)
+        RETURN 1
+    END
+    IF dbo.fACT_IsClosedDate(@EntityID, @OldDt) = 1
+    BEGIN
+        RAISERROR('The direct bill entry is posted in a closed accounting period.', 16, 1)
+        RETURN 1
+    END
+    CREATE TABLE #Prod (ProducerID int, Amount money)
+    INSERT INTO #Prod VALUES (@ProducerID1, @ProducerAmt1)
+    INSERT INTO #Prod VALUES (@ProducerID2, @ProducerAmt2)
+    INSERT INTO #Prod VALUES (@ProducerID3, @ProducerAmt3)
+    INSERT INTO #Prod VALUES (@ProducerID4, @ProducerAmt4)
+    INSERT INTO #Prod VALUES (@ProducerID5, @ProducerAmt5)
+    DELETE FROM #Prod WHERE ISNULL(ProducerID, 0) = 0 OR ISNULL(Amount, 0) = 0
+    CREATE TABLE #GL (ActChartOfAcctID int, Amount money, ActBranchID int, ActDivisionID int, ActDepartmentID int, Description varchar(255))
+    INSERT INTO #GL (ActChartOfAcctID, Amount) VALUES (dbo.fACT_DefaultAcct(@EntityID, 10), @TotalCommAmt)
+    INSERT INTO #GL VALUES (dbo.fACT_DefaultAcct(@EntityID, 4), -@TotalCommAmt, @BulkDB_ActBranchID, @BulkDB_ActDivisionID, @BulkDB_ActDepartmentID, NULL)
+    INSERT INTO #GL (ActChartOfAcctID, Amount) SELECT dbo.fACT_DefaultAcct(@EntityID, 6), ISNULL(SUM(Amount), 0) FROM #Prod
+    INSERT INTO #GL (ActChartOfAcctID, Amount) SELECT dbo.fACT_DefaultAcct(@EntityID, 5), -ISNULL(SUM(Amount), 0) FROM #Prod
+    EXEC @rc = sACT_GL_Write @EntityID, 'DB', @TrnDt, 'Direct bill', NULL, @EmployeeID, 0, @GLID OUTPUT
+    IF @rc <> 0 RETURN 1
+    EXEC sACT_GL_Delete @EntityID, @OldGLID
+    UPDATE ActARSale SET ClientID = @ClientID, TrnDt = @TrnDt, PostDt = @TrnDt, Amount = ISNULL(@DBPremiumAmt, 0), SalesPersonID = NULLIF(@SalesPersonID, 0),
+        CompanyID = @CompanyID, PolTrackingID = NULLIF(@PolTrackingID, 0), Note = @Note, InvMessageListID = NULLIF(@ActInvMessageListID, 0),
+        ActTransactionListID = NULLIF(@ActTransactionListID, 0), ActTrnSubTypeListID = NULLIF(@ActTrnSubTypeListID, 0), DBPremiumAmt = @DBPremiumAmt,
+        TotalCommAmt = @TotalCommAmt, PolLOBID = NULLIF(@PolLOBID, 0), CoProduct = @CoProduct, BulkDB_ActBranchID = NULLIF(@BulkDB_ActBranchID, 0),
+        BulkDB_ActDivisionID = NULLIF(@BulkDB_ActDivisionID, 0), BulkDB_ActDepartmentID = NULLIF(@BulkDB_ActDepartmentID, 0), TermType = @TermType,
+        ActGLTransactionID = @GLID, EmployeeID = @EmployeeID
+    WHERE ActARSaleID = @ActARSaleID
+    DELETE FROM ActProducerComm WHERE ActARSaleID = @ActARSaleID
+    INSERT INTO ActProducerComm (EntityID, ProducerID, ActARSaleID, Amount) SELECT @EntityID, ProducerID, @ActARSaleID, Amount FROM #Prod
+END
+GO
+
+-- Deletes a direct bill entry with its producer shares and posting, freeing its downloaded statement
+-- line. Refuses one reconciled with the company or its producers, or posted in a closed period.
+CREATE PROCEDURE sACT_DirectBill_Del
+    @EntityID int,
+    @ActARSaleID int,
+    @EmployeeID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @rc int, @GLID int
+    SELECT @GLID = ActGLTransactionID FROM ActARSale
+    WHERE ActARSaleID = @ActARSaleID AND EntityID = @EntityID AND InvTypeRef = 'DB' AND DBRecPostGrp IS NULL
+    IF @GLID IS NULL OR EXISTS (SELECT 1 FROM ActProducerComm WHERE ActARSaleID = @ActARSaleID AND PostGrp IS NOT NULL)
+    BEGIN
+        RAISERROR('Direct bill entry %d cannot be deleted: it was not found or has been reconciled.', 16, 1, @ActARSaleID)
+        RETURN 1
+    END
+    EXEC @rc = sACT_GL_Delete @EntityID, @GLID
+    IF @rc <> 0 RETURN 1
+    DELETE FROM ActProducerComm WHERE ActARSaleID = @ActARSaleID
+    UPDATE PolDBillLineItem SET ActARSaleID = NULL WHERE ActARSaleID = @ActARSaleID
+    DELETE FROM ActARSale WHERE ActARSaleID = @ActARSaleID
+END
+GO
+
+-- A direct bill entry: the entry with its client, company, salesperson, policy and reconciliation;
+-- then its producers' shares.
+CREATE PROCEDURE sACT_frmCoDBEntry_SelDBEntryInfo
+    @EntityID int,
+    @ActARSaleID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT S.ActARSaleID, S.TrnDt, S.ClientID, C.FullName AS ClientName, S.CompanyID, N.FullName AS CompanyName, S.SalesPersonID,
+        E.FullName AS SalesPersonName, S.PolTrackingID, P.PolicyNo, S.ActTransactionListID, S.ActTrnSubTypeListID, S.DBPremiumAmt, S.TotalCommAmt,
+        S.Note, S.InvMessageListID AS ActInvMessageListID, S.PolLOBID, S.CoProduct, S.PolDBillLineItemID, S.BulkDB_ActBranchID, S.BulkDB_ActDivisionID,
+        S.BulkDB_ActDepartmentID, S.TermType, S.DBRecAmt, S.DBRecPostGrp, S.DBRecPostDt, S.ActGLTransactionID
+    FROM ActARSale S
+    LEFT JOIN vACT_Profile C ON C.ProfileID = S.ClientID
+    LEFT JOIN vACT_Profile N ON N.ProfileID = S.CompanyID
+    LEFT JOIN vSYS_Employee E ON E.EmployeeID = S.SalesPersonID
+    LEFT JOIN PolTracking T ON T.PolTrackingID = S.PolTrackingID
+    LEFT JOIN Policy P ON P.PolicyID = T.PolicyID
+    WHERE S.ActARSaleID = @ActARSaleID AND S.EntityID = @EntityID AND S.InvTypeRef = 'DB'
+    SELECT M.ActProducerCommID, M.ProducerID, E.FullName AS ProducerName, M.Amount, M.PostGrp
+    FROM ActProducerComm M LEFT JOIN vSYS_Employee E ON E.EmployeeID = M.ProducerID
+    WHERE M.ActARSaleID = @ActARSaleID AND M.EntityID = @EntityID
+    ORDER BY M.ActProducerCommID
+END
+GO
+
+-- ===== Producer, direct bill and account current reconciliations (CAccounting.11) =====
+-- A reconciliation is saved (the selection kept) and posted under a post group, the next number of the
+-- entity's groups; unposting a post group makes its items outstanding again.
+
+-- Saves which of a producer's outstanding commissions are selected: grid C1 ActProducerCommID, C2 selected.
+CREATE PROCEDURE sACT_ProdReconciliation_Save
+    @EntityID int,
+    @ProducerID int,
+    @GridData text
+AS
+BEGIN
+    SET NOCOUNT ON
+    CREATE TABLE #Grid (RowNo int, C1 varchar(255), C2 varchar(255), C3 varchar(255), C4 varchar(255), C5 varchar(255), C6 varchar(255), C7 varchar(255), C8 varchar(255), C9 varchar(255), C10 varchar(255))
+    INSERT INTO #Grid EXEC sACT_GridRows @GridData
+    UPDATE M SET RecSavedInd = dbo.fACT_Flag(G.C2)
+    FROM ActProducerComm M JOIN #Grid G ON CAST(G.C1 AS int) = M.ActProducerCommID
+    WHERE M.EntityID = @EntityID AND M.ProducerID = @ProducerID AND M.PostGrp IS NULL
+END
+GO
+
+-- Posts the selected (C2) commissions of the grid (C1 ActProducerCommID) of a producer under the next
+-- post group, which it returns; refuses a posting that selects nothing outstanding.
+CREATE PROCEDURE sACT_ProdReconciliation_Post
+    @EntityID int,
+    @CurrentSystemDt datetime,
+    @EmployeeID int,
+    @ProducerID int,
+    @GridData text,
+    @NextPostGrp int OUTPUT
+AS
+BEGIN
+    SET NOCOUNT ON
+    CREATE TABLE #Grid (RowNo int, C1 varchar(255), C2 varchar(255), C3 varchar(255), C4 varchar(255), C5 varchar(255), C6 varchar(255), C7 varchar(255), C8 varchar(255), C9 varchar(255), C10 varchar(255))
+    INSERT INTO #Grid EXEC sACT_GridRows @GridData
+    IF NOT EXISTS (SELECT 1 FROM ActProducerComm M JOIN #Grid G ON CAST(G.C1 AS int) = M.ActProducerCommID
+                   WHERE M.EntityID = @EntityID AND M.ProducerID = @ProducerID AND M.PostGrp IS NULL AND dbo.fACT_Flag(G.C2) = 1)
+    BEGIN
+        RAISERROR('The reconciliation selects no outstanding commission of the producer.', 16, 1)
+        RETURN 1
+    END
+    SELECT @NextPostGrp = ISNULL(MAX(PostGrp), 0) + 1 FROM ActProducerComm WHERE EntityID = @EntityID
+    UPDATE M SET PostGrp = @NextPostGrp, PostDt = @CurrentSystemDt, PostEmployeeID = @EmployeeID, RecSavedInd = 0
+    FROM ActProducerComm M JOIN #Grid G ON CAST(G.C1 AS int) = M.ActProducerCommID
+    WHERE M.EntityID = @EntityID AND M.ProducerID = @ProducerID AND M.PostGrp IS NULL AND dbo.fACT_Flag(G.C2) = 1
+END
+GO
+
+-- Unposts a producer's post group: the commissions of the grid (C1), or all of the group when the grid
+-- is empty, are outstanding again.
+CREATE PROCEDURE sACT_ProdReconciliation_Unpost
+    @EntityID int,
+    @CurrentSystemDt datetime,
+    @EmployeeID int,
+    @ProducerID int,
+    @GridData text,
+    @PostGrp int
+AS
+BEGIN
+    SET NOCOUNT ON
+    CREATE TABLE #Grid (RowNo int, C1 varchar(255), C2 varchar(255), C3 varchar(255), C4 varchar(255), C5 varchar(255), C6 varchar(255), C7 varchar(255), C8 varchar(255), C9 varchar(255), C10 varchar(255))
+    INSERT INTO #Grid EXEC sACT_GridRows @GridData
+    UPDATE ActProducerComm SET PostGrp = NULL, PostDt = NULL, PostEmployeeID = NULL
+    WHERE EntityID = @EntityID AND ProducerID = @ProducerID AND PostGrp = @PostGrp
+        AND (NOT EXISTS (SELECT 1 FROM #Grid) OR ActProducerCommID IN (SELECT CAST(C1 AS int) FROM #Grid))
+END
+GO
+
+-- Drops the saved selection of a producer's reconciliation.
+CREATE PROCEDURE sACT_ProdReconciliation_Clear
+    @EntityID int,
+    @ProducerID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    UPDATE ActProducerComm SET RecSavedInd = 0 WHERE EntityID = @EntityID AND ProducerID = @ProducerID AND PostGrp IS NULL
+END
+GO
+
+-- Saves a direct bill reconciliation: grid C1 ActARSaleID, C2 selected, C3 the commission the company's
+-- statement shows (the entry's commission when empty).
+CREATE PROCEDURE sACT_DBReconciliation_Save
+    @EntityID int,
+    @GridData text
+AS
+BEGIN
+    SET NOCOUNT ON
+    CREATE TABLE #Grid (RowNo int, C1 varchar(255), C2 varchar(255), C3 varchar(255), C4 varchar(255), C5 varchar(255), C6 varchar(255), C7 varchar(255), C8 varchar(255), C9 varchar(255), C10 varchar(255))
+    INSERT INTO #Grid EXEC sACT_GridRows @GridData
+    UPDATE S SET DBRecSavedInd = dbo.fACT_Flag(G.C2), DBRecAmt = ISNULL(CAST(G.C3 AS money), S.TotalCommAmt)
+    FROM ActARSale S JOIN #Grid G ON CAST(G.C1 AS int) = S.ActARSaleID
+    WHERE S.EntityID = @EntityID AND S.InvTypeRef = 'DB' AND S.DBRecPostGrp IS NULL
+END
+GO
+
+-- Posts the selected entries of a company's direct bill reconciliation (grid as in the save) under the
+-- next post group; refuses a posting that selects nothing outstanding.
+CREATE PROCEDURE sACT_DBReconciliation_Post
+    @EntityID int,
+    @EmployeeID int,
+    @CompanyID int,
+    @CurrentSystemDt datetime,
+    @GridData text
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @PostGrp int
+    CREATE TABLE #Grid (RowNo int, C1 varchar(255), C2 varchar(255), C3 varchar(255), C4 varchar(255), C5 varchar(255), C6 varchar(255), C7 varchar(255), C8 varchar(255), C9 varchar(255), C10 varchar(255))
+    INSERT INTO #Grid EXEC sACT_GridRows @GridData
+    IF NOT EXISTS (SELECT 1 FROM ActARSale S JOIN #Grid G ON CAST(G.C1 AS int) = S.ActARSaleID
+                   WHERE S.EntityID = @EntityID AND S.CompanyID = @CompanyID AND S.InvTypeRef = 'DB' AND S.DBRecPostGrp IS NULL AND dbo.fACT_Flag(G.C2) = 1)
+    BEGIN
+        RAISERROR('The reconciliation selects no outstanding direct bill entry of the company.', 16, 1)
+        RETURN 1
+    END
+    SELECT @PostGrp = ISNULL(MAX(DBRecPostGrp), 0) + 1 FROM ActARSale WHERE EntityID = @EntityID
+    UPDATE S SET DBRecPostGrp = @PostGrp, DBRecPostDt = @CurrentSystemDt, DBRecAmt = ISNULL(CAST(G.C3 AS money), S.TotalCommAmt), DBRecSavedInd = 0
+    FROM ActARSale S JOIN #Grid G ON CAST(G.C1 AS int) = S.ActARSaleID
+    WHERE S.EntityID = @EntityID AND S.CompanyID = @CompanyID AND S.InvTypeRef = 'DB' AND S.DBRecPostGrp IS NULL AND dbo.fACT_Flag(G.C2) = 1
+END
+GO
+
+-- Unposts a company's direct bill post group: the entries of the grid (C1), or all of the group when
+-- the grid is empty, are outstanding again.
+CREATE PROCEDURE sACT_DBReconciliation_Unpost
+    @EntityID int,
+    @EmployeeID int,
+    @CompanyID int,
+    @CurrentSystemDt datetime,
+    @GridData text,
+    @PostGrp int
+AS
+BEGIN
+    SET NOCOUNT ON
+    CREATE TABLE #Grid (RowNo int, C1 varchar(255), C2 varchar(255), C3 varchar(255), C4 varchar(255), C5 varchar(255), C6 varchar(255), C7 varchar(255), C8 varchar(255), C9 varchar(255), C10 varchar(255))
+    INSERT INTO #Grid EXEC sACT_GridRows @GridData
+    UPDATE ActARSale SET DBRecPostGrp = NULL, DBRecPostDt = NULL
+    WHERE EntityID = @EntityID AND CompanyID = @CompanyID AND InvTypeRef = 'DB' AND DBRecPostGrp = @PostGrp
+        AND (NOT EXISTS (SELECT 1 FROM #Grid) OR ActARSaleID IN (SELECT CAST(C1 AS int) FROM #Grid))
+END
+GO
+
+-- Saves an account current (agency bill) reconciliation: grid C1 ActARSaleDetailID, C2 selected.
+CREATE PROCEDURE sACT_ACReconciliation_Save
+    @EntityID int,
+    @GridData text
+AS
+BEGIN
+    SET NOCOUNT ON
+    CREATE TABLE #Grid (RowNo int, C1 varchar(255), C2 varchar(255), C3 varchar(255), C4 varchar(255), C5 varchar(255), C6 varchar(255), C7 varchar(255), C8 varchar(255), C9 varchar(255), C10 varchar(255))
+    INSERT INTO #Grid EXEC sACT_GridRows @GridData
+    UPDATE D SET ACRecSavedInd = dbo.fACT_Flag(G.C2)
+    FROM ActARSaleDetail D JOIN #Grid G ON CAST(G.C1 AS int) = D.ActARSaleDetailID
+    WHERE D.ACRecPostGrp IS NULL AND D.ActARSaleID IN (SELECT S.ActARSaleID FROM ActARSale S WHERE S.EntityID = @EntityID)
+END
+GO
+
+-- ===== The client ledger: beginning balances, transferred credits, client journal entries (CAccounting.7, .8, .3, cAccounting.4) =====
+
+-- A client's beginning balances (what it owed when the books started), one open item per grid row:
+-- C1 InvNo, C2 TrnDt, C3 DueDt, C4 Amount, C5 Description, C6 PolTrackingID.
+CREATE PROCEDURE sACT_ClientBegBalance_Add
+    @EntityID int,
+    @ClientID int,
+    @GridData text,
+    @EmployeeID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    CREATE TABLE #Grid (RowNo int, C1 varchar(255), C2 varchar(255), C3 varchar(255), C4 varchar(255), C5 varchar(255), C6 varchar(255), C7 varchar(255), C8 varchar(255), C9 varchar(255), C10 varchar(255))
+    INSERT INTO #Grid EXEC sACT_GridRows @GridData
+    INSERT INTO ActAROpen (EntityID, ClientID, TypeRef, InvNo, TrnDt, DueDt, Amount, Description, PolTrackingID, EmployeeID, EnteredDt)
+    SELECT @EntityID, @ClientID, 'BB', LEFT(C1, 10), CONVERT(datetime, C2), CONVERT(datetime, ISNULL(C3, C2)), CAST(C4 AS money), C5, CAST(C6 AS int),
+        @EmployeeID, GETDATE()
+    FROM #Grid ORDER BY RowNo
+END
+GO
+
+-- Edits a beginning balance with the first grid row (as in the add); refuses less than has been paid on it.
+CREATE PROCEDURE sACT_ClientBegBalance_Edit
+    @EntityID int,
+    @ActAROpenID int,
+    @GridData text,
+    @EmployeeID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    CREATE TABLE #Grid (RowNo int, C1 varchar(255), C2 varchar(255), C3 varchar(255), C4 varchar(255), C5 varchar(255), C6 varchar(255), C7 varchar(255), C8 varchar(255), C9 varchar(255), C10 varchar(255))
+    INSERT INTO #Grid EXEC sACT_GridRows @GridData
+    IF (SELECT CAST(C4 AS money) FROM #Grid WHERE RowNo = 1) < (SELECT Amount FROM ActAROpen WHERE ActAROpenID = @ActAROpenID) - dbo.fACT_AROpenBalance(@ActAROpenID)
+    BEGIN
+        RAISERROR('More has been paid on the beginning balance than its new amount.', 16, 1)
+        RETURN 1
+    END
+    UPDATE O SET InvNo = LEFT(G.C1, 10), TrnDt = CONVERT(datetime, G.C2), DueDt = CONVERT(datetime, ISNULL(G.C3, G.C2)), Amount = CAST(G.C4 AS money),
+        Description = G.C5, PolTrackingID = CAST(G.C6 AS int), EmployeeID = @EmployeeID
+    FROM ActAROpen O JOIN #Grid G ON G.RowNo = 1
+    WHERE O.ActAROpenID = @ActAROpenID AND O.EntityID = @EntityID AND O.TypeRef = 'BB'
+END
+GO
+
+-- Deletes a beginning balance; refuses one that has been paid on.
+CREATE PROCEDURE sACT_ClientBegBalance_Del
+    @EntityID int,
+    @ActAROpenID int,
+    @EmployeeID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    IF EXISTS (SELECT 1 FROM ActARApply WHERE ActAROpenID = @ActAROpenID)
+    BEGIN
+        RAISERROR('Payments have been applied to the beginning balance; it cannot be deleted.', 16, 1)
+        RETURN 1
+    END
+    DELETE FROM ActAROpen WHERE ActAROpenID = @ActAROpenID AND EntityID = @EntityID AND TypeRef = 'BB'
+END
+GO
+
+-- Applies the unapplied credit of a client's receipt to open items (grid C1 ActAROpenID, C2 Amount),
+-- of this client or another one: one client journal entry and application per row. Refuses more than
+-- the receipt's unapplied credit.
+CREATE PROCEDURE sACT_TransferCredit_Post
+    @EntityID int,
+    @ClientID int,
+    @ActARPaymentID int,
+    @GridData text
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @Total money
+    CREATE TABLE #Grid (RowNo int, C1 varchar(255), C2 varchar(255), C3 varchar(255), C4 varchar(255), C5 varchar(255), C6 varchar(255), C7 varchar(255), C8 varchar(255), C9 varchar(255), C10 varchar(255))
+    INSERT INTO #Grid EXEC sACT_GridRows @GridData
+    SELECT @Total = ISNULL(SUM(CAST(C2 AS money)), 0) FROM #Grid
+    IF @Total > ISNULL((SELECT UnapplyAmt FROM ActARPayment WHERE ActARPaymentID = @ActARPaymentID AND EntityID = @EntityID AND NSFInd = 0), 0)
+    BEGIN
+        RAISERROR('The credit to transfer is more than the receipt''s unapplied credit.', 16, 1)
+        RETURN 1
+    END
+    INSERT INTO ActClientJournalEntry (EntityID, FromClientID, FromTypeRef, FromID, ToClientID, ToTypeRef, ToTypeID, Amount, Description, PostDt)
+    SELECT @EntityID, @ClientID, 'PY', @ActARPaymentID, O.ClientID, 'AO', O.ActAROpenID, CAST(G.C2 AS money), 'Transferred credit', GETDATE()
+    FROM #Grid G JOIN ActAROpen O ON O.ActAROpenID = CAST(G.C1 AS int) AND O.EntityID = @EntityID
+    WHERE CAST(ISNULL(G.C2, '0') AS money) <> 0
+    INSERT INTO ActARApply (EntityID, ActAROpenID, ActARPaymentID, ActClientJournalEntryID, Amount, ApplyDt)
+    SELECT @EntityID, J.ToTypeID, @ActARPaymentID, J.ActClientJournalEntryID, J.Amount, J.PostDt
+    FROM ActClientJournalEntry J
+    WHERE J.EntityID = @EntityID AND J.FromTypeRef = 'PY' AND J.FromID = @ActARPaymentID
+        AND NOT EXISTS (SELECT 1 FROM ActARApply A WHERE A.ActClientJournalEntryID = J.ActClientJournalEntryID)
+    UPDATE ActARPayment SET UnapplyAmt = UnapplyAmt - @Total WHERE ActARPaymentID = @ActARPaymentID
+END
+GO
+
+-- Moving a client journal entry's credit to another client: the entry with its client and the
+-- unapplied credit left on its receipt; then the other client's open items.
+CREATE PROCEDURE sACT_frmTransferCredit_Load
+    @EntityID int,
+    @ActClientJournalEntryID int,
+    @ToClientID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT J.ActClientJournalEntryID, J.FromClientID, F.FullName AS FromClientName, J.FromTypeRef, J.FromID, J.Amount, J.Description, J.PostDt,
+        R.ActARPaymentID, R.UnapplyAmt
+    FROM ActClientJournalEntry J
+    LEFT JOIN vACT_Profile F ON F.ProfileID = J.FromClientID
+    LEFT JOIN ActARPayment R ON R.ActARPaymentID = J.FromID AND J.FromTypeRef = 'PY'
+    WHERE J.ActClientJournalEntryID = @ActClientJournalEntryID AND J.EntityID = @EntityID
+    SELECT O.ActAROpenID, O.ClientID, C.FullName AS ClientName, O.TypeRef, O.InvNo, O.TrnDt, O.DueDt, O.Description, O.Amount,
+        CAST(dbo.fACT_AROpenBalance(O.ActAROpenID) AS money) AS Balance
+    FROM ActAROpen O LEFT JOIN vACT_Profile C ON C.ProfileID = O.ClientID
+    WHERE O.EntityID = @EntityID AND O.ClientID = @ToClientID AND dbo.fACT_AROpenBalance(O.ActAROpenID) <> 0
+    ORDER BY O.DueDt, O.ActAROpenID
+END
+GO
+
+-- A client journal entry: the entry with its clients; then what it applied.
+CREATE PROCEDURE sACT_frmCLJE_LoadClientJournalEntry
+    @EntityID int,
+    @ActClientJournalEntryID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT J.ActClientJournalEntryID, J.FromClientID, F.FullName AS FromClientName, J.FromTypeRef, J.FromID, J.ToClientID, T.FullName AS ToClientName,
+        J.ToTypeRef, J.ToTypeID, J.Amount, J.Description, J.PostDt, J.EmployeeID
+    FROM ActClientJournalEntry J
+    LEFT JOIN vACT_Profile F ON F.ProfileID = J.FromClientID
+    LEFT JOIN vACT_Profile T ON T.ProfileID = J.ToClientID
+    WHERE J.ActClientJournalEntryID = @ActClientJournalEntryID AND J.EntityID = @EntityID
+    SELECT A.ActARApplyID, A.ActAROpenID, O.InvNo, O.Description, A.Amount, CAST(dbo.fACT_AROpenBalance(O.ActAROpenID) AS money) AS Balance
+    FROM ActARApply A JOIN ActAROpen O ON O.ActAROpenID = A.ActAROpenID
+    WHERE A.ActClientJournalEntryID = @ActClientJournalEntryID AND A.EntityID = @EntityID
+    ORDER BY A.ActARApplyID
+END
+GO
+
+-- ===== Finance charges (CAccounting.3, .7) =====
+
+-- The finance charges as of @FinChargeDt: each client's balance overdue by more than the grace days
+-- (default 23) with its charge (the annual rate, default 21, for a month; at least the minimum, default
+-- 22); then the items paid late during the month of @FinChargeDt, each with the late payment charge
+-- (default 24). Finance charges themselves are not charged again.
+CREATE PROCEDURE sACT_FinanceCharges_Calculate
+    @EntityID int,
+    @FinChargeDt datetime
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @Rate money, @Minimum money, @Grace int, @LateCharge money, @MonthStart datetime
+    SET @Rate = dbo.fACT_DefaultAmt(@EntityID, 21)
+    SET @Minimum = dbo.fACT_DefaultAmt(@EntityID, 22)
+    SET @Grace = CAST(dbo.fACT_DefaultAmt(@EntityID, 23) AS int)
+    SET @LateCharge = dbo.fACT_DefaultAmt(@EntityID, 24)
+    SET @MonthStart = DATEADD(day, 1 - DAY(@FinChargeDt), CONVERT(datetime, CONVERT(varchar(10), @FinChargeDt, 120)))
+    SELECT O.ClientID, C.FullName AS ClientName, CAST(SUM(dbo.fACT_AROpenBalance(O.ActAROpenID)) AS money) AS OverdueBalance
+    INTO #Overdue
+    FROM ActAROpen O LEFT JOIN vACT_Profile C ON C.ProfileID = O.ClientID
+    WHERE O.EntityID = @EntityID AND O.TypeRef <> 'FC' AND DATEADD(day, @Grace, O.DueDt) < @FinChargeDt
+    GROUP BY O.ClientID, C.FullName
+    SELECT ClientID, ClientName, OverdueBalance,
+        CAST(CASE WHEN ROUND(OverdueBalance * @Rate / 1200, 2) < @Minimum THEN @Minimum ELSE ROUND(OverdueBalance * @Rate / 1200, 2) END AS money) AS ChargeAmt
+    FROM #Overdue WHERE OverdueBalance > 0
+    ORDER BY ClientName
+    SELECT O.ClientID, C.FullName AS ClientName, O.ActAROpenID, O.InvNo, O.DueDt, A.ApplyDt, A.Amount AS AppliedAmt, CAST(@LateCharge AS money) AS ChargeAmt
+    FROM ActARApply A JOIN ActAROpen O ON O.ActAROpenID = A.ActAROpenID
+    LEFT JOIN vACT_Profile C ON C.ProfileID = O.ClientID
+    WHERE O.EntityID = @EntityID AND O.TypeRef <> 'FC' AND A.ApplyDt >= @MonthStart AND A.ApplyDt < DATEADD(day, 1, @FinChargeDt)
+        AND A.ApplyDt > DATEADD(day, @Grace, O.DueDt)
+    ORDER BY C.FullName, O.ActAROpenID
+END
+GO
+
+-- Posts the finance charges of a month end: those already posted for @MonthEndDt are taken back first,
+-- then each row of the grids (C1 ClientID, C2 ChargeAmt) becomes a finance charge the client owes,
+-- posted as one transaction (receivable against finance charge income). Refuses when a charge of that
+-- month end has been paid, and a closed period.
+CREATE PROCEDURE sACT_FinanceCharges_Post
+    @EntityID int,
+    @MonthEndDt datetime,
+    @EmployeeID int,
+    @OverdueBalanceData text,
+    @LatePaymentsData text
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @rc int, @GLID int, @Total money, @OldGLID int
+    IF EXISTS (SELECT 1 FROM ActARApply A JOIN ActAROpen O ON O.ActAROpenID = A.ActAROpenID
+               WHERE O.EntityID = @EntityID AND O.TypeRef = 'FC' AND O.TrnDt = @MonthEndDt)
+    BEGIN
+        RAISERROR('A finance charge of this month end has been paid; the month end cannot be posted again.', 16, 1)
+        RETURN 1
+    END
+    IF dbo.fACT_IsClosedDate(@EntityID, @MonthEndDt) = 1
+    BEGIN
+        RAISERROR('The date falls in a closed accounting period.', 16, 1)
+        RETURN 1
+    END
+    CREATE TABLE #Grid (RowNo int, C1 varchar(255), C2 varchar(255), C3 varchar(255), C4 varchar(255), C5 varchar(255), C6 varchar(255), C7 varchar(255), C8 varchar(255), C9 varchar(255), C10 varchar(255))
+    INSERT INTO #Grid EXEC sACT_GridRows @OverdueBalanceData
+    CREATE TABLE #Late (RowNo int, C1 varchar(255), C2 varchar(255), C3 varchar(255), C4 varchar(255), C5 varchar(255), C6 varchar(255), C7 varchar(255), C8 varchar(255), C9 varchar(255), C10 varchar(255))
+    INSERT INTO #Late EXEC sACT_GridRows @LatePaymentsData
+    CREATE TABLE #Charge (ClientID int, Amount money, Description varchar(255))
+    INSERT INTO #Charge SELECT CAST(C1 AS int), CAST(C2 AS money), 'Finance charge' FROM #Grid WHERE CAST(ISNULL(C2, '0') AS money) <> 0
+    INSERT INTO #Charge SELECT CAST(C1 AS int), CAST(C2 AS money), 'Late payment charge' FROM #Late WHERE CAST(ISNULL(C2, '0') AS money) <> 0
+    SELECT @Total = ISNULL(SUM(Amount), 0) FROM #Charge
+    CREATE TABLE #GL (ActChartOfAcctID int, Amount money, ActBranchID int, ActDivisionID int, ActDepartmentID int, Description varchar(255))
+    INSERT INTO #GL (ActChartOfAcctID, Amount) VALUES (dbo.fACT_DefaultAcct(@EntityID, 1), @Total)
+    INSERT INTO #GL (ActChartOfAcctID, Amount) VALUES (dbo.fACT_DefaultAcct(@EntityID, 8), -@Total)
+    IF @Total <> 0
+    BEGIN
+        EXEC @rc = sACT_GL_Write @EntityID, 'FC', @MonthEndDt, 'Finance charges', NULL, @EmployeeID, 0, @GLID OUTPUT
+        IF @rc <> 0 RETURN 1
+    END
+    SELECT @OldGLID = MIN(ActGLTransactionID) FROM ActAROpen WHERE EntityID = @EntityID AND TypeRef = 'FC' AND TrnDt = @MonthEndDt
+    WHILE @OldGLID IS NOT NULL
+    BEGIN
+        EXEC sACT_GL_Delete @EntityID, @OldGLID
+        DELETE FROM ActAROpen WHERE EntityID = @EntityID AND TypeRef = 'FC' AND TrnDt = @MonthEndDt AND ActGLTransactionID = @OldGLID
+        SELECT @OldGLID = MIN(ActGLTransactionID) FROM ActAROpen WHERE EntityID = @EntityID AND TypeRef = 'FC' AND TrnDt = @MonthEndDt
+    END
+    INSERT INTO ActAROpen (EntityID, ClientID, TypeRef, TrnDt, DueDt, Amount, Description, ActGLTransactionID, EmployeeID, EnteredDt)
+    SELECT @EntityID, ClientID, 'FC', @MonthEndDt, @MonthEndDt, Amount, Description, @GLID, @EmployeeID, GETDATE() FROM #Charge
+END
+GO
+
+-- ===== Screens (CAccounting.5, .3) =====
+
+-- The counts of the daily processing screen as of @CurrentSystemDt.
+CREATE PROCEDURE sACT_frmMain_SelDailyProcessingCounts
+    @EntityID int,
+    @CurrentSystemDt datetime
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT
+        (SELECT COUNT(*) FROM ActARSale WHERE EntityID = @EntityID AND InvTypeRef = 'IN' AND PrintedInd = 0) AS InvoicesToPrint,
+        (SELECT COUNT(*) FROM ActAPPayment WHERE EntityID = @EntityID AND PrintedInd = 0 AND VoidInd = 0) AS ChecksToPrint,
+        (SELECT COUNT(*) FROM ActARPayment WHERE EntityID = @EntityID AND ActBankTransactionID IS NULL AND NSFInd = 0) AS ReceiptsToDeposit,
+        (SELECT COUNT(*) FROM ActAPOpen WHERE EntityID = @EntityID AND DueDt < DATEADD(day, 1, @CurrentSystemDt) AND dbo.fACT_APOpenBalance(ActAPOpenID) > 0) AS BillsDue,
+        (SELECT COUNT(*) FROM ActAROpen WHERE EntityID = @EntityID AND DueDt < @CurrentSystemDt AND dbo.fACT_AROpenBalance(ActAROpenID) > 0) AS InvoicesPastDue,
+        (SELECT COUNT(*) FROM ActRepeatingBill WHERE EntityID = @EntityID AND ActiveInd = 1 AND (EndDt IS NULL OR EndDt >= @CurrentSystemDt)) AS RepeatingBills,
+        (SELECT COUNT(*) FROM ActNotePayable WHERE EntityID = @EntityID AND EndDt IS NULL AND NextDueDt < DATEADD(day, 1, @CurrentSystemDt)) AS NotesDue,
+        (SELECT COUNT(*) FROM ActProducerComm WHERE EntityID = @EntityID AND PostGrp IS NULL) AS ProducerItemsToReconcile,
+        (SELECT COUNT(*) FROM ActARSale WHERE EntityID = @EntityID AND InvTypeRef = 'DB' AND DBRecPostGrp IS NULL) AS DirectBillToReconcile
+END
+GO
+
+-- The company screen: the company with what the agency owes it (agency bill premium not yet settled)
+-- and what it owes the agency (direct bill commission not yet reconciled); then its transactions between
+-- @StartDt and @EndDt: @Code 'AB' agency bill invoice lines, 'DB' direct bill entries, 'CK' checks
+-- to it, anything else all of them.
+CREATE PROCEDURE sACT_frmCompany_SelCoScreenInfo
+    @EntityID int,
+    @TrnPartyID int,
+    @Code char(2),
+    @StartDt datetime,
+    @EndDt datetime
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT P.ProfileID AS CompanyID, P.FullName AS CompanyName, A.Addr1, A.Addr2, A.City, A.State, A.ZipCode,
+        CAST(ISNULL((SELECT SUM(D.Amount - ISNULL(D.CommAmt, 0)) FROM ActARSaleDetail D JOIN ActARSale S ON S.ActARSaleID = D.ActARSaleID
+            WHERE S.EntityID = @EntityID AND S.InvTypeRef = 'IN' AND D.CompanyID = P.ProfileID AND D.ACRecPostGrp IS NULL), 0) AS money) AS AgencyBillOwed,
+        CAST(ISNULL((SELECT SUM(S.TotalCommAmt) FROM ActARSale S
+            WHERE S.EntityID = @EntityID AND S.InvTypeRef = 'DB' AND S.CompanyID = P.ProfileID AND S.DBRecPostGrp IS NULL), 0) AS money) AS DirectBillCommDue
+    FROM vACT_Profile P LEFT JOIN vACT_ProfileAddress A ON A.ProfileID = P.ProfileID
+    WHERE P.ProfileID = @TrnPartyID
+    SELECT 'AB' AS Code, S.TrnDt, S.InvNo AS Reference, C.FullName AS ClientName, D.Description, D.Amount, D.CommAmt, S.ActARSaleID AS ID
+    FROM ActARSaleDetail D JOIN ActARSale S ON S.ActARSaleID = D.ActARSaleID LEFT JOIN vACT_Profile C ON C.ProfileID = S.ClientID
+    WHERE S.EntityID = @EntityID AND S.InvTypeRef = 'IN' AND D.CompanyID = @TrnPartyID AND @Code NOT IN ('DB', 'CK')
+        AND S.TrnDt >= @StartDt AND S.TrnDt < DATEADD(day, 1, @EndDt)
+    UNION ALL
+    SELECT 'DB', S.TrnDt, P.PolicyNo, C.FullName, S.Note, S.DBPremiumAmt, S.TotalCommAmt, S.ActARSaleID
+    FROM ActARSale S LEFT JOIN vACT_Profile C ON C.ProfileID = S.ClientID
+    LEFT JOIN PolTracking T ON T.PolTrackingID = S.PolTrackingID LEFT JOIN Policy P ON P.PolicyID = T.PolicyID
+    WHERE S.EntityID = @EntityID AND S.InvTypeRef = 'DB' AND S.CompanyID = @TrnPartyID AND @Code NOT IN ('AB', 'CK')
+        AND S.TrnDt >= @StartDt AND S.TrnDt < DATEADD(day, 1, @EndDt)
+    UNION ALL
+    SELECT 'CK', K.TrnDt, K.CheckNo, NULL, K.Memo, K.CheckAmt, NULL, K.ActAPPaymentID
+    FROM ActAPPayment K
+    WHERE K.EntityID = @EntityID AND K.TrnPartyType = 'I' AND K.TrnPartyID = @TrnPartyID AND K.VoidInd = 0 AND @Code NOT IN ('AB', 'DB')
+        AND K.TrnDt >= @StartDt AND K.TrnDt < DATEADD(day, 1, @EndDt)
+    ORDER BY 2, 1
+END
+GO

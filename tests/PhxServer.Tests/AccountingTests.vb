@@ -642,6 +642,255 @@ Public Class AccountingTests
         clsAcct.Bag(30, iNote, #3/20/2024#)
         Assert.Equal(#3/20/2024#, CDate(clsAcct.Value("SELECT EndDt FROM ActNotePayable WHERE ActNotePayableID = @ID", "@ID", iNote)))
         Assert.Contains("Failed to End Vendor Note Payable", clsAcct.Fails(30, iNote, #3/21/2024#))
+
+        clsAcct.Bag(35, iBill)
+        Assert.Empty(clsAcct.Sets(5, iBill)(0))
+        Assert.Null(clsAcct.Value("SELECT ActRepeatingBillID FROM ActRepeatingBill WHERE ActRepeatingBillID = @ID", "@ID", iRepeating))
+        Assert.Equal(0D, clsAcct.Balance(clsLedger("Misc")))
+    End Sub
+
+#End Region
+
+#Region " Journal entries and bank reconciliation "
+
+    <Fact>
+    Public Sub JournalEntryIsPostedReplacedReadAndReversed()
+        Dim clsAcct As New CAcct(mclsServer, 1028)
+        Dim iBank As Integer = clsAcct.Account(1010, "Checking", "BK"), iRent As Integer = clsAcct.Account(6000, "Rent", "EX")
+        Dim iPrepaid As Integer = clsAcct.Account(1400, "Prepaid", "AS")
+
+        clsAcct.Bag(48, 0, #3/1/2024#, "March rent", "R-3", Grid({iRent, 800, "", "", "", "", "rent"}, {iBank, "", 800, "", "", "", "paid"}))
+        Dim iEntry As Integer = CInt(clsAcct.Value("SELECT ActGLTransactionID FROM ActGLTransaction WHERE EntityID = @EntityID AND TrnTypeRef = 'JE'"))
+        clsAcct.Bag(48, iEntry, #3/1/2024#, "March rent", "R-3", Grid({iRent, 600, "", "", "", "", "rent"}, {iPrepaid, 200, "", "", "", "", ""}, _
+            {iBank, "", 800, "", "", "", "paid"}))
+        Assert.Equal({600D, 200D, -800D}, {clsAcct.Balance(iRent), clsAcct.Balance(iPrepaid), clsAcct.Balance(iBank)})
+
+        iEntry = CInt(clsAcct.Value("SELECT ActGLTransactionID FROM ActGLTransaction WHERE EntityID = @EntityID AND TrnTypeRef = 'JE'"))
+        Dim clsEntry As List(Of List(Of Dictionary(Of String, Object))) = clsAcct.Sets(8, iEntry)
+        Assert.Equal({"March rent", "R-3"}, {CStr(clsEntry(0)(0)("Description")), CStr(clsEntry(0)(0)("Reference"))})
+        Assert.Equal({"6000:600:0", "1400:200:0", "1010:0:800"}, clsEntry(1).Select(Function(r) r("AcctNo") & ":" & Amt(r("Debit")) & ":" & Amt(r("Credit"))))
+        Assert.Equal(-800D, CDec(clsAcct.Sets(6, iBank)(2).Single()("Amount")) * -1)
+
+        clsAcct.Bag(49, iEntry, #3/31/2024#)
+        Assert.Equal({0D, 0D, 0D}, {clsAcct.Balance(iRent), clsAcct.Balance(iPrepaid), clsAcct.Balance(iBank)})
+        Assert.True(CBool(clsAcct.Sets(8, iEntry)(0)(0)("ReversedInd")))
+    End Sub
+
+    <Fact>
+    Public Sub JournalEntryRefusesWhatDoesNotBalanceAndAClosedPeriod()
+        Dim clsAcct As New CAcct(mclsServer, 1029)
+        Dim iBank As Integer = clsAcct.Account(1010, "Checking", "BK"), iRent As Integer = clsAcct.Account(6000, "Rent", "EX")
+        clsAcct.Bag(73, Grid({"", 2024, 1, "2024-01-01", "2024-01-31", 1}))
+
+        Assert.Contains("Failed to Post a Journal Entry", clsAcct.Fails(48, 0, #2/1/2024#, "rent", "", Grid({iRent, 800, ""}, {iBank, "", 700})))
+        Assert.Contains("Failed to Post a Journal Entry", clsAcct.Fails(48, 0, #1/15/2024#, "rent", "", Grid({iRent, 800, ""}, {iBank, "", 800})))
+        Assert.Null(clsAcct.Value("SELECT ActGLTransactionID FROM ActGLTransaction WHERE EntityID = @EntityID"))
+
+        clsAcct.Bag(48, 0, #2/1/2024#, "rent", "", Grid({iRent, 800, ""}, {iBank, "", 800}))
+        Dim iEntry As Integer = CInt(clsAcct.Value("SELECT ActGLTransactionID FROM ActGLTransaction WHERE EntityID = @EntityID"))
+        Assert.Contains("Failed to UnPost a Journal Entry", clsAcct.Fails(49, iEntry, #1/31/2024#))
+    End Sub
+
+    <Fact>
+    Public Sub BankReconciliationIsSavedClearedAndPosted()
+        Dim clsAcct As New CAcct(mclsServer, 1030)
+        Dim iBank As Integer = clsAcct.Account(1010, "Checking", "BK"), iIncome As Integer = clsAcct.Account(4500, "Interest", "IN")
+        clsAcct.Bag(42, #3/1/2024#, "D1", iBank, 500D, "Deposit", iIncome, 0, 0, 0)
+        clsAcct.Bag(42, #3/2/2024#, "D2", iBank, 70D, "Deposit", iIncome, 0, 0, 0)
+        clsAcct.Bag(43, #3/3/2024#, "W1", iBank, 20D, "Charge", iIncome, 0, 0, 0)
+
+        Dim clsRec As List(Of List(Of Dictionary(Of String, Object))) = clsAcct.Sets(6, iBank)
+        Assert.Equal("550", Amt(clsRec(0)(0)("BookBalance")))
+        Assert.Equal({"D1", "D2"}, clsRec(1).Select(Function(r) CStr(r("RefNo"))))
+        Dim iD1 As Integer = CInt(clsRec(1)(0)("ActBankTransactionID")), iD2 As Integer = CInt(clsRec(1)(1)("ActBankTransactionID"))
+        Dim iW1 As Integer = CInt(clsRec(2).Single()("ActBankTransactionID"))
+
+        clsAcct.Bag(91, iBank, #3/31/2024#, 480D, Grid({iD1, 1}, {iD2, 0}), Grid({iW1, 1}))
+        clsRec = clsAcct.Sets(6, iBank)
+        Assert.Equal({True, False, True}, {CBool(clsRec(1)(0)("ClearedInd")), CBool(clsRec(1)(1)("ClearedInd")), CBool(clsRec(2)(0)("ClearedInd"))})
+        clsAcct.Bag(92, iBank)
+        Assert.False(CBool(clsAcct.Sets(6, iBank)(1)(0)("ClearedInd")))
+
+        clsAcct.Bag(90, iBank, #3/31/2024#, 480D, Grid({iD1, 1}), Grid({iW1, 1}))
+        clsRec = clsAcct.Sets(6, iBank)
+        Assert.Equal("480", Amt(clsRec(0)(0)("LastStatementBalance")))
+        Assert.Equal({"D2"}, clsRec(1).Select(Function(r) CStr(r("RefNo"))))
+        Assert.Empty(clsRec(2))
+        Dim clsPosted As List(Of List(Of Dictionary(Of String, Object))) = clsAcct.Sets(7, CInt(clsRec(0)(0)("LastActBankRecID")))
+        Assert.True(CBool(clsPosted(0)(0)("PostedInd")))
+        Assert.Equal({"D1:500", "W1:20"}, clsPosted(1).Concat(clsPosted(2)).Select(Function(r) r("RefNo") & ":" & Amt(r("Amount"))))
+    End Sub
+
+#End Region
+
+#Region " Direct bill and reconciliations "
+
+    <Fact>
+    Public Sub DirectBillEntryIsAddedEditedReadAndDeleted()
+        Dim clsAcct As New CAcct(mclsServer, 1031)
+        Dim clsLedger As Dictionary(Of String, Integer) = clsAcct.Ledger()
+        Dim iClient As Integer = clsAcct.Profile(1, "Client 1031"), iCompany As Integer = clsAcct.Profile(13, "Mutual 1031")
+        clsAcct.Execute("INSERT INTO PolDBillLineItem (EntityID, CompanyID, PolicyNo, PremiumAmt, CommAmt) VALUES (@EntityID, @Company, 'D-1', 1000, 120)", "@Company", iCompany)
+        Dim iLine As Integer = CInt(clsAcct.Value("SELECT PolDBillLineItemID FROM PolDBillLineItem WHERE EntityID = @EntityID"))
+
+        clsAcct.Bag(63, #3/4/2024#, 7, iClient, iCompany, 0, 0, 1000D, 0, "statement", 0, 120D, 7, 30D, 8, 10D, 0, 0D, 0, 0D, 0, 0D, 0, "AUTO", iLine, 0, 0, 0, "N")
+        Dim iEntry As Integer = CInt(clsAcct.Value("SELECT ActARSaleID FROM PolDBillLineItem WHERE PolDBillLineItemID = @ID", "@ID", iLine))
+        Assert.Equal({120D, -120D, 40D, -40D}, {clsAcct.Balance(clsLedger("DirectBill")), clsAcct.Balance(clsLedger("Commission")), _
+            clsAcct.Balance(clsLedger("ProducerExpense")), clsAcct.Balance(clsLedger("ProducerPayable"))})
+
+        clsAcct.Bag(64, #3/4/2024#, 7, iClient, iCompany, 0, 0, 1000D, 0, "statement", 0, 150D, 7, 45D, 0, 0D, 0, 0D, 0, 0D, 0, 0D, 0, "AUTO", iEntry, 0, 0, 0, "N")
+        Dim clsEntry As List(Of List(Of Dictionary(Of String, Object))) = clsAcct.Sets(20, iEntry)
+        Assert.Equal({"Client 1031", "Mutual 1031", "150"}, {CStr(clsEntry(0)(0)("ClientName")), CStr(clsEntry(0)(0)("CompanyName")), Amt(clsEntry(0)(0)("TotalCommAmt"))})
+        Assert.Equal({"7:45"}, clsEntry(1).Select(Function(r) r("ProducerID") & ":" & Amt(r("Amount"))))
+        Assert.Equal({150D, 45D}, {clsAcct.Balance(clsLedger("DirectBill")), clsAcct.Balance(clsLedger("ProducerExpense"))})
+
+        clsAcct.Bag(65, iEntry)
+        Assert.Empty(clsAcct.Sets(20, iEntry)(0))
+        Assert.Equal(0D, clsAcct.Balance(clsLedger("DirectBill")))
+        Assert.IsType(Of DBNull)(clsAcct.Value("SELECT ActARSaleID FROM PolDBillLineItem WHERE PolDBillLineItemID = @ID", "@ID", iLine))
+    End Sub
+
+    <Fact>
+    Public Sub ProducerReconciliationIsSavedPostedUnpostedAndCleared()
+        Dim clsAcct As New CAcct(mclsServer, 1032)
+        clsAcct.Ledger()
+        Dim iClient As Integer = clsAcct.Profile(1, "Client 1032")
+        clsAcct.Invoice(iClient, "", #3/1/2024#, 500D, Grid({"", "", "", "Auto", 500, 50, 20}), 0, 7)
+        clsAcct.Invoice(iClient, "", #3/2/2024#, 300D, Grid({"", "", "", "Home", 300, 30, 12}), 0, 7)
+        Dim clsItems As List(Of Integer) = Enumerable.Range(0, 2).Select(Function(i) CInt(clsAcct.Value( _
+            "SELECT ActProducerCommID FROM ActProducerComm WHERE EntityID = @EntityID ORDER BY ActProducerCommID LIMIT 1 OFFSET " & i))).ToList()
+        Dim sSaved As String = "SELECT COUNT(*) FROM ActProducerComm WHERE EntityID = @EntityID AND RecSavedInd = 1"
+
+        clsAcct.Bag(95, 7, Grid({clsItems(0), 1}, {clsItems(1), 1}))
+        Assert.Equal(2, CInt(clsAcct.Value(sSaved)))
+        clsAcct.Bag(96, 7)
+        Assert.Equal(0, CInt(clsAcct.Value(sSaved)))
+
+        Dim iGroup As Integer = clsAcct.Bag(93, #3/31/2024#, 7, Grid({clsItems(0), 1}, {clsItems(1), 0})).GetLong()
+        Assert.Equal(1, iGroup)
+        Assert.Equal(2, clsAcct.Bag(93, #3/31/2024#, 7, Grid({clsItems(1), 1})).GetLong())
+        Assert.Contains("Failed to Post Producer Reconciliation", clsAcct.Fails(93, #3/31/2024#, 7, Grid({clsItems(1), 1})))
+
+        clsAcct.Bag(94, #4/1/2024#, 7, "", 1)
+        Assert.Equal({"NULL", "2"}, clsItems.Select(Function(i) If(TypeOf clsAcct.Value("SELECT PostGrp FROM ActProducerComm WHERE ActProducerCommID = @ID", "@ID", i) Is DBNull, _
+            "NULL", CStr(clsAcct.Value("SELECT PostGrp FROM ActProducerComm WHERE ActProducerCommID = @ID", "@ID", i)))))
+    End Sub
+
+    <Fact>
+    Public Sub DirectBillAndAccountCurrentReconciliationsAreKept()
+        Dim clsAcct As New CAcct(mclsServer, 1033)
+        clsAcct.Ledger()
+        Dim iClient As Integer = clsAcct.Profile(1, "Client 1033"), iCompany As Integer = clsAcct.Profile(13, "Mutual 1033")
+        For Each dComm As Decimal In {100D, 60D}
+            clsAcct.Bag(63, #3/4/2024#, 0, iClient, iCompany, 0, 0, 1000D, 0, "", 0, dComm, 0, 0D, 0, 0D, 0, 0D, 0, 0D, 0, 0D, 0, "", 0, 0, 0, 0, "N")
+        Next
+        Dim iFirst As Integer = CInt(clsAcct.Value("SELECT MIN(ActARSaleID) FROM ActARSale WHERE EntityID = @EntityID"))
+        Dim iSecond As Integer = CInt(clsAcct.Value("SELECT MAX(ActARSaleID) FROM ActARSale WHERE EntityID = @EntityID"))
+
+        clsAcct.Bag(99, iCompany, Grid({iFirst, 1, 95}, {iSecond, 0, ""}))
+        Assert.Equal("95", Amt(clsAcct.Value("SELECT DBRecAmt FROM ActARSale WHERE ActARSaleID = @ID", "@ID", iFirst)))
+        clsAcct.Bag(97, iCompany, #3/31/2024#, Grid({iFirst, 1, 95}, {iSecond, 1, ""}))
+        Assert.Equal({"Mutual 1033", "0"}, {CStr(clsAcct.Sets(27, iCompany, "DB", #3/1/2024#, #3/31/2024#)(0)(0)("CompanyName")), _
+            Amt(clsAcct.Sets(27, iCompany, "DB", #3/1/2024#, #3/31/2024#)(0)(0)("DirectBillCommDue"))})
+        clsAcct.Bag(98, iCompany, #4/1/2024#, Grid({iSecond}), 1)
+        Assert.Equal("60", Amt(clsAcct.Sets(27, iCompany, "DB", #3/1/2024#, #3/31/2024#)(0)(0)("DirectBillCommDue")))
+        Assert.Contains("Failed to Post Direct Bill Reconciliation", clsAcct.Fails(97, iCompany, #3/31/2024#, Grid({iFirst, 1, ""})))
+
+        Dim iaInvoice As Integer() = clsAcct.Invoice(iClient, "", #3/5/2024#, 400D, Grid({"", "", iCompany, "Auto", 400, 40, 0}))
+        Dim iLine As Integer = CInt(clsAcct.Value("SELECT ActARSaleDetailID FROM ActARSaleDetail WHERE ActARSaleID = @ID", "@ID", iaInvoice(1)))
+        clsAcct.Bag(100, iCompany, Grid({iLine, 1}))
+        Assert.True(CBool(clsAcct.Value("SELECT ACRecSavedInd FROM ActARSaleDetail WHERE ActARSaleDetailID = @ID", "@ID", iLine)))
+        Dim clsScreen As List(Of List(Of Dictionary(Of String, Object))) = clsAcct.Sets(27, iCompany, "AL", #3/1/2024#, #3/31/2024#)
+        Assert.Equal("360", Amt(clsScreen(0)(0)("AgencyBillOwed")))
+        Assert.Equal({"DB", "DB", "AB"}, clsScreen(1).Select(Function(r) CStr(r("Code"))))
+    End Sub
+
+#End Region
+
+#Region " Client ledger and finance charges "
+
+    <Fact>
+    Public Sub ClientBeginningBalancesAreAddedEditedAndDeleted()
+        Dim clsAcct As New CAcct(mclsServer, 1034)
+        Dim iClient As Integer = clsAcct.Profile(1, "Client 1034")
+
+        clsAcct.Bag(54, iClient, Grid({"OLD-1", "2023-12-01", "2023-12-31", 250, "Opening"}, {"OLD-2", "2023-12-15", "", 80, "Opening"}))
+        Dim sItems As String = "SELECT ActAROpenID FROM ActAROpen WHERE EntityID = @EntityID AND TypeRef = 'BB' ORDER BY ActAROpenID"
+        Dim iFirst As Integer = CInt(clsAcct.Value(sItems))
+        Assert.Equal({"80", "250"}, clsAcct.Sets(23, "C", iClient, "")(1).Select(Function(r) Amt(r("Balance"))))
+
+        clsAcct.Bag(55, iFirst, Grid({"OLD-1", "2023-12-01", "2024-01-15", 240, "Opening"}))
+        Assert.Equal(#1/15/2024#, CDate(clsAcct.Sets(23, "C", iClient, "")(1)(1)("DueDt")))
+        clsAcct.Execute("INSERT INTO ActARApply (EntityID, ActAROpenID, Amount, ApplyDt) VALUES (@EntityID, @ID, 100, GETDATE())", "@ID", iFirst)
+        Assert.Contains("Failed to Edit a Client Beginning Balance", clsAcct.Fails(55, iFirst, Grid({"OLD-1", "2023-12-01", "", 90, ""})))
+        Assert.Contains("Failed to Delete a Client Beginning Balance", clsAcct.Fails(56, iFirst))
+
+        clsAcct.Bag(56, iFirst + 1)
+        Assert.Equal({"140"}, clsAcct.Sets(23, "C", iClient, "")(1).Select(Function(r) Amt(r("Balance"))))
+    End Sub
+
+    <Fact>
+    Public Sub ReceiptsCreditIsTransferredToAnotherClientsInvoice()
+        Dim clsAcct As New CAcct(mclsServer, 1035)
+        clsAcct.Ledger()
+        Dim iPayer As Integer = clsAcct.Profile(1, "Payer 1035"), iOther As Integer = clsAcct.Profile(1, "Other 1035")
+        Dim iaInvoice As Integer() = clsAcct.Invoice(iOther, "", #3/1/2024#, 300D, Grid({"", "", "", "Auto", 300, 0, 0}))
+        Dim iReceipt As Integer = clsAcct.Receipt(iPayer, "chk 35", 200D, 200D)
+
+        Assert.Contains("Failed to Post a Transfer Credit", clsAcct.Fails(62, iPayer, iReceipt, Grid({iaInvoice(0), 250})))
+        clsAcct.Bag(62, iPayer, iReceipt, Grid({iaInvoice(0), 120}))
+
+        Assert.Equal("180", Amt(clsAcct.Sets(12, iaInvoice(1))(0)(0)("Balance")))
+        Dim iEntry As Integer = CInt(clsAcct.Value("SELECT ActClientJournalEntryID FROM ActClientJournalEntry WHERE EntityID = @EntityID"))
+        Dim clsEntry As List(Of List(Of Dictionary(Of String, Object))) = clsAcct.Sets(14, iEntry)
+        Assert.Equal({"Payer 1035", "Other 1035", "120"}, {CStr(clsEntry(0)(0)("FromClientName")), CStr(clsEntry(0)(0)("ToClientName")), Amt(clsEntry(0)(0)("Amount"))})
+        Dim clsTransfer As List(Of List(Of Dictionary(Of String, Object))) = clsAcct.Sets(19, iEntry, iOther)
+        Assert.Equal("80", Amt(clsTransfer(0)(0)("UnapplyAmt")))
+        Assert.Equal({"180"}, clsTransfer(1).Select(Function(r) Amt(r("Balance"))))
+    End Sub
+
+    <Fact>
+    Public Sub FinanceChargesAreCalculatedPostedAndPostedAgain()
+        Dim clsAcct As New CAcct(mclsServer, 1036)
+        Dim clsLedger As Dictionary(Of String, Integer) = clsAcct.Ledger()
+        clsAcct.Bag(75, Grid({21, 18}, {22, 2}, {23, 10}, {24, 5}))
+        Dim iLate As Integer = clsAcct.Profile(1, "Late 1036"), iSmall As Integer = clsAcct.Profile(1, "Small 1036")
+        Dim iaLate As Integer() = clsAcct.Invoice(iLate, "", #1/1/2024#, 1000D, Grid({"", "", "", "Auto", 1000, 0, 0}))
+        clsAcct.Invoice(iSmall, "", #1/1/2024#, 50D, Grid({"", "", "", "Fee", 50, 0, 0}))
+        clsAcct.Invoice(iSmall, "", #3/20/2024#, 70D, Grid({"", "", "", "Not due", 70, 0, 0}))
+        clsAcct.Execute("INSERT INTO ActARApply (EntityID, ActAROpenID, Amount, ApplyDt) VALUES (@EntityID, @ID, 200, '2024-03-10')", "@ID", iaLate(0))
+
+        Dim clsCharges As List(Of List(Of Dictionary(Of String, Object))) = clsAcct.Sets(28, #3/31/2024#)
+        Assert.Equal({"Late 1036:800:12", "Small 1036:50:2"}, clsCharges(0).Select(Function(r) r("ClientName") & ":" & Amt(r("OverdueBalance")) & ":" & Amt(r("ChargeAmt"))))
+        Assert.Equal({"Late 1036:200:5"}, clsCharges(1).Select(Function(r) r("ClientName") & ":" & Amt(r("AppliedAmt")) & ":" & Amt(r("ChargeAmt"))))
+
+        clsAcct.Bag(50, #3/31/2024#, Grid({iLate, 12}, {iSmall, 2}), Grid({iLate, 5}))
+        Assert.Equal({-19D, 1139D}, {clsAcct.Balance(clsLedger("FinanceCharges")), clsAcct.Balance(clsLedger("Receivable"))})
+        clsAcct.Bag(50, #3/31/2024#, Grid({iLate, 12}), "")
+        Assert.Equal(-12D, clsAcct.Balance(clsLedger("FinanceCharges")))
+        Assert.Equal(1, CInt(clsAcct.Value("SELECT COUNT(*) FROM ActAROpen WHERE EntityID = @EntityID AND TypeRef = 'FC'")))
+
+        clsAcct.Execute("INSERT INTO ActARApply (EntityID, ActAROpenID, Amount, ApplyDt) SELECT @EntityID, ActAROpenID, 12, GETDATE() FROM ActAROpen " & _
+            "WHERE EntityID = @EntityID AND TypeRef = 'FC'")
+        Assert.Contains("Failed to Post Finance Charges", clsAcct.Fails(50, #3/31/2024#, "", ""))
+    End Sub
+
+    <Fact>
+    Public Sub DailyProcessingCountsWhatWaitsToBeDone()
+        Dim clsAcct As New CAcct(mclsServer, 1037)
+        Dim clsLedger As Dictionary(Of String, Integer) = clsAcct.Ledger()
+        Dim iClient As Integer = clsAcct.Profile(1, "Client 1037"), iVendor As Integer = clsAcct.Profile(4, "Vendor 1037")
+        Dim iaInvoice As Integer() = clsAcct.Invoice(iClient, "", #3/1/2024#, 100D, Grid({"", "", "", "Auto", 100, 0, 0}))
+        clsAcct.Invoice(iClient, "", #3/1/2024#, 100D, Grid({"", "", "", "Home", 100, 0, 0}))
+        clsAcct.Bag(51, iaInvoice(1))
+        clsAcct.Receipt(iClient, "chk 37", 100D)
+        clsAcct.Bag(33, #3/1/2024#, #3/10/2024#, iVendor, "B-1", "Bill", "", 0, 60D, "")
+        clsAcct.Bag(33, #3/1/2024#, #4/10/2024#, iVendor, "B-2", "Bill", "", 0, 60D, "")
+        clsAcct.Check(clsLedger("Bank"), "", "C", iClient, #3/2/2024#, 5D, "", "")
+
+        Dim clsCounts As Dictionary(Of String, Object) = clsAcct.Sets(1, #4/5/2024#)(0).Single()
+        Assert.Equal({1, 1, 1, 1, 2}, {CInt(clsCounts("InvoicesToPrint")), CInt(clsCounts("ChecksToPrint")), CInt(clsCounts("ReceiptsToDeposit")), _
+            CInt(clsCounts("BillsDue")), CInt(clsCounts("InvoicesPastDue"))})
     End Sub
 
 #End Region
