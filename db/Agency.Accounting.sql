@@ -779,7 +779,7 @@ BEGIN
     SET NOCOUNT ON
     DECLARE @Cells TABLE (RowNo int, ColNo int, Value varchar(255))
     DECLARE @Rest varchar(max), @Line varchar(max), @At int, @RowNo int, @ColNo int
-    SET @Rest = REPLACE(CAST(ISNULL(@GridData, '') AS varchar(max)), CHAR(10), '') + CHAR(13)
+    SET @Rest = REPLACE(ISNULL(CAST(@GridData AS varchar(max)), ''), CHAR(10), '') + CHAR(13)
     SET @RowNo = 0
     WHILE LEN(@Rest) > 0
     BEGIN
@@ -1731,7 +1731,8 @@ CREATE FUNCTION dbo.fACT_NextInvNo (@EntityID int) RETURNS varchar(10)
 AS
 BEGIN
     DECLARE @Last int
-    SELECT @Last = MAX(CAST(InvNo AS int)) FROM ActARSale WHERE EntityID = @EntityID AND ISNUMERIC(InvNo) = 1
+    SELECT @Last = MAX(CASE WHEN ISNUMERIC(InvNo) = 1 AND CHARINDEX('.', InvNo) = 0 THEN CAST(InvNo AS int) END)
+    FROM ActARSale WHERE EntityID = @EntityID
     RETURN CAST(ISNULL(@Last, 0) + 1 AS varchar(10))
 END
 GO

@@ -757,8 +757,8 @@ Public Class AccountingTests
         Dim iClient As Integer = clsAcct.Profile(1, "Client 1032")
         clsAcct.Invoice(iClient, "", #3/1/2024#, 500D, Grid({"", "", "", "Auto", 500, 50, 20}), 0, 7)
         clsAcct.Invoice(iClient, "", #3/2/2024#, 300D, Grid({"", "", "", "Home", 300, 30, 12}), 0, 7)
-        Dim clsItems As List(Of Integer) = Enumerable.Range(0, 2).Select(Function(i) CInt(clsAcct.Value( _
-            "SELECT ActProducerCommID FROM ActProducerComm WHERE EntityID = @EntityID ORDER BY ActProducerCommID LIMIT 1 OFFSET " & i))).ToList()
+        Dim clsItems As List(Of Integer) = {"MIN", "MAX"}.Select(Function(sAggregate) CInt(clsAcct.Value( _
+            "SELECT " & sAggregate & "(ActProducerCommID) FROM ActProducerComm WHERE EntityID = @EntityID"))).ToList()
         Dim sSaved As String = "SELECT COUNT(*) FROM ActProducerComm WHERE EntityID = @EntityID AND RecSavedInd = 1"
 
         clsAcct.Bag(95, 7, Grid({clsItems(0), 1}, {clsItems(1), 1}))
@@ -772,8 +772,7 @@ Public Class AccountingTests
         Assert.Contains("Failed to Post Producer Reconciliation", clsAcct.Fails(93, #3/31/2024#, 7, Grid({clsItems(1), 1})))
 
         clsAcct.Bag(94, #4/1/2024#, 7, "", 1)
-        Assert.Equal({"NULL", "2"}, clsItems.Select(Function(i) If(TypeOf clsAcct.Value("SELECT PostGrp FROM ActProducerComm WHERE ActProducerCommID = @ID", "@ID", i) Is DBNull, _
-            "NULL", CStr(clsAcct.Value("SELECT PostGrp FROM ActProducerComm WHERE ActProducerCommID = @ID", "@ID", i)))))
+        Assert.Equal({"", "2"}, clsItems.Select(Function(i) Convert.ToString(clsAcct.Value("SELECT PostGrp FROM ActProducerComm WHERE ActProducerCommID = @ID", "@ID", i))))
     End Sub
 
     <Fact>
