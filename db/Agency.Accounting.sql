@@ -395,26 +395,6 @@ CREATE TABLE ActARSaleDetail (
 )
 GO
 
--- What a client owes: an invoice's receivable, a beginning balance or a finance charge. What is
--- still owed is Amount less what ActARApply applied to it.
-CREATE TABLE ActAROpen (
-    ActAROpenID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
-    EntityID int NOT NULL,
-    ClientID int NOT NULL,
-    TypeRef char(2) NOT NULL,
-    ActARSaleID int NULL,
-    InvNo varchar(10) NULL,
-    TrnDt datetime NOT NULL,
-    DueDt datetime NULL,
-    Amount money NOT NULL,
-    Description varchar(255) NULL,
-    PolTrackingID int NULL,
-    ActGLTransactionID int NULL,
-    EmployeeID int NULL,
-    EnteredDt datetime NOT NULL
-)
-GO
-
 -- Receipts: money received from a party (CheckNo is the payer's check or document number), held in
 -- the undeposited funds until a deposit (ActBankTransactionID) takes it to a bank account. UnapplyAmt
 -- is the part not applied to anything (a credit). The MVR, Misc, DBill and OI slots carry amounts

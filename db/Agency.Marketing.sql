@@ -3,7 +3,8 @@
 -- and 001 PhxLibS CMarketingTaskManager.vb / CMarketingTask.vb, CSchedulerTaskManager.vb / CSchedulerTask.vb
 -- (the task managers the server runs). The scheduler's tables and sSCH_GetScheduledTasks are also in
 -- PHXSYS.sql (the central database the scheduler searches first). Shared tables (Profile, Note,
--- MktTask, PolClaim, TFDocument, Certificate, ActAROpen ...) are in Agency.sql.
+-- MktTask, PolClaim, TFDocument, Certificate, ActAROpen ...) are in Agency.sql; ActProducerComm and the
+-- balance function fACT_AROpenBalance are the accounting area's.
 
 -- Splits a list into its items, numbered from 1 and trimmed (an empty list gives one empty item).
 CREATE PROCEDURE sMKT_SplitList
@@ -1317,16 +1318,18 @@ CREATE PROCEDURE sRPT_StatementOfAccount
 AS
 BEGIN
     SET NOCOUNT ON
-    SELECT A.ActAROpenID, A.Client_ProfileID, P.Name, A.TrnDt, A.DueDt, A.InvNo, A.Description, A.Amount, A.Balance
+    SELECT A.ActAROpenID, A.ClientID, P.Name, A.TrnDt, A.DueDt, A.InvNo, A.Description, A.Amount,
+        dbo.fACT_AROpenBalance(A.ActAROpenID) AS Balance
     FROM ActAROpen A
-    LEFT JOIN Profile P ON P.ProfileID = A.Client_ProfileID
-    WHERE A.Client_ProfileID = @ClientID AND A.TrnDt >= @FromDate AND A.TrnDt < DATEADD(day, 1, @ToDate)
-        AND (@OpenItem = 0 OR A.Balance <> 0) AND (@ActBranchID = 0 OR A.ActBranchID = @ActBranchID)
+    LEFT JOIN Profile P ON P.ProfileID = A.ClientID
+    WHERE A.ClientID = @ClientID AND A.TrnDt >= @FromDate AND A.TrnDt < DATEADD(day, 1, @ToDate)
+        AND (@OpenItem = 0 OR dbo.fACT_AROpenBalance(A.ActAROpenID) <> 0)
+        AND (@ActBranchID = 0 OR EXISTS (SELECT 1 FROM Client C WHERE C.ProfileID = A.ClientID AND C.BranchID = @ActBranchID))
     ORDER BY A.TrnDt, A.ActAROpenID
 END
 GO
 
--- A posting group's items up to a date, per producer.
+-- A posting group's producer commissions posted up to a date, per producer.
 CREATE PROCEDURE sRPT_ProducerReconciliation
     @EntityID int,
     @PostGroup int,
@@ -1334,12 +1337,11 @@ CREATE PROCEDURE sRPT_ProducerReconciliation
 AS
 BEGIN
     SET NOCOUNT ON
-    SELECT A.Producer_EmployeeID, E.FullName AS ProducerName, COUNT(*) AS ItemCount, SUM(A.Amount) AS Amount,
-        SUM(A.Balance) AS Balance
-    FROM ActAROpen A
-    LEFT JOIN vSYS_Employee E ON E.EmployeeID = A.Producer_EmployeeID
-    WHERE A.PostGroup = @PostGroup AND A.TrnDt < DATEADD(day, 1, @TrnDt)
-    GROUP BY A.Producer_EmployeeID, E.FullName
+    SELECT C.ProducerID AS Producer_EmployeeID, E.FullName AS ProducerName, COUNT(*) AS ItemCount, SUM(C.Amount) AS Amount
+    FROM ActProducerComm C
+    LEFT JOIN vSYS_Employee E ON E.EmployeeID = C.ProducerID
+    WHERE C.EntityID = @EntityID AND C.PostGrp = @PostGroup AND C.PostDt < DATEADD(day, 1, @TrnDt)
+    GROUP BY C.ProducerID, E.FullName
     ORDER BY E.FullName
 END
 GO

@@ -502,20 +502,23 @@ CREATE TABLE MktTask (
 )
 GO
 
--- Open receivable items of clients (invoices and the like), by posting group.
+-- What a client owes: an invoice's receivable, a beginning balance or a finance charge. What is
+-- still owed is Amount less what ActARApply applied to it.
 CREATE TABLE ActAROpen (
     ActAROpenID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
-    EntityID int NULL,
-    ActBranchID int NULL,
-    Client_ProfileID int NOT NULL,
-    Producer_EmployeeID int NULL,
-    PostGroup int NULL,
+    EntityID int NOT NULL,
+    ClientID int NOT NULL,
+    TypeRef char(2) NOT NULL,
+    ActARSaleID int NULL,
+    InvNo varchar(10) NULL,
     TrnDt datetime NOT NULL,
     DueDt datetime NULL,
-    InvNo varchar(20) NULL,
-    Description varchar(255) NULL,
     Amount money NOT NULL,
-    Balance money NOT NULL
+    Description varchar(255) NULL,
+    PolTrackingID int NULL,
+    ActGLTransactionID int NULL,
+    EmployeeID int NULL,
+    EnteredDt datetime NOT NULL
 )
 GO
 

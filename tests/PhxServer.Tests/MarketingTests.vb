@@ -215,9 +215,13 @@ Public Class MarketingTests
     Public Sub StatementOfAccountListsTheClientsItemsOfTheDatesAndReconciliationTotalsAProducer()
         Dim iClient As Integer = mclsServer.AddSession(1414, 55, "RPT5")
         Dim iProfileID As Integer = AddClient(1414, "Omega", "Salem", Nothing)
-        For Each oaItem As Object() In {New Object() {#3/1/2024#, 100, 0}, New Object() {#3/15/2024#, 50, 50}, New Object() {#5/1/2024#, 70, 70}}
-            mclsServer.Execute("Agency", "INSERT INTO ActAROpen (Client_ProfileID, Producer_EmployeeID, PostGroup, TrnDt, Amount, Balance) " & _
-                "VALUES (@ID, 55, 1414, @TrnDt, @Amount, @Balance)", "@ID", iProfileID, "@TrnDt", oaItem(0), "@Amount", oaItem(1), "@Balance", oaItem(2))
+        ' Items of 100 (paid), 50 and 70, with the producer's commission on each posted in group 1414.
+        For Each oaItem As Object() In {New Object() {#3/1/2024#, 100, 100}, New Object() {#3/15/2024#, 50, 0}, New Object() {#5/1/2024#, 70, 0}}
+            mclsServer.Execute("Agency", "INSERT INTO ActAROpen (EntityID, ClientID, TypeRef, TrnDt, Amount, EnteredDt) " & _
+                "VALUES (1414, @ID, 'IN', @TrnDt, @Amount, @TrnDt); " & _
+                "INSERT INTO ActARApply (EntityID, ActAROpenID, Amount, ApplyDt) VALUES (1414, SCOPE_IDENTITY(), @Paid, @TrnDt); " & _
+                "INSERT INTO ActProducerComm (EntityID, ProducerID, ActARSaleID, Amount, PostGrp, PostDt) VALUES (1414, 55, 0, @Amount, 1414, @TrnDt)", _
+                "@ID", iProfileID, "@TrnDt", oaItem(0), "@Amount", oaItem(1), "@Paid", oaItem(2))
         Next
 
         Dim clsAll = Rows(Send(iClient, 37, 2, 1414, #3/1/2024#, #3/31/2024#, iProfileID, False, 0))
