@@ -38,6 +38,7 @@ Module Program
         ' The dispatch file names its dlls without a folder, and the settings name folders relative
         ' to the server's.
         Environment.CurrentDirectory = AppDomain.CurrentDomain.BaseDirectory
+        PolicyDataFiles.Make(Environment.CurrentDirectory)
 
         Dim iPort As Integer
         If saArgs.Length > 0 Then
