@@ -204,7 +204,14 @@ GO
 CREATE TABLE CompanyGroup (
     CompanyGroupID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
     ProfileID int NULL,
-    CSETName varchar(50) NULL
+    CSETName varchar(50) NULL,
+    -- The group wants partial image AL3 files of changed policies.
+    AllowPartialULInd bit NOT NULL DEFAULT 0,
+    -- The group's icons (file names in the agency's or the server's Icons folder) and whether its
+    -- policies come through a web link.
+    ImagePath varchar(255) NULL,
+    TSImagePath varchar(255) NULL,
+    WebLink bit NOT NULL DEFAULT 0
 )
 GO
 
@@ -215,19 +222,61 @@ CREATE TABLE CompanyNAIC (
     CompanyNAICID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
     ProfileID int NULL,
     CompanyGroupID int NULL,
-    NAICCode varchar(10) NULL
+    NAICCode varchar(10) NULL,
+    -- The entity (agency location) the company is set up for; NULL: every entity.
+    EntityID int NULL
+)
+GO
+
+-- The agency's contract numbers with a company group, per entity (the AL3 downloads name them).
+CREATE TABLE CompanyContractNo (
+    CompanyContractNoID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    CompanyGroupID int NOT NULL,
+    EntityID int NULL,
+    BranchID int NULL,
+    ContractNo varchar(20) NOT NULL,
+    SubContractNo varchar(10) NULL
+)
+GO
+
+-- The producer sub codes of a contract and the employees they stand for.
+CREATE TABLE ContractProdCode (
+    ContractProdCodeID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    CompanyContractNoID int NOT NULL,
+    ProdSubCode varchar(10) NOT NULL,
+    Prod_EmployeeID int NULL
 )
 GO
 
 -- Lines of business, and the policies of clients (one row per policy; its versions in PolTracking).
+-- The kinds of lines (personal, commercial): lookup rows.
+CREATE TABLE PolLOBType (
+    PolLOBTypeID int NOT NULL PRIMARY KEY,
+    LOBTypeCd char(1) NOT NULL,
+    Description varchar(50) NOT NULL
+)
+GO
+
+INSERT INTO PolLOBType (PolLOBTypeID, LOBTypeCd, Description) VALUES (1, 'P', 'Personal')
+INSERT INTO PolLOBType (PolLOBTypeID, LOBTypeCd, Description) VALUES (2, 'C', 'Commercial')
+GO
+
 CREATE TABLE PolLOB (
     PolLOBID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
     LOBCd varchar(10) NOT NULL,
     LOBDescription varchar(100) NULL,
-    WebInd bit NOT NULL DEFAULT 0
+    WebInd bit NOT NULL DEFAULT 0,
+    -- A line stored in the structure of another (BaseLOB), its kind, whether it has forms (XForm)
+    -- and whether it is active and one the system defines.
+    BaseLOB varchar(10) NULL,
+    PolLOBTypeID int NOT NULL DEFAULT 1,
+    XFormInd bit NOT NULL DEFAULT 0,
+    Active bit NOT NULL DEFAULT 1,
+    SystemCode bit NOT NULL DEFAULT 0
 )
 GO
 
+-- The policy's current values; PolTrackingID names its current version.
 CREATE TABLE Policy (
     PolicyID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
     Client_ProfileID int NOT NULL,
@@ -241,15 +290,344 @@ CREATE TABLE Policy (
     ExpDt datetime NULL,
     Premium money NULL,
     Prod_EmployeeID int NULL,
-    CSR_EmployeeID int NULL
+    CSR_EmployeeID int NULL,
+    PolTrackingID int NULL,
+    Term_PolicyID int NULL,
+    Status varchar(3) NULL,
+    InceptionDt datetime NULL,
+    InceptionDtLock bit NOT NULL DEFAULT 0,
+    LOBSubCode varchar(6) NULL,
+    ContractID int NULL,
+    CoProductCode varchar(10) NULL,
+    ProdSubCode varchar(10) NULL,
+    BillTypeCode varchar(10) NULL,
+    CanPurgeInd bit NOT NULL DEFAULT 0,
+    Comments varchar(255) NULL,
+    Prod_EmployeeID2 int NULL,
+    Prod_EmployeeID3 int NULL,
+    Prod_EmployeeID4 int NULL,
+    Prod_EmployeeID5 int NULL,
+    Prod_LockInd2 bit NOT NULL DEFAULT 0,
+    Prod_LockInd3 bit NOT NULL DEFAULT 0,
+    Prod_LockInd4 bit NOT NULL DEFAULT 0,
+    Prod_LockInd5 bit NOT NULL DEFAULT 0,
+    Prod_Commission decimal(9,4) NULL,
+    Prod_Commission2 decimal(9,4) NULL,
+    Prod_Commission3 decimal(9,4) NULL,
+    Prod_Commission4 decimal(9,4) NULL,
+    Prod_Commission5 decimal(9,4) NULL,
+    Prod_CommType1 varchar(1) NULL,
+    Prod_CommType2 varchar(1) NULL,
+    Prod_CommType3 varchar(1) NULL,
+    Prod_CommType4 varchar(1) NULL,
+    Prod_CommType5 varchar(1) NULL,
+    Prod_CommLockInd1 bit NOT NULL DEFAULT 0,
+    Prod_CommLockInd2 bit NOT NULL DEFAULT 0,
+    Prod_CommLockInd3 bit NOT NULL DEFAULT 0,
+    Prod_CommLockInd4 bit NOT NULL DEFAULT 0,
+    Prod_CommLockInd5 bit NOT NULL DEFAULT 0,
+    ActBranchID int NULL,
+    ActDivisionID int NULL,
+    ActDepartmentID int NULL,
+    POLDescriptionID int NULL,
+    POLDescription varchar(80) NULL,
+    POLDescRenewalInd bit NOT NULL DEFAULT 0,
+    SubmissionID int NULL,
+    SalesStageID int NULL,
+    SubmissionDescriptionID int NULL,
+    SubmissionDescription varchar(255) NULL,
+    CloseDt datetime NULL,
+    SubmittedDt datetime NULL,
+    PipelineInd bit NOT NULL DEFAULT 0,
+    DetailsInd bit NOT NULL DEFAULT 0,
+    -- A deleted policy stays, marked.
+    DeletedInd bit NOT NULL DEFAULT 0,
+    DeletedBy int NULL,
+    DeletedDate datetime NULL
 )
 GO
 
+-- One row per saved version of a policy: its XSet (XSETHeaderID), transaction and activity.
 CREATE TABLE PolTracking (
     PolTrackingID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
     PolicyID int NOT NULL,
     TrnTS datetime NOT NULL,
-    TrnEffTS datetime NULL
+    TrnEffTS datetime NULL,
+    XSETHeaderID int NULL,
+    TrnStatus varchar(6) NULL,
+    Premium money NULL,
+    PolActivityID int NULL,
+    PolActivityStatus varchar(3) NULL,
+    ActivityDesc varchar(255) NULL,
+    PolFormat char(1) NULL,
+    EmployeeID int NULL
+)
+GO
+
+-- The policy's lock: one row while an employee holds it (the work in progress, WIPID).
+CREATE TABLE PolicyLock (
+    PolicyLockID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    PolicyID int NOT NULL,
+    EmployeeID int NOT NULL,
+    LockTime datetime NOT NULL
 )
 GO
 -- ===== END shared tables =====
+-- ===== BEGIN XSet storage (005 JaltaVo CXSETData, CBuildXSETStream) =====
+-- A stored XSet: one XSETHeader row, and its rows of each node in XSET<NodeName>, a table per node
+-- of the shipped node definition (Server/PolicyData.xml): the header's ID, the five link columns
+-- and the node's fields. A line's nodes are added as tables here.
+CREATE TABLE XSETHeader (
+    XSETHeaderID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    PolicyTrackingID int NULL,
+    CompanyID varchar(20) NULL,
+    ControllingStateCd char(2) NULL,
+    DatabaseKey int NULL,
+    FileDateTime datetime NULL,
+    LastXSETID int NULL,
+    LOB varchar(6) NULL,
+    LOBType char(1) NULL,
+    NAICCode varchar(15) NULL,
+    SourceType char(2) NULL,
+    TransDTS datetime NULL,
+    TransStatus varchar(6) NULL,
+    XSETVersion smallint NULL
+)
+GO
+
+CREATE TABLE XSETPolicyInfo (
+    XSETHeaderID int NOT NULL,
+    XSETID int NOT NULL,
+    ParentXSETID int NULL,
+    RefXSETID int NULL,
+    PKGRefXSETID int NULL,
+    LinkInd bit NULL,
+    PolicyNo varchar(25) NULL,
+    LOBCd varchar(6) NULL,
+    LOBSubCd varchar(6) NULL,
+    NAICCd varchar(10) NULL,
+    PolicyStatusCd varchar(3) NULL,
+    ProducerSubCd varchar(10) NULL,
+    ProdCd varchar(10) NULL,
+    InceptionDt datetime NULL,
+    EffDt datetime NULL,
+    ExpDt datetime NULL,
+    BilMethodCd varchar(10) NULL,
+    PaymentPlanCd varchar(10) NULL,
+    CurTermAmt money NULL
+)
+GO
+
+CREATE TABLE XSETProducer (
+    XSETHeaderID int NOT NULL,
+    XSETID int NOT NULL,
+    ParentXSETID int NULL,
+    RefXSETID int NULL,
+    PKGRefXSETID int NULL,
+    LinkInd bit NULL,
+    ContractNo varchar(20) NULL,
+    ProducerSubCd varchar(10) NULL
+)
+GO
+
+CREATE TABLE XSETInsured (
+    XSETHeaderID int NOT NULL,
+    XSETID int NOT NULL,
+    ParentXSETID int NULL,
+    RefXSETID int NULL,
+    PKGRefXSETID int NULL,
+    LinkInd bit NULL,
+    InsuredCd varchar(20) NULL,
+    NameTcd varchar(10) NULL,
+    FName varchar(50) NULL,
+    MName varchar(50) NULL,
+    LName varchar(50) NULL,
+    TaxId varchar(20) NULL
+)
+GO
+
+CREATE TABLE XSETAddress (
+    XSETHeaderID int NOT NULL,
+    XSETID int NOT NULL,
+    ParentXSETID int NULL,
+    RefXSETID int NULL,
+    PKGRefXSETID int NULL,
+    LinkInd bit NULL,
+    Addr1 varchar(60) NULL,
+    Addr2 varchar(60) NULL,
+    City varchar(50) NULL,
+    StateCd varchar(2) NULL,
+    ZIPCd varchar(10) NULL,
+    County varchar(50) NULL
+)
+GO
+
+CREATE TABLE XSETCommunication (
+    XSETHeaderID int NOT NULL,
+    XSETID int NOT NULL,
+    ParentXSETID int NULL,
+    RefXSETID int NULL,
+    PKGRefXSETID int NULL,
+    LinkInd bit NULL,
+    CommunicationTcd varchar(10) NULL,
+    CommunicationUseCd varchar(10) NULL,
+    URL varchar(100) NULL,
+    Extension varchar(10) NULL
+)
+GO
+
+CREATE TABLE XSETOtherOrPriorPolicy (
+    XSETHeaderID int NOT NULL,
+    XSETID int NOT NULL,
+    ParentXSETID int NULL,
+    RefXSETID int NULL,
+    PKGRefXSETID int NULL,
+    LinkInd bit NULL,
+    PolicyNo varchar(25) NULL,
+    ExpDt datetime NULL,
+    InsurerName varchar(60) NULL
+)
+GO
+
+CREATE TABLE XSETDriver (
+    XSETHeaderID int NOT NULL,
+    XSETID int NOT NULL,
+    ParentXSETID int NULL,
+    RefXSETID int NULL,
+    PKGRefXSETID int NULL,
+    LinkInd bit NULL,
+    CompanyDrvNo int NULL,
+    FName varchar(50) NULL,
+    LName varchar(50) NULL,
+    BirthDt datetime NULL,
+    LicenseNo varchar(25) NULL,
+    LicenseStateCd varchar(2) NULL
+)
+GO
+
+CREATE TABLE XSETAccidentViolation (
+    XSETHeaderID int NOT NULL,
+    XSETID int NOT NULL,
+    ParentXSETID int NULL,
+    RefXSETID int NULL,
+    PKGRefXSETID int NULL,
+    LinkInd bit NULL,
+    AccidentViolationDt datetime NULL,
+    AccidentViolationCd varchar(10) NULL,
+    AccidentViolationDesc varchar(100) NULL
+)
+GO
+
+CREATE TABLE XSETVehicle (
+    XSETHeaderID int NOT NULL,
+    XSETID int NOT NULL,
+    ParentXSETID int NULL,
+    RefXSETID int NULL,
+    PKGRefXSETID int NULL,
+    LinkInd bit NULL,
+    VehNo int NULL,
+    ModelYear varchar(4) NULL,
+    Manufacturer varchar(30) NULL,
+    Model varchar(30) NULL,
+    VIN varchar(25) NULL
+)
+GO
+
+CREATE TABLE XSETVehCoverage (
+    XSETHeaderID int NOT NULL,
+    XSETID int NOT NULL,
+    ParentXSETID int NULL,
+    RefXSETID int NULL,
+    PKGRefXSETID int NULL,
+    LinkInd bit NULL,
+    CovCd varchar(10) NULL,
+    LimitAmt money NULL,
+    DeductibleAmt money NULL,
+    PremiumAmt money NULL
+)
+GO
+
+CREATE TABLE XSETLocation (
+    XSETHeaderID int NOT NULL,
+    XSETID int NOT NULL,
+    ParentXSETID int NULL,
+    RefXSETID int NULL,
+    PKGRefXSETID int NULL,
+    LinkInd bit NULL,
+    LocationNo int NULL,
+    Addr1 varchar(60) NULL,
+    City varchar(50) NULL,
+    StateCd varchar(2) NULL,
+    ZIPCd varchar(10) NULL
+)
+GO
+
+CREATE TABLE XSETHazard (
+    XSETHeaderID int NOT NULL,
+    XSETID int NOT NULL,
+    ParentXSETID int NULL,
+    RefXSETID int NULL,
+    PKGRefXSETID int NULL,
+    LinkInd bit NULL,
+    ClassCd varchar(10) NULL,
+    HazardDesc varchar(100) NULL,
+    ExposureAmt money NULL
+)
+GO
+
+CREATE TABLE XSETAddlInterest (
+    XSETHeaderID int NOT NULL,
+    XSETID int NOT NULL,
+    ParentXSETID int NULL,
+    RefXSETID int NULL,
+    PKGRefXSETID int NULL,
+    LinkInd bit NULL,
+    NatureInterestCd varchar(10) NULL,
+    Name varchar(60) NULL,
+    Addr1 varchar(60) NULL,
+    City varchar(50) NULL,
+    StateCd varchar(2) NULL,
+    ZIPCd varchar(10) NULL,
+    AccountNo varchar(25) NULL
+)
+GO
+
+CREATE TABLE XSETRemarks (
+    XSETHeaderID int NOT NULL,
+    XSETID int NOT NULL,
+    ParentXSETID int NULL,
+    RefXSETID int NULL,
+    PKGRefXSETID int NULL,
+    LinkInd bit NULL,
+    RemarkTypeCd varchar(10) NULL,
+    RemarkText varchar(255) NULL
+)
+GO
+
+CREATE TABLE XSETIdRef (
+    XSETHeaderID int NOT NULL,
+    XSETID int NOT NULL,
+    ParentXSETID int NULL,
+    RefXSETID int NULL,
+    PKGRefXSETID int NULL,
+    LinkInd bit NULL,
+    IDNodeName varchar(30) NULL,
+    IDXSetID int NULL,
+    IDRefNodeName varchar(30) NULL,
+    IDRefXSetID int NULL
+)
+GO
+
+CREATE TABLE XSETCompanyUnique (
+    XSETHeaderID int NOT NULL,
+    XSETID int NOT NULL,
+    ParentXSETID int NULL,
+    RefXSETID int NULL,
+    PKGRefXSETID int NULL,
+    LinkInd bit NULL,
+    GroupName varchar(30) NULL,
+    RawData varchar(255) NULL
+)
+GO
+
+-- ===== END XSet storage =====
