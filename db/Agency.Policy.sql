@@ -520,3 +520,445 @@ BEGIN
 END
 GO
 
+
+-- ===== Policies: the header, saving, versions, locks =====
+
+-- The header of each version of a policy: the policy's values with the version's transaction,
+-- activity and XSet, and the names the client shows (009 PolicyHeaderFields).
+CREATE VIEW vPOL_Header AS
+SELECT P.PolicyID, P.EntityID AS Entity_AgencyID, P.Term_PolicyID, P.BranchID AS Branch_AgencyID,
+    BP.Name AS Branch_AgencyName, P.Status, P.Client_ProfileID, C.Code AS ClientID, P.CompanyNAICID,
+    G.ProfileID AS Company, CP.Name AS CompanyName, P.PolLOBID, T.PolTrackingID, P.CanPurgeInd, P.POLState AS PolState,
+    P.EffDt, P.ExpDt, P.InceptionDt, P.InceptionDtLock, P.PolicyNo, P.LOBSubCode, P.CoProductCode, P.BillTypeCode,
+    P.ContractID, K.ContractNo, P.ProdSubCode, P.Comments, T.TrnStatus, T.TrnEffTS AS TrnEffTs,
+    (SELECT TOP 1 PT.TrnEffTS FROM PolTracking PT WHERE PT.PolicyID = T.PolicyID AND PT.PolTrackingID < T.PolTrackingID
+        ORDER BY PT.PolTrackingID DESC) AS PrevTrnEffTS,
+    T.Premium, T.PolActivityID, T.PolActivityStatus, T.ActivityDesc, T.XSETHeaderID, T.TrnTS,
+    P.Prod_EmployeeID, P.Prod_EmployeeID2, P.Prod_EmployeeID3, P.Prod_EmployeeID4, P.Prod_EmployeeID5,
+    P.Prod_LockInd2, P.Prod_LockInd3, P.Prod_LockInd4, P.Prod_LockInd5,
+    P.Prod_Commission, P.Prod_Commission2, P.Prod_Commission3, P.Prod_Commission4, P.Prod_Commission5,
+    P.Prod_CommType1, P.Prod_CommType2, P.Prod_CommType3, P.Prod_CommType4, P.Prod_CommType5,
+    P.Prod_CommLockInd1, P.Prod_CommLockInd2, P.Prod_CommLockInd3, P.Prod_CommLockInd4, P.Prod_CommLockInd5,
+    P.CSR_EmployeeID, P.ActBranchID, P.ActDivisionID, P.ActDepartmentID,
+    P.POLDescriptionID, P.POLDescription, P.POLDescRenewalInd, P.SubmissionID, P.SalesStageID, P.SubmissionDescriptionID,
+    P.SubmissionDescription, P.CloseDt, P.SubmittedDt, P.PipelineInd, P.DetailsInd
+FROM Policy P
+    JOIN PolTracking T ON T.PolicyID = P.PolicyID
+    LEFT JOIN Profile C ON C.ProfileID = P.Client_ProfileID
+    LEFT JOIN Branch B ON B.BranchID = P.BranchID
+    LEFT JOIN Profile BP ON BP.ProfileID = B.ProfileID
+    LEFT JOIN CompanyNAIC N ON N.CompanyNAICID = P.CompanyNAICID
+    LEFT JOIN Profile CP ON CP.ProfileID = N.ProfileID
+    LEFT JOIN CompanyGroup G ON G.CompanyGroupID = N.CompanyGroupID
+    LEFT JOIN CompanyContractNo K ON K.CompanyContractNoID = P.ContractID
+GO
+
+-- The header of a version; with no version (0), a new policy's header for the client in the
+-- agency's entity (Branch_AgencyID names the entity): its entity, branch and the client's own
+-- branch, division and department.
+CREATE PROCEDURE sPOL_Header
+    @PolTrackingID int,
+    @Client_ProfileID int,
+    @Branch_AgencyID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    IF @PolTrackingID > 0
+        SELECT * FROM vPOL_Header WHERE PolTrackingID = @PolTrackingID
+    ELSE
+    BEGIN
+        DECLARE @EntityID int, @BranchID int
+        SELECT @EntityID = COALESCE(NULLIF(@Branch_AgencyID, 0), EntityID) FROM Profile WHERE ProfileID = @Client_ProfileID
+        SELECT TOP 1 @BranchID = BranchID FROM Branch WHERE EntityID = @EntityID ORDER BY BranchID
+        SELECT H.PolicyID, @EntityID AS Entity_AgencyID, H.Term_PolicyID, @BranchID AS Branch_AgencyID, BP.Name AS Branch_AgencyName,
+            H.Status, C.ProfileID AS Client_ProfileID, C.Code AS ClientID, H.CompanyNAICID, H.Company, H.CompanyName, H.PolLOBID,
+            H.PolTrackingID, H.CanPurgeInd, H.PolState, H.EffDt, H.ExpDt, H.InceptionDt, H.InceptionDtLock, H.PolicyNo,
+            H.LOBSubCode, H.CoProductCode, H.BillTypeCode, H.ContractID, H.ContractNo, H.ProdSubCode, H.Comments, H.TrnStatus,
+            H.TrnEffTs, H.PrevTrnEffTS, H.Premium, H.PolActivityID, H.PolActivityStatus, H.ActivityDesc, H.XSETHeaderID, H.TrnTS,
+            C.Prod_EmployeeID, H.Prod_EmployeeID2, H.Prod_EmployeeID3, H.Prod_EmployeeID4, H.Prod_EmployeeID5,
+            H.Prod_LockInd2, H.Prod_LockInd3, H.Prod_LockInd4, H.Prod_LockInd5,
+            H.Prod_Commission, H.Prod_Commission2, H.Prod_Commission3, H.Prod_Commission4, H.Prod_Commission5,
+            H.Prod_CommType1, H.Prod_CommType2, H.Prod_CommType3, H.Prod_CommType4, H.Prod_CommType5,
+            H.Prod_CommLockInd1, H.Prod_CommLockInd2, H.Prod_CommLockInd3, H.Prod_CommLockInd4, H.Prod_CommLockInd5,
+            C.CSR_EmployeeID, C.ActBranchID, C.ActDivisionID, C.ActDepartmentID,
+            H.POLDescriptionID, H.POLDescription, H.POLDescRenewalInd, H.SubmissionID, H.SalesStageID, H.SubmissionDescriptionID,
+            H.SubmissionDescription, H.CloseDt, H.SubmittedDt, H.PipelineInd, H.DetailsInd
+        FROM Profile C
+            LEFT JOIN vPOL_Header H ON 1 = 0
+            LEFT JOIN Branch B ON B.BranchID = @BranchID
+            LEFT JOIN Profile BP ON BP.ProfileID = B.ProfileID
+        WHERE C.ProfileID = @Client_ProfileID
+    END
+END
+GO
+
+-- A new policy and its first version, with the stored XSet; the saver keeps the lock unless told
+-- otherwise. A numbered policy of the entity, company and effective date that is there already is
+-- not saved again (Result 2, its IDs). Result 1: saved.
+CREATE PROCEDURE sPOL_InsertPolicy
+    @Entity_AgencyID int, @EmployeeId int, @PolicyID int, @Term_PolicyID int, @Branch_AgencyID int, @Client_ProfileID int,
+    @Prod_EmployeeID int, @CompanyNAICID int, @ContractID int, @CoProductCode varchar(10), @ProdSubCode varchar(10),
+    @CSR_EmployeeID int, @PolicyNo varchar(25), @EffDt datetime, @ExpDt datetime, @Status varchar(3), @PolLOBID int,
+    @LOBSubCode varchar(6), @PolState varchar(2), @TrnEffTs datetime, @TrnStatus varchar(6), @InceptionDt datetime,
+    @PolActivityStatus varchar(3), @CanPurgeInd bit, @BillTypeCode varchar(10), @Comments varchar(255), @Premium money,
+    @PolFormat varchar(1), @PolActivityID int, @ActivityDesc varchar(255), @KeepLock bit, @XSETHeaderID int,
+    @Prod_EmployeeID2 int, @Prod_EmployeeID3 int, @Prod_EmployeeID4 int, @Prod_EmployeeID5 int,
+    @Prod_LockInd2 bit, @Prod_LockInd3 bit, @Prod_LockInd4 bit, @Prod_LockInd5 bit,
+    @Prod_Commission decimal(9,4), @Prod_Commission2 decimal(9,4), @Prod_Commission3 decimal(9,4), @Prod_Commission4 decimal(9,4),
+    @Prod_Commission5 decimal(9,4), @Prod_CommType1 varchar(1), @Prod_CommType2 varchar(1), @Prod_CommType3 varchar(1),
+    @Prod_CommType4 varchar(1), @Prod_CommType5 varchar(1), @Prod_CommLockInd1 bit, @Prod_CommLockInd2 bit,
+    @Prod_CommLockInd3 bit, @Prod_CommLockInd4 bit, @Prod_CommLockInd5 bit,
+    @ActBranchID int, @ActDivisionID int, @ActDepartmentID int, @POLDescriptionID int, @POLDescription varchar(80),
+    @POLDescRenewalInd bit, @SubmissionID int, @SalesStageID int, @SubmissionDescriptionID int, @CloseDt datetime,
+    @SubmittedDt datetime, @PipelineInd bit, @DetailsInd bit, @SubmissionDescription varchar(255), @InceptionDtLock bit
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @NewPolicyID int, @NewPolTrackingID int
+    SELECT TOP 1 @NewPolicyID = PolicyID FROM Policy
+    WHERE @PolicyNo IS NOT NULL AND PolicyNo = @PolicyNo AND EntityID = @Entity_AgencyID AND CompanyNAICID = @CompanyNAICID
+      AND EffDt = @EffDt AND DeletedInd = 0
+    IF @NewPolicyID IS NOT NULL
+    BEGIN
+        SELECT 2 AS Result, @NewPolicyID AS PolicyID, PolTrackingID AS PolTrackingId, 'The policy exists already.' AS Message
+        FROM Policy WHERE PolicyID = @NewPolicyID
+        RETURN
+    END
+
+    INSERT INTO Policy (Client_ProfileID, EntityID, BranchID, PolLOBID, CompanyNAICID, PolicyNo, POLState, EffDt, ExpDt, Premium,
+        Prod_EmployeeID, CSR_EmployeeID, Term_PolicyID, Status, InceptionDt, InceptionDtLock, LOBSubCode, ContractID, CoProductCode,
+        ProdSubCode, BillTypeCode, CanPurgeInd, Comments, Prod_EmployeeID2, Prod_EmployeeID3, Prod_EmployeeID4, Prod_EmployeeID5,
+        Prod_LockInd2, Prod_LockInd3, Prod_LockInd4, Prod_LockInd5, Prod_Commission, Prod_Commission2, Prod_Commission3,
+        Prod_Commission4, Prod_Commission5, Prod_CommType1, Prod_CommType2, Prod_CommType3, Prod_CommType4, Prod_CommType5,
+        Prod_CommLockInd1, Prod_CommLockInd2, Prod_CommLockInd3, Prod_CommLockInd4, Prod_CommLockInd5, ActBranchID, ActDivisionID,
+        ActDepartmentID, POLDescriptionID, POLDescription, POLDescRenewalInd, SubmissionID, SalesStageID, SubmissionDescriptionID,
+        SubmissionDescription, CloseDt, SubmittedDt, PipelineInd, DetailsInd)
+    VALUES (@Client_ProfileID, @Entity_AgencyID, @Branch_AgencyID, @PolLOBID, @CompanyNAICID, @PolicyNo, @PolState, @EffDt, @ExpDt,
+        @Premium, @Prod_EmployeeID, @CSR_EmployeeID, NULLIF(@Term_PolicyID, 0), @Status, @InceptionDt, ISNULL(@InceptionDtLock, 0),
+        @LOBSubCode, @ContractID, @CoProductCode, @ProdSubCode, @BillTypeCode, ISNULL(@CanPurgeInd, 0), @Comments,
+        @Prod_EmployeeID2, @Prod_EmployeeID3, @Prod_EmployeeID4, @Prod_EmployeeID5, ISNULL(@Prod_LockInd2, 0), ISNULL(@Prod_LockInd3, 0),
+        ISNULL(@Prod_LockInd4, 0), ISNULL(@Prod_LockInd5, 0), @Prod_Commission, @Prod_Commission2, @Prod_Commission3, @Prod_Commission4,
+        @Prod_Commission5, @Prod_CommType1, @Prod_CommType2, @Prod_CommType3, @Prod_CommType4, @Prod_CommType5,
+        ISNULL(@Prod_CommLockInd1, 0), ISNULL(@Prod_CommLockInd2, 0), ISNULL(@Prod_CommLockInd3, 0), ISNULL(@Prod_CommLockInd4, 0),
+        ISNULL(@Prod_CommLockInd5, 0), @ActBranchID, @ActDivisionID, @ActDepartmentID, @POLDescriptionID, @POLDescription,
+        ISNULL(@POLDescRenewalInd, 0), @SubmissionID, @SalesStageID, @SubmissionDescriptionID, @SubmissionDescription, @CloseDt,
+        @SubmittedDt, ISNULL(@PipelineInd, 0), ISNULL(@DetailsInd, 0))
+    SET @NewPolicyID = SCOPE_IDENTITY()
+
+    INSERT INTO PolTracking (PolicyID, TrnTS, TrnEffTS, XSETHeaderID, TrnStatus, Premium, PolActivityID, PolActivityStatus,
+        ActivityDesc, PolFormat, EmployeeID)
+    VALUES (@NewPolicyID, GETDATE(), ISNULL(@TrnEffTs, GETDATE()), @XSETHeaderID, @TrnStatus, @Premium, @PolActivityID,
+        @PolActivityStatus, @ActivityDesc, @PolFormat, @EmployeeId)
+    SET @NewPolTrackingID = SCOPE_IDENTITY()
+    UPDATE Policy SET PolTrackingID = @NewPolTrackingID WHERE PolicyID = @NewPolicyID
+    UPDATE XSETHeader SET PolicyTrackingID = @NewPolTrackingID WHERE XSETHeaderID = @XSETHeaderID
+    IF @KeepLock = 1
+        INSERT INTO PolicyLock (PolicyID, EmployeeID, LockTime) VALUES (@NewPolicyID, @EmployeeId, GETDATE())
+
+    SELECT 1 AS Result, @NewPolicyID AS PolicyID, @NewPolTrackingID AS PolTrackingId, 'Saved.' AS Message
+END
+GO
+
+-- A new version of a policy the employee holds locked: the policy takes the header's values, the
+-- version its transaction and stored XSet; the lock is released unless kept. Result -1: locked by
+-- another employee, 0: not locked, 1: saved.
+CREATE PROCEDURE sPOL_UpdatePolicyHeader
+    @Entity_AgencyID int, @EmployeeId int, @PolicyID int, @Prod_EmployeeID int, @CompanyNAICID int, @ContractID int,
+    @CoProductCode varchar(10), @ProdSubCode varchar(10), @CSR_EmployeeID int, @PolicyNo varchar(25), @EffDt datetime,
+    @ExpDt datetime, @Status varchar(3), @LOBSubCode varchar(6), @TrnEffTs datetime, @TrnStatus varchar(6), @InceptionDt datetime,
+    @PolActivityStatus varchar(3), @Premium money, @PolFormat varchar(1), @PolActivityID int, @ActivityDesc varchar(255),
+    @Client_ProfileID int, @KeepLock bit, @XSETHeaderID int,
+    @Prod_EmployeeID2 int, @Prod_EmployeeID3 int, @Prod_EmployeeID4 int, @Prod_EmployeeID5 int,
+    @Prod_LockInd2 bit, @Prod_LockInd3 bit, @Prod_LockInd4 bit, @Prod_LockInd5 bit,
+    @Prod_Commission decimal(9,4), @Prod_Commission2 decimal(9,4), @Prod_Commission3 decimal(9,4), @Prod_Commission4 decimal(9,4),
+    @Prod_Commission5 decimal(9,4), @Prod_CommType1 varchar(1), @Prod_CommType2 varchar(1), @Prod_CommType3 varchar(1),
+    @Prod_CommType4 varchar(1), @Prod_CommType5 varchar(1), @Prod_CommLockInd1 bit, @Prod_CommLockInd2 bit,
+    @Prod_CommLockInd3 bit, @Prod_CommLockInd4 bit, @Prod_CommLockInd5 bit,
+    @ActBranchID int, @ActDivisionID int, @ActDepartmentID int, @POLDescriptionID int, @POLDescription varchar(80),
+    @POLDescRenewalInd bit, @InceptionDtLock bit
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @LockEmployeeID int, @NewPolTrackingID int
+    SELECT @LockEmployeeID = EmployeeID FROM PolicyLock WHERE PolicyID = @PolicyID
+    IF @LockEmployeeID IS NULL
+    BEGIN
+        SELECT 0 AS Result, NULL AS PolTrackingId, 'The policy is not locked for the save.' AS Message
+        RETURN
+    END
+    IF @LockEmployeeID <> @EmployeeId
+    BEGIN
+        SELECT -1 AS Result, NULL AS PolTrackingId, 'The policy is locked by ' + ISNULL((SELECT FullName FROM vSYS_Employee
+            WHERE EmployeeID = @LockEmployeeID), 'another user') + '.' AS Message
+        RETURN
+    END
+
+    INSERT INTO PolTracking (PolicyID, TrnTS, TrnEffTS, XSETHeaderID, TrnStatus, Premium, PolActivityID, PolActivityStatus,
+        ActivityDesc, PolFormat, EmployeeID)
+    VALUES (@PolicyID, GETDATE(), ISNULL(@TrnEffTs, GETDATE()), @XSETHeaderID, @TrnStatus, @Premium, @PolActivityID,
+        @PolActivityStatus, @ActivityDesc, @PolFormat, @EmployeeId)
+    SET @NewPolTrackingID = SCOPE_IDENTITY()
+    UPDATE Policy SET PolTrackingID = @NewPolTrackingID, EntityID = @Entity_AgencyID, Client_ProfileID = @Client_ProfileID,
+        Prod_EmployeeID = @Prod_EmployeeID, CompanyNAICID = @CompanyNAICID, ContractID = @ContractID, CoProductCode = @CoProductCode,
+        ProdSubCode = @ProdSubCode, CSR_EmployeeID = @CSR_EmployeeID, PolicyNo = @PolicyNo, EffDt = @EffDt, ExpDt = @ExpDt,
+        Status = @Status, LOBSubCode = @LOBSubCode, InceptionDt = @InceptionDt, Premium = @Premium,
+        Prod_EmployeeID2 = @Prod_EmployeeID2, Prod_EmployeeID3 = @Prod_EmployeeID3, Prod_EmployeeID4 = @Prod_EmployeeID4,
+        Prod_EmployeeID5 = @Prod_EmployeeID5, Prod_LockInd2 = ISNULL(@Prod_LockInd2, 0), Prod_LockInd3 = ISNULL(@Prod_LockInd3, 0),
+        Prod_LockInd4 = ISNULL(@Prod_LockInd4, 0), Prod_LockInd5 = ISNULL(@Prod_LockInd5, 0), Prod_Commission = @Prod_Commission,
+        Prod_Commission2 = @Prod_Commission2, Prod_Commission3 = @Prod_Commission3, Prod_Commission4 = @Prod_Commission4,
+        Prod_Commission5 = @Prod_Commission5, Prod_CommType1 = @Prod_CommType1, Prod_CommType2 = @Prod_CommType2,
+        Prod_CommType3 = @Prod_CommType3, Prod_CommType4 = @Prod_CommType4, Prod_CommType5 = @Prod_CommType5,
+        Prod_CommLockInd1 = ISNULL(@Prod_CommLockInd1, 0), Prod_CommLockInd2 = ISNULL(@Prod_CommLockInd2, 0),
+        Prod_CommLockInd3 = ISNULL(@Prod_CommLockInd3, 0), Prod_CommLockInd4 = ISNULL(@Prod_CommLockInd4, 0),
+        Prod_CommLockInd5 = ISNULL(@Prod_CommLockInd5, 0), ActBranchID = @ActBranchID, ActDivisionID = @ActDivisionID,
+        ActDepartmentID = @ActDepartmentID, POLDescriptionID = @POLDescriptionID, POLDescription = @POLDescription,
+        POLDescRenewalInd = ISNULL(@POLDescRenewalInd, 0), InceptionDtLock = ISNULL(@InceptionDtLock, 0)
+    WHERE PolicyID = @PolicyID
+    UPDATE XSETHeader SET PolicyTrackingID = @NewPolTrackingID WHERE XSETHeaderID = @XSETHeaderID
+    IF @KeepLock = 0
+        DELETE FROM PolicyLock WHERE PolicyID = @PolicyID
+
+    SELECT 1 AS Result, @NewPolTrackingID AS PolTrackingId, 'Saved.' AS Message
+END
+GO
+
+-- Locks the policy for the employee (a lock the employee holds already stays). One row: the
+-- policy's current header with LockFlag 1 and the lock (WIPID), or LockFlag 0 and who holds it;
+-- no row for a policy that is not there.
+CREATE PROCEDURE sPOL_PolicyLock
+    @PolicyID int,
+    @LockEmployeeID int,
+    @SuppressResults int = 0
+AS
+BEGIN
+    SET NOCOUNT ON
+    IF NOT EXISTS (SELECT 1 FROM Policy WHERE PolicyID = @PolicyID AND DeletedInd = 0)
+    BEGIN
+        IF ISNULL(@SuppressResults, 0) = 0
+            SELECT * FROM vPOL_Header WHERE 1 = 0
+        RETURN
+    END
+    IF NOT EXISTS (SELECT 1 FROM PolicyLock WHERE PolicyID = @PolicyID)
+        INSERT INTO PolicyLock (PolicyID, EmployeeID, LockTime) VALUES (@PolicyID, @LockEmployeeID, GETDATE())
+    IF ISNULL(@SuppressResults, 0) = 0
+        SELECT CAST(CASE WHEN L.EmployeeID = @LockEmployeeID THEN 1 ELSE 0 END AS smallint) AS LockFlag,
+            CASE WHEN L.EmployeeID = @LockEmployeeID THEN 'Locked.'
+                 ELSE 'The policy is locked by ' + ISNULL(E.FullName, 'another user') + '.' END AS LockResult,
+            L.PolicyLockID AS WIPID, L.EmployeeID AS LockEmployeeID, E.FullName AS LockUser, L.LockTime, H.*
+        FROM PolicyLock L
+            JOIN Policy P ON P.PolicyID = L.PolicyID
+            JOIN vPOL_Header H ON H.PolTrackingID = P.PolTrackingID
+            LEFT JOIN vSYS_Employee E ON E.EmployeeID = L.EmployeeID
+        WHERE L.PolicyID = @PolicyID
+END
+GO
+
+CREATE PROCEDURE sPOL_CheckPolicyLock
+    @PolicyID int,
+    @PolicyLocked bit OUTPUT,
+    @LockUser varchar(150) OUTPUT
+AS
+BEGIN
+    SET NOCOUNT ON
+    SET @PolicyLocked = 0
+    SET @LockUser = NULL
+    SELECT @PolicyLocked = 1, @LockUser = E.FullName
+    FROM PolicyLock L LEFT JOIN vSYS_Employee E ON E.EmployeeID = L.EmployeeID
+    WHERE L.PolicyID = @PolicyID
+END
+GO
+
+-- Releases the employee's lock (any employee's with Override); Result 1 and the policy number, or
+-- 0 and why not.
+CREATE PROCEDURE sPOL_CancelPolicyLock
+    @PolicyID int,
+    @EmployeeID int,
+    @Override int = 0
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @LockEmployeeID int
+    SELECT @LockEmployeeID = EmployeeID FROM PolicyLock WHERE PolicyID = @PolicyID
+    IF @LockEmployeeID IS NULL
+        SELECT 0 AS Result, 'The policy is not locked.' AS Message
+    ELSE IF @LockEmployeeID <> @EmployeeID AND ISNULL(@Override, 0) = 0
+        SELECT 0 AS Result, 'The policy is locked by ' + ISNULL((SELECT FullName FROM vSYS_Employee WHERE EmployeeID = @LockEmployeeID),
+            'another user') + '.' AS Message
+    ELSE
+    BEGIN
+        DELETE FROM PolicyLock WHERE PolicyID = @PolicyID
+        SELECT 1 AS Result, ISNULL(PolicyNo, '') AS Message FROM Policy WHERE PolicyID = @PolicyID
+    END
+END
+GO
+
+CREATE PROCEDURE sPol_ForceUnlock
+    @PolicyID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    DELETE FROM PolicyLock WHERE PolicyID = @PolicyID
+END
+GO
+
+-- The versions of a policy, newest first.
+CREATE PROCEDURE sPOL_GetPolicyHistory
+    @PolicyID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT T.PolTrackingID, T.PolicyID, T.TrnTS, T.TrnEffTS, T.TrnStatus, T.Premium, T.PolActivityID, T.PolActivityStatus,
+        T.ActivityDesc, T.XSETHeaderID, T.EmployeeID, E.FullName AS EmployeeName
+    FROM PolTracking T LEFT JOIN vSYS_Employee E ON E.EmployeeID = T.EmployeeID
+    WHERE T.PolicyID = @PolicyID
+    ORDER BY T.PolTrackingID DESC
+END
+GO
+
+CREATE PROCEDURE sPOL_GetLatestPolTrackingID
+    @PolicyID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT PolTrackingID FROM Policy WHERE PolicyID = @PolicyID AND PolTrackingID IS NOT NULL
+END
+GO
+
+-- The version saved before this one.
+CREATE PROCEDURE sPOL_GetPolicyPriorVersion
+    @PolTrackingID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT TOP 1 P.PolTrackingID FROM PolTracking T JOIN PolTracking P ON P.PolicyID = T.PolicyID AND P.PolTrackingID < T.PolTrackingID
+    WHERE T.PolTrackingID = @PolTrackingID
+    ORDER BY P.PolTrackingID DESC
+END
+GO
+
+-- The earliest version saved before this one on the same day.
+CREATE PROCEDURE sPOL_GetPolicyPriorDayVersion
+    @PolTrackingID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT TOP 1 P.PolTrackingID FROM PolTracking T JOIN PolTracking P ON P.PolicyID = T.PolicyID AND P.PolTrackingID < T.PolTrackingID
+    WHERE T.PolTrackingID = @PolTrackingID AND CONVERT(varchar(10), P.TrnTS, 112) = CONVERT(varchar(10), T.TrnTS, 112)
+    ORDER BY P.PolTrackingID
+END
+GO
+
+CREATE PROCEDURE sPOL_GetPolicyIDForPolTrackingID
+    @PolTrackingID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT PolicyID FROM PolTracking WHERE PolTrackingID = @PolTrackingID
+END
+GO
+
+CREATE PROCEDURE sPOL_GetPolicyXSetHeaderID
+    @PolTrackingID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT XSETHeaderID AS XSetHeaderID FROM PolTracking WHERE PolTrackingID = @PolTrackingID AND XSETHeaderID IS NOT NULL
+END
+GO
+
+-- The activity status of a version.
+CREATE PROCEDURE sPOL_GetPolTrackingDetails
+    @PolTrackingID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT PolTrackingID, PolicyID, TrnTS, TrnEffTS, TrnStatus, PolActivityID, PolActivityStatus, ActivityDesc, XSETHeaderID
+    FROM PolTracking WHERE PolTrackingID = @PolTrackingID
+END
+GO
+
+-- Sets the activity and its status on the policy's current version.
+CREATE PROCEDURE sPOL_SetActivityStatus
+    @PolicyID int,
+    @ActivityID tinyint,
+    @ActivityStatus varchar(3)
+AS
+BEGIN
+    SET NOCOUNT ON
+    UPDATE PolTracking SET PolActivityID = @ActivityID, PolActivityStatus = @ActivityStatus
+    WHERE PolTrackingID = (SELECT PolTrackingID FROM Policy WHERE PolicyID = @PolicyID)
+END
+GO
+
+-- The policy of the entity, company, number and effective date (and expiration date when given).
+CREATE PROCEDURE sPOL_PolicyExists
+    @Entity_AgencyID int,
+    @CompanyNAICID int,
+    @PolicyNo varchar(25),
+    @EffDt datetime,
+    @ExpDt datetime
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT PolicyID, PolTrackingID FROM Policy
+    WHERE EntityID = @Entity_AgencyID AND CompanyNAICID = @CompanyNAICID AND PolicyNo = @PolicyNo AND EffDt = @EffDt
+      AND (@ExpDt IS NULL OR ExpDt = @ExpDt) AND DeletedInd = 0
+    ORDER BY PolicyID DESC
+END
+GO
+
+-- The policy of the number and effective date (and expiration date when given), of the NAIC
+-- code's companies when asked; the newest first.
+CREATE PROCEDURE sPOL_PolicyExistsByKeyFields
+    @PolicyNo varchar(30),
+    @NAICCode varchar(30),
+    @EffDt datetime,
+    @ExpDt datetime,
+    @MatchNAICCode int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT TOP 1 P.PolicyID, P.CompanyNAICID, P.EntityID FROM Policy P LEFT JOIN CompanyNAIC N ON N.CompanyNAICID = P.CompanyNAICID
+    WHERE P.PolicyNo = @PolicyNo AND P.EffDt = @EffDt AND (@ExpDt IS NULL OR P.ExpDt = @ExpDt) AND P.DeletedInd = 0
+      AND (ISNULL(@MatchNAICCode, 0) = 0 OR N.NAICCode = @NAICCode)
+    ORDER BY P.PolicyID DESC
+END
+GO
+
+-- Marks the policy deleted and releases its lock.
+CREATE PROCEDURE sPOL_DeletePolicy
+    @PolicyID int,
+    @EmployeeID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    UPDATE Policy SET DeletedInd = 1, DeletedBy = @EmployeeID, DeletedDate = GETDATE() WHERE PolicyID = @PolicyID
+    DELETE FROM PolicyLock WHERE PolicyID = @PolicyID
+END
+GO
+
+-- What became of an object (a move, or with no destination a delete), by whom and when.
+CREATE TABLE ObjectHistory (
+    ObjectHistoryID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    SourceObjectID int NOT NULL,
+    SourceObjectTypeID int NOT NULL,
+    DestObjectID int NULL,
+    DestObjectTypeID int NULL,
+    EmployeeID int NULL,
+    HistoryDate datetime NOT NULL
+)
+GO
+
+CREATE PROCEDURE sPOL_RecordHistory
+    @SourceObjectId int,
+    @SourceObjectTypeId int,
+    @DestObjectId int,
+    @DestObjectTypeId int,
+    @EmployeeID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    INSERT INTO ObjectHistory (SourceObjectID, SourceObjectTypeID, DestObjectID, DestObjectTypeID, EmployeeID, HistoryDate)
+    VALUES (@SourceObjectId, @SourceObjectTypeId, @DestObjectId, @DestObjectTypeId, @EmployeeID, GETDATE())
+END
+GO

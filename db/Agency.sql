@@ -132,7 +132,19 @@ CREATE TABLE Profile (
     FName varchar(50) NULL,
     MName varchar(50) NULL,
     LName varchar(50) NULL,
-    Email varchar(100) NULL
+    Email varchar(100) NULL,
+    Prefix varchar(10) NULL,
+    SortName varchar(100) NULL,
+    TaxID varchar(20) NULL,
+    -- A client's producer and service representative, and the branch, division and department
+    -- its business is booked in.
+    Prod_EmployeeID int NULL,
+    CSR_EmployeeID int NULL,
+    ActBranchID int NULL,
+    ActDivisionID int NULL,
+    ActDepartmentID int NULL,
+    CreatedBy int NULL,
+    CreatedDate datetime NULL
 )
 GO
 
