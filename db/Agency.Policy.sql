@@ -620,7 +620,7 @@ BEGIN
       AND EffDt = @EffDt AND DeletedInd = 0
     IF @NewPolicyID IS NOT NULL
     BEGIN
-        SELECT 2 AS Result, @NewPolicyID AS PolicyID, PolTrackingID AS PolTrackingId, 'The policy exists already.' AS Message
+        SELECT CAST(2 AS int) AS Result, @NewPolicyID AS PolicyID, PolTrackingID AS PolTrackingId, 'The policy exists already.' AS Message
         FROM Policy WHERE PolicyID = @NewPolicyID
         RETURN
     END
@@ -655,7 +655,7 @@ BEGIN
     IF @KeepLock = 1
         INSERT INTO PolicyLock (PolicyID, EmployeeID, LockTime) VALUES (@NewPolicyID, @EmployeeId, GETDATE())
 
-    SELECT 1 AS Result, @NewPolicyID AS PolicyID, @NewPolTrackingID AS PolTrackingId, 'Saved.' AS Message
+    SELECT CAST(1 AS int) AS Result, @NewPolicyID AS PolicyID, @NewPolTrackingID AS PolTrackingId, 'Saved.' AS Message
 END
 GO
 
@@ -683,12 +683,12 @@ BEGIN
     SELECT @LockEmployeeID = EmployeeID FROM PolicyLock WHERE PolicyID = @PolicyID
     IF @LockEmployeeID IS NULL
     BEGIN
-        SELECT 0 AS Result, NULL AS PolTrackingId, 'The policy is not locked for the save.' AS Message
+        SELECT CAST(0 AS int) AS Result, CAST(NULL AS int) AS PolTrackingId, 'The policy is not locked for the save.' AS Message
         RETURN
     END
     IF @LockEmployeeID <> @EmployeeId
     BEGIN
-        SELECT -1 AS Result, NULL AS PolTrackingId, 'The policy is locked by ' + ISNULL((SELECT FullName FROM vSYS_Employee
+        SELECT CAST(-1 AS int) AS Result, CAST(NULL AS int) AS PolTrackingId, 'The policy is locked by ' + ISNULL((SELECT FullName FROM vSYS_Employee
             WHERE EmployeeID = @LockEmployeeID), 'another user') + '.' AS Message
         RETURN
     END
@@ -718,7 +718,7 @@ BEGIN
     IF @KeepLock = 0
         DELETE FROM PolicyLock WHERE PolicyID = @PolicyID
 
-    SELECT 1 AS Result, @NewPolTrackingID AS PolTrackingId, 'Saved.' AS Message
+    SELECT CAST(1 AS int) AS Result, @NewPolTrackingID AS PolTrackingId, 'Saved.' AS Message
 END
 GO
 
@@ -780,14 +780,14 @@ BEGIN
     DECLARE @LockEmployeeID int
     SELECT @LockEmployeeID = EmployeeID FROM PolicyLock WHERE PolicyID = @PolicyID
     IF @LockEmployeeID IS NULL
-        SELECT 0 AS Result, 'The policy is not locked.' AS Message
+        SELECT CAST(0 AS int) AS Result, 'The policy is not locked.' AS Message
     ELSE IF @LockEmployeeID <> @EmployeeID AND ISNULL(@Override, 0) = 0
-        SELECT 0 AS Result, 'The policy is locked by ' + ISNULL((SELECT FullName FROM vSYS_Employee WHERE EmployeeID = @LockEmployeeID),
+        SELECT CAST(0 AS int) AS Result, 'The policy is locked by ' + ISNULL((SELECT FullName FROM vSYS_Employee WHERE EmployeeID = @LockEmployeeID),
             'another user') + '.' AS Message
     ELSE
     BEGIN
         DELETE FROM PolicyLock WHERE PolicyID = @PolicyID
-        SELECT 1 AS Result, ISNULL(PolicyNo, '') AS Message FROM Policy WHERE PolicyID = @PolicyID
+        SELECT CAST(1 AS int) AS Result, ISNULL(PolicyNo, '') AS Message FROM Policy WHERE PolicyID = @PolicyID
     END
 END
 GO
@@ -960,5 +960,1608 @@ BEGIN
     SET NOCOUNT ON
     INSERT INTO ObjectHistory (SourceObjectID, SourceObjectTypeID, DestObjectID, DestObjectTypeID, EmployeeID, HistoryDate)
     VALUES (@SourceObjectId, @SourceObjectTypeId, @DestObjectId, @DestObjectTypeId, @EmployeeID, GETDATE())
+END
+GO
+
+-- ===== Companies, groups, contracts and producers =====
+
+-- "CompanyGroupID" in the results below is the group's profile (what the callers keep as the group).
+CREATE PROCEDURE sPOL_GetCompanyGroup
+    @ProfileID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT G.CompanyGroupID, G.ProfileID, G.CSETName, G.AllowPartialULInd AS ALLOWPARTIALULIND, P.Name AS GroupCompanyName
+    FROM CompanyGroup G LEFT JOIN Profile P ON P.ProfileID = G.ProfileID
+    WHERE G.ProfileID = @ProfileID
+END
+GO
+
+CREATE PROCEDURE sPOL_GetCompanyGroupDetails
+    @CSetID varchar(50)
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT P.Name AS GroupCompanyName, G.ProfileID AS Group_ProfileID, G.DownloadActiveInd, G.CompanyGroupID, G.CSETName
+    FROM CompanyGroup G JOIN Profile P ON P.ProfileID = G.ProfileID
+    WHERE G.CSETName = @CSetID
+END
+GO
+
+CREATE PROCEDURE sPOL_GetCompanyGroupByCompanyNAICID
+    @CompanyNAICID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT G.ProfileID FROM CompanyNAIC N JOIN CompanyGroup G ON G.CompanyGroupID = N.CompanyGroupID
+    WHERE N.CompanyNAICID = @CompanyNAICID
+END
+GO
+
+CREATE PROCEDURE sPOL_GetNAICCd
+    @CompanyNAICID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT NAICCode AS NAICCd FROM CompanyNAIC WHERE CompanyNAICID = @CompanyNAICID
+END
+GO
+
+-- The group of the code that has a company of the entity (or of every entity).
+CREATE PROCEDURE sPOL_GetCompanyGroupID
+    @SelectedEntityID int,
+    @CompanyGroupCode varchar(50)
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT TOP 1 G.ProfileID AS CompanyGroupID FROM CompanyGroup G
+    WHERE G.CSETName = @CompanyGroupCode
+      AND EXISTS (SELECT 1 FROM CompanyNAIC N WHERE N.CompanyGroupID = G.CompanyGroupID AND (N.EntityID = @SelectedEntityID OR N.EntityID IS NULL))
+    ORDER BY G.CompanyGroupID
+END
+GO
+
+-- The companies of the entity, with their groups.
+CREATE PROCEDURE sPOL_GetCompanyNAIC
+    @EntityID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT N.CompanyNAICID, N.NAICCode, P.Name AS CompanyName, G.ProfileID AS Group_ProfileID, G.CSETName
+    FROM CompanyNAIC N JOIN CompanyGroup G ON G.CompanyGroupID = N.CompanyGroupID LEFT JOIN Profile P ON P.ProfileID = N.ProfileID
+    WHERE N.EntityID = @EntityID OR N.EntityID IS NULL
+    ORDER BY N.CompanyNAICID
+END
+GO
+
+-- The entity's company of the NAIC code in the group (a given company first).
+CREATE PROCEDURE sPOL_NAICCompanyExists
+    @EntityID int,
+    @NAICCode varchar(10),
+    @GroupProfileID int,
+    @CompanyNAICID int = NULL
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT TOP 1 G.ProfileID AS GroupProfileId, N.CompanyNAICID AS CompanyNAICId, P.Name AS CompanyName, N.NAICCode, N.ProfileID
+    FROM CompanyNAIC N JOIN CompanyGroup G ON G.CompanyGroupID = N.CompanyGroupID LEFT JOIN Profile P ON P.ProfileID = N.ProfileID
+    WHERE N.NAICCode = @NAICCode AND (N.EntityID = @EntityID OR N.EntityID IS NULL)
+      AND (ISNULL(@GroupProfileID, 0) = 0 OR G.ProfileID = @GroupProfileID)
+    ORDER BY CASE WHEN N.CompanyNAICID = @CompanyNAICID THEN 0 ELSE 1 END, CASE WHEN N.EntityID IS NULL THEN 1 ELSE 0 END
+END
+GO
+
+-- The company a download names: by NAIC code in the entity, in the contract's group when a
+-- contract is known, else in the given group.
+CREATE PROCEDURE sPOL_NAICCompany_DownloadInfo
+    @EntityID int,
+    @NAICCode varchar(10),
+    @GroupProfileID int,
+    @ContractID int,
+    @IsImport bit
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @GroupID int
+    SELECT @GroupID = CompanyGroupID FROM CompanyContractNo WHERE CompanyContractNoID = @ContractID
+    IF @GroupID IS NULL SELECT @GroupID = CompanyGroupID FROM CompanyGroup WHERE ProfileID = @GroupProfileID
+    SELECT TOP 1 N.ProfileID, G.ProfileID AS GroupProfileID, P.Name AS CompanyName, N.CompanyNAICID
+    FROM CompanyNAIC N JOIN CompanyGroup G ON G.CompanyGroupID = N.CompanyGroupID LEFT JOIN Profile P ON P.ProfileID = N.ProfileID
+    WHERE N.NAICCode = @NAICCode AND N.CompanyGroupID = @GroupID AND (N.EntityID = @EntityID OR N.EntityID IS NULL)
+    ORDER BY CASE WHEN N.EntityID IS NULL THEN 1 ELSE 0 END
+END
+GO
+
+-- A company of the NAIC code in the group for the entity (its profile named after the code).
+CREATE PROCEDURE sPOL_CreateNewNAICCompany
+    @EntityId int,
+    @NAICCode varchar(10),
+    @GroupProfileID int,
+    @EmployeeId int
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @ProfileID int
+    INSERT INTO Profile (ProfileClassID, EntityID, Code, Name, CreatedBy, CreatedDate) VALUES (13, @EntityId, @NAICCode, @NAICCode, @EmployeeId, GETDATE())
+    SET @ProfileID = SCOPE_IDENTITY()
+    INSERT INTO CompanyNAIC (ProfileID, CompanyGroupID, NAICCode, EntityID)
+    SELECT @ProfileID, CompanyGroupID, @NAICCode, @EntityId FROM CompanyGroup WHERE ProfileID = @GroupProfileID
+    SELECT CAST(SCOPE_IDENTITY() AS int) AS CompanyNAICId
+END
+GO
+
+-- The group's icons and name for the policy's company.
+CREATE PROCEDURE sPOL_GetCompanyGroupIcon
+    @PolicyId int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT G.ImagePath, G.TSImagePath, G.WebLink, GP.Name AS CompanyName
+    FROM Policy P JOIN CompanyNAIC N ON N.CompanyNAICID = P.CompanyNAICID JOIN CompanyGroup G ON G.CompanyGroupID = N.CompanyGroupID
+        LEFT JOIN Profile GP ON GP.ProfileID = G.ProfileID
+    WHERE P.PolicyID = @PolicyId
+END
+GO
+
+CREATE PROCEDURE sPOL_GetCompanyGroupCodeFromPolicyID
+    @PolicyId int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT G.CSETName FROM Policy P JOIN CompanyNAIC N ON N.CompanyNAICID = P.CompanyNAICID
+        JOIN CompanyGroup G ON G.CompanyGroupID = N.CompanyGroupID
+    WHERE P.PolicyID = @PolicyId
+END
+GO
+
+-- The contract of the number (and sub number) with the group or the NAIC code's group, the
+-- entity's own first.
+CREATE PROCEDURE sCMH_GetCompanyContractID
+    @ContractNo varchar(20),
+    @SubContractNo varchar(10),
+    @NAICCode varchar(10),
+    @CompanyGroupID int,
+    @PolActivity int,
+    @IsCompanyMessage int,
+    @EntityID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT TOP 1 G.ProfileID AS CompanyGroupID, K.CompanyContractNoID
+    FROM CompanyContractNo K JOIN CompanyGroup G ON G.CompanyGroupID = K.CompanyGroupID
+    WHERE K.ContractNo = @ContractNo AND ISNULL(K.SubContractNo, '') = ISNULL(@SubContractNo, '')
+      AND (G.ProfileID = @CompanyGroupID OR EXISTS (SELECT 1 FROM CompanyNAIC N WHERE N.CompanyGroupID = G.CompanyGroupID AND N.NAICCode = @NAICCode))
+      AND (ISNULL(@EntityID, 0) = 0 OR K.EntityID = @EntityID OR K.EntityID IS NULL)
+    ORDER BY CASE WHEN G.ProfileID = @CompanyGroupID THEN 0 ELSE 1 END, CASE WHEN K.EntityID IS NULL THEN 1 ELSE 0 END
+END
+GO
+
+CREATE PROCEDURE sPOL_GetContractID
+    @PolicyID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT ISNULL(ContractID, 0) FROM Policy WHERE PolicyID = @PolicyID
+END
+GO
+
+CREATE PROCEDURE sPOL_GetContractNo
+    @PolicyID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT K.ContractNo FROM Policy P JOIN CompanyContractNo K ON K.CompanyContractNoID = P.ContractID WHERE P.PolicyID = @PolicyID
+END
+GO
+
+-- The branch and entity a download is booked in: the contract's, else the employee's.
+CREATE PROCEDURE sPOL_GetAgencyBranchID
+    @EmployeeID int,
+    @ContractID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    IF EXISTS (SELECT 1 FROM CompanyContractNo WHERE CompanyContractNoID = @ContractID AND EntityID IS NOT NULL)
+        SELECT CAST(ISNULL(K.BranchID, (SELECT MIN(BranchID) FROM Branch WHERE EntityID = K.EntityID)) AS smallint) AS BranchID,
+            CAST(K.EntityID AS smallint) AS EntityID
+        FROM CompanyContractNo K WHERE K.CompanyContractNoID = @ContractID
+    ELSE
+        SELECT CAST(ISNULL(E.BranchID, (SELECT MIN(BranchID) FROM Branch WHERE EntityID = E.EntityID)) AS smallint) AS BranchID,
+            CAST(E.EntityID AS smallint) AS EntityID
+        FROM Employee E WHERE E.EmployeeID = @EmployeeID
+END
+GO
+
+-- The entity, branch and group of a contract number (in the given group when one is given).
+CREATE PROCEDURE sPOL_GetAgencyBranchIDWithContractNo
+    @EmployeeID int,
+    @CurrentCompanyGroupID int = NULL,
+    @ContractNo varchar(20)
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT TOP 1 CAST(K.EntityID AS smallint) AS EntityID,
+        CAST(ISNULL(K.BranchID, (SELECT MIN(BranchID) FROM Branch WHERE EntityID = K.EntityID)) AS smallint) AS BranchID,
+        G.ProfileID AS CompanyGroupID
+    FROM CompanyContractNo K JOIN CompanyGroup G ON G.CompanyGroupID = K.CompanyGroupID
+    WHERE K.ContractNo = @ContractNo AND K.EntityID IS NOT NULL AND (ISNULL(@CurrentCompanyGroupID, 0) = 0 OR G.ProfileID = @CurrentCompanyGroupID)
+    ORDER BY K.CompanyContractNoID
+END
+GO
+
+-- The entity, branch and group of the newest policy of the number in the group.
+CREATE PROCEDURE sPOL_GetEntityIDWithPolicyNo
+    @PolicyNo varchar(25),
+    @GroupCode varchar(50)
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT TOP 1 CAST(P.EntityID AS smallint) AS EntityID, CAST(P.BranchID AS smallint) AS BranchID, G.ProfileID AS CompanyGroupID
+    FROM Policy P JOIN CompanyNAIC N ON N.CompanyNAICID = P.CompanyNAICID JOIN CompanyGroup G ON G.CompanyGroupID = N.CompanyGroupID
+    WHERE P.PolicyNo = @PolicyNo AND G.CSETName = @GroupCode AND P.DeletedInd = 0
+    ORDER BY P.PolicyID DESC
+END
+GO
+
+-- The employee a producer sub code of the contract stands for; else the policy's producer.
+CREATE PROCEDURE sPOL_GetProdEmployeeID
+    @GroupProfileID int,
+    @ContractID int,
+    @ProdSubCode varchar(10),
+    @PolicyID int = NULL
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @EmployeeID int
+    SELECT TOP 1 @EmployeeID = C.Prod_EmployeeID FROM ContractProdCode C JOIN CompanyContractNo K ON K.CompanyContractNoID = C.CompanyContractNoID
+        JOIN CompanyGroup G ON G.CompanyGroupID = K.CompanyGroupID
+    WHERE C.CompanyContractNoID = @ContractID AND C.ProdSubCode = @ProdSubCode AND G.ProfileID = @GroupProfileID
+    IF @EmployeeID IS NULL SELECT @EmployeeID = Prod_EmployeeID FROM Policy WHERE PolicyID = @PolicyID
+    SELECT @EmployeeID AS Prod_EmployeeID
+END
+GO
+
+-- The producer sub codes on the group's contracts and the employees they stand for.
+CREATE PROCEDURE sPOL_PMGetContractProdCodes
+    @GroupProfileID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT K.CompanyContractNoID AS ContractID, K.ContractNo, C.ProdSubCode, C.Prod_EmployeeID, E.FullName AS ProducerName
+    FROM CompanyContractNo K JOIN CompanyGroup G ON G.CompanyGroupID = K.CompanyGroupID
+        JOIN ContractProdCode C ON C.CompanyContractNoID = K.CompanyContractNoID
+        LEFT JOIN vSYS_Employee E ON E.EmployeeID = C.Prod_EmployeeID
+    WHERE G.ProfileID = @GroupProfileID
+    ORDER BY K.ContractNo, C.ProdSubCode
+END
+GO
+
+-- The producer of a contract's sub code, recorded, then given to the clients that have the
+-- group's policies of the contract and sub code; the count of clients changed.
+CREATE PROCEDURE sPOL_PMUpdateClientProducerCodes
+    @Group_ProfileID int,
+    @ContractID int,
+    @ProdSubcode varchar(10),
+    @Prod_EmployeeID int
+AS
+BEGIN
+    IF EXISTS (SELECT 1 FROM ContractProdCode WHERE CompanyContractNoID = @ContractID AND ProdSubCode = @ProdSubcode)
+        UPDATE ContractProdCode SET Prod_EmployeeID = @Prod_EmployeeID WHERE CompanyContractNoID = @ContractID AND ProdSubCode = @ProdSubcode
+    ELSE
+        INSERT INTO ContractProdCode (CompanyContractNoID, ProdSubCode, Prod_EmployeeID) VALUES (@ContractID, @ProdSubcode, @Prod_EmployeeID)
+    UPDATE Profile SET Prod_EmployeeID = @Prod_EmployeeID
+    WHERE ProfileID IN (SELECT P.Client_ProfileID FROM Policy P JOIN CompanyNAIC N ON N.CompanyNAICID = P.CompanyNAICID
+        JOIN CompanyGroup G ON G.CompanyGroupID = N.CompanyGroupID
+        WHERE P.ContractID = @ContractID AND P.ProdSubCode = @ProdSubcode AND G.ProfileID = @Group_ProfileID AND P.DeletedInd = 0)
+END
+GO
+
+-- The producer given to the group's policies of the contract and sub code (with NoOverwrite only
+-- where none is set); the count of policies changed.
+CREATE PROCEDURE sPOL_PMUpdatePolicyProducerCodes
+    @Group_ProfileID int,
+    @ContractID int,
+    @ProdSubcode varchar(10),
+    @Prod_EmployeeID int,
+    @NoOverwrite bit
+AS
+BEGIN
+    UPDATE Policy SET Prod_EmployeeID = @Prod_EmployeeID
+    WHERE ContractID = @ContractID AND ProdSubCode = @ProdSubcode AND DeletedInd = 0
+      AND (@NoOverwrite = 0 OR Prod_EmployeeID IS NULL)
+      AND CompanyNAICID IN (SELECT N.CompanyNAICID FROM CompanyNAIC N JOIN CompanyGroup G ON G.CompanyGroupID = N.CompanyGroupID
+          WHERE G.ProfileID = @Group_ProfileID)
+END
+GO
+
+-- Removes the clients made since the time that have no policy (unless only the work list is
+-- to be cleared: there is none kept); the count removed.
+CREATE PROCEDURE sPOL_PMPurgeEmptyClients
+    @Timestamp datetime,
+    @OnlyDeleteTempTable bit,
+    @DeletedBy int
+AS
+BEGIN
+    IF @OnlyDeleteTempTable = 1 RETURN
+    DELETE FROM Profile
+    WHERE ProfileClassID = 1 AND CreatedDate >= @Timestamp
+      AND NOT EXISTS (SELECT 1 FROM Policy P WHERE P.Client_ProfileID = Profile.ProfileID)
+END
+GO
+
+CREATE PROCEDURE sPOL_GetClientProducerEmployeeID
+    @Client_ProfileID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT Prod_EmployeeID FROM Profile WHERE ProfileID = @Client_ProfileID AND Prod_EmployeeID IS NOT NULL
+END
+GO
+
+CREATE PROCEDURE sPOL_GetClientCSREmployeeID
+    @Client_ProfileID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT CSR_EmployeeID FROM Profile WHERE ProfileID = @Client_ProfileID AND CSR_EmployeeID IS NOT NULL
+END
+GO
+
+-- A producer's commission per entity, company, line and transaction (an empty column: any).
+CREATE TABLE EmployeeCommission (
+    EmployeeCommissionID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    EntityID int NULL,
+    EmployeeID int NOT NULL,
+    Company_ProfileID int NULL,
+    PolLOBID int NULL,
+    TrnStatus varchar(6) NULL,
+    CommissionPct decimal(9,4) NOT NULL,
+    CommType varchar(1) NULL
+)
+GO
+
+-- The producer's commission that fits best: the most columns given, then the newest.
+CREATE PROCEDURE sPOL_GetEmpCommission
+    @EntityID int,
+    @EmployeeID int,
+    @Company_ProfileID int,
+    @PolLOBID int,
+    @TrnStatus varchar(6)
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT TOP 1 EmployeeID, CommissionPct, CommType, EntityID, Company_ProfileID, PolLOBID, TrnStatus
+    FROM EmployeeCommission
+    WHERE EmployeeID = @EmployeeID AND (EntityID IS NULL OR EntityID = @EntityID)
+      AND (Company_ProfileID IS NULL OR Company_ProfileID = @Company_ProfileID) AND (PolLOBID IS NULL OR PolLOBID = @PolLOBID)
+      AND (TrnStatus IS NULL OR TrnStatus = @TrnStatus)
+    ORDER BY CASE WHEN EntityID IS NULL THEN 0 ELSE 1 END + CASE WHEN Company_ProfileID IS NULL THEN 0 ELSE 1 END
+        + CASE WHEN PolLOBID IS NULL THEN 0 ELSE 1 END + CASE WHEN TrnStatus IS NULL THEN 0 ELSE 1 END DESC, EmployeeCommissionID DESC
+END
+GO
+
+-- ===== Clients, the agency's entities and branches =====
+
+-- A client of the entity with its address and phones; its ID.
+CREATE PROCEDURE sPOL_CreateNewClient
+    @EntityId int, @Code varchar(20), @EnableClientMatch bit, @FName varchar(100), @ActBranchID int, @ActDivisionID int,
+    @ActDepartmentID int, @SortName varchar(100), @Addr1 varchar(100), @Addr2 varchar(100), @City varchar(50), @State varchar(2),
+    @Zipcode varchar(10), @County varchar(50), @Phone1 varchar(20), @Phone1Ext varchar(10), @Phone2 varchar(20),
+    @Phone2Ext varchar(10), @EmployeeId int, @Email varchar(100), @Fax varchar(20), @FaxExt varchar(10), @WebAddress varchar(100)
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @ProfileID int
+    INSERT INTO Profile (ProfileClassID, EntityID, Code, Name, SortName, Email, ActBranchID, ActDivisionID, ActDepartmentID,
+        CreatedBy, CreatedDate)
+    VALUES (1, @EntityId, NULLIF(@Code, ''), @FName, @SortName, NULLIF(@Email, ''), NULLIF(@ActBranchID, -1), NULLIF(@ActDivisionID, -1),
+        NULLIF(@ActDepartmentID, -1), @EmployeeId, GETDATE())
+    SET @ProfileID = SCOPE_IDENTITY()
+    IF ISNULL(@Addr1, '') <> '' OR ISNULL(@City, '') <> ''
+        INSERT INTO Address (ProfileID, Addr1, Addr2, City, State, ZipCode, County) VALUES (@ProfileID, @Addr1, @Addr2, @City, @State, @Zipcode, @County)
+    IF ISNULL(@Phone1, '') <> '' INSERT INTO Phone (ProfileID, PhoneTypeID, Phone, Ext) VALUES (@ProfileID, 1, @Phone1, @Phone1Ext)
+    IF ISNULL(@Phone2, '') <> '' INSERT INTO Phone (ProfileID, PhoneTypeID, Phone, Ext) VALUES (@ProfileID, 2, @Phone2, @Phone2Ext)
+    IF ISNULL(@Fax, '') <> '' INSERT INTO Phone (ProfileID, PhoneTypeID, Phone, Ext) VALUES (@ProfileID, 3, @Fax, @FaxExt)
+    SELECT @ProfileID AS ProfileID
+END
+GO
+
+-- The entity's client of the code, else (with matching) of the name and first address line; 0 when
+-- there is none.
+CREATE PROCEDURE sPOL_MatchClient
+    @EntityId int,
+    @Code varchar(20),
+    @FName varchar(100),
+    @Addr1 varchar(100)
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @ProfileID int
+    SELECT TOP 1 @ProfileID = ProfileID FROM Profile WHERE ProfileClassID = 1 AND EntityID = @EntityId AND Code = @Code AND ISNULL(@Code, '') <> ''
+    IF @ProfileID IS NULL
+        SELECT TOP 1 @ProfileID = P.ProfileID FROM Profile P
+        WHERE P.ProfileClassID = 1 AND P.EntityID = @EntityId AND P.Name = @FName
+          AND (ISNULL(@Addr1, '') = '' OR EXISTS (SELECT 1 FROM Address A WHERE A.ProfileID = P.ProfileID AND A.Addr1 = @Addr1))
+        ORDER BY P.ProfileID
+    SELECT ISNULL(@ProfileID, 0) AS ProfileID
+END
+GO
+
+-- The client a download names: the matching one when matching is on, else a new one.
+CREATE PROCEDURE sPOL_FindClient
+    @EntityId int, @Code varchar(20), @EnableClientMatch bit, @FName varchar(100), @SortName varchar(100), @Addr1 varchar(100),
+    @Addr2 varchar(100), @City varchar(50), @State varchar(2), @Zipcode varchar(10), @County varchar(50), @Phone1 varchar(20),
+    @Phone1Ext varchar(10), @Phone2 varchar(20), @Phone2Ext varchar(10), @EmployeeId int, @Email varchar(100), @Fax varchar(20),
+    @FaxExt varchar(10), @WebAddress varchar(100), @Group_ProfileID int, @CompanyGroupCode varchar(20), @ContractNumber varchar(20),
+    @InsuredName varchar(100), @TransactionType varchar(3), @PolicyNumber varchar(30), @FileName varchar(255), @EffDt varchar(20),
+    @ExpDt varchar(20), @ErrorFile varchar(255), @LOBCode varchar(10), @PolicyID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @ProfileID int
+    IF @EnableClientMatch = 1
+    BEGIN
+        SELECT TOP 1 @ProfileID = ProfileID FROM Profile WHERE ProfileClassID = 1 AND EntityID = @EntityId AND Code = @Code AND ISNULL(@Code, '') <> ''
+        IF @ProfileID IS NULL
+            SELECT TOP 1 @ProfileID = P.ProfileID FROM Profile P
+            WHERE P.ProfileClassID = 1 AND P.EntityID = @EntityId AND P.Name = @FName
+              AND (ISNULL(@Addr1, '') = '' OR EXISTS (SELECT 1 FROM Address A WHERE A.ProfileID = P.ProfileID AND A.Addr1 = @Addr1))
+            ORDER BY P.ProfileID
+    END
+    IF @ProfileID IS NULL
+    BEGIN
+        INSERT INTO Profile (ProfileClassID, EntityID, Code, Name, SortName, Email, CreatedBy, CreatedDate)
+        VALUES (1, @EntityId, NULLIF(@Code, ''), @FName, @SortName, NULLIF(@Email, ''), @EmployeeId, GETDATE())
+        SET @ProfileID = SCOPE_IDENTITY()
+        IF ISNULL(@Addr1, '') <> '' OR ISNULL(@City, '') <> ''
+            INSERT INTO Address (ProfileID, Addr1, Addr2, City, State, ZipCode, County) VALUES (@ProfileID, @Addr1, @Addr2, @City, @State, @Zipcode, @County)
+        IF ISNULL(@Phone1, '') <> '' INSERT INTO Phone (ProfileID, PhoneTypeID, Phone, Ext) VALUES (@ProfileID, 1, @Phone1, @Phone1Ext)
+        IF ISNULL(@Phone2, '') <> '' INSERT INTO Phone (ProfileID, PhoneTypeID, Phone, Ext) VALUES (@ProfileID, 2, @Phone2, @Phone2Ext)
+        IF ISNULL(@Fax, '') <> '' INSERT INTO Phone (ProfileID, PhoneTypeID, Phone, Ext) VALUES (@ProfileID, 3, @Fax, @FaxExt)
+    END
+    SELECT @ProfileID AS ProfileID
+END
+GO
+
+-- Removes a client just made, with its address and phones.
+CREATE PROCEDURE sPOL_RollbackCreateNewClient
+    @ProfileID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    DELETE FROM Address WHERE ProfileID = @ProfileID
+    DELETE FROM Phone WHERE ProfileID = @ProfileID
+    DELETE FROM Profile WHERE ProfileID = @ProfileID AND ProfileClassID = 1
+END
+GO
+
+CREATE PROCEDURE sPOL_GetClientID
+    @Code varchar(20)
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT TOP 1 ProfileID FROM Profile WHERE ProfileClassID = 1 AND Code = @Code ORDER BY ProfileID
+END
+GO
+
+-- A profile's name parts (an organization's whole name is its first name).
+CREATE PROCEDURE sPOL_GetProfileName
+    @ProfileID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT COALESCE(FName, Name) AS FNAME, MName AS MNAME, LName AS LNAME, Prefix AS PREFIX, COALESCE(SortName, Name) AS SORTNAME
+    FROM Profile WHERE ProfileID = @ProfileID
+END
+GO
+
+CREATE PROCEDURE sPOL_GetTaxID
+    @ProfileID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT TaxID FROM Profile WHERE ProfileID = @ProfileID
+END
+GO
+
+-- A profile's name, first address, phones (1 primary, 3 fax) and e-mail.
+CREATE VIEW vPOL_ProfileData AS
+SELECT P.ProfileID, COALESCE(P.Name, LTRIM(RTRIM(ISNULL(P.FName, '') + ' ' + ISNULL(P.LName, '')))) AS FullName,
+    A.Addr1, A.Addr2, A.City, A.State, A.ZipCode,
+    (SELECT TOP 1 Phone FROM Phone H WHERE H.ProfileID = P.ProfileID AND ISNULL(H.PhoneTypeID, 1) <> 3 ORDER BY H.PhoneTypeID, H.PhoneID) AS PrimaryPhone,
+    (SELECT TOP 1 Phone FROM Phone H WHERE H.ProfileID = P.ProfileID AND H.PhoneTypeID = 3 ORDER BY H.PhoneID) AS Fax,
+    P.Email
+FROM Profile P LEFT JOIN Address A ON A.AddressID = (SELECT MIN(AddressID) FROM Address X WHERE X.ProfileID = P.ProfileID)
+GO
+
+CREATE PROCEDURE sPOL_GetProfileData
+    @ProfileID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT * FROM vPOL_ProfileData WHERE ProfileID = @ProfileID
+END
+GO
+
+CREATE PROCEDURE sPOL_GetEntityData
+    @EntityID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT E.EntityID, D.* FROM Entity E JOIN vPOL_ProfileData D ON D.ProfileID = E.ProfileID WHERE E.EntityID = @EntityID
+END
+GO
+
+CREATE PROCEDURE sPOL_GetDefaultBranchForEntity
+    @EntityID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT TOP 1 CAST(BranchID AS smallint) AS BranchID FROM Branch WHERE EntityID = @EntityID ORDER BY BranchID
+END
+GO
+
+-- The branch, division and department a client's business is booked in: the client's own, else
+-- the entity's first branch and the first division and department.
+CREATE PROCEDURE sSYS_GetDefaultBranch
+    @EntityID int,
+    @Client_ProfileID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT COALESCE((SELECT ActBranchID FROM Profile WHERE ProfileID = @Client_ProfileID),
+        (SELECT MIN(BranchID) FROM Branch WHERE EntityID = @EntityID)) AS ActBranchID
+END
+GO
+
+CREATE PROCEDURE sSYS_GetDefaultDivision
+    @EntityID int,
+    @Client_ProfileID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT COALESCE((SELECT ActDivisionID FROM Profile WHERE ProfileID = @Client_ProfileID), (SELECT MIN(DivisionID) FROM Division)) AS ActDivisionID
+END
+GO
+
+CREATE PROCEDURE sSYS_GetDefaultDepartment
+    @EntityID int,
+    @Client_ProfileID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT COALESCE((SELECT ActDepartmentID FROM Profile WHERE ProfileID = @Client_ProfileID), (SELECT MIN(DepartmentID) FROM Department)) AS ActDepartmentID
+END
+GO
+
+-- The branch's name and address.
+CREATE PROCEDURE sPOL_GetBranchAddress
+    @ActBranchID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT B.BranchID, B.EntityID, D.FullName AS BranchName, D.Addr1, D.Addr2, D.City, D.State, D.ZipCode, D.PrimaryPhone, D.Fax, D.Email
+    FROM Branch B JOIN vPOL_ProfileData D ON D.ProfileID = B.ProfileID WHERE B.BranchID = @ActBranchID
+END
+GO
+
+-- The branch a policy version is booked in (its activity branch, else its branch).
+CREATE PROCEDURE sPOL_GetBranchSettings
+    @PolTrackingID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT B.BranchID, B.EntityID, D.FullName AS BranchName, D.Addr1, D.Addr2, D.City, D.State, D.ZipCode, D.PrimaryPhone, D.Fax, D.Email
+    FROM PolTracking T JOIN Policy P ON P.PolicyID = T.PolicyID JOIN Branch B ON B.BranchID = COALESCE(P.ActBranchID, P.BranchID)
+        JOIN vPOL_ProfileData D ON D.ProfileID = B.ProfileID
+    WHERE T.PolTrackingID = @PolTrackingID
+END
+GO
+
+-- The agency's name and contact for the summary: the branch's when given, else the entity's.
+CREATE PROCEDURE sADM_AgencyContact_GET
+    @EntityID int,
+    @ActBranchID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT TOP 1 D.FullName AS AgencyName, D.Addr1, D.Addr2, D.City, D.State, D.ZipCode, D.PrimaryPhone, D.Fax, D.Email
+    FROM vPOL_ProfileData D
+    WHERE D.ProfileID IN (SELECT ProfileID FROM Branch WHERE BranchID = @ActBranchID UNION SELECT ProfileID FROM Entity WHERE EntityID = @EntityID)
+    ORDER BY CASE WHEN D.ProfileID = (SELECT ProfileID FROM Branch WHERE BranchID = @ActBranchID) THEN 0 ELSE 1 END
+END
+GO
+
+CREATE PROCEDURE sADM_AgencyLogo_GET
+    @EntityId int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT E.EntityID, E.LogoPath AS ImagePath, P.Name AS AgencyName FROM Entity E LEFT JOIN Profile P ON P.ProfileID = E.ProfileID
+    WHERE E.EntityID = @EntityId
+END
+GO
+
+-- The entity's IVANS network account (read with a filter on its columns).
+CREATE TABLE IVANSSetting (
+    IVANSSettingID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    EntityID int NOT NULL,
+    Account varchar(20) NULL,
+    UserID varchar(20) NULL
+)
+GO
+
+CREATE PROCEDURE sADM_IVANSSettings_GET
+    @EntityID int,
+    @sFilter varchar(500)
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @SQL nvarchar(1000)
+    SET @SQL = N'SELECT IVANSSettingID, EntityID, Account, UserID FROM IVANSSetting WHERE EntityID = @EntityID'
+        + CASE WHEN ISNULL(@sFilter, '') <> '' THEN N' AND ' + @sFilter ELSE N'' END + N' ORDER BY IVANSSettingID'
+    EXEC sp_executesql @SQL, N'@EntityID int', @EntityID
+END
+GO
+
+-- How an entity takes a company group's downloads (QMProcessing: through the queue manager).
+CREATE TABLE CompanyDownload (
+    CompanyDownloadID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    EntityID int NOT NULL,
+    Group_ProfileID int NOT NULL,
+    QMProcessing bit NOT NULL DEFAULT 1,
+    ActiveInd bit NOT NULL DEFAULT 1
+)
+GO
+
+CREATE PROCEDURE sADM_CompanyDownload_GET
+    @EntityID int,
+    @sFilter varchar(500)
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @SQL nvarchar(1000)
+    SET @SQL = N'SELECT CompanyDownloadID, EntityID, Group_ProfileID, QMProcessing, ActiveInd FROM CompanyDownload WHERE EntityID = @EntityID'
+        + CASE WHEN ISNULL(@sFilter, '') <> '' THEN N' AND ' + @sFilter ELSE N'' END + N' ORDER BY CompanyDownloadID'
+    EXEC sp_executesql @SQL, N'@EntityID int', @EntityID
+END
+GO
+
+-- A company profile of the Progressive group: its count (more than 0 means it is).
+CREATE PROCEDURE sADM_IsProgressive
+    @ProfileID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT COUNT(*) FROM CompanyNAIC N JOIN CompanyGroup G ON G.CompanyGroupID = N.CompanyGroupID JOIN Profile P ON P.ProfileID = G.ProfileID
+    WHERE (N.ProfileID = @ProfileID OR G.ProfileID = @ProfileID) AND P.Name LIKE 'Progressive%'
+END
+GO
+
+-- Settings per context (level and key) and path; a value of a narrower context wins.
+CREATE TABLE XESetting (
+    XESettingID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    ContextLevel int NOT NULL,
+    ContextKey int NOT NULL,
+    Path varchar(255) NOT NULL,
+    Value varchar(4000) NULL
+)
+GO
+
+CREATE PROCEDURE sXE_GetSetting
+    @ContextLevel int,
+    @ContextKey int,
+    @Path varchar(255)
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT TOP 1 ContextLevel, ContextKey, Path, Value FROM XESetting
+    WHERE Path = @Path AND (ContextLevel = @ContextLevel AND ContextKey = @ContextKey OR ContextLevel < @ContextLevel)
+    ORDER BY ContextLevel DESC
+END
+GO
+
+-- ===== Lists =====
+
+-- The client's addresses.
+CREATE PROCEDURE sPOL_ClientAddresslList
+    @ClientID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT AddressID, ProfileID, AddressTypeID, Addr1, Addr2, City, State, ZipCode, County FROM Address
+    WHERE ProfileID = @ClientID ORDER BY AddressID
+END
+GO
+
+-- The contacts whose name starts with the search name.
+CREATE PROCEDURE sPOL_ContactList
+    @SearchName varchar(60)
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT P.ProfileID, P.Code, P.Name, P.FName, P.LName, D.Addr1, D.City, D.State, D.ZipCode, D.PrimaryPhone
+    FROM Profile P JOIN vPOL_ProfileData D ON D.ProfileID = P.ProfileID
+    WHERE P.ProfileClassID IN (2, 8) AND P.Name LIKE ISNULL(@SearchName, '') + '%'
+    ORDER BY P.Name
+END
+GO
+
+-- The individuals of a client.
+CREATE PROCEDURE sPOL_IndividualList
+    @ProfileID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT P.ProfileID, P.ParentProfileID, P.Name, P.FName, P.MName, P.LName, P.Prefix, P.Email
+    FROM Profile P WHERE P.ProfileClassID IN (3, 9) AND P.ParentProfileID = @ProfileID
+    ORDER BY P.LName, P.FName
+END
+GO
+
+-- Policies kept aside before they are saved (a client's quote in the making).
+CREATE TABLE TmpPolicy (
+    TmpPolicyID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    Client_ProfileID int NULL,
+    LOBCd varchar(10) NULL,
+    PolicyNo varchar(25) NULL,
+    EffDt datetime NULL,
+    ExpDt datetime NULL,
+    EmployeeID int NULL,
+    CreatedDate datetime NULL
+)
+GO
+
+CREATE PROCEDURE sPOL_SELECTTMPPOLICIES
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT T.TmpPolicyID, T.Client_ProfileID, P.Name AS ClientName, T.LOBCd, T.PolicyNo, T.EffDt, T.ExpDt, T.EmployeeID, T.CreatedDate
+    FROM TmpPolicy T LEFT JOIN Profile P ON P.ProfileID = T.Client_ProfileID
+    ORDER BY T.TmpPolicyID
+END
+GO
+
+-- The coverages a new policy of a line starts with, per state (NULL: any) and usage.
+CREATE TABLE CoverageDefault (
+    CoverageDefaultID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    LOBCd varchar(5) NOT NULL,
+    StateProvCd varchar(2) NULL,
+    UsageType int NULL,
+    CovCd varchar(10) NOT NULL,
+    LimitAmt money NULL,
+    DeductibleAmt money NULL
+)
+GO
+
+CREATE PROCEDURE sPOL_CoverageDefault
+    @LOBCd varchar(5),
+    @StateProvCd varchar(2),
+    @UsageType int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT CoverageDefaultID, LOBCd, StateProvCd, UsageType, CovCd, LimitAmt, DeductibleAmt FROM CoverageDefault
+    WHERE LOBCd = @LOBCd AND (StateProvCd IS NULL OR StateProvCd = @StateProvCd) AND (UsageType IS NULL OR UsageType = @UsageType)
+    ORDER BY CovCd
+END
+GO
+
+-- The supplemental forms of a line, per state (NULL: any).
+CREATE TABLE SupplementalForm (
+    SupplementalFormID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    LOBCd varchar(5) NOT NULL,
+    StateProvCd varchar(2) NULL,
+    FormName varchar(50) NOT NULL,
+    FormDesc varchar(100) NULL
+)
+GO
+
+CREATE PROCEDURE sPOL_SupplimentalForm
+    @LOBCd varchar(5),
+    @StateProvCd varchar(2)
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT SupplementalFormID, LOBCd, StateProvCd, FormName, FormDesc FROM SupplementalForm
+    WHERE LOBCd = @LOBCd AND (StateProvCd IS NULL OR StateProvCd = @StateProvCd)
+    ORDER BY FormName
+END
+GO
+
+-- A client's policies.
+CREATE PROCEDURE sPOL_GetPolicyList
+    @ProfileId int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT H.PolicyID, H.PolTrackingID, H.PolicyNo, L.LOBCd, L.LOBDescription, H.CompanyName, H.EffDt, H.ExpDt, H.Status, H.Premium
+    FROM Policy P JOIN vPOL_Header H ON H.PolTrackingID = P.PolTrackingID LEFT JOIN PolLOB L ON L.PolLOBID = P.PolLOBID
+    WHERE P.Client_ProfileID = @ProfileId AND P.DeletedInd = 0
+    ORDER BY H.EffDt DESC, H.PolicyID DESC
+END
+GO
+
+-- The client's policies of the number that take effect later.
+CREATE PROCEDURE sPOL_GetFuturePolicyHeader
+    @PolicyNo varchar(30),
+    @Client_ProfileID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT H.* FROM Policy P JOIN vPOL_Header H ON H.PolTrackingID = P.PolTrackingID
+    WHERE P.PolicyNo = @PolicyNo AND P.Client_ProfileID = @Client_ProfileID AND P.EffDt > GETDATE() AND P.DeletedInd = 0
+    ORDER BY P.EffDt
+END
+GO
+
+-- A new policy's header for a company group's download into a branch.
+CREATE PROCEDURE sPOL_HeaderForCompanyGroup
+    @BranchID int,
+    @Group_ProfileID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT H.PolicyID, B.EntityID AS Entity_AgencyID, H.Term_PolicyID, B.BranchID AS Branch_AgencyID, BP.Name AS Branch_AgencyName,
+        H.Status, H.Client_ProfileID, H.ClientID, H.CompanyNAICID, G.ProfileID AS Company, GP.Name AS CompanyName, H.PolLOBID,
+        H.PolTrackingID, H.CanPurgeInd, H.PolState, H.EffDt, H.ExpDt, H.InceptionDt, H.InceptionDtLock, H.PolicyNo, H.LOBSubCode,
+        H.CoProductCode, H.BillTypeCode, H.ContractID, H.ContractNo, H.ProdSubCode, H.Comments, H.TrnStatus, H.TrnEffTs,
+        H.PrevTrnEffTS, H.Premium, H.PolActivityID, H.PolActivityStatus, H.ActivityDesc, H.XSETHeaderID, H.TrnTS,
+        H.Prod_EmployeeID, H.Prod_EmployeeID2, H.Prod_EmployeeID3, H.Prod_EmployeeID4, H.Prod_EmployeeID5,
+        H.Prod_LockInd2, H.Prod_LockInd3, H.Prod_LockInd4, H.Prod_LockInd5,
+        H.Prod_Commission, H.Prod_Commission2, H.Prod_Commission3, H.Prod_Commission4, H.Prod_Commission5,
+        H.Prod_CommType1, H.Prod_CommType2, H.Prod_CommType3, H.Prod_CommType4, H.Prod_CommType5,
+        H.Prod_CommLockInd1, H.Prod_CommLockInd2, H.Prod_CommLockInd3, H.Prod_CommLockInd4, H.Prod_CommLockInd5,
+        H.CSR_EmployeeID, B.BranchID AS ActBranchID, H.ActDivisionID, H.ActDepartmentID,
+        H.POLDescriptionID, H.POLDescription, H.POLDescRenewalInd, H.SubmissionID, H.SalesStageID, H.SubmissionDescriptionID,
+        H.SubmissionDescription, H.CloseDt, H.SubmittedDt, H.PipelineInd, H.DetailsInd
+    FROM Branch B
+        LEFT JOIN vPOL_Header H ON 1 = 0
+        LEFT JOIN Profile BP ON BP.ProfileID = B.ProfileID
+        LEFT JOIN CompanyGroup G ON G.ProfileID = @Group_ProfileID
+        LEFT JOIN Profile GP ON GP.ProfileID = G.ProfileID
+    WHERE B.BranchID = @BranchID
+END
+GO
+
+-- The XSet a list reads: by IDType P the policy's current version, C the claim's policy's, else
+-- the ID is the stored XSet's header.
+CREATE FUNCTION fPOL_XSetHeaderID (@ID int, @IDType char(1))
+RETURNS int
+AS
+BEGIN
+    RETURN CASE @IDType
+        WHEN 'P' THEN (SELECT T.XSETHeaderID FROM Policy P JOIN PolTracking T ON T.PolTrackingID = P.PolTrackingID WHERE P.PolicyID = @ID)
+        WHEN 'C' THEN (SELECT T.XSETHeaderID FROM PolClaim C JOIN Policy P ON P.PolicyID = C.PolicyID
+            JOIN PolTracking T ON T.PolTrackingID = P.PolTrackingID WHERE C.PolClaimID = @ID)
+        ELSE @ID END
+END
+GO
+
+CREATE PROCEDURE sPOL_GetLocationList
+    @ID int,
+    @IDType char(1)
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT XSETHeaderID, XSETID, LocationNo, Addr1, City, StateCd, ZIPCd FROM XSETLocation
+    WHERE XSETHeaderID = dbo.fPOL_XSetHeaderID(@ID, @IDType) ORDER BY LocationNo, XSETID
+END
+GO
+
+CREATE PROCEDURE sPOL_GetAdditionalInterestList
+    @ID int,
+    @IDType char(1)
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT XSETHeaderID, XSETID, NatureInterestCd, Name, Addr1, City, StateCd, ZIPCd, AccountNo FROM XSETAddlInterest
+    WHERE XSETHeaderID = dbo.fPOL_XSetHeaderID(@ID, @IDType) ORDER BY XSETID
+END
+GO
+
+-- The drivers of the policy's current version (of the claim's policy when no policy is given); one
+-- driver when its XSet ID is given.
+CREATE PROCEDURE sPOL_GetDriverInfo
+    @XSetDriverID int,
+    @ClaimID int,
+    @PolicyID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @XSETHeaderID int
+    SET @XSETHeaderID = CASE WHEN ISNULL(@PolicyID, 0) > 0 THEN dbo.fPOL_XSetHeaderID(@PolicyID, 'P') ELSE dbo.fPOL_XSetHeaderID(@ClaimID, 'C') END
+    SELECT XSETHeaderID, XSETID, CompanyDrvNo, FName, LName, BirthDt, LicenseNo, LicenseStateCd FROM XSETDriver
+    WHERE XSETHeaderID = @XSETHeaderID AND (ISNULL(@XSetDriverID, 0) = 0 OR XSETID = @XSetDriverID)
+    ORDER BY CompanyDrvNo, XSETID
+END
+GO
+
+-- The vehicles of a stored XSet (else of the policy's current version, else of the claim's
+-- policy's); one vehicle when its XSet ID is given.
+CREATE PROCEDURE sPOL_GetVehicleInfo
+    @XSetVehicleID int,
+    @ClaimID int,
+    @PolicyID int,
+    @XSetHeaderID int,
+    @CertificateID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @HeaderID int
+    SET @HeaderID = CASE WHEN ISNULL(@XSetHeaderID, 0) > 0 THEN @XSetHeaderID
+        WHEN ISNULL(@PolicyID, 0) > 0 THEN dbo.fPOL_XSetHeaderID(@PolicyID, 'P') ELSE dbo.fPOL_XSetHeaderID(@ClaimID, 'C') END
+    SELECT XSETHeaderID, XSETID, VehNo, ModelYear, Manufacturer, Model, VIN FROM XSETVehicle
+    WHERE XSETHeaderID = @HeaderID AND (ISNULL(@XSetVehicleID, 0) = 0 OR XSETID = @XSetVehicleID)
+    ORDER BY VehNo, XSETID
+END
+GO
+
+-- The company's number of a driver of a stored XSet.
+CREATE PROCEDURE sPOL_GetDriverNumber
+    @XSETHeader varchar(20),
+    @XSETID varchar(20)
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT CompanyDrvNo FROM XSETDriver WHERE XSETHeaderID = CAST(@XSETHeader AS int) AND XSETID = CAST(@XSETID AS int)
+END
+GO
+
+-- The accidents and violations of the drivers of a stored XSet.
+CREATE PROCEDURE sPOL_GetAccidentViolations
+    @XSETHeaderID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT D.CompanyDrvNo, D.FName, D.LName, A.AccidentViolationDt, A.AccidentViolationCd, A.AccidentViolationDesc
+    FROM XSETAccidentViolation A JOIN XSETDriver D ON D.XSETHeaderID = A.XSETHeaderID AND D.XSETID = A.ParentXSETID
+    WHERE A.XSETHeaderID = @XSETHeaderID
+    ORDER BY D.CompanyDrvNo, A.AccidentViolationDt
+END
+GO
+
+-- The hazards of each location of a stored XSet, and the schedule of all its hazards.
+CREATE PROCEDURE sPOL_GetLocationHazards
+    @XSETHeaderID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT L.LocationNo, L.Addr1, L.City, L.StateCd, L.ZIPCd, H.ClassCd, H.HazardDesc, H.ExposureAmt
+    FROM XSETLocation L LEFT JOIN XSETHazard H ON H.XSETHeaderID = L.XSETHeaderID AND H.ParentXSETID = L.XSETID
+    WHERE L.XSETHeaderID = @XSETHeaderID
+    ORDER BY L.LocationNo, H.ClassCd
+END
+GO
+
+CREATE PROCEDURE sPOL_GetScheduleOfHazards
+    @XSETHeaderID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT H.ClassCd, H.HazardDesc, H.ExposureAmt, L.LocationNo
+    FROM XSETHazard H JOIN XSETLocation L ON L.XSETHeaderID = H.XSETHeaderID AND L.XSETID = H.ParentXSETID
+    WHERE H.XSETHeaderID = @XSETHeaderID
+    ORDER BY H.ClassCd, L.LocationNo
+END
+GO
+
+-- The internal remarks (type INT) of a stored XSet.
+CREATE PROCEDURE sPOL_GetInternalRemarks
+    @XSETHeaderID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT XSETID, RemarkText FROM XSETRemarks WHERE XSETHeaderID = @XSETHeaderID AND RemarkTypeCd = 'INT' ORDER BY XSETID
+END
+GO
+
+-- A version's internal remarks copied to another version (only where it has none, unless forced).
+CREATE PROCEDURE sPOL_CopyInternalRemarks
+    @Old_PolTrackingID int,
+    @New_PolTrackingID int,
+    @ForceCopy bit
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @OldHeaderID int, @NewHeaderID int
+    SELECT @OldHeaderID = XSETHeaderID FROM PolTracking WHERE PolTrackingID = @Old_PolTrackingID
+    SELECT @NewHeaderID = XSETHeaderID FROM PolTracking WHERE PolTrackingID = @New_PolTrackingID
+    IF @ForceCopy = 1
+        DELETE FROM XSETRemarks WHERE XSETHeaderID = @NewHeaderID AND RemarkTypeCd = 'INT'
+    IF NOT EXISTS (SELECT 1 FROM XSETRemarks WHERE XSETHeaderID = @NewHeaderID AND RemarkTypeCd = 'INT')
+        INSERT INTO XSETRemarks (XSETHeaderID, XSETID, ParentXSETID, RefXSETID, PKGRefXSETID, LinkInd, RemarkTypeCd, RemarkText)
+        SELECT @NewHeaderID, XSETID, ParentXSETID, RefXSETID, PKGRefXSETID, LinkInd, RemarkTypeCd, RemarkText
+        FROM XSETRemarks WHERE XSETHeaderID = @OldHeaderID AND RemarkTypeCd = 'INT'
+END
+GO
+
+-- The version's policy keeps the inception date of the term it continues, unless its own is locked.
+CREATE PROCEDURE sPOL_CopyInceptionDt
+    @PolTrackingID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    UPDATE Policy SET InceptionDt = (SELECT T.InceptionDt FROM Policy T WHERE T.PolicyID = Policy.Term_PolicyID)
+    WHERE PolicyID = (SELECT PolicyID FROM PolTracking WHERE PolTrackingID = @PolTrackingID) AND InceptionDtLock = 0
+      AND EXISTS (SELECT 1 FROM Policy T WHERE T.PolicyID = Policy.Term_PolicyID AND T.InceptionDt IS NOT NULL)
+END
+GO
+
+-- The XSet IDs of a line's rows in a stored package XSet (the rows of its policy row).
+CREATE PROCEDURE sPOL_GetLOBXSetIDs
+    @XSETHeaderID int,
+    @LOB varchar(10)
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT XSETID FROM XSETPolicyInfo WHERE XSETHeaderID = @XSETHeaderID AND LOBCd = @LOB
+    UNION SELECT X.XSETID FROM XSETDriver X JOIN XSETPolicyInfo P ON P.XSETHeaderID = X.XSETHeaderID AND P.XSETID = X.PKGRefXSETID
+        WHERE X.XSETHeaderID = @XSETHeaderID AND P.LOBCd = @LOB
+    UNION SELECT X.XSETID FROM XSETVehicle X JOIN XSETPolicyInfo P ON P.XSETHeaderID = X.XSETHeaderID AND P.XSETID = X.PKGRefXSETID
+        WHERE X.XSETHeaderID = @XSETHeaderID AND P.LOBCd = @LOB
+    UNION SELECT X.XSETID FROM XSETLocation X JOIN XSETPolicyInfo P ON P.XSETHeaderID = X.XSETHeaderID AND P.XSETID = X.PKGRefXSETID
+        WHERE X.XSETHeaderID = @XSETHeaderID AND P.LOBCd = @LOB
+END
+GO
+
+-- ===== Documents, notes, claims, objects =====
+
+-- The documents filed to the policy (of every kind that refers to a policy).
+CREATE PROCEDURE sPOL_GetPolicyAttachments
+    @PoilcyId int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT TFDocumentID, OwnerID, ObjectType, ObjectTypeID, VersionRefID, Filename, Ext, DocDesc, Filed, EmployeeID, TFCategoryID
+    FROM TFDocument WHERE ObjectTypeID = @PoilcyId AND ObjectType IN (3, 4, 5, 6, 7, 9, 10, 12)
+    ORDER BY Filed DESC, TFDocumentID DESC
+END
+GO
+
+CREATE PROCEDURE sPOL_GetClaimAttachments
+    @ClaimId int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT TFDocumentID, OwnerID, ObjectType, ObjectTypeID, VersionRefID, Filename, Ext, DocDesc, Filed, EmployeeID, TFCategoryID
+    FROM TFDocument WHERE ObjectTypeID = @ClaimId AND ObjectType IN (2, 13)
+    ORDER BY Filed DESC, TFDocumentID DESC
+END
+GO
+
+-- The policy's documents moved to another policy (and its client).
+CREATE PROCEDURE sPOL_MovePolicyAttachments
+    @SourcePolicyID int,
+    @TargetPolicyID int,
+    @EmployeeID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    UPDATE TFDocument SET ObjectTypeID = @TargetPolicyID, OwnerID = (SELECT Client_ProfileID FROM Policy WHERE PolicyID = @TargetPolicyID),
+        LastUpdatedBy = @EmployeeID, LastUpdated = GETDATE()
+    WHERE ObjectTypeID = @SourcePolicyID AND ObjectType IN (3, 4, 5, 6, 7, 9, 10, 12)
+END
+GO
+
+-- An object's name and number: a policy's client and policy number, a claim's policy and claim
+-- number, a profile's name and code.
+CREATE PROCEDURE sPOL_GetObjectNameAndNo
+    @ObjectID int,
+    @ObjectTypeID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    IF @ObjectTypeID = 16
+        SELECT C.Name AS ObjectName, P.PolicyNo AS ObjectNo FROM Policy P LEFT JOIN Profile C ON C.ProfileID = P.Client_ProfileID
+        WHERE P.PolicyID = @ObjectID
+    ELSE IF @ObjectTypeID = 5
+        SELECT P.PolicyNo AS ObjectName, CAST(K.ClaimCode AS varchar(20)) AS ObjectNo FROM PolClaim K JOIN Policy P ON P.PolicyID = K.PolicyID
+        WHERE K.PolClaimID = @ObjectID
+    ELSE
+        SELECT Name AS ObjectName, Code AS ObjectNo FROM Profile WHERE ProfileID = @ObjectID
+END
+GO
+
+-- The employees with a signature document.
+CREATE PROCEDURE sPOL_GetEmployeeSignatureList
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT E.EmployeeID, V.FullName, E.Signature_TFDocumentID FROM Employee E JOIN vSYS_Employee V ON V.EmployeeID = E.EmployeeID
+    WHERE E.Signature_TFDocumentID IS NOT NULL ORDER BY V.FullName
+END
+GO
+
+-- The signature document of the producer of a client ('C') or of a policy (else).
+CREATE PROCEDURE sPOL_GetEmployeeSignatureTFID
+    @ClientPolicyType varchar(10),
+    @ID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT ISNULL(E.Signature_TFDocumentID, 0) FROM Employee E
+    WHERE E.EmployeeID = CASE WHEN @ClientPolicyType = 'C' THEN (SELECT Prod_EmployeeID FROM Profile WHERE ProfileID = @ID)
+        ELSE (SELECT Prod_EmployeeID FROM Policy WHERE PolicyID = @ID) END
+END
+GO
+
+CREATE PROCEDURE sPOL_GetNextClaimCode
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT ISNULL(MAX(ClaimCode), 0) + 1 FROM PolClaim
+END
+GO
+
+-- The claim, with its driver and vehicle rows of the stored XSets, as the ACORD claim form's XML.
+CREATE PROCEDURE sFORM_GetClaimInfo
+    @ClaimID int,
+    @DriverID int,
+    @DriverHeaderID int,
+    @VehicleID int,
+    @VehicleHeaderID int,
+    @Enterprise bit
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT '<Claim><ClaimCode>' + ISNULL(CAST(K.ClaimCode AS varchar(20)), '') + '</ClaimCode><PolicyNo>' + ISNULL(P.PolicyNo, '')
+        + '</PolicyNo><LossDt>' + ISNULL(CONVERT(varchar(10), K.LossDt, 101), '') + '</LossDt><Description>' + ISNULL(K.Description, '')
+        + '</Description><Driver>' + ISNULL((SELECT ISNULL(D.FName, '') + ' ' + ISNULL(D.LName, '') FROM XSETDriver D
+            WHERE D.XSETHeaderID = @DriverHeaderID AND D.XSETID = @DriverID), '')
+        + '</Driver><Vehicle>' + ISNULL((SELECT ISNULL(V.ModelYear, '') + ' ' + ISNULL(V.Manufacturer, '') + ' ' + ISNULL(V.Model, '')
+            FROM XSETVehicle V WHERE V.XSETHeaderID = @VehicleHeaderID AND V.XSETID = @VehicleID), '')
+        + '</Vehicle></Claim>' AS ClaimInfo
+    FROM PolClaim K JOIN Policy P ON P.PolicyID = K.PolicyID
+    WHERE K.PolClaimID = @ClaimID
+END
+GO
+
+-- The notes that refer to the policy.
+CREATE PROCEDURE sPOL_GetPolicyNotes
+    @PolicyID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT NoteID FROM Note WHERE RefType = 16 AND RefID = @PolicyID ORDER BY NoteID
+END
+GO
+
+-- A copy of the note that refers to another policy.
+CREATE PROCEDURE sPOL_CopyNote
+    @NoteID int,
+    @PolicyID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    INSERT INTO Note (OwnerID, RefID, RefType, EmployeeID, SubTitle, Content, Reminder, AllowClearOnDownload, CreatedBy, CreatedDate)
+    SELECT (SELECT Client_ProfileID FROM Policy WHERE PolicyID = @PolicyID), @PolicyID, 16, EmployeeID, SubTitle, Content, Reminder,
+        AllowClearOnDownload, CreatedBy, CreatedDate
+    FROM Note WHERE NoteID = @NoteID
+END
+GO
+
+-- A download of the policy clears the reminders its notes allow it to.
+CREATE PROCEDURE sNOTE_ClearReminderOnDownload
+    @PolicyID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    UPDATE Note SET Reminder = NULL WHERE RefType = 16 AND RefID = @PolicyID AND AllowClearOnDownload = 1
+END
+GO
+
+-- A reminder note for a download manager that a download waits for its entity; its ID.
+CREATE PROCEDURE sNOTE_SetDownloadManagerReminder
+    @EmployeeID int,
+    @CreatedBy int,
+    @NoteID int OUTPUT
+AS
+BEGIN
+    SET NOCOUNT ON
+    INSERT INTO Note (EmployeeID, SubTitle, Content, Reminder, CreatedBy, CreatedDate)
+    VALUES (@EmployeeID, 'Download Entity Assignment', 'A download waits to be assigned to an entity.', GETDATE(), @CreatedBy, GETDATE())
+    SET @NoteID = SCOPE_IDENTITY()
+END
+GO
+
+CREATE PROCEDURE sSec_GetDownloadManager
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT CAST(EmployeeID AS smallint) AS EmployeeID FROM Employee WHERE DownloadManagerInd = 1 ORDER BY EmployeeID
+END
+GO
+
+-- Downloads that wait to be assigned to an entity (Download Entity Assignment).
+CREATE TABLE MultipleEntityDownload (
+    MultipleEntityDownloadID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    Group_ProfileID int NULL,
+    CompanyGroupCode varchar(20) NULL,
+    ContractNumber varchar(15) NULL,
+    InsuredName varchar(60) NULL,
+    PolicyNumber varchar(30) NULL,
+    FileName varchar(255) NOT NULL,
+    EffectiveDate datetime NULL,
+    ExpirationDate datetime NULL,
+    ProducerSubCode varchar(30) NULL,
+    SavedDate datetime NOT NULL
+)
+GO
+
+-- The removals of waiting downloads that were logged, by whom.
+CREATE TABLE MultipleEntityDownloadLog (
+    MultipleEntityDownloadLogID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    FileName varchar(255) NOT NULL,
+    EmployeeID int NULL,
+    DeletedDate datetime NOT NULL
+)
+GO
+
+CREATE PROCEDURE sPOL_SaveMultipleEntityDownload
+    @Group_ProfileID int,
+    @CompanyGroupCode varchar(20),
+    @ContractNumber varchar(15),
+    @InsuredName varchar(60),
+    @PolicyNumber varchar(30),
+    @FileName varchar(255),
+    @EffectiveDate datetime,
+    @ExpirationDate datetime,
+    @ProducerSubCode varchar(30)
+AS
+BEGIN
+    SET NOCOUNT ON
+    INSERT INTO MultipleEntityDownload (Group_ProfileID, CompanyGroupCode, ContractNumber, InsuredName, PolicyNumber, FileName,
+        EffectiveDate, ExpirationDate, ProducerSubCode, SavedDate)
+    VALUES (@Group_ProfileID, @CompanyGroupCode, @ContractNumber, @InsuredName, @PolicyNumber, @FileName, @EffectiveDate,
+        @ExpirationDate, @ProducerSubCode, GETDATE())
+    SELECT CAST(1 AS int) AS Success
+END
+GO
+
+CREATE PROCEDURE sPOL_GetMultipleEntityDownload
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT M.MultipleEntityDownloadID, M.Group_ProfileID, P.Name AS CompanyGroupName, M.CompanyGroupCode, M.ContractNumber,
+        M.InsuredName, M.PolicyNumber, M.FileName, M.EffectiveDate, M.ExpirationDate, M.ProducerSubCode, M.SavedDate
+    FROM MultipleEntityDownload M LEFT JOIN Profile P ON P.ProfileID = M.Group_ProfileID
+    ORDER BY M.SavedDate, M.MultipleEntityDownloadID
+END
+GO
+
+-- A waiting download removed (the removal logged when asked).
+CREATE PROCEDURE sPOL_RemoveMultipleEntityDownload
+    @FileName varchar(255),
+    @LogDelete int = 0,
+    @EmployeeID int = NULL
+AS
+BEGIN
+    SET NOCOUNT ON
+    IF ISNULL(@LogDelete, 0) = 1 AND EXISTS (SELECT 1 FROM MultipleEntityDownload WHERE FileName = @FileName)
+        INSERT INTO MultipleEntityDownloadLog (FileName, EmployeeID, DeletedDate) VALUES (@FileName, @EmployeeID, GETDATE())
+    DELETE FROM MultipleEntityDownload WHERE FileName = @FileName
+END
+GO
+
+-- ===== Policy summary, forms, company unique data, status and code descriptions =====
+
+-- A policy's summary as last built, per template; a new version of the policy drops it.
+CREATE TABLE PolicySummary (
+    PolicySummaryID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    PolicyID int NOT NULL,
+    TemplateName varchar(128) NOT NULL,
+    SummaryData text NULL,
+    SavedDate datetime NOT NULL
+)
+GO
+
+CREATE PROCEDURE sPOL_GetPolicySummary
+    @PolicyID int,
+    @TemplateName varchar(128)
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT S.SummaryData FROM PolicySummary S JOIN Policy P ON P.PolicyID = S.PolicyID
+    WHERE S.PolicyID = @PolicyID AND S.TemplateName = ISNULL(@TemplateName, '')
+      AND S.SavedDate >= (SELECT TrnTS FROM PolTracking WHERE PolTrackingID = P.PolTrackingID)
+END
+GO
+
+CREATE PROCEDURE sPOL_SetPolicySummary
+    @PolicyID int,
+    @TemplateName varchar(128),
+    @SummaryData text
+AS
+BEGIN
+    SET NOCOUNT ON
+    DELETE FROM PolicySummary WHERE PolicyID = @PolicyID AND TemplateName = ISNULL(@TemplateName, '')
+    INSERT INTO PolicySummary (PolicyID, TemplateName, SummaryData, SavedDate) VALUES (@PolicyID, ISNULL(@TemplateName, ''), @SummaryData, GETDATE())
+END
+GO
+
+-- The ACORD forms appended for a line in a state (NULL: any).
+CREATE TABLE AppendedForm (
+    AppendedFormID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    LOBCd varchar(10) NOT NULL,
+    StateCd varchar(2) NULL,
+    FormName varchar(50) NOT NULL,
+    FormDesc varchar(100) NULL
+)
+GO
+
+CREATE PROCEDURE sPOL_GetAppendedForms
+    @StateCode varchar(2),
+    @LOBCode varchar(10),
+    @PolicyID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT AppendedFormID, LOBCd, StateCd, FormName, FormDesc, @PolicyID AS PolicyID FROM AppendedForm
+    WHERE LOBCd = @LOBCode AND (StateCd IS NULL OR StateCd = @StateCode)
+    ORDER BY FormName
+END
+GO
+
+-- Company unique data: the file of a company's groups per state and line, and the groups' names.
+CREATE TABLE CUFilePath (
+    CUFilePathID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    CompanyID varchar(20) NOT NULL,
+    StateCd varchar(2) NULL,
+    LOBCd varchar(6) NULL,
+    FilePath varchar(255) NOT NULL
+)
+GO
+
+CREATE PROCEDURE sPOL_GetCUFilePath
+    @CompanyID varchar(20),
+    @StateID char(2),
+    @LOBID varchar(6)
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT TOP 1 FilePath FROM CUFilePath
+    WHERE CompanyID = @CompanyID AND (StateCd IS NULL OR StateCd = @StateID) AND (LOBCd IS NULL OR LOBCd = @LOBID)
+    ORDER BY CASE WHEN StateCd IS NULL THEN 1 ELSE 0 END, CASE WHEN LOBCd IS NULL THEN 1 ELSE 0 END
+END
+GO
+
+CREATE TABLE CUGroup (
+    CUGroupID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    GroupName varchar(50) NOT NULL,
+    LongDescription varchar(255) NULL
+)
+GO
+
+CREATE PROCEDURE sPOL_GetCUGroupLongDescription
+    @GroupName varchar(50)
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT GroupName, LongDescription FROM CUGroup WHERE ISNULL(@GroupName, '') = '' OR GroupName = @GroupName ORDER BY GroupName
+END
+GO
+
+-- The statuses (a policy's, a version's activity ...) by kind, with their descriptions.
+CREATE TABLE POLStatus (
+    POLStatusID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    StatusType int NOT NULL,
+    Status varchar(10) NOT NULL,
+    Description varchar(100) NOT NULL
+)
+GO
+
+CREATE PROCEDURE sPOL_GetFullStatus
+    @Status varchar(10),
+    @StatusType int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT StatusType, Status, Description FROM POLStatus WHERE StatusType = @StatusType AND (ISNULL(@Status, '') = '' OR Status = @Status)
+    ORDER BY Status
+END
+GO
+
+-- The descriptions of codes of the code lists (POLCode): a coverage, an advanced option of a
+-- coverage, a nature of interest, a payment plan, a billing method; the code itself when it has
+-- none.
+CREATE PROCEDURE sPOL_LookupCovDesc
+    @CovCd varchar(30),
+    @XSETHeaderID int = NULL
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT TOP 1 Description FROM POLCode WHERE CodeName = 'COVERAGE' AND Code = @CovCd
+      AND (LOBCd IS NULL OR LOBCd = (SELECT LOB FROM XSETHeader WHERE XSETHeaderID = @XSETHeaderID) OR @XSETHeaderID IS NULL)
+    ORDER BY CASE WHEN LOBCd IS NULL THEN 1 ELSE 0 END
+END
+GO
+
+CREATE PROCEDURE sPOL_GetAdvOptionDesc
+    @StateCd varchar(2),
+    @CovCd varchar(30),
+    @AdvOptCd varchar(30),
+    @SISCdName varchar(30)
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT TOP 1 Description FROM POLCode
+    WHERE CodeName = ISNULL(NULLIF(@SISCdName, ''), @CovCd) AND Code = @AdvOptCd AND (StateCd IS NULL OR StateCd = @StateCd)
+    ORDER BY CASE WHEN StateCd IS NULL THEN 1 ELSE 0 END
+END
+GO
+
+CREATE PROCEDURE sPOL_GetNatureOfInterest
+    @Code varchar(30)
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT ISNULL((SELECT TOP 1 Description FROM POLCode WHERE CodeName = 'NATUREINTEREST' AND Code = @Code), @Code) AS Description
+END
+GO
+
+CREATE PROCEDURE sPOL_GetPaymentPlan
+    @Code varchar(30)
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT ISNULL((SELECT TOP 1 Description FROM POLCode WHERE CodeName = 'PAYMENTPLAN' AND Code = @Code), @Code) AS Description
+END
+GO
+
+CREATE PROCEDURE sPOL_GetBillingMethod
+    @Code varchar(30)
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT ISNULL((SELECT TOP 1 Description FROM POLCode WHERE CodeName = 'BILLINGMETHOD' AND Code = @Code), @Code) AS Description
+END
+GO
+
+-- The line and the company a header names, for the client to show.
+CREATE PROCEDURE sPol_ResolveHeader
+    @PolLOBID int,
+    @CompanyNAICID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT L.PolLOBID, L.LOBCd, L.LOBDescription, T.LOBTypeCd, N.CompanyNAICID, N.NAICCode, CP.Name AS CompanyName,
+        G.ProfileID AS Company, GP.Name AS CompanyGroupName, G.CSETName
+    FROM PolLOB L JOIN PolLOBType T ON T.PolLOBTypeID = L.PolLOBTypeID
+        LEFT JOIN CompanyNAIC N ON N.CompanyNAICID = @CompanyNAICID
+        LEFT JOIN Profile CP ON CP.ProfileID = N.ProfileID
+        LEFT JOIN CompanyGroup G ON G.CompanyGroupID = N.CompanyGroupID
+        LEFT JOIN Profile GP ON GP.ProfileID = G.ProfileID
+    WHERE L.PolLOBID = @PolLOBID
+END
+GO
+
+-- ===== Copies into a package, matching a download =====
+
+-- A monoline policy copied into a new package policy of the line: the policy with the new number,
+-- dates, premium and company, and a copy of its current stored XSet (its policy row taking the
+-- package's line and values); the new policy's ID.
+CREATE PROCEDURE sPOL_ConvertToPackage
+    @PolicyID int,
+    @PolicyNo varchar(30),
+    @EffDt datetime,
+    @ExpDt datetime,
+    @Premium money,
+    @CompanyNAICID int,
+    @EmployeeID int,
+    @LOB varchar(5)
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @OldHeaderID int, @NewHeaderID int, @NewPolicyID int, @NewPolTrackingID int
+    SELECT @OldHeaderID = T.XSETHeaderID FROM Policy P JOIN PolTracking T ON T.PolTrackingID = P.PolTrackingID WHERE P.PolicyID = @PolicyID
+    IF @OldHeaderID IS NULL RETURN
+
+    INSERT INTO XSETHeader (CompanyID, ControllingStateCd, DatabaseKey, FileDateTime, LastXSETID, LOB, LOBType, NAICCode, SourceType,
+        TransDTS, TransStatus, XSETVersion)
+    SELECT CompanyID, ControllingStateCd, DatabaseKey, FileDateTime, LastXSETID, @LOB, LOBType, (SELECT NAICCode FROM CompanyNAIC
+        WHERE CompanyNAICID = @CompanyNAICID), SourceType, TransDTS, TransStatus, XSETVersion
+    FROM XSETHeader WHERE XSETHeaderID = @OldHeaderID
+    SET @NewHeaderID = SCOPE_IDENTITY()
+    INSERT INTO XSETPolicyInfo (XSETHeaderID, XSETID, ParentXSETID, RefXSETID, PKGRefXSETID, LinkInd, PolicyNo, LOBCd, LOBSubCd, NAICCd, PolicyStatusCd, ProducerSubCd, ProdCd, InceptionDt, EffDt, ExpDt, BilMethodCd, PaymentPlanCd, CurTermAmt)
+    SELECT @NewHeaderID, XSETID, ParentXSETID, RefXSETID, PKGRefXSETID, LinkInd, PolicyNo, LOBCd, LOBSubCd, NAICCd, PolicyStatusCd, ProducerSubCd, ProdCd, InceptionDt, EffDt, ExpDt, BilMethodCd, PaymentPlanCd, CurTermAmt FROM XSETPolicyInfo WHERE XSETHeaderID = @OldHeaderID
+    INSERT INTO XSETProducer (XSETHeaderID, XSETID, ParentXSETID, RefXSETID, PKGRefXSETID, LinkInd, ContractNo, ProducerSubCd)
+    SELECT @NewHeaderID, XSETID, ParentXSETID, RefXSETID, PKGRefXSETID, LinkInd, ContractNo, ProducerSubCd FROM XSETProducer WHERE XSETHeaderID = @OldHeaderID
+    INSERT INTO XSETInsured (XSETHeaderID, XSETID, ParentXSETID, RefXSETID, PKGRefXSETID, LinkInd, InsuredCd, NameTcd, FName, MName, LName, TaxId)
+    SELECT @NewHeaderID, XSETID, ParentXSETID, RefXSETID, PKGRefXSETID, LinkInd, InsuredCd, NameTcd, FName, MName, LName, TaxId FROM XSETInsured WHERE XSETHeaderID = @OldHeaderID
+    INSERT INTO XSETAddress (XSETHeaderID, XSETID, ParentXSETID, RefXSETID, PKGRefXSETID, LinkInd, Addr1, Addr2, City, StateCd, ZIPCd, County)
+    SELECT @NewHeaderID, XSETID, ParentXSETID, RefXSETID, PKGRefXSETID, LinkInd, Addr1, Addr2, City, StateCd, ZIPCd, County FROM XSETAddress WHERE XSETHeaderID = @OldHeaderID
+    INSERT INTO XSETCommunication (XSETHeaderID, XSETID, ParentXSETID, RefXSETID, PKGRefXSETID, LinkInd, CommunicationTcd, CommunicationUseCd, URL, Extension)
+    SELECT @NewHeaderID, XSETID, ParentXSETID, RefXSETID, PKGRefXSETID, LinkInd, CommunicationTcd, CommunicationUseCd, URL, Extension FROM XSETCommunication WHERE XSETHeaderID = @OldHeaderID
+    INSERT INTO XSETOtherOrPriorPolicy (XSETHeaderID, XSETID, ParentXSETID, RefXSETID, PKGRefXSETID, LinkInd, PolicyNo, ExpDt, InsurerName)
+    SELECT @NewHeaderID, XSETID, ParentXSETID, RefXSETID, PKGRefXSETID, LinkInd, PolicyNo, ExpDt, InsurerName FROM XSETOtherOrPriorPolicy WHERE XSETHeaderID = @OldHeaderID
+    INSERT INTO XSETDriver (XSETHeaderID, XSETID, ParentXSETID, RefXSETID, PKGRefXSETID, LinkInd, CompanyDrvNo, FName, LName, BirthDt, LicenseNo, LicenseStateCd)
+    SELECT @NewHeaderID, XSETID, ParentXSETID, RefXSETID, PKGRefXSETID, LinkInd, CompanyDrvNo, FName, LName, BirthDt, LicenseNo, LicenseStateCd FROM XSETDriver WHERE XSETHeaderID = @OldHeaderID
+    INSERT INTO XSETAccidentViolation (XSETHeaderID, XSETID, ParentXSETID, RefXSETID, PKGRefXSETID, LinkInd, AccidentViolationDt, AccidentViolationCd, AccidentViolationDesc)
+    SELECT @NewHeaderID, XSETID, ParentXSETID, RefXSETID, PKGRefXSETID, LinkInd, AccidentViolationDt, AccidentViolationCd, AccidentViolationDesc FROM XSETAccidentViolation WHERE XSETHeaderID = @OldHeaderID
+    INSERT INTO XSETVehicle (XSETHeaderID, XSETID, ParentXSETID, RefXSETID, PKGRefXSETID, LinkInd, VehNo, ModelYear, Manufacturer, Model, VIN)
+    SELECT @NewHeaderID, XSETID, ParentXSETID, RefXSETID, PKGRefXSETID, LinkInd, VehNo, ModelYear, Manufacturer, Model, VIN FROM XSETVehicle WHERE XSETHeaderID = @OldHeaderID
+    INSERT INTO XSETVehCoverage (XSETHeaderID, XSETID, ParentXSETID, RefXSETID, PKGRefXSETID, LinkInd, CovCd, LimitAmt, DeductibleAmt, PremiumAmt)
+    SELECT @NewHeaderID, XSETID, ParentXSETID, RefXSETID, PKGRefXSETID, LinkInd, CovCd, LimitAmt, DeductibleAmt, PremiumAmt FROM XSETVehCoverage WHERE XSETHeaderID = @OldHeaderID
+    INSERT INTO XSETLocation (XSETHeaderID, XSETID, ParentXSETID, RefXSETID, PKGRefXSETID, LinkInd, LocationNo, Addr1, City, StateCd, ZIPCd)
+    SELECT @NewHeaderID, XSETID, ParentXSETID, RefXSETID, PKGRefXSETID, LinkInd, LocationNo, Addr1, City, StateCd, ZIPCd FROM XSETLocation WHERE XSETHeaderID = @OldHeaderID
+    INSERT INTO XSETHazard (XSETHeaderID, XSETID, ParentXSETID, RefXSETID, PKGRefXSETID, LinkInd, ClassCd, HazardDesc, ExposureAmt)
+    SELECT @NewHeaderID, XSETID, ParentXSETID, RefXSETID, PKGRefXSETID, LinkInd, ClassCd, HazardDesc, ExposureAmt FROM XSETHazard WHERE XSETHeaderID = @OldHeaderID
+    INSERT INTO XSETAddlInterest (XSETHeaderID, XSETID, ParentXSETID, RefXSETID, PKGRefXSETID, LinkInd, NatureInterestCd, Name, Addr1, City, StateCd, ZIPCd, AccountNo)
+    SELECT @NewHeaderID, XSETID, ParentXSETID, RefXSETID, PKGRefXSETID, LinkInd, NatureInterestCd, Name, Addr1, City, StateCd, ZIPCd, AccountNo FROM XSETAddlInterest WHERE XSETHeaderID = @OldHeaderID
+    INSERT INTO XSETRemarks (XSETHeaderID, XSETID, ParentXSETID, RefXSETID, PKGRefXSETID, LinkInd, RemarkTypeCd, RemarkText)
+    SELECT @NewHeaderID, XSETID, ParentXSETID, RefXSETID, PKGRefXSETID, LinkInd, RemarkTypeCd, RemarkText FROM XSETRemarks WHERE XSETHeaderID = @OldHeaderID
+    INSERT INTO XSETIdRef (XSETHeaderID, XSETID, ParentXSETID, RefXSETID, PKGRefXSETID, LinkInd, IDNodeName, IDXSetID, IDRefNodeName, IDRefXSetID)
+    SELECT @NewHeaderID, XSETID, ParentXSETID, RefXSETID, PKGRefXSETID, LinkInd, IDNodeName, IDXSetID, IDRefNodeName, IDRefXSetID FROM XSETIdRef WHERE XSETHeaderID = @OldHeaderID
+    INSERT INTO XSETCompanyUnique (XSETHeaderID, XSETID, ParentXSETID, RefXSETID, PKGRefXSETID, LinkInd, GroupName, RawData)
+    SELECT @NewHeaderID, XSETID, ParentXSETID, RefXSETID, PKGRefXSETID, LinkInd, GroupName, RawData FROM XSETCompanyUnique WHERE XSETHeaderID = @OldHeaderID
+    UPDATE XSETPolicyInfo SET LOBCd = @LOB, PolicyNo = @PolicyNo, EffDt = @EffDt, ExpDt = @ExpDt, CurTermAmt = @Premium,
+        NAICCd = (SELECT NAICCode FROM CompanyNAIC WHERE CompanyNAICID = @CompanyNAICID)
+    WHERE XSETHeaderID = @NewHeaderID
+
+    INSERT INTO Policy (Client_ProfileID, EntityID, BranchID, PolLOBID, CompanyNAICID, PolicyNo, POLState, EffDt, ExpDt, Premium,
+        Prod_EmployeeID, CSR_EmployeeID, Status, InceptionDt, LOBSubCode, ContractID, CoProductCode, ProdSubCode, BillTypeCode,
+        ActBranchID, ActDivisionID, ActDepartmentID)
+    SELECT Client_ProfileID, EntityID, BranchID, (SELECT PolLOBID FROM PolLOB WHERE LOBCd = @LOB), @CompanyNAICID, @PolicyNo, POLState,
+        @EffDt, @ExpDt, @Premium, Prod_EmployeeID, CSR_EmployeeID, Status, InceptionDt, LOBSubCode, ContractID, CoProductCode,
+        ProdSubCode, BillTypeCode, ActBranchID, ActDivisionID, ActDepartmentID
+    FROM Policy WHERE PolicyID = @PolicyID
+    SET @NewPolicyID = SCOPE_IDENTITY()
+    INSERT INTO PolTracking (PolicyID, TrnTS, TrnEffTS, XSETHeaderID, TrnStatus, Premium, PolActivityID, ActivityDesc, PolFormat, EmployeeID)
+    VALUES (@NewPolicyID, GETDATE(), @EffDt, @NewHeaderID, 'NBS', @Premium, 2, 'Copied into a package', 'P', @EmployeeID)
+    SET @NewPolTrackingID = SCOPE_IDENTITY()
+    UPDATE Policy SET PolTrackingID = @NewPolTrackingID WHERE PolicyID = @NewPolicyID
+    UPDATE XSETHeader SET PolicyTrackingID = @NewPolTrackingID WHERE XSETHeaderID = @NewHeaderID
+    SELECT @NewPolicyID AS PolicyID
+END
+GO
+
+-- The policy a download matches (its client with it): the entity's policy of the company, number
+-- and effective date (1 exact); else the term it renews, by the prior number and expiration (2
+-- previous term); with smart matching, the company's newest policy of the number (4); else no
+-- policy, and the client of the insured's code or name and address when there is one (0).
+CREATE PROCEDURE sPOL_FindAlternateMatch
+    @EntityID int,
+    @PolicyNumber varchar(30),
+    @CompanyNAICID int,
+    @EffectiveDate datetime,
+    @TransactionType varchar(3),
+    @InsuredClientID varchar(20),
+    @ProductCode varchar(10),
+    @InsuredName varchar(100),
+    @InsuredAddr1 varchar(100),
+    @PreviousPolicyNumber varchar(30),
+    @PreviousExpirationDate datetime,
+    @LOBCode varchar(10),
+    @SmartMatch bit,
+    @EnableDPA bit,
+    @DPAErrorFile varchar(255)
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @PolicyID int, @MatchType int, @ClientID int
+    SELECT TOP 1 @PolicyID = PolicyID, @ClientID = Client_ProfileID, @MatchType = 1 FROM Policy
+    WHERE EntityID = @EntityID AND CompanyNAICID = @CompanyNAICID AND PolicyNo = @PolicyNumber AND EffDt = @EffectiveDate AND DeletedInd = 0
+    ORDER BY PolicyID DESC
+    IF @PolicyID IS NULL AND ISNULL(@PreviousPolicyNumber, '') <> ''
+        SELECT TOP 1 @PolicyID = PolicyID, @ClientID = Client_ProfileID, @MatchType = 2 FROM Policy
+        WHERE EntityID = @EntityID AND PolicyNo = @PreviousPolicyNumber AND (@PreviousExpirationDate IS NULL OR ExpDt = @PreviousExpirationDate)
+          AND DeletedInd = 0
+        ORDER BY PolicyID DESC
+    IF @PolicyID IS NULL AND @SmartMatch = 1
+        SELECT TOP 1 @PolicyID = PolicyID, @ClientID = Client_ProfileID, @MatchType = 4 FROM Policy
+        WHERE EntityID = @EntityID AND CompanyNAICID = @CompanyNAICID AND PolicyNo = @PolicyNumber AND DeletedInd = 0
+        ORDER BY EffDt DESC, PolicyID DESC
+    IF @PolicyID IS NULL
+    BEGIN
+        SELECT TOP 1 @ClientID = P.ProfileID FROM Profile P
+        WHERE P.ProfileClassID = 1 AND P.EntityID = @EntityID
+          AND ((ISNULL(@InsuredClientID, '') <> '' AND P.Code = @InsuredClientID)
+            OR (P.Name = @InsuredName AND (ISNULL(@InsuredAddr1, '') = '' OR EXISTS (SELECT 1 FROM Address A WHERE A.ProfileID = P.ProfileID AND A.Addr1 = @InsuredAddr1))))
+        ORDER BY P.ProfileID
+        IF @ClientID IS NULL RETURN
+        SET @MatchType = 0
+    END
+    SELECT ISNULL(@PolicyID, 0) AS PolicyId, @ClientID AS ClientId, @MatchType AS MatchType, '' AS UpdateStatus
 END
 GO

@@ -54,7 +54,9 @@ CREATE TABLE Employee (
     ProfileID int NULL,
     EntityID int NULL,
     BranchID int NULL,
-    Signature_TFDocumentID int NULL
+    Signature_TFDocumentID int NULL,
+    -- Told when a download cannot be placed in an entity.
+    DownloadManagerInd bit NOT NULL DEFAULT 0
 )
 GO
 
@@ -180,7 +182,9 @@ GO
 -- The agency's structure: entities (agency locations), their branches, departments and divisions.
 CREATE TABLE Entity (
     EntityID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
-    ProfileID int NULL
+    ProfileID int NULL,
+    -- The agency's logo (a file in the agency's Icons or Logos folder).
+    LogoPath varchar(255) NULL
 )
 GO
 
@@ -223,7 +227,8 @@ CREATE TABLE CompanyGroup (
     -- policies come through a web link.
     ImagePath varchar(255) NULL,
     TSImagePath varchar(255) NULL,
-    WebLink bit NOT NULL DEFAULT 0
+    WebLink bit NOT NULL DEFAULT 0,
+    DownloadActiveInd bit NOT NULL DEFAULT 0
 )
 GO
 
@@ -382,6 +387,54 @@ CREATE TABLE PolicyLock (
     PolicyID int NOT NULL,
     EmployeeID int NOT NULL,
     LockTime datetime NOT NULL
+)
+GO
+-- Notes of a client (OwnerID) that refer to an object (RefType an enumObjectTypes value, RefID its ID),
+-- with a reminder that a download may clear.
+CREATE TABLE Note (
+    NoteID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    OwnerID int NULL,
+    RefID int NULL,
+    RefType int NULL,
+    EmployeeID int NULL,
+    SubTitle varchar(100) NULL,
+    Content text NULL,
+    Reminder datetime NULL,
+    AllowClearOnDownload bit NOT NULL DEFAULT 0,
+    CreatedBy int NULL,
+    CreatedDate datetime NULL
+)
+GO
+
+-- The documents in the TFile store: a client's (OwnerID) documents that refer to an object
+-- (ObjectType an enumTFObjectTypes value, ObjectTypeID its ID) and a version of it (VersionRefID).
+CREATE TABLE TFDocument (
+    TFDocumentID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    OwnerID int NULL,
+    ObjectType int NULL,
+    ObjectTypeID int NULL,
+    VersionRefID int NULL,
+    EmployeeID int NULL,
+    Filename varchar(255) NULL,
+    Ext varchar(10) NULL,
+    DocDesc varchar(255) NULL,
+    Filed datetime NULL,
+    TFCategoryID int NULL,
+    LastUpdated datetime NULL,
+    LastUpdatedBy int NULL,
+    LastPrintedDate datetime NULL
+)
+GO
+
+-- Claims on policies, numbered by ClaimCode.
+CREATE TABLE PolClaim (
+    PolClaimID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    PolicyID int NOT NULL,
+    ClaimCode int NULL,
+    LossDt datetime NULL,
+    Description varchar(255) NULL,
+    XSetDriverID int NULL,
+    XSetVehicleID int NULL
 )
 GO
 -- ===== END shared tables =====

@@ -393,3 +393,34 @@ BEGIN
 END
 GO
 -- ===== END 003 ObvaNex =====
+
+-- ===== 008 CPolicy's policy summary: the HTML templates and the sections of a summary =====
+-- Read through the system connection (GetHTMLTemplate, GetHTMLPolicySummary); the rows are the
+-- summary's configuration.
+CREATE TABLE HTMLTemplate (
+    HTMLTemplateID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    TemplateName varchar(128) NOT NULL,
+    TemplateHTML text NULL,
+    RepeatingInd bit NOT NULL DEFAULT 0,
+    FieldMapping text NULL
+)
+GO
+
+CREATE TABLE HTMLPolicySummary (
+    HTMLPolicySummaryID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    Name varchar(128) NOT NULL,
+    ParentName varchar(128) NULL,
+    TemplateName varchar(128) NULL,
+    sectionheader varchar(255) NULL,
+    sectionheaderonly bit NOT NULL DEFAULT 0,
+    indentionlevel int NOT NULL DEFAULT 0,
+    isfieldlistrecordset bit NOT NULL DEFAULT 0,
+    useparentrecordset bit NOT NULL DEFAULT 0,
+    parentxmark varchar(50) NULL,
+    RelationshipString varchar(1000) NULL,
+    fielddefinition varchar(4000) NULL,
+    LOBFilter varchar(100) NULL,
+    Seq int NOT NULL DEFAULT 0,
+    Multiroot bit NOT NULL DEFAULT 0
+)
+GO
