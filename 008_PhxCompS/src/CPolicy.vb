@@ -1222,7 +1222,7 @@ Imports SNU = MelviVan
                 mclsAgency.DatabaseProxy.ExecuteNonQuery(oCmd)
 
                 iLock = IIf(IsDBNull(oSprocCmd.Parameters("@PolicyLocked").Value), 0, _
-                       oSprocCmd.Parameters("@PolicyLocked").Value)
+                       IIf(oSprocCmd.Parameters("@PolicyLocked").Value, 1, 0))
 
                 sLockUser = IIf(IsDBNull(oSprocCmd.Parameters("@LockUser").Value), "Unknown", _
                        oSprocCmd.Parameters("@LockUser").Value)
