@@ -6,22 +6,25 @@ Imports TalleVo
 
 ''' <summary>
 ''' Makes the policy engine's data files in the server's folder (the seeded agency's home path) from
-''' their text source, PolicyData.xml, when they are missing: the document archives that 010
-''' PHXPolicyCfg, 009 PhxPolenv and 015 TalleVo open (CONVERSION.SDB with the node definitions,
-''' the lines' nodes, XSet structures and AL3 layouts; POLCODES.SDB, CODE.TFL, XFORM.TFL) and the
-''' code list index CacheDBDef_POLCODES.adtg. Each is written as the code reads it: archives through
-''' 014 BelnoBex, recordsets in the ADODB stand-in's ADTG form, XSets through 015's CXDB. Paths keep
-''' the letter case the code names them in.
+''' their text source, PolicyData.xml, when they are missing or older than it: the document archives
+''' that 010 PHXPolicyCfg, 009 PhxPolenv and 015 TalleVo open (CONVERSION.SDB with the node
+''' definitions, the lines' nodes, XSet structures and AL3 layouts; POLCODES.SDB, CODE.TFL,
+''' XFORM.TFL), the code list index CacheDBDef_POLCODES.adtg and the compare's record definition
+''' RECDEF.DAT. Each is written as the code reads it: archives through 014 BelnoBex, recordsets in
+''' the ADODB stand-in's ADTG form, XSets through 015's CXDB. Paths keep the letter case the code
+''' names them in.
 ''' </summary>
 Public Module PolicyDataFiles
 
-    ''' <summary>Makes every file of the source that sFolder lacks.</summary>
+    ''' <summary>Makes every file of the source that sFolder lacks or has older than the source.</summary>
     Public Sub Make(ByVal sFolder As String)
+        Dim sSource As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "PolicyData.xml")
         Dim clsSource As New XmlDocument
-        clsSource.Load(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "PolicyData.xml"))
+        clsSource.Load(sSource)
         For Each clsFile As XmlElement In clsSource.DocumentElement.SelectNodes("*")
             Dim sPath As String = Path.Combine(sFolder, clsFile.GetAttribute("Path").Replace("/"c, Path.DirectorySeparatorChar))
-            If File.Exists(sPath) Then Continue For
+            If File.Exists(sPath) AndAlso File.GetLastWriteTimeUtc(sPath) >= File.GetLastWriteTimeUtc(sSource) Then Continue For
+            File.Delete(sPath)
             Directory.CreateDirectory(Path.GetDirectoryName(sPath))
             If clsFile.Name = "Archive" Then
                 Dim clsArchive As CSISDBArchive = CSISDBArchive.CreateArchive(sPath)
@@ -41,6 +44,8 @@ Public Module PolicyDataFiles
                     End Select
                     clsArchive.AddDocument(clsDocument)
                 Next
+            ElseIf clsFile.Name = "Text" Then
+                File.WriteAllText(sPath, clsFile.InnerText.Trim() & Environment.NewLine)
             Else
                 File.WriteAllBytes(sPath, MelviVan.CADOConverter.RecordsetToAdtgBytes(MakeRecordset(clsFile)))
             End If

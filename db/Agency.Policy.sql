@@ -369,6 +369,7 @@ BEGIN
     DELETE FROM XSETHazard WHERE XSETHeaderID = @XSetHeaderID
     DELETE FROM XSETAddlInterest WHERE XSETHeaderID = @XSetHeaderID
     DELETE FROM XSETRemarks WHERE XSETHeaderID = @XSetHeaderID
+    DELETE FROM XSETPackageInfo WHERE XSETHeaderID = @XSetHeaderID
     DELETE FROM XSETIdRef WHERE XSETHeaderID = @XSetHeaderID
     DELETE FROM XSETCompanyUnique WHERE XSETHeaderID = @XSetHeaderID
     DELETE FROM XSETHeader WHERE XSETHeaderID = @XSetHeaderID
@@ -499,6 +500,15 @@ AS
 BEGIN
     SET NOCOUNT ON
     SELECT * FROM XSETRemarks WHERE XSETHeaderID = @XSETHeaderID ORDER BY XSETID
+END
+GO
+
+CREATE PROCEDURE sXSET_PackageInfo
+    @XSETHeaderID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT * FROM XSETPackageInfo WHERE XSETHeaderID = @XSETHeaderID ORDER BY XSETID
 END
 GO
 
@@ -661,7 +671,7 @@ GO
 
 -- A new version of a policy the employee holds locked: the policy takes the header's values, the
 -- version its transaction and stored XSet; the lock is released unless kept. Result -1: locked by
--- another employee, 0: not locked, 1: saved.
+-- another employee, 0: not locked (both with the current version), 1: saved.
 CREATE PROCEDURE sPOL_UpdatePolicyHeader
     @Entity_AgencyID int, @EmployeeId int, @PolicyID int, @Prod_EmployeeID int, @CompanyNAICID int, @ContractID int,
     @CoProductCode varchar(10), @ProdSubCode varchar(10), @CSR_EmployeeID int, @PolicyNo varchar(25), @EffDt datetime,
@@ -681,14 +691,15 @@ BEGIN
     SET NOCOUNT ON
     DECLARE @LockEmployeeID int, @NewPolTrackingID int
     SELECT @LockEmployeeID = EmployeeID FROM PolicyLock WHERE PolicyID = @PolicyID
+    SELECT @NewPolTrackingID = PolTrackingID FROM Policy WHERE PolicyID = @PolicyID
     IF @LockEmployeeID IS NULL
     BEGIN
-        SELECT CAST(0 AS int) AS Result, CAST(NULL AS int) AS PolTrackingId, 'The policy is not locked for the save.' AS Message
+        SELECT CAST(0 AS int) AS Result, @NewPolTrackingID AS PolTrackingId, 'The policy is not locked for the save.' AS Message
         RETURN
     END
     IF @LockEmployeeID <> @EmployeeId
     BEGIN
-        SELECT CAST(-1 AS int) AS Result, CAST(NULL AS int) AS PolTrackingId, 'The policy is locked by ' + ISNULL((SELECT FullName FROM vSYS_Employee
+        SELECT CAST(-1 AS int) AS Result, @NewPolTrackingID AS PolTrackingId, 'The policy is locked by ' + ISNULL((SELECT FullName FROM vSYS_Employee
             WHERE EmployeeID = @LockEmployeeID), 'another user') + '.' AS Message
         RETURN
     END
@@ -2013,9 +2024,9 @@ CREATE PROCEDURE sPOL_GetPolicyAttachments
 AS
 BEGIN
     SET NOCOUNT ON
-    SELECT TFDocumentID, OwnerID, ObjectType, ObjectTypeID, VersionRefID, Filename, Ext, DocDesc, Filed, EmployeeID, TFCategoryID
+    SELECT TFDocumentID, OwnerID, ObjectType, ObjectTypeID, VersionRefID, FileName, Ext, DocDesc, FiledDt, EmployeeID, TFCategoryID
     FROM TFDocument WHERE ObjectTypeID = @PoilcyId AND ObjectType IN (3, 4, 5, 6, 7, 9, 10, 12)
-    ORDER BY Filed DESC, TFDocumentID DESC
+    ORDER BY FiledDt DESC, TFDocumentID DESC
 END
 GO
 
@@ -2024,9 +2035,9 @@ CREATE PROCEDURE sPOL_GetClaimAttachments
 AS
 BEGIN
     SET NOCOUNT ON
-    SELECT TFDocumentID, OwnerID, ObjectType, ObjectTypeID, VersionRefID, Filename, Ext, DocDesc, Filed, EmployeeID, TFCategoryID
+    SELECT TFDocumentID, OwnerID, ObjectType, ObjectTypeID, VersionRefID, FileName, Ext, DocDesc, FiledDt, EmployeeID, TFCategoryID
     FROM TFDocument WHERE ObjectTypeID = @ClaimId AND ObjectType IN (2, 13)
-    ORDER BY Filed DESC, TFDocumentID DESC
+    ORDER BY FiledDt DESC, TFDocumentID DESC
 END
 GO
 
@@ -2039,7 +2050,7 @@ AS
 BEGIN
     SET NOCOUNT ON
     UPDATE TFDocument SET ObjectTypeID = @TargetPolicyID, OwnerID = (SELECT Client_ProfileID FROM Policy WHERE PolicyID = @TargetPolicyID),
-        LastUpdatedBy = @EmployeeID, LastUpdated = GETDATE()
+        LastUpdatedBy = @EmployeeID, LastUpdatedDt = GETDATE()
     WHERE ObjectTypeID = @SourcePolicyID AND ObjectType IN (3, 4, 5, 6, 7, 9, 10, 12)
 END
 GO
@@ -2491,6 +2502,8 @@ BEGIN
     SELECT @NewHeaderID, XSETID, ParentXSETID, RefXSETID, PKGRefXSETID, LinkInd, NatureInterestCd, Name, Addr1, City, StateCd, ZIPCd, AccountNo FROM XSETAddlInterest WHERE XSETHeaderID = @OldHeaderID
     INSERT INTO XSETRemarks (XSETHeaderID, XSETID, ParentXSETID, RefXSETID, PKGRefXSETID, LinkInd, RemarkTypeCd, RemarkText)
     SELECT @NewHeaderID, XSETID, ParentXSETID, RefXSETID, PKGRefXSETID, LinkInd, RemarkTypeCd, RemarkText FROM XSETRemarks WHERE XSETHeaderID = @OldHeaderID
+    INSERT INTO XSETPackageInfo (XSETHeaderID, XSETID, ParentXSETID, RefXSETID, PKGRefXSETID, LinkInd, LOBCd)
+    SELECT @NewHeaderID, XSETID, ParentXSETID, RefXSETID, PKGRefXSETID, LinkInd, LOBCd FROM XSETPackageInfo WHERE XSETHeaderID = @OldHeaderID
     INSERT INTO XSETIdRef (XSETHeaderID, XSETID, ParentXSETID, RefXSETID, PKGRefXSETID, LinkInd, IDNodeName, IDXSetID, IDRefNodeName, IDRefXSetID)
     SELECT @NewHeaderID, XSETID, ParentXSETID, RefXSETID, PKGRefXSETID, LinkInd, IDNodeName, IDXSetID, IDRefNodeName, IDRefXSetID FROM XSETIdRef WHERE XSETHeaderID = @OldHeaderID
     INSERT INTO XSETCompanyUnique (XSETHeaderID, XSETID, ParentXSETID, RefXSETID, PKGRefXSETID, LinkInd, GroupName, RawData)

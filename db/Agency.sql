@@ -410,17 +410,18 @@ GO
 -- (ObjectType an enumTFObjectTypes value, ObjectTypeID its ID) and a version of it (VersionRefID).
 CREATE TABLE TFDocument (
     TFDocumentID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    TFItemID int NULL,
     OwnerID int NULL,
     ObjectType int NULL,
     ObjectTypeID int NULL,
     VersionRefID int NULL,
     EmployeeID int NULL,
-    Filename varchar(255) NULL,
+    FileName varchar(255) NULL,
     Ext varchar(10) NULL,
     DocDesc varchar(255) NULL,
-    Filed datetime NULL,
+    FiledDt datetime NULL,
     TFCategoryID int NULL,
-    LastUpdated datetime NULL,
+    LastUpdatedDt datetime NULL,
     LastUpdatedBy int NULL,
     LastPrintedDate datetime NULL
 )
@@ -666,6 +667,17 @@ CREATE TABLE XSETRemarks (
     LinkInd bit NULL,
     RemarkTypeCd varchar(10) NULL,
     RemarkText varchar(255) NULL
+)
+GO
+
+CREATE TABLE XSETPackageInfo (
+    XSETHeaderID int NOT NULL,
+    XSETID int NOT NULL,
+    ParentXSETID int NULL,
+    RefXSETID int NULL,
+    PKGRefXSETID int NULL,
+    LinkInd bit NULL,
+    LOBCd varchar(6) NULL
 )
 GO
 

@@ -122,6 +122,47 @@ Public Class PolicyTests
         Return clsSaved(1)
     End Function
 
+    ''' <summary>The recordset of an XML recordset param (CADOConverter.DataReaderToRecordsetXml).</summary>
+    Private Shared Function XmlRecordset(ByVal clsParam As CPhxParam) As ADODB.Recordset
+        Return CADOConverter.XmlToRecordset(Text.Encoding.ASCII.GetString(clsParam.Param, 6, clsParam.PLength - 6))
+    End Function
+
+    ''' <summary>A bag of the values (Integer as Long, Short as Integer, String, Boolean, Date).</summary>
+    Private Shared Function NewBag(ByVal ParamArray oaValues() As Object) As CRPCBag
+        Dim clsBag As New CRPCBag
+        For Each oValue As Object In oaValues
+            If TypeOf oValue Is String Then
+                clsBag.AddString(CStr(oValue))
+            ElseIf TypeOf oValue Is Boolean Then
+                clsBag.AddBoolean(CBool(oValue))
+            ElseIf TypeOf oValue Is Short Then
+                clsBag.AddInteger(CShort(oValue))
+            ElseIf TypeOf oValue Is Date Then
+                clsBag.AddDate(CDate(oValue))
+            Else
+                clsBag.AddLong(CInt(oValue))
+            End If
+        Next
+        Return clsBag
+    End Function
+
+    ''' <summary>
+    ''' The policy (method 31, locked for the session when asked): its XSet's policy row changed by
+    ''' the action, then saved again (method 9). Returns the save's result row and the saved header.
+    ''' </summary>
+    Private Function SaveChanged(ByVal iClientID As Integer, ByVal iPolicyID As Integer, ByVal clsChange As Action(Of CXSet, String), _
+            Optional ByVal bLock As Boolean = True) As List(Of ADODB.Recordset)
+        Dim clsRead As List(Of ADODB.Recordset) = Recordsets(Result(iClientID, 31, iPolicyID, bLock))
+        Dim clsXDB As CXDB = XDB(iClientID)
+        Dim clsXSet As CXSet = clsXDB.BytesToXSet(Unpack(clsRead(0)))
+        clsChange(clsXSet, clsXSet.Node("PolicyInfo", "").Fields("XSETID").Value.ToString())
+        Return Recordsets(Result(iClientID, 9, clsXDB.XSetToBytes(clsXSet), clsRead(1), 0))
+    End Function
+
+    Private Function PolTrackingID(ByVal iPolicyID As Integer) As Integer
+        Return CInt(mclsServer.Row("Agency", "SELECT PolTrackingID FROM Policy WHERE PolicyID = @P", "@P", iPolicyID)("PolTrackingID"))
+    End Function
+
 #End Region
 
     <Fact>
@@ -137,6 +178,130 @@ Public Class PolicyTests
         Assert.Equal("PA-100", clsXSet.Node("PolicyInfo", "").Fields("PolicyNo").Value)
         Assert.Equal(845.25D, CDec(clsRead(1).Fields("Premium").Value))
         Assert.Equal(w.ClientID, CInt(clsRead(1).Fields("Client_ProfileID").Value))
+    End Sub
+
+    <Fact>
+    Public Sub PolicySavedAgainChangedHasTwoVersionsAndItsPriorOneIsReadBack()
+        Dim w As CWorld = NewWorld(1701)
+        Dim iPolicyID As Integer = CInt(SaveNewPolicy(w, "PA-110", 500D).Fields("PolicyID").Value)
+        Dim iFirst As Integer = PolTrackingID(iPolicyID)
+
+        Dim clsSaved As List(Of ADODB.Recordset) = SaveChanged(w.ClientIDOfSession, iPolicyID, Sub(x, id) x.Field(id, "CurTermAmt").Value = 640D)
+
+        Assert.Equal(640D, CDec(clsSaved(1).Fields("Premium").Value))
+        Dim clsHistory As List(Of Dictionary(Of String, Object)) = ServerFixture.Rows(Recordsets(Result(w.ClientIDOfSession, 33, iPolicyID))(0))
+        Assert.Equal({640D, 500D}, clsHistory.Select(Function(r) CDec(r("Premium"))).ToArray())
+        Dim iSecond As Integer = CInt(clsHistory(0)("PolTrackingID"))
+        Assert.Equal(iFirst, ServerFixture.Bag(Result(w.ClientIDOfSession, 61, NewBag(iSecond))).GetLong())
+        Dim clsOld As List(Of ADODB.Recordset) = Recordsets(Result(w.ClientIDOfSession, 3, iFirst))
+        Assert.Equal(500D, CDec(XDB(w.ClientIDOfSession).BytesToXSet(Unpack(clsOld(0))).Node("PolicyInfo", "").Fields("CurTermAmt").Value))
+        Assert.Equal("PA-110", clsOld(1).Fields("PolicyNo").Value)
+    End Sub
+
+    <Fact>
+    Public Sub VersionsComparedShowTheChangedPolicyNumber()
+        Dim w As CWorld = NewWorld(1702)
+        Dim iPolicyID As Integer = CInt(SaveNewPolicy(w, "PA-120", 300D).Fields("PolicyID").Value)
+        Dim iFirst As Integer = PolTrackingID(iPolicyID)
+        SaveChanged(w.ClientIDOfSession, iPolicyID, Sub(x, id) x.Field(id, "PolicyNo").Value = "PA-121")
+
+        Dim sCompare As String = CStr(Result(w.ClientIDOfSession, 70, iFirst, PolTrackingID(iPolicyID), False).DeSerializeParamData())
+
+        Assert.Contains("PA-121", sCompare)
+        Assert.Contains("PA-120", sCompare)
+        ' The client's own XSet against the current version: the same number, no change.
+        Dim bytaXSet As Byte() = Unpack(Recordsets(Result(w.ClientIDOfSession, 31, iPolicyID, False))(0))
+        Assert.DoesNotContain("PA-121", CStr(Result(w.ClientIDOfSession, 4, bytaXSet, iPolicyID).DeSerializeParamData()))
+    End Sub
+
+    <Fact>
+    Public Sub PolicyLockedByOneEmployeeIsRefusedToAnother()
+        Dim w As CWorld = NewWorld(1703)
+        Dim iPolicyID As Integer = CInt(SaveNewPolicy(w, "PA-130", 100D).Fields("PolicyID").Value)
+        Dim w2 As CWorld = NewWorld(1704)
+
+        Dim rsRefused As ADODB.Recordset = Recordsets(Result(w2.ClientIDOfSession, 25, iPolicyID))(0)
+
+        Assert.Equal(0, CInt(rsRefused.Fields("LockFlag").Value))
+        Assert.Equal(CInt(w.EmployeeID), CInt(rsRefused.Fields("LockEmployeeID").Value))
+        Dim sClerk As String = CStr(mclsServer.Row("Agency", "SELECT FullName FROM vSYS_Employee WHERE EmployeeID = @E", "@E", w.EmployeeID)("FullName"))
+        Assert.Equal("1|" & sClerk, Result(w2.ClientIDOfSession, 35, iPolicyID).DeSerializeParamData())
+        Dim ex As Exception = Assert.ThrowsAny(Of Exception)(Sub() SaveChanged(w2.ClientIDOfSession, iPolicyID, Sub(x, id) x.Field(id, "CurTermAmt").Value = 1D, False))
+        Assert.Contains("The policy is locked by " & sClerk, ex.Message)
+    End Sub
+
+    <Fact>
+    Public Sub LockIsReleasedByItsHolderOrWhenOverriddenOrForced()
+        Dim w As CWorld = NewWorld(1705)
+        Dim iPolicyID As Integer = CInt(SaveNewPolicy(w, "PA-140", 100D).Fields("PolicyID").Value)
+        Dim w2 As CWorld = NewWorld(1706)
+
+        Assert.Equal(0, CInt(Recordsets(Result(w2.ClientIDOfSession, 32, iPolicyID, False))(0).Fields("Result").Value))
+        Dim rsCancelled As ADODB.Recordset = Recordsets(Result(w.ClientIDOfSession, 32, iPolicyID, False))(0)
+        Assert.Equal(1, CInt(rsCancelled.Fields("Result").Value))
+        Assert.Equal("PA-140", rsCancelled.Fields("Message").Value)
+        Assert.Equal("0|Unknown", Result(w2.ClientIDOfSession, 35, iPolicyID).DeSerializeParamData())
+
+        Assert.Equal(1, CInt(Recordsets(Result(w.ClientIDOfSession, 25, iPolicyID))(0).Fields("LockFlag").Value))
+        Assert.Equal(1, CInt(Recordsets(Result(w2.ClientIDOfSession, 32, iPolicyID, True))(0).Fields("Result").Value))
+        Assert.Equal(1, CInt(Recordsets(Result(w2.ClientIDOfSession, 25, iPolicyID))(0).Fields("LockFlag").Value))
+        Assert.True(CBool(Result(w.ClientIDOfSession, 77, iPolicyID).DeSerializeParamData()))
+        Assert.Equal("0|Unknown", Result(w.ClientIDOfSession, 35, iPolicyID).DeSerializeParamData())
+    End Sub
+
+    <Fact>
+    Public Sub SavingAPolicyNotLockedForTheSaveIsAnError()
+        Dim w As CWorld = NewWorld(1707)
+        Dim iPolicyID As Integer = CInt(SaveNewPolicy(w, "PA-150", 100D).Fields("PolicyID").Value)
+        Result(w.ClientIDOfSession, 77, iPolicyID)
+
+        Dim ex As Exception = Assert.ThrowsAny(Of Exception)(Sub() SaveChanged(w.ClientIDOfSession, iPolicyID, Sub(x, id) x.Field(id, "CurTermAmt").Value = 1D, False))
+
+        Assert.Contains("The policy is not locked for the save.", ex.Message)
+    End Sub
+
+    <Fact>
+    Public Sub NewPolicyOfANumberTheCompanyHasForTheDateIsNotSavedAgain()
+        Dim w As CWorld = NewWorld(1708)
+        SaveNewPolicy(w, "PA-160", 100D)
+
+        Dim rsHeader As ADODB.Recordset = Recordsets(Result(w.ClientIDOfSession, 6, w.EntityID, w.ClientID, 0))(0)
+        rsHeader.Fields("PolicyNo").Value = "PA-160"
+        rsHeader.Fields("CompanyNAICID").Value = w.CompanyNAICID
+        rsHeader.Fields("EffDt").Value = New Date(2024, 1, 1)
+        rsHeader.Update()
+        Dim clsNew As List(Of ADODB.Recordset) = Recordsets(Result(w.ClientIDOfSession, 5, "AUTOP", rsHeader))
+        Dim clsSaved As List(Of ADODB.Recordset) = Recordsets(Result(w.ClientIDOfSession, 9, Unpack(clsNew(0)), clsNew(1), 0))
+
+        Assert.Equal(1, clsSaved.Count)
+        Assert.Equal(2, CInt(clsSaved(0).Fields("Result").Value))
+        Assert.Equal(1, CInt(mclsServer.Row("Agency", "SELECT COUNT(*) AS N FROM Policy WHERE PolicyNo = 'PA-160'")("N")))
+    End Sub
+
+    <Fact(Skip:="The copy copies the policy's documents through the TFile store's sTF_GetByClassReference (issue 23).")>
+    Public Sub PolicyCopiedToANewTermIsANewPolicyOfTheClient()
+        Dim w As CWorld = NewWorld(1709)
+        Dim iPolicyID As Integer = CInt(SaveNewPolicy(w, "PA-170", 700D).Fields("PolicyID").Value)
+        Dim rsParams As New ADODB.Recordset
+        For Each sField As String In {"PolicyID", "NewCompanyNAICID"}
+            rsParams.Fields.Append(sField, ADODB.DataTypeEnum.adInteger)
+        Next
+        For Each sField As String In {"NewPolicyNo", "NewLOBCd"}
+            rsParams.Fields.Append(sField, ADODB.DataTypeEnum.adVarChar, 25)
+        Next
+        rsParams.Fields.Append("NewEffDt", ADODB.DataTypeEnum.adDate)
+        rsParams.Fields.Append("NewExpDt", ADODB.DataTypeEnum.adDate)
+        rsParams.Fields.Append("NewCurTermAmt", ADODB.DataTypeEnum.adCurrency)
+        rsParams.Open()
+        rsParams.AddNew({"PolicyID", "NewCompanyNAICID", "NewPolicyNo", "NewLOBCd", "NewEffDt", "NewExpDt", "NewCurTermAmt"}, _
+            {iPolicyID, w.CompanyNAICID, "PA-170", "AUTOP", New Date(2025, 1, 1), New Date(2026, 1, 1), 760D})
+
+        Dim rsCopy As ADODB.Recordset = Recordsets(Result(w.ClientIDOfSession, 30, rsParams))(0)
+
+        Assert.NotEqual(iPolicyID, CInt(rsCopy.Fields("PolicyID").Value))
+        Assert.Equal(iPolicyID, CInt(rsCopy.Fields("Term_PolicyID").Value))
+        Assert.Equal(w.ClientID, CInt(rsCopy.Fields("Client_ProfileID").Value))
+        Assert.Equal(760D, CDec(rsCopy.Fields("Premium").Value))
     End Sub
 
 End Class
