@@ -100,9 +100,10 @@ Public Class PolicyTests
     ''' <summary>
     ''' A new personal auto policy of the world's client, saved: the header of a new policy
     ''' (method 6), the empty XSet of the line with its policy row filled (method 5), the save
-    ''' (method 9). Returns the saved header.
+    ''' (method 9), with the XSet and header filled further when asked. Returns the saved header.
     ''' </summary>
-    Private Function SaveNewPolicy(ByVal w As CWorld, ByVal sPolicyNo As String, ByVal decPremium As Decimal) As ADODB.Recordset
+    Private Function SaveNewPolicy(ByVal w As CWorld, ByVal sPolicyNo As String, ByVal decPremium As Decimal, _
+            Optional ByVal clsFill As Action(Of CXSet, ADODB.Recordset) = Nothing) As ADODB.Recordset
         Dim rsHeader As ADODB.Recordset = Recordsets(Result(w.ClientIDOfSession, 6, w.EntityID, w.ClientID, 0))(0)
         Dim clsNew As List(Of ADODB.Recordset) = Recordsets(Result(w.ClientIDOfSession, 5, "AUTOP", rsHeader))
         Dim clsXDB As CXDB = XDB(w.ClientIDOfSession)
@@ -116,6 +117,7 @@ Public Class PolicyTests
         rsHeader.Fields("PolLOBID").Value = CInt(mclsServer.Row("Agency", "SELECT PolLOBID FROM PolLOB WHERE LOBCd = 'AUTOP'")("PolLOBID"))
         rsHeader.Fields("EffDt").Value = New Date(2024, 1, 1)
         rsHeader.Fields("ExpDt").Value = New Date(2025, 1, 1)
+        If clsFill IsNot Nothing Then clsFill(clsXSet, rsHeader)
         rsHeader.Update()
         Dim clsSaved As List(Of ADODB.Recordset) = Recordsets(Result(w.ClientIDOfSession, 9, clsXDB.XSetToBytes(clsXSet), rsHeader, 0))
         Assert.Equal(1, CInt(clsSaved(0).Fields("Result").Value))
@@ -302,6 +304,187 @@ Public Class PolicyTests
         Assert.Equal(iPolicyID, CInt(rsCopy.Fields("Term_PolicyID").Value))
         Assert.Equal(w.ClientID, CInt(rsCopy.Fields("Client_ProfileID").Value))
         Assert.Equal(760D, CDec(rsCopy.Fields("Premium").Value))
+    End Sub
+
+    <Fact>
+    Public Sub LockingAPolicyThatIsNotThereIsAnError()
+        Dim w As CWorld = NewWorld(1710)
+
+        Dim ex As Exception = Assert.ThrowsAny(Of Exception)(Sub() Result(w.ClientIDOfSession, 25, 987654))
+
+        Assert.Contains("Policy Id 987654 does not exist.", ex.Message)
+    End Sub
+
+    <Fact>
+    Public Sub NewPolicyOfALineStartsWithItsStatesDefaultCoveragesAndSupplementalForms()
+        Dim w As CWorld = NewWorld(1711)
+        mclsServer.Execute("Agency", "INSERT INTO CoverageDefault (LOBCd, StateProvCd, UsageType, CovCd, LimitAmt) VALUES ('AUTOP', 'VT', NULL, 'BI1711', 50000)")
+        mclsServer.Execute("Agency", "INSERT INTO CoverageDefault (LOBCd, StateProvCd, UsageType, CovCd, LimitAmt) VALUES ('AUTOP', 'NH', NULL, 'PD1711', 25000)")
+        mclsServer.Execute("Agency", "INSERT INTO SupplementalForm (LOBCd, StateProvCd, FormName) VALUES ('AUTOP', NULL, 'SUP1711')")
+
+        Dim clsCoverages As List(Of Dictionary(Of String, Object)) = ServerFixture.Rows(Recordsets(Result(w.ClientIDOfSession, 21, "AUTOP", "VT", 1))(0))
+        Dim clsForms As List(Of Dictionary(Of String, Object)) = ServerFixture.Rows(Recordsets(Result(w.ClientIDOfSession, 22, "AUTOP", "VT"))(0))
+
+        Assert.Equal({"BI1711"}, clsCoverages.Where(Function(r) CStr(r("CovCd")).EndsWith("1711")).Select(Function(r) CStr(r("CovCd"))).ToArray())
+        Assert.Equal(50000D, CDec(clsCoverages.First(Function(r) CStr(r("CovCd")) = "BI1711")("LimitAmt")))
+        Assert.Contains(clsForms, Function(r) CStr(r("FormName")) = "SUP1711")
+    End Sub
+
+    <Fact>
+    Public Sub ListsOfAPolicysDriversVehiclesLocationsAndInterestsShowItsCurrentVersion()
+        Dim w As CWorld = NewWorld(1712)
+        Dim iPolicyID As Integer = CInt(SaveNewPolicy(w, "PA-180", 100D, Sub(x, h)
+                x.Field(x.AddNew("Driver")("XSETID").Value.ToString(), "LName").Value = "Driver1712"
+                x.Field(x.AddNew("Vehicle")("XSETID").Value.ToString(), "VIN").Value = "VIN1712"
+                x.Field(x.AddNew("Location")("XSETID").Value.ToString(), "Addr1").Value = "1 Garage Rd"
+                x.Field(x.AddNew("AddlInterest")("XSETID").Value.ToString(), "Name").Value = "First Bank"
+            End Sub).Fields("PolicyID").Value)
+
+        Assert.Equal("Driver1712", Recordsets(Result(w.ClientIDOfSession, 84, 0, 0, iPolicyID))(0).Fields("LName").Value)
+        Assert.Equal("VIN1712", Recordsets(Result(w.ClientIDOfSession, 81, 0, 0, iPolicyID, 0, 0))(0).Fields("VIN").Value)
+        Assert.Equal("1 Garage Rd", Recordsets(Result(w.ClientIDOfSession, 83, iPolicyID, "P"))(0).Fields("Addr1").Value)
+        Assert.Equal("First Bank", Recordsets(Result(w.ClientIDOfSession, 86, iPolicyID, "P"))(0).Fields("Name").Value)
+    End Sub
+
+    <Fact>
+    Public Sub ListsOfAClientsIndividualsAddressesAndOfContactsByName()
+        Dim w As CWorld = NewWorld(1713)
+        mclsServer.Execute("Agency", "INSERT INTO Profile (ProfileClassID, ParentProfileID, Name, FName, LName) VALUES (3, @P, 'Ann Lee', 'Ann', 'Lee')", "@P", w.ClientID)
+        mclsServer.Execute("Agency", "INSERT INTO Address (ProfileID, Addr1, City) VALUES (@P, '5 Elm St', 'Barre')", "@P", w.ClientID)
+        mclsServer.Execute("Agency", "INSERT INTO Profile (ProfileClassID, Name) VALUES (2, 'Contact1713 Inc')")
+
+        Assert.Equal("Lee", Recordsets(Result(w.ClientIDOfSession, 15, w.ClientID))(0).Fields("LName").Value)
+        Assert.Equal("5 Elm St", Recordsets(Result(w.ClientIDOfSession, 17, w.ClientID))(0).Fields("Addr1").Value)
+        Assert.Equal({"Contact1713 Inc"}, ServerFixture.Rows(Recordsets(Result(w.ClientIDOfSession, 14, "Contact1713"))(0)).Select(Function(r) CStr(r("Name"))).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub ListsOfAClientsPoliciesTemporaryPoliciesAndAttachments()
+        Dim w As CWorld = NewWorld(1714)
+        Dim iPolicyID As Integer = CInt(SaveNewPolicy(w, "PA-190", 100D).Fields("PolicyID").Value)
+        mclsServer.Execute("Agency", "INSERT INTO TmpPolicy (Client_ProfileID, LOBCd, PolicyNo) VALUES (@C, 'AUTOP', 'TMP-1714')", "@C", w.ClientID)
+        mclsServer.Execute("Agency", "INSERT INTO TFDocument (OwnerID, ObjectType, ObjectTypeID, FileName, FiledDt) VALUES (@C, 12, @P, 'dec1714.pdf', GETDATE())", _
+            "@C", w.ClientID, "@P", iPolicyID)
+        Dim iClaimID As Integer = NewID("INSERT INTO PolClaim (PolicyID, ClaimCode) VALUES (@P, 1714)", "@P", iPolicyID)
+        mclsServer.Execute("Agency", "INSERT INTO TFDocument (OwnerID, ObjectType, ObjectTypeID, FileName) VALUES (@C, 13, @K, 'loss1714.jpg')", _
+            "@C", w.ClientID, "@K", iClaimID)
+
+        Dim rsPolicies As ADODB.Recordset = XmlRecordset(Result(w.ClientIDOfSession, 72, w.ClientID))
+        Assert.Equal({"PA-190", "AUTOP"}, {CStr(rsPolicies.Fields("PolicyNo").Value), CStr(rsPolicies.Fields("LOBCd").Value)})
+        Assert.Contains(ServerFixture.Rows(Recordsets(Result(w.ClientIDOfSession, 24))(0)), Function(r) CStr(r("PolicyNo")) = "TMP-1714")
+        Assert.Equal("dec1714.pdf", Recordsets(Result(w.ClientIDOfSession, 36, iPolicyID))(0).Fields("FileName").Value)
+        Assert.Equal("loss1714.jpg", Recordsets(Result(w.ClientIDOfSession, 45, iClaimID))(0).Fields("FileName").Value)
+    End Sub
+
+    <Fact>
+    Public Sub CodeListsOfALineAreReadFromTheCodeArchiveAndStateCodesFromTheStates()
+        Dim w As CWorld = NewWorld(1715)
+        mclsServer.Execute("Agency", "INSERT INTO POLCodeList (LOBCd, SISCdName, SISAliasCdName, CodeType, TFileId) VALUES ('AUTOP', 'ST1715', 'Status1715', 'G', 1)")
+        mclsServer.Execute("Agency", "INSERT INTO State (StateCode, StateName) VALUES ('Z5', 'Zone 1715')")
+
+        Dim clsCodes As List(Of ADODB.Recordset) = Recordsets(Result(w.ClientIDOfSession, 7, "AUTOP", "", "", "", "", "Status1715"))
+
+        Assert.Equal("Status1715", clsCodes(0).Fields("RecordsetName").Value)
+        Assert.Equal({"N", "R"}, ServerFixture.Rows(clsCodes(1)).Select(Function(r) CStr(r("Code"))).ToArray())
+        Assert.Contains(ServerFixture.Rows(Recordsets(Result(w.ClientIDOfSession, 19))(0)), Function(r) CStr(r("StateName")) = "Zone 1715")
+    End Sub
+
+    <Fact>
+    Public Sub FormsLinesAndAL3LayoutAreReadFromTheAgencysConfiguration()
+        Dim w As CWorld = NewWorld(1716)
+
+        Dim clsForms As List(Of ADODB.Recordset) = Recordsets(Result(w.ClientIDOfSession, 18, "AUTOP.XFM"))
+        Dim clsLine As CRPCBag = ServerFixture.Bag(Result(w.ClientIDOfSession, 26, NewBag(0, "AUTOP")))
+        Dim rsLayout As ADODB.Recordset = Recordsets(Result(w.ClientIDOfSession, 39, "AUTOP"))(0)
+
+        Assert.Equal("AUTOP.XFM", clsForms(0).Fields("RecordsetName").Value)
+        Assert.StartsWith("<Form LOB=""AUTOP""", Text.Encoding.ASCII.GetString(Unpack(clsForms(1))))
+        clsLine.GetLong()
+        Assert.Equal({"AUTOP", "", "Personal Auto", "P"}, {clsLine.GetString(), clsLine.GetString(), clsLine.GetString(), clsLine.GetString()})
+        Assert.Equal("5BPI", rsLayout.Fields("GroupID").Value)
+    End Sub
+
+    <Fact>
+    Public Sub PolicyConvertedToAL3AndBackKeepsItsNumberAndStatus()
+        Dim w As CWorld = NewWorld(1717)
+        Dim iPolicyID As Integer = CInt(SaveNewPolicy(w, "PA-200", 100D, Sub(x, h)
+                Dim sRow As String = x.Node("PolicyInfo", "").Fields("XSETID").Value.ToString()
+                x.Field(sRow, "PolicyStatusCd").Value = "N"
+                x.Field(sRow, "LOBCd").Value = "AUTOP"
+                x.Field(x.AddNew(x.AddNew("Insured")("XSETID").Value.ToString() & ".Address")("XSETID").Value.ToString(), "StateCd").Value = "VT"
+            End Sub).Fields("PolicyID").Value)
+        Dim bytaXSet As Byte() = Unpack(Recordsets(Result(w.ClientIDOfSession, 31, iPolicyID, False))(0))
+
+        Dim sAL3 As String = CStr(Result(w.ClientIDOfSession, 23, bytaXSet).DeSerializeParamData())
+
+        Dim sPolicy As String = sAL3.Split({vbCrLf, vbLf}, StringSplitOptions.RemoveEmptyEntries).First(Function(l) l.StartsWith("5BPI"))
+        Assert.Equal("PA-200", sPolicy.Substring(30, 25).Trim())
+        Assert.Equal("NBS", sPolicy.Substring(55, 3))
+        Dim clsXSet As CXSet = XDB(w.ClientIDOfSession).BytesToXSet(CType(Result(w.ClientIDOfSession, 11, "AUTOP", sAL3).DeSerializeParamData(), Byte()))
+        Assert.Equal({"PA-200", "N"}, {CStr(clsXSet.Node("PolicyInfo", "").Fields("PolicyNo").Value), CStr(clsXSet.Node("PolicyInfo", "").Fields("PolicyStatusCd").Value)})
+        Assert.Equal("VT", clsXSet.SuperNode("Insured.Address").Fields("StateCd").Value)
+    End Sub
+
+    <Fact>
+    Public Sub DeletedPolicyLeavesTheClientsListAndItsDeleteIsRecorded()
+        Dim w As CWorld = NewWorld(1718)
+        Dim iPolicyID As Integer = CInt(SaveNewPolicy(w, "PA-210", 100D).Fields("PolicyID").Value)
+
+        Assert.Equal(1, CInt(Result(w.ClientIDOfSession, 44, iPolicyID).DeSerializeParamData()))
+
+        Assert.Equal(0, XmlRecordset(Result(w.ClientIDOfSession, 72, w.ClientID)).RecordCount)
+        Assert.Equal(CInt(w.EmployeeID), CInt(mclsServer.Row("Agency", "SELECT EmployeeID FROM ObjectHistory WHERE SourceObjectID = @P AND SourceObjectTypeID = 16 AND DestObjectID = 0", _
+            "@P", iPolicyID)("EmployeeID")))
+    End Sub
+
+    <Fact>
+    Public Sub ProducerCodesOfAGroupsContractsAndAProducersCommissionAreLookedUp()
+        Dim w As CWorld = NewWorld(1719)
+        Dim iContractID As Integer = NewID("INSERT INTO CompanyContractNo (CompanyGroupID, EntityID, ContractNo) SELECT CompanyGroupID, @E, 'K1719' FROM CompanyGroup WHERE ProfileID = @G", _
+            "@E", w.EntityID, "@G", w.GroupProfileID)
+        mclsServer.Execute("Agency", "INSERT INTO ContractProdCode (CompanyContractNoID, ProdSubCode, Prod_EmployeeID) VALUES (@K, 'PS1', @E)", "@K", iContractID, "@E", w.EmployeeID)
+        mclsServer.Execute("Agency", "INSERT INTO EmployeeCommission (EmployeeID, CommissionPct) VALUES (@E, 10)", "@E", w.EmployeeID)
+        mclsServer.Execute("Agency", "INSERT INTO EmployeeCommission (EmployeeID, TrnStatus, CommissionPct) VALUES (@E, 'RWL', 12.5)", "@E", w.EmployeeID)
+
+        Dim rsCodes As ADODB.Recordset = CType(ServerFixture.Bag(Result(w.ClientIDOfSession, 55, NewBag(w.GroupProfileID))).GetRecordSet(), ADODB.Recordset)
+        Dim rsNew As ADODB.Recordset = CType(ServerFixture.Bag(Result(w.ClientIDOfSession, 90, NewBag(w.EntityID, CInt(w.EmployeeID), 0, 0, "NBS"))).GetRecordSet(), ADODB.Recordset)
+        Dim rsRenewal As ADODB.Recordset = CType(ServerFixture.Bag(Result(w.ClientIDOfSession, 90, NewBag(w.EntityID, CInt(w.EmployeeID), 0, 0, "RWL"))).GetRecordSet(), ADODB.Recordset)
+
+        Assert.Equal({"K1719", "PS1"}, {CStr(rsCodes.Fields("ContractNo").Value), CStr(rsCodes.Fields("ProdSubCode").Value)})
+        Assert.Equal(10D, CDec(rsNew.Fields("CommissionPct").Value))
+        Assert.Equal(12.5D, CDec(rsRenewal.Fields("CommissionPct").Value))
+    End Sub
+
+    <Fact(Skip:="The summary checks the employee's permissions through sSEC_EmployeeBranchPermissions_Get (issue 23).")>
+    Public Sub PolicySummaryShowsThePolicyAndIsKeptForItsVersion()
+        Dim w As CWorld = NewWorld(1720)
+        Dim iPolicyID As Integer = CInt(SaveNewPolicy(w, "PA-220", 100D).Fields("PolicyID").Value)
+        mclsServer.Execute("PHXSYS", "INSERT INTO HTMLTemplate (TemplateName, TemplateHTML) VALUES ('Summary1720', '<p>Summary</p>')")
+
+        Dim sSummary As String = ServerFixture.Bag(Result(w.ClientIDOfSession, 87, NewBag(iPolicyID, w.BranchID))).GetString()
+
+        Assert.Equal(sSummary, CStr(mclsServer.Row("Agency", "SELECT SummaryData FROM PolicySummary WHERE PolicyID = @P", "@P", iPolicyID)("SummaryData")))
+    End Sub
+
+    <Fact(Skip:="Reading a version as AL3 keeps the AL3 in the TFile store (sTF_GetRefereals, sTF_AddTFDocument: issue 23).")>
+    Public Sub PolicyReadAsAL3HasItsGroupsBetweenTheMessageHeaderAndTrailer()
+        Dim w As CWorld = NewWorld(1721)
+        Dim iPolicyID As Integer = CInt(SaveNewPolicy(w, "PA-230", 100D).Fields("PolicyID").Value)
+
+        Dim sAL3 As String = ServerFixture.Bag(Result(w.ClientIDOfSession, 40, NewBag(iPolicyID, "PCH"))).GetString()
+
+        Assert.StartsWith("1MHG", sAL3)
+        Assert.Contains("PA-230", sAL3)
+        Assert.Contains("3MTG", sAL3)
+    End Sub
+
+    <Fact(Skip:="Queuing a request needs a Process Manager service online (issue 26).")>
+    Public Sub ClientAssignmentIsQueuedForTheProcessManagerWithItsRequestID()
+        Dim w As CWorld = NewWorld(1722)
+
+        Dim sRequestID As String = ServerFixture.Bag(Result(w.ClientIDOfSession, 50, NewBag(w.GroupProfileID, 1, 1, 1, False, Date.Now))).GetString()
+
+        Assert.Equal(1, CInt(mclsServer.Row("PHXSYS", "SELECT COUNT(*) AS N FROM PMRequest WHERE PMRequestID = @R", "@R", CInt(sRequestID))("N")))
     End Sub
 
 End Class
