@@ -2578,3 +2578,73 @@ BEGIN
     SELECT ISNULL(@PolicyID, 0) AS PolicyId, @ClientID AS ClientId, @MatchType AS MatchType, '' AS UpdateStatus
 END
 GO
+
+-- ===== The AL3 message around a policy's groups (009 CAL3: "sPOL_Get" + the group's name) =====
+-- Each row's fields, run together, are the group's data after its name, length and version.
+
+-- Message header: the agency (entity code), the company group, the date and time; the version
+-- (1MHG06) is the caller's.
+CREATE PROCEDURE sPOL_Get1MHG
+    @PolicyID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT LEFT(ISNULL(EP.Code, '') + SPACE(10), 10) AS [1MHG01], LEFT(ISNULL(G.CSETName, '') + SPACE(10), 10) AS [1MHG02],
+        CONVERT(varchar(8), GETDATE(), 112) AS [1MHG03], REPLACE(CONVERT(varchar(8), GETDATE(), 108), ':', '') AS [1MHG04],
+        SPACE(10) AS [1MHG05], SPACE(4) AS [1MHG06]
+    FROM Policy P LEFT JOIN Entity E ON E.EntityID = P.EntityID LEFT JOIN Profile EP ON EP.ProfileID = E.ProfileID
+        LEFT JOIN CompanyNAIC N ON N.CompanyNAICID = P.CompanyNAICID LEFT JOIN CompanyGroup G ON G.CompanyGroupID = N.CompanyGroupID
+    WHERE P.PolicyID = @PolicyID
+END
+GO
+
+-- Transaction header: the policy number, the transaction's effective date and the company's NAIC code.
+CREATE PROCEDURE sPOL_Get2TRG
+    @PolicyID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT SPACE(20) AS [2TRG01], SPACE(3) AS [2TRG02], LEFT(ISNULL(P.PolicyNo, '') + SPACE(25), 25) AS [2TRG03],
+        ISNULL(CONVERT(varchar(8), T.TrnEffTS, 112), SPACE(8)) AS [2TRG04], LEFT(ISNULL(N.NAICCode, '') + SPACE(10), 10) AS [2TRG05]
+    FROM Policy P LEFT JOIN PolTracking T ON T.PolTrackingID = P.PolTrackingID LEFT JOIN CompanyNAIC N ON N.CompanyNAICID = P.CompanyNAICID
+    WHERE P.PolicyID = @PolicyID
+END
+GO
+
+-- Transaction agency: the contract and the producer sub code.
+CREATE PROCEDURE sPOL_Get2TAG
+    @PolicyID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT LEFT(ISNULL(K.ContractNo, '') + SPACE(20), 20) AS [2TAG01], LEFT(ISNULL(P.ProdSubCode, '') + SPACE(10), 10) AS [2TAG02]
+    FROM Policy P LEFT JOIN CompanyContractNo K ON K.CompanyContractNoID = P.ContractID WHERE P.PolicyID = @PolicyID
+END
+GO
+
+-- Agency contact information: the agency's name and telephone.
+CREATE PROCEDURE sPOL_Get2ACI
+    @PolicyID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT LEFT(ISNULL(D.FullName, '') + SPACE(60), 60) AS [2ACI01], LEFT(ISNULL(D.PrimaryPhone, '') + SPACE(20), 20) AS [2ACI02]
+    FROM Policy P LEFT JOIN Entity E ON E.EntityID = P.EntityID LEFT JOIN vPOL_ProfileData D ON D.ProfileID = E.ProfileID
+    WHERE P.PolicyID = @PolicyID
+END
+GO
+
+-- Message trailer: the count kind (0 lines, 1 characters), then the agency and company group codes
+-- and the date.
+CREATE PROCEDURE sPOL_Get3MTG
+    @PolicyID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT 0 AS [3MTG01], LEFT(ISNULL(EP.Code, '') + SPACE(10), 10) AS [3MTG02], LEFT(ISNULL(G.CSETName, '') + SPACE(10), 10) AS [3MTG03],
+        CONVERT(varchar(8), GETDATE(), 112) AS [3MTG04]
+    FROM Policy P LEFT JOIN Entity E ON E.EntityID = P.EntityID LEFT JOIN Profile EP ON EP.ProfileID = E.ProfileID
+        LEFT JOIN CompanyNAIC N ON N.CompanyNAICID = P.CompanyNAICID LEFT JOIN CompanyGroup G ON G.CompanyGroupID = N.CompanyGroupID
+    WHERE P.PolicyID = @PolicyID
+END
+GO
