@@ -551,9 +551,17 @@ SELECT P.PolicyID, P.EntityID AS Entity_AgencyID, P.Term_PolicyID, P.BranchID AS
     P.Prod_CommLockInd1, P.Prod_CommLockInd2, P.Prod_CommLockInd3, P.Prod_CommLockInd4, P.Prod_CommLockInd5,
     P.CSR_EmployeeID, P.ActBranchID, P.ActDivisionID, P.ActDepartmentID,
     P.POLDescriptionID, P.POLDescription, P.POLDescRenewalInd, P.SubmissionID, P.SalesStageID, P.SubmissionDescriptionID,
-    P.SubmissionDescription, P.CloseDt, P.SubmittedDt, P.PipelineInd, P.DetailsInd
+    P.SubmissionDescription, P.CloseDt, P.SubmittedDt, P.PipelineInd, P.DetailsInd,
+    P.Status AS StatusCode, CP.Name AS WritingCompanyName, CSR.FullName AS CSRName, E1.FullName AS ProdName,
+    E2.FullName AS ProdName2, E3.FullName AS ProdName3, E4.FullName AS ProdName4, E5.FullName AS ProdName5
 FROM Policy P
     JOIN PolTracking T ON T.PolicyID = P.PolicyID
+    LEFT JOIN vSYS_Employee CSR ON CSR.EmployeeID = P.CSR_EmployeeID
+    LEFT JOIN vSYS_Employee E1 ON E1.EmployeeID = P.Prod_EmployeeID
+    LEFT JOIN vSYS_Employee E2 ON E2.EmployeeID = P.Prod_EmployeeID2
+    LEFT JOIN vSYS_Employee E3 ON E3.EmployeeID = P.Prod_EmployeeID3
+    LEFT JOIN vSYS_Employee E4 ON E4.EmployeeID = P.Prod_EmployeeID4
+    LEFT JOIN vSYS_Employee E5 ON E5.EmployeeID = P.Prod_EmployeeID5
     LEFT JOIN Profile C ON C.ProfileID = P.Client_ProfileID
     LEFT JOIN Branch B ON B.BranchID = P.BranchID
     LEFT JOIN Profile BP ON BP.ProfileID = B.ProfileID
@@ -592,7 +600,8 @@ BEGIN
             H.Prod_CommLockInd1, H.Prod_CommLockInd2, H.Prod_CommLockInd3, H.Prod_CommLockInd4, H.Prod_CommLockInd5,
             C.CSR_EmployeeID, C.ActBranchID, C.ActDivisionID, C.ActDepartmentID,
             H.POLDescriptionID, H.POLDescription, H.POLDescRenewalInd, H.SubmissionID, H.SalesStageID, H.SubmissionDescriptionID,
-            H.SubmissionDescription, H.CloseDt, H.SubmittedDt, H.PipelineInd, H.DetailsInd
+            H.SubmissionDescription, H.CloseDt, H.SubmittedDt, H.PipelineInd, H.DetailsInd, H.StatusCode, H.WritingCompanyName,
+            H.CSRName, H.ProdName, H.ProdName2, H.ProdName3, H.ProdName4, H.ProdName5
         FROM Profile C
             LEFT JOIN vPOL_Header H ON 1 = 0
             LEFT JOIN Branch B ON B.BranchID = @BranchID
@@ -1825,7 +1834,8 @@ BEGIN
         H.Prod_CommLockInd1, H.Prod_CommLockInd2, H.Prod_CommLockInd3, H.Prod_CommLockInd4, H.Prod_CommLockInd5,
         H.CSR_EmployeeID, B.BranchID AS ActBranchID, H.ActDivisionID, H.ActDepartmentID,
         H.POLDescriptionID, H.POLDescription, H.POLDescRenewalInd, H.SubmissionID, H.SalesStageID, H.SubmissionDescriptionID,
-        H.SubmissionDescription, H.CloseDt, H.SubmittedDt, H.PipelineInd, H.DetailsInd
+        H.SubmissionDescription, H.CloseDt, H.SubmittedDt, H.PipelineInd, H.DetailsInd, H.StatusCode, H.WritingCompanyName,
+        H.CSRName, H.ProdName, H.ProdName2, H.ProdName3, H.ProdName4, H.ProdName5
     FROM Branch B
         LEFT JOIN vPOL_Header H ON 1 = 0
         LEFT JOIN Profile BP ON BP.ProfileID = B.ProfileID

@@ -459,10 +459,12 @@ Public Class PolicyTests
     Public Sub PolicySummaryShowsThePolicyAndIsKeptForItsVersion()
         Dim w As CWorld = NewWorld(1720)
         Dim iPolicyID As Integer = CInt(SaveNewPolicy(w, "PA-220", 100D).Fields("PolicyID").Value)
-        mclsServer.Execute("PHXSYS", "INSERT INTO HTMLTemplate (TemplateName, TemplateHTML) VALUES ('Summary1720', '<p>Summary</p>')")
+        mclsServer.Execute("PHXSYS", "INSERT INTO HTMLTemplate (TemplateName, TemplateHTML, FieldMapping) VALUES ('Page1720', '<p>Summary</p>', '')")
+        mclsServer.Execute("PHXSYS", "INSERT INTO HTMLPolicySummary (Name, TemplateName) VALUES ('SummaryAUTOP', 'Page1720')")
 
         Dim sSummary As String = ServerFixture.Bag(Result(w.ClientIDOfSession, 87, NewBag(iPolicyID, w.BranchID))).GetString()
 
+        Assert.Contains("<p>Summary</p>", sSummary)
         Assert.Equal(sSummary, CStr(mclsServer.Row("Agency", "SELECT SummaryData FROM PolicySummary WHERE PolicyID = @P", "@P", iPolicyID)("SummaryData")))
     End Sub
 
