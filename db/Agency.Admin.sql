@@ -282,7 +282,7 @@ GO
 -- 'A|U|D~CompanyGroupID~Code (CSETName)~Name'
 CREATE VIEW vADM_CompanyGroup AS
 SELECT G.CompanyGroupID, G.CSETName AS Code, P.Name, G.ProfileID AS Group_ProfileID, G.GroupType,
-    G.SystemGroupInd, G.ProgressiveInd, G.IconFileName
+    G.SystemGroupInd, G.ProgressiveInd, G.ImagePath
 FROM CompanyGroup G LEFT JOIN Profile P ON P.ProfileID = G.ProfileID
 GO
 
@@ -448,7 +448,7 @@ CREATE PROCEDURE sADM_CompanyGroupIcon_MOD
     @ProfileID int,
     @FileName varchar(100)
 AS
-    UPDATE CompanyGroup SET IconFileName = @FileName WHERE ProfileID = @ProfileID
+    UPDATE CompanyGroup SET ImagePath = @FileName WHERE ProfileID = @ProfileID
 GO
 
 CREATE PROCEDURE sADM_CompanyGroup_IsSystemGroup

@@ -1861,7 +1861,8 @@ BEGIN
         UPDATE PolClaim SET PolTrackingID = @PolTrackingID
         WHERE PolTrackingID IN (SELECT PolTrackingID FROM PolTracking WHERE PolicyID = @SourcePolicyID)
     UPDATE Note SET RefID = @TargetPolicyID, OwnerID = @Owner WHERE NoteTypeID = 16 AND RefID = @SourcePolicyID
-    UPDATE TFDocument SET ObjectTypeID = @TargetPolicyID, OwnerID = @Owner WHERE ObjectType IN (3, 12) AND ObjectTypeID = @SourcePolicyID
+    UPDATE TFDocument SET ObjectTypeID = @TargetPolicyID, OwnerID = @Owner, LastUpdatedBy_EmployeeID = @EmployeeID, LastUpdatedDt = GETUTCDATE()
+    WHERE ObjectType IN (3, 4, 5, 6, 7, 9, 10, 12) AND ObjectTypeID = @SourcePolicyID
     EXEC sPOL_RecordHistory @SourcePolicyID, 30, @TargetPolicyID, 16, @EmployeeID
 END
 GO

@@ -94,7 +94,7 @@ WHERE P.ProfileClassID = 1
 GO
 
 CREATE VIEW vMKT_ClientPolicy AS
-SELECT C.*, PO.PolicyID, PO.PolicyNo, PO.EffDt, PO.ExpDt, PO.Premium, PO.StatusCode, PO.CompanyNAICID,
+SELECT C.*, PO.PolicyID, PO.PolicyNo, PO.EffDt, PO.ExpDt, PO.Premium, PO.Status AS StatusCode, PO.CompanyNAICID,
     PO.Prod_EmployeeID, PO.CSR_EmployeeID, L.LOBCd
 FROM vMKT_Client C
 INNER JOIN Policy PO ON PO.Client_ProfileID = C.ProfileID
@@ -1240,7 +1240,7 @@ CREATE PROCEDURE sRPT_LoadPolicyStatusList
 AS
 BEGIN
     SET NOCOUNT ON
-    SELECT DISTINCT StatusCode FROM Policy WHERE StatusCode IS NOT NULL ORDER BY StatusCode
+    SELECT DISTINCT Status AS StatusCode FROM Policy WHERE Status IS NOT NULL ORDER BY Status
 END
 GO
 
@@ -1619,12 +1619,12 @@ BEGIN
         SELECT ProfileID, Code, Name, FName, LName, Email, ProfileTypeID, ProfileStatusID FROM Profile WHERE ProfileID = @ViewID
         SELECT AddressID, AddressTypeID, Addr1, Addr2, City, State, ZipCode FROM Address WHERE ProfileID = @ViewID ORDER BY AddressID
         SELECT PhoneID, PhoneTypeID, Phone, Ext FROM Phone WHERE ProfileID = @ViewID ORDER BY PhoneID
-        SELECT PO.PolicyID, PO.PolicyNo, L.LOBCd, PO.EffDt, PO.ExpDt, PO.Premium, PO.StatusCode
+        SELECT PO.PolicyID, PO.PolicyNo, L.LOBCd, PO.EffDt, PO.ExpDt, PO.Premium, PO.Status AS StatusCode
         FROM Policy PO LEFT JOIN PolLOB L ON L.PolLOBID = PO.PolLOBID WHERE PO.Client_ProfileID = @ViewID ORDER BY PO.EffDt DESC
     END
     ELSE IF @ViewType = 'POLICY'
     BEGIN
-        SELECT PO.PolicyID, PO.PolicyNo, L.LOBCd, PO.EffDt, PO.ExpDt, PO.Premium, PO.StatusCode, PO.Client_ProfileID, P.Name
+        SELECT PO.PolicyID, PO.PolicyNo, L.LOBCd, PO.EffDt, PO.ExpDt, PO.Premium, PO.Status AS StatusCode, PO.Client_ProfileID, P.Name
         FROM Policy PO LEFT JOIN PolLOB L ON L.PolLOBID = PO.PolLOBID LEFT JOIN Profile P ON P.ProfileID = PO.Client_ProfileID
         WHERE PO.PolicyID = @ViewID
         SELECT C.PolClaimID, C.ClaimCode, C.LossDt, C.LossDesc, C.WIPInd
@@ -1682,7 +1682,7 @@ CREATE PROCEDURE sDOC_GetActivePolicyAndClaims
 AS
 BEGIN
     SET NOCOUNT ON
-    SELECT PO.PolicyID, PO.PolicyNo, L.LOBCd, PO.EffDt, PO.ExpDt, PO.StatusCode
+    SELECT PO.PolicyID, PO.PolicyNo, L.LOBCd, PO.EffDt, PO.ExpDt, PO.Status AS StatusCode
     FROM Policy PO LEFT JOIN PolLOB L ON L.PolLOBID = PO.PolLOBID
     WHERE PO.Client_ProfileID = @ProfileID AND (PO.ExpDt IS NULL OR PO.ExpDt >= DATEADD(day, DATEDIFF(day, 0, GETDATE()), 0))
     ORDER BY PO.EffDt DESC

@@ -1324,16 +1324,6 @@ BEGIN
 END
 GO
 
--- The description of a unique coverage code (also read by the policy engine's summaries).
-CREATE PROCEDURE sPOL_LookupCovDesc
-    @CovCd varchar(10)
-AS
-BEGIN
-    SET NOCOUNT ON
-    SELECT TOP 1 CovDesc AS Description FROM UniqueCovCd WHERE CovCd = @CovCd ORDER BY UniqueCovCdID
-END
-GO
-
 -- ===== Coverage templates (CCoverageTemplates) =====
 
 -- A set of coverages with their limits and deductibles for a line of business and state, of a company

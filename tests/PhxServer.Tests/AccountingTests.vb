@@ -427,7 +427,7 @@ Public Class AccountingTests
         clsAcct.Execute("INSERT INTO Policy (Client_ProfileID, CompanyNAICID, PolicyNo, Premium, Prod_EmployeeID) " & _
             "SELECT @Client, CompanyNAICID, 'P-1018', 800, 7 FROM CompanyNAIC WHERE NAICCode = '1018'", "@Client", iClient)
         clsAcct.Execute("INSERT INTO PolTracking (PolicyID, TrnTS) SELECT PolicyID, GETDATE() FROM Policy WHERE PolicyNo = 'P-1018'")
-        Dim iPolTracking As Integer = CInt(clsAcct.Value("SELECT PolTrackingID FROM PolTracking T JOIN Policy P ON P.PolicyID = T.PolicyID WHERE P.PolicyNo = 'P-1018'"))
+        Dim iPolTracking As Integer = CInt(clsAcct.Value("SELECT T.PolTrackingID FROM PolTracking T JOIN Policy P ON P.PolicyID = T.PolicyID WHERE P.PolicyNo = 'P-1018'"))
         clsAcct.Bag(72, iCompany, Grid({"", "", "", "AB", "", 15}))
         clsAcct.Bag(68, 7, Grid({iCompany, "", "", "N", 50}))
 
@@ -529,7 +529,7 @@ Public Class AccountingTests
         clsAcct.Execute("INSERT INTO CompanyNAIC (ProfileID, NAICCode) VALUES (@ProfileID, '1023')", "@ProfileID", iCompany)
         clsAcct.Execute("INSERT INTO Policy (Client_ProfileID, CompanyNAICID, PolicyNo) SELECT @Client, CompanyNAICID, 'P-1023' FROM CompanyNAIC WHERE NAICCode = '1023'", "@Client", iClient)
         clsAcct.Execute("INSERT INTO PolTracking (PolicyID, TrnTS) SELECT PolicyID, GETDATE() FROM Policy WHERE PolicyNo = 'P-1023'")
-        Dim iPolTracking As Integer = CInt(clsAcct.Value("SELECT PolTrackingID FROM PolTracking T JOIN Policy P ON P.PolicyID = T.PolicyID WHERE P.PolicyNo = 'P-1023'"))
+        Dim iPolTracking As Integer = CInt(clsAcct.Value("SELECT T.PolTrackingID FROM PolTracking T JOIN Policy P ON P.PolicyID = T.PolicyID WHERE P.PolicyNo = 'P-1023'"))
 
         Dim clsBag As CRPCBag = clsAcct.Bag(57, iClient, iPolTracking, #3/9/2024#, 500D, 25D, "advance", False, "rcpt 1", 0, clsLedger("Bank"), 0, _
             True, "3001", "DB", clsLedger("Bank"), "premium")
