@@ -209,6 +209,19 @@ Public Class CServerSettings
         End Get
     End Property
 
+    ''' <summary>The SMTP server (and its port) that the Process Manager's e-mail and text message tasks send through.</summary>
+    Public Shared ReadOnly Property SMTPServer() As String
+        Get
+            Return GetRegistryString("SMTPServer", "")
+        End Get
+    End Property
+
+    Public Shared ReadOnly Property SMTPPort() As Integer
+        Get
+            Return GetRegistryInteger("SMTPPort", 25)
+        End Get
+    End Property
+
     Public Shared ReadOnly Property BRADATECCreateVersion() As Integer
         Get
             Dim sVersion As String
