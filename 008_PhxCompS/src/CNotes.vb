@@ -1512,7 +1512,7 @@ Public Class CNotes
 
         End With
 
-        AddAppointment = mclsAgency.DatabaseProxy.ExecuteScalar(sc)
+        AddAppointment = clsTransaction.ExecuteScalar(sc)
 
       Catch e As Exception
         sc.Dispose()
