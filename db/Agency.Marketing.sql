@@ -161,30 +161,34 @@ END
 GO
 
 -- Makes the marketing tasks of a campaign's to-do steps for its clients: OwnerIDList holds the
--- clients' ProfileIDs, RolodexValueList their e-mail addresses (e-mail) or phone numbers (text message).
+-- clients as CNotes reads them ("ProfileID~Name~C|...", P for a prospect), RolodexValueList their
+-- e-mail addresses (e-mail) or phone numbers (text message); a to-do list step's TemplateID is its
+-- to-do list title (NoteTitleID).
 CREATE PROCEDURE sMKT_MakeCampaignTasks
     @MarketingListID int
 AS
 BEGIN
     SET NOCOUNT ON
     DECLARE @Owners varchar(max) = '', @Emails varchar(max) = '', @Phones varchar(max) = ''
-    DECLARE @ItemID int = 0, @ProfileID int, @Email varchar(100), @Phone varchar(20)
+    DECLARE @ItemID int = 0, @ProfileID int, @Email varchar(100), @Phone varchar(20), @Name varchar(100), @Prospect bit
     WHILE 1 = 1
     BEGIN
         SELECT @ItemID = MIN(MarketingListItemID) FROM MarketingListItem
         WHERE MarketingListID = @MarketingListID AND MarketingListItemID > @ItemID
         IF @ItemID IS NULL BREAK
-        SELECT @ProfileID = I.ProfileID, @Email = C.Email, @Phone = C.Phone
+        SELECT @ProfileID = I.ProfileID, @Email = C.Email, @Phone = C.Phone, @Name = C.Name, @Prospect = CL.Prospect
         FROM MarketingListItem I LEFT JOIN vMKT_Client C ON C.ProfileID = I.ProfileID
+            LEFT JOIN Client CL ON CL.ProfileID = I.ProfileID
         WHERE I.MarketingListItemID = @ItemID
-        SET @Owners = @Owners + CASE WHEN @Owners = '' THEN '' ELSE ',' END + CAST(@ProfileID AS varchar(10))
+        SET @Owners = @Owners + CASE WHEN @Owners = '' THEN '' ELSE '|' END + CAST(@ProfileID AS varchar(10)) + '~'
+            + ISNULL(@Name, '') + '~' + CASE WHEN @Prospect = 1 THEN 'P' ELSE 'C' END
         IF ISNULL(@Email, '') <> '' SET @Emails = @Emails + CASE WHEN @Emails = '' THEN '' ELSE ';' END + @Email
         IF ISNULL(@Phone, '') <> '' SET @Phones = @Phones + CASE WHEN @Phones = '' THEN '' ELSE ';' END + @Phone
     END
 
     INSERT INTO MktTask (EntityID, MarketingListID, MarketingListToDoStepID, TaskType, ProcessName, ClassName, SendDt,
-        OwnerIDList, EmployeeID, Name, Title, CustomTitle, CustomText, Subject, TemplateID, RolodexValueList, StartDt,
-        ReoccurringInd, Status)
+        OwnerIDList, EmployeeID, Name, Title, CustomTitle, CustomText, Subject, TemplateID, NoteTitleID, RolodexValueList,
+        StartDt, ReoccurringInd, Status)
     SELECT L.EntityID, L.MarketingListID, S.MarketingListToDoStepID, S.TaskType,
         CASE S.TaskType WHEN 'L' THEN 'Create Letter' WHEN 'E' THEN 'Send E-mail' WHEN 'T' THEN 'Send Text Message'
             WHEN 'N' THEN 'Create Notes' ELSE 'Create To-Do List' END,
@@ -192,6 +196,7 @@ BEGIN
             WHEN 'T' THEN 'SELRENORTasks.CSendTextMessageTask' WHEN 'N' THEN 'SELRENORTasks.CCreateNotesTask'
             ELSE 'SELRENORTasks.CCreateToDoListsTask' END,
         S.SendDt, @Owners, L.Added_EmployeeID, L.Name, S.Title, L.Name, S.CustomText, S.Subject, S.TemplateID,
+        CASE WHEN S.TaskType = 'D' THEN S.TemplateID END,
         CASE S.TaskType WHEN 'E' THEN @Emails WHEN 'T' THEN @Phones ELSE NULL END, S.SendDt, 0, 0
     FROM MarketingListToDoStep S
     INNER JOIN MarketingList L ON L.MarketingListID = S.MarketingListID
@@ -372,19 +377,44 @@ BEGIN
 END
 GO
 
+-- The employees a marketing task's notes and to-do lists are assigned to, as CNotes reads them
+-- ("EmployeeID~Name|..."): its campaign's employees, or else the task's employee.
+CREATE FUNCTION fMKT_TaskEmployees (@MktTaskID int)
+RETURNS varchar(max)
+AS
+BEGIN
+    DECLARE @List varchar(max), @EmployeeID int, @ListID int
+    SET @List = ''
+    SET @EmployeeID = 0
+    SELECT @ListID = MarketingListID FROM MktTask WHERE MktTaskID = @MktTaskID
+    WHILE 1 = 1
+    BEGIN
+        SET @EmployeeID = (SELECT MIN(EmployeeID) FROM MarketingListEmployee
+            WHERE MarketingListID = @ListID AND EmployeeID > @EmployeeID)
+        IF @EmployeeID IS NULL BREAK
+        SET @List = @List + CASE WHEN @List = '' THEN '' ELSE '|' END + CAST(@EmployeeID AS varchar(10)) + '~'
+            + ISNULL((SELECT FullName FROM vSYS_Employee WHERE EmployeeID = @EmployeeID), '')
+    END
+    IF @List = ''
+        SET @List = (SELECT CAST(T.EmployeeID AS varchar(10)) + '~' + ISNULL(E.FullName, '')
+            FROM MktTask T LEFT JOIN vSYS_Employee E ON E.EmployeeID = T.EmployeeID WHERE T.MktTaskID = @MktTaskID)
+    RETURN @List
+END
+GO
+
 -- The marketing tasks waiting to be run, the earliest first (CMarketingTask reads every column).
 CREATE PROCEDURE sSCH_GetMarketingTasks
 AS
 BEGIN
     SET NOCOUNT ON
-    SELECT T.MktTaskID, T.ProcessName, T.ClassName, T.SendDt, T.OwnerIDList, T.EmployeeID, E.FullName AS EmployeeName,
+    SELECT T.MktTaskID, T.ProcessName, T.ClassName, T.SendDt, T.OwnerIDList, T.EmployeeID,
+        dbo.fMKT_TaskEmployees(T.MktTaskID) AS EmployeeName,
         T.CustomText, T.CustomTitle, T.NoteTitleID, T.EntityID, T.Name, T.Subject, T.ReplyToAddress, T.CC, T.BCC,
         T.RolodexValueList, T.TFDocumentList, T.PhoneNo_EmployeeID, T.TaskType, T.Title, T.TemplateID,
         CONVERT(varchar(10), T.StartDt, 101) AS StartDt, CONVERT(varchar(10), T.LastRemindedDt, 101) AS LastRemindedDt,
         T.ReoccurringInd, T.PatternCde, T.DayFlags, T.IterationCde, T.IntervalCde, T.DayNo, T.MonthNo, T.Every,
         T.ReminderDesc
     FROM MktTask T
-    LEFT JOIN vSYS_Employee E ON E.EmployeeID = T.EmployeeID
     WHERE T.Status = 0
     ORDER BY T.SendDt, T.MktTaskID
 END

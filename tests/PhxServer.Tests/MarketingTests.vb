@@ -47,7 +47,7 @@ Public Class MarketingTests
         Dim iListID As Integer = CInt(Rows(Call30(iClient, 31, 1402, "Renewals")).Single()("MarketingListID"))
 
         Dim clsTask As Dictionary(Of String, Object) = WaitForRow("Agency", "SELECT * FROM MktTask WHERE MarketingListID = @ID AND Status = 1", iListID)
-        Assert.Equal({"E", iAlpha & "," & iBeta, "alpha@x.com;beta@x.com"}, {clsTask("TaskType"), clsTask("OwnerIDList"), clsTask("RolodexValueList")})
+        Assert.Equal({"E", iAlpha & "~Alpha~C|" & iBeta & "~Beta~C", "alpha@x.com;beta@x.com"}, {clsTask("TaskType"), clsTask("OwnerIDList"), clsTask("RolodexValueList")})
         Assert.NotNull(mclsServer.Row("PHXSYS", "SELECT * FROM PMRequest WHERE FunctionName = 'SELRENORTasks.CSendEmailTask' AND EmployeeID = 42"))
         ' The campaign's reminders are its tasks not yet run.
         Assert.Equal({"T"}, Rows(Call30(iClient, 30, 1402, iListID)).Select(Function(r) CStr(r("TaskType"))))
