@@ -1,0 +1,418 @@
+Imports System.Data.SqlClient
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Text
+Imports System.Threading
+Imports MelviVan
+Imports PhxLibS
+
+''' <summary>
+''' The Process Manager's tasks of the notes, the letters, the marketing messages and the desktop,
+''' each from the packet or the server's task manager step that queues it, with the service running,
+''' to its result, which the client reads through CProcessStatus (object 15). Each test works in an
+''' entity of its own, 2100 + its session number; the e-mail and text message tests listen on the
+''' SMTP port of the settings.
+''' </summary>
+<Collection("Server")>
+Public Class TaskTests
+
+    Private ReadOnly mclsServer As ServerFixture
+
+    Public Sub New(ByVal clsServer As ServerFixture)
+        mclsServer = clsServer
+    End Sub
+
+#Region " Marketing tasks "
+
+    <Fact>
+    Public Sub NoteTaskAddsANoteOfEachOwnerWithTheEmployeesReminder()
+        Dim iEmployee As Integer = NewEmployee(2101, "Nora Notes", Nothing)
+        Dim iClientID As Integer = mclsServer.AddSession(2101, CShort(iEmployee), "TSK1")
+        Dim iAlpha As Integer = NewClient(2101, "Alpha", False)
+        Dim iBeta As Integer = NewClient(2101, "Beta", True)
+
+        Dim iTaskID As Integer = NewMarketingTask(2101, "N", "SELRENORTasks.CCreateNotesTask", iEmployee, _
+            "OwnerIDList", iAlpha & "~Alpha~C|" & iBeta & "~Beta~P", "Name", "Call", "CustomTitle", "Renewal call", _
+            "CustomText", "Ask about the renewal", "StartDt", Date.Today.AddDays(1), "ReminderDesc", "Call them")
+
+        Assert.Equal(2, FollowMarketingTask(iClientID, iTaskID, "SELRENORTasks.CCreateNotesTask", iEmployee).GetLong())
+        Dim clsNotes = Rows("SELECT N.OwnerID, T.NoteTypeDescription, N.SubTitle, H.Content, A.Assigned_EmployeeID, A.ReminderDesc, " & _
+            "AP.StartDt FROM Note N JOIN NoteType T ON T.NoteTypeID = N.NoteTypeID " & _
+            "JOIN NoteHistory H ON H.NoteID = N.NoteID AND H.NoteActionTypeID = 6 JOIN NoteAssignment A ON A.NoteID = N.NoteID " & _
+            "JOIN CALAppointment AP ON AP.AppointmentID = A.AppointmentID WHERE N.EntityID = 2101 ORDER BY N.OwnerID")
+        Assert.Equal({iAlpha & ":Client", iBeta & ":Prospect"}, clsNotes.Select(Function(r) r("OwnerID") & ":" & CStr(r("NoteTypeDescription"))))
+        For Each clsNote In clsNotes
+            Assert.Equal({"Renewal call", "Ask about the renewal", CStr(iEmployee), "Call them"}, _
+                {CStr(clsNote("SubTitle")), CStr(clsNote("Content")), CStr(clsNote("Assigned_EmployeeID")), CStr(clsNote("ReminderDesc"))})
+            Assert.Equal(Date.Today.AddDays(1).ToUniversalTime(), CDate(clsNote("StartDt")))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub ToDoListStepOfACampaignGivesEachClientTheTitlesStepsForTheCampaignsEmployees()
+        Dim iAdder As Integer = NewEmployee(2102, "Tom Todo", Nothing)
+        Dim iAssigned As Integer = NewEmployee(2102, "Ann Assigned", Nothing)
+        Dim iClientID As Integer = mclsServer.AddSession(2102, CShort(iAdder), "TSK2")
+        Dim iAlpha As Integer = NewClient(2102, "Alpha", False)
+        Dim iBeta As Integer = NewClient(2102, "Beta", False)
+        Dim iTitleID As Integer = CInt(mclsServer.Row("Agency", "INSERT INTO NoteTitle (EntityID, Title, NoteSteps, Source) VALUES (2102, 'Renewal review', 2, 0); " & _
+            "SELECT CAST(SCOPE_IDENTITY() AS int) AS ID")("ID"))
+        mclsServer.Execute("Agency", "INSERT INTO NoteStepTemplate (NoteTitleID, StepDescription, SortOrder) VALUES (@ID, 'Pull the policy', 1), " & _
+            "(@ID, 'Call the client', 2)", "@ID", iTitleID)
+
+        Assert.True(BagOf(Send(iClientID, 30, 5, 2102, "Review||1||||", iAlpha & "," & iBeta, "", _
+            "D|" & Date.Today.AddDays(-1).ToString("yyyy-MM-dd") & "|Review|" & iTitleID & "|Review|Review the renewal", _
+            CStr(iAssigned), "A", 0)).GetBoolean())
+        Dim iTaskID As Integer = CInt(mclsServer.Row("Agency", "SELECT T.MktTaskID FROM MktTask T JOIN MarketingList L ON L.MarketingListID = T.MarketingListID " & _
+            "WHERE L.EntityID = 2102")("MktTaskID"))
+
+        Assert.Equal(2, FollowMarketingTask(iClientID, iTaskID, "SELRENORTasks.CCreateToDoListsTask", iAdder).GetLong())
+        Dim clsSteps = Rows("SELECT N.OwnerID, S.StepDescription, A.Assigned_EmployeeID FROM Note N JOIN NoteStep S ON S.NoteID = N.NoteID " & _
+            "JOIN NoteAssignment A ON A.NoteID = N.NoteID WHERE N.EntityID = 2102 AND N.NoteTitleID = @ID ORDER BY N.OwnerID, S.SortOrder", "@ID", iTitleID)
+        Assert.Equal({iAlpha & ":Pull the policy:" & iAssigned, iAlpha & ":Call the client:" & iAssigned, _
+                      iBeta & ":Pull the policy:" & iAssigned, iBeta & ":Call the client:" & iAssigned}, _
+            clsSteps.Select(Function(r) r("OwnerID") & ":" & CStr(r("StepDescription")) & ":" & r("Assigned_EmployeeID")))
+    End Sub
+
+    <Fact>
+    Public Sub LetterTaskFillsTheTemplateInForEachOwnerIntoALetterFile()
+        Dim iEmployee As Integer = NewEmployee(2103, "Lou Letters", Nothing)
+        Dim iClientID As Integer = mclsServer.AddSession(2103, CShort(iEmployee), "TSK3")
+        Dim iAlpha As Integer = NewClient(2103, "Alpha Bakery", False)
+        Dim iBeta As Integer = NewClient(2103, "Beta Books", False)
+        Dim bytaAdded(5) As Byte
+        CPhxCommUtil.DateToBytes(Date.Now, bytaAdded, 0)
+        ' The letter templates' archive in the configuration folder that an install has.
+        Directory.CreateDirectory(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Global", "Config"))
+        Const ARCHIVE As String = "\Global\Config\LETTMPL.SDB"
+        CallOK(iClientID, 13, 7, ARCHIVE)
+        Dim iTemplateID As Integer = CInt(CallOK(iClientID, 13, 4, ARCHIVE, "Lou", bytaAdded, 1, "renewal.let", "", "Renewal letter", _
+            Encoding.ASCII.GetBytes("Dear <<Name>> of <<City>>, your renewal is due. <<Unknown>>")).DeSerializeParamData())
+
+        Dim iTaskID As Integer = NewMarketingTask(2103, "L", "SELRENORTasks.CCreateLetterTask", iEmployee, _
+            "OwnerIDList", iAlpha & "~Alpha Bakery~C|" & iBeta & "~Beta Books~C", "Title", "Renewal letter", "TemplateID", iTemplateID)
+
+        Dim clsResults As CRPCBag = FollowMarketingTask(iClientID, iTaskID, "SELRENORTasks.CCreateLetterTask", iEmployee)
+        Assert.Equal(2, clsResults.GetLong())
+        For Each sName As String In {"Alpha Bakery", "Beta Books"}
+            Dim sPath As String = clsResults.GetString()
+            Assert.Equal("Dear " & sName & " of Salem, your renewal is due. <<Unknown>>", _
+                Encoding.ASCII.GetString(CType(CallOK(iClientID, 3, 2, sPath).DeSerializeParamData(), Byte())))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub EmailTaskGoesOutThroughTheSmtpServerOfTheSettings()
+        Dim iEmployee As Integer = NewEmployee(2104, "Eve Email", "eve2104@agency.test")
+        Dim iClientID As Integer = mclsServer.AddSession(2104, CShort(iEmployee), "TSK4")
+        Dim iTaskID As Integer
+
+        Dim clsMail As CMail = ReceiveMail(Sub() iTaskID = NewMarketingTask(2104, "E", "SELRENORTasks.CSendEmailTask", iEmployee, _
+            "OwnerIDList", "", "Name", "Agency Marketing", "RolodexValueList", "alpha@client.test;beta@client.test", "CC", "boss@agency.test", _
+            "Subject", "Renewal time", "CustomText", "Your policy renews next month.", "ReplyToAddress", "service@agency.test"))
+
+        Assert.Equal("eve2104@agency.test", clsMail.From)
+        Assert.Equal({"alpha@client.test", "beta@client.test", "boss@agency.test"}, clsMail.Recipients.OrderBy(Function(s) s))
+        Assert.Contains("Subject: Renewal time", clsMail.Data)
+        Assert.Contains("Reply-To: service@agency.test", clsMail.Data)
+        Assert.Contains("Your policy renews next month.", clsMail.Data)
+        Assert.Equal(3, FollowMarketingTask(iClientID, iTaskID, "SELRENORTasks.CSendEmailTask", iEmployee).GetLong())
+    End Sub
+
+    <Fact>
+    Public Sub TextMessageTaskGoesToEachNumberAtTheSmtpServer()
+        Dim iEmployee As Integer = NewEmployee(2105, "Ted Texts", "ted2105@agency.test")
+        Dim iClientID As Integer = mclsServer.AddSession(2105, CShort(iEmployee), "TSK5")
+        Dim iTaskID As Integer
+
+        Dim clsMail As CMail = ReceiveMail(Sub() iTaskID = NewMarketingTask(2105, "T", "SELRENORTasks.CSendTextMessageTask", iEmployee, _
+            "OwnerIDList", "", "RolodexValueList", "(555) 010-2105;5550112105@sms.test", "PhoneNo_EmployeeID", iEmployee, _
+            "CustomText", "Your renewal is due"))
+
+        Assert.Equal("ted2105@agency.test", clsMail.From)
+        Assert.Equal({"5550102105@127.0.0.1", "5550112105@sms.test"}, clsMail.Recipients)
+        Assert.Contains("Your renewal is due", clsMail.Data)
+        Assert.Equal(2, FollowMarketingTask(iClientID, iTaskID, "SELRENORTasks.CSendTextMessageTask", iEmployee).GetLong())
+    End Sub
+
+    <Fact>
+    Public Sub MarketingTaskThatFailsEndsInErrorWithWhyAndStaysInProcess()
+        Dim iEmployee As Integer = NewEmployee(2106, "Nick NoMail", Nothing)
+        Dim iBefore As Integer = LastRequestID()
+
+        Dim iTaskID As Integer = NewMarketingTask(2106, "E", "SELRENORTasks.CSendEmailTask", iEmployee, _
+            "OwnerIDList", "", "RolodexValueList", "alpha@client.test", "Subject", "Hello")
+
+        Dim clsRequest = WaitForRow("PHXSYS", "SELECT Status, StatusText FROM PMRequest WHERE PMRequestID > @After AND EmployeeID = @Employee " & _
+            "AND FunctionName = 'SELRENORTasks.CSendEmailTask' AND Status = 8", "@After", iBefore, "@Employee", iEmployee)
+        Assert.Equal("Employee " & iEmployee & " has no e-mail address to send from.", clsRequest("StatusText"))
+        Assert.Equal(1, CInt(mclsServer.Row("Agency", "SELECT Status FROM MktTask WHERE MktTaskID = @ID", "@ID", iTaskID)("Status")))
+    End Sub
+
+#End Region
+
+#Region " Letter editor and desktop "
+
+    <Fact>
+    Public Sub LetterEditorResolveListAnswersTheClientsOfThePolicies()
+        Dim iClientID As Integer = mclsServer.AddSession(2107, 1, "TSK7")
+        Dim iAlpha As Integer = NewClient(2107, "Alpha Cafe", False)
+        Dim iBeta As Integer = NewClient(2107, "Beta Cafe", False)
+        Dim sPolicies As String = NewPolicy(iAlpha, "RL-2107-1") & "," & NewPolicy(iBeta, "RL-2107-2") & "," & NewPolicy(iBeta, "RL-2107-3")
+
+        Dim sRequestID As String = CStr(CallOK(iClientID, 6, 3, 2107, "Client", "P", sPolicies, 0).DeSerializeParamData())
+
+        Assert.Equal({"Alpha Cafe", "Beta Cafe"}, ServerFixture.Rows(CType(Results(iClientID, sRequestID).GetRecordSet(), ADODB.Recordset)) _
+            .Select(Function(r) CStr(r("Name"))))
+    End Sub
+
+    <Fact>
+    Public Sub DesktopSearchesOfEachKindAnswerTheirRows()
+        Dim iClientID As Integer = mclsServer.AddSession(2108, 1, "TSK8")
+        NewClient(2108, "Harbor Bakery", False)
+        Dim iBooks As Integer = NewClient(2108, "Harbor Books", False)
+        Dim iCafe As Integer = NewClient(2108, "Bayside Cafe", False)
+        NewPolicy(iBooks, "HB-2108-1")
+        Dim iFieldID As Integer = CInt(mclsServer.Row("Agency", "INSERT INTO UniqueDataField (EntityID, FieldName, SortOrder) VALUES (2108, 'Fleet', 1); " & _
+            "SELECT CAST(SCOPE_IDENTITY() AS int) AS ID")("ID"))
+        mclsServer.Execute("Agency", "INSERT INTO ProfileUniqueData (ProfileID, UniqueDataFieldID, FieldValue) VALUES (@P, @F, 'Yes')", "@P", iCafe, "@F", iFieldID)
+        mclsServer.Execute("Agency", "CREATE PROCEDURE sLST_Cafes2108 @EntityID int, @Values varchar(5000) AS " & _
+            "SELECT ProfileID AS ViewID, Name FROM Profile WHERE EntityID = @EntityID AND Name LIKE '%' + @Values ORDER BY Name")
+        mclsServer.Execute("Agency", "INSERT INTO LSTQuery (Caption, SPName, QueryType) VALUES ('Cafes', 'sLST_Cafes2108', 'C')")
+
+        ' Simple: the clients whose name begins with the text; advanced: a condition on the search's
+        ' columns; unique data: a field's value; list query: the list query's procedure.
+        Assert.Equal({"CLIENT:Harbor Bakery", "CLIENT:Harbor Books"}, Search(iClientID, 1, "CLIENT", 0, "Harbor", False))
+        Assert.Equal({"POLICY:Harbor Books"}, Search(iClientID, 2, "POLICY", "Code LIKE 'HB-%'", False))
+        Assert.Equal({"CLIENT:Bayside Cafe"}, Search(iClientID, 3, "Fleet", "Y", False))
+        Assert.Equal({":Bayside Cafe"}, Search(iClientID, 4, "sLST_Cafes2108", "Cafe"))
+    End Sub
+
+    <Fact>
+    Public Sub DesktopQueryOfTheProcessManagerAnswersItsRows()
+        Dim iClientID As Integer = mclsServer.AddSession(2109, 1, "TSK9")
+        NewClient(2109, "Query One", False)
+        NewClient(2109, "Query Two", False)
+
+        Dim sRequestID As String = BagOf(Send(iClientID, 29, 16, 2109, "SELECT Name FROM Profile WHERE EntityID = 2109 ORDER BY Name DESC")).GetString()
+
+        Assert.Equal({"Query Two", "Query One"}, ServerFixture.Rows(CType(Results(iClientID, sRequestID).GetRecordSet(), ADODB.Recordset)) _
+            .Select(Function(r) CStr(r("Name"))))
+    End Sub
+
+#End Region
+
+#Region " Helpers "
+
+    ''' <summary>An employee of the entity with a profile (and its e-mail address).</summary>
+    Private Function NewEmployee(ByVal iEntityID As Integer, ByVal sName As String, ByVal sEmail As String) As Integer
+        Dim iProfileID As Integer = CInt(mclsServer.Row("Agency", "INSERT INTO Profile (ProfileClassID, EntityID, Name, Email) VALUES (7, @E, @Name, @Email); " & _
+            "SELECT CAST(SCOPE_IDENTITY() AS int) AS ID", "@E", iEntityID, "@Name", sName, "@Email", sEmail)("ID"))
+        Return CInt(mclsServer.Row("Agency", "INSERT INTO Employee (UserName, ProfileID, EntityID) VALUES (@Name, @ProfileID, @E); " & _
+            "SELECT CAST(SCOPE_IDENTITY() AS int) AS ID", "@Name", sName, "@ProfileID", iProfileID, "@E", iEntityID)("ID"))
+    End Function
+
+    ''' <summary>A client (or prospect) of the entity in Salem.</summary>
+    Private Function NewClient(ByVal iEntityID As Integer, ByVal sName As String, ByVal bProspect As Boolean) As Integer
+        Dim iProfileID As Integer = CInt(mclsServer.Row("Agency", "INSERT INTO Profile (ProfileClassID, EntityID, Name, Code) VALUES (1, @E, @Name, @Name); " & _
+            "SELECT CAST(SCOPE_IDENTITY() AS int) AS ID", "@E", iEntityID, "@Name", sName)("ID"))
+        mclsServer.Execute("Agency", "INSERT INTO Address (ProfileID, Addr1, City) VALUES (@ID, '1 Main St', 'Salem'); " & _
+            "INSERT INTO Client (ProfileID, Prospect) VALUES (@ID, @Prospect)", "@ID", iProfileID, "@Prospect", bProspect)
+        Return iProfileID
+    End Function
+
+    Private Function NewPolicy(ByVal iClient As Integer, ByVal sPolicyNo As String) As Integer
+        Return CInt(mclsServer.Row("Agency", "INSERT INTO Policy (Client_ProfileID, PolicyNo) VALUES (@C, @No); " & _
+            "SELECT CAST(SCOPE_IDENTITY() AS int) AS ID", "@C", iClient, "@No", sPolicyNo)("ID"))
+    End Function
+
+    ''' <summary>
+    ''' A marketing task of the entity and the employee, due a minute ago, with the columns given by
+    ''' name and value; the server's task manager queues it.
+    ''' </summary>
+    Private Function NewMarketingTask(ByVal iEntityID As Integer, ByVal sTaskType As String, ByVal sClassName As String, _
+            ByVal iEmployeeID As Integer, ByVal ParamArray oaColumnsAndValues() As Object) As Integer
+        Dim sbColumns As New StringBuilder("EntityID, TaskType, ProcessName, ClassName, SendDt, EmployeeID")
+        Dim sbValues As New StringBuilder("@EntityID, @TaskType, @TaskType, @ClassName, @SendDt, @EmployeeID")
+        Dim clsArgs As New List(Of Object) From {"@EntityID", iEntityID, "@TaskType", sTaskType, "@ClassName", sClassName, _
+            "@SendDt", Date.Now.AddMinutes(-1), "@EmployeeID", iEmployeeID}
+        For i As Integer = 0 To oaColumnsAndValues.Length - 1 Step 2
+            sbColumns.Append(", " & CStr(oaColumnsAndValues(i)))
+            sbValues.Append(", @" & CStr(oaColumnsAndValues(i)))
+            clsArgs.Add("@" & CStr(oaColumnsAndValues(i)))
+            clsArgs.Add(oaColumnsAndValues(i + 1))
+        Next
+        Return CInt(mclsServer.Row("Agency", "INSERT INTO MktTask (" & sbColumns.ToString() & ") VALUES (" & sbValues.ToString() & "); " & _
+            "SELECT CAST(SCOPE_IDENTITY() AS int) AS ID", clsArgs.ToArray())("ID"))
+    End Function
+
+    ''' <summary>
+    ''' The results of the request that the server queued for the marketing task, followed through
+    ''' CProcessStatus to its end; the marketing task is then processed.
+    ''' </summary>
+    Private Function FollowMarketingTask(ByVal iClientID As Integer, ByVal iTaskID As Integer, ByVal sFunctionName As String, _
+            ByVal iEmployeeID As Integer) As CRPCBag
+        ' The server queues the request, then marks the marketing task in process.
+        WaitForRow("Agency", "SELECT Status FROM MktTask WHERE MktTaskID = @ID AND Status > 0", "@ID", iTaskID)
+        Dim clsRequest = WaitForRow("PHXSYS", "SELECT MAX(PMRequestID) AS ID FROM PMRequest WHERE FunctionName = @Name AND EmployeeID = @Employee " & _
+            "HAVING MAX(PMRequestID) IS NOT NULL", "@Name", sFunctionName, "@Employee", iEmployeeID)
+        Dim clsResults As CRPCBag = Results(iClientID, CStr(clsRequest("ID")))
+        Assert.Equal(2, CInt(mclsServer.Row("Agency", "SELECT Status FROM MktTask WHERE MktTaskID = @ID", "@ID", iTaskID)("Status")))
+        Return clsResults
+    End Function
+
+    Private Function LastRequestID() As Integer
+        Dim oID As Object = mclsServer.Row("PHXSYS", "SELECT MAX(PMRequestID) AS ID FROM PMRequest")("ID")
+        Return If(IsDBNull(oID), 0, CInt(oID))
+    End Function
+
+    ''' <summary>
+    ''' The results of a request, read through CProcessStatus once its status (legacy "status,text")
+    ''' is done (2); an error or abort fails the test with the request's text.
+    ''' </summary>
+    Private Function Results(ByVal iClientID As Integer, ByVal sRequestID As String) As CRPCBag
+        Dim dtEnd As Date = Date.UtcNow.AddSeconds(60)
+        Do
+            Dim sStatus As String = CStr(CallOK(iClientID, 15, 1, sRequestID).DeSerializeParamData())
+            If sStatus.StartsWith("2,") Then Exit Do
+            ' CProcessStatus reads the text before the status: the next reply holds the last text.
+            If sStatus >= "3" OrElse Date.UtcNow > dtEnd Then
+                Throw New Xunit.Sdk.XunitException("Request " & sRequestID & ": " & CStr(CallOK(iClientID, 15, 1, sRequestID).DeSerializeParamData()))
+            End If
+            Thread.Sleep(200)
+        Loop
+        Return ServerFixture.Bag(CallOK(iClientID, 15, 2, sRequestID))
+    End Function
+
+    ''' <summary>A desktop search's rows ("ViewType:Name"), from the request that CDeskTop queued.</summary>
+    Private Function Search(ByVal iClientID As Integer, ByVal iMethodType As Integer, ByVal ParamArray oaValues() As Object) As IEnumerable(Of String)
+        Dim clsValues As New List(Of Object) From {2108}
+        clsValues.AddRange(oaValues)
+        Dim sRequestID As String = BagOf(Send(iClientID, 29, iMethodType, clsValues.ToArray())).GetString()
+        Return ServerFixture.Rows(CType(Results(iClientID, sRequestID).GetRecordSet(), ADODB.Recordset)) _
+            .Select(Function(r) If(r.ContainsKey("ViewType"), CStr(r("ViewType")), "") & ":" & CStr(r("Name"))).ToList()
+    End Function
+
+    ''' <summary>The rows of an agency query, by column name.</summary>
+    Private Function Rows(ByVal sSQL As String, ByVal ParamArray oaNamesAndValues() As Object) As List(Of Dictionary(Of String, Object))
+        Dim clsRows As New List(Of Dictionary(Of String, Object))
+        Using clsConnection As New SqlConnection("Data Source=" & mclsServer.DBServer & ";Initial Catalog=Agency;User ID=tests;Password=tests")
+            clsConnection.Open()
+            Dim clsCommand As New SqlCommand(sSQL, clsConnection)
+            For i As Integer = 0 To oaNamesAndValues.Length - 1 Step 2
+                clsCommand.Parameters.AddWithValue(CStr(oaNamesAndValues(i)), oaNamesAndValues(i + 1))
+            Next
+            Using clsReader As SqlDataReader = clsCommand.ExecuteReader()
+                While clsReader.Read()
+                    Dim clsRow As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
+                    For i As Integer = 0 To clsReader.FieldCount - 1
+                        clsRow(clsReader.GetName(i)) = clsReader.GetValue(i)
+                    Next
+                    clsRows.Add(clsRow)
+                End While
+            End Using
+        End Using
+        Return clsRows
+    End Function
+
+    ''' <summary>The first row of a query, waiting up to 60 seconds for it.</summary>
+    Private Function WaitForRow(ByVal sCatalog As String, ByVal sSQL As String, ByVal ParamArray oaNamesAndValues() As Object) As Dictionary(Of String, Object)
+        Dim dtEnd As Date = Date.UtcNow.AddSeconds(60)
+        Do
+            Dim clsRow As Dictionary(Of String, Object) = mclsServer.Row(sCatalog, sSQL, oaNamesAndValues)
+            If clsRow IsNot Nothing Then Return clsRow
+            Assert.True(Date.UtcNow < dtEnd, "no row: " & sSQL)
+            Thread.Sleep(200)
+        Loop
+    End Function
+
+    ''' <summary>A method's result param, failing the test on an error reply.</summary>
+    Private Function CallOK(ByVal iClientID As Integer, ByVal iObjType As Integer, ByVal iMethodType As Integer, _
+            ByVal ParamArray oaValues() As Object) As CPhxParam
+        Dim clsReply As ServerFixture.CReply = mclsServer.Send(iClientID, False, ServerFixture.Method(iObjType, iMethodType, oaValues))
+        Assert.True(clsReply.MessageType = 100, If(clsReply.MessageType = 100, "", ServerFixture.ErrorText(clsReply.Methods(0).Params(1))))
+        Return clsReply.Methods(0).Params(2)
+    End Function
+
+    ''' <summary>A method whose bag holds the values (Integer as a long, String, Boolean); its result param.</summary>
+    Private Function Send(ByVal iClientID As Integer, ByVal iObjType As Integer, ByVal iMethodType As Integer, _
+            ByVal ParamArray oaValues() As Object) As CPhxParam
+        Dim clsBag As New CRPCBag
+        For Each oValue As Object In oaValues
+            If TypeOf oValue Is String Then
+                clsBag.AddString(CStr(oValue))
+            ElseIf TypeOf oValue Is Boolean Then
+                clsBag.AddBoolean(CBool(oValue))
+            Else
+                clsBag.AddLong(CInt(oValue))
+            End If
+        Next
+        Return CallOK(iClientID, iObjType, iMethodType, clsBag)
+    End Function
+
+    Private Shared Function BagOf(ByVal clsParam As CPhxParam) As CRPCBag
+        Return ServerFixture.Bag(clsParam)
+    End Function
+
+    ''' <summary>A message that the test's SMTP listener received: its envelope and its data.</summary>
+    Private Class CMail
+        Public From As String
+        Public ReadOnly Recipients As New List(Of String)
+        Public Data As String
+    End Class
+
+    ''' <summary>
+    ''' Listens on the SMTP port of the settings, runs the action and answers the first client as an
+    ''' SMTP server does until it quits (60 seconds at most); returns the message it sent.
+    ''' </summary>
+    Private Function ReceiveMail(ByVal actStart As Action) As CMail
+        Dim clsListener As New TcpListener(IPAddress.Loopback, mclsServer.SmtpPort)
+        clsListener.Start()
+        Try
+            actStart()
+            Dim dtEnd As Date = Date.UtcNow.AddSeconds(60)
+            Do Until clsListener.Pending()
+                If Date.UtcNow > dtEnd Then Throw New Xunit.Sdk.XunitException("No message arrived")
+                Thread.Sleep(100)
+            Loop
+            Dim clsMail As New CMail
+            Using clsClient As TcpClient = clsListener.AcceptTcpClient()
+                Dim clsStream As NetworkStream = clsClient.GetStream()
+                clsStream.ReadTimeout = 30000
+                Dim clsReader As New StreamReader(clsStream, Encoding.ASCII)
+                Dim clsWriter As New StreamWriter(clsStream, Encoding.ASCII) With {.AutoFlush = True, .NewLine = vbCrLf}
+                Dim Address = Function(sLine As String) sLine.Substring(sLine.IndexOf("<"c) + 1).TrimEnd(">"c)
+                clsWriter.WriteLine("220 localhost")
+                Do
+                    Dim sLine As String = clsReader.ReadLine()
+                    If sLine Is Nothing Then Exit Do
+                    Select Case sLine.Split(" "c)(0).ToUpperInvariant()
+                        Case "MAIL"
+                            clsMail.From = Address(sLine)
+                        Case "RCPT"
+                            clsMail.Recipients.Add(Address(sLine))
+                        Case "DATA"
+                            clsWriter.WriteLine("354 end with .")
+                            Dim sbData As New StringBuilder
+                            Do
+                                Dim sData As String = clsReader.ReadLine()
+                                If sData Is Nothing OrElse sData = "." Then Exit Do
+                                sbData.AppendLine(sData)
+                            Loop
+                            clsMail.Data = sbData.ToString()
+                        Case "QUIT"
+                            clsWriter.WriteLine("221 bye")
+                            Exit Do
+                    End Select
+                    clsWriter.WriteLine("250 OK")
+                Loop
+            End Using
+            Return clsMail
+        Finally
+            clsListener.Stop()
+        End Try
+    End Function
+
+#End Region
+
+End Class
