@@ -21,7 +21,8 @@
 --   ActGLTransaction.TrnTypeRef: 'JE' journal entry, 'IN' invoice, 'DB' direct bill entry, 'DA' direct
 --   advance, 'RC' receipt, 'DP' deposit, 'CK' check, 'BL' vendor bill, 'NP' note payable, 'MD'
 --   miscellaneous deposit, 'MW' miscellaneous withdrawal, 'BT' bank transfer, 'FC' finance charges,
---   'BB' beginning balances, 'RV' reversal of another transaction (OrigGLTransactionID).
+--   'BB' beginning balances, 'RV' reversal of another transaction (OrigGLTransactionID), 'ME' a month
+--   end's automated entry (Reference: its ActAEListID), 'YE' the year-end closing into retained earnings.
 --   ActARSale.InvTypeRef: 'IN' invoice, 'DB' direct bill entry, 'DA' direct advance.
 --   ActAROpen.TypeRef: 'IN' an invoice's receivable, 'BB' client beginning balance, 'FC' finance charge.
 --   ActAEList.AETypeRef: 'AE' automated (recurring) journal entry, 'WH' an employee's check (payroll)
@@ -33,6 +34,8 @@
 --   commission receivable, 11 fee income, 12 MVR (motor vehicle report) fees, 13 miscellaneous expense.
 --   Finance charges: 21 annual rate in percent, 22 minimum charge, 23 grace days after the due date,
 --   24 late payment charge.
+-- * Fiscal years: the current fiscal year is the latest one set up in ActPeriod (advancing the fiscal year
+--   adds the next); its current period is the earliest open one.
 
 -- ===== Tables =====
 
@@ -91,7 +94,8 @@ CREATE TABLE ActPeriod (
     PeriodNo int NOT NULL,
     StartDt datetime NOT NULL,
     EndDt datetime NOT NULL,
-    ClosedInd bit NOT NULL DEFAULT 0
+    ClosedInd bit NOT NULL DEFAULT 0,
+    MonthEndReportsInd bit NOT NULL DEFAULT 0
 )
 GO
 
@@ -156,8 +160,8 @@ CREATE TABLE ActBankRec (
 GO
 
 -- What went into or out of a bank account (positive in, negative out): deposits 'DP', checks 'CK',
--- miscellaneous deposits 'MD', withdrawals 'MW' and transfers 'BT'. ActBankRecID is the
--- reconciliation that cleared it (saved or posted).
+-- miscellaneous deposits 'MD', withdrawals 'MW', transfers 'BT', journal entry lines 'JE' and receipts
+-- returned NSF 'NS'. ActBankRecID is the reconciliation that cleared it (saved or posted).
 CREATE TABLE ActBankTransaction (
     ActBankTransactionID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
     EntityID int NOT NULL,
@@ -330,6 +334,15 @@ CREATE TABLE ActDefaultBankAcct (
 )
 GO
 
+-- The descriptions of reference codes (RefKey) by category (CatCode), e.g. a transaction type's.
+CREATE TABLE ActRefCode (
+    CatCode varchar(25) NOT NULL,
+    RefKey char(2) NOT NULL,
+    RefDescription varchar(255) NOT NULL,
+    PRIMARY KEY (CatCode, RefKey)
+)
+GO
+
 -- Sales: invoices ('IN'), direct bill entries ('DB') and direct advances ('DA'), with their lines.
 -- Invoices of one pay plan share an InstallmentGrp. A direct bill entry records the premium billed by
 -- the company (DBPremiumAmt) and the commission due to the agency (TotalCommAmt); DBRec… is its
@@ -456,7 +469,8 @@ CREATE TABLE ActARApply (
 GO
 
 -- Client journal entries: an amount moved from one client item (FromTypeRef 'PY' a receipt's credit,
--- 'AO' an open item) to another ('AO' an open item of ToClientID).
+-- 'AO' an open item) to another ('AO' an open item of ToClientID) or to a refund check ('CK', ToTypeID
+-- its ActAPPaymentID).
 CREATE TABLE ActClientJournalEntry (
     ActClientJournalEntryID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
     EntityID int NOT NULL,
@@ -3873,5 +3887,2009 @@ BEGIN
     WHERE K.EntityID = @EntityID AND K.TrnPartyType = 'I' AND K.TrnPartyID = @TrnPartyID AND K.VoidInd = 0 AND @Code NOT IN ('AB', 'DB')
         AND K.TrnDt >= @StartDt AND K.TrnDt < DATEADD(day, 1, @EndDt)
     ORDER BY 2, 1
+END
+GO
+
+-- ===== Part two: CAccounting.2.vb, CAccounting.12.vb … CAccounting.22.vb =====
+
+-- The current fiscal year (see the conventions above).
+CREATE FUNCTION dbo.fACT_FiscalYear (@EntityID int) RETURNS int
+AS
+BEGIN
+    DECLARE @FY int
+    SELECT @FY = MAX(FiscalYear) FROM ActPeriod WHERE EntityID = @EntityID
+    RETURN @FY
+END
+GO
+
+-- The current period: the earliest open one of the current fiscal year (its first when all are closed).
+CREATE FUNCTION dbo.fACT_CurrentPeriod (@EntityID int) RETURNS int
+AS
+BEGIN
+    DECLARE @ID int
+    SELECT TOP 1 @ID = ActPeriodID FROM ActPeriod WHERE EntityID = @EntityID AND FiscalYear = dbo.fACT_FiscalYear(@EntityID)
+    ORDER BY ClosedInd, StartDt
+    RETURN @ID
+END
+GO
+
+-- 1 when a posted bank reconciliation cleared the bank transaction.
+CREATE FUNCTION dbo.fACT_Reconciled (@ActBankTransactionID int) RETURNS bit
+AS
+BEGIN
+    DECLARE @R bit
+    SET @R = 0
+    IF EXISTS (SELECT 1 FROM ActBankTransaction B JOIN ActBankRec R ON R.ActBankRecID = B.ActBankRecID
+               WHERE B.ActBankTransactionID = @ActBankTransactionID AND R.PostedInd = 1)
+        SET @R = 1
+    RETURN @R
+END
+GO
+
+-- A party's name by its type (an employee's from the employee, else the profile's).
+CREATE FUNCTION dbo.fACT_PartyName (@TrnPartyType char(1), @TrnPartyID int) RETURNS varchar(200)
+AS
+BEGIN
+    DECLARE @Name varchar(200)
+    IF @TrnPartyType = 'E'
+        SELECT @Name = FullName FROM vSYS_Employee WHERE EmployeeID = @TrnPartyID
+    ELSE
+        SELECT @Name = FullName FROM vACT_Profile WHERE ProfileID = @TrnPartyID
+    RETURN @Name
+END
+GO
+
+-- 1 when @ID is one of a list of IDs separated by commas.
+CREATE FUNCTION dbo.fACT_InList (@ID int, @List varchar(4000)) RETURNS bit
+AS
+BEGIN
+    DECLARE @R bit
+    SET @R = 0
+    IF CHARINDEX(',' + CAST(@ID AS varchar(12)) + ',', ',' + REPLACE(ISNULL(@List, ''), ' ', '') + ',') > 0 SET @R = 1
+    RETURN @R
+END
+GO
+
+-- 1 when a system default or a process's default bank account names the account.
+CREATE FUNCTION dbo.fACT_IsDefaultAcct (@EntityID int, @ActChartOfAcctID int) RETURNS bit
+AS
+BEGIN
+    DECLARE @R bit
+    SET @R = 0
+    IF EXISTS (SELECT 1 FROM ActSystemDefault WHERE EntityID = @EntityID AND DefaultID < 21 AND DefaultValue = CAST(@ActChartOfAcctID AS varchar(12)))
+        OR EXISTS (SELECT 1 FROM ActDefaultBankAcct WHERE EntityID = @EntityID AND Bank_ActChartOfAcctID = @ActChartOfAcctID)
+        SET @R = 1
+    RETURN @R
+END
+GO
+
+-- 1 when a receipt can no longer be changed: returned NSF, its credit moved by a client journal entry,
+-- or posted as part of another document (a direct advance).
+CREATE FUNCTION dbo.fACT_ReceiptFixed (@ActARPaymentID int) RETURNS bit
+AS
+BEGIN
+    DECLARE @R bit
+    SET @R = 0
+    IF EXISTS (SELECT 1 FROM ActARPayment R LEFT JOIN ActGLTransaction T ON T.ActGLTransactionID = R.ActGLTransactionID
+               WHERE R.ActARPaymentID = @ActARPaymentID AND (R.NSFInd = 1 OR T.TrnTypeRef <> 'RC'))
+        OR EXISTS (SELECT 1 FROM ActClientJournalEntry WHERE FromTypeRef = 'PY' AND FromID = @ActARPaymentID)
+        SET @R = 1
+    RETURN @R
+END
+GO
+
+-- ----- Checks and receipts (CAccounting.12, .13) -----
+
+-- Edits a check with the fields and lines of sACT_Check_Add, posting it anew (its number must stay free on
+-- the bank). Refuses a check that is void, reconciled by a posted bank reconciliation or posted with another
+-- document (a direct advance), and a check or date in a closed period.
+CREATE PROCEDURE sACT_Check_Edit
+    @EntityID int, @EmployeeID int, @CheckNo varchar(20), @TrnPartyID int, @TrnPartyType char(1), @TrnDt datetime, @CheckAmt money,
+    @Bank_ActChartOfAcctID int, @PymtClassRefID int,
+    @MVR_ActChartOfAcctID int, @MVRAmt money, @MVR_ActBranchID int, @MVR_ActDivisionID int, @MVR_ActDepartmentID int,
+    @Misc_ActChartOfAcctID int, @MiscAmt money, @Misc_ActBranchID int, @Misc_ActDivisionID int, @Misc_ActDepartmentID int,
+    @Payee varchar(100), @AltAddress varchar(255), @Memo varchar(100), @Note varchar(500), @BillMethodRef char(2),
+    @DBill_ActChartOfAcctID int, @DBillAmt money, @DBill_ActBranchID int, @DBill_ActDivisionID int, @DBill_ActDepartmentID int,
+    @OI_ActChartOfAcctID int, @OIAmt money, @OI_ActBranchID int, @OI_ActDivisionID int, @OI_ActDepartmentID int,
+    @GridData1 text, @GridData2 text, @ActAPPaymentID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @rc int, @GLID int, @OldGLID int, @OldDt datetime, @BankTrnID int, @Rest money
+    SELECT @OldGLID = C.ActGLTransactionID, @OldDt = T.TrnDt, @BankTrnID = C.ActBankTransactionID
+    FROM ActAPPayment C JOIN ActGLTransaction T ON T.ActGLTransactionID = C.ActGLTransactionID
+    WHERE C.ActAPPaymentID = @ActAPPaymentID AND C.EntityID = @EntityID AND C.VoidInd = 0 AND T.TrnTypeRef = 'CK'
+    IF @OldGLID IS NULL OR dbo.fACT_Reconciled(@BankTrnID) = 1
+    BEGIN
+        RAISERROR('Check %d cannot be changed: it is not a posted check, or it has been voided or reconciled.', 16, 1, @ActAPPaymentID)
+        RETURN 1
+    END
+    IF EXISTS (SELECT 1 FROM ActAPPayment WHERE EntityID = @EntityID AND Bank_ActChartOfAcctID = @Bank_ActChartOfAcctID AND CheckNo = @CheckNo
+               AND ActAPPaymentID <> @ActAPPaymentID) OR dbo.fACT_IsClosedDate(@EntityID, @OldDt) = 1
+    BEGIN
+        RAISERROR('Check number %s has been used by another check, or the check is posted in a closed period.', 16, 1, @CheckNo)
+        RETURN 1
+    END
+    CREATE TABLE #Grid1 (RowNo int, C1 varchar(255), C2 varchar(255), C3 varchar(255), C4 varchar(255), C5 varchar(255), C6 varchar(255), C7 varchar(255), C8 varchar(255), C9 varchar(255), C10 varchar(255))
+    INSERT INTO #Grid1 EXEC sACT_GridRows @GridData1
+    CREATE TABLE #Grid2 (RowNo int, C1 varchar(255), C2 varchar(255), C3 varchar(255), C4 varchar(255), C5 varchar(255), C6 varchar(255), C7 varchar(255), C8 varchar(255), C9 varchar(255), C10 varchar(255))
+    INSERT INTO #Grid2 EXEC sACT_GridRows @GridData2
+    CREATE TABLE #GL (ActChartOfAcctID int, Amount money, ActBranchID int, ActDivisionID int, ActDepartmentID int, Description varchar(255))
+    INSERT INTO #GL (ActChartOfAcctID, Amount) VALUES (@Bank_ActChartOfAcctID, -@CheckAmt)
+    INSERT INTO #GL (ActChartOfAcctID, Amount) SELECT dbo.fACT_DefaultAcct(@EntityID, 2), ISNULL(SUM(CAST(C2 AS money)), 0) FROM #Grid1
+    INSERT INTO #GL VALUES (@MVR_ActChartOfAcctID, @MVRAmt, @MVR_ActBranchID, @MVR_ActDivisionID, @MVR_ActDepartmentID, 'MVR')
+    INSERT INTO #GL VALUES (@Misc_ActChartOfAcctID, @MiscAmt, @Misc_ActBranchID, @Misc_ActDivisionID, @Misc_ActDepartmentID, 'Miscellaneous')
+    INSERT INTO #GL VALUES (@DBill_ActChartOfAcctID, @DBillAmt, @DBill_ActBranchID, @DBill_ActDivisionID, @DBill_ActDepartmentID, 'Direct bill')
+    INSERT INTO #GL VALUES (@OI_ActChartOfAcctID, @OIAmt, @OI_ActBranchID, @OI_ActDivisionID, @OI_ActDepartmentID, 'Other')
+    INSERT INTO #GL SELECT CAST(C1 AS int), CAST(C2 AS money), CAST(C3 AS int), CAST(C4 AS int), CAST(C5 AS int), C6 FROM #Grid2
+    SELECT @Rest = -SUM(ISNULL(Amount, 0)) FROM #GL
+    INSERT INTO #GL (ActChartOfAcctID, Amount) VALUES (dbo.fACT_DefaultAcct(@EntityID,
+        CASE @TrnPartyType WHEN 'C' THEN 1 WHEN 'V' THEN 2 WHEN 'I' THEN 3 WHEN 'E' THEN 5 ELSE 13 END), @Rest)
+    EXEC @rc = sACT_GL_Write @EntityID, 'CK', @TrnDt, @Payee, @CheckNo, @EmployeeID, 0, @GLID OUTPUT
+    IF @rc <> 0 RETURN 1
+    EXEC sACT_GL_Delete @EntityID, @OldGLID
+    UPDATE ActAPPayment SET CheckNo = @CheckNo, TrnPartyID = NULLIF(@TrnPartyID, 0), TrnPartyType = @TrnPartyType, TrnDt = @TrnDt, CheckAmt = @CheckAmt,
+        Bank_ActChartOfAcctID = @Bank_ActChartOfAcctID, PymtClassRefID = NULLIF(@PymtClassRefID, 0),
+        MVR_ActChartOfAcctID = NULLIF(@MVR_ActChartOfAcctID, 0), MVRAmt = @MVRAmt, MVR_ActBranchID = NULLIF(@MVR_ActBranchID, 0),
+        MVR_ActDivisionID = NULLIF(@MVR_ActDivisionID, 0), MVR_ActDepartmentID = NULLIF(@MVR_ActDepartmentID, 0),
+        Misc_ActChartOfAcctID = NULLIF(@Misc_ActChartOfAcctID, 0), MiscAmt = @MiscAmt, Misc_ActBranchID = NULLIF(@Misc_ActBranchID, 0),
+        Misc_ActDivisionID = NULLIF(@Misc_ActDivisionID, 0), Misc_ActDepartmentID = NULLIF(@Misc_ActDepartmentID, 0),
+        Payee = @Payee, AltAddress = @AltAddress, Memo = @Memo, Note = @Note, BillMethodRef = @BillMethodRef,
+        DBill_ActChartOfAcctID = NULLIF(@DBill_ActChartOfAcctID, 0), DBillAmt = @DBillAmt, DBill_ActBranchID = NULLIF(@DBill_ActBranchID, 0),
+        DBill_ActDivisionID = NULLIF(@DBill_ActDivisionID, 0), DBill_ActDepartmentID = NULLIF(@DBill_ActDepartmentID, 0),
+        OI_ActChartOfAcctID = NULLIF(@OI_ActChartOfAcctID, 0), OIAmt = @OIAmt, OI_ActBranchID = NULLIF(@OI_ActBranchID, 0),
+        OI_ActDivisionID = NULLIF(@OI_ActDivisionID, 0), OI_ActDepartmentID = NULLIF(@OI_ActDepartmentID, 0),
+        ActGLTransactionID = @GLID, EmployeeID = @EmployeeID
+    WHERE ActAPPaymentID = @ActAPPaymentID
+    DELETE FROM ActAPApply WHERE ActAPPaymentID = @ActAPPaymentID
+    INSERT INTO ActAPApply (ActAPPaymentID, ActAPOpenID, Amount)
+    SELECT @ActAPPaymentID, CAST(C1 AS int), CAST(ISNULL(C2, '0') AS money) FROM #Grid1 WHERE C1 IS NOT NULL
+    DELETE FROM ActAPPaymentDetail WHERE ActAPPaymentID = @ActAPPaymentID
+    INSERT INTO ActAPPaymentDetail (ActAPPaymentID, ActChartOfAcctID, Amount, ActBranchID, ActDivisionID, ActDepartmentID, Description)
+    SELECT @ActAPPaymentID, CAST(C1 AS int), CAST(ISNULL(C2, '0') AS money), CAST(C3 AS int), CAST(C4 AS int), CAST(C5 AS int), C6 FROM #Grid2
+    UPDATE ActBankTransaction SET Bank_ActChartOfAcctID = @Bank_ActChartOfAcctID, TrnDt = @TrnDt, RefNo = @CheckNo, Description = @Payee,
+        Amount = -@CheckAmt, ActGLTransactionID = @GLID, ActBankRecID = NULL
+    WHERE ActBankTransactionID = @BankTrnID
+END
+GO
+
+-- Deletes a check with its payments, lines, bank transaction and posting. Refuses a check that is void,
+-- reconciled or posted with another document, and one in a closed period.
+CREATE PROCEDURE sACT_Check_Del
+    @EntityID int, @ActAPPaymentID int, @EmployeeID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @rc int, @GLID int, @BankTrnID int
+    SELECT @GLID = C.ActGLTransactionID, @BankTrnID = C.ActBankTransactionID
+    FROM ActAPPayment C JOIN ActGLTransaction T ON T.ActGLTransactionID = C.ActGLTransactionID
+    WHERE C.ActAPPaymentID = @ActAPPaymentID AND C.EntityID = @EntityID AND C.VoidInd = 0 AND T.TrnTypeRef = 'CK'
+    IF @GLID IS NULL OR dbo.fACT_Reconciled(@BankTrnID) = 1
+    BEGIN
+        RAISERROR('Check %d cannot be deleted: it is not a posted check, or it has been voided or reconciled.', 16, 1, @ActAPPaymentID)
+        RETURN 1
+    END
+    EXEC @rc = sACT_GL_Delete @EntityID, @GLID
+    IF @rc <> 0 RETURN 1
+    DELETE FROM ActBankTransaction WHERE ActBankTransactionID = @BankTrnID
+    DELETE FROM ActAPApply WHERE ActAPPaymentID = @ActAPPaymentID
+    DELETE FROM ActAPPaymentDetail WHERE ActAPPaymentID = @ActAPPaymentID
+    DELETE FROM ActAPPayment WHERE ActAPPaymentID = @ActAPPaymentID
+END
+GO
+
+-- Voids a check on @VoidDt: its posting is reversed, what it paid on bills is owed again, and its bank
+-- transaction voided (reversed by another when a posted reconciliation cleared it). Refuses a check that is
+-- void or posted with another document, and a void date in a closed period.
+CREATE PROCEDURE sACT_Check_Void
+    @EntityID int, @ActAPPaymentID int, @EmployeeID int, @VoidDt datetime
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @rc int, @GLID int, @OldGLID int, @BankTrnID int
+    SELECT @OldGLID = C.ActGLTransactionID, @BankTrnID = C.ActBankTransactionID
+    FROM ActAPPayment C JOIN ActGLTransaction T ON T.ActGLTransactionID = C.ActGLTransactionID
+    WHERE C.ActAPPaymentID = @ActAPPaymentID AND C.EntityID = @EntityID AND C.VoidInd = 0 AND T.TrnTypeRef = 'CK'
+    IF @OldGLID IS NULL
+    BEGIN
+        RAISERROR('Check %d is not a posted check or has been voided already.', 16, 1, @ActAPPaymentID)
+        RETURN 1
+    END
+    EXEC @rc = sACT_GL_Reverse @EntityID, @OldGLID, @VoidDt, @EmployeeID, @GLID OUTPUT
+    IF @rc <> 0 RETURN 1
+    INSERT INTO ActBankTransaction (EntityID, Bank_ActChartOfAcctID, TrnTypeRef, TrnDt, RefNo, Description, Amount, ActGLTransactionID, EmployeeID)
+    SELECT EntityID, Bank_ActChartOfAcctID, TrnTypeRef, @VoidDt, RefNo, 'Void: ' + ISNULL(Description, ''), -Amount, @GLID, @EmployeeID
+    FROM ActBankTransaction WHERE ActBankTransactionID = @BankTrnID AND dbo.fACT_Reconciled(@BankTrnID) = 1
+    UPDATE ActBankTransaction SET VoidInd = 1 WHERE ActBankTransactionID = @BankTrnID AND dbo.fACT_Reconciled(@BankTrnID) = 0
+    UPDATE ActAPPayment SET VoidInd = 1, VoidDt = @VoidDt WHERE ActAPPaymentID = @ActAPPaymentID
+END
+GO
+
+-- Adds a receipt from a party (@TrnPartyType) into the undeposited funds: it pays the client's open items of
+-- @GridData1 (C1 ActAROpenID, C2 Amount) and a company's direct bill entries of @GridData2 (C1 ActARSaleID,
+-- C2 Amount; direct bill commission receivable), the MVR, Misc, DBill and OI slots go to their accounts
+-- and the rest to the party's control account (client: receivable, vendor: payable, company: direct bill
+-- commission receivable, employee: producer commission payable, else fee income); @UnapplyAmt is the
+-- credit it leaves the party. Refuses paying an item more than it owes, and a closed period.
+-- sACT_Receipt_Edit runs it with @ActARPaymentID set: that receipt is then written anew.
+CREATE PROCEDURE sACT_Receipt_Add
+    @EntityID int, @EmployeeID int, @CheckNo varchar(20), @TrnPartyID int, @TrnPartyType char(1), @TrnDt datetime, @ReceiptAmt money,
+    @UnapplyAmt money, @Bank_ActChartOfAcctID int, @Payer varchar(100), @ActPayTypeListID int, @AltAddress varchar(255),
+    @MVR_ActChartOfAcctID int, @MVRAmt money, @MVR_ActBranchID int, @MVR_ActDivisionID int, @MVR_ActDepartmentID int,
+    @Misc_ActChartOfAcctID int, @MiscAmt money, @Misc_ActBranchID int, @Misc_ActDivisionID int, @Misc_ActDepartmentID int,
+    @DBill_ActChartOfAcctID int, @DBillAmt money, @DBill_ActBranchID int, @DBill_ActDivisionID int, @DBill_ActDepartmentID int,
+    @OI_ActChartOfAcctID int, @OIAmt money, @OI_ActBranchID int, @OI_ActDivisionID int, @OI_ActDepartmentID int,
+    @Note varchar(255), @GridData1 text, @GridData2 text, @ActARPaymentID int OUTPUT
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @rc int, @GLID int, @OldID int, @OldGLID int, @Rest money
+    SELECT @OldID = ActARPaymentID, @OldGLID = ActGLTransactionID FROM ActARPayment WHERE ActARPaymentID = @ActARPaymentID AND EntityID = @EntityID
+    CREATE TABLE #Grid1 (RowNo int, C1 varchar(255), C2 varchar(255), C3 varchar(255), C4 varchar(255), C5 varchar(255), C6 varchar(255), C7 varchar(255), C8 varchar(255), C9 varchar(255), C10 varchar(255))
+    INSERT INTO #Grid1 EXEC sACT_GridRows @GridData1
+    CREATE TABLE #Grid2 (RowNo int, C1 varchar(255), C2 varchar(255), C3 varchar(255), C4 varchar(255), C5 varchar(255), C6 varchar(255), C7 varchar(255), C8 varchar(255), C9 varchar(255), C10 varchar(255))
+    INSERT INTO #Grid2 EXEC sACT_GridRows @GridData2
+    IF EXISTS (SELECT 1 FROM #Grid1 G LEFT JOIN ActAROpen O ON O.ActAROpenID = CAST(G.C1 AS int) AND O.EntityID = @EntityID
+               WHERE O.ActAROpenID IS NULL OR CAST(ISNULL(G.C2, '0') AS money) > dbo.fACT_AROpenBalance(O.ActAROpenID)
+                   + ISNULL((SELECT SUM(A.Amount) FROM ActARApply A WHERE A.ActAROpenID = O.ActAROpenID AND A.ActARPaymentID = @OldID), 0))
+    BEGIN
+        RAISERROR('An item the receipt pays is unknown or owes less than is paid on it.', 16, 1)
+        RETURN 1
+    END
+    CREATE TABLE #GL (ActChartOfAcctID int, Amount money, ActBranchID int, ActDivisionID int, ActDepartmentID int, Description varchar(255))
+    INSERT INTO #GL (ActChartOfAcctID, Amount) VALUES (dbo.fACT_DefaultAcct(@EntityID, 7), @ReceiptAmt)
+    INSERT INTO #GL (ActChartOfAcctID, Amount) SELECT dbo.fACT_DefaultAcct(@EntityID, 1), -ISNULL(SUM(CAST(C2 AS money)), 0) FROM #Grid1
+    INSERT INTO #GL (ActChartOfAcctID, Amount) SELECT dbo.fACT_DefaultAcct(@EntityID, 10), -ISNULL(SUM(CAST(C2 AS money)), 0) FROM #Grid2
+    INSERT INTO #GL VALUES (@MVR_ActChartOfAcctID, -@MVRAmt, @MVR_ActBranchID, @MVR_ActDivisionID, @MVR_ActDepartmentID, 'MVR')
+    INSERT INTO #GL VALUES (@Misc_ActChartOfAcctID, -@MiscAmt, @Misc_ActBranchID, @Misc_ActDivisionID, @Misc_ActDepartmentID, 'Miscellaneous')
+    INSERT INTO #GL VALUES (@DBill_ActChartOfAcctID, -@DBillAmt, @DBill_ActBranchID, @DBill_ActDivisionID, @DBill_ActDepartmentID, 'Direct bill')
+    INSERT INTO #GL VALUES (@OI_ActChartOfAcctID, -@OIAmt, @OI_ActBranchID, @OI_ActDivisionID, @OI_ActDepartmentID, 'Other')
+    SELECT @Rest = -SUM(ISNULL(Amount, 0)) FROM #GL
+    INSERT INTO #GL (ActChartOfAcctID, Amount) VALUES (dbo.fACT_DefaultAcct(@EntityID,
+        CASE @TrnPartyType WHEN 'C' THEN 1 WHEN 'V' THEN 2 WHEN 'I' THEN 10 WHEN 'E' THEN 5 ELSE 11 END), @Rest)
+    EXEC @rc = sACT_GL_Write @EntityID, 'RC', @TrnDt, @Payer, @CheckNo, @EmployeeID, 0, @GLID OUTPUT
+    IF @rc <> 0 RETURN 1
+    IF @OldID IS NULL
+    BEGIN
+        INSERT INTO ActARPayment (EntityID, TrnPartyType, TrnDt, ReceiptAmt, EnteredDt) VALUES (@EntityID, @TrnPartyType, @TrnDt, 0, GETDATE())
+        SET @ActARPaymentID = SCOPE_IDENTITY()
+    END
+    ELSE
+    BEGIN
+        EXEC sACT_GL_Delete @EntityID, @OldGLID
+        DELETE FROM ActARApply WHERE ActARPaymentID = @OldID
+    END
+    UPDATE ActARPayment SET TrnPartyID = NULLIF(@TrnPartyID, 0), TrnPartyType = @TrnPartyType, CheckNo = @CheckNo, TrnDt = @TrnDt,
+        ReceiptAmt = @ReceiptAmt, UnapplyAmt = ISNULL(@UnapplyAmt, 0), Bank_ActChartOfAcctID = NULLIF(@Bank_ActChartOfAcctID, 0), Payer = @Payer,
+        ActPayTypeListID = NULLIF(@ActPayTypeListID, 0), AltAddress = @AltAddress,
+        MVR_ActChartOfAcctID = NULLIF(@MVR_ActChartOfAcctID, 0), MVRAmt = @MVRAmt, MVR_ActBranchID = NULLIF(@MVR_ActBranchID, 0),
+        MVR_ActDivisionID = NULLIF(@MVR_ActDivisionID, 0), MVR_ActDepartmentID = NULLIF(@MVR_ActDepartmentID, 0),
+        Misc_ActChartOfAcctID = NULLIF(@Misc_ActChartOfAcctID, 0), MiscAmt = @MiscAmt, Misc_ActBranchID = NULLIF(@Misc_ActBranchID, 0),
+        Misc_ActDivisionID = NULLIF(@Misc_ActDivisionID, 0), Misc_ActDepartmentID = NULLIF(@Misc_ActDepartmentID, 0),
+        DBill_ActChartOfAcctID = NULLIF(@DBill_ActChartOfAcctID, 0), DBillAmt = @DBillAmt, DBill_ActBranchID = NULLIF(@DBill_ActBranchID, 0),
+        DBill_ActDivisionID = NULLIF(@DBill_ActDivisionID, 0), DBill_ActDepartmentID = NULLIF(@DBill_ActDepartmentID, 0),
+        OI_ActChartOfAcctID = NULLIF(@OI_ActChartOfAcctID, 0), OIAmt = @OIAmt, OI_ActBranchID = NULLIF(@OI_ActBranchID, 0),
+        OI_ActDivisionID = NULLIF(@OI_ActDivisionID, 0), OI_ActDepartmentID = NULLIF(@OI_ActDepartmentID, 0),
+        Note = @Note, ActGLTransactionID = @GLID, EmployeeID = @EmployeeID
+    WHERE ActARPaymentID = @ActARPaymentID
+    INSERT INTO ActARApply (EntityID, ActAROpenID, ActARPaymentID, Amount, ApplyDt)
+    SELECT @EntityID, CAST(C1 AS int), @ActARPaymentID, CAST(C2 AS money), @TrnDt FROM #Grid1 WHERE CAST(ISNULL(C2, '0') AS money) <> 0
+END
+GO
+
+-- Edits a receipt with the fields and grids of sACT_Receipt_Add, posting it anew. Refuses a receipt that is
+-- deposited or fixed (see fACT_ReceiptFixed), and one in a closed period.
+CREATE PROCEDURE sACT_Receipt_Edit
+    @EntityID int, @EmployeeID int, @CheckNo varchar(20), @TrnPartyID int, @TrnPartyType char(1), @TrnDt datetime, @ReceiptAmt money,
+    @UnapplyAmt money, @Bank_ActChartOfAcctID int, @Payer varchar(100), @ActPayTypeListID int, @AltAddress varchar(255),
+    @MVR_ActChartOfAcctID int, @MVRAmt money, @MVR_ActBranchID int, @MVR_ActDivisionID int, @MVR_ActDepartmentID int,
+    @Misc_ActChartOfAcctID int, @MiscAmt money, @Misc_ActBranchID int, @Misc_ActDivisionID int, @Misc_ActDepartmentID int,
+    @DBill_ActChartOfAcctID int, @DBillAmt money, @DBill_ActBranchID int, @DBill_ActDivisionID int, @DBill_ActDepartmentID int,
+    @OI_ActChartOfAcctID int, @OIAmt money, @OI_ActBranchID int, @OI_ActDivisionID int, @OI_ActDepartmentID int,
+    @Note varchar(255), @GridData1 text, @GridData2 text, @ActARPaymentID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @rc int, @ID int, @Dt datetime
+    SELECT @ID = ActARPaymentID, @Dt = TrnDt FROM ActARPayment
+    WHERE ActARPaymentID = @ActARPaymentID AND EntityID = @EntityID AND ActBankTransactionID IS NULL AND dbo.fACT_ReceiptFixed(ActARPaymentID) = 0
+    IF @ID IS NULL OR dbo.fACT_IsClosedDate(@EntityID, @Dt) = 1
+    BEGIN
+        RAISERROR('Receipt %d cannot be changed: it is deposited, returned, posted with another document, its credit has been moved, or it is in a closed period.', 16, 1, @ActARPaymentID)
+        RETURN 1
+    END
+    EXEC @rc = sACT_Receipt_Add @EntityID, @EmployeeID, @CheckNo, @TrnPartyID, @TrnPartyType, @TrnDt, @ReceiptAmt, @UnapplyAmt, @Bank_ActChartOfAcctID,
+        @Payer, @ActPayTypeListID, @AltAddress, @MVR_ActChartOfAcctID, @MVRAmt, @MVR_ActBranchID, @MVR_ActDivisionID, @MVR_ActDepartmentID,
+        @Misc_ActChartOfAcctID, @MiscAmt, @Misc_ActBranchID, @Misc_ActDivisionID, @Misc_ActDepartmentID, @DBill_ActChartOfAcctID, @DBillAmt,
+        @DBill_ActBranchID, @DBill_ActDivisionID, @DBill_ActDepartmentID, @OI_ActChartOfAcctID, @OIAmt, @OI_ActBranchID, @OI_ActDivisionID,
+        @OI_ActDepartmentID, @Note, @GridData1, @GridData2, @ID OUTPUT
+    RETURN @rc
+END
+GO
+
+-- Deletes a receipt with what it paid and its posting. Refuses a receipt that is deposited or fixed, and
+-- one in a closed period.
+CREATE PROCEDURE sACT_Receipt_Del
+    @EntityID int, @ActARPaymentID int, @EmployeeID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @rc int, @ID int, @GLID int
+    SELECT @ID = ActARPaymentID, @GLID = ActGLTransactionID FROM ActARPayment
+    WHERE ActARPaymentID = @ActARPaymentID AND EntityID = @EntityID AND ActBankTransactionID IS NULL AND dbo.fACT_ReceiptFixed(ActARPaymentID) = 0
+    IF @ID IS NULL
+    BEGIN
+        RAISERROR('Receipt %d cannot be deleted: it is deposited, returned, posted with another document or its credit has been moved.', 16, 1, @ActARPaymentID)
+        RETURN 1
+    END
+    EXEC @rc = sACT_GL_Delete @EntityID, @GLID
+    IF @rc <> 0 RETURN 1
+    DELETE FROM ActARApply WHERE ActARPaymentID = @ID
+    DELETE FROM ActARPayment WHERE ActARPaymentID = @ID
+END
+GO
+
+-- Returns a receipt NSF on @NSFDt: its posting is reversed (taken from the bank it was deposited in, with a
+-- bank transaction 'NS', else from the undeposited funds), what it paid is owed again and @Note is kept.
+-- Refuses a receipt that is fixed (returned already ...), and a date in a closed period.
+CREATE PROCEDURE sACT_Receipt_NSF
+    @EntityID int, @ActARPaymentID int, @EmployeeID int, @Note varchar(255), @NSFDt datetime
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @rc int, @GLID int, @OldGLID int, @Bank int, @Amount money, @CheckNo varchar(20)
+    SELECT @OldGLID = R.ActGLTransactionID, @Bank = B.Bank_ActChartOfAcctID, @Amount = R.ReceiptAmt, @CheckNo = R.CheckNo
+    FROM ActARPayment R LEFT JOIN ActBankTransaction B ON B.ActBankTransactionID = R.ActBankTransactionID
+    WHERE R.ActARPaymentID = @ActARPaymentID AND R.EntityID = @EntityID AND dbo.fACT_ReceiptFixed(R.ActARPaymentID) = 0
+    IF @OldGLID IS NULL
+    BEGIN
+        RAISERROR('Receipt %d cannot be returned: it is not a posted receipt, it has been returned already or its credit has been moved.', 16, 1, @ActARPaymentID)
+        RETURN 1
+    END
+    EXEC @rc = sACT_GL_Reverse @EntityID, @OldGLID, @NSFDt, @EmployeeID, @GLID OUTPUT
+    IF @rc <> 0 RETURN 1
+    IF @Bank IS NOT NULL
+    BEGIN
+        UPDATE ActGLDetail SET ActChartOfAcctID = @Bank WHERE ActGLTransactionID = @GLID AND ActChartOfAcctID = dbo.fACT_DefaultAcct(@EntityID, 7)
+        INSERT INTO ActBankTransaction (EntityID, Bank_ActChartOfAcctID, TrnTypeRef, TrnDt, RefNo, Description, Amount, ActGLTransactionID, EmployeeID)
+        VALUES (@EntityID, @Bank, 'NS', @NSFDt, @CheckNo, 'NSF: ' + ISNULL(@Note, ''), -@Amount, @GLID, @EmployeeID)
+    END
+    DELETE FROM ActARApply WHERE ActARPaymentID = @ActARPaymentID
+    UPDATE ActARPayment SET NSFInd = 1, NSFDt = @NSFDt, UnapplyAmt = 0, Note = ISNULL(NULLIF(@Note, ''), Note) WHERE ActARPaymentID = @ActARPaymentID
+END
+GO
+
+-- ----- Lists and screens (CAccounting.13 … .16) -----
+
+-- The checks of a bank account (0: of all) dated between two dates, with @OnlyChecksNeedingPrintedInd only
+-- those still to print; each with its payee and whether void or reconciled.
+CREATE PROCEDURE sACT_frmCheckList_SelIssdChkList
+    @EntityID int, @Bank_ActChartOfAcctID int, @OnlyChecksNeedingPrintedInd bit, @StartDt datetime, @EndDt datetime
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT C.ActAPPaymentID, C.Bank_ActChartOfAcctID, C.CheckNo, C.TrnDt, C.TrnPartyType, C.TrnPartyID,
+        ISNULL(NULLIF(C.Payee, ''), dbo.fACT_PartyName(C.TrnPartyType, C.TrnPartyID)) AS Payee, C.CheckAmt, C.Memo, C.PrintedInd, C.VoidInd,
+        CAST(dbo.fACT_Reconciled(C.ActBankTransactionID) AS bit) AS ReconciledInd
+    FROM ActAPPayment C
+    WHERE C.EntityID = @EntityID AND @Bank_ActChartOfAcctID IN (0, C.Bank_ActChartOfAcctID) AND C.TrnDt >= @StartDt AND C.TrnDt < DATEADD(day, 1, @EndDt)
+        AND (@OnlyChecksNeedingPrintedInd = 0 OR (C.PrintedInd = 0 AND C.VoidInd = 0))
+    ORDER BY C.TrnDt, C.ActAPPaymentID
+END
+GO
+
+-- The receipts for a bank account (0: any) dated between two dates, with @OnlyNeedingDepositedInd only
+-- those not yet deposited; returned (NSF) receipts are shown only without it.
+CREATE PROCEDURE sACT_frmReceiptList_SelReceiptList
+    @EntityID int, @BankAcctID int, @OnlyNeedingDepositedInd bit, @StartDt datetime, @EndDt datetime
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT R.ActARPaymentID, R.TrnPartyType, R.TrnPartyID, ISNULL(NULLIF(R.Payer, ''), dbo.fACT_PartyName(R.TrnPartyType, R.TrnPartyID)) AS Payer,
+        R.CheckNo, R.TrnDt, R.ReceiptAmt, R.UnapplyAmt, R.Bank_ActChartOfAcctID, R.ActBankTransactionID, R.NSFInd
+    FROM ActARPayment R
+    WHERE R.EntityID = @EntityID AND (@BankAcctID = 0 OR R.Bank_ActChartOfAcctID = @BankAcctID) AND R.TrnDt >= @StartDt AND R.TrnDt < DATEADD(day, 1, @EndDt)
+        AND (@OnlyNeedingDepositedInd = 0 OR (R.ActBankTransactionID IS NULL AND R.NSFInd = 0))
+    ORDER BY R.TrnDt, R.ActARPaymentID
+END
+GO
+
+-- The miscellaneous (no party, 'M') checks dated between two dates.
+CREATE PROCEDURE sACT_frmMisc_SelMiscChecks
+    @EntityID int, @StartDt datetime, @EndDt datetime
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT ActAPPaymentID, Bank_ActChartOfAcctID, CheckNo, TrnDt, Payee, CheckAmt, Memo, PrintedInd, VoidInd FROM ActAPPayment
+    WHERE EntityID = @EntityID AND TrnPartyType = 'M' AND TrnDt >= @StartDt AND TrnDt < DATEADD(day, 1, @EndDt)
+    ORDER BY TrnDt, ActAPPaymentID
+END
+GO
+
+-- The miscellaneous ('M') receipts dated between two dates.
+CREATE PROCEDURE sACT_frmMisc_SelMiscReceipts
+    @EntityID int, @StartDt datetime, @EndDt datetime
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT ActARPaymentID, Payer, CheckNo, TrnDt, ReceiptAmt, Note, ActBankTransactionID, NSFInd FROM ActARPayment
+    WHERE EntityID = @EntityID AND TrnPartyType = 'M' AND TrnDt >= @StartDt AND TrnDt < DATEADD(day, 1, @EndDt)
+    ORDER BY TrnDt, ActARPaymentID
+END
+GO
+
+-- An employee's (payroll) checks dated between two dates.
+CREATE PROCEDURE sACT_frmEmployee_SelEmployeeChecks
+    @EntityID int, @EmployeeID int, @StartDt datetime, @EndDt datetime
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT ActAPPaymentID, Bank_ActChartOfAcctID, CheckNo, TrnDt, CheckAmt, Memo, PrintedInd, VoidInd FROM ActAPPayment
+    WHERE EntityID = @EntityID AND TrnPartyType = 'E' AND TrnPartyID = @EmployeeID AND TrnDt >= @StartDt AND TrnDt < DATEADD(day, 1, @EndDt)
+    ORDER BY TrnDt, ActAPPaymentID
+END
+GO
+
+-- The receipts of a deposit.
+CREATE PROCEDURE sACT_frmGridView_SelDepDetails
+    @EntityID int, @ActBankTransactionID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT R.ActARPaymentID, R.TrnDt, R.CheckNo, ISNULL(NULLIF(R.Payer, ''), dbo.fACT_PartyName(R.TrnPartyType, R.TrnPartyID)) AS Payer, R.ReceiptAmt, R.NSFInd
+    FROM ActARPayment R WHERE R.EntityID = @EntityID AND R.ActBankTransactionID = @ActBankTransactionID
+    ORDER BY R.ActARPaymentID
+END
+GO
+
+-- A client's policies (its hopper account): each with its latest version, line of business, company and
+-- what is still owed on it.
+CREATE PROCEDURE sACT_frmClient_LoadClientPolicies
+    @EntityID int, @ClientID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT P.PolicyID, (SELECT MAX(T.PolTrackingID) FROM PolTracking T WHERE T.PolicyID = P.PolicyID) AS PolTrackingID, P.PolicyNo, L.LOBCd,
+        C.FullName AS CompanyName, P.EffDt, P.ExpDt, P.Premium, P.StatusCode,
+        CAST(ISNULL((SELECT SUM(dbo.fACT_AROpenBalance(O.ActAROpenID)) FROM ActAROpen O JOIN PolTracking T ON T.PolTrackingID = O.PolTrackingID
+            WHERE T.PolicyID = P.PolicyID AND O.EntityID = @EntityID), 0) AS money) AS Balance
+    FROM Policy P LEFT JOIN PolLOB L ON L.PolLOBID = P.PolLOBID
+    LEFT JOIN CompanyNAIC N ON N.CompanyNAICID = P.CompanyNAICID LEFT JOIN vACT_Profile C ON C.ProfileID = N.ProfileID
+    WHERE P.Client_ProfileID = @ClientID
+    ORDER BY P.PolicyNo
+END
+GO
+
+-- The choices of the client ledger's filters: the kinds of entries the entity's ledgers hold (Filter
+-- 'Type': the open items' TypeRef, 'RC' receipts) and the statuses of its clients' policies ('PolicyStatus').
+CREATE PROCEDURE sACT_frmClient_LoadLedgerFilters
+    @EntityID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT DISTINCT 'Type' AS Filter, TypeRef AS Code FROM ActAROpen WHERE EntityID = @EntityID
+    UNION SELECT 'Type', 'RC' FROM ActARPayment WHERE EntityID = @EntityID AND TrnPartyType = 'C'
+    UNION SELECT 'PolicyStatus', P.StatusCode FROM Policy P WHERE P.StatusCode IS NOT NULL
+        AND P.Client_ProfileID IN (SELECT O.ClientID FROM ActAROpen O WHERE O.EntityID = @EntityID)
+    ORDER BY 1, 2
+END
+GO
+
+-- A client's ledger: its open items (charges, with what is still owed) and receipts (with their credit
+-- left), filtered by @Types (codes separated by commas, e.g. 'IN,RC'), @PolicyNo, @PolicyStatus and
+-- @DateRange ('yyyy-mm-dd,yyyy-mm-dd', either end may be empty); an empty filter takes all.
+CREATE PROCEDURE sACT_frmClient_LoadClientLedger
+    @EntityID int, @ClientID int, @Types varchar(20), @PolicyNo varchar(30), @PolicyStatus varchar(20), @DateRange varchar(50)
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @From datetime, @To datetime, @At int
+    SET @At = CHARINDEX(',', ISNULL(@DateRange, '') + ',')
+    SET @From = ISNULL(CONVERT(datetime, NULLIF(LTRIM(LEFT(ISNULL(@DateRange, ''), @At - 1)), '')), '1900-01-01')
+    SET @To = ISNULL(CONVERT(datetime, NULLIF(LTRIM(SUBSTRING(ISNULL(@DateRange, ''), @At + 1, 50)), '')), '9000-12-31')
+    SELECT L.TypeRef, L.ID, L.TrnDt, L.Reference, L.Description, L.PolicyNo, L.PolicyStatus, L.Charge, L.Payment, L.Balance FROM (
+        SELECT O.TypeRef, O.ActAROpenID AS ID, O.TrnDt, O.InvNo AS Reference, O.Description, P.PolicyNo, P.StatusCode AS PolicyStatus,
+            O.Amount AS Charge, CAST(0 AS money) AS Payment, CAST(dbo.fACT_AROpenBalance(O.ActAROpenID) AS money) AS Balance
+        FROM ActAROpen O LEFT JOIN PolTracking T ON T.PolTrackingID = O.PolTrackingID LEFT JOIN Policy P ON P.PolicyID = T.PolicyID
+        WHERE O.EntityID = @EntityID AND O.ClientID = @ClientID
+        UNION ALL
+        SELECT 'RC', R.ActARPaymentID, R.TrnDt, R.CheckNo, R.Note, NULL, NULL, 0, R.ReceiptAmt, -R.UnapplyAmt
+        FROM ActARPayment R WHERE R.EntityID = @EntityID AND R.TrnPartyType = 'C' AND R.TrnPartyID = @ClientID AND R.NSFInd = 0) L
+    WHERE (ISNULL(@Types, '') = '' OR CHARINDEX(',' + L.TypeRef + ',', ',' + REPLACE(@Types, ' ', '') + ',') > 0)
+        AND (ISNULL(@PolicyNo, '') = '' OR L.PolicyNo = @PolicyNo) AND (ISNULL(@PolicyStatus, '') = '' OR L.PolicyStatus = @PolicyStatus)
+        AND L.TrnDt >= @From AND L.TrnDt < DATEADD(day, 1, @To)
+    ORDER BY L.TrnDt, L.ID
+END
+GO
+
+-- What a client owes as of a date: its items dated by then, less what was paid on them by then and the
+-- credit its receipts of then leave.
+CREATE PROCEDURE sACT_GetClientBalance
+    @EntityID int, @ClientID int, @CurrentSystemDt datetime, @Balance money OUTPUT
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @To datetime
+    SET @To = DATEADD(day, 1, @CurrentSystemDt)
+    SET @Balance = ISNULL((SELECT SUM(Amount) FROM ActAROpen WHERE EntityID = @EntityID AND ClientID = @ClientID AND TrnDt < @To), 0)
+        - ISNULL((SELECT SUM(A.Amount) FROM ActARApply A JOIN ActAROpen O ON O.ActAROpenID = A.ActAROpenID
+            WHERE O.EntityID = @EntityID AND O.ClientID = @ClientID AND O.TrnDt < @To AND A.ApplyDt < @To), 0)
+        - ISNULL((SELECT SUM(UnapplyAmt) FROM ActARPayment WHERE EntityID = @EntityID AND TrnPartyType = 'C' AND TrnPartyID = @ClientID
+            AND NSFInd = 0 AND TrnDt < @To), 0)
+END
+GO
+
+-- A client for the accounting screens: its name, address, producer, CSR, terms and balance.
+CREATE PROCEDURE sACT_GetClientInformation
+    @EntityID int, @ClientID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @Balance money, @Today datetime
+    SET @Today = GETDATE()
+    EXEC sACT_GetClientBalance @EntityID, @ClientID, @Today, @Balance OUTPUT
+    SELECT P.ProfileID AS ClientID, P.Code, P.FullName AS ClientName, A.Addr1, A.Addr2, A.City, A.State, A.ZipCode, C.AccountNo,
+        C.Prod_EmployeeID AS ProducerID, E.FullName AS ProducerName, C.CSR_EmployeeID, C.ActPayTermsListID, C.ActInvMessageListID, @Balance AS Balance
+    FROM vACT_Profile P LEFT JOIN vACT_ProfileAddress A ON A.ProfileID = P.ProfileID LEFT JOIN Client C ON C.ProfileID = P.ProfileID
+    LEFT JOIN vSYS_Employee E ON E.EmployeeID = C.Prod_EmployeeID
+    WHERE P.ProfileID = @ClientID
+END
+GO
+
+-- A client's open item with what is still owed on it.
+CREATE PROCEDURE sACT_GetAROpenRecord
+    @EntityID int, @ActAROpenID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT ActAROpenID, ClientID, TypeRef, ActARSaleID, InvNo, TrnDt, DueDt, Amount, CAST(dbo.fACT_AROpenBalance(ActAROpenID) AS money) AS Balance,
+        Description, PolTrackingID, ActGLTransactionID
+    FROM ActAROpen WHERE ActAROpenID = @ActAROpenID AND EntityID = @EntityID
+END
+GO
+
+-- A receipt as stored.
+CREATE PROCEDURE sACT_GetARPaymentRecord
+    @EntityID int, @ActARPaymentID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT * FROM ActARPayment WHERE ActARPaymentID = @ActARPaymentID AND EntityID = @EntityID
+END
+GO
+
+-- A receipt with its party, pay type and deposit, and how much of it was applied.
+CREATE PROCEDURE sACT_frmReceipt_SelReceiptInfo
+    @EntityID int, @ActARPaymentID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT R.ActARPaymentID, R.TrnPartyType, R.TrnPartyID, dbo.fACT_PartyName(R.TrnPartyType, R.TrnPartyID) AS PartyName, R.CheckNo, R.TrnDt,
+        R.ReceiptAmt, R.UnapplyAmt, CAST(ISNULL((SELECT SUM(A.Amount) FROM ActARApply A WHERE A.ActARPaymentID = R.ActARPaymentID), 0) AS money) AS AppliedAmt,
+        R.Bank_ActChartOfAcctID, R.Payer, T.Description AS PayType, R.Note, R.ActBankTransactionID, B.TrnDt AS DepositDt, R.NSFInd, R.NSFDt, R.ActGLTransactionID
+    FROM ActARPayment R LEFT JOIN ActPayTypeList T ON T.ActPayTypeListID = R.ActPayTypeListID
+    LEFT JOIN ActBankTransaction B ON B.ActBankTransactionID = R.ActBankTransactionID
+    WHERE R.ActARPaymentID = @ActARPaymentID AND R.EntityID = @EntityID
+END
+GO
+
+-- A check with its payee, bank account and whether it is reconciled.
+CREATE PROCEDURE sACT_frmCheck_SelCheckInfo
+    @EntityID int, @ActAPPaymentID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT C.ActAPPaymentID, C.CheckNo, C.TrnPartyType, C.TrnPartyID, ISNULL(NULLIF(C.Payee, ''), dbo.fACT_PartyName(C.TrnPartyType, C.TrnPartyID)) AS Payee,
+        C.TrnDt, C.CheckAmt, C.Bank_ActChartOfAcctID, A.AcctName AS BankAcctName, C.Memo, C.Note, C.AltAddress, C.BillMethodRef, C.PrintedInd,
+        C.VoidInd, C.VoidDt, C.ActGLTransactionID, CAST(dbo.fACT_Reconciled(C.ActBankTransactionID) AS bit) AS ReconciledInd
+    FROM ActAPPayment C LEFT JOIN ActChartOfAcct A ON A.ActChartOfAcctID = C.Bank_ActChartOfAcctID
+    WHERE C.ActAPPaymentID = @ActAPPaymentID AND C.EntityID = @EntityID
+END
+GO
+
+-- Invoices with their clients and balances: with @PrintInd only those not printed, with @BalanceInd only
+-- those still owed on.
+CREATE PROCEDURE sACT_frmGridView_SelInvoices
+    @EntityID int, @PrintInd bit, @BalanceInd bit
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT S.ActARSaleID, O.ActAROpenID, S.InvNo, S.TrnDt, S.DueDt, S.ClientID, C.FullName AS ClientName, S.Amount,
+        CAST(dbo.fACT_AROpenBalance(O.ActAROpenID) AS money) AS Balance, S.PrintedInd
+    FROM ActARSale S LEFT JOIN ActAROpen O ON O.ActARSaleID = S.ActARSaleID LEFT JOIN vACT_Profile C ON C.ProfileID = S.ClientID
+    WHERE S.EntityID = @EntityID AND S.InvTypeRef = 'IN' AND (@PrintInd = 0 OR S.PrintedInd = 0)
+        AND (@BalanceInd = 0 OR dbo.fACT_AROpenBalance(O.ActAROpenID) <> 0)
+    ORDER BY S.TrnDt, S.ActARSaleID
+END
+GO
+
+-- The vendor bills still owed on: all, or (without @AllOutstandingInd) those due by @CurrentSystemDt.
+CREATE PROCEDURE sACT_frmGridView_SelOutstandingVendorPayables
+    @EntityID int, @AllOutstandingInd bit, @CurrentSystemDt datetime
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT O.ActAPOpenID, O.VendorID, V.FullName AS VendorName, O.InvNo, O.TrnDt, O.DueDt, O.Description, O.BillAmt,
+        CAST(dbo.fACT_APOpenBalance(O.ActAPOpenID) AS money) AS Balance
+    FROM ActAPOpen O LEFT JOIN vACT_Profile V ON V.ProfileID = O.VendorID
+    WHERE O.EntityID = @EntityID AND dbo.fACT_APOpenBalance(O.ActAPOpenID) <> 0
+        AND (@AllOutstandingInd = 1 OR O.DueDt < DATEADD(day, 1, @CurrentSystemDt))
+    ORDER BY O.DueDt, O.ActAPOpenID
+END
+GO
+
+-- The direct advances whose premium has not been paid to the company (no check was issued with them).
+CREATE PROCEDURE sACT_frmGridView_SelOutstandingDirectAdvancePayables
+    @EntityID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT S.ActARSaleID, S.TrnDt, S.ClientID, C.FullName AS ClientName, S.CompanyID, N.FullName AS CompanyName, S.InvDescription AS Description,
+        (SELECT D.Amount FROM ActARSaleDetail D WHERE D.ActARSaleDetailID = (SELECT MIN(D2.ActARSaleDetailID) FROM ActARSaleDetail D2
+            WHERE D2.ActARSaleID = S.ActARSaleID)) AS PremiumAmt
+    FROM ActARSale S LEFT JOIN vACT_Profile C ON C.ProfileID = S.ClientID LEFT JOIN vACT_Profile N ON N.ProfileID = S.CompanyID
+    WHERE S.EntityID = @EntityID AND S.InvTypeRef = 'DA'
+        AND NOT EXISTS (SELECT 1 FROM ActAPPayment K WHERE K.ActGLTransactionID = S.ActGLTransactionID AND K.VoidInd = 0)
+    ORDER BY S.TrnDt, S.ActARSaleID
+END
+GO
+
+-- The vendor screen: a vendor's bills ('BL', with what is still owed) and checks ('CK') dated between two
+-- dates; @Code 'BL' or 'CK' shows only those.
+CREATE PROCEDURE sACT_frmVendor_SelVenScreenInfo
+    @EntityID int, @VendorID int, @Code char(2), @StartDt datetime, @EndDt datetime
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT 'BL' AS Code, O.ActAPOpenID AS ID, O.TrnDt, O.InvNo AS Reference, O.Description, O.BillAmt AS Amount,
+        CAST(dbo.fACT_APOpenBalance(O.ActAPOpenID) AS money) AS Balance
+    FROM ActAPOpen O
+    WHERE O.EntityID = @EntityID AND O.VendorID = @VendorID AND ISNULL(@Code, '') <> 'CK' AND O.TrnDt >= @StartDt AND O.TrnDt < DATEADD(day, 1, @EndDt)
+    UNION ALL
+    SELECT 'CK', C.ActAPPaymentID, C.TrnDt, C.CheckNo, C.Memo, C.CheckAmt, NULL
+    FROM ActAPPayment C
+    WHERE C.EntityID = @EntityID AND C.TrnPartyType = 'V' AND C.TrnPartyID = @VendorID AND C.VoidInd = 0 AND ISNULL(@Code, '') <> 'BL'
+        AND C.TrnDt >= @StartDt AND C.TrnDt < DATEADD(day, 1, @EndDt)
+    ORDER BY 3, 1, 2
+END
+GO
+
+-- The bank screen: a bank account's transactions dated between two dates (@Code one kind, e.g. 'DP' or
+-- 'CK'; anything else all), each with whether a posted reconciliation cleared it.
+CREATE PROCEDURE sACT_frmBank_SelBankScreenInfo
+    @EntityID int, @Bank_ActChartOfAcctID int, @Code char(2), @StartDt datetime, @EndDt datetime
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT ActBankTransactionID, TrnTypeRef, TrnDt, RefNo, Description, Amount, VoidInd, CAST(dbo.fACT_Reconciled(ActBankTransactionID) AS bit) AS ReconciledInd
+    FROM ActBankTransaction
+    WHERE EntityID = @EntityID AND Bank_ActChartOfAcctID = @Bank_ActChartOfAcctID AND TrnDt >= @StartDt AND TrnDt < DATEADD(day, 1, @EndDt)
+        AND (TrnTypeRef = @Code OR ISNULL(@Code, '') NOT IN ('DP', 'CK', 'MD', 'MW', 'BT', 'JE', 'NS'))
+    ORDER BY TrnDt, ActBankTransactionID
+END
+GO
+
+-- A company's reconciliation: with @BilTypeRef 'DB' its direct bill entries (RecAmt: the commission its
+-- statement shows), else its agency bill invoice lines (RecAmt: what the agency owes for them). Shown are
+-- the outstanding ones dated up to @ShowToDt (all with @ShowAllInd), SavedInd the saved selection, and
+-- with @DisplayPostedInd also the posted ones between @StartDt and @EndDt.
+CREATE PROCEDURE sACT_frmRecon_SelCoReconciliation
+    @EntityID int, @CompanyID int, @BilTypeRef char(2), @DisplayPostedInd bit, @ShowToDt datetime, @ShowAllInd bit, @StartDt datetime, @EndDt datetime
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT 'DB' AS BillType, S.ActARSaleID AS ID, S.TrnDt, C.FullName AS ClientName, P.PolicyNo, S.Note AS Description, S.DBPremiumAmt AS Amount,
+        S.TotalCommAmt AS CommAmt, ISNULL(S.DBRecAmt, S.TotalCommAmt) AS RecAmt, S.DBRecSavedInd AS SavedInd, S.DBRecPostGrp AS PostGrp, S.DBRecPostDt AS PostDt
+    FROM ActARSale S LEFT JOIN vACT_Profile C ON C.ProfileID = S.ClientID
+    LEFT JOIN PolTracking T ON T.PolTrackingID = S.PolTrackingID LEFT JOIN Policy P ON P.PolicyID = T.PolicyID
+    WHERE S.EntityID = @EntityID AND S.InvTypeRef = 'DB' AND S.CompanyID = @CompanyID AND @BilTypeRef = 'DB'
+        AND ((S.DBRecPostGrp IS NULL AND (@ShowAllInd = 1 OR S.TrnDt < DATEADD(day, 1, @ShowToDt)))
+            OR (@DisplayPostedInd = 1 AND S.DBRecPostDt >= @StartDt AND S.DBRecPostDt < DATEADD(day, 1, @EndDt)))
+    UNION ALL
+    SELECT 'AB', D.ActARSaleDetailID, S.TrnDt, C.FullName, P.PolicyNo, D.Description, D.Amount, D.CommAmt, D.Amount - ISNULL(D.CommAmt, 0),
+        D.ACRecSavedInd, D.ACRecPostGrp, NULL
+    FROM ActARSaleDetail D JOIN ActARSale S ON S.ActARSaleID = D.ActARSaleID LEFT JOIN vACT_Profile C ON C.ProfileID = S.ClientID
+    LEFT JOIN PolTracking T ON T.PolTrackingID = D.PolTrackingID LEFT JOIN Policy P ON P.PolicyID = T.PolicyID
+    WHERE S.EntityID = @EntityID AND S.InvTypeRef = 'IN' AND D.CompanyID = @CompanyID AND ISNULL(@BilTypeRef, '') <> 'DB'
+        AND ((D.ACRecPostGrp IS NULL AND (@ShowAllInd = 1 OR S.TrnDt < DATEADD(day, 1, @ShowToDt)))
+            OR (@DisplayPostedInd = 1 AND D.ACRecPostGrp IS NOT NULL AND S.TrnDt >= @StartDt AND S.TrnDt < DATEADD(day, 1, @EndDt)))
+    ORDER BY 3, 2
+END
+GO
+
+-- A producer's reconciliation: the producer's commissions on direct bill entries (with @RecProdDB) and on
+-- invoices (with @RecProdAB): the outstanding ones (those dated between the dates, all with
+-- @DisplayAllOpenInd), SavedInd the saved selection, and with @DisplayPostedInd those posted between the dates.
+CREATE PROCEDURE sACT_frmRecon_SelProdReconciliation
+    @EntityID int, @ProducerID int, @DisplayPostedInd bit, @DisplayAllOpenInd int, @RecProdDB int, @RecProdAB int, @StartDt datetime, @EndDt datetime
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT M.ActProducerCommID, M.ActARSaleID, S.InvTypeRef, S.InvNo, S.TrnDt, C.FullName AS ClientName, M.Amount, M.RecSavedInd AS SavedInd,
+        M.PostGrp, M.PostDt
+    FROM ActProducerComm M JOIN ActARSale S ON S.ActARSaleID = M.ActARSaleID LEFT JOIN vACT_Profile C ON C.ProfileID = S.ClientID
+    WHERE M.EntityID = @EntityID AND M.ProducerID = @ProducerID AND ((S.InvTypeRef = 'DB' AND @RecProdDB <> 0) OR (S.InvTypeRef <> 'DB' AND @RecProdAB <> 0))
+        AND ((M.PostGrp IS NULL AND (@DisplayAllOpenInd <> 0 OR (S.TrnDt >= @StartDt AND S.TrnDt < DATEADD(day, 1, @EndDt))))
+            OR (@DisplayPostedInd = 1 AND M.PostGrp IS NOT NULL AND M.PostDt >= @StartDt AND M.PostDt < DATEADD(day, 1, @EndDt)))
+    ORDER BY S.TrnDt, M.ActProducerCommID
+END
+GO
+
+-- Copies a producer's commission defaults to the employees of a list (IDs separated by commas), replacing theirs.
+CREATE PROCEDURE sACT_CopyEmployeeCommissions
+    @EntityID int, @FromEmployeeID int, @ToEmployeeIDList varchar(1000)
+AS
+BEGIN
+    SET NOCOUNT ON
+    DELETE FROM ActEmployeeCommDefault WHERE EntityID = @EntityID AND EmployeeID <> @FromEmployeeID AND dbo.fACT_InList(EmployeeID, @ToEmployeeIDList) = 1
+    INSERT INTO ActEmployeeCommDefault (EntityID, EmployeeID, CompanyID, ActTransactionListID, PolLOBID, TermType, CommPct)
+    SELECT @EntityID, E.EmployeeID, D.CompanyID, D.ActTransactionListID, D.PolLOBID, D.TermType, D.CommPct
+    FROM ActEmployeeCommDefault D CROSS JOIN Employee E
+    WHERE D.EntityID = @EntityID AND D.EmployeeID = @FromEmployeeID AND E.EmployeeID <> @FromEmployeeID AND dbo.fACT_InList(E.EmployeeID, @ToEmployeeIDList) = 1
+END
+GO
+
+-- Copies an employee's check template with its withholdings to each employee of a list (IDs separated by commas).
+CREATE PROCEDURE sACT_CopyEmployeeCheckWithholdings
+    @EntityID int, @FromActAEListID int, @ToEmployeeIDList varchar(1000)
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @Last int
+    SELECT @Last = ISNULL(MAX(ActAEListID), 0) FROM ActAEList
+    INSERT INTO ActAEList (EntityID, AETypeRef, Description, EmployeeID)
+    SELECT @EntityID, 'WH', L.Description, E.EmployeeID FROM ActAEList L CROSS JOIN Employee E
+    WHERE L.ActAEListID = @FromActAEListID AND L.EntityID = @EntityID AND E.EmployeeID <> L.EmployeeID AND dbo.fACT_InList(E.EmployeeID, @ToEmployeeIDList) = 1
+    INSERT INTO ActAEDetail (ActAEListID, ActChartOfAcctID, Amount, Pct, PromptInd, ActBranchID, ActDivisionID, ActDepartmentID, Description)
+    SELECT L.ActAEListID, D.ActChartOfAcctID, D.Amount, D.Pct, D.PromptInd, D.ActBranchID, D.ActDivisionID, D.ActDepartmentID, D.Description
+    FROM ActAEList L CROSS JOIN ActAEDetail D WHERE L.ActAEListID > @Last AND L.EntityID = @EntityID AND D.ActAEListID = @FromActAEListID
+END
+GO
+
+-- Copies a company's commission defaults to the companies of a list (IDs separated by commas), replacing theirs.
+CREATE PROCEDURE sACT_CopyCompanyCommissions
+    @EntityID int, @FromCompanyID int, @ToCompanyIDList varchar(4000)
+AS
+BEGIN
+    SET NOCOUNT ON
+    DELETE FROM ActCompanyCommDefault WHERE EntityID = @EntityID AND CompanyID <> @FromCompanyID AND dbo.fACT_InList(CompanyID, @ToCompanyIDList) = 1
+    INSERT INTO ActCompanyCommDefault (EntityID, CompanyID, ActTransactionListID, ActTrnSubTypeListID, PolLOBID, BillType, CompanyProduct, CommPct)
+    SELECT @EntityID, P.ProfileID, D.ActTransactionListID, D.ActTrnSubTypeListID, D.PolLOBID, D.BillType, D.CompanyProduct, D.CommPct
+    FROM ActCompanyCommDefault D CROSS JOIN Profile P
+    WHERE D.EntityID = @EntityID AND D.CompanyID = @FromCompanyID AND P.ProfileID <> @FromCompanyID AND dbo.fACT_InList(P.ProfileID, @ToCompanyIDList) = 1
+END
+GO
+
+-- Changes the due dates of the installment invoices of a policy version: grid C1 ActARSaleID, C2 DueDt.
+CREATE PROCEDURE sACT_Installment_Edit
+    @EntityID int, @PolTrackingID int, @GridData text, @EmployeeID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    CREATE TABLE #Grid (RowNo int, C1 varchar(255), C2 varchar(255), C3 varchar(255), C4 varchar(255), C5 varchar(255), C6 varchar(255), C7 varchar(255), C8 varchar(255), C9 varchar(255), C10 varchar(255))
+    INSERT INTO #Grid EXEC sACT_GridRows @GridData
+    DELETE FROM #Grid WHERE CAST(C1 AS int) NOT IN (SELECT S.ActARSaleID FROM ActARSale S JOIN ActARSaleDetail D ON D.ActARSaleID = S.ActARSaleID
+        WHERE S.EntityID = @EntityID AND D.PolTrackingID = @PolTrackingID)
+    UPDATE S SET DueDt = CONVERT(datetime, G.C2) FROM ActARSale S JOIN #Grid G ON CAST(G.C1 AS int) = S.ActARSaleID
+    UPDATE O SET DueDt = CONVERT(datetime, G.C2) FROM ActAROpen O JOIN #Grid G ON CAST(G.C1 AS int) = O.ActARSaleID
+END
+GO
+
+-- A policy version for a direct bill entry: client, company, line, premium and producer, and the
+-- company's direct bill commission percent.
+CREATE PROCEDURE sACT_frmCoDBEntry_SelPolicyInfo
+    @EntityID int, @PolTrackingID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT T.PolTrackingID, P.PolicyNo, P.Client_ProfileID AS ClientID, C.FullName AS ClientName, N.ProfileID AS CompanyID, K.FullName AS CompanyName,
+        P.PolLOBID, P.Premium, P.Prod_EmployeeID AS ProducerID, P.EffDt, P.ExpDt,
+        (SELECT MAX(D.CommPct) FROM ActCompanyCommDefault D WHERE D.EntityID = @EntityID AND D.CompanyID = N.ProfileID
+            AND ISNULL(D.PolLOBID, 0) IN (0, ISNULL(P.PolLOBID, 0)) AND ISNULL(D.BillType, '') IN ('', 'DB')) AS CommPct
+    FROM PolTracking T JOIN Policy P ON P.PolicyID = T.PolicyID LEFT JOIN vACT_Profile C ON C.ProfileID = P.Client_ProfileID
+    LEFT JOIN CompanyNAIC N ON N.CompanyNAICID = P.CompanyNAICID LEFT JOIN vACT_Profile K ON K.ProfileID = N.ProfileID
+    WHERE T.PolTrackingID = @PolTrackingID
+END
+GO
+
+-- A client's policies for a direct bill entry, each by its latest version, and the version @PolTrackingID.
+CREATE PROCEDURE sACT_UCDBEntry_LoadClientPolicies
+    @EntityID int, @ClientID int, @PolTrackingID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT T.PolTrackingID, P.PolicyID, P.PolicyNo, P.PolLOBID, N.ProfileID AS CompanyID, P.EffDt, P.ExpDt, P.Premium
+    FROM PolTracking T JOIN Policy P ON P.PolicyID = T.PolicyID LEFT JOIN CompanyNAIC N ON N.CompanyNAICID = P.CompanyNAICID
+    WHERE P.Client_ProfileID = @ClientID
+        AND (T.PolTrackingID = @PolTrackingID OR T.PolTrackingID = (SELECT MAX(T2.PolTrackingID) FROM PolTracking T2 WHERE T2.PolicyID = P.PolicyID))
+    ORDER BY P.PolicyNo
+END
+GO
+
+-- The invoice hopper: the versions of a client's policies that no invoice line names yet.
+CREATE PROCEDURE sACT_frmCLInv_LoadPolicyList
+    @EntityID int, @ClientID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT T.PolTrackingID, P.PolicyID, P.PolicyNo, T.TrnTS, T.TrnEffTS, P.Premium, N.ProfileID AS CompanyID
+    FROM PolTracking T JOIN Policy P ON P.PolicyID = T.PolicyID LEFT JOIN CompanyNAIC N ON N.CompanyNAICID = P.CompanyNAICID
+    WHERE P.Client_ProfileID = @ClientID AND NOT EXISTS (SELECT 1 FROM ActARSaleDetail D JOIN ActARSale S ON S.ActARSaleID = D.ActARSaleID
+        WHERE D.PolTrackingID = T.PolTrackingID AND S.EntityID = @EntityID)
+    ORDER BY P.PolicyNo, T.PolTrackingID
+END
+GO
+
+-- An employee's check templates.
+CREATE PROCEDURE sACT_frmCheck_SelEmpChkTemplates
+    @EntityID int, @ChkEmployeeID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT ActAEListID, Description FROM ActAEList WHERE EntityID = @EntityID AND AETypeRef = 'WH' AND EmployeeID = @ChkEmployeeID ORDER BY Description
+END
+GO
+
+-- A repeating bill with its bill and vendor.
+CREATE PROCEDURE sACT_frmVenRepeatBill_SelVenRepeatBill
+    @EntityID int, @ActRepeatingBillID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT R.ActRepeatingBillID, R.ActAPOpenID, O.VendorID, V.FullName AS VendorName, O.InvNo, O.Description, R.EntryDt, R.BillAmt, R.PayPlanID,
+        R.ActiveInd, R.EndDt, R.AutoPayInd, R.BankAcctID, R.PymtClassID, R.ChkMemo
+    FROM ActRepeatingBill R JOIN ActAPOpen O ON O.ActAPOpenID = R.ActAPOpenID LEFT JOIN vACT_Profile V ON V.ProfileID = O.VendorID
+    WHERE R.ActRepeatingBillID = @ActRepeatingBillID AND R.EntityID = @EntityID
+END
+GO
+
+-- A note payable with its vendor and accounts.
+CREATE PROCEDURE sACT_frmVenNotePybl_SelVenNotePybl
+    @EntityID int, @ActNotePayableID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT N.*, V.FullName AS VendorName, A.AcctName AS NCAssetAcctName, L.AcctName AS LTLiabilityAcctName
+    FROM ActNotePayable N LEFT JOIN vACT_Profile V ON V.ProfileID = N.VendorID
+    LEFT JOIN ActChartOfAcct A ON A.ActChartOfAcctID = N.NCAssetAcctID LEFT JOIN ActChartOfAcct L ON L.ActChartOfAcctID = N.LTLiabilityAcctID
+    WHERE N.ActNotePayableID = @ActNotePayableID AND N.EntityID = @EntityID
+END
+GO
+
+-- A client beginning balance with its client and what is still owed on it.
+CREATE PROCEDURE sACT_frmBegBalance_LoadBegBalance
+    @EntityID int, @ActAROpenID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT O.ActAROpenID, O.ClientID, C.FullName AS ClientName, O.InvNo, O.TrnDt, O.DueDt, O.Amount, O.Description, O.PolTrackingID,
+        CAST(dbo.fACT_AROpenBalance(O.ActAROpenID) AS money) AS Balance
+    FROM ActAROpen O LEFT JOIN vACT_Profile C ON C.ProfileID = O.ClientID
+    WHERE O.ActAROpenID = @ActAROpenID AND O.EntityID = @EntityID AND O.TypeRef = 'BB'
+END
+GO
+
+-- A client's open items a client journal entry can pay, each with what the receipt @FromID paid on it.
+CREATE PROCEDURE sACT_frmCLJE_LoadInvoicesWithBalances
+    @EntityID int, @FromID int, @ClientID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT O.ActAROpenID, O.TypeRef, O.InvNo, O.TrnDt, O.DueDt, O.Description, O.Amount, CAST(dbo.fACT_AROpenBalance(O.ActAROpenID) AS money) AS Balance,
+        CAST(ISNULL((SELECT SUM(A.Amount) FROM ActARApply A WHERE A.ActAROpenID = O.ActAROpenID AND A.ActARPaymentID = @FromID), 0) AS money) AS AppliedAmt
+    FROM ActAROpen O WHERE O.EntityID = @EntityID AND O.ClientID = @ClientID AND dbo.fACT_AROpenBalance(O.ActAROpenID) <> 0
+    ORDER BY O.DueDt, O.ActAROpenID
+END
+GO
+
+-- The MVR fee account and the miscellaneous expense account (system defaults 12 and 13).
+CREATE PROCEDURE sACT_SelMVRAcctInfo
+    @EntityID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT ActChartOfAcctID, AcctNo, AcctName FROM ActChartOfAcct WHERE ActChartOfAcctID = dbo.fACT_DefaultAcct(@EntityID, 12)
+END
+GO
+
+CREATE PROCEDURE sACT_SelMiscExpenseAcctInfo
+    @EntityID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT ActChartOfAcctID, AcctNo, AcctName FROM ActChartOfAcct WHERE ActChartOfAcctID = dbo.fACT_DefaultAcct(@EntityID, 13)
+END
+GO
+
+-- The finance charge settings (system defaults 21 … 24), the income account and the last month end charged.
+CREATE PROCEDURE sACT_frmFinChg_SelFinChgSettings
+    @EntityID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT dbo.fACT_DefaultAmt(@EntityID, 21) AS AnnualRate, dbo.fACT_DefaultAmt(@EntityID, 22) AS MinimumCharge,
+        CAST(dbo.fACT_DefaultAmt(@EntityID, 23) AS int) AS GraceDays, dbo.fACT_DefaultAmt(@EntityID, 24) AS LateCharge, A.ActChartOfAcctID, A.AcctNo,
+        A.AcctName, (SELECT MAX(TrnDt) FROM ActAROpen WHERE EntityID = @EntityID AND TypeRef = 'FC') AS LastFinChargeDt
+    FROM (SELECT 1 AS One) X LEFT JOIN ActChartOfAcct A ON A.ActChartOfAcctID = dbo.fACT_DefaultAcct(@EntityID, 8)
+END
+GO
+
+-- ----- Vendor allocations (CAccounting.21, .16) -----
+
+-- Saves a vendor's terms and account number and one of its expense allocations ('VA' list @ActAEListID,
+-- 0 adds one): grid C1 ActChartOfAcctID, C2 Pct, C3 ActBranchID, C4 ActDivisionID, C5 ActDepartmentID, C6 Description.
+CREATE PROCEDURE sACT_VendorAllocationDetails_Post
+    @EntityID int, @VendorID int, @ActPymtTermListID int, @AccountNo varchar(30), @ActAEListID int, @Description varchar(50), @GridData text
+AS
+BEGIN
+    SET NOCOUNT ON
+    CREATE TABLE #Grid (RowNo int, C1 varchar(255), C2 varchar(255), C3 varchar(255), C4 varchar(255), C5 varchar(255), C6 varchar(255), C7 varchar(255), C8 varchar(255), C9 varchar(255), C10 varchar(255))
+    INSERT INTO #Grid EXEC sACT_GridRows @GridData
+    DELETE FROM ActVendorSetup WHERE EntityID = @EntityID AND VendorID = @VendorID
+    INSERT INTO ActVendorSetup (EntityID, VendorID, ActPymtTermListID, AccountNo) VALUES (@EntityID, @VendorID, NULLIF(@ActPymtTermListID, 0), @AccountNo)
+    IF ISNULL(@ActAEListID, 0) = 0
+    BEGIN
+        INSERT INTO ActAEList (EntityID, AETypeRef, Description, VendorID) VALUES (@EntityID, 'VA', @Description, @VendorID)
+        SET @ActAEListID = SCOPE_IDENTITY()
+    END
+    ELSE
+        UPDATE ActAEList SET Description = @Description WHERE ActAEListID = @ActAEListID AND EntityID = @EntityID
+    DELETE FROM ActAEDetail WHERE ActAEListID = @ActAEListID
+    INSERT INTO ActAEDetail (ActAEListID, ActChartOfAcctID, Pct, ActBranchID, ActDivisionID, ActDepartmentID, Description)
+    SELECT @ActAEListID, CAST(C1 AS int), CAST(C2 AS money), CAST(C3 AS int), CAST(C4 AS int), CAST(C5 AS int), C6 FROM #Grid
+END
+GO
+
+-- Deletes a vendor's expense allocation.
+CREATE PROCEDURE sACT_VendorAllocationDetails_Del
+    @EntityID int, @ActAEListID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    DELETE FROM ActAEDetail WHERE ActAEListID IN (SELECT ActAEListID FROM ActAEList WHERE ActAEListID = @ActAEListID AND EntityID = @EntityID AND AETypeRef = 'VA')
+    DELETE FROM ActAEList WHERE ActAEListID = @ActAEListID AND EntityID = @EntityID AND AETypeRef = 'VA'
+END
+GO
+
+-- A vendor's expense allocations with their lines.
+CREATE PROCEDURE sACT_GetVendorBillingAllocations
+    @EntityID int, @VendorID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT L.ActAEListID, L.Description AS Allocation, D.ActChartOfAcctID, A.AcctNo, A.AcctName, D.Pct, D.ActBranchID, D.ActDivisionID,
+        D.ActDepartmentID, D.Description
+    FROM ActAEList L LEFT JOIN ActAEDetail D ON D.ActAEListID = L.ActAEListID LEFT JOIN ActChartOfAcct A ON A.ActChartOfAcctID = D.ActChartOfAcctID
+    WHERE L.EntityID = @EntityID AND L.VendorID = @VendorID AND L.AETypeRef = 'VA'
+    ORDER BY L.ActAEListID, D.ActAEDetailID
+END
+GO
+
+-- A new bill's expense lines from a vendor's allocation (@ActAEListID, or the vendor's first): each account
+-- with its share of @BillAmt.
+CREATE PROCEDURE sACT_frmVenBill_SelDefaultExpenseAccts
+    @EntityID int, @VendorID int, @ActAEListID int, @BillAmt money
+AS
+BEGIN
+    SET NOCOUNT ON
+    IF ISNULL(@ActAEListID, 0) = 0
+        SELECT @ActAEListID = MIN(ActAEListID) FROM ActAEList WHERE EntityID = @EntityID AND VendorID = @VendorID AND AETypeRef = 'VA'
+    SELECT D.ActChartOfAcctID, A.AcctNo, A.AcctName, D.Pct, CAST(ROUND(@BillAmt * ISNULL(D.Pct, 0) / 100, 2) AS money) AS Amount, D.ActBranchID,
+        D.ActDivisionID, D.ActDepartmentID, D.Description
+    FROM ActAEDetail D JOIN ActAEList L ON L.ActAEListID = D.ActAEListID LEFT JOIN ActChartOfAcct A ON A.ActChartOfAcctID = D.ActChartOfAcctID
+    WHERE L.ActAEListID = @ActAEListID AND L.EntityID = @EntityID AND L.VendorID = @VendorID
+    ORDER BY D.ActAEDetailID
+END
+GO
+
+-- ----- The ledger and balances (CAccounting.13, .15, .19, .21) -----
+
+-- The chart of accounts with each account's balance through @BalanceThruDt; inactive accounts only with
+-- @IncludeInactiveInd, accounts of no balance not with @HideZeroBalances.
+CREATE PROCEDURE sACT_frmTrn_LoadChartOfAcct
+    @EntityID int, @IncludeInactiveInd bit, @BalanceThruDt datetime, @HideZeroBalances bit
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT ActChartOfAcctID, AcctNo, AcctName, AssetTypeRef, BalTypeRef, ReportingGrp, ActiveInd, LockedInd,
+        CAST(dbo.fACT_AcctBalance(ActChartOfAcctID, @BalanceThruDt) AS money) AS Balance
+    FROM ActChartOfAcct
+    WHERE EntityID = @EntityID AND (@IncludeInactiveInd = 1 OR ActiveInd = 1) AND (@HideZeroBalances = 0 OR dbo.fACT_AcctBalance(ActChartOfAcctID, @BalanceThruDt) <> 0)
+    ORDER BY AcctNo
+END
+GO
+
+-- An account's postings dated between two dates, each with the account's balance after it.
+CREATE PROCEDURE sACT_frmCOATrn_SelCOATrx
+    @EntityID int, @ActChartOfAcctID int, @StartDt datetime, @EndDt datetime
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT T.ActGLTransactionID, T.TrnTypeRef, T.TrnDt, T.Reference, ISNULL(D.Description, T.Description) AS Description, D.Amount,
+        CAST(dbo.fACT_AcctBalance(@ActChartOfAcctID, DATEADD(day, -1, @StartDt)) + (SELECT SUM(D2.Amount) FROM ActGLDetail D2
+            JOIN ActGLTransaction T2 ON T2.ActGLTransactionID = D2.ActGLTransactionID WHERE D2.ActChartOfAcctID = @ActChartOfAcctID
+            AND T2.TrnDt >= @StartDt AND (T2.TrnDt < T.TrnDt OR (T2.TrnDt = T.TrnDt AND D2.ActGLDetailID <= D.ActGLDetailID))) AS money) AS Balance
+    FROM ActGLDetail D JOIN ActGLTransaction T ON T.ActGLTransactionID = D.ActGLTransactionID
+    WHERE D.ActChartOfAcctID = @ActChartOfAcctID AND T.EntityID = @EntityID AND T.TrnDt >= @StartDt AND T.TrnDt < DATEADD(day, 1, @EndDt)
+    ORDER BY T.TrnDt, D.ActGLDetailID
+END
+GO
+
+-- The general journal entries ('JE') dated between two dates, with their totals.
+CREATE PROCEDURE sACT_frmTrn_LoadGLTrx
+    @EntityID int, @StartDt datetime, @EndDt datetime
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT T.ActGLTransactionID, T.TrnDt, T.Reference, T.Description, T.ReversedInd, E.FullName AS EmployeeName,
+        CAST((SELECT SUM(D.Amount) FROM ActGLDetail D WHERE D.ActGLTransactionID = T.ActGLTransactionID AND D.Amount > 0) AS money) AS Amount
+    FROM ActGLTransaction T LEFT JOIN vSYS_Employee E ON E.EmployeeID = T.EmployeeID
+    WHERE T.EntityID = @EntityID AND T.TrnTypeRef = 'JE' AND T.TrnDt >= @StartDt AND T.TrnDt < DATEADD(day, 1, @EndDt)
+    ORDER BY T.TrnDt, T.ActGLTransactionID
+END
+GO
+
+-- The lines of the postings of the kinds @Types (TrnTypeRefs separated by commas; empty: all) dated
+-- between two dates.
+CREATE PROCEDURE sACT_frmTrn_LoadJournalEntries
+    @EntityID int, @Types varchar(1000), @StartDt datetime, @EndDt datetime
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT T.ActGLTransactionID, T.TrnTypeRef, T.TrnDt, T.Reference, T.Description, A.AcctNo, A.AcctName, D.Amount, D.Description AS LineDescription
+    FROM ActGLTransaction T JOIN ActGLDetail D ON D.ActGLTransactionID = T.ActGLTransactionID JOIN ActChartOfAcct A ON A.ActChartOfAcctID = D.ActChartOfAcctID
+    WHERE T.EntityID = @EntityID AND T.TrnDt >= @StartDt AND T.TrnDt < DATEADD(day, 1, @EndDt)
+        AND (ISNULL(@Types, '') = '' OR CHARINDEX(',' + T.TrnTypeRef + ',', ',' + REPLACE(@Types, ' ', '') + ',') > 0)
+    ORDER BY T.TrnDt, T.ActGLTransactionID, D.ActGLDetailID
+END
+GO
+
+-- An account's postings dated between two dates (debits less credits); year-end closing entries ('YE')
+-- only with @IncludeYEInd.
+CREATE PROCEDURE sACT_GetChartOfAcctBalance
+    @EntityID int, @ActChartOfAcctID int, @StartDt datetime, @EndDt datetime, @IncludeYEInd bit, @Balance money OUTPUT
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT @Balance = ISNULL(SUM(D.Amount), 0) FROM ActGLDetail D JOIN ActGLTransaction T ON T.ActGLTransactionID = D.ActGLTransactionID
+    WHERE D.ActChartOfAcctID = @ActChartOfAcctID AND T.EntityID = @EntityID AND T.TrnDt >= @StartDt AND T.TrnDt < DATEADD(day, 1, @EndDt)
+        AND (@IncludeYEInd = 1 OR T.TrnTypeRef <> 'YE')
+END
+GO
+
+CREATE PROCEDURE sACT_GetChartOfAcctNo
+    @EntityID int, @ActChartOfAcctID int, @ChartOfAcctNo varchar(9) OUTPUT
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT @ChartOfAcctNo = CAST(AcctNo AS varchar(9)) FROM ActChartOfAcct WHERE ActChartOfAcctID = @ActChartOfAcctID AND EntityID = @EntityID
+END
+GO
+
+CREATE PROCEDURE sACT_DoesChartOfAcctNoExist
+    @EntityID int, @ChartOfAcctNo varchar(9), @Result bit OUTPUT
+AS
+BEGIN
+    SET NOCOUNT ON
+    SET @Result = 0
+    IF EXISTS (SELECT 1 FROM ActChartOfAcct WHERE EntityID = @EntityID AND CAST(AcctNo AS varchar(9)) = LTRIM(RTRIM(@ChartOfAcctNo))) SET @Result = 1
+END
+GO
+
+CREATE PROCEDURE sACT_DoesGLAccountHaveActivity
+    @EntityID int, @ActChartOfAcctID int, @Result bit OUTPUT
+AS
+BEGIN
+    SET NOCOUNT ON
+    SET @Result = 0
+    IF EXISTS (SELECT 1 FROM ActGLDetail D JOIN ActGLTransaction T ON T.ActGLTransactionID = D.ActGLTransactionID
+               WHERE D.ActChartOfAcctID = @ActChartOfAcctID AND T.EntityID = @EntityID) SET @Result = 1
+END
+GO
+
+-- Whether the account has a budget in the current fiscal year.
+CREATE PROCEDURE sACT_DoesGLAccountHaveBudgetFiguresForCurrentYear
+    @EntityID int, @ActChartOfAcctID int, @Result bit OUTPUT
+AS
+BEGIN
+    SET NOCOUNT ON
+    SET @Result = 0
+    IF EXISTS (SELECT 1 FROM ActBudget B JOIN ActPeriod P ON P.ActPeriodID = B.ActPeriodID
+               WHERE B.EntityID = @EntityID AND B.ActChartOfAcctID = @ActChartOfAcctID AND P.FiscalYear = dbo.fACT_FiscalYear(@EntityID)) SET @Result = 1
+END
+GO
+
+CREATE PROCEDURE sACT_IsAcctUsedAsADefaultAcct
+    @EntityID int, @ActChartOfAcctID int, @Result bit OUTPUT
+AS
+BEGIN
+    SET NOCOUNT ON
+    SET @Result = dbo.fACT_IsDefaultAcct(@EntityID, @ActChartOfAcctID)
+END
+GO
+
+-- Whether an account number may be altered: not when the entity's account of that number is locked.
+CREATE PROCEDURE sACT_IsAcctNoInAnAlterableRange
+    @EntityID int, @ChartOfAcctNo int, @Result bit OUTPUT
+AS
+BEGIN
+    SET NOCOUNT ON
+    SET @Result = 1
+    IF EXISTS (SELECT 1 FROM ActChartOfAcct WHERE EntityID = @EntityID AND AcctNo = @ChartOfAcctNo AND LockedInd = 1) SET @Result = 0
+END
+GO
+
+CREATE PROCEDURE sACT_InactivateAccount
+    @ActChartOfAcctID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    UPDATE ActChartOfAcct SET ActiveInd = 0 WHERE ActChartOfAcctID = @ActChartOfAcctID
+END
+GO
+
+CREATE PROCEDURE sACT_AnyGLEntriesInFiscalYear
+    @EntityID int, @FiscalStartDt datetime, @FiscalEndDt datetime, @Result bit OUTPUT
+AS
+BEGIN
+    SET NOCOUNT ON
+    SET @Result = 0
+    IF EXISTS (SELECT 1 FROM ActGLTransaction WHERE EntityID = @EntityID AND TrnDt >= @FiscalStartDt AND TrnDt < DATEADD(day, 1, @FiscalEndDt)) SET @Result = 1
+END
+GO
+
+-- Posts the general ledger beginning balances (grid C1 ActChartOfAcctID, C2 Amount, debit positive) as the
+-- 'BB' transaction on @TrnDt, in place of one posted before, and keeps them as entered. Refuses balances
+-- that do not balance, and a closed period.
+CREATE PROCEDURE sACT_GLBegBalances_Post
+    @EntityID int, @EmployeeID int, @TrnDt datetime, @GridData text
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @rc int, @GLID int, @OldGLID int
+    CREATE TABLE #Grid (RowNo int, C1 varchar(255), C2 varchar(255), C3 varchar(255), C4 varchar(255), C5 varchar(255), C6 varchar(255), C7 varchar(255), C8 varchar(255), C9 varchar(255), C10 varchar(255))
+    INSERT INTO #Grid EXEC sACT_GridRows @GridData
+    CREATE TABLE #GL (ActChartOfAcctID int, Amount money, ActBranchID int, ActDivisionID int, ActDepartmentID int, Description varchar(255))
+    INSERT INTO #GL (ActChartOfAcctID, Amount) SELECT CAST(C1 AS int), CAST(ISNULL(C2, '0') AS money) FROM #Grid
+    SELECT @OldGLID = MAX(ActGLTransactionID) FROM ActGLTransaction WHERE EntityID = @EntityID AND TrnTypeRef = 'BB'
+    EXEC @rc = sACT_GL_Write @EntityID, 'BB', @TrnDt, 'Beginning balances', NULL, @EmployeeID, 0, @GLID OUTPUT
+    IF @rc <> 0 RETURN 1
+    EXEC sACT_GL_Delete @EntityID, @OldGLID
+    DELETE FROM ActGLBegBalance WHERE EntityID = @EntityID
+    INSERT INTO ActGLBegBalance (EntityID, ActChartOfAcctID, Amount) SELECT @EntityID, ActChartOfAcctID, Amount FROM #GL
+END
+GO
+
+CREATE PROCEDURE sACT_HasBeginningBalancesBeenPosted
+    @EntityID int, @Result bit OUTPUT
+AS
+BEGIN
+    SET NOCOUNT ON
+    SET @Result = 0
+    IF EXISTS (SELECT 1 FROM ActGLTransaction WHERE EntityID = @EntityID AND TrnTypeRef = 'BB') SET @Result = 1
+END
+GO
+
+-- The total of the clients' beginning balances.
+CREATE PROCEDURE sACT_GetTotalAmountOfClientBeginningBalances
+    @EntityID int, @Amount money OUTPUT
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT @Amount = ISNULL(SUM(Amount), 0) FROM ActAROpen WHERE EntityID = @EntityID AND TypeRef = 'BB'
+END
+GO
+
+-- ----- Month end and fiscal-year close (CAccounting.14, .15, .16, .17, .18, .19) -----
+
+-- The period (ActPeriodID) a date falls in, 0 when none.
+CREATE PROCEDURE sACT_GetPeriodByDate
+    @EntityID int, @InputDt datetime, @PeriodByDt int OUTPUT
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT @PeriodByDt = ISNULL(MAX(ActPeriodID), 0) FROM ActPeriod WHERE EntityID = @EntityID AND @InputDt >= StartDt AND @InputDt < DATEADD(day, 1, EndDt)
+END
+GO
+
+-- The current period with the first and last days of the current fiscal year.
+CREATE PROCEDURE sACT_SelCurrentFiscalPeriodInfo
+    @EntityID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT P.ActPeriodID, P.FiscalYear, P.PeriodNo, P.StartDt, P.EndDt, P.ClosedInd,
+        (SELECT MIN(F.StartDt) FROM ActPeriod F WHERE F.EntityID = @EntityID AND F.FiscalYear = P.FiscalYear) AS FiscalStartDt,
+        (SELECT MAX(F.EndDt) FROM ActPeriod F WHERE F.EntityID = @EntityID AND F.FiscalYear = P.FiscalYear) AS FiscalEndDt
+    FROM ActPeriod P WHERE P.ActPeriodID = dbo.fACT_CurrentPeriod(@EntityID)
+END
+GO
+
+CREATE PROCEDURE sACT_IsDateInAClosedPeriod
+    @EntityID int, @InputDt datetime, @Result bit OUTPUT
+AS
+BEGIN
+    SET NOCOUNT ON
+    SET @Result = dbo.fACT_IsClosedDate(@EntityID, @InputDt)
+END
+GO
+
+-- Closes a period (ActPeriodID): nothing may be posted in it after. Refuses a period unknown or closed.
+CREATE PROCEDURE sACT_MonthEnd_Close
+    @EntityID int, @PeriodToClose int
+AS
+BEGIN
+    SET NOCOUNT ON
+    IF NOT EXISTS (SELECT 1 FROM ActPeriod WHERE ActPeriodID = @PeriodToClose AND EntityID = @EntityID AND ClosedInd = 0)
+    BEGIN
+        RAISERROR('Period %d is not an open period.', 16, 1, @PeriodToClose)
+        RETURN 1
+    END
+    UPDATE ActPeriod SET ClosedInd = 1 WHERE ActPeriodID = @PeriodToClose
+END
+GO
+
+-- The automated entries of a month end: those not expired by @EndOfPeriodDt, with their amounts (the
+-- debits) and whether they are posted for it.
+CREATE PROCEDURE sACT_frmGridView_SelMEEntries
+    @EntityID int, @EndOfPeriodDt datetime
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT L.ActAEListID, L.Description, L.DurationDt,
+        CAST(ISNULL((SELECT SUM(D.Amount) FROM ActAEDetail D WHERE D.ActAEListID = L.ActAEListID AND D.Amount > 0), 0) AS money) AS Amount,
+        CAST(CASE WHEN EXISTS (SELECT 1 FROM ActGLTransaction T WHERE T.EntityID = @EntityID AND T.TrnTypeRef = 'ME' AND T.TrnDt = @EndOfPeriodDt
+            AND T.Reference = CAST(L.ActAEListID AS varchar(12))) THEN 1 ELSE 0 END AS bit) AS PostedInd
+    FROM ActAEList L WHERE L.EntityID = @EntityID AND L.AETypeRef = 'AE' AND (L.DurationDt IS NULL OR L.DurationDt >= @EndOfPeriodDt)
+    ORDER BY L.Description
+END
+GO
+
+-- The lines of the automated entries of a list (ActAEListIDs separated by commas).
+CREATE PROCEDURE sACT_frmGridView_SelMEDetails
+    @EntityID int, @ActAEListIDList varchar(1000)
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT D.ActAEListID, L.Description AS Entry, D.ActChartOfAcctID, A.AcctNo, A.AcctName, D.Amount, D.Description
+    FROM ActAEDetail D JOIN ActAEList L ON L.ActAEListID = D.ActAEListID LEFT JOIN ActChartOfAcct A ON A.ActChartOfAcctID = D.ActChartOfAcctID
+    WHERE L.EntityID = @EntityID AND dbo.fACT_InList(L.ActAEListID, @ActAEListIDList) = 1
+    ORDER BY D.ActAEListID, D.ActAEDetailID
+END
+GO
+
+-- Posts automated entries for a month end (grid C1 ActAEListID): each an 'ME' transaction on @EOMDt with
+-- its lines (those on bank accounts also go to the bank's transactions). Refuses an entry unknown, expired
+-- or already posted for that month end, and a closed period.
+CREATE PROCEDURE sACT_MonthEndEntries_Post
+    @EntityID int, @EmployeeID int, @EOMDt datetime, @GridData text
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @rc int, @GLID int, @ID int, @Ref varchar(12), @Desc varchar(50)
+    CREATE TABLE #Grid (RowNo int, C1 varchar(255), C2 varchar(255), C3 varchar(255), C4 varchar(255), C5 varchar(255), C6 varchar(255), C7 varchar(255), C8 varchar(255), C9 varchar(255), C10 varchar(255))
+    INSERT INTO #Grid EXEC sACT_GridRows @GridData
+    IF EXISTS (SELECT 1 FROM #Grid G LEFT JOIN ActAEList L ON L.ActAEListID = CAST(G.C1 AS int) AND L.EntityID = @EntityID AND L.AETypeRef = 'AE'
+               WHERE L.ActAEListID IS NULL OR L.DurationDt < @EOMDt OR EXISTS (SELECT 1 FROM ActGLTransaction T WHERE T.EntityID = @EntityID
+                   AND T.TrnTypeRef = 'ME' AND T.TrnDt = @EOMDt AND T.Reference = CAST(L.ActAEListID AS varchar(12))))
+    BEGIN
+        RAISERROR('An automated entry is unknown, expired or already posted for this month end.', 16, 1)
+        RETURN 1
+    END
+    CREATE TABLE #GL (ActChartOfAcctID int, Amount money, ActBranchID int, ActDivisionID int, ActDepartmentID int, Description varchar(255))
+    SELECT @ID = MIN(CAST(C1 AS int)) FROM #Grid
+    WHILE @ID IS NOT NULL
+    BEGIN
+        DELETE FROM #GL
+        INSERT INTO #GL SELECT ActChartOfAcctID, Amount, ActBranchID, ActDivisionID, ActDepartmentID, Description FROM ActAEDetail WHERE ActAEListID = @ID
+        SELECT @Ref = CAST(@ID AS varchar(12)), @Desc = Description FROM ActAEList WHERE ActAEListID = @ID
+        EXEC @rc = sACT_GL_Write @EntityID, 'ME', @EOMDt, @Desc, @Ref, @EmployeeID, 0, @GLID OUTPUT
+        IF @rc <> 0 RETURN 1
+        INSERT INTO ActBankTransaction (EntityID, Bank_ActChartOfAcctID, TrnTypeRef, TrnDt, RefNo, Description, Amount, ActGLTransactionID, EmployeeID)
+        SELECT @EntityID, D.ActChartOfAcctID, 'JE', @EOMDt, @Ref, ISNULL(D.Description, @Desc), D.Amount, @GLID, @EmployeeID
+        FROM ActGLDetail D JOIN ActChartOfAcct A ON A.ActChartOfAcctID = D.ActChartOfAcctID WHERE D.ActGLTransactionID = @GLID AND A.AssetTypeRef = 'BK'
+        SELECT @ID = MIN(CAST(C1 AS int)) FROM #Grid WHERE CAST(C1 AS int) > @ID
+    END
+END
+GO
+
+-- The reports to print at month end, each with whether they were marked printed for the current period.
+CREATE PROCEDURE sACT_SelMonthEndReports
+    @EntityID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT R.RptReportListID, R.ReportName, R.RPXName, CAST(ISNULL(P.MonthEndReportsInd, 0) AS bit) AS PrintedInd
+    FROM RptReportList R LEFT JOIN ActPeriod P ON P.ActPeriodID = dbo.fACT_CurrentPeriod(@EntityID)
+    WHERE R.MonthEndInd = 1 ORDER BY R.ReportName
+END
+GO
+
+-- Marks the month end reports printed for the current period.
+CREATE PROCEDURE sACT_UpdateMonthEndReportsFlag
+    @EntityID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    UPDATE ActPeriod SET MonthEndReportsInd = 1 WHERE ActPeriodID = dbo.fACT_CurrentPeriod(@EntityID)
+END
+GO
+
+CREATE PROCEDURE sACT_HaveAllPeriodsBeenClosed
+    @EntityID int, @Result bit OUTPUT
+AS
+BEGIN
+    SET NOCOUNT ON
+    SET @Result = 0
+    IF NOT EXISTS (SELECT 1 FROM ActPeriod WHERE EntityID = @EntityID AND FiscalYear = dbo.fACT_FiscalYear(@EntityID) AND ClosedInd = 0) SET @Result = 1
+END
+GO
+
+-- Whether the periods of the fiscal years before the current one are all closed.
+CREATE PROCEDURE sACT_IsPreviousFiscalYearClosed
+    @EntityID int, @Result bit OUTPUT
+AS
+BEGIN
+    SET NOCOUNT ON
+    SET @Result = 0
+    IF NOT EXISTS (SELECT 1 FROM ActPeriod WHERE EntityID = @EntityID AND FiscalYear < dbo.fACT_FiscalYear(@EntityID) AND ClosedInd = 0) SET @Result = 1
+END
+GO
+
+-- The periods of the current fiscal year with the dates the next year's periods will have.
+CREATE PROCEDURE sACT_GetPeriodDates
+    @EntityID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT ActPeriodID, FiscalYear, PeriodNo, StartDt, EndDt, ClosedInd, DATEADD(year, 1, StartDt) AS NextStartDt,
+        DATEADD(day, -1, DATEADD(year, 1, DATEADD(day, 1, EndDt))) AS NextEndDt
+    FROM ActPeriod WHERE EntityID = @EntityID AND FiscalYear = dbo.fACT_FiscalYear(@EntityID)
+    ORDER BY StartDt
+END
+GO
+
+-- Makes inactive, at the fiscal year's close, the accounts that do not close into retained earnings (all
+-- but income and expense) that had no activity in the current fiscal year and have no balance at its end;
+-- locked accounts and those a default names are kept.
+CREATE PROCEDURE sACT_MarkAccountsInactive_Post
+    @EntityID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @Start datetime, @End datetime
+    SELECT @Start = MIN(StartDt), @End = MAX(EndDt) FROM ActPeriod WHERE EntityID = @EntityID AND FiscalYear = dbo.fACT_FiscalYear(@EntityID)
+    UPDATE A SET ActiveInd = 0 FROM ActChartOfAcct A
+    WHERE A.EntityID = @EntityID AND A.AssetTypeRef NOT IN ('IN', 'EX') AND A.LockedInd = 0 AND dbo.fACT_AcctBalance(A.ActChartOfAcctID, @End) = 0
+        AND dbo.fACT_IsDefaultAcct(@EntityID, A.ActChartOfAcctID) = 0
+        AND NOT EXISTS (SELECT 1 FROM ActGLDetail D JOIN ActGLTransaction T ON T.ActGLTransactionID = D.ActGLTransactionID
+            WHERE D.ActChartOfAcctID = A.ActChartOfAcctID AND T.TrnDt >= @Start AND T.TrnDt < DATEADD(day, 1, @End))
+END
+GO
+
+-- Advances the fiscal year: the next year's periods are added (see sACT_GetPeriodDates), open.
+CREATE PROCEDURE sACT_AdvanceFiscalYear_Post
+    @EntityID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @FY int
+    SET @FY = dbo.fACT_FiscalYear(@EntityID)
+    IF @FY IS NULL
+    BEGIN
+        RAISERROR('No fiscal year has been set up.', 16, 1)
+        RETURN 1
+    END
+    INSERT INTO ActPeriod (EntityID, FiscalYear, PeriodNo, StartDt, EndDt, ClosedInd)
+    SELECT @EntityID, @FY + 1, PeriodNo, DATEADD(year, 1, StartDt), DATEADD(day, -1, DATEADD(year, 1, DATEADD(day, 1, EndDt))), 0
+    FROM ActPeriod WHERE EntityID = @EntityID AND FiscalYear = @FY
+END
+GO
+
+-- Closes the fiscal year before the current one into retained earnings (default 9): a 'YE' transaction on
+-- its last day moves each income and expense account's balance of that year. It is written even when the
+-- year's periods are closed. Refuses when there is no such year or account, or the year is closed so already.
+CREATE PROCEDURE sACT_RetainedEarnings_Post
+    @EntityID int, @EmployeeID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @GLID int, @RE int, @Start datetime, @End datetime
+    SET @RE = dbo.fACT_DefaultAcct(@EntityID, 9)
+    SELECT @Start = MIN(StartDt), @End = MAX(EndDt) FROM ActPeriod WHERE EntityID = @EntityID AND FiscalYear = dbo.fACT_FiscalYear(@EntityID) - 1
+    IF @End IS NULL OR @RE IS NULL OR EXISTS (SELECT 1 FROM ActGLTransaction WHERE EntityID = @EntityID AND TrnTypeRef = 'YE' AND TrnDt = @End)
+    BEGIN
+        RAISERROR('There is no previous fiscal year or retained earnings account, or the year has been closed into retained earnings already.', 16, 1)
+        RETURN 1
+    END
+    CREATE TABLE #GL (ActChartOfAcctID int, Amount money)
+    INSERT INTO #GL SELECT D.ActChartOfAcctID, -SUM(D.Amount) FROM ActGLDetail D JOIN ActGLTransaction T ON T.ActGLTransactionID = D.ActGLTransactionID
+        JOIN ActChartOfAcct A ON A.ActChartOfAcctID = D.ActChartOfAcctID
+    WHERE T.EntityID = @EntityID AND A.AssetTypeRef IN ('IN', 'EX') AND T.TrnDt >= @Start AND T.TrnDt < DATEADD(day, 1, @End)
+    GROUP BY D.ActChartOfAcctID
+    INSERT INTO #GL SELECT @RE, -ISNULL(SUM(Amount), 0) FROM #GL
+    INSERT INTO ActGLTransaction (EntityID, TrnTypeRef, TrnDt, Description, EmployeeID, EnteredDt) VALUES (@EntityID, 'YE', @End, 'Retained earnings', @EmployeeID, GETDATE())
+    SET @GLID = SCOPE_IDENTITY()
+    INSERT INTO ActGLDetail (ActGLTransactionID, ActChartOfAcctID, Amount) SELECT @GLID, ActChartOfAcctID, Amount FROM #GL WHERE Amount <> 0
+END
+GO
+
+-- Closes the periods of the fiscal years before the current one.
+CREATE PROCEDURE sACT_ClosePeriodsOnNextFiscalYear
+    @EntityID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    UPDATE ActPeriod SET ClosedInd = 1 WHERE EntityID = @EntityID AND FiscalYear < dbo.fACT_FiscalYear(@EntityID)
+END
+GO
+
+-- ----- Reconciliations (CAccounting.18, .21) -----
+
+-- Whether the entity reconciles producer (direct bill) statements and has commissions (entries) outstanding.
+CREATE PROCEDURE sACT_AnyProducerStatementsNeedingReconciled
+    @EntityID int, @Result bit OUTPUT
+AS
+BEGIN
+    SET NOCOUNT ON
+    SET @Result = 0
+    IF EXISTS (SELECT 1 FROM ActEntitySetup WHERE EntityID = @EntityID AND ReconProd = 1)
+        AND EXISTS (SELECT 1 FROM ActProducerComm WHERE EntityID = @EntityID AND PostGrp IS NULL) SET @Result = 1
+END
+GO
+
+CREATE PROCEDURE sACT_AnyDirectBillStatementsNeedingReconciled
+    @EntityID int, @Result bit OUTPUT
+AS
+BEGIN
+    SET NOCOUNT ON
+    SET @Result = 0
+    IF EXISTS (SELECT 1 FROM ActEntitySetup WHERE EntityID = @EntityID AND ReconDBill = 1)
+        AND EXISTS (SELECT 1 FROM ActARSale WHERE EntityID = @EntityID AND InvTypeRef = 'DB' AND DBRecPostGrp IS NULL) SET @Result = 1
+END
+GO
+
+CREATE PROCEDURE sACT_HasDirectBillBeenReconciled
+    @EntityID int, @ActARSaleID int, @Result bit OUTPUT
+AS
+BEGIN
+    SET NOCOUNT ON
+    SET @Result = 0
+    IF EXISTS (SELECT 1 FROM ActARSale WHERE ActARSaleID = @ActARSaleID AND EntityID = @EntityID AND DBRecPostGrp IS NOT NULL) SET @Result = 1
+END
+GO
+
+-- Whether a producer's commission on the sale has been posted in a reconciliation.
+CREATE PROCEDURE sACT_HasProducerBeenReconciled
+    @EntityID int, @ActARSaleID int, @Result bit OUTPUT
+AS
+BEGIN
+    SET NOCOUNT ON
+    SET @Result = 0
+    IF EXISTS (SELECT 1 FROM ActProducerComm WHERE ActARSaleID = @ActARSaleID AND EntityID = @EntityID AND PostGrp IS NOT NULL) SET @Result = 1
+END
+GO
+
+CREATE PROCEDURE sACT_HasCheckBeenReconciled
+    @EntityID int, @ActAPPaymentID int, @Result bit OUTPUT
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT @Result = dbo.fACT_Reconciled(ActBankTransactionID) FROM ActAPPayment WHERE ActAPPaymentID = @ActAPPaymentID AND EntityID = @EntityID
+    SET @Result = ISNULL(@Result, 0)
+END
+GO
+
+CREATE PROCEDURE sACT_HasJournalEntryBeenReconciled
+    @EntityID int, @ActGLTransactionID int, @Result bit OUTPUT
+AS
+BEGIN
+    SET NOCOUNT ON
+    SET @Result = 0
+    IF EXISTS (SELECT 1 FROM ActBankTransaction WHERE ActGLTransactionID = @ActGLTransactionID AND EntityID = @EntityID
+               AND dbo.fACT_Reconciled(ActBankTransactionID) = 1) SET @Result = 1
+END
+GO
+
+-- Whether a posted bank reconciliation can be unposted: only the account's latest, while no other is in progress.
+CREATE PROCEDURE sACT_CanBankRecBeUnreconciled
+    @EntityID int, @Bank_ActChartOfAcctID int, @ActBankRecID int, @Result bit OUTPUT
+AS
+BEGIN
+    SET NOCOUNT ON
+    SET @Result = 0
+    IF @ActBankRecID = (SELECT MAX(ActBankRecID) FROM ActBankRec WHERE EntityID = @EntityID AND Bank_ActChartOfAcctID = @Bank_ActChartOfAcctID AND PostedInd = 1)
+        AND NOT EXISTS (SELECT 1 FROM ActBankRec WHERE EntityID = @EntityID AND Bank_ActChartOfAcctID = @Bank_ActChartOfAcctID AND PostedInd = 0)
+        SET @Result = 1
+END
+GO
+
+-- Unposts a bank reconciliation: it is the saved reconciliation in progress again, clearing what it
+-- cleared. Refuses one sACT_CanBankRecBeUnreconciled refuses.
+CREATE PROCEDURE sACT_BankReconciliation_Unpost
+    @EntityID int, @Bank_ActChartOfAcctID int, @ActBankRecID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @OK bit
+    EXEC sACT_CanBankRecBeUnreconciled @EntityID, @Bank_ActChartOfAcctID, @ActBankRecID, @OK OUTPUT
+    IF @OK = 0
+    BEGIN
+        RAISERROR('Bank reconciliation %d is not the latest posted one of the account, or another is in progress.', 16, 1, @ActBankRecID)
+        RETURN 1
+    END
+    UPDATE ActBankRec SET PostedInd = 0, PostDt = NULL WHERE ActBankRecID = @ActBankRecID
+END
+GO
+
+-- Whether a deposit holds a receipt returned NSF.
+CREATE PROCEDURE sACT_AnyNSFChecksInDeposit
+    @EntityID int, @ActBankTransactionID int, @Result bit OUTPUT
+AS
+BEGIN
+    SET NOCOUNT ON
+    SET @Result = 0
+    IF EXISTS (SELECT 1 FROM ActARPayment WHERE EntityID = @EntityID AND ActBankTransactionID = @ActBankTransactionID AND NSFInd = 1) SET @Result = 1
+END
+GO
+
+-- ----- Client journal entries (CAccounting.16, .17, .19) -----
+
+-- Whether a client journal entry may still be changed: not when its date is in a closed period or its
+-- refund check has been reconciled.
+CREATE PROCEDURE sACT_frmCLJE_OkToEditOrDelete
+    @EntityID int, @ActClientJournalEntryID int, @Result bit OUTPUT
+AS
+BEGIN
+    SET NOCOUNT ON
+    SET @Result = 1
+    IF EXISTS (SELECT 1 FROM ActClientJournalEntry J LEFT JOIN ActAPPayment C ON C.ActAPPaymentID = J.ToTypeID AND J.ToTypeRef = 'CK'
+               WHERE J.ActClientJournalEntryID = @ActClientJournalEntryID AND J.EntityID = @EntityID
+                   AND (dbo.fACT_IsClosedDate(@EntityID, J.PostDt) = 1 OR dbo.fACT_Reconciled(C.ActBankTransactionID) = 1))
+        SET @Result = 0
+END
+GO
+
+-- Posts client journal entries: credit taken from a receipt ('PY', @FromID its ActARPaymentID) or a credit
+-- item ('AO', an ActAROpenID) of @FromClientID and moved to open items ('AO': the grid's rows, C1
+-- ActAROpenID, C2 Amount, of any client; without rows @ToTypeID and @Amount) or to a refund check ('CK',
+-- @ToTypeID its ActAPPaymentID); one entry per row. With @CurrentClientJournalEntryID they replace that
+-- entry. Refuses more than the credit there is, an unknown item, and a date in a closed period.
+CREATE PROCEDURE sACT_ClientJournalEntry_Post
+    @EntityID int, @CurrentClientJournalEntryID int, @FromClientID int, @FromTypeRef char(2), @FromID int, @ToTypeRef char(2), @ToTypeID int,
+    @Amount money, @Description varchar(255), @PostDt datetime, @EmployeeID int, @GridData text
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @rc int, @Credit money, @Total money, @Last int
+    SELECT @Credit = CASE @FromTypeRef WHEN 'PY' THEN (SELECT UnapplyAmt FROM ActARPayment WHERE ActARPaymentID = @FromID AND EntityID = @EntityID AND NSFInd = 0)
+        ELSE (SELECT -dbo.fACT_AROpenBalance(ActAROpenID) FROM ActAROpen WHERE ActAROpenID = @FromID AND EntityID = @EntityID AND ClientID = @FromClientID) END
+        + ISNULL((SELECT Amount FROM ActClientJournalEntry WHERE ActClientJournalEntryID = @CurrentClientJournalEntryID AND FromTypeRef = @FromTypeRef AND FromID = @FromID), 0)
+    CREATE TABLE #Grid (RowNo int, C1 varchar(255), C2 varchar(255), C3 varchar(255), C4 varchar(255), C5 varchar(255), C6 varchar(255), C7 varchar(255), C8 varchar(255), C9 varchar(255), C10 varchar(255))
+    INSERT INTO #Grid EXEC sACT_GridRows @GridData
+    CREATE TABLE #To (ToTypeID int, Amount money)
+    INSERT INTO #To SELECT CAST(C1 AS int), CAST(C2 AS money) FROM #Grid WHERE CAST(ISNULL(C2, '0') AS money) <> 0
+    IF NOT EXISTS (SELECT 1 FROM #To) INSERT INTO #To VALUES (@ToTypeID, @Amount)
+    SELECT @Total = SUM(Amount) FROM #To
+    IF @Total > ISNULL(@Credit, 0) OR dbo.fACT_IsClosedDate(@EntityID, @PostDt) = 1 OR (@ToTypeRef = 'AO' AND EXISTS (SELECT 1 FROM #To T
+        LEFT JOIN ActAROpen O ON O.ActAROpenID = T.ToTypeID AND O.EntityID = @EntityID WHERE O.ActAROpenID IS NULL))
+    BEGIN
+        RAISERROR('The entry moves more than the credit there is, to an unknown item, or in a closed period.', 16, 1)
+        RETURN 1
+    END
+    IF ISNULL(@CurrentClientJournalEntryID, 0) <> 0
+    BEGIN
+        EXEC @rc = sACT_ClientJournalEntry_Del @EntityID, @CurrentClientJournalEntryID, @EmployeeID
+        IF @rc <> 0 RETURN 1
+    END
+    SELECT @Last = ISNULL(MAX(ActClientJournalEntryID), 0) FROM ActClientJournalEntry
+    INSERT INTO ActClientJournalEntry (EntityID, FromClientID, FromTypeRef, FromID, ToClientID, ToTypeRef, ToTypeID, Amount, Description, PostDt, EmployeeID)
+    SELECT @EntityID, @FromClientID, @FromTypeRef, @FromID, ISNULL((SELECT O.ClientID FROM ActAROpen O WHERE O.ActAROpenID = T.ToTypeID AND @ToTypeRef = 'AO'),
+        @FromClientID), @ToTypeRef, T.ToTypeID, T.Amount, @Description, @PostDt, @EmployeeID
+    FROM #To T
+    INSERT INTO ActARApply (EntityID, ActAROpenID, ActARPaymentID, ActClientJournalEntryID, Amount, ApplyDt)
+    SELECT @EntityID, ToTypeID, CASE WHEN @FromTypeRef = 'PY' THEN @FromID END, ActClientJournalEntryID, Amount, @PostDt
+    FROM ActClientJournalEntry WHERE ActClientJournalEntryID > @Last AND EntityID = @EntityID AND @ToTypeRef = 'AO'
+    INSERT INTO ActARApply (EntityID, ActAROpenID, ActClientJournalEntryID, Amount, ApplyDt)
+    SELECT @EntityID, @FromID, ActClientJournalEntryID, -Amount, @PostDt FROM ActClientJournalEntry
+    WHERE ActClientJournalEntryID > @Last AND EntityID = @EntityID AND @FromTypeRef = 'AO'
+    UPDATE ActARPayment SET UnapplyAmt = UnapplyAmt - @Total WHERE ActARPaymentID = @FromID AND @FromTypeRef = 'PY'
+END
+GO
+
+-- Deletes a client journal entry: what it paid is taken back and the credit returned where it came from.
+-- Refuses one sACT_frmCLJE_OkToEditOrDelete refuses.
+CREATE PROCEDURE sACT_ClientJournalEntry_Del
+    @EntityID int, @ActClientJournalEntryID int, @EmployeeID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @OK bit, @Amount money, @FromTypeRef char(2), @FromID int
+    EXEC sACT_frmCLJE_OkToEditOrDelete @EntityID, @ActClientJournalEntryID, @OK OUTPUT
+    SELECT @Amount = Amount, @FromTypeRef = FromTypeRef, @FromID = FromID FROM ActClientJournalEntry
+    WHERE ActClientJournalEntryID = @ActClientJournalEntryID AND EntityID = @EntityID
+    IF @Amount IS NULL OR @OK = 0
+    BEGIN
+        RAISERROR('Client journal entry %d is unknown, or it is in a closed period or its refund check has been reconciled.', 16, 1, @ActClientJournalEntryID)
+        RETURN 1
+    END
+    DELETE FROM ActARApply WHERE ActClientJournalEntryID = @ActClientJournalEntryID
+    UPDATE ActARPayment SET UnapplyAmt = UnapplyAmt + @Amount WHERE ActARPaymentID = @FromID AND @FromTypeRef = 'PY'
+    DELETE FROM ActClientJournalEntry WHERE ActClientJournalEntryID = @ActClientJournalEntryID
+END
+GO
+
+CREATE PROCEDURE sACT_DoesReceiptHaveACJEAttached
+    @EntityID int, @ActARPaymentID int, @Result bit OUTPUT
+AS
+BEGIN
+    SET NOCOUNT ON
+    SET @Result = 0
+    IF EXISTS (SELECT 1 FROM ActClientJournalEntry WHERE EntityID = @EntityID AND FromTypeRef = 'PY' AND FromID = @ActARPaymentID) SET @Result = 1
+END
+GO
+
+-- Whether a refund check has been issued from a receipt's credit (@SourceType 'PY') or a credit item ('AO').
+CREATE PROCEDURE sACT_HasARefundBeenIssued
+    @EntityID int, @LookupID int, @SourceType char(2), @Result bit OUTPUT
+AS
+BEGIN
+    SET NOCOUNT ON
+    SET @Result = 0
+    IF EXISTS (SELECT 1 FROM ActClientJournalEntry WHERE EntityID = @EntityID AND FromTypeRef = @SourceType AND FromID = @LookupID AND ToTypeRef = 'CK')
+        SET @Result = 1
+END
+GO
+
+-- Whether anything has been paid on a sale's receivable.
+CREATE PROCEDURE sACT_HasAPaymentBeenApplied
+    @EntityID int, @ActARSaleID int, @Result bit OUTPUT
+AS
+BEGIN
+    SET NOCOUNT ON
+    SET @Result = 0
+    IF EXISTS (SELECT 1 FROM ActARApply A JOIN ActAROpen O ON O.ActAROpenID = A.ActAROpenID WHERE O.ActARSaleID = @ActARSaleID AND O.EntityID = @EntityID)
+        SET @Result = 1
+END
+GO
+
+-- ----- Direct bill commission downloads (CAccounting.14, .15, .17, .21) -----
+
+-- The companies with downloaded direct bill commission lines not yet processed: how many, and their totals.
+CREATE PROCEDURE sACT_frmGridView_SelDBCommDLCompanies
+    @EntityID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT L.CompanyID, P.FullName AS CompanyName, COUNT(*) AS LineCount, CAST(SUM(ISNULL(L.PremiumAmt, 0)) AS money) AS PremiumAmt,
+        CAST(SUM(ISNULL(L.CommAmt, 0)) AS money) AS CommAmt
+    FROM PolDBillLineItem L LEFT JOIN vACT_Profile P ON P.ProfileID = L.CompanyID
+    WHERE L.EntityID = @EntityID AND L.ProcessedInd = 0 GROUP BY L.CompanyID, P.FullName ORDER BY P.FullName
+END
+GO
+
+-- A company's downloaded lines not yet processed: those matched to a client (@AssignedInd) or those not.
+CREATE PROCEDURE sACT_frmGridView_SelDBCommAutomatedEntries
+    @EntityID int, @CompanyID int, @AssignedInd bit
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT L.PolDBillLineItemID, L.PolicyNo, L.ClientID, C.FullName AS ClientName, L.PolTrackingID, L.TrnDt, L.PremiumAmt, L.CommAmt, L.ActARSaleID
+    FROM PolDBillLineItem L LEFT JOIN vACT_Profile C ON C.ProfileID = L.ClientID
+    WHERE L.EntityID = @EntityID AND L.CompanyID = @CompanyID AND L.ProcessedInd = 0 AND CASE WHEN L.ClientID IS NULL THEN 0 ELSE 1 END = @AssignedInd
+    ORDER BY L.PolicyNo, L.PolDBillLineItemID
+END
+GO
+
+-- The companies a downloaded line can be assigned to: those with a NAIC code of the entity
+-- @CompanyList_EntityID (or of none).
+CREATE PROCEDURE sACT_GetCompanyListForDBAssignment
+    @EntityID int, @CompanyList_EntityID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT DISTINCT P.ProfileID AS CompanyID, P.FullName AS CompanyName
+    FROM CompanyNAIC N JOIN vACT_Profile P ON P.ProfileID = N.ProfileID
+    WHERE N.EntityID = @CompanyList_EntityID OR N.EntityID IS NULL
+    ORDER BY P.FullName
+END
+GO
+
+-- Assigns a downloaded line to a company and to the client whose policy bears its number (latest version).
+CREATE PROCEDURE sACT_AssignDBillLineItem
+    @EntityID int, @PolDBillLineItemID int, @CompanyID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @PolicyID int
+    SELECT @PolicyID = MAX(P.PolicyID) FROM Policy P JOIN PolDBillLineItem L ON L.PolicyNo = P.PolicyNo WHERE L.PolDBillLineItemID = @PolDBillLineItemID
+    UPDATE PolDBillLineItem SET CompanyID = @CompanyID, ClientID = (SELECT Client_ProfileID FROM Policy WHERE PolicyID = @PolicyID),
+        PolTrackingID = (SELECT MAX(PolTrackingID) FROM PolTracking WHERE PolicyID = @PolicyID)
+    WHERE PolDBillLineItemID = @PolDBillLineItemID AND EntityID = @EntityID
+END
+GO
+
+-- Takes a downloaded line's client back. Refuses a line already entered as a direct bill entry.
+CREATE PROCEDURE sACT_UnassignDBillLineItem
+    @EntityID int, @PolDBillLineItemID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    IF EXISTS (SELECT 1 FROM PolDBillLineItem WHERE PolDBillLineItemID = @PolDBillLineItemID AND ActARSaleID IS NOT NULL)
+    BEGIN
+        RAISERROR('Line %d has been entered as a direct bill entry.', 16, 1, @PolDBillLineItemID)
+        RETURN 1
+    END
+    UPDATE PolDBillLineItem SET ClientID = NULL, PolTrackingID = NULL WHERE PolDBillLineItemID = @PolDBillLineItemID AND EntityID = @EntityID
+END
+GO
+
+CREATE PROCEDURE sACT_MarkDBCommItemsAsProcessed
+    @EntityID int, @PolDBillLineItemID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    UPDATE PolDBillLineItem SET ProcessedInd = 1 WHERE PolDBillLineItemID = @PolDBillLineItemID AND EntityID = @EntityID
+END
+GO
+
+-- ----- Look-ups (CAccounting.15, .17 … .21) -----
+
+-- A system default's value (see the DefaultIDs above); @CurrentSystemDt is not needed for a stored value.
+CREATE PROCEDURE sACT_GetSystemDefaults
+    @EntityID int, @ValueRequested int, @CurrentSystemDt datetime, @Result varchar(50) OUTPUT
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT @Result = DefaultValue FROM ActSystemDefault WHERE EntityID = @EntityID AND DefaultID = @ValueRequested
+    SET @Result = ISNULL(@Result, '')
+END
+GO
+
+CREATE PROCEDURE sACT_GetRefDescription
+    @EntityID int, @CatCode varchar(25), @RefKey char(2), @RefDescription varchar(255) OUTPUT
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT @RefDescription = RefDescription FROM ActRefCode WHERE CatCode = @CatCode AND RefKey = @RefKey
+    SET @RefDescription = ISNULL(@RefDescription, '')
+END
+GO
+
+-- The agency's account number with a vendor.
+CREATE PROCEDURE sACT_GetVendorAccountNumber
+    @EntityID int, @VendorID int, @VendorAccountNumber varchar(30) OUTPUT
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT @VendorAccountNumber = AccountNo FROM ActVendorSetup WHERE EntityID = @EntityID AND VendorID = @VendorID
+END
+GO
+
+-- Sets the bank account a process (e.g. 'Checks', 'Receipts') uses by default; 0 drops it.
+CREATE PROCEDURE sACT_DefaultBankAcct_Save
+    @EntityID int, @BankAcctID int, @BankAcctProcess varchar(15)
+AS
+BEGIN
+    SET NOCOUNT ON
+    DELETE FROM ActDefaultBankAcct WHERE EntityID = @EntityID AND Process = @BankAcctProcess
+    IF ISNULL(@BankAcctID, 0) <> 0
+        INSERT INTO ActDefaultBankAcct (EntityID, Process, Bank_ActChartOfAcctID) VALUES (@EntityID, @BankAcctProcess, @BankAcctID)
+END
+GO
+
+-- The bank account a process uses by default, 0 when none.
+CREATE PROCEDURE sACT_GetDefaultBankAcctID
+    @EntityID int, @Process varchar(20), @BankAcctID int OUTPUT
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT @BankAcctID = ISNULL(MAX(Bank_ActChartOfAcctID), 0) FROM ActDefaultBankAcct WHERE EntityID = @EntityID AND Process = @Process
+END
+GO
+
+-- The next check number of a bank account: its next number, past those used.
+CREATE PROCEDURE sACT_GetNextCheckNumber
+    @EntityID int, @BankAcctID int, @NextCheckNumber bigint OUTPUT
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @Next int
+    SELECT @Next = ISNULL(NextChkNo, 1) FROM ActChartOfAcct WHERE ActChartOfAcctID = @BankAcctID AND EntityID = @EntityID
+    IF @Next IS NULL
+    BEGIN
+        RAISERROR('Bank account %d was not found.', 16, 1, @BankAcctID)
+        RETURN 1
+    END
+    WHILE dbo.fACT_CheckNoUsed(@EntityID, @BankAcctID, CAST(@Next AS varchar(20))) = 1 SET @Next = @Next + 1
+    SET @NextCheckNumber = @Next
+END
+GO
+
+-- The receipts not yet deposited (for the bank account @BankAcctID, 0: all).
+CREATE PROCEDURE sACT_GetPendingDepositAmount
+    @EntityID int, @BankAcctID int, @Amount money OUTPUT
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT @Amount = ISNULL(SUM(ReceiptAmt), 0) FROM ActARPayment WHERE EntityID = @EntityID AND ActBankTransactionID IS NULL AND NSFInd = 0
+        AND (ISNULL(@BankAcctID, 0) = 0 OR Bank_ActChartOfAcctID = @BankAcctID)
+END
+GO
+
+-- The check layout's report name.
+CREATE PROCEDURE sACT_GetDefaultCheckTemplateRPXName
+    @EntityID int, @ActCheckTemplateID int, @RPXName varchar(50) OUTPUT
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT @RPXName = RPXName FROM ActCheckTemplate WHERE ActCheckTemplateID = @ActCheckTemplateID AND EntityID = @EntityID
+    SET @RPXName = ISNULL(@RPXName, '')
+END
+GO
+
+-- The name of the account an employee's check template asks an amount for (its prompt line).
+CREATE PROCEDURE sACT_GetEmployeeCheckPromptAcctName
+    @EntityID int, @ActAEListID int, @AcctName varchar(30) OUTPUT
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT TOP 1 @AcctName = LEFT(A.AcctName, 30) FROM ActAEDetail D JOIN ActAEList L ON L.ActAEListID = D.ActAEListID
+        JOIN ActChartOfAcct A ON A.ActChartOfAcctID = D.ActChartOfAcctID
+    WHERE D.ActAEListID = @ActAEListID AND L.EntityID = @EntityID AND D.PromptInd = 1
+    ORDER BY D.ActAEDetailID
+END
+GO
+
+-- The repeating schedule of a bill, if any.
+CREATE PROCEDURE sACT_GetRepeatingBillID
+    @EntityID int, @ActAPOpenID int, @ActRepeatingBillID int OUTPUT
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT @ActRepeatingBillID = MAX(ActRepeatingBillID) FROM ActRepeatingBill WHERE EntityID = @EntityID AND ActAPOpenID = @ActAPOpenID
+END
+GO
+
+-- The installment group a new pay plan's invoices get.
+CREATE PROCEDURE sACT_GetNextInstallmentGroup
+    @EntityID int, @NextInstallmentGroup int OUTPUT
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT @NextInstallmentGroup = ISNULL(MAX(InstallmentGrp), 0) + 1 FROM ActARSale WHERE EntityID = @EntityID
+END
+GO
+
+CREATE PROCEDURE sACT_HasInvoiceNumberBeenUsed
+    @EntityID int, @InvNo varchar(10), @Result bit OUTPUT
+AS
+BEGIN
+    SET NOCOUNT ON
+    SET @Result = 0
+    IF EXISTS (SELECT 1 FROM ActARSale WHERE EntityID = @EntityID AND InvNo = @InvNo) SET @Result = 1
+END
+GO
+
+CREATE PROCEDURE sACT_GetProfileFullName
+    @EntityID int, @ProfileID int, @FullName varchar(120) OUTPUT
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT @FullName = LEFT(FullName, 120) FROM vACT_Profile WHERE ProfileID = @ProfileID
+END
+GO
+
+-- A profile's addresses of a type (0: all).
+CREATE PROCEDURE sSYS_SelProfileAddress
+    @EntityID int, @ProfileID int, @AddressTypeID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT AddressID, ProfileID, AddressTypeID, Addr1, Addr2, City, State, ZipCode, County, Description FROM Address
+    WHERE ProfileID = @ProfileID AND (ISNULL(@AddressTypeID, 0) = 0 OR AddressTypeID = @AddressTypeID)
+    ORDER BY AddressID
+END
+GO
+
+-- An account of a company: @AcctType 'LH' its life and health commission account (else commission income),
+-- 'AB' premium payable, 'DB' direct bill commission receivable; @InfoWanted 1 its ActChartOfAcctID, 2 its
+-- number, 3 its name, else number and name.
+CREATE PROCEDURE sACT_GetCompanyAcctInfo
+    @EntityID int, @CompanyID int, @AcctType char(2), @InfoWanted int, @Result varchar(70) OUTPUT
+AS
+BEGIN
+    SET NOCOUNT ON
+    DECLARE @ID int
+    SET @ID = CASE @AcctType WHEN 'AB' THEN dbo.fACT_DefaultAcct(@EntityID, 3) WHEN 'DB' THEN dbo.fACT_DefaultAcct(@EntityID, 10)
+        ELSE ISNULL((SELECT LifeAndHealth_ActChartOfAcctID FROM ActCompanySetup WHERE EntityID = @EntityID AND CompanyID = @CompanyID), dbo.fACT_DefaultAcct(@EntityID, 4)) END
+    SELECT @Result = CASE @InfoWanted WHEN 1 THEN CAST(ActChartOfAcctID AS varchar(12)) WHEN 2 THEN CAST(AcctNo AS varchar(12)) WHEN 3 THEN AcctName
+        ELSE CAST(AcctNo AS varchar(12)) + ' - ' + AcctName END
+    FROM ActChartOfAcct WHERE ActChartOfAcctID = @ID
+    SET @Result = ISNULL(@Result, '')
+END
+GO
+
+-- A policy version: its policy with client, company, line, dates, premium, producer and status.
+CREATE PROCEDURE sACT_GetPolicyInformation
+    @EntityID int, @PolTrackingID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT T.PolTrackingID, P.PolicyID, P.PolicyNo, P.Client_ProfileID AS ClientID, N.ProfileID AS CompanyID, P.PolLOBID, P.EffDt, P.ExpDt, P.Premium,
+        P.Prod_EmployeeID AS ProducerID, P.CSR_EmployeeID, P.StatusCode
+    FROM PolTracking T JOIN Policy P ON P.PolicyID = T.PolicyID LEFT JOIN CompanyNAIC N ON N.CompanyNAICID = P.CompanyNAICID
+    WHERE T.PolTrackingID = @PolTrackingID
+END
+GO
+
+CREATE PROCEDURE sACT_GetTransactionTypeInformation
+    @EntityID int, @ActTransactionListID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT ActTransactionListID, TrnType, Description, BillTypeRef, ActiveInd FROM ActTransactionList
+    WHERE ActTransactionListID = @ActTransactionListID AND EntityID = @EntityID
+END
+GO
+
+-- A transaction type's defaults: its bill type with each of its active sub types.
+CREATE PROCEDURE sACT_SelTransactionDefaults
+    @EntityID int, @ActTransactionListID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT T.ActTransactionListID, T.TrnType, T.BillTypeRef, S.ActTrnSubTypeListID, S.Description AS SubType
+    FROM ActTransactionList T LEFT JOIN ActTrnSubTypeList S ON S.ActTransactionListID = T.ActTransactionListID AND S.ActiveInd = 1
+    WHERE T.ActTransactionListID = @ActTransactionListID AND T.EntityID = @EntityID
+    ORDER BY S.Description
+END
+GO
+
+-- The transaction type of a code: the entity's own TrnType, else the one an ACORD code is linked to.
+CREATE PROCEDURE sACT_SelTransactionListRecord
+    @EntityID int, @TrnType varchar(3)
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT TOP 1 T.ActTransactionListID, T.TrnType, T.Description, T.BillTypeRef FROM ActTransactionList T
+    LEFT JOIN ActAcordTrnLink K ON K.ActTransactionListID = T.ActTransactionListID AND K.TrnType = @TrnType
+    WHERE T.EntityID = @EntityID AND (T.TrnType = @TrnType OR K.ActAcordTrnLinkID IS NOT NULL)
+    ORDER BY CASE WHEN T.TrnType = @TrnType THEN 0 ELSE 1 END
+END
+GO
+
+-- A producer's share of @CommissionAmt by its commission defaults: the most specific row that matches
+-- (company, transaction type, line of business, term type; a NULL or 0 matches any).
+CREATE PROCEDURE sACT_GetDefaultEmployeeCommission
+    @EntityID int, @CommEmployeeID int, @Company_ProfileID int, @ActTransactionListID int, @TermType char(1), @PolLOBID smallint,
+    @PremiumAmt money, @CommissionAmt money, @EmpCommissionAmt money OUTPUT
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT TOP 1 @EmpCommissionAmt = ROUND(@CommissionAmt * CommPct / 100, 2) FROM ActEmployeeCommDefault
+    WHERE EntityID = @EntityID AND EmployeeID = @CommEmployeeID AND ISNULL(CompanyID, 0) IN (0, ISNULL(@Company_ProfileID, 0))
+        AND ISNULL(ActTransactionListID, 0) IN (0, ISNULL(@ActTransactionListID, 0)) AND ISNULL(PolLOBID, 0) IN (0, ISNULL(@PolLOBID, 0))
+        AND ISNULL(TermType, '') IN ('', ISNULL(@TermType, ''))
+    ORDER BY CASE WHEN ISNULL(CompanyID, 0) = 0 THEN 0 ELSE 8 END + CASE WHEN ISNULL(ActTransactionListID, 0) = 0 THEN 0 ELSE 4 END
+        + CASE WHEN ISNULL(PolLOBID, 0) = 0 THEN 0 ELSE 2 END + CASE WHEN ISNULL(TermType, '') = '' THEN 0 ELSE 1 END DESC
+END
+GO
+
+-- The agency's commission on @Amount by the company's commission defaults: the most specific row that
+-- matches (transaction type, sub type, line of business, bill type, company product; a NULL or 0 matches any).
+CREATE PROCEDURE sACT_GetDefaultAgencyCommission
+    @EntityID int, @CompanyID int, @ActTransactionListID int, @ActTrnSubTypeListID int, @PolLOBID smallint, @BillType char(2),
+    @CompanyProduct varchar(20), @Amount money, @AgencyCommissionAmt money OUTPUT
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT TOP 1 @AgencyCommissionAmt = ROUND(@Amount * CommPct / 100, 2) FROM ActCompanyCommDefault
+    WHERE EntityID = @EntityID AND CompanyID = @CompanyID AND ISNULL(ActTransactionListID, 0) IN (0, ISNULL(@ActTransactionListID, 0))
+        AND ISNULL(ActTrnSubTypeListID, 0) IN (0, ISNULL(@ActTrnSubTypeListID, 0)) AND ISNULL(PolLOBID, 0) IN (0, ISNULL(@PolLOBID, 0))
+        AND ISNULL(BillType, '') IN ('', ISNULL(@BillType, '')) AND ISNULL(CompanyProduct, '') IN ('', ISNULL(@CompanyProduct, ''))
+    ORDER BY CASE WHEN ISNULL(ActTransactionListID, 0) = 0 THEN 0 ELSE 16 END + CASE WHEN ISNULL(ActTrnSubTypeListID, 0) = 0 THEN 0 ELSE 8 END
+        + CASE WHEN ISNULL(PolLOBID, 0) = 0 THEN 0 ELSE 4 END + CASE WHEN ISNULL(BillType, '') = '' THEN 0 ELSE 2 END
+        + CASE WHEN ISNULL(CompanyProduct, '') = '' THEN 0 ELSE 1 END DESC
 END
 GO

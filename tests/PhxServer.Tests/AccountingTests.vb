@@ -894,4 +894,560 @@ Public Class AccountingTests
 
 #End Region
 
+#Region " Part two: checks and receipts "
+
+    ''' <summary>The values of a client receipt (method 105) in their order, paying the items of the grid.</summary>
+    Private Shared Function ReceiptValues(ByVal iClientID As Integer, ByVal sCheckNo As String, ByVal dAmount As Decimal, ByVal dUnapplied As Decimal, _
+            ByVal sGrid As String) As Object()
+        Return {sCheckNo, iClientID, "C", #3/5/2024#, dAmount, dUnapplied, 0, "", 0, "", 0, 0D, 0, 0, 0, 0, 0D, 0, 0, 0, 0, 0D, 0, 0, 0, 0, 0D, 0, 0, 0, "", sGrid, ""}
+    End Function
+
+    ''' <summary>A column of rows as amounts, joined by commas.</summary>
+    Private Shared Function Amts(ByVal clsRows As List(Of Dictionary(Of String, Object)), ByVal sColumn As String) As String
+        Return String.Join(",", clsRows.Select(Function(r) Amt(r(sColumn))))
+    End Function
+
+    <Fact>
+    Public Sub CheckIsEditedVoidedAndDeleted()
+        Dim clsAcct As New CAcct(mclsServer, 1101)
+        Dim clsLedger As Dictionary(Of String, Integer) = clsAcct.Ledger()
+        Dim iVendor As Integer = clsAcct.Profile(4, "Vendor 1101")
+        Dim iBill As Integer = clsAcct.Bag(33, #3/1/2024#, #3/10/2024#, iVendor, "B-1", "Bill", "", 0, 60D, "").GetLong()
+        Dim iCheck As Integer = clsAcct.Check(clsLedger("Bank"), "", "V", iVendor, #3/2/2024#, 60D, Grid({iBill, 60}), "")
+        Dim iOther As Integer = clsAcct.Check(clsLedger("Bank"), "", "M", 0, #3/2/2024#, 15D, "", "")
+
+        Assert.True(clsAcct.Bag(102, "101", iVendor, "V", #3/3/2024#, 40D, clsLedger("Bank"), 0, 0, 0D, 0, 0, 0, 0, 0D, 0, 0, 0, "Payee", "", "memo", "", _
+            "", 0, 0D, 0, 0, 0, 0, 0D, 0, 0, 0, Grid({iBill, 40}), "", iCheck).GetBoolean())
+        Dim clsCheck As Dictionary(Of String, Object) = clsAcct.Rows(132, iCheck).Single()
+        Assert.Equal({"40", "Payee"}, {Amt(clsCheck("CheckAmt")), CStr(clsCheck("Payee"))})
+        Assert.False(CBool(clsCheck("ReconciledInd")))
+        Assert.Equal({-55D, -20D}, {clsAcct.Balance(clsLedger("Bank")), clsAcct.Balance(clsLedger("Payable"))})
+
+        clsAcct.Bag(104, iCheck, #3/4/2024#)
+        Assert.Equal({-15D, -60D}, {clsAcct.Balance(clsLedger("Bank")), clsAcct.Balance(clsLedger("Payable"))})
+        Assert.True(CBool(clsAcct.Rows(132, iCheck).Single()("VoidInd")))
+        Assert.Contains("Failed to Void Check", clsAcct.Fails(104, iCheck, #3/4/2024#))
+        Assert.Contains("Failed to Delete Check", clsAcct.Fails(103, iCheck))
+
+        clsAcct.Bag(103, iOther)
+        Assert.Empty(clsAcct.Rows(132, iOther))
+        Assert.Equal(0D, clsAcct.Balance(clsLedger("Bank")))
+    End Sub
+
+    <Fact>
+    Public Sub ReconciledCheckIsNeitherEditedNorDeleted()
+        Dim clsAcct As New CAcct(mclsServer, 1102)
+        Dim clsLedger As Dictionary(Of String, Integer) = clsAcct.Ledger()
+        Dim iCheck As Integer = clsAcct.Check(clsLedger("Bank"), "", "M", 0, #3/2/2024#, 25D, "", "")
+        Dim iBankTrn As Integer = CInt(clsAcct.Value("SELECT ActBankTransactionID FROM ActAPPayment WHERE ActAPPaymentID = @ID", "@ID", iCheck))
+        clsAcct.Bag(90, clsLedger("Bank"), #3/31/2024#, -25D, "", Grid({iBankTrn, 1}))
+
+        Assert.True(clsAcct.Bag(187, iCheck).GetBoolean())
+        Assert.Contains("Failed to Edit Check", clsAcct.Fails(102, "101", 0, "M", #3/2/2024#, 30D, clsLedger("Bank"), 0, 0, 0D, 0, 0, 0, 0, 0D, 0, 0, 0, _
+            "Payee", "", "", "", "", 0, 0D, 0, 0, 0, 0, 0D, 0, 0, 0, "", "", iCheck))
+        Assert.Contains("Failed to Delete Check", clsAcct.Fails(103, iCheck))
+        clsAcct.Bag(104, iCheck, #4/1/2024#)
+        Assert.Equal({"CK:-25", "CK:25"}, clsAcct.Rows(125, clsLedger("Bank"), "", #3/1/2024#, #4/30/2024#).Select(Function(r) r("TrnTypeRef") & ":" & Amt(r("Amount"))))
+    End Sub
+
+    <Fact>
+    Public Sub ReceiptIsAddedEditedReturnedNSFAndDeleted()
+        Dim clsAcct As New CAcct(mclsServer, 1103)
+        Dim clsLedger As Dictionary(Of String, Integer) = clsAcct.Ledger()
+        Dim iClient As Integer = clsAcct.Profile(1, "Client 1103")
+        Dim iaInvoice As Integer() = clsAcct.Invoice(iClient, "", #3/1/2024#, 300D, Grid({"", "", "", "Auto", 300, 0, 0}))
+
+        Dim iReceipt As Integer = clsAcct.Bag(105, ReceiptValues(iClient, "chk 1", 200D, 0D, Grid({iaInvoice(0), 200}))).GetLong()
+        Dim clsReceipt As Dictionary(Of String, Object) = clsAcct.Rows(131, iReceipt).Single()
+        Assert.Equal({"Client 1103", "200", "200"}, {CStr(clsReceipt("PartyName")), Amt(clsReceipt("ReceiptAmt")), Amt(clsReceipt("AppliedAmt"))})
+        Assert.True(clsAcct.Bag(106, ReceiptValues(iClient, "chk 1", 320D, 20D, Grid({iaInvoice(0), 300})).Concat({iReceipt}).ToArray()).GetBoolean())
+        Assert.Equal({-20D, 320D}, {clsAcct.Balance(clsLedger("Receivable")), clsAcct.Balance(clsLedger("Undeposited"))})
+        Assert.Equal("0", Amt(clsAcct.Sets(12, iaInvoice(1))(0)(0)("Balance")))
+        Assert.Contains("Failed to Add Receipt", clsAcct.Fails(105, ReceiptValues(iClient, "chk 2", 10D, 0D, Grid({iaInvoice(0), 10}))))
+
+        Dim iDeposit As Integer = clsAcct.Bag(52, clsLedger("Bank"), #3/6/2024#, Grid({iReceipt})).GetLong()
+        Assert.Contains("Failed to Edit Receipt", clsAcct.Fails(106, ReceiptValues(iClient, "chk 1", 300D, 0D, "").Concat({iReceipt}).ToArray()))
+        Assert.Contains("Failed to Delete Receipt", clsAcct.Fails(107, iReceipt))
+        Assert.False(clsAcct.Bag(179, iDeposit).GetBoolean())
+
+        clsAcct.Bag(108, iReceipt, "returned", #3/9/2024#)
+        Assert.True(clsAcct.Bag(179, iDeposit).GetBoolean())
+        Assert.Equal({0D, 300D}, {clsAcct.Balance(clsLedger("Bank")), clsAcct.Balance(clsLedger("Receivable"))})
+        Assert.Equal("300", Amt(clsAcct.Sets(12, iaInvoice(1))(0)(0)("Balance")))
+        Assert.Contains("Failed to NSF Receipt", clsAcct.Fails(108, iReceipt, "again", #3/9/2024#))
+
+        Dim iOther As Integer = clsAcct.Bag(105, ReceiptValues(iClient, "chk 3", 50D, 0D, Grid({iaInvoice(0), 50}))).GetLong()
+        clsAcct.Bag(107, iOther)
+        Assert.Empty(clsAcct.Rows(131, iOther))
+        Assert.Equal(300D, clsAcct.Balance(clsLedger("Receivable")))
+    End Sub
+
+    <Fact>
+    Public Sub CheckAndReceiptListsFollowTheirFilters()
+        Dim clsAcct As New CAcct(mclsServer, 1104)
+        Dim clsLedger As Dictionary(Of String, Integer) = clsAcct.Ledger()
+        Dim iClient As Integer = clsAcct.Profile(1, "Client 1104")
+        Dim iPrinted As Integer = clsAcct.Check(clsLedger("Bank"), "", "C", iClient, #3/2/2024#, 5D, "", "")
+        clsAcct.Bag(47, iPrinted)
+        clsAcct.Check(clsLedger("Bank"), "", "M", 0, #3/3/2024#, 7D, "", "")
+        clsAcct.Check(clsLedger("Bank"), "", "E", 7, #3/4/2024#, 9D, "", "")
+        clsAcct.Check(clsLedger("Bank"), "", "M", 0, #4/3/2024#, 11D, "", "")
+        Dim iReceipt As Integer = clsAcct.Bag(105, ReceiptValues(iClient, "r1", 30D, 30D, "")).GetLong()
+        clsAcct.Bag(105, ReceiptValues(iClient, "r2", 40D, 40D, ""))
+        Dim iDeposit As Integer = clsAcct.Bag(52, clsLedger("Bank"), #3/6/2024#, Grid({iReceipt})).GetLong()
+
+        Assert.Equal("5,7,9", Amts(clsAcct.Rows(109, clsLedger("Bank"), False, #3/1/2024#, #3/31/2024#), "CheckAmt"))
+        Assert.Equal("7,9,11", Amts(clsAcct.Rows(109, 0, True, #3/1/2024#, #4/30/2024#), "CheckAmt"))
+        Assert.Equal("7", Amts(clsAcct.Rows(122, #3/1/2024#, #3/31/2024#), "CheckAmt"))
+        Assert.Equal("9", Amts(clsAcct.Rows(124, 7, #3/1/2024#, #3/31/2024#), "CheckAmt"))
+        Assert.Equal("40", Amts(clsAcct.Rows(143, 0, True, #3/1/2024#, #3/31/2024#), "ReceiptAmt"))
+        Assert.Equal("30", Amts(clsAcct.Rows(136, iDeposit), "ReceiptAmt"))
+        Assert.Equal("40", Amt(clsAcct.Bag(168, 0).GetString()))
+        Assert.Empty(clsAcct.Rows(123, #3/1/2024#, #3/31/2024#))
+    End Sub
+
+#End Region
+
+#Region " Part two: the client ledger and client journal entries "
+
+    ''' <summary>Adds a policy of the client with one version and returns the version's ID.</summary>
+    Private Shared Function PolicyVersion(ByVal clsAcct As CAcct, ByVal iClientID As Integer, ByVal sPolicyNo As String, ByVal sStatus As String) As Integer
+        clsAcct.Execute("INSERT INTO Policy (Client_ProfileID, PolicyNo, Premium, StatusCode) VALUES (@Client, @No, 500, @Status)", _
+            "@Client", iClientID, "@No", sPolicyNo, "@Status", sStatus)
+        clsAcct.Execute("INSERT INTO PolTracking (PolicyID, TrnTS) SELECT MAX(PolicyID), GETDATE() FROM Policy WHERE PolicyNo = @No", "@No", sPolicyNo)
+        Return CInt(clsAcct.Value("SELECT MAX(T.PolTrackingID) FROM PolTracking T JOIN Policy P ON P.PolicyID = T.PolicyID WHERE P.PolicyNo = @No", "@No", sPolicyNo))
+    End Function
+
+    <Fact>
+    Public Sub ClientLedgerShowsItemsAndReceiptsByItsFiltersAndTheBalance()
+        Dim clsAcct As New CAcct(mclsServer, 1105)
+        clsAcct.Ledger()
+        Dim iClient As Integer = clsAcct.Profile(1, "Client 1105")
+        Dim iVersion As Integer = PolicyVersion(clsAcct, iClient, "L-1105", "Active")
+        Dim iaInvoice As Integer() = clsAcct.Invoice(iClient, "", #3/1/2024#, 500D, Grid({iVersion, "", "", "Auto", 500, 0, 0}))
+        clsAcct.Invoice(iClient, "", #3/2/2024#, 80D, Grid({"", "", "", "Fee", 80, 0, 0}))
+        Dim iReceipt As Integer = clsAcct.Bag(105, ReceiptValues(iClient, "chk 5", 150D, 50D, Grid({iaInvoice(0), 100}))).GetLong()
+
+        Assert.Equal({"L-1105:400"}, clsAcct.Rows(110, iClient).Select(Function(r) r("PolicyNo") & ":" & Amt(r("Balance"))))
+        Assert.Equal({"PolicyStatus:Active", "Type:IN", "Type:RC"}, clsAcct.Rows(111).Select(Function(r) r("Filter") & ":" & CStr(r("Code"))))
+        Assert.Equal({"IN:500:400", "IN:80:80", "RC:0:-50"}, clsAcct.Rows(112, iClient, "", "", "", "").Select(Function(r) r("TypeRef") & ":" & Amt(r("Charge")) & ":" & Amt(r("Balance"))))
+        Assert.Equal({"RC"}, clsAcct.Rows(112, iClient, "RC", "", "", "2024-03-05,").Select(Function(r) CStr(r("TypeRef"))))
+        Assert.Equal({"1"}, clsAcct.Rows(112, iClient, "", "L-1105", "Active", ",2024-03-31").Select(Function(r) CStr(r("Reference"))))
+        Assert.Equal({"580", "430"}, {Amt(clsAcct.Bag(114, iClient, #3/4/2024#).GetString()), Amt(clsAcct.Bag(114, iClient, #3/5/2024#).GetString())})
+        Assert.Equal("430", Amt(clsAcct.Rows(197, iClient).Single()("Balance")))
+        Assert.Equal("400", Amt(clsAcct.Rows(190, iaInvoice(0)).Single()("Balance")))
+        Assert.Equal("50", Amt(clsAcct.Rows(191, iReceipt).Single()("UnapplyAmt")))
+    End Sub
+
+    <Fact>
+    Public Sub ClientJournalEntryMovesCreditAndIsDeletedUnlessItsRefundIsReconciled()
+        Dim clsAcct As New CAcct(mclsServer, 1106)
+        Dim clsLedger As Dictionary(Of String, Integer) = clsAcct.Ledger()
+        Dim iPayer As Integer = clsAcct.Profile(1, "Payer 1106"), iOther As Integer = clsAcct.Profile(1, "Other 1106")
+        Dim iaInvoice As Integer() = clsAcct.Invoice(iOther, "", #3/1/2024#, 300D, Grid({"", "", "", "Auto", 300, 0, 0}))
+        Dim iReceipt As Integer = clsAcct.Bag(105, ReceiptValues(iPayer, "chk 6", 200D, 200D, "")).GetLong()
+
+        Assert.Contains("Failed to Post the Client Journal Entry", clsAcct.Fails(175, 0, iPayer, "PY", iReceipt, "AO", 0, 0D, "move", #3/6/2024#, Grid({iaInvoice(0), 250})))
+        clsAcct.Bag(175, 0, iPayer, "PY", iReceipt, "AO", 0, 0D, "move", #3/6/2024#, Grid({iaInvoice(0), 120}))
+        Dim iEntry As Integer = CInt(clsAcct.Value("SELECT MAX(ActClientJournalEntryID) FROM ActClientJournalEntry WHERE EntityID = @EntityID"))
+        Assert.Equal({"180:120"}, clsAcct.Rows(153, iReceipt, iOther).Select(Function(r) Amt(r("Balance")) & ":" & Amt(r("AppliedAmt"))))
+        Assert.True(clsAcct.Bag(192, iReceipt).GetBoolean())
+        Assert.Contains("Failed to Delete Receipt", clsAcct.Fails(107, iReceipt))
+        Assert.True(clsAcct.Bag(152, iEntry).GetBoolean())
+
+        clsAcct.Bag(174, iEntry)
+        Assert.Equal("200", Amt(clsAcct.Rows(191, iReceipt).Single()("UnapplyAmt")))
+        Assert.Equal("300", Amt(clsAcct.Rows(190, iaInvoice(0)).Single()("Balance")))
+
+        Dim iRefund As Integer = clsAcct.Check(clsLedger("Bank"), "", "C", iPayer, #3/7/2024#, 200D, "", "")
+        clsAcct.Bag(175, 0, iPayer, "PY", iReceipt, "CK", iRefund, 200D, "refund", #3/7/2024#, "")
+        iEntry = CInt(clsAcct.Value("SELECT MAX(ActClientJournalEntryID) FROM ActClientJournalEntry WHERE EntityID = @EntityID"))
+        Assert.True(clsAcct.Bag(193, iReceipt, "PY").GetBoolean())
+        Dim iBankTrn As Integer = CInt(clsAcct.Value("SELECT ActBankTransactionID FROM ActAPPayment WHERE ActAPPaymentID = @ID", "@ID", iRefund))
+        clsAcct.Bag(90, clsLedger("Bank"), #3/31/2024#, -200D, "", Grid({iBankTrn, 1}))
+        Assert.False(clsAcct.Bag(152, iEntry).GetBoolean())
+        Assert.Contains("Failed to Delete the Client Journal Entry", clsAcct.Fails(174, iEntry))
+    End Sub
+
+#End Region
+
+#Region " Part two: reconciliations "
+
+    <Fact>
+    Public Sub BankReconciliationIsUnpostedOnlyWhenItIsTheLatest()
+        Dim clsAcct As New CAcct(mclsServer, 1107)
+        Dim iBank As Integer = clsAcct.Account(1010, "Checking", "BK"), iIncome As Integer = clsAcct.Account(4500, "Interest", "IN")
+        clsAcct.Bag(42, #3/1/2024#, "D1", iBank, 500D, "Deposit", iIncome, 0, 0, 0)
+        clsAcct.Bag(42, #4/1/2024#, "D2", iBank, 70D, "Deposit", iIncome, 0, 0, 0)
+        Dim iaTrn As Integer() = clsAcct.Sets(6, iBank)(1).Select(Function(r) CInt(r("ActBankTransactionID"))).ToArray()
+        clsAcct.Bag(90, iBank, #3/31/2024#, 500D, Grid({iaTrn(0), 1}), "")
+        Dim iFirst As Integer = CInt(clsAcct.Sets(6, iBank)(0)(0)("LastActBankRecID"))
+        clsAcct.Bag(90, iBank, #4/30/2024#, 570D, Grid({iaTrn(1), 1}), "")
+        Dim iSecond As Integer = CInt(clsAcct.Sets(6, iBank)(0)(0)("LastActBankRecID"))
+        Dim iJE As Integer = CInt(clsAcct.Value("SELECT ActGLTransactionID FROM ActBankTransaction WHERE ActBankTransactionID = @ID", "@ID", iaTrn(1)))
+        Assert.True(clsAcct.Bag(232, iJE).GetBoolean())
+
+        Assert.Equal({False, True}, {clsAcct.Bag(234, iBank, iFirst).GetBoolean(), clsAcct.Bag(234, iBank, iSecond).GetBoolean()})
+        Assert.Contains("Failed to Unpost Bank Reconciliation", clsAcct.Fails(235, iBank, iFirst))
+        clsAcct.Bag(235, iBank, iSecond)
+        Dim clsRec As List(Of List(Of Dictionary(Of String, Object))) = clsAcct.Sets(6, iBank)
+        Assert.Equal({iFirst, iSecond}, {CInt(clsRec(0)(0)("LastActBankRecID")), CInt(clsRec(0)(0)("ActBankRecID"))})
+        Assert.True(CBool(clsRec(1).Single()("ClearedInd")))
+        Assert.False(clsAcct.Bag(232, iJE).GetBoolean())
+        Assert.False(clsAcct.Bag(234, iBank, iFirst).GetBoolean())
+    End Sub
+
+    <Fact>
+    Public Sub ProducerAndCompanyReconciliationsShowWhatIsOutstandingAndPosted()
+        Dim clsAcct As New CAcct(mclsServer, 1108)
+        clsAcct.Ledger()
+        Dim iClient As Integer = clsAcct.Profile(1, "Client 1108"), iCompany As Integer = clsAcct.Profile(13, "Mutual 1108")
+        Dim iaInvoice As Integer() = clsAcct.Invoice(iClient, "", #3/1/2024#, 500D, Grid({"", "", iCompany, "Auto", 500, 50, 20}), 0, 7)
+        clsAcct.Bag(63, #3/4/2024#, 0, iClient, iCompany, 0, 0, 1000D, 0, "", 0, 100D, 7, 30D, 0, 0D, 0, 0D, 0, 0D, 0, 0D, 0, "", 0, 0, 0, 0, "N")
+        Dim iDB As Integer = CInt(clsAcct.Value("SELECT ActARSaleID FROM ActARSale WHERE EntityID = @EntityID AND InvTypeRef = 'DB'"))
+        Assert.False(clsAcct.Bag(176).GetBoolean())
+        clsAcct.Bag(76, 1, 1, 1, 1, 1, True, True)
+        Assert.Equal({True, True}, {clsAcct.Bag(176).GetBoolean(), clsAcct.Bag(177).GetBoolean()})
+
+        Assert.Equal({"IN:20", "DB:30"}, clsAcct.Rows(148, 7, False, True, 1, 1, #1/1/2024#, #1/2/2024#).Select(Function(r) r("InvTypeRef") & ":" & Amt(r("Amount"))))
+        Assert.Equal({"DB:30"}, clsAcct.Rows(148, 7, False, False, 1, 0, #3/1/2024#, #3/31/2024#).Select(Function(r) r("InvTypeRef") & ":" & Amt(r("Amount"))))
+        Assert.Equal({"DB:100"}, clsAcct.Rows(126, iCompany, "DB", False, #3/31/2024#, False, #3/1/2024#, #3/31/2024#).Select(Function(r) r("BillType") & ":" & Amt(r("RecAmt"))))
+        Assert.Equal({"AB:450"}, clsAcct.Rows(126, iCompany, "AB", False, #3/2/2024#, False, #3/1/2024#, #3/31/2024#).Select(Function(r) r("BillType") & ":" & Amt(r("RecAmt"))))
+        Assert.Empty(clsAcct.Rows(126, iCompany, "AB", False, #2/28/2024#, False, #3/1/2024#, #3/31/2024#))
+
+        Assert.False(clsAcct.Bag(233, iaInvoice(1)).GetBoolean())
+        Dim iComm As Integer = CInt(clsAcct.Value("SELECT ActProducerCommID FROM ActProducerComm WHERE ActARSaleID = @ID", "@ID", iaInvoice(1)))
+        clsAcct.Bag(93, #3/31/2024#, 7, Grid({iComm, 1}))
+        Assert.True(clsAcct.Bag(233, iaInvoice(1)).GetBoolean())
+        Assert.False(clsAcct.Bag(185, iDB).GetBoolean())
+        clsAcct.Bag(97, iCompany, #3/31/2024#, Grid({iDB, 1, ""}))
+        Assert.True(clsAcct.Bag(185, iDB).GetBoolean())
+        Assert.False(clsAcct.Bag(177).GetBoolean())
+        Assert.Equal({"DB:100"}, clsAcct.Rows(126, iCompany, "DB", True, #3/31/2024#, False, #3/1/2024#, #4/30/2024#).Select(Function(r) r("BillType") & ":" & Amt(r("RecAmt"))))
+    End Sub
+
+#End Region
+
+#Region " Part two: the ledger, month end and the fiscal year "
+
+    <Fact>
+    Public Sub ChartOfAccountsIsListedWithBalancesAndPostingsAndAnswersAboutItsAccounts()
+        Dim clsAcct As New CAcct(mclsServer, 1109)
+        Dim iBank As Integer = clsAcct.Account(1010, "Checking", "BK"), iRent As Integer = clsAcct.Account(6000, "Rent", "EX")
+        Dim iIdle As Integer = clsAcct.Account(6100, "Idle", "EX")
+        clsAcct.Bag(73, Grid({"", 2024, 1, "2024-01-01", "2024-12-31", 0}))
+        clsAcct.Bag(48, 0, #2/1/2024#, "rent", "R1", Grid({iRent, 800, ""}, {iBank, "", 800}))
+        clsAcct.Bag(48, 0, #3/1/2024#, "rent", "R2", Grid({iRent, 700, ""}, {iBank, "", 700}))
+        clsAcct.Execute("UPDATE ActChartOfAcct SET LockedInd = 1 WHERE ActChartOfAcctID = @ID", "@ID", iBank)
+        clsAcct.Bag(167, iBank, "Checks")
+
+        Assert.Equal({"1010:-1500", "6000:1500", "6100:0"}, clsAcct.Rows(140, False, #12/31/2024#, False).Select(Function(r) r("AcctNo") & ":" & Amt(r("Balance"))))
+        Assert.Equal({"1010:-800", "6000:800"}, clsAcct.Rows(140, False, #2/29/2024#, True).Select(Function(r) r("AcctNo") & ":" & Amt(r("Balance"))))
+        Assert.Equal({"R2:1500"}, clsAcct.Rows(116, iRent, #3/1/2024#, #3/31/2024#).Select(Function(r) r("Reference") & ":" & Amt(r("Balance"))))
+        Assert.Equal("700", Amt(clsAcct.Bag(199, iRent, #2/15/2024#, #3/31/2024#, True).GetString()))
+        Assert.Equal({"6000", "True", "False"}, {clsAcct.Bag(200, iRent).GetString(), CStr(clsAcct.Bag(202, "6100").GetBoolean()), CStr(clsAcct.Bag(202, "6200").GetBoolean())})
+        Assert.Equal({True, False}, {clsAcct.Bag(181, iRent).GetBoolean(), clsAcct.Bag(181, iIdle).GetBoolean()})
+        Assert.Equal({True, False}, {clsAcct.Bag(203, iBank).GetBoolean(), clsAcct.Bag(203, iRent).GetBoolean()})
+        Assert.Equal({False, True}, {clsAcct.Bag(211, 1010).GetBoolean(), clsAcct.Bag(211, 6000).GetBoolean()})
+        Assert.False(clsAcct.Bag(182, iRent).GetBoolean())
+        clsAcct.Bag(46, iRent, Grid({clsAcct.Sets(29, "PERIODS", 0)(0)(0)("ActPeriodID"), 9000}))
+        Assert.True(clsAcct.Bag(182, iRent).GetBoolean())
+
+        clsAcct.Bag(236, iIdle)
+        Assert.Equal({"1010", "6000"}, clsAcct.Rows(140, False, #12/31/2024#, False).Select(Function(r) CStr(r("AcctNo"))))
+        Assert.Equal(3, clsAcct.Rows(140, True, #12/31/2024#, False).Count)
+    End Sub
+
+    <Fact>
+    Public Sub JournalEntriesAreListedAndGLBeginningBalancesPosted()
+        Dim clsAcct As New CAcct(mclsServer, 1110)
+        Dim iBank As Integer = clsAcct.Account(1010, "Checking", "BK"), iEquity As Integer = clsAcct.Account(3000, "Capital", "EQ")
+        Dim iRent As Integer = clsAcct.Account(6000, "Rent", "EX")
+        Assert.False(clsAcct.Bag(113).GetBoolean())
+        Assert.Contains("Failed to Post the GL Beginning Balances", clsAcct.Fails(166, #1/1/2024#, Grid({iBank, 1000}, {iEquity, -900})))
+        clsAcct.Bag(166, #1/1/2024#, Grid({iBank, 1000}, {iEquity, -1000}))
+        clsAcct.Bag(166, #1/1/2024#, Grid({iBank, 1200}, {iEquity, -1200}))
+        Assert.True(clsAcct.Bag(113).GetBoolean())
+        Assert.Equal({1200D, -1200D}, {clsAcct.Balance(iBank), clsAcct.Balance(iEquity)})
+        Assert.Equal({"1010:1200", "3000:-1200"}, clsAcct.Sets(29, "BEGBAL", 0)(0).Where(Function(r) Not IsDBNull(r("Amount"))).Select(Function(r) r("AcctNo") & ":" & Amt(r("Amount"))))
+        clsAcct.Bag(48, 0, #2/1/2024#, "rent", "R1", Grid({iRent, 800, ""}, {iBank, "", 800}))
+
+        Assert.Equal({"R1:800"}, clsAcct.Rows(141, #1/1/2024#, #12/31/2024#).Select(Function(r) r("Reference") & ":" & Amt(r("Amount"))))
+        Assert.Equal({"BB:1200", "BB:-1200"}, clsAcct.Rows(142, "BB", #1/1/2024#, #12/31/2024#).Select(Function(r) r("TrnTypeRef") & ":" & Amt(r("Amount"))))
+        Assert.Equal(4, clsAcct.Rows(142, "", #1/1/2024#, #12/31/2024#).Count)
+        Assert.Equal({True, False}, {clsAcct.Bag(201, #1/1/2024#, #12/31/2024#).GetBoolean(), clsAcct.Bag(201, #1/1/2023#, #12/31/2023#).GetBoolean()})
+    End Sub
+
+    <Fact>
+    Public Sub MonthIsClosedAndADateInItIsThenReportedClosed()
+        Dim clsAcct As New CAcct(mclsServer, 1111)
+        clsAcct.Bag(73, Grid({"", 2024, 1, "2024-01-01", "2024-01-31", 0}, {"", 2024, 2, "2024-02-01", "2024-02-29", 0}))
+        Dim iJanuary As Integer = clsAcct.Bag(117, #1/15/2024#).GetLong()
+        Assert.Equal(0, clsAcct.Bag(117, #3/15/2024#).GetLong())
+        Dim clsCurrent As Dictionary(Of String, Object) = clsAcct.Rows(115).Single()
+        Assert.Equal({iJanuary, 1}, {CInt(clsCurrent("ActPeriodID")), CInt(clsCurrent("PeriodNo"))})
+        Assert.Equal(#2/29/2024#, CDate(clsCurrent("FiscalEndDt")))
+        Assert.False(clsAcct.Bag(180, #1/15/2024#).GetBoolean())
+
+        clsAcct.Bag(163, iJanuary)
+        Assert.Equal({True, False}, {clsAcct.Bag(180, #1/15/2024#).GetBoolean(), clsAcct.Bag(180, #2/15/2024#).GetBoolean()})
+        Assert.Equal(2, CInt(clsAcct.Rows(115).Single()("PeriodNo")))
+        Assert.Contains("Failed to Close the Month", clsAcct.Fails(163, iJanuary))
+        Assert.False(clsAcct.Bag(198).GetBoolean())
+        clsAcct.Bag(163, clsAcct.Bag(117, #2/15/2024#).GetLong())
+        Assert.True(clsAcct.Bag(198).GetBoolean())
+    End Sub
+
+    <Fact>
+    Public Sub MonthEndEntriesArePostedOnceForAMonthEnd()
+        Dim clsAcct As New CAcct(mclsServer, 1112)
+        Dim iBank As Integer = clsAcct.Account(1010, "Checking", "BK"), iRent As Integer = clsAcct.Account(6000, "Rent", "EX")
+        clsAcct.Bag(77, 0, "Rent 1112", #12/31/2024#, Grid({iRent, 1000, "", "", "", "Rent"}, {iBank, -1000, "", "", "", "Paid"}))
+        clsAcct.Bag(77, 0, "Old 1112", #1/31/2024#, Grid({iRent, 5, "", "", "", "Old"}, {iBank, -5, "", "", "", "Old"}))
+        Dim iRentEntry As Integer = CInt(clsAcct.Value("SELECT ActAEListID FROM ActAEList WHERE Description = 'Rent 1112'"))
+        clsAcct.Execute("INSERT INTO RptReportList (ReportName, MonthEndInd) VALUES ('Month end 1112', 1)")
+        clsAcct.Bag(73, Grid({"", 2024, 3, "2024-03-01", "2024-03-31", 0}))
+
+        Assert.Equal({"Rent 1112:1000:False"}, clsAcct.Rows(137, #3/31/2024#).Select(Function(r) r("Description") & ":" & Amt(r("Amount")) & ":" & CBool(r("PostedInd"))))
+        Assert.Equal({"Rent:1000", "Paid:-1000"}, clsAcct.Rows(138, CStr(iRentEntry)).Select(Function(r) r("Description") & ":" & Amt(r("Amount"))))
+        clsAcct.Bag(119, #3/31/2024#, Grid({iRentEntry}))
+        Assert.Equal({1000D, -1000D}, {clsAcct.Balance(iRent), clsAcct.Balance(iBank)})
+        Assert.True(CBool(clsAcct.Rows(137, #3/31/2024#).Single()("PostedInd")))
+        Assert.Contains("Failed to Post Month End Journal Entries", clsAcct.Fails(119, #3/31/2024#, Grid({iRentEntry})))
+        Assert.Equal("-1000", Amt(clsAcct.Rows(125, iBank, "JE", #3/1/2024#, #3/31/2024#).Single()("Amount")))
+
+        Dim clsReport = clsAcct.Rows(155).Single(Function(r) CStr(r("ReportName")) = "Month end 1112")
+        Assert.False(CBool(clsReport("PrintedInd")))
+        clsAcct.Bag(164)
+        Assert.True(CBool(clsAcct.Rows(155).Single(Function(r) CStr(r("ReportName")) = "Month end 1112")("PrintedInd")))
+    End Sub
+
+    <Fact>
+    Public Sub FiscalYearIsAdvancedClosedIntoRetainedEarningsAndItsPeriodsClosed()
+        Dim clsAcct As New CAcct(mclsServer, 1113)
+        Dim iBank As Integer = clsAcct.Account(1010, "Checking", "BK"), iSales As Integer = clsAcct.Account(4000, "Commission", "IN")
+        Dim iRent As Integer = clsAcct.Account(6000, "Rent", "EX"), iRE As Integer = clsAcct.Account(3900, "Retained earnings", "EQ")
+        clsAcct.Account(1900, "Old deposit", "AS")
+        clsAcct.Bag(74, Grid({9, iRE}))
+        clsAcct.Bag(73, Grid({"", 2024, 1, "2024-01-01", "2024-06-30", 0}, {"", 2024, 2, "2024-07-01", "2024-12-31", 0}))
+        clsAcct.Bag(48, 0, #2/1/2024#, "sales", "S1", Grid({iBank, 900, ""}, {iSales, "", 900}))
+        clsAcct.Bag(48, 0, #8/1/2024#, "rent", "R1", Grid({iRent, 300, ""}, {iBank, "", 300}))
+
+        Assert.Equal({"2025-01-01:2025-06-30", "2025-07-01:2025-12-31"}, clsAcct.Rows(159).Select(Function(r) _
+            CDate(r("NextStartDt")).ToString("yyyy-MM-dd") & ":" & CDate(r("NextEndDt")).ToString("yyyy-MM-dd")))
+        clsAcct.Bag(160)
+        Assert.Equal({"1010", "3900", "4000", "6000"}, clsAcct.Rows(140, False, #12/31/2024#, False).Select(Function(r) CStr(r("AcctNo"))))
+        Assert.Contains("Failed to Post the Retained Earnings", clsAcct.Fails(162))
+        clsAcct.Bag(161)
+        Assert.Equal(4, clsAcct.Sets(29, "PERIODS", 0)(0).Count)
+        Assert.False(clsAcct.Bag(178).GetBoolean())
+
+        clsAcct.Bag(162)
+        Assert.Equal({600D, 0D, 0D, -600D}, {clsAcct.Balance(iBank), clsAcct.Balance(iSales), clsAcct.Balance(iRent), clsAcct.Balance(iRE)})
+        Assert.Equal({"-900", "0"}, {Amt(clsAcct.Bag(199, iSales, #1/1/2024#, #12/31/2024#, False).GetString()), Amt(clsAcct.Bag(199, iSales, #1/1/2024#, #12/31/2024#, True).GetString())})
+        Assert.Contains("Failed to Post the Retained Earnings", clsAcct.Fails(162))
+        clsAcct.Bag(165)
+        Assert.Equal({True, True, False}, {clsAcct.Bag(178).GetBoolean(), clsAcct.Bag(180, #12/31/2024#).GetBoolean(), clsAcct.Bag(180, #1/1/2025#).GetBoolean()})
+    End Sub
+
+#End Region
+
+#Region " Part two: look-ups, vendor allocations, direct bill downloads, screens "
+
+    <Fact>
+    Public Sub LookUpsAnswerFromTheRowsTheyName()
+        Dim clsAcct As New CAcct(mclsServer, 1114)
+        Dim clsLedger As Dictionary(Of String, Integer) = clsAcct.Ledger()
+        Dim iClient As Integer = clsAcct.Profile(1, "Client 1114"), iCompany As Integer = clsAcct.Profile(13, "Mutual 1114")
+        clsAcct.Execute("INSERT INTO Address (ProfileID, AddressTypeID, Addr1) VALUES (@ID, 1, 'Home'); INSERT INTO Address (ProfileID, AddressTypeID, Addr1) " & _
+            "VALUES (@ID, 2, 'Office')", "@ID", iClient)
+        clsAcct.Execute("INSERT INTO ActRefCode (CatCode, RefKey, RefDescription) VALUES ('TrnType1114', 'JE', 'Journal entry')")
+        clsAcct.Execute("INSERT INTO ActCheckTemplate (EntityID, Bank_ActChartOfAcctID, RPXName) VALUES (@EntityID, @Bank, 'chk1114.rpx')", "@Bank", clsLedger("Bank"))
+        clsAcct.Bag(83, Grid({"", "NEW", "New business", "AB", 1}))
+        Dim iTrnType As Integer = CInt(clsAcct.Value("SELECT ActTransactionListID FROM ActTransactionList WHERE EntityID = @EntityID"))
+        clsAcct.Bag(84, Grid({"", iTrnType, "Renewal sub", 1}))
+        clsAcct.Bag(38, iTrnType, Grid({"NBS", "New business"}))
+        clsAcct.Bag(66, 7, 0, "Weekly", Grid({clsLedger("Misc"), "Bonus", "", "", 1}))
+        Dim iaInvoice As Integer() = clsAcct.Invoice(iClient, "A-14", #3/1/2024#, 100D, Grid({"", "", "", "Fee", 100, 0, 0}), 4)
+        clsAcct.Execute("INSERT INTO ActAROpen (EntityID, ClientID, TypeRef, TrnDt, Amount, EnteredDt) VALUES (@EntityID, @Client, 'BB', '2023-12-31', 75, GETDATE())", "@Client", iClient)
+
+        Assert.Equal({CStr(clsLedger("Payable")), ""}, {clsAcct.Bag(184, 2, #3/1/2024#).GetString(), clsAcct.Bag(184, 30, #3/1/2024#).GetString()})
+        Assert.Equal("Journal entry", clsAcct.Bag(194, "TrnType1114", "JE").GetString())
+        Assert.Equal({"Client 1114", "Office"}, {clsAcct.Bag(205, iClient).GetString(), CStr(clsAcct.Rows(206, iClient, 2S).Single()("Addr1"))})
+        Assert.Equal(2, clsAcct.Rows(206, iClient, 0S).Count)
+        Assert.Equal({"2100", "1300 - DirectBill", "4000"}, {clsAcct.Bag(204, iCompany, "AB", 2S).GetString(), clsAcct.Bag(204, iCompany, "DB", 0S).GetString(), _
+            clsAcct.Bag(204, iCompany, "LH", 2S).GetString()})
+        Assert.Equal("Misc", clsAcct.Bag(208, CInt(clsAcct.Value("SELECT ActAEListID FROM ActAEList WHERE EntityID = @EntityID AND AETypeRef = 'WH'"))).GetString())
+        Assert.Equal("chk1114.rpx", clsAcct.Bag(230, CInt(clsAcct.Value("SELECT ActCheckTemplateID FROM ActCheckTemplate WHERE RPXName = 'chk1114.rpx'"))).GetString())
+        Assert.Empty(clsAcct.Rows(156))
+        Assert.Equal("Misc", clsAcct.Rows(157).Single()("AcctName"))
+        clsAcct.Check(clsLedger("Bank"), "", "M", 0, #3/2/2024#, 1D, "", "")
+        Assert.Equal(102, clsAcct.Bag(144, clsLedger("Bank")).GetLong())
+        Assert.Equal(5, clsAcct.Bag(170).GetLong())
+        Assert.Equal("75", Amt(clsAcct.Bag(183).GetString()))
+        Assert.Equal({True, False}, {clsAcct.Bag(186, "A-14").GetBoolean(), clsAcct.Bag(186, "A-15").GetBoolean()})
+        Assert.False(clsAcct.Bag(207, iaInvoice(1)).GetBoolean())
+        clsAcct.Bag(105, ReceiptValues(iClient, "r", 10D, 0D, Grid({iaInvoice(0), 10})))
+        Assert.True(clsAcct.Bag(207, iaInvoice(1)).GetBoolean())
+        Assert.Equal({"NEW", "NEW"}, {CStr(clsAcct.Rows(189, iTrnType).Single()("TrnType")), CStr(clsAcct.Rows(210, "NBS").Single()("TrnType"))})
+        Assert.Equal("Renewal sub", clsAcct.Rows(209, iTrnType).Single()("SubType"))
+        Assert.Equal(0, clsAcct.Bag(196, "Receipts").GetLong())
+        clsAcct.Bag(167, clsLedger("Bank"), "Receipts")
+        Assert.Equal(clsLedger("Bank"), clsAcct.Bag(196, "Receipts").GetLong())
+    End Sub
+
+    <Fact>
+    Public Sub DefaultCommissionsTakeTheMostSpecificMatchingRow()
+        Dim clsAcct As New CAcct(mclsServer, 1115)
+        Dim iCompany As Integer = clsAcct.Profile(13, "Mutual 1115")
+        clsAcct.Bag(72, iCompany, Grid({"", "", "", "", "", 10}, {"", "", "", "DB", "", 12}, {"", "", 3, "DB", "", 15}))
+        clsAcct.Bag(68, 7, Grid({"", "", "", "", 40}, {iCompany, "", "", "R", 30}))
+
+        Assert.Equal({"150", "120", "100"}, {Amt(clsAcct.Bag(213, iCompany, "0", "", "3", "DB", "", 1000D).GetString()), _
+            Amt(clsAcct.Bag(213, iCompany, "", "", "4", "DB", "", 1000D).GetString()), Amt(clsAcct.Bag(213, iCompany, "", "", "", "AB", "", 1000D).GetString())})
+        Assert.Equal({"30", "40"}, {Amt(clsAcct.Bag(212, 7, iCompany, "", "R", "", 500D, 100D).GetString()), Amt(clsAcct.Bag(212, 7, iCompany, "", "N", "", 500D, 100D).GetString())})
+    End Sub
+
+    <Fact>
+    Public Sub VendorAllocationsArePostedReadUsedForABillAndDeleted()
+        Dim clsAcct As New CAcct(mclsServer, 1116)
+        Dim iVendor As Integer = clsAcct.Profile(4, "Vendor 1116")
+        Dim iSupplies As Integer = clsAcct.Account(6200, "Supplies", "EX"), iPostage As Integer = clsAcct.Account(6210, "Postage", "EX")
+
+        clsAcct.Bag(228, iVendor, 0, "AC-16", 0, "Office", Grid({iSupplies, 75, "", "", "", "Paper"}, {iPostage, 25, "", "", "", "Stamps"}))
+        clsAcct.Bag(228, iVendor, 0, "AC-17", 0, "Postage only", Grid({iPostage, 100, "", "", "", "Stamps"}))
+        Dim clsAllocations As List(Of Dictionary(Of String, Object)) = clsAcct.Rows(229, iVendor)
+        Assert.Equal({"Office:75", "Office:25", "Postage only:100"}, clsAllocations.Select(Function(r) r("Allocation") & ":" & Amt(r("Pct"))))
+        Assert.Equal("AC-17", clsAcct.Bag(195, iVendor).GetString())
+        Assert.Equal({"Supplies:30", "Postage:10"}, clsAcct.Rows(158, iVendor, 0, 40D).Select(Function(r) r("AcctName") & ":" & Amt(r("Amount"))))
+        Dim iPostageOnly As Integer = CInt(clsAllocations(2)("ActAEListID"))
+        Assert.Equal({"Postage:40"}, clsAcct.Rows(158, iVendor, iPostageOnly, 40D).Select(Function(r) r("AcctName") & ":" & Amt(r("Amount"))))
+
+        clsAcct.Bag(227, iPostageOnly)
+        Assert.Equal(2, clsAcct.Rows(229, iVendor).Count)
+    End Sub
+
+    <Fact>
+    Public Sub DirectBillDownloadLinesAreAssignedListedAndProcessed()
+        Dim clsAcct As New CAcct(mclsServer, 1117)
+        clsAcct.Ledger()
+        Dim iClient As Integer = clsAcct.Profile(1, "Client 1117"), iCompany As Integer = clsAcct.Profile(13, "Mutual 1117")
+        clsAcct.Execute("INSERT INTO CompanyNAIC (ProfileID, NAICCode, EntityID) VALUES (@ID, '1117', @EntityID)", "@ID", iCompany)
+        Dim iVersion As Integer = PolicyVersion(clsAcct, iClient, "D-1117", "Active")
+        clsAcct.Execute("INSERT INTO PolDBillLineItem (EntityID, CompanyID, PolicyNo, PremiumAmt, CommAmt) VALUES (@EntityID, NULL, 'D-1117', 1000, 100); " & _
+            "INSERT INTO PolDBillLineItem (EntityID, CompanyID, PolicyNo, PremiumAmt, CommAmt) VALUES (@EntityID, @Company, 'X-1117', 500, 50)", "@Company", iCompany)
+        Dim iLine As Integer = CInt(clsAcct.Value("SELECT PolDBillLineItemID FROM PolDBillLineItem WHERE PolicyNo = 'D-1117'"))
+
+        Assert.Contains("Mutual 1117", clsAcct.Rows(173, 1117).Select(Function(r) CStr(r("CompanyName"))))
+        clsAcct.Bag(172, iLine, iCompany)
+        Assert.Equal({"Mutual 1117:2:150"}, clsAcct.Rows(120).Select(Function(r) r("CompanyName") & ":" & r("LineCount") & ":" & Amt(r("CommAmt"))))
+        Dim clsAssigned As Dictionary(Of String, Object) = clsAcct.Rows(139, iCompany, True).Single()
+        Assert.Equal({"Client 1117", CStr(iVersion)}, {CStr(clsAssigned("ClientName")), CStr(clsAssigned("PolTrackingID"))})
+        Assert.Equal({"X-1117"}, clsAcct.Rows(139, iCompany, False).Select(Function(r) CStr(r("PolicyNo"))))
+
+        clsAcct.Bag(231, iLine)
+        Assert.Equal(2, clsAcct.Rows(139, iCompany, False).Count)
+        clsAcct.Bag(172, iLine, iCompany)
+        clsAcct.Bag(63, #3/4/2024#, 0, iClient, iCompany, 0, 0, 1000D, iVersion, "", 0, 100D, 0, 0D, 0, 0D, 0, 0D, 0, 0D, 0, 0D, 0, "", iLine, 0, 0, 0, "N")
+        Assert.Contains("Failed to Unassign the DBill Line Item", clsAcct.Fails(231, iLine))
+        clsAcct.Bag(171, iLine)
+        Assert.Equal({"Mutual 1117:1:50"}, clsAcct.Rows(120).Select(Function(r) r("CompanyName") & ":" & r("LineCount") & ":" & Amt(r("CommAmt"))))
+    End Sub
+
+    <Fact>
+    Public Sub CommissionDefaultsAndCheckTemplatesAreCopied()
+        Dim clsAcct As New CAcct(mclsServer, 1118)
+        Dim iaCompany As Integer() = {clsAcct.Profile(13, "Mutual 1118a"), clsAcct.Profile(13, "Mutual 1118b"), clsAcct.Profile(13, "Mutual 1118c")}
+        Dim iTax As Integer = clsAcct.Account(2300, "Tax withheld", "LI")
+        clsAcct.Execute("INSERT INTO Employee (UserName) VALUES ('e1118a'); INSERT INTO Employee (UserName) VALUES ('e1118b')")
+        Dim iaEmployee As Integer() = {"e1118a", "e1118b"}.Select(Function(s) CInt(clsAcct.Value("SELECT EmployeeID FROM Employee WHERE UserName = @U", "@U", s))).ToArray()
+        clsAcct.Bag(72, iaCompany(0), Grid({"", "", "", "AB", "", 12}))
+        clsAcct.Bag(72, iaCompany(2), Grid({"", "", "", "DB", "", 5}))
+        clsAcct.Bag(68, 7, Grid({iaCompany(0), "", "", "N", 40}))
+        clsAcct.Bag(66, 7, 0, "Weekly", Grid({iTax, "Federal tax", "", 10, 0}))
+
+        clsAcct.Bag(129, iaCompany(0), iaCompany(1) & "," & iaCompany(2))
+        Assert.Equal({"AB:12", "AB:12"}, iaCompany.Skip(1).Select(Function(i) clsAcct.Sets(18, i)(1).Single()).Select(Function(r) r("BillType") & ":" & Amt(r("CommPct"))))
+        clsAcct.Bag(127, 7, String.Join(", ", iaEmployee))
+        Assert.Equal({"N:40", "N:40"}, iaEmployee.Select(Function(i) clsAcct.Sets(16, i)(1).Single()).Select(Function(r) r("TermType") & ":" & Amt(r("CommPct"))))
+        clsAcct.Bag(128, CInt(clsAcct.Value("SELECT ActAEListID FROM ActAEList WHERE EntityID = @EntityID AND EmployeeID = 7")), CStr(iaEmployee(1)))
+        Assert.Equal({"Weekly"}, clsAcct.Rows(145, iaEmployee(1)).Select(Function(r) CStr(r("Description"))))
+        Assert.Equal({"Weekly:10"}, clsAcct.Sets(16, iaEmployee(1))(2).Select(Function(r) r("Template") & ":" & Amt(r("Pct"))))
+    End Sub
+
+    <Fact>
+    Public Sub VendorBankAndOutstandingItemScreensShowTheirRows()
+        Dim clsAcct As New CAcct(mclsServer, 1119)
+        Dim clsLedger As Dictionary(Of String, Integer) = clsAcct.Ledger()
+        Dim iVendor As Integer = clsAcct.Profile(4, "Vendor 1119"), iClient As Integer = clsAcct.Profile(1, "Client 1119")
+        Dim iBill As Integer = clsAcct.Bag(33, #3/1/2024#, #3/10/2024#, iVendor, "B-19", "Bill", "", 0, 60D, "").GetLong()
+        clsAcct.Bag(33, #3/1/2024#, #4/10/2024#, iVendor, "B-20", "Bill", "", 0, 80D, "")
+        clsAcct.Check(clsLedger("Bank"), "", "V", iVendor, #3/2/2024#, 60D, Grid({iBill, 60}), "")
+        Dim iaInvoice As Integer() = clsAcct.Invoice(iClient, "I-19", #3/1/2024#, 100D, Grid({"", "", "", "Fee", 100, 0, 0}))
+        clsAcct.Invoice(iClient, "I-20", #3/1/2024#, 50D, Grid({"", "", "", "Fee", 50, 0, 0}))
+        clsAcct.Bag(51, iaInvoice(1))
+        clsAcct.Bag(57, iClient, 0, #3/3/2024#, 400D, 0D, "", True, "", 0, 0, 0, False, "", "", 0, "")
+
+        Assert.Equal({"BL:60:0", "BL:80:80", "CK:60:"}, clsAcct.Rows(121, iVendor, "", #3/1/2024#, #3/31/2024#).Select(Function(r) _
+            r("Code") & ":" & Amt(r("Amount")) & ":" & If(IsDBNull(r("Balance")), "", Amt(r("Balance")))))
+        Assert.Equal({"CK"}, clsAcct.Rows(121, iVendor, "CK", #3/1/2024#, #3/31/2024#).Select(Function(r) CStr(r("Code"))))
+        Assert.Equal({"CK:-60"}, clsAcct.Rows(125, clsLedger("Bank"), "CK", #3/1/2024#, #3/31/2024#).Select(Function(r) r("TrnTypeRef") & ":" & Amt(r("Amount"))))
+        Assert.Equal({"I-20"}, clsAcct.Rows(133, True, True).Select(Function(r) CStr(r("InvNo"))))
+        Assert.Equal({"B-20:80"}, clsAcct.Rows(134, True, #3/15/2024#).Select(Function(r) r("InvNo") & ":" & Amt(r("Balance"))))
+        Assert.Empty(clsAcct.Rows(134, False, #3/15/2024#))
+        Assert.Equal({"400"}, clsAcct.Rows(135).Select(Function(r) Amt(r("PremiumAmt"))))
+    End Sub
+
+    <Fact>
+    Public Sub PolicyListsAndDocumentsAreLoadedAndInstallmentsRedated()
+        Dim clsAcct As New CAcct(mclsServer, 1120)
+        Dim clsLedger As Dictionary(Of String, Integer) = clsAcct.Ledger()
+        Dim iClient As Integer = clsAcct.Profile(1, "Client 1120"), iVendor As Integer = clsAcct.Profile(4, "Vendor 1120")
+        Dim iInvoiced As Integer = PolicyVersion(clsAcct, iClient, "P-1120", "Active"), iOpen As Integer = PolicyVersion(clsAcct, iClient, "Q-1120", "Active")
+        Dim iaInvoice As Integer() = clsAcct.Invoice(iClient, "", #3/1/2024#, 250D, Grid({iInvoiced, "", "", "1 of 2", 250, 0, 0}), 3)
+
+        Assert.Equal({iOpen}, clsAcct.Rows(146, iClient).Select(Function(r) CInt(r("PolTrackingID"))))
+        Assert.Equal({"P-1120", "Q-1120"}, clsAcct.Rows(150, iClient, 0).Select(Function(r) CStr(r("PolicyNo"))))
+        Assert.Equal({"P-1120", "P-1120"}, {CStr(clsAcct.Rows(151, iInvoiced).Single()("PolicyNo")), CStr(clsAcct.Rows(188, iInvoiced).Single()("PolicyNo"))})
+        clsAcct.Bag(130, iInvoiced, Grid({iaInvoice(1), "2024-05-01"}))
+        Assert.Equal(#5/1/2024#, CDate(clsAcct.Rows(190, iaInvoice(0)).Single()("DueDt")))
+
+        clsAcct.Bag(54, iClient, Grid({"OLD-20", "2023-12-01", "", 90, "Opening"}))
+        Assert.Equal("90", Amt(clsAcct.Rows(154, CInt(clsAcct.Value("SELECT ActAROpenID FROM ActAROpen WHERE InvNo = 'OLD-20'"))).Single()("Balance")))
+        Dim iBill As Integer = clsAcct.Bag(33, #3/1/2024#, #3/10/2024#, iVendor, "B-1120", "Bill", "", 0, 60D, "").GetLong()
+        Assert.Equal(0, clsAcct.Bag(169, iBill).GetLong())
+        clsAcct.Bag(36, #3/1/2024#, iBill, 60D, 0, True, #12/31/2024#, False, 0, 0, "")
+        Dim iRepeating As Integer = clsAcct.Bag(169, iBill).GetLong()
+        Assert.Equal("Vendor 1120", clsAcct.Rows(147, iRepeating).Single()("VendorName"))
+        clsAcct.Bag(31, iVendor, clsLedger("Misc"), clsLedger("Payable"), "Truck", 5000D, 500D, "N-1", 0, #4/1/2024#, "", False, #1/1/2024#, 0, 0, "")
+        Dim iNote As Integer = CInt(clsAcct.Value("SELECT MAX(ActNotePayableID) FROM ActNotePayable WHERE EntityID = @EntityID"))
+        Assert.Equal("Vendor 1120", clsAcct.Rows(149, iNote).Single()("VendorName"))
+    End Sub
+
+    <Theory>
+    <InlineData(214, "CBankScreenInformationTask", "LsDD")>
+    <InlineData(215, "CVendorScreenInformationTask", "LsDD")>
+    <InlineData(216, "CCompanyScreenInformationTask", "LsDD")>
+    <InlineData(217, "CEmployeeChecksTask", "LDD")>
+    <InlineData(218, "CMiscellaneousChecksTask", "DD")>
+    <InlineData(219, "CMiscellaneousReceiptsTask", "DD")>
+    <InlineData(220, "CGeneralJournalEntriesTask", "DD")>
+    <InlineData(221, "CJournalEntriesTask", "sDD")>
+    <InlineData(222, "CIssuedCheckListTask", "LBDD")>
+    <InlineData(223, "CReceiptListTask", "LBDD")>
+    <InlineData(224, "CProducerReconciliationDataTask", "LBBLLDD")>
+    <InlineData(225, "CCompanyReconciliationDataTask", "LsBDBDD")>
+    <InlineData(226, "CChartOfAccountTransactionsTask", "LDD")>
+    Public Sub ScreenAndListRequestIsQueuedForTheProcessManager(ByVal iMethodType As Integer, ByVal sTask As String, ByVal sLayout As String)
+        Dim clsAcct As New CAcct(mclsServer, CShort(1121 + iMethodType - 214))
+        Dim oaValues As Object() = sLayout.Select(Function(c) If(c = "L"c, CObj(5), If(c = "s"c, CObj("AL"), If(c = "B"c, CObj(True), CObj(#3/1/2024#))))).ToArray()
+
+        Dim iRequestID As Integer = clsAcct.Bag(iMethodType, oaValues).GetLong()
+
+        Dim clsRequest As Dictionary(Of String, Object) = mclsServer.Row("PHXSYS", "SELECT FunctionName, EmployeeID FROM PMRequest WHERE PMRequestID = @ID", "@ID", iRequestID)
+        Assert.Equal({"SELRENORTasks." & sTask, "7"}, {CStr(clsRequest("FunctionName")), CStr(clsRequest("EmployeeID"))})
+    End Sub
+
+#End Region
+
 End Class
