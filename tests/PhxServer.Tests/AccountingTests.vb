@@ -3,9 +3,10 @@ Imports MelviVan
 Imports PhxLibS
 
 ''' <summary>
-''' The accounting handler (object 11), part one (CAccounting.vb, .3 … .11, cAccounting.4): each job sent
-''' as a request packet of a session to the started server, on rows the test put in. Each test works in
-''' an entity of its own (its session number), so the tests share the agency database without meeting.
+''' The accounting handler (object 11), part one (CAccounting.vb, .3 … .11, cAccounting.4) and part two
+''' (CAccounting.2, .12 … .22): each job sent as a request packet of a session to the started server, on
+''' rows the test put in. Each test works in an entity of its own (its session number), so the tests share
+''' the agency database without meeting.
 ''' </summary>
 <Collection("Server")>
 Public Class AccountingTests
@@ -19,7 +20,7 @@ Public Class AccountingTests
 
 #Region " Helpers "
 
-    ''' <summary>A session (number 1000-1099) of employee 7 that works in the entity of the same number.</summary>
+    ''' <summary>A session (number 1000-1199) of employee 7 that works in the entity of the same number.</summary>
     Private Class CAcct
         Public ReadOnly Entity As Integer
         Private ReadOnly miClientID As Integer
@@ -918,6 +919,8 @@ Public Class AccountingTests
 
         Assert.True(clsAcct.Bag(102, "101", iVendor, "V", #3/3/2024#, 40D, clsLedger("Bank"), 0, 0, 0D, 0, 0, 0, 0, 0D, 0, 0, 0, "Payee", "", "memo", "", _
             "", 0, 0D, 0, 0, 0, 0, 0D, 0, 0, 0, Grid({iBill, 40}), "", iCheck).GetBoolean())
+        Assert.Contains("Failed to Edit Check", clsAcct.Fails(102, "102", iVendor, "V", #3/3/2024#, 40D, clsLedger("Bank"), 0, 0, 0D, 0, 0, 0, 0, 0D, 0, 0, 0, _
+            "Payee", "", "memo", "", "", 0, 0D, 0, 0, 0, 0, 0D, 0, 0, 0, Grid({iBill, 40}), "", iCheck))
         Dim clsCheck As Dictionary(Of String, Object) = clsAcct.Rows(132, iCheck).Single()
         Assert.Equal({"40", "Payee"}, {Amt(clsCheck("CheckAmt")), CStr(clsCheck("Payee"))})
         Assert.False(CBool(clsCheck("ReconciledInd")))
@@ -1280,6 +1283,8 @@ Public Class AccountingTests
         Assert.Equal("Misc", clsAcct.Bag(208, CInt(clsAcct.Value("SELECT ActAEListID FROM ActAEList WHERE EntityID = @EntityID AND AETypeRef = 'WH'"))).GetString())
         Assert.Equal("chk1114.rpx", clsAcct.Bag(230, CInt(clsAcct.Value("SELECT ActCheckTemplateID FROM ActCheckTemplate WHERE RPXName = 'chk1114.rpx'"))).GetString())
         Assert.Empty(clsAcct.Rows(156))
+        clsAcct.Bag(75, Grid({21, 18}))
+        Assert.Equal({"18", "FinanceCharges"}, {Amt(clsAcct.Rows(118).Single()("AnnualRate")), CStr(clsAcct.Rows(118).Single()("AcctName"))})
         Assert.Equal("Misc", clsAcct.Rows(157).Single()("AcctName"))
         clsAcct.Check(clsLedger("Bank"), "", "M", 0, #3/2/2024#, 1D, "", "")
         Assert.Equal(102, clsAcct.Bag(144, clsLedger("Bank")).GetLong())
