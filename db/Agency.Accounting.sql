@@ -3980,9 +3980,9 @@ GO
 
 -- ----- Checks and receipts (CAccounting.12, .13) -----
 
--- Edits a check with the fields and lines of sACT_Check_Add, posting it anew (its number must stay free on
--- the bank). Refuses a check that is void, reconciled by a posted bank reconciliation or posted with another
--- document (a direct advance), and a check or date in a closed period.
+-- Edits a check with the fields and lines of sACT_Check_Add, posting it anew (an empty number keeps its own).
+-- Refuses another check's number, a check that is void, reconciled or posted with another document (a direct
+-- advance), and a check or date in a closed period.
 CREATE PROCEDURE sACT_Check_Edit
     @EntityID int, @EmployeeID int, @CheckNo varchar(20), @TrnPartyID int, @TrnPartyType char(1), @TrnDt datetime, @CheckAmt money,
     @Bank_ActChartOfAcctID int, @PymtClassRefID int,
@@ -3995,8 +3995,8 @@ CREATE PROCEDURE sACT_Check_Edit
 AS
 BEGIN
     SET NOCOUNT ON
-    DECLARE @rc int, @GLID int, @OldGLID int, @OldDt datetime, @BankTrnID int, @Rest money
-    SELECT @OldGLID = C.ActGLTransactionID, @OldDt = T.TrnDt, @BankTrnID = C.ActBankTransactionID
+    DECLARE @rc int, @GLID int, @OldGLID int, @OldDt datetime, @BankTrnID int, @Rest money, @OldNo varchar(20)
+    SELECT @OldGLID = C.ActGLTransactionID, @OldDt = T.TrnDt, @BankTrnID = C.ActBankTransactionID, @OldNo = C.CheckNo
     FROM ActAPPayment C JOIN ActGLTransaction T ON T.ActGLTransactionID = C.ActGLTransactionID
     WHERE C.ActAPPaymentID = @ActAPPaymentID AND C.EntityID = @EntityID AND C.VoidInd = 0 AND T.TrnTypeRef = 'CK'
     IF @OldGLID IS NULL OR dbo.fACT_Reconciled(@BankTrnID) = 1
@@ -4004,6 +4004,7 @@ BEGIN
         RAISERROR('Check %d cannot be changed: it is not a posted check, or it has been voided or reconciled.', 16, 1, @ActAPPaymentID)
         RETURN 1
     END
+    SET @CheckNo = ISNULL(NULLIF(LTRIM(RTRIM(@CheckNo)), ''), @OldNo)
     IF EXISTS (SELECT 1 FROM ActAPPayment WHERE EntityID = @EntityID AND Bank_ActChartOfAcctID = @Bank_ActChartOfAcctID AND CheckNo = @CheckNo
                AND ActAPPaymentID <> @ActAPPaymentID) OR dbo.fACT_IsClosedDate(@EntityID, @OldDt) = 1
     BEGIN
@@ -5260,7 +5261,7 @@ BEGIN
     DECLARE @Start datetime, @End datetime
     SELECT @Start = MIN(StartDt), @End = MAX(EndDt) FROM ActPeriod WHERE EntityID = @EntityID AND FiscalYear = dbo.fACT_FiscalYear(@EntityID)
     UPDATE A SET ActiveInd = 0 FROM ActChartOfAcct A
-    WHERE A.EntityID = @EntityID AND A.AssetTypeRef NOT IN ('IN', 'EX') AND A.LockedInd = 0 AND dbo.fACT_AcctBalance(A.ActChartOfAcctID, @End) = 0
+    WHERE @End IS NOT NULL AND A.EntityID = @EntityID AND A.AssetTypeRef NOT IN ('IN', 'EX') AND A.LockedInd = 0 AND dbo.fACT_AcctBalance(A.ActChartOfAcctID, @End) = 0
         AND dbo.fACT_IsDefaultAcct(@EntityID, A.ActChartOfAcctID) = 0
         AND NOT EXISTS (SELECT 1 FROM ActGLDetail D JOIN ActGLTransaction T ON T.ActGLTransactionID = D.ActGLTransactionID
             WHERE D.ActChartOfAcctID = A.ActChartOfAcctID AND T.TrnDt >= @Start AND T.TrnDt < DATEADD(day, 1, @End))
