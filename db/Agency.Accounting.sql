@@ -4351,7 +4351,7 @@ AS
 BEGIN
     SET NOCOUNT ON
     SELECT P.PolicyID, (SELECT MAX(T.PolTrackingID) FROM PolTracking T WHERE T.PolicyID = P.PolicyID) AS PolTrackingID, P.PolicyNo, L.LOBCd,
-        C.FullName AS CompanyName, P.EffDt, P.ExpDt, P.Premium, P.StatusCode,
+        C.FullName AS CompanyName, P.EffDt, P.ExpDt, P.Premium, P.Status AS StatusCode,
         CAST(ISNULL((SELECT SUM(dbo.fACT_AROpenBalance(O.ActAROpenID)) FROM ActAROpen O JOIN PolTracking T ON T.PolTrackingID = O.PolTrackingID
             WHERE T.PolicyID = P.PolicyID AND O.EntityID = @EntityID), 0) AS money) AS Balance
     FROM Policy P LEFT JOIN PolLOB L ON L.PolLOBID = P.PolLOBID
@@ -4370,7 +4370,7 @@ BEGIN
     SET NOCOUNT ON
     SELECT DISTINCT 'Type' AS Filter, TypeRef AS Code FROM ActAROpen WHERE EntityID = @EntityID
     UNION SELECT 'Type', 'RC' FROM ActARPayment WHERE EntityID = @EntityID AND TrnPartyType = 'C'
-    UNION SELECT 'PolicyStatus', P.StatusCode FROM Policy P WHERE P.StatusCode IS NOT NULL
+    UNION SELECT 'PolicyStatus', P.Status FROM Policy P WHERE P.Status IS NOT NULL
         AND P.Client_ProfileID IN (SELECT O.ClientID FROM ActAROpen O WHERE O.EntityID = @EntityID)
     ORDER BY 1, 2
 END
@@ -4389,7 +4389,7 @@ BEGIN
     SET @From = ISNULL(CONVERT(datetime, NULLIF(LTRIM(LEFT(ISNULL(@DateRange, ''), @At - 1)), '')), '1900-01-01')
     SET @To = ISNULL(CONVERT(datetime, NULLIF(LTRIM(SUBSTRING(ISNULL(@DateRange, ''), @At + 1, 50)), '')), '9000-12-31')
     SELECT L.TypeRef, L.ID, L.TrnDt, L.Reference, L.Description, L.PolicyNo, L.PolicyStatus, L.Charge, L.Payment, L.Balance FROM (
-        SELECT O.TypeRef, O.ActAROpenID AS ID, O.TrnDt, O.InvNo AS Reference, O.Description, P.PolicyNo, P.StatusCode AS PolicyStatus,
+        SELECT O.TypeRef, O.ActAROpenID AS ID, O.TrnDt, O.InvNo AS Reference, O.Description, P.PolicyNo, P.Status AS PolicyStatus,
             O.Amount AS Charge, CAST(0 AS money) AS Payment, CAST(dbo.fACT_AROpenBalance(O.ActAROpenID) AS money) AS Balance
         FROM ActAROpen O LEFT JOIN PolTracking T ON T.PolTrackingID = O.PolTrackingID LEFT JOIN Policy P ON P.PolicyID = T.PolicyID
         WHERE O.EntityID = @EntityID AND O.ClientID = @ClientID
@@ -5818,7 +5818,7 @@ AS
 BEGIN
     SET NOCOUNT ON
     SELECT T.PolTrackingID, P.PolicyID, P.PolicyNo, P.Client_ProfileID AS ClientID, N.ProfileID AS CompanyID, P.PolLOBID, P.EffDt, P.ExpDt, P.Premium,
-        P.Prod_EmployeeID AS ProducerID, P.CSR_EmployeeID, P.StatusCode
+        P.Prod_EmployeeID AS ProducerID, P.CSR_EmployeeID, P.Status AS StatusCode
     FROM PolTracking T JOIN Policy P ON P.PolicyID = T.PolicyID LEFT JOIN CompanyNAIC N ON N.CompanyNAICID = P.CompanyNAICID
     WHERE T.PolTrackingID = @PolTrackingID
 END

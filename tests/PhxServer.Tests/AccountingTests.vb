@@ -1015,7 +1015,7 @@ Public Class AccountingTests
 
     ''' <summary>Adds a policy of the client with one version and returns the version's ID.</summary>
     Private Shared Function PolicyVersion(ByVal clsAcct As CAcct, ByVal iClientID As Integer, ByVal sPolicyNo As String, ByVal sStatus As String) As Integer
-        clsAcct.Execute("INSERT INTO Policy (Client_ProfileID, PolicyNo, Premium, StatusCode) VALUES (@Client, @No, 500, @Status)", _
+        clsAcct.Execute("INSERT INTO Policy (Client_ProfileID, PolicyNo, Premium, Status) VALUES (@Client, @No, 500, @Status)", _
             "@Client", iClientID, "@No", sPolicyNo, "@Status", sStatus)
         clsAcct.Execute("INSERT INTO PolTracking (PolicyID, TrnTS) SELECT MAX(PolicyID), GETDATE() FROM Policy WHERE PolicyNo = @No", "@No", sPolicyNo)
         Return CInt(clsAcct.Value("SELECT MAX(T.PolTrackingID) FROM PolTracking T JOIN Policy P ON P.PolicyID = T.PolicyID WHERE P.PolicyNo = @No", "@No", sPolicyNo))
