@@ -394,7 +394,7 @@ Public Class LibraryTests
     ''' around the key digits, and each byte as a pair of hex digits, one from the front and its mirror
     ''' from the back (the high one in front on every other byte), with the byte sum in the middle.
     ''' </summary>
-    Private Shared Function EncodedACList(ByVal sACList As String) As String
+    Friend Shared Function EncodedACList(ByVal sACList As String) As String
         Const HEX_DIGITS As String = "0123456789ABCDEF"
         Dim iLength As Integer = sACList.Length
         Dim caWord(2 * iLength + 1) As Char
