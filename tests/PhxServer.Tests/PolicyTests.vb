@@ -161,6 +161,21 @@ Public Class PolicyTests
         Return Recordsets(Result(iClientID, 9, clsXDB.XSetToBytes(clsXSet), clsRead(1), 0))
     End Function
 
+    ''' <summary>The document store's medium (object 4, method 7), where the policies' documents are filed.</summary>
+    Private Sub AddMedia(ByVal iClientID As Integer)
+        Assert.Equal(100, mclsServer.Send(iClientID, False, ServerFixture.Method(4, 7, Path.Combine(mclsServer.AgencyFolder, "media"), "Library", 1)).MessageType)
+    End Sub
+
+    ''' <summary>Files a document of the policy in today's folder of the store (object 4, method 1).</summary>
+    Private Sub AddDocument(ByVal w As CWorld, ByVal iPolicyID As Integer, ByVal sFileName As String)
+        Dim bytaToday(5) As Byte, bytaNever(5) As Byte
+        CPhxCommUtil.DateToBytes(Date.Today, bytaToday, 0)
+        CPhxCommUtil.DateToBytes(#1/1/1900#, bytaNever, 0)
+        AddMedia(w.ClientIDOfSession)
+        Assert.Equal(100, mclsServer.Send(w.ClientIDOfSession, False, ServerFixture.Method(4, 1, sFileName, "pdf", "Declarations", 0, w.ClientID, 12, _
+            iPolicyID, 0, CInt(w.EmployeeID), 0, bytaToday, True, New Byte() {1, 2, 3}, bytaNever, "", 0)).MessageType)
+    End Sub
+
     Private Function PolTrackingID(ByVal iPolicyID As Integer) As Integer
         Return CInt(mclsServer.Row("Agency", "SELECT PolTrackingID FROM Policy WHERE PolicyID = @P", "@P", iPolicyID)("PolTrackingID"))
     End Function
@@ -280,10 +295,11 @@ Public Class PolicyTests
         Assert.Equal(1, CInt(mclsServer.Row("Agency", "SELECT COUNT(*) AS N FROM Policy WHERE PolicyNo = 'PA-160'")("N")))
     End Sub
 
-    <Fact(Skip:="The copy copies the policy's documents through the TFile store's sTF_GetByClassReference (issue 23).")>
+    <Fact>
     Public Sub PolicyCopiedToANewTermIsANewPolicyOfTheClient()
         Dim w As CWorld = NewWorld(1709)
         Dim iPolicyID As Integer = CInt(SaveNewPolicy(w, "PA-170", 700D).Fields("PolicyID").Value)
+        AddDocument(w, iPolicyID, "dec1709.pdf")
         Dim rsParams As New ADODB.Recordset
         For Each sField As String In {"PolicyID", "NewCompanyNAICID"}
             rsParams.Fields.Append(sField, ADODB.DataTypeEnum.adInteger)
@@ -304,6 +320,7 @@ Public Class PolicyTests
         Assert.Equal(iPolicyID, CInt(rsCopy.Fields("Term_PolicyID").Value))
         Assert.Equal(w.ClientID, CInt(rsCopy.Fields("Client_ProfileID").Value))
         Assert.Equal(760D, CDec(rsCopy.Fields("Premium").Value))
+        Assert.Equal("dec1709.pdf", Recordsets(Result(w.ClientIDOfSession, 36, CInt(rsCopy.Fields("PolicyID").Value)))(0).Fields("FileName").Value)
     End Sub
 
     <Fact>
@@ -455,38 +472,137 @@ Public Class PolicyTests
         Assert.Equal(12.5D, CDec(rsRenewal.Fields("CommissionPct").Value))
     End Sub
 
-    <Fact(Skip:="The summary checks the employee's permissions through sSEC_EmployeeBranchPermissions_Get (issue 23).")>
+    <Fact>
     Public Sub PolicySummaryShowsThePolicyAndIsKeptForItsVersion()
         Dim w As CWorld = NewWorld(1720)
-        Dim iPolicyID As Integer = CInt(SaveNewPolicy(w, "PA-220", 100D).Fields("PolicyID").Value)
-        mclsServer.Execute("PHXSYS", "INSERT INTO HTMLTemplate (TemplateName, TemplateHTML, FieldMapping) VALUES ('Page1720', '<p>Summary</p>', '')")
+        Dim iPolicyID As Integer = CInt(SaveNewPolicy(w, "PA-220", 100D, Sub(x, h) h.Fields("Status").Value = "A").Fields("PolicyID").Value)
+        ' The clerk's permissions in the policy's entity: none granted (the SSN and commission checks read them).
+        mclsServer.Execute("Agency", "INSERT INTO SecEmployeeBranch (EmployeeID, BranchID, ACList, RoleList) VALUES (@E, @B, @ACList, 0)", _
+            "@E", w.EmployeeID, "@B", w.EntityID, "@ACList", LibraryTests.EncodedACList(New String("@"c, 80)))
+        ' The line's page and its one section, the policy row's number.
+        mclsServer.Execute("PHXSYS", "INSERT INTO HTMLTemplate (TemplateName, TemplateHTML, FieldMapping) VALUES ('Page1720', '<p>Summary</p>^^Number1720^^', 'Number1720')")
+        mclsServer.Execute("PHXSYS", "INSERT INTO HTMLTemplate (TemplateName, TemplateHTML, FieldMapping) VALUES ('Policy1720', '<p>No. ^^PolicyNo^^</p>', 'PolicyNo')")
         mclsServer.Execute("PHXSYS", "INSERT INTO HTMLPolicySummary (Name, TemplateName) VALUES ('SummaryAUTOP', 'Page1720')")
+        mclsServer.Execute("PHXSYS", "INSERT INTO HTMLPolicySummary (Name, ParentName, TemplateName, RelationshipString, fielddefinition, LOBFilter, sectionheader) " & _
+            "VALUES ('Number1720', 'SummaryAUTOP', 'Policy1720', ':PolicyInfo::0', 'PolicyNo.1', '', '')")
 
         Dim sSummary As String = ServerFixture.Bag(Result(w.ClientIDOfSession, 87, NewBag(iPolicyID, w.BranchID))).GetString()
 
         Assert.Contains("<p>Summary</p>", sSummary)
+        Assert.Contains("No. PA-220", sSummary)
         Assert.Equal(sSummary, CStr(mclsServer.Row("Agency", "SELECT SummaryData FROM PolicySummary WHERE PolicyID = @P", "@P", iPolicyID)("SummaryData")))
     End Sub
 
-    <Fact(Skip:="Reading a version as AL3 keeps the AL3 in the TFile store (sTF_GetRefereals, sTF_AddTFDocument: issue 23).")>
+    <Fact>
     Public Sub PolicyReadAsAL3HasItsGroupsBetweenTheMessageHeaderAndTrailer()
         Dim w As CWorld = NewWorld(1721)
         Dim iPolicyID As Integer = CInt(SaveNewPolicy(w, "PA-230", 100D).Fields("PolicyID").Value)
+        AddMedia(w.ClientIDOfSession)
 
         Dim sAL3 As String = ServerFixture.Bag(Result(w.ClientIDOfSession, 40, NewBag(iPolicyID, "PCH"))).GetString()
 
         Assert.StartsWith("1MHG", sAL3)
         Assert.Contains("PA-230", sAL3)
         Assert.Contains("3MTG", sAL3)
+        ' The image read is filed with the policy's documents.
+        Assert.Equal("Full_Image_AL3_" & PolTrackingID(iPolicyID) & ".al3", Recordsets(Result(w.ClientIDOfSession, 36, iPolicyID))(0).Fields("FileName").Value)
     End Sub
 
-    <Fact(Skip:="Queuing a request needs a Process Manager service online (issue 26).")>
+    ''' <summary>
+    ''' The parameters of the request that the Process Manager's queue holds under the ID, after its task
+    ''' and employee are checked.
+    ''' </summary>
+    Private Function Queued(ByVal sRequestID As String, ByVal sTask As String, ByVal w As CWorld) As CRPCBag
+        Dim clsRequest As Dictionary(Of String, Object) = mclsServer.Row("PHXSYS", "SELECT * FROM PMRequest WHERE PMRequestID = @R", "@R", CInt(sRequestID))
+        Assert.Equal({"SELRENORTasks." & sTask, CStr(w.EmployeeID)}, {CStr(clsRequest("FunctionName")), CStr(clsRequest("EmployeeID"))})
+        ' A bag past 4 KB lies in the Process Manager's data folder (Global\Data of the server's working folder).
+        If CBool(clsRequest("ParametersInFile")) Then Return New CRPCBag(File.ReadAllBytes(Path.Combine("Global", "Data", "Request_" & sRequestID & "_Parameters.dat")))
+        Return New CRPCBag(CType(clsRequest("Parameters"), Byte()))
+    End Function
+
+    <Fact>
     Public Sub ClientAssignmentIsQueuedForTheProcessManagerWithItsRequestID()
         Dim w As CWorld = NewWorld(1722)
+        Dim dtStamp As New Date(2024, 3, 4, 5, 6, 7)
 
-        Dim sRequestID As String = ServerFixture.Bag(Result(w.ClientIDOfSession, 50, NewBag(w.GroupProfileID, 1, 1, 1, False, Date.Now))).GetString()
+        Dim sRequestID As String = ServerFixture.Bag(Result(w.ClientIDOfSession, 50, NewBag(w.GroupProfileID, 2, 3, 4, True, dtStamp))).GetString()
 
-        Assert.Equal(1, CInt(mclsServer.Row("PHXSYS", "SELECT COUNT(*) AS N FROM PMRequest WHERE PMRequestID = @R", "@R", CInt(sRequestID))("N")))
+        Dim clsParams As CRPCBag = Queued(sRequestID, "CClientAssignmentTask", w)
+        Assert.Equal({w.GroupProfileID, 2, 3, 4}, {clsParams.GetLong(), clsParams.GetLong(), clsParams.GetLong(), clsParams.GetLong()})
+        Assert.True(clsParams.GetBoolean())
+        Assert.Equal(dtStamp, clsParams.GetDate())
+    End Sub
+
+    <Fact>
+    Public Sub CompanyDSPFileIsQueuedForTheProcessManager()
+        Dim w As CWorld = NewWorld(1750)
+
+        Dim clsParams As CRPCBag = Queued(ServerFixture.Bag(Result(w.ClientIDOfSession, 51, NewBag(w.GroupProfileID, True))).GetString(), "CCreateDSPTask", w)
+
+        Assert.Equal(w.GroupProfileID, clsParams.GetLong())
+        Assert.True(clsParams.GetBoolean())
+    End Sub
+
+    <Fact>
+    Public Sub BuildingTheIndividualsOfAGroupsPoliciesIsQueuedForTheProcessManager()
+        Dim w As CWorld = NewWorld(1751)
+
+        Dim clsParams As CRPCBag = Queued(ServerFixture.Bag(Result(w.ClientIDOfSession, 52, NewBag(w.GroupProfileID))).GetString(), "CBuildIndividualsTask", w)
+
+        Assert.Equal(w.GroupProfileID, clsParams.GetLong())
+    End Sub
+
+    <Fact>
+    Public Sub CopyBegunIsQueuedForTheProcessManagerWithItsParameterRow()
+        Dim w As CWorld = NewWorld(1752)
+        Dim rsParams As New ADODB.Recordset
+        rsParams.Fields.Append("PolicyID", ADODB.DataTypeEnum.adInteger)
+        rsParams.Fields.Append("NewPolicyNo", ADODB.DataTypeEnum.adVarChar, 25)
+        rsParams.Open()
+        rsParams.AddNew({"PolicyID", "NewPolicyNo"}, {1752, "PA-1752"})
+
+        Dim clsParams As CRPCBag = Queued(CStr(Result(w.ClientIDOfSession, 2, rsParams, True).DeSerializeParamData()), "CCopyPolicyTask", w)
+
+        Dim rsQueued As ADODB.Recordset = CType(clsParams.GetRecordSet(), ADODB.Recordset)
+        Assert.Equal({"1752", "PA-1752"}, {CStr(rsQueued.Fields("PolicyID").Value), CStr(rsQueued.Fields("NewPolicyNo").Value)})
+        Assert.True(clsParams.GetBoolean())
+    End Sub
+
+    <Fact>
+    Public Sub SaveBegunIsQueuedForTheProcessManagerWithTheXSetHeaderAndFlags()
+        Dim w As CWorld = NewWorld(1753)
+        Dim rsHeader As ADODB.Recordset = Recordsets(Result(w.ClientIDOfSession, 6, w.EntityID, w.ClientID, 0))(0)
+        Dim clsNew As List(Of ADODB.Recordset) = Recordsets(Result(w.ClientIDOfSession, 5, "AUTOP", rsHeader))
+        Dim bytaXSet As Byte() = Unpack(clsNew(0))
+        clsNew(1).Fields("PolicyNo").Value = "PA-1753"
+
+        Dim clsParams As CRPCBag = Queued(CStr(Result(w.ClientIDOfSession, 8, bytaXSet, clsNew(1), 1).DeSerializeParamData()), "CSavePolicyTask", w)
+
+        Assert.Equal(bytaXSet, clsParams.GetByteArray())
+        Assert.Equal("PA-1753", CType(clsParams.GetRecordSet(), ADODB.Recordset).Fields("PolicyNo").Value)
+        Assert.Equal(1, clsParams.GetLong())
+    End Sub
+
+    <Fact>
+    Public Sub ProducerOfAContractsSubCodeIsAssignedToItsPoliciesAndClientsAndTheAssignmentLogged()
+        Dim w As CWorld = NewWorld(1754)
+        Dim iContractID As Integer = NewID("INSERT INTO CompanyContractNo (CompanyGroupID, EntityID, ContractNo) SELECT CompanyGroupID, @E, 'K1754' FROM CompanyGroup WHERE ProfileID = @G", _
+            "@E", w.EntityID, "@G", w.GroupProfileID)
+        mclsServer.Execute("Agency", "INSERT INTO Client (ProfileID) VALUES (@C)", "@C", w.ClientID)
+        Dim iPolicyID As Integer = CInt(SaveNewPolicy(w, "PA-1754", 100D, Sub(x, h)
+                h.Fields("ContractID").Value = iContractID
+                h.Fields("ProdSubCode").Value = "PS1754"
+            End Sub).Fields("PolicyID").Value)
+        Dim iProducerID As Integer = NewID("INSERT INTO Employee (UserName, ProfileID, EntityID) VALUES ('prod1754', @P, @E)", "@P", NewProfile(7, "Producer 1754"), "@E", w.EntityID)
+
+        Assert.Equal(1, ServerFixture.Bag(Result(w.ClientIDOfSession, 56, NewBag(w.GroupProfileID, iContractID, "PS1754", CShort(iProducerID), False))).GetLong())
+        ServerFixture.Bag(Result(w.ClientIDOfSession, 57, NewBag(w.GroupProfileID, iContractID, "PS1754", CShort(iProducerID))))
+
+        Assert.Equal(iProducerID, CInt(mclsServer.Row("Agency", "SELECT Prod_EmployeeID FROM Policy WHERE PolicyID = @P", "@P", iPolicyID)("Prod_EmployeeID")))
+        Assert.Equal(iProducerID, CInt(mclsServer.Row("Agency", "SELECT Prod_EmployeeID FROM Client WHERE ProfileID = @C", "@C", w.ClientID)("Prod_EmployeeID")))
+        Assert.Equal(iProducerID, CInt(mclsServer.Row("Agency", "SELECT Prod_EmployeeID FROM ContractProdCode WHERE CompanyContractNoID = @K", "@K", iContractID)("Prod_EmployeeID")))
+        Assert.Equal(2, CInt(mclsServer.Row("Agency", "SELECT COUNT(*) AS N FROM LOGActivity WHERE UserID = @E AND Description = 'Initiated producer assignment.'", _
+            "@E", w.EmployeeID)("N")))
     End Sub
 
 End Class
