@@ -32,6 +32,7 @@ INSERT INTO PolConfig (ProcessName, LOBCd, AssociatedFileName) VALUES ('XMLStruc
 INSERT INTO PolConfig (ProcessName, LOBCd, AssociatedFileName) VALUES ('AL3Struct', 'AUTOP', 'AUTOP.AL3')
 INSERT INTO PolConfig (ProcessName, LOBCd, AssociatedFileName) VALUES ('AL3Conv', 'AUTOP', 'AUTOP.MAP')
 INSERT INTO PolConfig (ProcessName, LOBCd, AssociatedFileName) VALUES ('AL3Hier', 'AUTOP', 'AUTOP.HIR')
+INSERT INTO PolConfig (ProcessName, LOBCd, AssociatedFileName) VALUES ('XSETSplit', 'AUTOP', 'AUTOP.SPL')
 GO
 
 -- Rows for process, line and state (with '%' any state); with a company the company's own rows,
