@@ -103,9 +103,9 @@ Public Class PolicyTests
     ''' (method 9), with the XSet and header filled further when asked. Returns the saved header.
     ''' </summary>
     Private Function SaveNewPolicy(ByVal w As CWorld, ByVal sPolicyNo As String, ByVal decPremium As Decimal, _
-            Optional ByVal clsFill As Action(Of CXSet, ADODB.Recordset) = Nothing) As ADODB.Recordset
+            Optional ByVal clsFill As Action(Of CXSet, ADODB.Recordset) = Nothing, Optional ByVal sLOBCd As String = "AUTOP") As ADODB.Recordset
         Dim rsHeader As ADODB.Recordset = Recordsets(Result(w.ClientIDOfSession, 6, w.EntityID, w.ClientID, 0))(0)
-        Dim clsNew As List(Of ADODB.Recordset) = Recordsets(Result(w.ClientIDOfSession, 5, "AUTOP", rsHeader))
+        Dim clsNew As List(Of ADODB.Recordset) = Recordsets(Result(w.ClientIDOfSession, 5, sLOBCd, rsHeader))
         Dim clsXDB As CXDB = XDB(w.ClientIDOfSession)
         Dim clsXSet As CXSet = clsXDB.BytesToXSet(Unpack(clsNew(0)))
         Dim sPolicy As String = clsXSet.AddNew("PolicyInfo")("XSETID").Value.ToString()
@@ -114,7 +114,7 @@ Public Class PolicyTests
         rsHeader = clsNew(1)
         rsHeader.Fields("PolicyNo").Value = sPolicyNo
         rsHeader.Fields("CompanyNAICID").Value = w.CompanyNAICID
-        rsHeader.Fields("PolLOBID").Value = CInt(mclsServer.Row("Agency", "SELECT PolLOBID FROM PolLOB WHERE LOBCd = 'AUTOP'")("PolLOBID"))
+        rsHeader.Fields("PolLOBID").Value = CInt(mclsServer.Row("Agency", "SELECT PolLOBID FROM PolLOB WHERE LOBCd = @L", "@L", sLOBCd)("PolLOBID"))
         rsHeader.Fields("EffDt").Value = New Date(2024, 1, 1)
         rsHeader.Fields("ExpDt").Value = New Date(2025, 1, 1)
         If clsFill IsNot Nothing Then clsFill(clsXSet, rsHeader)
@@ -300,6 +300,42 @@ Public Class PolicyTests
         Dim w As CWorld = NewWorld(1709)
         Dim iPolicyID As Integer = CInt(SaveNewPolicy(w, "PA-170", 700D).Fields("PolicyID").Value)
         AddDocument(w, iPolicyID, "dec1709.pdf")
+
+        Dim rsCopy As ADODB.Recordset = Recordsets(Result(w.ClientIDOfSession, 30, CopyParameters(w, iPolicyID, "PA-170", "AUTOP", 760D)))(0)
+
+        Assert.NotEqual(iPolicyID, CInt(rsCopy.Fields("PolicyID").Value))
+        Assert.Equal(iPolicyID, CInt(rsCopy.Fields("Term_PolicyID").Value))
+        Assert.Equal(w.ClientID, CInt(rsCopy.Fields("Client_ProfileID").Value))
+        Assert.Equal(760D, CDec(rsCopy.Fields("Premium").Value))
+        Assert.Equal("dec1709.pdf", Recordsets(Result(w.ClientIDOfSession, 36, CInt(rsCopy.Fields("PolicyID").Value)))(0).Fields("FileName").Value)
+    End Sub
+
+    <Fact>
+    Public Sub PolicyCopiedOutOfAPackageIsAPolicyOfTheLineWithItsSliceOfThePackage()
+        Dim w As CWorld = NewWorld(1755)
+        ' A package line, stored in personal auto's structure.
+        mclsServer.Execute("Agency", "INSERT INTO PolLOB (LOBCd, LOBDescription, BaseLOB) VALUES ('PPKGE', 'Personal Package', 'AUTOP')")
+        Dim iPolicyID As Integer = CInt(SaveNewPolicy(w, "PK-1755", 900D, Sub(x, h)
+                Dim sSlice As String = x.AddNew("PackageInfo")("XSETID").Value.ToString()
+                x.Field(sSlice, "LOBCd").Value = "AUTOP"
+                Dim sVehicle As String = x.AddNew("Vehicle")("XSETID").Value.ToString()
+                x.Field(sVehicle, "VIN").Value = "VIN1755"
+                x.Field(sVehicle, "PKGRefXSETID").Value = sSlice
+            End Sub, "PPKGE").Fields("PolicyID").Value)
+
+        Dim rsCopy As ADODB.Recordset = Recordsets(Result(w.ClientIDOfSession, 30, CopyParameters(w, iPolicyID, "PA-1755", "AUTOP", 450D)))(0)
+
+        Dim clsXSet As CXSet = XDB(w.ClientIDOfSession).BytesToXSet(Unpack(Recordsets(Result(w.ClientIDOfSession, 31, CInt(rsCopy.Fields("PolicyID").Value), False))(0)))
+        Assert.Equal("AUTOP", clsXSet.LOB)
+        Assert.Equal("VIN1755", clsXSet.Node("Vehicle", "").Fields("VIN").Value)
+        ' The slice is the new policy's one PackageInfo row.
+        Dim rsSlices As ADODB.Recordset = clsXSet.Node("PackageInfo", "")
+        Assert.Equal({"AUTOP"}, ServerFixture.Rows(rsSlices).Select(Function(r) r("LOBCd") & "").ToArray())
+    End Sub
+
+    ''' <summary>The parameter row of a copy (method 30) into a new term of the line.</summary>
+    Private Shared Function CopyParameters(ByVal w As CWorld, ByVal iPolicyID As Integer, ByVal sNewPolicyNo As String, ByVal sNewLOBCd As String, _
+            ByVal decNewPremium As Decimal) As ADODB.Recordset
         Dim rsParams As New ADODB.Recordset
         For Each sField As String In {"PolicyID", "NewCompanyNAICID"}
             rsParams.Fields.Append(sField, ADODB.DataTypeEnum.adInteger)
@@ -312,16 +348,9 @@ Public Class PolicyTests
         rsParams.Fields.Append("NewCurTermAmt", ADODB.DataTypeEnum.adCurrency)
         rsParams.Open()
         rsParams.AddNew({"PolicyID", "NewCompanyNAICID", "NewPolicyNo", "NewLOBCd", "NewEffDt", "NewExpDt", "NewCurTermAmt"}, _
-            {iPolicyID, w.CompanyNAICID, "PA-170", "AUTOP", New Date(2025, 1, 1), New Date(2026, 1, 1), 760D})
-
-        Dim rsCopy As ADODB.Recordset = Recordsets(Result(w.ClientIDOfSession, 30, rsParams))(0)
-
-        Assert.NotEqual(iPolicyID, CInt(rsCopy.Fields("PolicyID").Value))
-        Assert.Equal(iPolicyID, CInt(rsCopy.Fields("Term_PolicyID").Value))
-        Assert.Equal(w.ClientID, CInt(rsCopy.Fields("Client_ProfileID").Value))
-        Assert.Equal(760D, CDec(rsCopy.Fields("Premium").Value))
-        Assert.Equal("dec1709.pdf", Recordsets(Result(w.ClientIDOfSession, 36, CInt(rsCopy.Fields("PolicyID").Value)))(0).Fields("FileName").Value)
-    End Sub
+            {iPolicyID, w.CompanyNAICID, sNewPolicyNo, sNewLOBCd, New Date(2025, 1, 1), New Date(2026, 1, 1), decNewPremium})
+        Return rsParams
+    End Function
 
     <Fact>
     Public Sub LockingAPolicyThatIsNotThereIsAnError()
