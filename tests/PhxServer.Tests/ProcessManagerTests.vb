@@ -140,7 +140,97 @@ Public Class ProcessManagerTests
         WaitForWorker(Function(w) w.WorkerState = enumWorkerThreadState.Idle)
     End Sub
 
+#Region " Accounting tasks "
+
+    ''' <summary>
+    ''' The accounting handler's screens, reports and reconciliations queued through its …UsingPM
+    ''' methods (214 to 226) answer, through CProcessStatus, what its direct calls (the same values)
+    ''' answer, byte for byte: rows of entity 2000 that each one shows (the count of its last result set).
+    ''' </summary>
+    <Fact>
+    Public Sub AccountingRequestsAnswerWhatTheDirectCallsAnswer()
+        Dim iClientID As Integer = mclsServer.AddSession(2000, 7, "ACCTPM")
+        Dim iBank As Integer = NewID("INSERT INTO ActChartOfAcct (EntityID, AcctNo, AcctName, AssetTypeRef, BalTypeRef) VALUES (2000, 1010, 'Checking', 'BK', 'DR')")
+        Dim iRent As Integer = NewID("INSERT INTO ActChartOfAcct (EntityID, AcctNo, AcctName, AssetTypeRef, BalTypeRef) VALUES (2000, 6000, 'Rent', 'EX', 'DR')")
+        Dim iVendor As Integer = NewID("INSERT INTO Profile (ProfileClassID, Name, EntityID) VALUES (4, 'Vendor 2000', 2000)")
+        Dim iCompany As Integer = NewID("INSERT INTO Profile (ProfileClassID, Name, EntityID) VALUES (13, 'Mutual 2000', 2000)")
+        ' A check to employee 7, a miscellaneous one, one to the vendor and one to the company; the first
+        ' one's bank transaction; a miscellaneous receipt; a journal entry; a direct bill entry of the
+        ' company with producer 7's commission.
+        mclsServer.Execute("Agency", "INSERT INTO ActAPPayment (EntityID, Bank_ActChartOfAcctID, CheckNo, TrnPartyID, TrnPartyType, TrnDt, CheckAmt, Memo, EnteredDt) " & _
+            "VALUES (2000, @Bank, '101', 7, 'E', '2024-03-04', 9, 'Pay', GETDATE()), (2000, @Bank, '102', NULL, 'M', '2024-03-05', 7, 'Stamps', GETDATE()), " & _
+            "(2000, @Bank, '103', @Vendor, 'V', '2024-03-06', 60, 'Bill', GETDATE()), (2000, @Bank, '104', @Company, 'I', '2024-03-07', 450, 'Premium', GETDATE()); " & _
+            "INSERT INTO ActBankTransaction (EntityID, Bank_ActChartOfAcctID, TrnTypeRef, TrnDt, RefNo, Description, Amount) VALUES (2000, @Bank, 'CK', '2024-03-04', '101', 'Pay', -9); " & _
+            "INSERT INTO ActARPayment (EntityID, TrnPartyType, CheckNo, TrnDt, ReceiptAmt, Bank_ActChartOfAcctID, Payer, EnteredDt) " & _
+            "VALUES (2000, 'M', 'R1', '2024-03-08', 30, @Bank, 'Refund', GETDATE())", "@Bank", iBank, "@Vendor", iVendor, "@Company", iCompany)
+        Dim iEntry As Integer = NewID("INSERT INTO ActGLTransaction (EntityID, TrnTypeRef, TrnDt, Description, Reference, EnteredDt) VALUES (2000, 'JE', '2024-03-09', 'Rent', 'R1', GETDATE())")
+        mclsServer.Execute("Agency", "INSERT INTO ActGLDetail (ActGLTransactionID, ActChartOfAcctID, Amount) VALUES (@Entry, @Rent, 800), (@Entry, @Bank, -800)", _
+            "@Entry", iEntry, "@Rent", iRent, "@Bank", iBank)
+        Dim iDirectBill As Integer = NewID("INSERT INTO ActARSale (EntityID, InvTypeRef, TrnDt, Amount, CompanyID, DBPremiumAmt, TotalCommAmt, EnteredDt) " & _
+            "VALUES (2000, 'DB', '2024-03-10', 0, " & iCompany & ", 1000, 100, GETDATE())")
+        mclsServer.Execute("Agency", "INSERT INTO ActProducerComm (EntityID, ProducerID, ActARSaleID, Amount) VALUES (2000, 7, @Sale, 30)", "@Sale", iDirectBill)
+
+        Dim dtStart As Date = #3/1/2024#, dtEnd As Date = #3/31/2024#
+        ' The queued method, the direct one, the rows of the last result set, the values.
+        For Each oaCall As Object() In New Object()() { _
+                New Object() {214, 125, 1, iBank, "", dtStart, dtEnd}, New Object() {215, 121, 1, iVendor, "", dtStart, dtEnd}, _
+                New Object() {216, 27, 2, iCompany, "", dtStart, dtEnd}, New Object() {217, 124, 1, 7, dtStart, dtEnd}, _
+                New Object() {218, 122, 1, dtStart, dtEnd}, New Object() {219, 123, 1, dtStart, dtEnd}, New Object() {220, 141, 1, dtStart, dtEnd}, _
+                New Object() {221, 142, 2, "JE", dtStart, dtEnd}, New Object() {222, 109, 4, iBank, False, dtStart, dtEnd}, _
+                New Object() {223, 143, 1, iBank, False, dtStart, dtEnd}, New Object() {224, 148, 1, 7, False, False, 1, 1, dtStart, dtEnd}, _
+                New Object() {225, 126, 1, iCompany, "DB", False, dtEnd, False, dtStart, dtEnd}, New Object() {226, 116, 1, iRent, dtStart, dtEnd}}
+            Dim oaValues As Object() = oaCall.Skip(3).ToArray()
+            Dim iRequestID As Integer = New CRPCBag(Accounting(iClientID, CInt(oaCall(0)), oaValues)).GetLong()
+            WaitForStatus(iClientID, iRequestID, 2)
+
+            Dim abtResults() As Byte = CType(Send(iClientID, 2, iRequestID).DeSerializeParamData(), Byte())
+            Assert.Equal(Accounting(iClientID, CInt(oaCall(1)), oaValues), abtResults)
+            Dim clsResults As New CRPCBag(abtResults)
+            Dim rs As ADODB.Recordset
+            If CInt(oaCall(1)) = 27 Then
+                clsResults.GetInteger()
+                rs = CType(clsResults.GetRSCollection()("RS2"), ADODB.Recordset)
+            Else
+                rs = CType(clsResults.GetRecordSet(), ADODB.Recordset)
+            End If
+            Dim iRows As Integer = ServerFixture.Rows(rs).Count
+            Assert.True(CInt(oaCall(2)) = iRows, "Method " & CInt(oaCall(0)) & " answered " & iRows & " rows")
+        Next
+    End Sub
+
+#End Region
+
 #Region " Helpers "
+
+    ''' <summary>The ID of the agency row that the INSERT adds.</summary>
+    Private Function NewID(ByVal sInsert As String) As Integer
+        Return CInt(mclsServer.Row("Agency", sInsert & "; SELECT CAST(SCOPE_IDENTITY() AS int) AS ID")("ID"))
+    End Function
+
+    ''' <summary>
+    ''' An accounting handler (object 11) method's result bag, as bytes: sent with entity 2000 and then
+    ''' the values (Integer as a long, Boolean, Date, else a string) in its bag.
+    ''' </summary>
+    Private Function Accounting(ByVal iClientID As Integer, ByVal iMethodType As Integer, ByVal oaValues() As Object) As Byte()
+        Dim clsBag As New CRPCBag
+        clsBag.AddLong(2000)
+        For Each oValue As Object In oaValues
+            If TypeOf oValue Is Integer Then
+                clsBag.AddLong(CInt(oValue))
+            ElseIf TypeOf oValue Is Boolean Then
+                clsBag.AddBoolean(CBool(oValue))
+            ElseIf TypeOf oValue Is Date Then
+                clsBag.AddDate(CDate(oValue))
+            Else
+                clsBag.AddString(CStr(oValue))
+            End If
+        Next
+        Dim clsResult As PhxLibS.CPhxParam = mclsServer.Send(iClientID, False, ServerFixture.Method(11, iMethodType, clsBag)).Methods(0).Params(2)
+        If clsResult.PType = PhxLibS.MPhxDefs.enumcommParamType.paramError Then
+            Throw New Xunit.Sdk.XunitException("Method " & iMethodType & ": " & ServerFixture.ErrorText(clsResult))
+        End If
+        Return CType(clsResult.DeSerializeParamData(), Byte())
+    End Function
 
     ''' <summary>A CProcessStatus method's result param, for the request.</summary>
     Private Function Send(ByVal iClientID As Integer, ByVal iMethodType As Integer, ByVal iRequestID As Integer) As PhxLibS.CPhxParam
