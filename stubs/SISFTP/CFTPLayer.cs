@@ -45,7 +45,9 @@ namespace SISFTP
             settings.TryGetValue("password", out string password);
             try
             {
-                server = Microsoft.Win32.Registry.GetValue(@"HKEY_LOCAL_MACHINE\SOFTWARE\SISFTP\Hosts", server ?? "", null) as string ?? server;
+                // The key is closed after each read, so a running program sees a changed value.
+                using (var hosts = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(@"SOFTWARE\SISFTP\Hosts"))
+                    server = hosts?.GetValue(server ?? "") as string ?? server;
                 int colon = (server ?? "").LastIndexOf(':');
                 client = new FtpClient(colon > 0 ? server.Substring(0, colon) : server, user ?? "", password ?? "");
                 if (colon > 0) client.Port = int.Parse(server.Substring(colon + 1));
