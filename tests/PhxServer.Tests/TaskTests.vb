@@ -3,15 +3,20 @@ Imports System.Net
 Imports System.Net.Sockets
 Imports System.Text
 Imports System.Threading
+Imports FubarDev.FtpServer
+Imports FubarDev.FtpServer.FileSystem.DotNet
 Imports MelviVan
+Imports Microsoft.Extensions.DependencyInjection
 Imports PhxLibS
+Imports TalleVo
 
 ''' <summary>
-''' The Process Manager's tasks of the notes, the letters, the marketing messages and the desktop,
-''' each from the packet or the server's task manager step that queues it, with the service running,
-''' to its result, which the client reads through CProcessStatus (object 15). Each test works in an
-''' entity of its own, 2100 + its session number; the e-mail and text message tests listen on the
-''' SMTP port of the settings.
+''' The Process Manager's tasks of the notes, the letters, the marketing messages, the desktop, the
+''' policies, a company group's clients and the downloads, each from the packet or the server's task
+''' manager step that queues it, with the service running, to its result, which the client reads
+''' through CProcessStatus (object 15) or the handler that queued it. Each test works in an entity of
+''' its own (2100 + its session number, or a new one); the e-mail and text message tests listen on
+''' the SMTP port of the settings, the download tests start an FTP server of their own.
 ''' </summary>
 <Collection("Server")>
 Public Class TaskTests
@@ -202,6 +207,197 @@ Public Class TaskTests
 
 #End Region
 
+#Region " Policies, a company group's clients and downloads "
+
+    <Fact>
+    Public Sub SavePolicyTaskSavesTheNewPolicyWhichIsReadBack()
+        Dim w As CPolicyWorld = NewPolicyWorld(2150)
+        Dim clsNew As Tuple(Of Byte(), ADODB.Recordset) = NewPolicyXSet(w, "SP-2150", 615.5D)
+
+        Dim sRequestID As String = CStr(CallOK(w.SessionClientID, 12, 8, clsNew.Item1, clsNew.Item2, 0).DeSerializeParamData())
+
+        Dim clsSaved As Collection = Results(w.SessionClientID, sRequestID).GetRSCollection()
+        Assert.Equal(1, CInt(CType(clsSaved("RS1"), ADODB.Recordset).Fields("Result").Value))
+        Dim iPolicyID As Integer = CInt(CType(clsSaved("RS2"), ADODB.Recordset).Fields("PolicyID").Value)
+        Dim clsRead As List(Of ADODB.Recordset) = Recordsets(CallOK(w.SessionClientID, 12, 31, iPolicyID, False))
+        Dim clsXSet As CXSet = XDB(w.SessionClientID).BytesToXSet(Unpack(clsRead(0)))
+        Assert.Equal("SP-2150", CStr(clsXSet.Node("PolicyInfo", "").Fields("PolicyNo").Value))
+        Assert.Equal(615.5D, CDec(clsXSet.Node("PolicyInfo", "").Fields("CurTermAmt").Value))
+        Assert.Equal(w.ClientID, CInt(clsRead(1).Fields("Client_ProfileID").Value))
+    End Sub
+
+    <Fact>
+    Public Sub CopyPolicyTaskRenewsThePolicyIntoANewTermOfTheClient()
+        Dim w As CPolicyWorld = NewPolicyWorld(2151)
+        Dim iPolicyID As Integer = SaveNewPolicy(w, "CP-2151", 700D)
+        Dim rsParams As New ADODB.Recordset
+        For Each sField As String In {"PolicyID", "NewCompanyNAICID"}
+            rsParams.Fields.Append(sField, ADODB.DataTypeEnum.adInteger)
+        Next
+        For Each sField As String In {"NewPolicyNo", "NewLOBCd"}
+            rsParams.Fields.Append(sField, ADODB.DataTypeEnum.adVarChar, 25)
+        Next
+        rsParams.Fields.Append("NewEffDt", ADODB.DataTypeEnum.adDate)
+        rsParams.Fields.Append("NewExpDt", ADODB.DataTypeEnum.adDate)
+        rsParams.Fields.Append("NewCurTermAmt", ADODB.DataTypeEnum.adCurrency)
+        rsParams.Open()
+        rsParams.AddNew({"PolicyID", "NewCompanyNAICID", "NewPolicyNo", "NewLOBCd", "NewEffDt", "NewExpDt", "NewCurTermAmt"}, _
+            {iPolicyID, w.CompanyNAICID, "CP-2151", "AUTOP", New Date(2025, 1, 1), New Date(2026, 1, 1), 760D})
+
+        Dim sRequestID As String = CStr(CallOK(w.SessionClientID, 12, 2, rsParams, True).DeSerializeParamData())
+
+        Dim rsCopy As ADODB.Recordset = CType(Results(w.SessionClientID, sRequestID).GetRecordSet(), ADODB.Recordset)
+        Dim iCopyID As Integer = CInt(rsCopy.Fields("PolicyID").Value)
+        Assert.NotEqual(iPolicyID, iCopyID)
+        Assert.Equal({iPolicyID, w.ClientID}, {CInt(rsCopy.Fields("Term_PolicyID").Value), CInt(rsCopy.Fields("Client_ProfileID").Value)})
+        Assert.Equal(760D, CDec(mclsServer.Row("Agency", "SELECT Premium FROM Policy WHERE PolicyID = @ID", "@ID", iCopyID)("Premium")))
+    End Sub
+
+    <Fact>
+    Public Sub CreateDSPTaskWritesTheAL3OfTheGroupsPoliciesWithOrWithoutLineEnds()
+        Dim w As CPolicyWorld = NewPolicyWorld(2152)
+        ' The document store's medium, where the policy engine keeps each policy's AL3.
+        CallOK(w.SessionClientID, 4, 7, Path.Combine(mclsServer.AgencyFolder, "media"), "Tasks", 1)
+        SaveNewPolicy(w, "DSP-2152-B", 200D)
+        SaveNewPolicy(w, "DSP-2152-A", 100D)
+
+        Dim sDSP As String = TaskResult(w, 51, w.GroupProfileID, True)
+        Dim sRunOn As String = TaskResult(w, 51, w.GroupProfileID, False)
+
+        Dim saMessages() As String = sDSP.Split({"1MHG"}, StringSplitOptions.RemoveEmptyEntries)
+        Assert.Equal(2, saMessages.Length)
+        Assert.Contains("DSP-2152-A", saMessages(0))
+        Assert.Contains("DSP-2152-B", saMessages(1))
+        Assert.All(saMessages, Sub(m) Assert.Contains(vbCrLf & "3MTG", m))
+        Assert.Equal(sDSP.Replace(vbCrLf, ""), sRunOn)
+    End Sub
+
+    <Fact>
+    Public Sub ClientAssignmentGivesTheNewClientsPoliciesToTheMatchingClientsAndCapitalizesTheRest()
+        Dim w As CPolicyWorld = NewPolicyWorld(2153)
+        Dim iHarbor As Integer = AssignmentClient(w, "Harbor Bakery", "Bakery H", "12 Dock St", Nothing)
+        AssignmentClient(w, "Harbor Books", "Books H", "40 Mill Rd", Nothing)
+        Dim dtTimestamp As Date = Date.Now.AddMinutes(-1)
+        Dim iNewHarbor As Integer = AssignmentClient(w, "HARBOR BAKERY INC", "BAKERY H", "12 DOCK STREET", Date.Now)
+        Dim iZephyr As Integer = AssignmentClient(w, "ZEPHYR FARMS", "FARMS Z", "9 HILL RD", Date.Now)
+        Dim iHarborPolicy As Integer = GroupPolicy(w, iNewHarbor, "CA-2153-1")
+        Dim iZephyrPolicy As Integer = GroupPolicy(w, iZephyr, "CA-2153-2")
+
+        ' Names agree in 13 characters ("HARBOR BAKERY"), first address lines in 7 ("12 DOCK").
+        Assert.Equal("1", TaskResult(w, 50, w.GroupProfileID, 0, 13, 7, True, dtTimestamp))
+
+        Assert.Equal(iHarbor, PolicyClient(iHarborPolicy))
+        Assert.Equal(iZephyr, PolicyClient(iZephyrPolicy))
+        Dim clsZephyr = mclsServer.Row("Agency", "SELECT P.Name, P.SortName, A.Addr1 FROM Profile P JOIN Address A ON A.ProfileID = P.ProfileID " & _
+            "WHERE P.ProfileID = @ID", "@ID", iZephyr)
+        Assert.Equal({"Zephyr Farms", "Farms Z", "9 Hill Rd"}, {CStr(clsZephyr("Name")), CStr(clsZephyr("SortName")), CStr(clsZephyr("Addr1"))})
+    End Sub
+
+    <Theory>
+    <InlineData(2154, 13, 0, 0)>
+    <InlineData(2155, 0, 0, 0)>
+    <InlineData(2156, 0, 0, 9)>
+    Public Sub ClientAssignmentLeavesAPolicyWhoseClientDoesNotAgreeInEachComparedPart(ByVal iSessionID As Integer, ByVal iSortName As Integer, _
+            ByVal iName As Integer, ByVal iAddress As Integer)
+        Dim w As CPolicyWorld = NewPolicyWorld(CShort(iSessionID))
+        AssignmentClient(w, "Harbor Bakery", "Bakery H", "12 Dock St", Nothing)
+        Dim dtTimestamp As Date = Date.Now.AddMinutes(-1)
+        Dim iNew As Integer = AssignmentClient(w, "Harbor Bakery", "Bakery Harbor", "12 Dock Road", Date.Now)
+        Dim iPolicyID As Integer = GroupPolicy(w, iNew, "CA-" & iSessionID)
+
+        Assert.Equal("0", TaskResult(w, 50, w.GroupProfileID, iSortName, iName, iAddress, False, dtTimestamp))
+        Assert.Equal(iNew, PolicyClient(iPolicyID))
+    End Sub
+
+    <Fact>
+    Public Sub BuildIndividualsGivesTheClientThePersonsOfItsPoliciesThatItLacks()
+        Dim w As CPolicyWorld = NewPolicyWorld(2160)
+        mclsServer.Execute("Agency", "INSERT INTO Profile (ProfileClassID, ParentProfileID, EntityID, Name, FName, LName) " & _
+            "VALUES (9, @C, @E, 'Bob Lee', 'Bob', 'Lee')", "@C", w.ClientID, "@E", w.EntityID)
+        SaveNewPolicy(w, "BI-2160", 100D, Sub(x)
+                Dim sInsured As String = x.AddNew("Insured")("XSETID").Value.ToString()
+                x.Field(sInsured, "FName").Value = "Ann"
+                x.Field(sInsured, "LName").Value = "Lee"
+                x.Field(sInsured, "TaxId").Value = "123-45-2160"
+                For Each saDriver As String() In {New String() {"Ann", "D2160A"}, New String() {"Bob", "D2160B"}}
+                    Dim sDriver As String = x.AddNew("Driver")("XSETID").Value.ToString()
+                    x.Field(sDriver, "FName").Value = saDriver(0)
+                    x.Field(sDriver, "LName").Value = "Lee"
+                    x.Field(sDriver, "BirthDt").Value = New Date(1980, 5, 17)
+                    x.Field(sDriver, "LicenseNo").Value = saDriver(1)
+                Next
+            End Sub)
+
+        Assert.Equal("1", TaskResult(w, 52, w.GroupProfileID))
+
+        Dim clsIndividuals = Rows("SELECT Name, TaxID, DOB, LicenseNo FROM Profile WHERE ParentProfileID = @C AND ProfileClassID = 9 ORDER BY Name", "@C", w.ClientID)
+        Assert.Equal({"Ann Lee:123-45-2160:D2160A", "Bob Lee::"}, clsIndividuals.Select(Function(r) r("Name") & ":" & r("TaxID").ToString() & ":" & r("LicenseNo").ToString()))
+        Assert.Equal(New Date(1980, 5, 17), CDate(clsIndividuals(0)("DOB")))
+    End Sub
+
+    <Fact>
+    Public Sub DownloadStartedByTheImportWizardBringsTheCompanysFilesAndListsThem()
+        Dim iEmployee As Integer = NewEmployee(2170, "Dan Download", Nothing)
+        Dim iClientID As Integer = mclsServer.AddSession(2170, CShort(iEmployee), "TSK70")
+        Dim iGroupProfileID As Integer = NewID("INSERT INTO Profile (ProfileClassID, Name) VALUES (6, 'Download group 2170')")
+        mclsServer.Execute("Agency", "INSERT INTO CompanyGroup (ProfileID, CSETName) VALUES (@P, 'DL2170')", "@P", iGroupProfileID)
+        Dim sFtpRoot As String = Path.Combine(mclsServer.Root, "ftp2170")
+        Directory.CreateDirectory(Path.Combine(sFtpRoot, "al3"))
+        File.WriteAllText(Path.Combine(sFtpRoot, "al3", "A2170.al3"), "1MHG first")
+        File.WriteAllText(Path.Combine(sFtpRoot, "al3", "B2170.al3"), "1MHG second")
+
+        Dim sRequestID As String
+        Dim iPort As Integer
+        Using clsFtp As ServiceProvider = StartFtpServer(sFtpRoot, iPort)
+            mclsServer.Execute("Agency", "INSERT INTO FTPSetting (EntityID, Group_ProfileID, FTPMethod, FTPAddress, FTPUID, FTPPWD, FTPDLPath) " & _
+                "VALUES (2170, @G, 'FTP', @Address, 'anonymous', 'test@agency.example', 'al3')", "@G", iGroupProfileID, "@Address", "127.0.0.1:" & iPort)
+            Try
+                sRequestID = CStr(CallOK(iClientID, 23, 2, iEmployee).DeSerializeParamData())
+                Results(iClientID, sRequestID)
+            Finally
+                mclsServer.Execute("Agency", "DELETE FROM FTPSetting WHERE EntityID = 2170")
+            End Try
+        End Using
+
+        Dim clsList As CPhxMethod = ServerFixture.Method(23, 4)
+        clsList.Params(1).SerializeStringParam(sRequestID)
+        Assert.Equal("A2170.al3;B2170.al3", mclsServer.Send(iClientID, False, clsList).Methods(0).Params(2).DeSerializeParamData())
+        Assert.Equal("1MHG second", File.ReadAllText(Path.Combine(mclsServer.AgencyFolder, "Download", "DL2170", "Working", "B2170.al3")))
+        Assert.Equal(CInt(CActivities.enumActivityStatus.eActivityStatusSuccess), CInt(mclsServer.Row("Agency", "SELECT Status FROM LOGActivity " & _
+            "WHERE UserID = @E AND ActivityType = @Type", "@E", iEmployee, "@Type", CInt(CActivities.enumActivityTypes.eActivityDownload))("Status")))
+    End Sub
+
+    <Fact>
+    Public Sub ScheduledMessageDownloadBringsTheVendorsMessageFiles()
+        Dim sFtpRoot As String = Path.Combine(mclsServer.Root, "ftp2171")
+        Directory.CreateDirectory(Path.Combine(sFtpRoot, "SISTSK"))
+        File.WriteAllText(Path.Combine(sFtpRoot, "SISTSK", "M2171.msg"), "message 2171")
+        Dim iClientID As Integer = mclsServer.AddSession(2171, 1, "TSK71")
+
+        Dim iPort As Integer
+        Using clsFtp As ServiceProvider = StartFtpServer(sFtpRoot, iPort)
+            ' The service reads the value from the registry's files, which closing the key writes.
+            Using clsKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\SISFTP\Hosts")
+                clsKey.SetValue("ftp.vendor.example", "127.0.0.1:" & iPort)
+            End Using
+            mclsServer.Execute("Agency", "UPDATE Enterprise SET FTP_UID = 'anonymous', FTP_PWD = 'test@agency.example'")
+            Try
+                Dim iProcessID As Integer = NewID("INSERT INTO SCHProcesses (ProcessName, ClassName) VALUES ('Messages2171', 'SELRENORTasks.CMessageDownloadTask')")
+                mclsServer.Execute("Agency", "INSERT INTO SCHSchedules (SCHProcessesID, EnterpriseID, EmployeeID, ProcessType, StartTime, " & _
+                    "RecurrenceIndicator, StartDt, EndDt) VALUES (@ID, 2171, 1, 1, '1900-01-01', 0, @Today, @Today)", "@ID", iProcessID, "@Today", Date.Today)
+                Dim clsRun = WaitForRow("Agency", "SELECT PMRequestID FROM SCHProcessHistory WHERE SCHProcessesID = @ID", "@ID", iProcessID)
+                Results(iClientID, CStr(clsRun("PMRequestID")))
+            Finally
+                mclsServer.Execute("Agency", "UPDATE Enterprise SET FTP_UID = NULL, FTP_PWD = NULL")
+            End Try
+        End Using
+
+        Assert.Equal("message 2171", File.ReadAllText(Path.Combine(mclsServer.AgencyFolder, "Download", "Messages", "Working", "M2171.msg")))
+        Assert.Empty(Directory.GetFiles(Path.Combine(sFtpRoot, "SISTSK")))
+    End Sub
+
+#End Region
+
 #Region " Helpers "
 
     ''' <summary>An employee of the entity with a profile (and its e-mail address).</summary>
@@ -334,7 +530,7 @@ Public Class TaskTests
         Return clsReply.Methods(0).Params(2)
     End Function
 
-    ''' <summary>A method whose bag holds the values (Integer as a long, String, Boolean); its result param.</summary>
+    ''' <summary>A method whose bag holds the values (Integer as a long, String, Boolean, Date); its result param.</summary>
     Private Function Send(ByVal iClientID As Integer, ByVal iObjType As Integer, ByVal iMethodType As Integer, _
             ByVal ParamArray oaValues() As Object) As CPhxParam
         Dim clsBag As New CRPCBag
@@ -343,11 +539,162 @@ Public Class TaskTests
                 clsBag.AddString(CStr(oValue))
             ElseIf TypeOf oValue Is Boolean Then
                 clsBag.AddBoolean(CBool(oValue))
+            ElseIf TypeOf oValue Is Date Then
+                clsBag.AddDate(CDate(oValue))
             Else
                 clsBag.AddLong(CInt(oValue))
             End If
         Next
         Return CallOK(iClientID, iObjType, iMethodType, clsBag)
+    End Function
+
+    ''' <summary>An entity with a branch, a client, an employee with a session and a company of a company group.</summary>
+    Private Class CPolicyWorld
+        Public EntityID As Integer
+        Public ClientID As Integer
+        Public EmployeeID As Integer
+        Public SessionClientID As Integer
+        Public GroupProfileID As Integer
+        Public CompanyNAICID As Integer
+    End Class
+
+    Private Function NewID(ByVal sSQL As String, ByVal ParamArray oaNamesAndValues() As Object) As Integer
+        Return CInt(mclsServer.Row("Agency", sSQL & "; SELECT CAST(SCOPE_IDENTITY() AS int) AS ID", oaNamesAndValues)("ID"))
+    End Function
+
+    Private Function NewPolicyWorld(ByVal iSessionID As Short) As CPolicyWorld
+        Dim w As New CPolicyWorld
+        Dim sName As String = "TSK" & iSessionID
+        Const PROFILE As String = "INSERT INTO Profile (ProfileClassID, Name, Code, EntityID) VALUES (@Class, @Name, @Name, @E)"
+        w.EntityID = NewID("INSERT INTO Entity (ProfileID) VALUES (@P)", "@P", NewID(PROFILE, "@Class", 11, "@Name", sName & " Entity", "@E", Nothing))
+        NewID("INSERT INTO Branch (EntityID, ProfileID) VALUES (@E, @P)", "@E", w.EntityID, "@P", NewID(PROFILE, "@Class", 10, "@Name", sName & " Branch", "@E", Nothing))
+        w.ClientID = NewID(PROFILE, "@Class", 1, "@Name", sName & " Client", "@E", w.EntityID)
+        w.EmployeeID = NewID("INSERT INTO Employee (UserName, ProfileID, EntityID) VALUES (@U, @P, @E)", _
+            "@U", sName, "@P", NewID(PROFILE, "@Class", 7, "@Name", sName & " Clerk", "@E", w.EntityID), "@E", w.EntityID)
+        w.SessionClientID = mclsServer.AddSession(iSessionID, CShort(w.EmployeeID), sName)
+        w.GroupProfileID = NewID(PROFILE, "@Class", 6, "@Name", sName & " Group", "@E", Nothing)
+        Dim iGroupID As Integer = NewID("INSERT INTO CompanyGroup (ProfileID, CSETName) VALUES (@P, @C)", "@P", w.GroupProfileID, "@C", sName)
+        w.CompanyNAICID = NewID("INSERT INTO CompanyNAIC (ProfileID, CompanyGroupID, NAICCode, EntityID) VALUES (@P, @G, @N, @E)", _
+            "@P", NewID(PROFILE, "@Class", 13, "@Name", sName & " Company", "@E", Nothing), "@G", iGroupID, "@N", sName, "@E", w.EntityID)
+        Return w
+    End Function
+
+    ''' <summary>The recordsets of a collection param, in order.</summary>
+    Private Shared Function Recordsets(ByVal clsParam As CPhxParam) As List(Of ADODB.Recordset)
+        Dim clsList As New List(Of ADODB.Recordset)
+        Dim iOffset As Integer = 6
+        Do While iOffset < clsParam.PLength
+            Dim iLength As Integer = BitConverter.ToInt32(clsParam.Param, iOffset)
+            Dim bytaAdtg(iLength - 1) As Byte
+            Array.Copy(clsParam.Param, iOffset + 4, bytaAdtg, 0, iLength)
+            clsList.Add(CADOConverter.AdtgBytesToRecordset(bytaAdtg))
+            iOffset += 4 + iLength
+        Loop
+        Return clsList
+    End Function
+
+    ''' <summary>The bytes packed in a recordset (CPolicyUtility.PackBytesInRecordset).</summary>
+    Private Shared Function Unpack(ByVal rs As ADODB.Recordset) As Byte()
+        Return CType(rs.Fields("mBinary").Value, Byte())
+    End Function
+
+    ''' <summary>The XSet reader of the server's node definition (policy method 10).</summary>
+    Private Function XDB(ByVal iClientID As Integer) As CXDB
+        Dim clsXDB As New CXDB
+        Assert.True(clsXDB.Initialize(CADOConverter.AdtgBytesToRecordset(CType(CallOK(iClientID, 12, 10).DeSerializeParamData(), Byte()))))
+        Return clsXDB
+    End Function
+
+    ''' <summary>
+    ''' A new personal auto policy of the world's client and company as the client makes it before a
+    ''' save: the header of a new policy (policy method 6), the line's empty XSet (method 5) with its
+    ''' policy row and what the action adds. Answers the XSet's bytes and the header.
+    ''' </summary>
+    Private Function NewPolicyXSet(ByVal w As CPolicyWorld, ByVal sPolicyNo As String, ByVal decPremium As Decimal, _
+            Optional ByVal clsFill As Action(Of CXSet) = Nothing) As Tuple(Of Byte(), ADODB.Recordset)
+        Dim rsHeader As ADODB.Recordset = Recordsets(CallOK(w.SessionClientID, 12, 6, w.EntityID, w.ClientID, 0))(0)
+        Dim clsNew As List(Of ADODB.Recordset) = Recordsets(CallOK(w.SessionClientID, 12, 5, "AUTOP", rsHeader))
+        Dim clsXDB As CXDB = XDB(w.SessionClientID)
+        Dim clsXSet As CXSet = clsXDB.BytesToXSet(Unpack(clsNew(0)))
+        Dim sPolicy As String = clsXSet.AddNew("PolicyInfo")("XSETID").Value.ToString()
+        clsXSet.Field(sPolicy, "PolicyNo").Value = sPolicyNo
+        clsXSet.Field(sPolicy, "CurTermAmt").Value = decPremium
+        If clsFill IsNot Nothing Then clsFill(clsXSet)
+        rsHeader = clsNew(1)
+        rsHeader.Fields("PolicyNo").Value = sPolicyNo
+        rsHeader.Fields("CompanyNAICID").Value = w.CompanyNAICID
+        rsHeader.Fields("PolLOBID").Value = CInt(mclsServer.Row("Agency", "SELECT PolLOBID FROM PolLOB WHERE LOBCd = 'AUTOP'")("PolLOBID"))
+        rsHeader.Fields("EffDt").Value = New Date(2024, 1, 1)
+        rsHeader.Fields("ExpDt").Value = New Date(2025, 1, 1)
+        rsHeader.Update()
+        Return Tuple.Create(clsXDB.XSetToBytes(clsXSet), rsHeader)
+    End Function
+
+    ''' <summary>The new policy saved as the client saves it (policy method 9); answers its ID.</summary>
+    Private Function SaveNewPolicy(ByVal w As CPolicyWorld, ByVal sPolicyNo As String, ByVal decPremium As Decimal, _
+            Optional ByVal clsFill As Action(Of CXSet) = Nothing) As Integer
+        Dim clsNew As Tuple(Of Byte(), ADODB.Recordset) = NewPolicyXSet(w, sPolicyNo, decPremium, clsFill)
+        Dim clsSaved As List(Of ADODB.Recordset) = Recordsets(CallOK(w.SessionClientID, 12, 9, clsNew.Item1, clsNew.Item2, 0))
+        Assert.Equal(1, CInt(clsSaved(0).Fields("Result").Value))
+        Return CInt(clsSaved(1).Fields("PolicyID").Value)
+    End Function
+
+    ''' <summary>
+    ''' A client of the world's entity with its sort name and first address line, made at the time
+    ''' given (Nothing: an older client, of no time).
+    ''' </summary>
+    Private Function AssignmentClient(ByVal w As CPolicyWorld, ByVal sName As String, ByVal sSortName As String, ByVal sAddr1 As String, _
+            ByVal oCreated As Object) As Integer
+        Dim iProfileID As Integer = NewID("INSERT INTO Profile (ProfileClassID, EntityID, Name, SortName, CreatedDate) VALUES (1, @E, @Name, @Sort, @Created)", _
+            "@E", w.EntityID, "@Name", sName, "@Sort", sSortName, "@Created", oCreated)
+        mclsServer.Execute("Agency", "INSERT INTO Address (ProfileID, Addr1, City) VALUES (@ID, @Addr1, 'Salem')", "@ID", iProfileID, "@Addr1", sAddr1)
+        Return iProfileID
+    End Function
+
+    ''' <summary>A policy of the client with the world's company.</summary>
+    Private Function GroupPolicy(ByVal w As CPolicyWorld, ByVal iClient As Integer, ByVal sPolicyNo As String) As Integer
+        Return NewID("INSERT INTO Policy (Client_ProfileID, EntityID, CompanyNAICID, PolicyNo) VALUES (@C, @E, @N, @No)", _
+            "@C", iClient, "@E", w.EntityID, "@N", w.CompanyNAICID, "@No", sPolicyNo)
+    End Function
+
+    Private Function PolicyClient(ByVal iPolicyID As Integer) As Integer
+        Return CInt(mclsServer.Row("Agency", "SELECT Client_ProfileID FROM Policy WHERE PolicyID = @ID", "@ID", iPolicyID)("Client_ProfileID"))
+    End Function
+
+    ''' <summary>
+    ''' The result of a company group task that a policy method (its bag of the values) starts: the
+    ''' task's key, its status (method 53, "status|text") followed to its end (2), then its result
+    ''' (method 54).
+    ''' </summary>
+    Private Function TaskResult(ByVal w As CPolicyWorld, ByVal iMethodType As Integer, ByVal ParamArray oaValues() As Object) As String
+        Dim sKey As String = BagOf(Send(w.SessionClientID, 12, iMethodType, oaValues)).GetString()
+        Dim dtEnd As Date = Date.UtcNow.AddSeconds(60)
+        Do
+            Dim sStatus As String = BagOf(Send(w.SessionClientID, 12, 53, sKey)).GetString()
+            If sStatus.StartsWith("2|") Then Exit Do
+            If sStatus >= "3" OrElse sStatus.StartsWith("-") OrElse Date.UtcNow > dtEnd Then Throw New Xunit.Sdk.XunitException("Task " & sKey & ": " & sStatus)
+            Thread.Sleep(200)
+        Loop
+        Return BagOf(Send(w.SessionClientID, 12, 54, sKey)).GetString()
+    End Function
+
+    ''' <summary>An FTP server on a free port of this machine serving the folder to anonymous users.</summary>
+    Private Shared Function StartFtpServer(ByVal sRoot As String, ByRef iPort As Integer) As ServiceProvider
+        Dim clsPort As New TcpListener(IPAddress.Loopback, 0)
+        clsPort.Start()
+        Dim iFree As Integer = CType(clsPort.LocalEndpoint, IPEndPoint).Port
+        clsPort.Stop()
+        iPort = iFree
+        Dim clsServices As New ServiceCollection()
+        clsServices.Configure(Of DotNetFileSystemOptions)(Sub(o) o.RootPath = sRoot)
+        clsServices.Configure(Of FtpServerOptions)(Sub(o)
+                                                      o.ServerAddress = "127.0.0.1"
+                                                      o.Port = iFree
+                                                  End Sub)
+        clsServices.AddFtpServer(Sub(b) b.UseDotNetFileSystem().EnableAnonymousAuthentication())
+        Dim clsProvider As ServiceProvider = clsServices.BuildServiceProvider()
+        clsProvider.GetRequiredService(Of IFtpServerHost)().StartAsync(CancellationToken.None).Wait()
+        Return clsProvider
     End Function
 
     Private Shared Function BagOf(ByVal clsParam As CPhxParam) As CRPCBag
