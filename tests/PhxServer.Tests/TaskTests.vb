@@ -269,7 +269,10 @@ Public Class TaskTests
         Assert.Contains("DSP-2152-A", saMessages(0))
         Assert.Contains("DSP-2152-B", saMessages(1))
         Assert.All(saMessages, Sub(m) Assert.Contains(vbCrLf & "3MTG", m))
-        Assert.Equal(sDSP.Replace(vbCrLf, ""), sRunOn)
+        ' The same groups run on (each message header holds the time it was written).
+        Assert.DoesNotContain(vbCrLf, sRunOn)
+        Assert.Equal(sDSP.Replace(vbCrLf, "").Length, sRunOn.Length)
+        Assert.Contains("DSP-2152-A", sRunOn)
     End Sub
 
     <Fact>
@@ -361,7 +364,8 @@ Public Class TaskTests
 
         Dim clsList As CPhxMethod = ServerFixture.Method(23, 4)
         clsList.Params(1).SerializeStringParam(sRequestID)
-        Assert.Equal("A2170.al3;B2170.al3", mclsServer.Send(iClientID, False, clsList).Methods(0).Params(2).DeSerializeParamData())
+        Assert.Equal({"A2170.al3", "B2170.al3"}, CStr(mclsServer.Send(iClientID, False, clsList).Methods(0).Params(2).DeSerializeParamData()) _
+            .Split(";"c).OrderBy(Function(f) f))
         Assert.Equal("1MHG second", File.ReadAllText(Path.Combine(mclsServer.AgencyFolder, "Download", "DL2170", "Working", "B2170.al3")))
         Assert.Equal(CInt(CActivities.enumActivityStatus.eActivityStatusSuccess), CInt(mclsServer.Row("Agency", "SELECT Status FROM LOGActivity " & _
             "WHERE UserID = @E AND ActivityType = @Type", "@E", iEmployee, "@Type", CInt(CActivities.enumActivityTypes.eActivityDownload))("Status")))
@@ -392,8 +396,11 @@ Public Class TaskTests
             End Try
         End Using
 
-        Assert.Equal("message 2171", File.ReadAllText(Path.Combine(mclsServer.AgencyFolder, "Download", "Messages", "Working", "M2171.msg")))
+        Dim sMessage As String = Path.Combine(mclsServer.AgencyFolder, "Download", "Messages", "Working", "M2171.msg")
+        Assert.Equal("message 2171", File.ReadAllText(sMessage))
         Assert.Empty(Directory.GetFiles(Path.Combine(sFtpRoot, "SISTSK")))
+        ' The agency's folder is shared: the message is taken away, as its processing would.
+        File.Delete(sMessage)
     End Sub
 
 #End Region
