@@ -507,6 +507,9 @@ namespace SqlServer
         }
 
         // ---------------- results ----------------
+        /// <summary>The types of the top-level select list's CAST(x AS type) AS name columns.</summary>
+        readonly Dictionary<string, string> castTypes = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
+
         List<object[]> Materialize(SqliteDataReader r, out List<Column> cols)
         {
             int n = r.FieldCount;
@@ -525,7 +528,8 @@ namespace SqlServer
                 string name = r.GetName(i) ?? "";
                 if (name.Contains("(") || name.StartsWith("@") || name.StartsWith("'") || (name.Length > 0 && (char.IsDigit(name[0]) || name[0] == '-') && !name.Any(char.IsLetter))) name = "";
                 TdsType tt = TdsType.FromName(decl[i]);
-                if (tt == null || decl[i] == null || decl[i].Length == 0) tt = Infer(rows, i);
+                string cast;
+                if (tt == null || decl[i] == null || decl[i].Length == 0) tt = castTypes.TryGetValue(name, out cast) && TdsType.FromName(cast) != null ? TdsType.FromName(cast) : Infer(rows, i);
                 if (tt.Kind == TdsKind.NVarChar || tt.Kind == TdsKind.VarBinary)
                 {
                     int max = 0;

@@ -56,7 +56,7 @@ namespace SqlServer
         /// <summary>Finds the end of the top-level select list; handles SELECT @v = ..., alias = expr and INTO.</summary>
         List<Tok> RewriteSelectList(List<Tok> t, out List<string> assign, out List<Tok> into)
         {
-            assign = null; into = null;
+            assign = null; into = null; castTypes.Clear();
             int k = 1;
             if (k < t.Count && (t[k].Is("DISTINCT") || t[k].Is("ALL"))) k++;
             if (k < t.Count && t[k].Is("TOP"))
@@ -100,7 +100,14 @@ namespace SqlServer
                     r.AddRange(it.Skip(2));
                     r.Add(W("AS")); r.Add(new Tok { K = TK.QIdent, Text = it[0].Text });
                 }
-                else r.AddRange(it);
+                else
+                {
+                    r.AddRange(it);
+                    // CAST(x AS type) AS name: the column keeps the type (SQLite gives an expression none)
+                    int asAt = -1;
+                    for (int j = 2, d = 1; j < it.Count - 3 && asAt < 0; j++) { if (it[j].IsOp("(")) d++; else if (it[j].IsOp(")")) d--; else if (d == 1 && it[j].Is("AS")) asAt = j; }
+                    if (it.Count > 6 && it[0].Is("CAST") && asAt > 0 && it[it.Count - 2].Is("AS") && it[it.Count - 3].IsOp(")")) castTypes[it[it.Count - 1].Text] = it[asAt + 1].Text;
+                }
             }
             int rest = end;
             if (rest < t.Count && t[rest].Is("INTO"))
