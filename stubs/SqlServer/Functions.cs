@@ -547,5 +547,18 @@ namespace SqlServer
                 return n >= 2147483647L ? -1L : n;
             }
         }
+
+        /// <summary>
+        /// The collation of text columns, as SQL Server's default compares: letter case and trailing
+        /// spaces do not count ('AB ' = 'ab').
+        /// </summary>
+        [SqliteFunction(Name = "NOCASE", FuncType = FunctionType.Collation)]
+        public class NoCase : SqliteFunction
+        {
+            public override int Compare(string x, string y)
+            {
+                return string.Compare(x.TrimEnd(' '), y.TrimEnd(' '), StringComparison.OrdinalIgnoreCase);
+            }
+        }
     }
 }
