@@ -74,6 +74,8 @@ namespace SqlServer
         public object ReturnObject;
         [ThreadStatic] public static Interp Current;
         public int FetchStatus = -1;
+        /// <summary>The session whose open transaction this request runs in (Session.Run), or null.</summary>
+        public Interp HostTran;
         readonly HashSet<string> savepoints = new HashSet<string>(StringComparer.OrdinalIgnoreCase);
         readonly HashSet<string> attached = new HashSet<string>(StringComparer.OrdinalIgnoreCase);
         readonly Dictionary<string, Cursor> cursors = new Dictionary<string, Cursor>(StringComparer.OrdinalIgnoreCase);
@@ -88,7 +90,7 @@ namespace SqlServer
         // ---------------- catalogs ----------------
         public void Use(string catalog)
         {
-            if (TranCount > 0 && Db != null) throw new TSqlError(226, "USE statement not allowed within multi-statement transaction.");
+            if ((TranCount > 0 || HostTran != null) && Db != null) throw new TSqlError(226, "USE statement not allowed within multi-statement transaction.");
             var conn = Server.Open(catalog);
             if (Db != null) Db.Dispose();
             Db = conn;
@@ -437,19 +439,20 @@ namespace SqlServer
             switch (op)
             {
                 case "BEGIN":
-                    if (TranCount == 0) Exec0("BEGIN IMMEDIATE");
+                    if (TranCount == 0) Exec0(HostTran == null ? "BEGIN IMMEDIATE" : "SAVEPOINT joined");
                     TranCount++;
                     break;
                 case "COMMIT":
                     if (TranCount == 0) throw new TSqlError(3902, "The COMMIT TRANSACTION request has no corresponding BEGIN TRANSACTION.");
                     TranCount--;
-                    if (TranCount == 0) { Exec0("COMMIT"); savepoints.Clear(); }
+                    if (TranCount == 0) { Exec0(HostTran == null ? "COMMIT" : "RELEASE joined"); savepoints.Clear(); }
                     break;
                 case "ROLLBACK":
                     if (name != null && savepoints.Contains(name)) { Exec0("ROLLBACK TO " + Translator.Quote(name)); break; }
                     if (TranCount == 0) throw new TSqlError(3903, "The ROLLBACK TRANSACTION request has no corresponding BEGIN TRANSACTION.");
                     TranCount = 0; savepoints.Clear();
-                    Exec0("ROLLBACK");
+                    if (HostTran != null) Exec0("ROLLBACK TO joined");
+                    Exec0(HostTran == null ? "ROLLBACK" : "RELEASE joined");
                     break;
                 case "SAVE":
                     if (TranCount == 0) throw new TSqlError(628, "Cannot issue SAVE TRANSACTION when there is no active transaction.");

@@ -5,6 +5,7 @@ using System.Collections.Generic;
 using System.IO;
 using System.Net.Sockets;
 using System.Text;
+using System.Threading;
 
 namespace SqlServer
 {
@@ -42,16 +43,34 @@ namespace SqlServer
                     w = new TdsWriter();
                     sentAlready = false;
                     if ((io.LastStatus & 0x18) != 0 && (type == 1 || type == 3 || type == 14)) ResetConnection((io.LastStatus & 0x08) != 0);
-                    switch (type)
-                    {
-                        case 18: PreLogin(); break;
-                        case 16: Login7(data); break;
-                        case 1: Batch(data); break;
-                        case 3: Rpc(data); break;
-                        case 14: TransactionManager(data); break;
-                        case 6: w.Done(0xFD, TdsWriter.DoneAttn, 0, 0); break;
-                        default: Error(new TSqlError(4002, "The incoming tabular data stream (TDS) protocol stream is incorrect.")); w.Done(0xFD, TdsWriter.DoneError, 0, 0); break;
-                    }
+                    // SQLite lets one connection write at a time, where SQL Server locks rows: a request made
+                    // while another session's transaction in the catalog waits for its client runs inside that
+                    // transaction (as a savepoint of it when it begins one), instead of waiting on its lock.
+                    Session host = null;
+                    if ((type == 1 || type == 3) && TranCount == 0)
+                        foreach (var s in Server.Sessions())
+                            if (s != this && s.TranCount > 0 && string.Equals(s.Catalog, Catalog, StringComparison.OrdinalIgnoreCase) && Monitor.TryEnter(s))
+                            {
+                                if (s.TranCount > 0) { host = s; break; }
+                                Monitor.Exit(s);
+                            }
+                    var own = Db;
+                    lock (this)
+                        try
+                        {
+                            if (host != null) { Db = host.Db; HostTran = host; }
+                            switch (type)
+                            {
+                                case 18: PreLogin(); break;
+                                case 16: Login7(data); break;
+                                case 1: Batch(data); break;
+                                case 3: Rpc(data); break;
+                                case 14: TransactionManager(data); break;
+                                case 6: w.Done(0xFD, TdsWriter.DoneAttn, 0, 0); break;
+                                default: Error(new TSqlError(4002, "The incoming tabular data stream (TDS) protocol stream is incorrect.")); w.Done(0xFD, TdsWriter.DoneError, 0, 0); break;
+                            }
+                        }
+                        finally { if (host != null) { Db = own; HostTran = null; Monitor.Exit(host); } }
                     if (!sentAlready) io.WriteMessage(4, w.ToArray());
                 }
             }
