@@ -61,6 +61,7 @@ Imports GalbeNia
         clsAL3Cfg = clsConfig.GetAL3Config(iCompanyGroupProfileId, eTransactionType, sLineOfBusiness, clsLOBInfo.LOBTypeCd, clsAL3Struct.ControllingState, , clsAL3Struct.NAICCode)
 
         clsConverter.Convert(clsAL3Struct, clsLOBInfo.BaseLOBCd & "", clsXSET, rsTbl, clsCodeList, clsAL3Cfg)
+        clsXSET.ControllingState = clsAL3Struct.ControllingState
 
         Return clsXSET
 
