@@ -488,7 +488,9 @@ CREATE TABLE ActProducerComm (
 GO
 
 -- Direct bill commission statements downloaded from companies, one row per policy line, until they
--- are entered as direct bill entries (ActARSaleID).
+-- are entered as direct bill entries (ActARSaleID). The import (db/Agency.Imports.sql) keeps the rest of
+-- the line as the company sent it: its statement (PolDBillSummary), the writing company (AssignedInd
+-- once one is known), the matched policy and contract, the producer and the line's amounts and terms.
 CREATE TABLE PolDBillLineItem (
     PolDBillLineItemID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
     EntityID int NOT NULL,
@@ -500,7 +502,30 @@ CREATE TABLE PolDBillLineItem (
     PremiumAmt money NULL,
     CommAmt money NULL,
     ProcessedInd bit NOT NULL DEFAULT 0,
-    ActARSaleID int NULL
+    ActARSaleID int NULL,
+    PolDBillSummaryID int NULL,
+    ItemNo int NULL,
+    InsuredShortName varchar(60) NULL,
+    InsuredAgencyID varchar(30) NULL,
+    ProdSubCode varchar(10) NULL,
+    Prod_EmployeeID int NULL,
+    NAICCode varchar(10) NULL,
+    CompanyNAICID int NULL,
+    AssignedInd bit NOT NULL DEFAULT 0,
+    TrnType varchar(3) NULL,
+    CommRatePct decimal(9,4) NULL,
+    InstallmentNo smallint NULL,
+    PaymentCode varchar(5) NULL,
+    LOBCode varchar(6) NULL,
+    LOBSubCode varchar(6) NULL,
+    CompanyProdCode varchar(10) NULL,
+    PolEffDt datetime NULL,
+    PolExpDt datetime NULL,
+    PolVer varchar(10) NULL,
+    BillAcctNo varchar(30) NULL,
+    CommAdj money NULL,
+    PolicyID int NULL,
+    ContractID int NULL
 )
 GO
 

@@ -32,6 +32,10 @@ INSERT INTO PolConfig (ProcessName, LOBCd, AssociatedFileName) VALUES ('XMLStruc
 INSERT INTO PolConfig (ProcessName, LOBCd, AssociatedFileName) VALUES ('AL3Struct', 'AUTOP', 'AUTOP.AL3')
 INSERT INTO PolConfig (ProcessName, LOBCd, AssociatedFileName) VALUES ('AL3Conv', 'AUTOP', 'AUTOP.MAP')
 INSERT INTO PolConfig (ProcessName, LOBCd, AssociatedFileName) VALUES ('AL3Hier', 'AUTOP', 'AUTOP.HIR')
+-- The AL3 layouts of what a download holds besides policies (009 CCommissionImportLogic and
+-- CCompanyMessageImportLogic): direct bill commission statements, and company messages (no line).
+INSERT INTO PolConfig (ProcessName, LOBCd, AssociatedFileName) VALUES ('AL3DBillStruct', '', 'DBILL.AL3')
+INSERT INTO PolConfig (ProcessName, LOBCd, AssociatedFileName) VALUES ('AL3Struct', '', 'MESSAGE.AL3')
 GO
 
 -- Rows for process, line and state (with '%' any state); with a company the company's own rows,
