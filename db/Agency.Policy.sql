@@ -116,6 +116,8 @@ BEGIN
 END
 GO
 
+-- The codes the forms print with (009 CPrintAcord adds the states to them by these names): each list
+-- (SISCDName) with its codes as the system keeps them (SISCode).
 CREATE PROCEDURE sPOL_LOBCodeList
     @LOBCode varchar(6),
     @StateCode char(2),
@@ -123,7 +125,7 @@ CREATE PROCEDURE sPOL_LOBCodeList
 AS
 BEGIN
     SET NOCOUNT ON
-    SELECT POLCodeID AS CodeId, CodeName, Alias, LOBCd, StateCd, Code, Code AS OutCode, Description, CompanyCd, SourceInd
+    SELECT POLCodeID AS CodeId, CodeName AS SISCDName, Alias, LOBCd, StateCd, Code AS SISCode, Description, CompanyCd, SourceInd
     FROM POLCode
     WHERE (LOBCd IS NULL OR LOBCd = @LOBCode) AND (StateCd IS NULL OR StateCd = @StateCode)
       AND (CompanyCd IS NULL OR CompanyCd = @CompanyCode)
@@ -396,6 +398,24 @@ AS
 BEGIN
     SET NOCOUNT ON
     SELECT * FROM XSETProducer WHERE XSETHeaderID = @XSETHeaderID ORDER BY XSETID
+END
+GO
+
+CREATE PROCEDURE sXSET_NameInfos
+    @XSETHeaderID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT * FROM XSETNameInfos WHERE XSETHeaderID = @XSETHeaderID ORDER BY XSETID
+END
+GO
+
+CREATE PROCEDURE sXSET_NameInfo
+    @XSETHeaderID int
+AS
+BEGIN
+    SET NOCOUNT ON
+    SELECT * FROM XSETNameInfo WHERE XSETHeaderID = @XSETHeaderID ORDER BY XSETID
 END
 GO
 
@@ -1455,13 +1475,15 @@ BEGIN
 END
 GO
 
--- A profile's name, first address, phones (1 primary, 3 fax) and e-mail.
+-- A profile's name (whole, and in parts: an organization's whole name is its first name), first address,
+-- phones (1 primary, 3 fax), e-mail and web address.
 CREATE VIEW vPOL_ProfileData AS
 SELECT P.ProfileID, COALESCE(P.Name, LTRIM(RTRIM(ISNULL(P.FName, '') + ' ' + ISNULL(P.LName, '')))) AS FullName,
+    COALESCE(P.FName, P.Name) AS FName, P.MName, P.LName,
     A.Addr1, A.Addr2, A.City, A.State, A.ZipCode,
     (SELECT TOP 1 Phone FROM Phone H WHERE H.ProfileID = P.ProfileID AND ISNULL(H.PhoneTypeID, 1) <> 3 ORDER BY H.PhoneTypeID, H.PhoneID) AS PrimaryPhone,
     (SELECT TOP 1 Phone FROM Phone H WHERE H.ProfileID = P.ProfileID AND H.PhoneTypeID = 3 ORDER BY H.PhoneID) AS Fax,
-    P.Email
+    P.Email, (SELECT TOP 1 Phone FROM Phone H WHERE H.ProfileID = P.ProfileID AND H.Type = 'Web' ORDER BY H.PhoneID) AS Web
 FROM Profile P LEFT JOIN Address A ON A.AddressID = (SELECT MIN(AddressID) FROM Address X WHERE X.ProfileID = P.ProfileID)
 GO
 
@@ -1525,13 +1547,16 @@ BEGIN
 END
 GO
 
--- The branch's name and address.
+-- The branch's name, address (both lines in one, as 009 CPrintAcord splits it for a form) and contacts,
+-- and whether forms print it for the producer (DefaultInd).
 CREATE PROCEDURE sPOL_GetBranchAddress
     @ActBranchID int
 AS
 BEGIN
     SET NOCOUNT ON
-    SELECT B.BranchID, B.EntityID, D.FullName AS BranchName, D.Addr1, D.Addr2, D.City, D.State, D.ZipCode, D.PrimaryPhone, D.Fax, D.Email
+    SELECT B.BranchID, B.EntityID, B.DefaultInd, D.FullName AS Name, LTRIM(RTRIM(ISNULL(D.Addr1, '') + ' ' + ISNULL(D.Addr2, ''))) AS Address,
+        D.City, D.State AS StateCode, D.ZipCode, D.PrimaryPhone AS Phone, D.Fax, D.Email,
+        (SELECT TOP 1 H.Phone FROM Phone H WHERE H.ProfileID = B.ProfileID AND H.Type = 'Web' ORDER BY H.PhoneID) AS Web
     FROM Branch B JOIN vPOL_ProfileData D ON D.ProfileID = B.ProfileID WHERE B.BranchID = @ActBranchID
 END
 GO

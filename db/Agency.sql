@@ -260,7 +260,9 @@ GO
 CREATE TABLE Branch (
     BranchID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
     EntityID int NOT NULL,
-    ProfileID int NULL
+    ProfileID int NULL,
+    -- Forms (ACORD printing) show the branch's name and address for the policy's producer.
+    DefaultInd bit NOT NULL DEFAULT 0
 )
 GO
 
@@ -1097,7 +1099,32 @@ CREATE TABLE XSETProducer (
     PKGRefXSETID int NULL,
     LinkInd bit NULL,
     ContractNo varchar(20) NULL,
-    ProducerSubCd varchar(10) NULL
+    ProducerSubCd varchar(10) NULL,
+    ProducerRoleCd varchar(20) NULL
+)
+GO
+
+-- A party's names (a producer's: the holder row refers to the party, vrefXSetID of each name too; a name's
+-- address and communications are XSETAddress and XSETCommunication rows under it).
+CREATE TABLE XSETNameInfos (
+    XSETHeaderID int NOT NULL,
+    XSETID int NOT NULL,
+    ParentXSETID int NULL,
+    RefXSETID int NULL,
+    PKGRefXSETID int NULL,
+    LinkInd bit NULL
+)
+GO
+
+CREATE TABLE XSETNameInfo (
+    XSETHeaderID int NOT NULL,
+    XSETID int NOT NULL,
+    ParentXSETID int NULL,
+    RefXSETID int NULL,
+    PKGRefXSETID int NULL,
+    LinkInd bit NULL,
+    vrefXSetID int NULL,
+    FName varchar(100) NULL
 )
 GO
 
@@ -1113,7 +1140,12 @@ CREATE TABLE XSETInsured (
     FName varchar(50) NULL,
     MName varchar(50) NULL,
     LName varchar(50) NULL,
-    TaxId varchar(20) NULL
+    TaxId varchar(20) NULL,
+    InsTCd varchar(1) NULL,
+    AgencyKey varchar(20) NULL,
+    NamePrefix varchar(10) NULL,
+    NameSuffix varchar(10) NULL,
+    IndexName varchar(20) NULL
 )
 GO
 

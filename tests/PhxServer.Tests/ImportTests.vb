@@ -114,8 +114,8 @@ Public Class ImportTests
     End Function
 
     Private Shared Function Insured(ByVal sName As String, ByVal sAddress As String, ByVal sState As String) As String
-        Return Group("5BIS", 200, 11, "B10001", 17, "5BPIF10001", 31, sName) & vbCrLf & _
-            Group("9BIS", 260, 11, "B10001", 17, "5BPIF10001", 31, sAddress, 91, "BURLINGTON", 110, sState, 112, "05401")
+        Return Group("5BIS", 200, 11, "B10001", 17, "5BPIF10001", 31, "C" & sName) & vbCrLf & _
+            Group("9BIS", 260, 11, "B10001", 17, "5BISB10001", 31, sAddress, 91, "BURLINGTON", 110, sState, 112, "05401")
     End Function
 
     ''' <summary>
@@ -149,6 +149,55 @@ Public Class ImportTests
     Private Shared Function Line(ByVal w As CWorld, ByVal iItem As Integer, ByVal sPolicyNo As String, ByVal sGross As String, ByVal sCommission As String) As String
         Return Group("6DBD", 230, 31, iItem.ToString("0000"), 35, "DOE J", 55, "C1", 70, "PS1", 78, sPolicyNo, 103, "20240301", 111, "PCH", _
             118, w.NAICCode, 124, sGross, 136, "015000", 142, sCommission, 154, "01", 156, "D", 157, "AUTOP", 170, "20240301", 178, "20250301")
+    End Function
+
+    Private Shared miNextSession As Integer = 1800
+
+    ''' <summary>
+    ''' A session of the world's employee (1800-1899), a producer with its permissions row (the stored form of
+    ''' an access list of 80 slots granting nothing), which the code looks up by the entity.
+    ''' </summary>
+    Private Function Session(ByVal w As CWorld) As Integer
+        Dim sNone As String = String.Concat(Enumerable.Repeat("40", 40))
+        mclsServer.Execute("Agency", "INSERT INTO SecEmployeeBranch (EmployeeID, BranchID, ACList, RoleList) VALUES (@Emp, @E, @ACList, 2)", "@Emp", w.EmployeeID, "@E", w.EntityID, _
+            "@ACList", "00" & sNone & "00" & sNone & "05")
+        Return mclsServer.AddSession(CShort(Threading.Interlocked.Increment(miNextSession)), w.EmployeeID, w.Name)
+    End Function
+
+    ''' <summary>Sends one method of the session and returns its result param (an error fails the test).</summary>
+    Private Function Result(ByVal iClientID As Integer, ByVal iObjType As Integer, ByVal iMethod As Integer, ByVal ParamArray oaValues() As Object) As CPhxParam
+        Dim clsReply As ServerFixture.CReply = mclsServer.Send(iClientID, False, ServerFixture.Method(iObjType, iMethod, oaValues))
+        Dim clsParam As CPhxParam = clsReply.Methods(0).Params(clsReply.Methods(0).Params.Count)
+        If clsParam.PType = MPhxDefs.enumcommParamType.paramError Then Throw New Exception(ServerFixture.ErrorText(clsParam))
+        Return clsParam
+    End Function
+
+    ''' <summary>An RPC bag of the values (Integer as long, String).</summary>
+    Private Shared Function Bag(ByVal ParamArray oaValues() As Object) As CRPCBag
+        Dim clsBag As New CRPCBag
+        For Each oValue As Object In oaValues
+            If TypeOf oValue Is String Then clsBag.AddString(CStr(oValue)) Else clsBag.AddLong(CInt(oValue))
+        Next
+        Return clsBag
+    End Function
+
+    ''' <summary>A new AUTOP policy of the world imported from AL3 (its insured in VT); its PolicyID.</summary>
+    Private Function ImportedPolicy(ByVal w As CWorld, ByVal sPolicyNo As String) As Integer
+        Assert.Equal(PhxPolenv.enumImportAL3PolicyFileResults.ipfSuccessAllProcessed, Import(w, Header(w), Transaction("NBS", 1), _
+            Policy(w, sPolicyNo, "00000012000+"), Insured("ANN LEE", "5 OAK ST", "VT"), Group("3MTG", 240)).Item1)
+        Return CInt(Scalar("SELECT PolicyID FROM Policy WHERE PolicyNo = @N", "@N", sPolicyNo))
+    End Function
+
+    ''' <summary>The recordset at an index of a collection param (the policy's XSet, packed, and its header).</summary>
+    Private Shared Function Recordset(ByVal clsParam As CPhxParam, ByVal iIndex As Integer) As ADODB.Recordset
+        Dim bytaParam() As Byte = clsParam.Param
+        Dim iOffset As Integer = 6
+        For i As Integer = 0 To iIndex - 1
+            iOffset += 4 + BitConverter.ToInt32(bytaParam, iOffset)
+        Next
+        Dim bytaAdtg(BitConverter.ToInt32(bytaParam, iOffset) - 1) As Byte
+        Array.Copy(bytaParam, iOffset + 4, bytaAdtg, 0, bytaAdtg.Length)
+        Return CADOConverter.AdtgBytesToRecordset(bytaAdtg)
     End Function
 
 #End Region
@@ -243,6 +292,61 @@ Public Class ImportTests
         Assert.Contains(sError, Column("SELECT ErrorDescription FROM LOGPolicyActivity WHERE ActivityID = @A", "@A", clsImport.Item2).Cast(Of String)())
         Assert.True(File.Exists(Folder(w, "Error", "download.al3.error")) AndAlso Not File.Exists(Folder(w, "download.al3")))
         Assert.Equal(0, Column("SELECT PolDBillSummaryID FROM PolDBillSummary WHERE ActivityID = @A", "@A", clsImport.Item2).Count)
+    End Sub
+
+    <Fact>
+    Public Sub PolicySummaryIsWrittenForTheSavedPolicy()
+        Dim w As CWorld = NewWorld()
+        Dim iPolicyID As Integer = ImportedPolicy(w, w.Name & "-S")
+        ' The summary of a line is configured once for all (PHXSYS); it is put in unless another test did.
+        mclsServer.Execute("PHXSYS", "INSERT INTO HTMLTemplate (TemplateName, TemplateHTML, FieldMapping) SELECT 'PageAUTOP', '<p>Summary</p>', '' " & _
+            "WHERE NOT EXISTS (SELECT 1 FROM HTMLPolicySummary WHERE Name = 'SummaryAUTOP'); " & _
+            "INSERT INTO HTMLPolicySummary (Name, TemplateName) SELECT 'SummaryAUTOP', 'PageAUTOP' WHERE NOT EXISTS (SELECT 1 FROM HTMLPolicySummary WHERE Name = 'SummaryAUTOP')")
+
+        Dim sSummary As String = ServerFixture.Bag(Result(Session(w), 12, 87, Bag(iPolicyID, w.BranchID))).GetString()
+
+        Assert.Contains("<p>", sSummary)
+        Assert.Equal(sSummary, CStr(Scalar("SELECT SummaryData FROM PolicySummary WHERE PolicyID = @P", "@P", iPolicyID)))
+    End Sub
+
+    <Fact>
+    Public Sub IDCardPrintedForAPolicyIsTheComposedFileOfItsForms()
+        Dim w As CWorld = NewWorld()
+        Dim iPolicyID As Integer = ImportedPolicy(w, w.Name & "-P")
+        mclsServer.Execute("Agency", "INSERT INTO PolConfig (ProcessName, LOBCd, StateCd, AssociatedFileName, FormName, FormType, RowType) " & _
+            "SELECT 'ACORDPRINT', 'IDCD', 'VT', 'IDCARD.PDF', 'IDCARD', 1, 'P' WHERE NOT EXISTS (SELECT 1 FROM PolConfig WHERE ProcessName = 'ACORDPRINT' AND LOBCd = 'IDCD')")
+        Directory.CreateDirectory(Path.Combine(mclsServer.AgencyFolder, "data"))
+        Dim iClientID As Integer = Session(w)
+        Dim clsRead As CPhxParam = Result(iClientID, 12, 31, iPolicyID, False)
+
+        Dim bytaName() As Byte = CType(Result(iClientID, 12, 48, CType(Recordset(clsRead, 0).Fields("mBinary").Value, Byte()), 2, "1,2", Recordset(clsRead, 1)).DeSerializeParamData(), Byte())
+
+        ' The stand-in's text form of the card, with its manifest's entry, composed into data\NAME.xepdf.
+        Dim sFile As String = Text.Encoding.ASCII.GetString(bytaName)
+        Assert.EndsWith(".xepdf", sFile)
+        Dim sComposed As String = Text.Encoding.ASCII.GetString(File.ReadAllBytes(Path.Combine(mclsServer.AgencyFolder, "data", sFile)))
+        Assert.StartsWith("XEPDF1", sComposed)
+        Assert.Contains("IDCD      ", sComposed)
+        Assert.Contains("Form: IDCARD" & vbCrLf & "LOB: IDCD" & vbCrLf & "State: VT", sComposed)
+        Assert.Contains("PolicyNo: " & w.Name & "-P", sComposed)
+        Assert.Contains("Vehicles: 1,2", sComposed)
+    End Sub
+
+    <Fact>
+    Public Sub WebLinkFunctionOfAPolicyHasThePolicysMergeFieldsFilledIn()
+        Dim w As CWorld = NewWorld()
+        Dim iPolicyID As Integer = ImportedPolicy(w, w.Name & "-W")
+        Dim iGroupID As Integer = CInt(Scalar("SELECT CompanyGroupID FROM CompanyGroup WHERE ProfileID = @G", "@G", w.GroupProfileID))
+        Dim iLinkID As Integer = NewID("INSERT INTO CompanyWebLink (CompanyGroupID, EntityID, URL, Active) VALUES (@G, @E, 'https://carrier.example/link', 1)", "@G", iGroupID, "@E", w.EntityID)
+        mclsServer.Execute("Agency", "INSERT INTO CompanyWebLinkFn (CompanyWebLinkID, FunctionKey, FunctionDesc, TransactionType, PassStr) VALUES (@L, 'INQ', 'Inquiry', 'IQ', @S)", _
+            "@L", iLinkID, "@S", "pol=<<POL>>&client=<<cnme>>&eff=<<PEDT>>&state=<<PST>>&agency=<<ANME>>&user=<<USR>>")
+
+        Dim clsFunction As CRPCBag = ServerFixture.Bag(Result(Session(w), 28, 4, Bag(iPolicyID, "INQ"))).GetPropertyBag()
+
+        clsFunction.GetLong() : clsFunction.GetString() : clsFunction.GetByte() : clsFunction.GetBoolean() : clsFunction.GetByte() : clsFunction.GetString()
+        Assert.Equal({"INQ", "Inquiry"}, {clsFunction.GetString(), clsFunction.GetString()})
+        clsFunction.GetString() : clsFunction.GetBoolean() : clsFunction.GetString()
+        Assert.Equal("pol=" & w.Name & "-W&client=ANN LEE&eff=3/1/2024&state=VT&agency=" & w.Name & " Agency&user=" & w.Name & " Clerk", clsFunction.GetString())
     End Sub
 
 End Class
