@@ -1084,7 +1084,8 @@ CREATE TABLE XSETPolicyInfo (
     ExpDt datetime NULL,
     BilMethodCd varchar(10) NULL,
     PaymentPlanCd varchar(10) NULL,
-    CurTermAmt money NULL
+    CurTermAmt money NULL,
+    NetChangeAmt money NULL
 )
 GO
 
