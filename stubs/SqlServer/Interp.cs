@@ -525,7 +525,8 @@ namespace SqlServer
                 string name = r.GetName(i) ?? "";
                 if (name.Contains("(") || name.StartsWith("@") || name.StartsWith("'") || (name.Length > 0 && (char.IsDigit(name[0]) || name[0] == '-') && !name.Any(char.IsLetter))) name = "";
                 TdsType tt = TdsType.FromName(decl[i]);
-                if (tt == null || decl[i] == null || decl[i].Length == 0) tt = Infer(rows, i);
+                TdsType ct;
+                if (tt == null || decl[i] == null || decl[i].Length == 0) tt = castTypes.TryGetValue(name, out ct) ? ct.Clone() : Infer(rows, i);
                 if (tt.Kind == TdsKind.NVarChar || tt.Kind == TdsKind.VarBinary)
                 {
                     int max = 0;

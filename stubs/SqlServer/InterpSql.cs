@@ -53,10 +53,14 @@ namespace SqlServer
             throw new TSqlError(102, "Incorrect syntax near '" + (t.Count > 0 ? t[0].Text : "") + "'.");
         }
 
+        /// <summary>The types of the last select list's "CAST(... AS type) AS name" columns, which SQLite does not keep.</summary>
+        Dictionary<string, TdsType> castTypes = new Dictionary<string, TdsType>(StringComparer.OrdinalIgnoreCase);
+
         /// <summary>Finds the end of the top-level select list; handles SELECT @v = ..., alias = expr and INTO.</summary>
         List<Tok> RewriteSelectList(List<Tok> t, out List<string> assign, out List<Tok> into)
         {
             assign = null; into = null;
+            castTypes.Clear();
             int k = 1;
             if (k < t.Count && (t[k].Is("DISTINCT") || t[k].Is("ALL"))) k++;
             if (k < t.Count && t[k].Is("TOP"))
@@ -82,6 +86,13 @@ namespace SqlServer
             bool first = true;
             foreach (var it in items)
             {
+                int e = it.Count - 3, asAt = -1, d = 1, j = 2;
+                if (e > 1 && it[0].Is("CAST") && it[1].IsOp("(") && it[e + 1].Is("AS") && it[e + 2].IsName)
+                {
+                    for (; j <= e && d > 0; j++) { if (it[j].IsOp("(")) d++; else if (it[j].IsOp(")")) d--; else if (d == 1 && it[j].Is("AS")) asAt = j; }
+                    var tt = j == e + 1 && d == 0 && asAt > 0 ? TdsType.FromName(string.Concat(it.Skip(asAt + 1).Take(e - asAt - 1).Select(x => x.Text))) : null;
+                    if (tt != null) castTypes[it[e + 2].Text] = tt;
+                }
                 if (!first) r.Add(new Tok { K = TK.Op, Text = "," });
                 first = false;
                 if (it.Count >= 2 && it[0].K == TK.Var && it[1].K == TK.Op && it[1].Text.EndsWith("=") && !it[0].Text.StartsWith("@@"))
