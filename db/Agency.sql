@@ -473,6 +473,8 @@ CREATE TABLE PolClaim (
     PolTrackingID int NOT NULL,
     PolClaimTrackingID int NULL,
     ClaimCode varchar(25) NULL,
+    -- The company's number of the claim (a carrier's claim file names it).
+    CoClaimCode varchar(25) NULL,
     Status varchar(20) NULL,
     LossDt datetime NULL,
     LossDesc varchar(255) NULL,
@@ -1283,6 +1285,31 @@ CREATE TABLE XSETPackageInfo (
     PKGRefXSETID int NULL,
     LinkInd bit NULL,
     LOBCd varchar(6) NULL
+)
+GO
+
+CREATE TABLE XSETNameInfos (
+    XSETHeaderID int NOT NULL,
+    XSETID int NOT NULL,
+    ParentXSETID int NULL,
+    RefXSETID int NULL,
+    PKGRefXSETID int NULL,
+    LinkInd bit NULL
+)
+GO
+
+CREATE TABLE XSETNameInfo (
+    XSETHeaderID int NOT NULL,
+    XSETID int NOT NULL,
+    ParentXSETID int NULL,
+    RefXSETID int NULL,
+    PKGRefXSETID int NULL,
+    LinkInd bit NULL,
+    vrefXSETID int NULL,
+    NameTcd varchar(10) NULL,
+    FName varchar(50) NULL,
+    MName varchar(50) NULL,
+    LName varchar(50) NULL
 )
 GO
 
