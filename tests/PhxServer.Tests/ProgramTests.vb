@@ -123,6 +123,29 @@ Public Class ProgramTests
             Group("9BIS", 130, 11, "B20001", 17, "F15BPI0001", 31, "1 Main St", 91, "Barre", 110, "VT", 112, "05641") & vbCrLf
     End Function
 
+    ''' <summary>
+    ''' A new personal auto policy of the client, numbered as the world, from the company, in force from
+    ''' 3/1/2024, saved (with the summary cache asked for when asked). Returns its ID.
+    ''' </summary>
+    Private Function SaveNewPolicy(ByVal clsAgency As CAgency, ByVal w As CWorld, ByVal iClientID As Integer, ByVal decPremium As Decimal, _
+            ByVal bCacheSummary As Boolean) As Integer
+        Dim clsPolicy As New CPolicy(clsAgency, w.EmployeeID)
+        Dim clsXSet As TalleVo.CXSet = clsPolicy.CreateNewXSet("AUTOP", Nothing)
+        clsXSet.Field(clsXSet.AddNew("PolicyInfo")("XSETID").Value.ToString(), "PolicyNo").Value = w.Name
+        Dim rsHeader As ADODB.Recordset = clsPolicy.GetPolicyHeader(w.EntityID, iClientID, 0)
+        rsHeader.Fields("PolicyNo").Value = w.Name
+        rsHeader.Fields("CompanyNAICID").Value = w.CompanyNAICID
+        rsHeader.Fields("PolLOBID").Value = CInt(mclsServer.Row("Agency", "SELECT PolLOBID FROM PolLOB WHERE LOBCd = 'AUTOP'")("PolLOBID"))
+        rsHeader.Fields("EffDt").Value = New Date(2024, 3, 1)
+        rsHeader.Fields("ExpDt").Value = New Date(2025, 3, 1)
+        rsHeader.Fields("Premium").Value = decPremium
+        rsHeader.Fields("Status").Value = "A"
+        rsHeader.Update()
+        Dim clsSaved As Collection = clsPolicy.SavePolicy(CPolicyUtility.SerializeXSet(CType(clsAgency.PolicyConfig.getPolConfig, PHXPolicyCfg.CPolConfig), clsXSet), _
+            rsHeader, enumSavePolicyFlags.None, Nothing, False, False, bCacheSummary)
+        Return CInt(CType(clsSaved("Results"), ADODB.Recordset).Fields("PolicyID").Value)
+    End Function
+
 #End Region
 
     <Fact>
@@ -183,23 +206,8 @@ Public Class ProgramTests
         mclsServer.Execute("PHXSYS", "INSERT INTO HTMLPolicySummary (Name, ParentName, TemplateName, RelationshipString, fielddefinition, LOBFilter, sectionheader) " & _
             "SELECT 'Number2290', 'SummaryAUTOP', 'Policy2290', ':PolicyInfo::0', 'PolicyNo.1', '', '' " & _
             "WHERE EXISTS (SELECT 1 FROM HTMLPolicySummary WHERE Name = 'SummaryAUTOP' AND TemplateName = 'Page2290')")
-        Dim clsAgency As CAgency = Agency()
-        Dim clsPolicy As New CPolicy(clsAgency, w.EmployeeID)
-        Dim clsXSet As TalleVo.CXSet = clsPolicy.CreateNewXSet("AUTOP", Nothing)
-        clsXSet.Field(clsXSet.AddNew("PolicyInfo")("XSETID").Value.ToString(), "PolicyNo").Value = w.Name
-        Dim rsHeader As ADODB.Recordset = clsPolicy.GetPolicyHeader(w.EntityID, iClientID, 0)
-        rsHeader.Fields("PolicyNo").Value = w.Name
-        rsHeader.Fields("CompanyNAICID").Value = w.CompanyNAICID
-        rsHeader.Fields("PolLOBID").Value = CInt(mclsServer.Row("Agency", "SELECT PolLOBID FROM PolLOB WHERE LOBCd = 'AUTOP'")("PolLOBID"))
-        rsHeader.Fields("EffDt").Value = New Date(2024, 1, 1)
-        rsHeader.Fields("ExpDt").Value = New Date(2025, 1, 1)
-        rsHeader.Fields("Status").Value = "A"
-        rsHeader.Update()
+        Dim iPolicyID As Integer = SaveNewPolicy(Agency(), w, iClientID, 100D, True)
 
-        Dim clsSaved As Collection = clsPolicy.SavePolicy(CPolicyUtility.SerializeXSet(CType(clsAgency.PolicyConfig.getPolConfig, PHXPolicyCfg.CPolConfig), clsXSet), _
-            rsHeader, enumSavePolicyFlags.None, Nothing, False, False, True)
-
-        Dim iPolicyID As Integer = CInt(CType(clsSaved("Results"), ADODB.Recordset).Fields("PolicyID").Value)
         Dim clsRow As Dictionary(Of String, Object) = Nothing
         Dim dtEnd As Date = Date.UtcNow.AddSeconds(60)
         Try
@@ -212,6 +220,82 @@ Public Class ProgramTests
         End Try
         Assert.NotNull(clsRow)
         Assert.Contains(w.Name, CStr(clsRow("SummaryData")))
+    End Sub
+
+    <Fact>
+    Public Sub AcordXMLFileOfAPolicyOnFileIsImportedByAcordXMLImporterAsItsNewVersion()
+        Dim w As CWorld = NewWorld()
+        Dim clsAgency As CAgency = Agency()
+        Dim iPolicyID As Integer = SaveNewPolicy(clsAgency, w, NewProfile(1, w.Name & "Client", w.EntityID), 500D, False)
+        Dim sFolder As String = NewFolder(w)
+        Dim sFile As String = Path.Combine(sFolder, "policy.xml")
+        File.WriteAllText(sFile, "<ACORD><InsuranceSvcRq><PersAutoPolicyModRq>" & _
+            "<PolicyInfo><PolicyNo>" & w.Name & "</PolicyNo><LOBCd>AUTOP</LOBCd><NAICCd>" & w.NAIC & "</NAICCd>" & _
+            "<EffDt>2024-03-01</EffDt><ExpDt>2025-03-01</ExpDt><CurTermAmt>777.50</CurTermAmt></PolicyInfo>" & _
+            "<Insured><NameTcd>P</NameTcd><FName>Ann</FName><LName>" & w.Name & "</LName><Address><Addr1>1 Main St</Addr1><StateCd>VT</StateCd></Address></Insured>" & _
+            "<Vehicle><VIN>VIN" & w.Name & "</VIN><ModelYear>2020</ModelYear></Vehicle>" & _
+            "</PersAutoPolicyModRq></InsuranceSvcRq></ACORD>")
+        Dim iRequestID As Integer = RunningRequest(clsAgency, w, "CImportAL3PolicyFileTask")
+
+        Dim eResult As enumImportAL3PolicyFileResults = New CPolicy(clsAgency, w.EmployeeID).LaunchImportXMLFile(sFile, w.GroupProfileID, _
+            New CNotify, iRequestID, 0, Path.Combine(sFolder, "archive"), Path.Combine(sFolder, "error"), w.EntityID, w.BranchID)
+
+        Assert.Equal(enumImportAL3PolicyFileResults.ipfSuccessAllProcessed, eResult)
+        Assert.Equal(777.5D, CDec(mclsServer.Row("Agency", "SELECT Premium FROM Policy WHERE PolicyID = @P", "@P", iPolicyID)("Premium")))
+        Assert.Equal(2, CInt(mclsServer.Row("Agency", "SELECT COUNT(*) AS N FROM PolTracking WHERE PolicyID = @P", "@P", iPolicyID)("N")))
+        Assert.Equal("VIN" & w.Name, mclsServer.Row("Agency", "SELECT V.VIN FROM XSETVehicle V JOIN PolTracking T ON T.XSETHeaderID = V.XSETHeaderID " & _
+            "JOIN Policy P ON P.PolTrackingID = T.PolTrackingID WHERE P.PolicyID = @P", "@P", iPolicyID)("VIN"))
+        Assert.True(File.Exists(Path.Combine(sFolder, "archive", "policy.xml")))
+        Assert.Equal("3|3|All policies were imported successfully.", StatusText(iRequestID))
+    End Sub
+
+    <Fact>
+    Public Sub ClaimXMLFileIsImportedByClaimXMLImporterAsAClaimOfThePolicy()
+        Dim w As CWorld = NewWorld()
+        Dim clsAgency As CAgency = Agency()
+        Dim iPolicyID As Integer = SaveNewPolicy(clsAgency, w, NewProfile(1, w.Name & "Client", w.EntityID), 500D, False)
+        Dim sFolder As String = NewFolder(w)
+        Dim sFile As String = Path.Combine(sFolder, "claims.xml")
+        File.WriteAllText(sFile, "<ACORD><ClaimsSvcRs><ClaimsNotificationAddRs>" & _
+            "<Policy><PolicyNumber>" & w.Name & "</PolicyNumber><NAICCd>" & w.NAIC & "</NAICCd></Policy>" & _
+            "<ClaimsOccurrence><ItemIdInfo><InsurerId>C" & w.Name & "</InsurerId></ItemIdInfo><LossDt>2024-06-05</LossDt>" & _
+            "<ClaimsReported><ReportedDt>2024-06-06</ReportedDt></ClaimsReported><IncidentDesc>Rear-ended at a light</IncidentDesc></ClaimsOccurrence>" & _
+            "</ClaimsNotificationAddRs></ClaimsSvcRs></ACORD>")
+        Dim iRequestID As Integer = RunningRequest(clsAgency, w, "CImportAL3PolicyFileTask")
+
+        Dim eResult As enumImportAL3PolicyFileResults = New CPolicy(clsAgency, w.EmployeeID).LaunchImportXMLClaimFile(sFile, w.GroupProfileID, _
+            New CNotify, iRequestID, 0, Path.Combine(sFolder, "archive"), Path.Combine(sFolder, "error"), w.EntityID, w.BranchID)
+
+        Assert.Equal(enumImportAL3PolicyFileResults.ipfSuccessAllProcessed, eResult)
+        Dim clsClaim As Dictionary(Of String, Object) = mclsServer.Row("Agency", "SELECT K.ClaimCode, K.LossDt, K.LossDesc FROM PolClaim K " & _
+            "JOIN Policy P ON P.PolTrackingID = K.PolTrackingID WHERE P.PolicyID = @P AND K.CoClaimCode = @C", "@P", iPolicyID, "@C", "C" & w.Name)
+        Assert.Equal({"2024-06-05", "Rear-ended at a light"}, {CDate(clsClaim("LossDt")).ToString("yyyy-MM-dd"), CStr(clsClaim("LossDesc"))})
+        Assert.Equal(CStr(clsClaim("ClaimCode")), CStr(mclsServer.Row("Agency", "SELECT ClaimCd FROM LOGClaimActivity WHERE CoClaimCd = @C AND ClaimActivityType = 1", _
+            "@C", "C" & w.Name)("ClaimCd")))
+        Assert.True(File.Exists(Path.Combine(sFolder, "archive", "claims.xml")))
+        Assert.Equal("3|3|All claims were imported successfully.", StatusText(iRequestID))
+    End Sub
+
+    <Fact>
+    Public Sub AcordXMLPolicyOfAnInsuredNotOnFileIsImportedForANewClientOfItsName()
+        Dim w As CWorld = NewWorld()
+        Dim clsAgency As CAgency = Agency()
+        Dim sFolder As String = NewFolder(w)
+        Dim sFile As String = Path.Combine(sFolder, "new.xml")
+        File.WriteAllText(sFile, "<ACORD><InsuranceSvcRq><PersAutoPolicyAddRq>" & _
+            "<PolicyInfo><PolicyNo>" & w.Name & "</PolicyNo><LOBCd>AUTOP</LOBCd><NAICCd>" & w.NAIC & "</NAICCd>" & _
+            "<EffDt>2024-03-01</EffDt><ExpDt>2025-03-01</ExpDt><CurTermAmt>320</CurTermAmt></PolicyInfo>" & _
+            "<Insured><NameInfo><NameTcd>P</NameTcd><FName>ann</FName><LName>" & w.Name & "</LName></NameInfo></Insured>" & _
+            "</PersAutoPolicyAddRq></InsuranceSvcRq></ACORD>")
+
+        Dim eResult As enumImportAL3PolicyFileResults = New CPolicy(clsAgency, w.EmployeeID).LaunchImportXMLFile(sFile, w.GroupProfileID, _
+            New CNotify, RunningRequest(clsAgency, w, "CImportAL3PolicyFileTask"), 0, Path.Combine(sFolder, "archive"), "", w.EntityID, w.BranchID)
+
+        Assert.Equal(enumImportAL3PolicyFileResults.ipfSuccessAllProcessed, eResult)
+        Dim clsPolicy As Dictionary(Of String, Object) = mclsServer.Row("Agency", "SELECT C.Name, P.Premium FROM Policy P JOIN Profile C ON C.ProfileID = P.Client_ProfileID " & _
+            "WHERE P.PolicyNo = @N AND P.CompanyNAICID = @C", "@N", w.Name, "@C", w.CompanyNAICID)
+        Assert.Equal("Ann " & w.Name.Substring(0, 1) & w.Name.Substring(1).ToLower(), CStr(clsPolicy("Name")))
+        Assert.Equal(320D, CDec(clsPolicy("Premium")))
     End Sub
 
 End Class
