@@ -306,7 +306,7 @@ Partial Public Class CPolicy
                     Dim TaskInfo As ObvaNex.CRequestInfo = mclsAgency.ProcessManager.GetRequestInfoById(iPMRequestID)
                     LastUpdt = TaskInfo.LastUpdateTimeUTC
                     Dim timeLimit As TimeSpan = New TimeSpan
-                    timeLimit = DateTime.Now - LastUpdt
+                    timeLimit = DateTime.UtcNow - LastUpdt
                     Dim MAXTIME As TimeSpan = New TimeSpan(0, 20, 0)
                     ' A stall is more than 20 minutes since the request's last update time. The
                     ' importer is killed and the thrown exception is caught below, so this path

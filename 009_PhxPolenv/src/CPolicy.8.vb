@@ -554,7 +554,7 @@ Partial Public Class CPolicy
                     ' Idle time is measured from the request's last update time, not from process
                     ' start. A child that keeps updating its request can run longer than 20
                     ' minutes without being killed.
-                    Dim timeElapsed As TimeSpan = Date.Now - objRequestInfo.LastUpdateTimeUTC
+                    Dim timeElapsed As TimeSpan = Date.UtcNow - objRequestInfo.LastUpdateTimeUTC
                     Dim timeThreshold As New TimeSpan(0, 20, 0)
                     ' Strictly greater, so the process is killed only once idle time passes 20
                     ' minutes.
@@ -676,7 +676,7 @@ Partial Public Class CPolicy
                     End If
                     ' Kill the import activity only when it hung at least for 20 minutes and beyond
                     Dim objRequestInfo As ObvaNex.CRequestInfo = mclsAgency.ProcessManager.GetRequestInfoById(iPMRequestID)
-                    Dim timeElapsed As TimeSpan = Date.Now - objRequestInfo.LastUpdateTimeUTC
+                    Dim timeElapsed As TimeSpan = Date.UtcNow - objRequestInfo.LastUpdateTimeUTC
                     Dim timeThreshold As New TimeSpan(0, 20, 0)
                     ' Same rule as above: only idle time past 20 minutes since the request's last
                     ' update kills the process, and the caller then gets ipfProcessingError.
