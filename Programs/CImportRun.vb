@@ -68,11 +68,16 @@ Public Class CImportRun
             Return fnImport(clsRun)
         Catch ex As Exception
             Console.Error.WriteLine(ex.ToString())
-            If clsRun IsNot Nothing Then
-                clsRun.mclsLog.LogError("The import of " & clsRun.File & " failed.", ex)
-                If clsRun.Agency IsNot Nothing Then clsRun.UpdateStatus("3|2|" & ex.Message)
-                If IO.File.Exists(clsRun.File) Then clsRun.MoveToErrorFolder()
-            End If
+            Try
+                If clsRun IsNot Nothing Then
+                    clsRun.mclsLog.LogError("The import of " & clsRun.File & " failed.", ex)
+                    If clsRun.Agency IsNot Nothing Then clsRun.UpdateStatus("3|2|" & ex.Message)
+                    If IO.File.Exists(clsRun.File) Then clsRun.MoveToErrorFolder()
+                End If
+            Catch exAfter As Exception
+                ' The result stays the processing error that the launcher reads.
+                Console.Error.WriteLine(exAfter.ToString())
+            End Try
             Return enumImportAL3PolicyFileResults.ipfProcessingError
         End Try
     End Function
