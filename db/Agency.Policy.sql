@@ -377,6 +377,8 @@ BEGIN
     DELETE FROM XSETAddlInterest WHERE XSETHeaderID = @XSetHeaderID
     DELETE FROM XSETRemarks WHERE XSETHeaderID = @XSetHeaderID
     DELETE FROM XSETPackageInfo WHERE XSETHeaderID = @XSetHeaderID
+    DELETE FROM XSETNameInfos WHERE XSETHeaderID = @XSetHeaderID
+    DELETE FROM XSETNameInfo WHERE XSETHeaderID = @XSetHeaderID
     DELETE FROM XSETIdRef WHERE XSETHeaderID = @XSetHeaderID
     DELETE FROM XSETCompanyUnique WHERE XSETHeaderID = @XSetHeaderID
     DELETE FROM XSETHeader WHERE XSETHeaderID = @XSetHeaderID

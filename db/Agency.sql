@@ -475,6 +475,8 @@ CREATE TABLE PolClaim (
     PolTrackingID int NOT NULL,
     PolClaimTrackingID int NULL,
     ClaimCode varchar(25) NULL,
+    -- The company's number of the claim (a carrier's claim file names it).
+    CoClaimCode varchar(25) NULL,
     Status varchar(20) NULL,
     LossDt datetime NULL,
     LossDesc varchar(255) NULL,
@@ -1124,7 +1126,10 @@ CREATE TABLE XSETNameInfo (
     PKGRefXSETID int NULL,
     LinkInd bit NULL,
     vrefXSetID int NULL,
-    FName varchar(100) NULL
+    NameTcd varchar(10) NULL,
+    FName varchar(100) NULL,
+    MName varchar(50) NULL,
+    LName varchar(50) NULL
 )
 GO
 
