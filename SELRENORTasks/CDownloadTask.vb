@@ -5,7 +5,8 @@
 ''' Download folder, under a download activity of the communication history (where it records the
 ''' failures; the activity ends as the download did). Answers the names of the files that came into
 ''' the Working folders, separated by ";", which CAutomaticImporter's GetDownloadList hands on; a
-''' download that failed whole is an error.
+''' download that failed whole is an error. The files in the Working folders are then imported by the
+''' task of CreateProcessDownloadFilesRequest, queued here with the download activity.
 ''' </summary>
 Public Class CDownloadTask
     Implements ITask
@@ -23,6 +24,7 @@ Public Class CDownloadTask
         If eResult = enumDownloadResult.eDownloadErrorSomeFilesFailed Then eStatus = CActivities.enumActivityStatus.eActivityStatusWarning
         If eResult = enumDownloadResult.eDownloadErrorDownloadFailure Then eStatus = CActivities.enumActivityStatus.eActivityStatusFail
         clsAgency.Activities.UpdateActivity(iActivityID, Date.Now, eStatus, clsManager.Status)
+        clsAgency.ProcessManager.AddRequest(CRequestBuilder.CreateProcessDownloadFilesRequest(clsAgency.ID, clsRequest.BranchId, clsRequest.EmployeeId, iActivityID))
         If eResult = enumDownloadResult.eDownloadErrorDownloadFailure Then Throw New ApplicationException(clsManager.Status)
 
         clsRequest.Results.AddString(String.Join(";", WorkingFiles(sDownload).Where(Function(s) Not clsBefore.Contains(s)) _
