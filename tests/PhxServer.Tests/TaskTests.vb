@@ -403,6 +403,100 @@ Public Class TaskTests
         File.Delete(sMessage)
     End Sub
 
+    <Fact>
+    Public Sub PrintPolicyTaskComposesTheLinesApplicationFormsIntoAFileOfTheDataFolder()
+        Dim w As CPolicyWorld = NewPolicyWorld(2250)
+        ' A client of the entity's branch, where the policy's activities go.
+        mclsServer.Execute("Agency", "INSERT INTO Client (ProfileID, BranchID) SELECT @C, BranchID FROM Branch WHERE EntityID = @E", "@C", w.ClientID, "@E", w.EntityID)
+        Dim iPolicyID As Integer = SaveNewPolicy(w, "PA-2250", 450D, Sub(x)
+                x.ControllingState = "ME"
+                x.Field(x.AddNew("Insured")("XSETID").Value.ToString(), "InsTCd").Value = "I"
+            End Sub)
+        ' The line's application form in the state (the printing archive's one template).
+        mclsServer.Execute("Agency", "INSERT INTO PolConfig (ProcessName, LOBCd, StateCd, AssociatedFileName, FormName, FormType, RowType) " & _
+            "VALUES ('ACORDPRINT', 'AUTOP', 'ME', 'IDCARD.PDF', 'ACORD90', 1, 'P')")
+        Directory.CreateDirectory(Path.Combine(mclsServer.AgencyFolder, "data"))
+        ' The clerk's permissions in the entity (none granted), which the print reads for the producers' data.
+        mclsServer.Execute("Agency", "INSERT INTO SecEmployeeBranch (EmployeeID, BranchID, ACList, RoleList) VALUES (@E, @B, @ACList, 0)", _
+            "@E", w.EmployeeID, "@B", w.EntityID, "@ACList", LibraryTests.EncodedACList(New String("@"c, 80)))
+        Dim clsRead As List(Of ADODB.Recordset) = Recordsets(CallOK(w.SessionClientID, 12, 31, iPolicyID, False))
+
+        Dim sRequestID As String = CStr(CallOK(w.SessionClientID, 12, 16, Unpack(clsRead(0)), clsRead(1)).DeSerializeParamData())
+
+        Dim sFile As String = Path.Combine(mclsServer.AgencyFolder, "data", Results(w.SessionClientID, sRequestID).GetString())
+        Dim sComposed As String = File.ReadAllText(sFile)
+        Assert.StartsWith("XEPDF1", sComposed)
+        Assert.Contains("Form: ACORD90" & vbCrLf & "LOB: AUTOP" & vbCrLf & "State: ME", sComposed)
+        Assert.Contains("PolicyNo: PA-2250", sComposed)
+        Dim saManifest() As String = File.ReadAllLines(Path.ChangeExtension(sFile, ".manifest"))
+        Assert.Equal("LOB|AUTOP", saManifest(0))
+        Assert.EndsWith("|ACORD90", saManifest(1))
+    End Sub
+
+    <Fact>
+    Public Sub ImportAL3FileTaskStoresTheFilesPoliciesAndArchivesIt()
+        Dim w As CPolicyWorld = NewPolicyWorld(2251)
+        Const AL3_FILE As String = "Download\TSK2251\Working\two.al3"
+        Dim sFile As String = AgencyFile(AL3_FILE, AL3Text(w, "IM-2251-1", "IM-2251-2"))
+
+        Dim sRequestID As String = CStr(CallOK(w.SessionClientID, 12, 41, AL3_FILE, w.GroupProfileID, w.EntityID, 0, False).DeSerializeParamData())
+
+        Assert.Equal(CInt(PhxPolenv.enumImportAL3PolicyFileResults.ipfSuccessAllProcessed), Results(w.SessionClientID, sRequestID).GetLong())
+        Assert.Equal("3|3|All policies were imported successfully.", CStr(CallOK(w.SessionClientID, 12, 43, sRequestID).DeSerializeParamData()))
+        Assert.Equal({"IM-2251-1", "IM-2251-2"}, Rows("SELECT PolicyNo FROM Policy WHERE EntityID = @E AND CompanyNAICID = @C ORDER BY PolicyNo", _
+            "@E", w.EntityID, "@C", w.CompanyNAICID).Select(Function(r) CStr(r("PolicyNo"))))
+        Assert.False(File.Exists(sFile))
+        Assert.True(File.Exists(Path.Combine(mclsServer.AgencyFolder, "Download", "TSK2251", "Archive", Date.Today.ToString("yyyyMMdd"), "two.al3")))
+    End Sub
+
+    <Fact>
+    Public Sub ImportAL3FileTaskMovesAMalformedFileToTheErrorFolderWithAVerificationError()
+        Dim w As CPolicyWorld = NewPolicyWorld(2252)
+        Const AL3_FILE As String = "Download\TSK2252\Working\bad.al3"
+        Dim sFile As String = AgencyFile(AL3_FILE, AL3Text(w, ""))
+
+        Dim sRequestID As String = CStr(CallOK(w.SessionClientID, 12, 41, AL3_FILE, w.GroupProfileID, w.EntityID, 0, False).DeSerializeParamData())
+
+        Assert.Equal(CInt(PhxPolenv.enumImportAL3PolicyFileResults.ipfVerificationError), Results(w.SessionClientID, sRequestID).GetLong())
+        Assert.Equal("3|1|None of the policies were imported due to verification errors.", CStr(CallOK(w.SessionClientID, 12, 43, sRequestID).DeSerializeParamData()))
+        Assert.False(File.Exists(sFile))
+        Assert.True(File.Exists(Path.Combine(mclsServer.AgencyFolder, "Download", "TSK2252", "Error", Date.Today.ToString("yyyyMMdd"), "bad.al3.error")))
+    End Sub
+
+    <Fact>
+    Public Sub DownloadsFilesAreImportedAfterItIntoTheGroupsPoliciesOrTheErrorFolder()
+        Dim w As CPolicyWorld = NewPolicyWorld(2253)
+        ' The group downloads for the entity, whose contract the files name.
+        mclsServer.Execute("Agency", "INSERT INTO CompanyDownload (EntityID, Group_ProfileID) VALUES (@E, @G); " & _
+            "INSERT INTO CompanyContractNo (CompanyGroupID, EntityID, BranchID, ContractNo) SELECT G.CompanyGroupID, @E, B.BranchID, 'KTSK2253' " & _
+            "FROM CompanyGroup G, Branch B WHERE G.ProfileID = @G AND B.EntityID = @E", "@E", w.EntityID, "@G", w.GroupProfileID)
+        Dim sFtpRoot As String = Path.Combine(mclsServer.Root, "ftp2253")
+        Directory.CreateDirectory(Path.Combine(sFtpRoot, "al3"))
+        File.WriteAllText(Path.Combine(sFtpRoot, "al3", "good.al3"), AL3Text(w, "DL-2253"))
+        File.WriteAllText(Path.Combine(sFtpRoot, "al3", "bad.al3"), AL3Text(w, ""))
+
+        Dim iDownloadID As Integer
+        Dim iPort As Integer
+        Using clsFtp As ServiceProvider = StartFtpServer(sFtpRoot, iPort)
+            mclsServer.Execute("Agency", "INSERT INTO FTPSetting (EntityID, Group_ProfileID, FTPMethod, FTPAddress, FTPUID, FTPPWD, FTPDLPath) " & _
+                "VALUES (@E, @G, 'FTP', @Address, 'anonymous', 'test@agency.example', 'al3')", "@E", w.EntityID, "@G", w.GroupProfileID, "@Address", "127.0.0.1:" & iPort)
+            Try
+                iDownloadID = CInt(CallOK(w.SessionClientID, 23, 2, w.EmployeeID).DeSerializeParamData())
+                Results(w.SessionClientID, CStr(iDownloadID))
+            Finally
+                mclsServer.Execute("Agency", "DELETE FROM FTPSetting WHERE EntityID = @E", "@E", w.EntityID)
+            End Try
+        End Using
+
+        Dim clsProcess = WaitForRow("PHXSYS", "SELECT PMRequestID FROM PMRequest WHERE PMRequestID > @D AND FunctionName = 'SELRENORTasks.CProcessDownloadTask'", "@D", iDownloadID)
+        Results(w.SessionClientID, CStr(clsProcess("PMRequestID")))
+        Dim sFolder As String = Path.Combine(mclsServer.AgencyFolder, "Download", "TSK2253")
+        Assert.Empty(Directory.GetFiles(Path.Combine(sFolder, "Working")))
+        Assert.Equal("Policy Download", CStr(mclsServer.Row("Agency", "SELECT T.ActivityDesc FROM Policy P JOIN PolTracking T ON T.PolicyID = P.PolicyID " & _
+            "WHERE P.PolicyNo = 'DL-2253' AND P.EntityID = @E", "@E", w.EntityID)("ActivityDesc")))
+        Assert.True(File.Exists(Path.Combine(sFolder, "Error", Date.Today.ToString("yyyyMMdd"), "bad.al3.error")))
+    End Sub
+
 #End Region
 
 #Region " Helpers "
@@ -662,6 +756,44 @@ Public Class TaskTests
     Private Function GroupPolicy(ByVal w As CPolicyWorld, ByVal iClient As Integer, ByVal sPolicyNo As String) As Integer
         Return NewID("INSERT INTO Policy (Client_ProfileID, EntityID, CompanyNAICID, PolicyNo) VALUES (@C, @E, @N, @No)", _
             "@C", iClient, "@E", w.EntityID, "@N", w.CompanyNAICID, "@No", sPolicyNo)
+    End Function
+
+    ''' <summary>An AL3 group: its name, its 3-digit length and the fields at their 1-based positions.</summary>
+    Private Shared Function AL3Group(ByVal sName As String, ByVal iLength As Integer, ByVal ParamArray oaFields() As Object) As String
+        Dim ac() As Char = New String(" "c, iLength).ToCharArray()
+        Call (sName & iLength.ToString("000")).CopyTo(0, ac, 0, 7)
+        For i As Integer = 0 To oaFields.Length - 1 Step 2
+            CStr(oaFields(i + 1)).CopyTo(0, ac, CInt(oaFields(i)) - 1, CStr(oaFields(i + 1)).Length)
+        Next
+        Return New String(ac)
+    End Function
+
+    ''' <summary>
+    ''' An AL3 file's text of the world's contract ("K" and its group's code): a new personal auto
+    ''' policy of the world's company for each number (an empty one: without its policy group). The
+    ''' company's NAIC code becomes "N" and the code's digits, which fit the AL3 field.
+    ''' </summary>
+    Private Function AL3Text(ByVal w As CPolicyWorld, ByVal ParamArray saPolicyNos() As String) As String
+        Dim sCode As String = CStr(mclsServer.Row("Agency", "SELECT CSETName FROM CompanyGroup WHERE ProfileID = @G", "@G", w.GroupProfileID)("CSETName"))
+        Dim sNAIC As String = "N" & sCode.Substring(3)
+        mclsServer.Execute("Agency", "UPDATE CompanyNAIC SET NAICCode = @N WHERE CompanyNAICID = @C", "@N", sNAIC, "@C", w.CompanyNAICID)
+        Dim sb As New StringBuilder(AL3Group("1MHG", 100, 47, "K" & sCode, 79, "000001") & vbCrLf)
+        For i As Integer = 0 To saPolicyNos.Length - 1
+            sb.Append(AL3Group("2TRG", 220, 22, "3", 143, (i + 1).ToString("0000"), 168, "NBS", 205, "20240301") & vbCrLf)
+            If saPolicyNos(i).Length > 0 Then sb.Append(AL3Group("5BPI", 300, 11, "F10001", 31, saPolicyNos(i), 66, sNAIC, 72, "AUTOP", _
+                258, "20240301", 266, "20250301") & vbCrLf)
+            sb.Append(AL3Group("5BIS", 200, 11, "B10001", 17, "F15BPI0001", 31, "P", 40, "ANN", 67, sCode) & vbCrLf)
+            sb.Append(AL3Group("9BIS", 130, 11, "B20001", 17, "F15BPI0001", 31, "1 Main St", 91, "Barre", 110, "VT", 112, "05641") & vbCrLf)
+        Next
+        Return sb.Append(AL3Group("3MTG", 240) & vbCrLf).ToString()
+    End Function
+
+    ''' <summary>Writes the text as a file of the agency's folder (its name relative to it); returns its path.</summary>
+    Private Function AgencyFile(ByVal sName As String, ByVal sText As String) As String
+        Dim sFile As String = Path.Combine(mclsServer.AgencyFolder, sName.Replace("\"c, Path.DirectorySeparatorChar))
+        Directory.CreateDirectory(Path.GetDirectoryName(sFile))
+        File.WriteAllText(sFile, sText)
+        Return sFile
     End Function
 
     Private Function PolicyClient(ByVal iPolicyID As Integer) As Integer
