@@ -182,6 +182,9 @@ Public Class CServerSettings
             ' anytime a customer wants to do something totally different, that standard can be changed. 
             Dim sServerFolder As String
             sServerFolder = GetRegistryString("ServerFolder", sPath)
+            ' A relative folder (the shipped values name ".") is the running program's folder, named in
+            ' full, so that the programs the server starts from it are found by their path.
+            If Not Path.IsPathRooted(sServerFolder) Then sServerFolder = Path.GetFullPath(sServerFolder)
 
             Return sServerFolder
         End Get

@@ -276,7 +276,7 @@ Partial Public Class CPolicy
 
         mclsLog.LogInfo("About to call ImportAL3.exe with command line: " & importArgs)
         processInfo = New ProcessStartInfo()
-        processInfo.FileName = System.IO.Path.GetFullPath(System.IO.Path.Combine(mclsAgency.ServerDirectory, "ImportAL3.exe"))
+        processInfo.FileName = System.IO.Path.Combine(mclsAgency.ServerDirectory, "ImportAL3.exe")
         processInfo.Arguments = importArgs
         processInfo.UseShellExecute = False
         processInfo.CreateNoWindow = True
