@@ -71,11 +71,6 @@ Public Class AdminTests
         Return clsBag
     End Function
 
-    Private Function Scalar(ByVal sSQL As String, ByVal ParamArray oaNamesAndValues() As Object) As Object
-        Dim clsRow As Dictionary(Of String, Object) = mclsServer.Row("Agency", sSQL, oaNamesAndValues)
-        Return If(clsRow Is Nothing, Nothing, clsRow.Values.First())
-    End Function
-
 #End Region
 
 #Region " CAdmin (20): lists, codes and settings "
@@ -135,8 +130,8 @@ Public Class AdminTests
     Public Sub CompanyGroupAndWritingCompanyAreMadeFromProfiles()
         mclsServer.Execute("Agency", "INSERT INTO Profile (ProfileClassID, Code, Name) VALUES (6, 'G1506', 'Group 1506')")
         mclsServer.Execute("Agency", "INSERT INTO Profile (ProfileClassID, Code, Name) VALUES (13, '15060', 'Writer 1506')")
-        Dim iGroupProfileID As Integer = CInt(Scalar("SELECT ProfileID FROM Profile WHERE Code = 'G1506'"))
-        Dim iNAICProfileID As Integer = CInt(Scalar("SELECT ProfileID FROM Profile WHERE Code = '15060'"))
+        Dim iGroupProfileID As Integer = CInt(mclsServer.Scalar("SELECT ProfileID FROM Profile WHERE Code = 'G1506'"))
+        Dim iNAICProfileID As Integer = CInt(mclsServer.Scalar("SELECT ProfileID FROM Profile WHERE Code = '15060'"))
 
         Dim iGroupID As Integer = CInt(Result(20, 9, 1506, "G", iGroupProfileID, 1))
         Assert.Equal(iGroupID, CInt(Result(20, 9, 1506, "G", iGroupProfileID, 1)))
@@ -225,7 +220,7 @@ Public Class AdminTests
     <Fact>
     Public Sub EntityUserAndLookupInformationAreRead()
         Result(20, 3, 0, "Entity", "A~0~E1510~Entity 1510", "")
-        Dim iEntityID As Integer = CInt(Scalar("SELECT EntityID FROM vADM_Entity WHERE Code = 'E1510'"))
+        Dim iEntityID As Integer = CInt(mclsServer.Scalar("SELECT EntityID FROM vADM_Entity WHERE Code = 'E1510'"))
         Result(20, 3, iEntityID, "Branch", "A~0~B1~Main branch", "")
         Dim iBranchID As Integer = CInt(Rows(20, 2, iEntityID, "Branch", "").Single()("BranchID"))
         Result(20, 3, iEntityID, "Employee", "A~0~user1510~Ann~Lee~~" & iBranchID & "~0~0", "")
@@ -247,7 +242,7 @@ Public Class AdminTests
 
         mclsServer.Execute("Agency", "INSERT INTO Profile (ProfileClassID, Name) VALUES (1, 'Client 1511')")
         mclsServer.Execute("Agency", "INSERT INTO Policy (Client_ProfileID, PolicyNo) SELECT ProfileID, 'POL1511' FROM Profile WHERE Name = 'Client 1511'")
-        Dim iPolicyID As Integer = CInt(Scalar("SELECT PolicyID FROM Policy WHERE PolicyNo = 'POL1511'"))
+        Dim iPolicyID As Integer = CInt(mclsServer.Scalar("SELECT PolicyID FROM Policy WHERE PolicyNo = 'POL1511'"))
         Dim sInfo As String = CStr(Result(38, 5, iPolicyID, True, "acord25.tpl", False, 0, 0, "", "", 0))
         Assert.Contains("<PolicyNo>POL1511</PolicyNo>", sInfo)
         Assert.Contains("<Insured>Client 1511</Insured>", sInfo)
@@ -276,7 +271,7 @@ Public Class AdminTests
         Assert.Equal("C7", CStr(Rows(10, 1, 1, 1512, "C1512:Me", "AGENCY").Single()("ClientAccessed")))
 
         Assert.Equal(1, CInt(Result(10, 2, "C1512:Me")))
-        Assert.True(CDate(Scalar("SELECT LastUpdateTS FROM SYSCacheDBItem WHERE ItemName = 'Me'")).Year > 2001)
+        Assert.True(CDate(mclsServer.Scalar("SELECT LastUpdateTS FROM SYSCacheDBItem WHERE ItemName = 'Me'")).Year > 2001)
     End Sub
 
     <Theory>
@@ -335,7 +330,7 @@ Public Class AdminTests
         Dim clsRow As Dictionary(Of String, Object) = mclsServer.Row("Agency", "SELECT C.PolClaimID, T.PolClaimTrackingID FROM PolClaim C " & _
             "INNER JOIN PolClaimTracking T ON T.PolClaimID = C.PolClaimID WHERE C.ClaimCode = 'CL1520'")
         Dim iClaimID As Integer = CInt(clsRow("PolClaimID"))
-        Assert.Equal("First notice", Scalar("SELECT Comments FROM Comment WHERE ItemType = 'L' AND ItemID = @ID", "@ID", iClaimID))
+        Assert.Equal("First notice", mclsServer.Scalar("SELECT Comments FROM Comment WHERE ItemType = 'L' AND ItemID = @ID", "@ID", iClaimID))
 
         ' The reply names the new keys: PolClaim -1 became the claim's ID.
         Assert.Equal(1, clsReply.GetLong())
@@ -350,8 +345,8 @@ Public Class AdminTests
         ' Changed (flag 0) with another comment.
         clsClaim = TableUpdate("PolClaim", "PolClaimID", "", Table({"PolClaimID", "LossDesc", "COMMENTS", "SIS_MODFLAG"}, New Object() {iClaimID, "Hail and wind", "Adjuster called", 0}))
         Send(25, 1, Bag(1, clsClaim, False))
-        Assert.Equal("Hail and wind", Scalar("SELECT LossDesc FROM PolClaim WHERE PolClaimID = @ID", "@ID", iClaimID))
-        Assert.Equal("Adjuster called", Scalar("SELECT Comments FROM Comment WHERE ItemType = 'L' AND ItemID = @ID", "@ID", iClaimID))
+        Assert.Equal("Hail and wind", mclsServer.Scalar("SELECT LossDesc FROM PolClaim WHERE PolClaimID = @ID", "@ID", iClaimID))
+        Assert.Equal("Adjuster called", mclsServer.Scalar("SELECT Comments FROM Comment WHERE ItemType = 'L' AND ItemID = @ID", "@ID", iClaimID))
     End Sub
 
     <Fact>
@@ -361,7 +356,7 @@ Public Class AdminTests
         Dim clsReply As ServerFixture.CReply = Send(25, 1, Bag(1, clsClaim, True))
         Assert.Equal(200, clsReply.MessageType)
         Assert.Contains("Update failed on PK=-99", ServerFixture.ErrorText(clsReply.Methods(0).Params(1)))
-        Assert.Null(Scalar("SELECT PolClaimID FROM PolClaim WHERE ClaimCode = 'CL1521'"))
+        Assert.Null(mclsServer.Scalar("SELECT PolClaimID FROM PolClaim WHERE ClaimCode = 'CL1521'"))
     End Sub
 
 #End Region
@@ -395,7 +390,7 @@ Public Class AdminTests
         Dim clsSaved As CRPCBag = ServerFixture.Bag(Send(33, 2, Bag(clsCompany)).Methods(0).Params(2)).GetPropertyBag()
         Dim iWebLinkID As Integer = clsSaved.GetLong()
         Assert.True(iWebLinkID > 0)
-        Assert.Equal(1, CInt(Scalar("SELECT Functions FROM WebLinkSysConfiguration WHERE Group_ProfileID = @ID", "@ID", clsGroup("Group_ProfileID"))))
+        Assert.Equal(1, CInt(mclsServer.Scalar("SELECT Functions FROM WebLinkSysConfiguration WHERE Group_ProfileID = @ID", "@ID", clsGroup("Group_ProfileID"))))
 
         Dim clsRead As CRPCBag = ServerFixture.Bag(Send(33, 1, Bag(iGroupID, 1530)).Methods(0).Params(2)).GetPropertyBag()
         Assert.Equal({iWebLinkID, iGroupID}, {clsRead.GetLong(), clsRead.GetLong()})
@@ -419,10 +414,10 @@ Public Class AdminTests
         mclsServer.Execute("Agency", "INSERT INTO CompanyGroup (ProfileID, CSETName) SELECT ProfileID, Code FROM Profile WHERE Code = 'WL1531'")
         Dim clsGroup As Dictionary(Of String, Object) = mclsServer.Row("Agency", "SELECT CompanyGroupID, ProfileID FROM CompanyGroup WHERE CSETName = 'WL1531'")
         mclsServer.Execute("Agency", "INSERT INTO CompanyNAIC (CompanyGroupID, NAICCode) VALUES (@G, '15310')", "@G", clsGroup("CompanyGroupID"))
-        Dim iNAICID As Integer = CInt(Scalar("SELECT CompanyNAICID FROM CompanyNAIC WHERE NAICCode = '15310'"))
+        Dim iNAICID As Integer = CInt(mclsServer.Scalar("SELECT CompanyNAICID FROM CompanyNAIC WHERE NAICCode = '15310'"))
         mclsServer.Execute("Agency", "INSERT INTO Policy (Client_ProfileID, EntityID, CompanyNAICID, PolicyNo) VALUES (0, 1531, @N, 'WL1531A'), (0, 1532, @N, 'WL1531B')", "@N", iNAICID)
-        Dim iPolicyID As Integer = CInt(Scalar("SELECT PolicyID FROM Policy WHERE PolicyNo = 'WL1531A'"))
-        Dim iOtherPolicyID As Integer = CInt(Scalar("SELECT PolicyID FROM Policy WHERE PolicyNo = 'WL1531B'"))
+        Dim iPolicyID As Integer = CInt(mclsServer.Scalar("SELECT PolicyID FROM Policy WHERE PolicyNo = 'WL1531A'"))
+        Dim iOtherPolicyID As Integer = CInt(mclsServer.Scalar("SELECT PolicyID FROM Policy WHERE PolicyNo = 'WL1531B'"))
         mclsServer.Execute("Agency", "INSERT INTO CompanyWebLink (CompanyGroupID, EntityID, URL, Active) VALUES (@G, 1531, 'https://carrier.example/1531', 1)", "@G", clsGroup("CompanyGroupID"))
         mclsServer.Execute("Agency", "INSERT INTO CompanyWebLinkFn (CompanyWebLinkID, FunctionKey, FunctionDesc, TransactionType) " & _
             "SELECT CompanyWebLinkID, 'INQ', 'Inquiry', 'IQ' FROM CompanyWebLink WHERE URL = 'https://carrier.example/1531'")
@@ -452,7 +447,7 @@ Public Class AdminTests
         Assert.Equal("agent1531", clsRead.GetString())
 
         Assert.True(ServerFixture.Bag(Send(28, 10, Bag(iPolicyID, WebLinkFunction(iFunctionID, "INQ", "Inquiry", "IQ"), True)).Methods(0).Params(2)).GetBoolean())
-        Assert.Equal("Inquiry", Scalar("SELECT Description FROM WebLinkLog WHERE PolicyID = @ID AND Success = 1", "@ID", iPolicyID))
+        Assert.Equal("Inquiry", mclsServer.Scalar("SELECT Description FROM WebLinkLog WHERE PolicyID = @ID AND Success = 1", "@ID", iPolicyID))
     End Sub
 
 #End Region
@@ -553,31 +548,7 @@ Public Class AdminTests
     ''' <summary>The agency's home folder (set when the agency has none yet).</summary>
     Private Function AgencyHome() As String
         mclsServer.Execute("Agency", "UPDATE Enterprise SET DefaultHomePath = @Path WHERE DefaultHomePath IS NULL", "@Path", Path.Combine(mclsServer.Root, "home"))
-        Return CStr(Scalar("SELECT DefaultHomePath FROM Enterprise"))
-    End Function
-
-    ''' <summary>The seeded agency as the download task mounts it, on the started server's database.</summary>
-    Private Function Agency() As CAgency
-        Return New CAgency(1, "Agency", "", "", mclsServer.DBServer, "Agency", 5, 5, AppDomain.CurrentDomain.BaseDirectory, Nothing, Nothing, "UTC")
-    End Function
-
-    ''' <summary>An FTP server on a free port of this machine serving the folder to anonymous users.</summary>
-    Private Shared Function StartFtpServer(ByVal sRoot As String, ByRef iPort As Integer) As ServiceProvider
-        Dim clsPort As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        clsPort.Start()
-        Dim iFree As Integer = CType(clsPort.LocalEndpoint, Net.IPEndPoint).Port
-        clsPort.Stop()
-        iPort = iFree
-        Dim clsServices As New ServiceCollection()
-        clsServices.Configure(Of DotNetFileSystemOptions)(Sub(o) o.RootPath = sRoot)
-        clsServices.Configure(Of FtpServerOptions)(Sub(o)
-                                                      o.ServerAddress = "127.0.0.1"
-                                                      o.Port = iFree
-                                                  End Sub)
-        clsServices.AddFtpServer(Sub(b) b.UseDotNetFileSystem().EnableAnonymousAuthentication())
-        Dim clsProvider As ServiceProvider = clsServices.BuildServiceProvider()
-        clsProvider.GetRequiredService(Of IFtpServerHost)().StartAsync(CancellationToken.None).Wait()
-        Return clsProvider
+        Return CStr(mclsServer.Scalar("SELECT DefaultHomePath FROM Enterprise"))
     End Function
 
     <Fact>
@@ -591,10 +562,10 @@ Public Class AdminTests
         Dim iGroupProfileID As Integer = CInt(Rows(20, 2, 0, "CompanyGroup", "Code = 'FT1550'").Single()("Group_ProfileID"))
 
         Dim iPort As Integer
-        Using clsFtp As ServiceProvider = StartFtpServer(sFtpRoot, iPort)
+        Using clsFtp As ServiceProvider = ServerFixture.StartFtpServer(sFtpRoot, iPort)
             Result(20, 3, 1550, "FTPSettings", "A~0~" & iGroupProfileID & "~FTP~127.0.0.1:" & iPort & "~anonymous~test@agency.example~al3", "")
             Try
-                Assert.Equal(PhxCompS.enumDownloadResult.eDownloadSuccess, New PhxCompS.CDownloadManager().Download(Agency(), Nothing, 0, New CStatusNotify))
+                Assert.Equal(PhxCompS.enumDownloadResult.eDownloadSuccess, New PhxCompS.CDownloadManager().Download(mclsServer.Agency(), Nothing, 0, New CStatusNotify))
             Finally
                 mclsServer.Execute("Agency", "DELETE FROM FTPSetting WHERE EntityID = 1550")
             End Try
@@ -615,11 +586,11 @@ Public Class AdminTests
         File.WriteAllText(Path.Combine(sFtpRoot, "SISTSK", "readme.txt"), "not a message")
 
         Dim iPort As Integer
-        Using clsFtp As ServiceProvider = StartFtpServer(sFtpRoot, iPort)
+        Using clsFtp As ServiceProvider = ServerFixture.StartFtpServer(sFtpRoot, iPort)
             Microsoft.Win32.Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\SISFTP\Hosts", "ftp.vendor.example", "127.0.0.1:" & iPort)
             mclsServer.Execute("Agency", "UPDATE Enterprise SET FTP_UID = 'anonymous', FTP_PWD = 'test@agency.example'")
             Try
-                Assert.Equal(PhxCompS.enumDownloadResult.eDownloadSuccess, New PhxCompS.CMsgDownloadManager().Download(Agency(), Nothing))
+                Assert.Equal(PhxCompS.enumDownloadResult.eDownloadSuccess, New PhxCompS.CMsgDownloadManager().Download(mclsServer.Agency(), Nothing))
             Finally
                 mclsServer.Execute("Agency", "UPDATE Enterprise SET FTP_UID = NULL, FTP_PWD = NULL")
             End Try
@@ -641,7 +612,7 @@ Public Class AdminTests
         Microsoft.Win32.Registry.SetValue("HKEY_LOCAL_MACHINE\Software\IVANS\TM.NET", "Path", sTM)
         mclsServer.Execute("Agency", "INSERT INTO IVANSSetting (EntityID, Account, UserID, Password) VALUES (1552, 'ACC1552', 'U1552', 'pw'), (1552, 'ACC1553', '', 'pw')")
         Try
-            Assert.Equal(PhxCompS.enumDownloadResult.eDownloadSuccess, New PhxCompS.CDownloadManager().Download(Agency(), Nothing, 0, New CStatusNotify))
+            Assert.Equal(PhxCompS.enumDownloadResult.eDownloadSuccess, New PhxCompS.CDownloadManager().Download(mclsServer.Agency(), Nothing, 0, New CStatusNotify))
         Finally
             mclsServer.Execute("Agency", "DELETE FROM IVANSSetting WHERE EntityID = 1552")
         End Try

@@ -23,15 +23,6 @@ Public Class ImportTests
         Return sPrefix & Threading.Interlocked.Increment(miNext).ToString("000")
     End Function
 
-    Private Function NewID(ByVal sSQL As String, ByVal ParamArray oaNamesAndValues() As Object) As Integer
-        Return CInt(mclsServer.Row("Agency", sSQL & "; SELECT CAST(SCOPE_IDENTITY() AS int) AS ID", oaNamesAndValues)("ID"))
-    End Function
-
-    Private Function Scalar(ByVal sSQL As String, ByVal ParamArray oaNamesAndValues() As Object) As Object
-        Dim clsRow As Dictionary(Of String, Object) = mclsServer.Row("Agency", sSQL, oaNamesAndValues)
-        Return If(clsRow Is Nothing, Nothing, clsRow.Values.First())
-    End Function
-
     ''' <summary>The first column of each row of a query.</summary>
     Private Function Column(ByVal sSQL As String, ByVal ParamArray oaNamesAndValues() As Object) As List(Of Object)
         Dim clsValues As New List(Of Object)
@@ -65,14 +56,14 @@ Public Class ImportTests
     Private Function NewWorld() As CWorld
         Dim w As New CWorld
         w.Name = Unique("IM")
-        w.EntityID = NewID("INSERT INTO Entity (ProfileID) VALUES (@P)", "@P", NewProfile(11, w.Name & " Agency"))
-        w.BranchID = NewID("INSERT INTO Branch (EntityID, ProfileID) VALUES (@E, @P)", "@E", w.EntityID, "@P", NewProfile(10, w.Name & " Branch"))
-        w.EmployeeID = CShort(NewID("INSERT INTO Employee (UserName, ProfileID, EntityID, BranchID) VALUES (@U, @P, @E, @B)", _
+        w.EntityID = mclsServer.NewID("INSERT INTO Entity (ProfileID) VALUES (@P)", "@P", NewProfile(11, w.Name & " Agency"))
+        w.BranchID = mclsServer.NewID("INSERT INTO Branch (EntityID, ProfileID) VALUES (@E, @P)", "@E", w.EntityID, "@P", NewProfile(10, w.Name & " Branch"))
+        w.EmployeeID = CShort(mclsServer.NewID("INSERT INTO Employee (UserName, ProfileID, EntityID, BranchID) VALUES (@U, @P, @E, @B)", _
             "@U", w.Name, "@P", NewProfile(7, w.Name & " Clerk"), "@E", w.EntityID, "@B", w.BranchID))
         w.GroupProfileID = NewProfile(6, w.Name & " Group")
-        Dim iGroupID As Integer = NewID("INSERT INTO CompanyGroup (ProfileID, CSETName) VALUES (@P, @C)", "@P", w.GroupProfileID, "@C", w.Name)
+        Dim iGroupID As Integer = mclsServer.NewID("INSERT INTO CompanyGroup (ProfileID, CSETName) VALUES (@P, @C)", "@P", w.GroupProfileID, "@C", w.Name)
         w.NAICCode = (10000 + miNext).ToString()
-        w.CompanyNAICID = NewID("INSERT INTO CompanyNAIC (ProfileID, CompanyGroupID, NAICCode, EntityID) VALUES (@P, @G, @N, @E)", _
+        w.CompanyNAICID = mclsServer.NewID("INSERT INTO CompanyNAIC (ProfileID, CompanyGroupID, NAICCode, EntityID) VALUES (@P, @G, @N, @E)", _
             "@P", NewProfile(13, w.Name & " Mutual"), "@G", iGroupID, "@N", w.NAICCode, "@E", w.EntityID)
         w.ContractNo = "K" & w.Name
         mclsServer.Execute("Agency", "INSERT INTO CompanyContractNo (CompanyGroupID, EntityID, BranchID, ContractNo) VALUES (@G, @E, @B, @K)", _
@@ -81,12 +72,7 @@ Public Class ImportTests
     End Function
 
     Private Function NewProfile(ByVal iClass As Integer, ByVal sName As String) As Integer
-        Return NewID("INSERT INTO Profile (ProfileClassID, Name, Code) VALUES (@Class, @Name, @Name)", "@Class", iClass, "@Name", sName)
-    End Function
-
-    ''' <summary>The agency mounted in this process, as the importer program mounts it.</summary>
-    Private Function Agency() As CAgency
-        Return New CAgency(1, "Agency", "", "", mclsServer.DBServer, "Agency", 5, 5, AppDomain.CurrentDomain.BaseDirectory, Nothing, Nothing, "UTC")
+        Return mclsServer.NewID("INSERT INTO Profile (ProfileClassID, Name, Code) VALUES (@Class, @Name, @Name)", "@Class", iClass, "@Name", sName)
     End Function
 
     ''' <summary>An AL3 group: its name, its 3-digit length and the fields at their 1-based positions in a blank body.</summary>
@@ -128,7 +114,7 @@ Public Class ImportTests
         Directory.CreateDirectory(sFolder)
         Dim sFile As String = Path.Combine(sFolder, "download.al3")
         File.WriteAllText(sFile, String.Join(vbCrLf, saGroups) & vbCrLf)
-        Dim clsAgency As CAgency = Agency()
+        Dim clsAgency As CAgency = mclsServer.Agency()
         Dim iActivityID As Integer = clsAgency.Activities.InsertActivity(0, CActivities.enumActivityTypes.atImport, Date.Now, Date.Now, w.EmployeeID, _
             CActivities.enumActivityStatus.asInProgress, "Importing", CActivities.enumModuleTypes.mtPolicy, CActivities.enumApplicationTypes.appPhx, 0, enumObjectTypes.otPolicy)
         Dim eResult As PhxPolenv.enumImportAL3PolicyFileResults = New PhxPolenv.CPolicy(clsAgency, w.EmployeeID).ImportAL3PolicyFile(sFile, _
@@ -185,7 +171,7 @@ Public Class ImportTests
     Private Function ImportedPolicy(ByVal w As CWorld, ByVal sPolicyNo As String) As Integer
         Assert.Equal(PhxPolenv.enumImportAL3PolicyFileResults.ipfSuccessAllProcessed, Import(w, Header(w), Transaction("NBS", 1), _
             Policy(w, sPolicyNo, "00000012000+"), Insured("ANN LEE", "5 OAK ST", "VT"), Group("3MTG", 240)).Item1)
-        Return CInt(Scalar("SELECT PolicyID FROM Policy WHERE PolicyNo = @N", "@N", sPolicyNo))
+        Return CInt(mclsServer.Scalar("SELECT PolicyID FROM Policy WHERE PolicyNo = @N", "@N", sPolicyNo))
     End Function
 
     ''' <summary>The recordset at an index of a collection param (the policy's XSet, packed, and its header).</summary>
@@ -216,7 +202,7 @@ Public Class ImportTests
         Dim clsPolicy As Dictionary(Of String, Object) = mclsServer.Row("Agency", "SELECT PolicyID, Client_ProfileID, Premium, POLState FROM Policy WHERE PolicyNo = @N", "@N", w.Name & "-A")
         Assert.Equal({"NBS 120", "PCH 130"}, Column("SELECT TrnStatus + ' ' + CAST(Premium AS varchar(20)) FROM PolTracking WHERE PolicyID = @P ORDER BY PolTrackingID", "@P", clsPolicy("PolicyID")).Cast(Of String)())
         Assert.Equal({130D, "VT"}, {CDec(clsPolicy("Premium")), clsPolicy("POLState")})
-        Assert.Equal("JOHN Q DOE, 12 MAIN ST", Scalar("SELECT P.Name + ', ' + A.Addr1 FROM Profile P JOIN Address A ON A.ProfileID = P.ProfileID WHERE P.ProfileID = @C AND P.EntityID = @E", "@C", clsPolicy("Client_ProfileID"), "@E", w.EntityID))
+        Assert.Equal("JOHN Q DOE, 12 MAIN ST", mclsServer.Scalar("SELECT P.Name + ', ' + A.Addr1 FROM Profile P JOIN Address A ON A.ProfileID = P.ProfileID WHERE P.ProfileID = @C AND P.EntityID = @E", "@C", clsPolicy("Client_ProfileID"), "@E", w.EntityID))
         ' Each transaction is logged under the import's activity, and the file is archived.
         Assert.Equal({"NBS", "PCH"}, Column("SELECT TransactionType FROM LOGPolicyActivity WHERE ActivityID = @A AND PolicyActivityType = 1 ORDER BY PolicyActivityID", "@A", clsImport.Item2).Cast(Of String)())
         Assert.True(File.Exists(Folder(w, "Archive", "download.al3")) AndAlso Not File.Exists(Folder(w, "download.al3")))
@@ -226,7 +212,7 @@ Public Class ImportTests
     Public Sub CommissionStatementsAreImportedAsLinesOfTheirPoliciesAndCompanies()
         Dim w As CWorld = NewWorld()
         Dim iClientID As Integer = NewProfile(1, w.Name & " Client")
-        Dim iPolicyID As Integer = NewID("INSERT INTO Policy (Client_ProfileID, EntityID, CompanyNAICID, PolicyNo, EffDt, ExpDt) VALUES (@C, @E, @N, @P, @Eff, @Exp)", _
+        Dim iPolicyID As Integer = mclsServer.NewID("INSERT INTO Policy (Client_ProfileID, EntityID, CompanyNAICID, PolicyNo, EffDt, ExpDt) VALUES (@C, @E, @N, @P, @Eff, @Exp)", _
             "@Eff", #3/1/2024#, "@Exp", #3/1/2025#, "@C", iClientID, "@E", w.EntityID, "@N", w.CompanyNAICID, "@P", w.Name & "-C")
 
         Dim clsImport As Tuple(Of PhxPolenv.enumImportAL3PolicyFileResults, Integer) = Import(w, Header(w),
@@ -239,7 +225,7 @@ Public Class ImportTests
         Assert.Equal({"2 300 45", "1 50 7.5"}, Column("SELECT CAST(NumItems AS varchar(5)) + ' ' + CAST(GrossAmtTotal AS varchar(20)) + ' ' + CAST(CommAmtTotal AS varchar(20)) " & _
             "FROM PolDBillSummary WHERE ActivityID = @A ORDER BY PolDBillSummaryID", "@A", clsImport.Item2).Cast(Of String)())
         ' The lines of the agency's policy are tied to it and its client; the other one to the company only.
-        Dim sCompany As String = CStr(Scalar("SELECT ProfileID FROM CompanyNAIC WHERE CompanyNAICID = @N", "@N", w.CompanyNAICID))
+        Dim sCompany As String = CStr(mclsServer.Scalar("SELECT ProfileID FROM CompanyNAIC WHERE CompanyNAICID = @N", "@N", w.CompanyNAICID))
         Assert.Equal({iPolicyID & " " & iClientID & " " & sCompany & " 100 15", iPolicyID & " " & iClientID & " " & sCompany & " 200 30", "0 0 " & sCompany & " 50 7.5"}, _
             Column("SELECT CAST(ISNULL(L.PolicyID, 0) AS varchar(9)) + ' ' + CAST(ISNULL(L.ClientID, 0) AS varchar(9)) + ' ' + CAST(L.CompanyID AS varchar(9)) + ' ' + " & _
                 "CAST(L.PremiumAmt AS varchar(20)) + ' ' + CAST(L.CommAmt AS varchar(20)) FROM PolDBillLineItem L JOIN PolDBillSummary S ON S.PolDBillSummaryID = L.PolDBillSummaryID " & _
@@ -306,7 +292,7 @@ Public Class ImportTests
         Dim sSummary As String = ServerFixture.Bag(Result(Session(w), 12, 87, Bag(iPolicyID, w.BranchID))).GetString()
 
         Assert.Contains("<p>", sSummary)
-        Assert.Equal(sSummary, CStr(Scalar("SELECT SummaryData FROM PolicySummary WHERE PolicyID = @P", "@P", iPolicyID)))
+        Assert.Equal(sSummary, CStr(mclsServer.Scalar("SELECT SummaryData FROM PolicySummary WHERE PolicyID = @P", "@P", iPolicyID)))
     End Sub
 
     <Fact>
@@ -336,8 +322,8 @@ Public Class ImportTests
     Public Sub WebLinkFunctionOfAPolicyHasThePolicysMergeFieldsFilledIn()
         Dim w As CWorld = NewWorld()
         Dim iPolicyID As Integer = ImportedPolicy(w, w.Name & "-W")
-        Dim iGroupID As Integer = CInt(Scalar("SELECT CompanyGroupID FROM CompanyGroup WHERE ProfileID = @G", "@G", w.GroupProfileID))
-        Dim iLinkID As Integer = NewID("INSERT INTO CompanyWebLink (CompanyGroupID, EntityID, URL, Active) VALUES (@G, @E, 'https://carrier.example/link', 1)", "@G", iGroupID, "@E", w.EntityID)
+        Dim iGroupID As Integer = CInt(mclsServer.Scalar("SELECT CompanyGroupID FROM CompanyGroup WHERE ProfileID = @G", "@G", w.GroupProfileID))
+        Dim iLinkID As Integer = mclsServer.NewID("INSERT INTO CompanyWebLink (CompanyGroupID, EntityID, URL, Active) VALUES (@G, @E, 'https://carrier.example/link', 1)", "@G", iGroupID, "@E", w.EntityID)
         mclsServer.Execute("Agency", "INSERT INTO CompanyWebLinkFn (CompanyWebLinkID, FunctionKey, FunctionDesc, TransactionType, PassStr) VALUES (@L, 'INQ', 'Inquiry', 'IQ', @S)", _
             "@L", iLinkID, "@S", "pol=<<POL>>&client=<<cnme>>&eff=<<PEDT>>&state=<<PST>>&agency=<<ANME>>&user=<<USR>>")
 

@@ -24,10 +24,6 @@ Public Class PolicyTests
         Return sPrefix & Threading.Interlocked.Increment(miNext).ToString("0000")
     End Function
 
-    Private Function NewID(ByVal sSQL As String, ByVal ParamArray oaNamesAndValues() As Object) As Integer
-        Return CInt(mclsServer.Row("Agency", sSQL & "; SELECT CAST(SCOPE_IDENTITY() AS int) AS ID", oaNamesAndValues)("ID"))
-    End Function
-
     ''' <summary>A profile of the class (1 client, 7 employee, 10 branch, 11 entity, 13 company, 6 group).</summary>
     Private Function NewProfile(ByVal iClass As Integer, ByVal sName As String, Optional ByVal iEntityID As Object = Nothing) As Integer
         mclsServer.Execute("Agency", "INSERT INTO Profile (ProfileClassID, Name, Code, EntityID) VALUES (@Class, @Name, @Name, @EntityID)", _
@@ -49,15 +45,15 @@ Public Class PolicyTests
     Private Function NewWorld(ByVal iSessionID As Short) As CWorld
         Dim w As New CWorld
         Dim sName As String = Unique("W")
-        w.EntityID = NewID("INSERT INTO Entity (ProfileID) VALUES (@P)", "@P", NewProfile(11, sName & "Entity"))
-        w.BranchID = NewID("INSERT INTO Branch (EntityID, ProfileID) VALUES (@E, @P)", "@E", w.EntityID, "@P", NewProfile(10, sName & "Branch"))
+        w.EntityID = mclsServer.NewID("INSERT INTO Entity (ProfileID) VALUES (@P)", "@P", NewProfile(11, sName & "Entity"))
+        w.BranchID = mclsServer.NewID("INSERT INTO Branch (EntityID, ProfileID) VALUES (@E, @P)", "@E", w.EntityID, "@P", NewProfile(10, sName & "Branch"))
         w.ClientID = NewProfile(1, sName & "Client", w.EntityID)
-        w.EmployeeID = CShort(NewID("INSERT INTO Employee (UserName, ProfileID, EntityID) VALUES (@U, @P, @E)", _
+        w.EmployeeID = CShort(mclsServer.NewID("INSERT INTO Employee (UserName, ProfileID, EntityID) VALUES (@U, @P, @E)", _
             "@U", sName, "@P", NewProfile(7, sName & " Clerk"), "@E", w.EntityID))
         w.ClientIDOfSession = mclsServer.AddSession(iSessionID, w.EmployeeID, sName)
         w.GroupProfileID = NewProfile(6, sName & "Group")
-        Dim iGroupID As Integer = NewID("INSERT INTO CompanyGroup (ProfileID, CSETName) VALUES (@P, @C)", "@P", w.GroupProfileID, "@C", sName)
-        w.CompanyNAICID = NewID("INSERT INTO CompanyNAIC (ProfileID, CompanyGroupID, NAICCode, EntityID) VALUES (@P, @G, @N, @E)", _
+        Dim iGroupID As Integer = mclsServer.NewID("INSERT INTO CompanyGroup (ProfileID, CSETName) VALUES (@P, @C)", "@P", w.GroupProfileID, "@C", sName)
+        w.CompanyNAICID = mclsServer.NewID("INSERT INTO CompanyNAIC (ProfileID, CompanyGroupID, NAICCode, EntityID) VALUES (@P, @G, @N, @E)", _
             "@P", NewProfile(13, sName & "Company"), "@G", iGroupID, "@N", sName, "@E", w.EntityID)
         Return w
     End Function
@@ -411,7 +407,7 @@ Public Class PolicyTests
         mclsServer.Execute("Agency", "INSERT INTO TmpPolicy (Client_ProfileID, LOBCd, PolicyNo) VALUES (@C, 'AUTOP', 'TMP-1714')", "@C", w.ClientID)
         mclsServer.Execute("Agency", "INSERT INTO TFDocument (OwnerID, ObjectType, ObjectTypeID, FileName, DocDesc, Ext, LastUpdatedDt) VALUES (@C, 12, @P, 'dec1714.pdf', '', 'pdf', GETDATE())", _
             "@C", w.ClientID, "@P", iPolicyID)
-        Dim iClaimID As Integer = NewID("INSERT INTO PolClaim (PolTrackingID, ClaimCode) SELECT PolTrackingID, '1714' FROM Policy WHERE PolicyID = @P", "@P", iPolicyID)
+        Dim iClaimID As Integer = mclsServer.NewID("INSERT INTO PolClaim (PolTrackingID, ClaimCode) SELECT PolTrackingID, '1714' FROM Policy WHERE PolicyID = @P", "@P", iPolicyID)
         mclsServer.Execute("Agency", "INSERT INTO TFDocument (OwnerID, ObjectType, ObjectTypeID, FileName, DocDesc, Ext, LastUpdatedDt) VALUES (@C, 13, @K, 'loss1714.jpg', '', 'jpg', GETDATE())", _
             "@C", w.ClientID, "@K", iClaimID)
 
@@ -486,7 +482,7 @@ Public Class PolicyTests
     <Fact>
     Public Sub ProducerCodesOfAGroupsContractsAndAProducersCommissionAreLookedUp()
         Dim w As CWorld = NewWorld(1719)
-        Dim iContractID As Integer = NewID("INSERT INTO CompanyContractNo (CompanyGroupID, EntityID, ContractNo) SELECT CompanyGroupID, @E, 'K1719' FROM CompanyGroup WHERE ProfileID = @G", _
+        Dim iContractID As Integer = mclsServer.NewID("INSERT INTO CompanyContractNo (CompanyGroupID, EntityID, ContractNo) SELECT CompanyGroupID, @E, 'K1719' FROM CompanyGroup WHERE ProfileID = @G", _
             "@E", w.EntityID, "@G", w.GroupProfileID)
         mclsServer.Execute("Agency", "INSERT INTO ContractProdCode (CompanyContractNoID, ProdSubCode, Prod_EmployeeID) VALUES (@K, 'PS1', @E)", "@K", iContractID, "@E", w.EmployeeID)
         mclsServer.Execute("Agency", "INSERT INTO EmployeeCommission (EmployeeID, CommissionPct) VALUES (@E, 10)", "@E", w.EmployeeID)
@@ -615,14 +611,14 @@ Public Class PolicyTests
     <Fact>
     Public Sub ProducerOfAContractsSubCodeIsAssignedToItsPoliciesAndClientsAndTheAssignmentLogged()
         Dim w As CWorld = NewWorld(1754)
-        Dim iContractID As Integer = NewID("INSERT INTO CompanyContractNo (CompanyGroupID, EntityID, ContractNo) SELECT CompanyGroupID, @E, 'K1754' FROM CompanyGroup WHERE ProfileID = @G", _
+        Dim iContractID As Integer = mclsServer.NewID("INSERT INTO CompanyContractNo (CompanyGroupID, EntityID, ContractNo) SELECT CompanyGroupID, @E, 'K1754' FROM CompanyGroup WHERE ProfileID = @G", _
             "@E", w.EntityID, "@G", w.GroupProfileID)
         mclsServer.Execute("Agency", "INSERT INTO Client (ProfileID) VALUES (@C)", "@C", w.ClientID)
         Dim iPolicyID As Integer = CInt(SaveNewPolicy(w, "PA-1754", 100D, Sub(x, h)
                 h.Fields("ContractID").Value = iContractID
                 h.Fields("ProdSubCode").Value = "PS1754"
             End Sub).Fields("PolicyID").Value)
-        Dim iProducerID As Integer = NewID("INSERT INTO Employee (UserName, ProfileID, EntityID) VALUES ('prod1754', @P, @E)", "@P", NewProfile(7, "Producer 1754"), "@E", w.EntityID)
+        Dim iProducerID As Integer = mclsServer.NewID("INSERT INTO Employee (UserName, ProfileID, EntityID) VALUES ('prod1754', @P, @E)", "@P", NewProfile(7, "Producer 1754"), "@E", w.EntityID)
 
         Assert.Equal(1, ServerFixture.Bag(Result(w.ClientIDOfSession, 56, NewBag(w.GroupProfileID, iContractID, "PS1754", CShort(iProducerID), False))).GetLong())
         ServerFixture.Bag(Result(w.ClientIDOfSession, 57, NewBag(w.GroupProfileID, iContractID, "PS1754", CShort(iProducerID))))

@@ -150,10 +150,10 @@ Public Class ProcessManagerTests
     <Fact>
     Public Sub AccountingRequestsAnswerWhatTheDirectCallsAnswer()
         Dim iClientID As Integer = mclsServer.AddSession(2000, 7, "ACCTPM")
-        Dim iBank As Integer = NewID("INSERT INTO ActChartOfAcct (EntityID, AcctNo, AcctName, AssetTypeRef, BalTypeRef) VALUES (2000, 1010, 'Checking', 'BK', 'DR')")
-        Dim iRent As Integer = NewID("INSERT INTO ActChartOfAcct (EntityID, AcctNo, AcctName, AssetTypeRef, BalTypeRef) VALUES (2000, 6000, 'Rent', 'EX', 'DR')")
-        Dim iVendor As Integer = NewID("INSERT INTO Profile (ProfileClassID, Name, EntityID) VALUES (4, 'Vendor 2000', 2000)")
-        Dim iCompany As Integer = NewID("INSERT INTO Profile (ProfileClassID, Name, EntityID) VALUES (13, 'Mutual 2000', 2000)")
+        Dim iBank As Integer = mclsServer.NewID("INSERT INTO ActChartOfAcct (EntityID, AcctNo, AcctName, AssetTypeRef, BalTypeRef) VALUES (2000, 1010, 'Checking', 'BK', 'DR')")
+        Dim iRent As Integer = mclsServer.NewID("INSERT INTO ActChartOfAcct (EntityID, AcctNo, AcctName, AssetTypeRef, BalTypeRef) VALUES (2000, 6000, 'Rent', 'EX', 'DR')")
+        Dim iVendor As Integer = mclsServer.NewID("INSERT INTO Profile (ProfileClassID, Name, EntityID) VALUES (4, 'Vendor 2000', 2000)")
+        Dim iCompany As Integer = mclsServer.NewID("INSERT INTO Profile (ProfileClassID, Name, EntityID) VALUES (13, 'Mutual 2000', 2000)")
         ' A check to employee 7, a miscellaneous one, one to the vendor and one to the company; the first
         ' one's bank transaction; a miscellaneous receipt; a journal entry; a direct bill entry of the
         ' company with producer 7's commission.
@@ -163,10 +163,10 @@ Public Class ProcessManagerTests
             "INSERT INTO ActBankTransaction (EntityID, Bank_ActChartOfAcctID, TrnTypeRef, TrnDt, RefNo, Description, Amount) VALUES (2000, @Bank, 'CK', '2024-03-04', '101', 'Pay', -9); " & _
             "INSERT INTO ActARPayment (EntityID, TrnPartyType, CheckNo, TrnDt, ReceiptAmt, Bank_ActChartOfAcctID, Payer, EnteredDt) " & _
             "VALUES (2000, 'M', 'R1', '2024-03-08', 30, @Bank, 'Refund', GETDATE())", "@Bank", iBank, "@Vendor", iVendor, "@Company", iCompany)
-        Dim iEntry As Integer = NewID("INSERT INTO ActGLTransaction (EntityID, TrnTypeRef, TrnDt, Description, Reference, EnteredDt) VALUES (2000, 'JE', '2024-03-09', 'Rent', 'R1', GETDATE())")
+        Dim iEntry As Integer = mclsServer.NewID("INSERT INTO ActGLTransaction (EntityID, TrnTypeRef, TrnDt, Description, Reference, EnteredDt) VALUES (2000, 'JE', '2024-03-09', 'Rent', 'R1', GETDATE())")
         mclsServer.Execute("Agency", "INSERT INTO ActGLDetail (ActGLTransactionID, ActChartOfAcctID, Amount) VALUES (@Entry, @Rent, 800), (@Entry, @Bank, -800)", _
             "@Entry", iEntry, "@Rent", iRent, "@Bank", iBank)
-        Dim iDirectBill As Integer = NewID("INSERT INTO ActARSale (EntityID, InvTypeRef, TrnDt, Amount, CompanyID, DBPremiumAmt, TotalCommAmt, EnteredDt) " & _
+        Dim iDirectBill As Integer = mclsServer.NewID("INSERT INTO ActARSale (EntityID, InvTypeRef, TrnDt, Amount, CompanyID, DBPremiumAmt, TotalCommAmt, EnteredDt) " & _
             "VALUES (2000, 'DB', '2024-03-10', 0, " & iCompany & ", 1000, 100, GETDATE())")
         mclsServer.Execute("Agency", "INSERT INTO ActProducerComm (EntityID, ProducerID, ActARSaleID, Amount) VALUES (2000, 7, @Sale, 30)", "@Sale", iDirectBill)
 
@@ -201,11 +201,6 @@ Public Class ProcessManagerTests
 #End Region
 
 #Region " Helpers "
-
-    ''' <summary>The ID of the agency row that the INSERT adds.</summary>
-    Private Function NewID(ByVal sInsert As String) As Integer
-        Return CInt(mclsServer.Row("Agency", sInsert & "; SELECT CAST(SCOPE_IDENTITY() AS int) AS ID")("ID"))
-    End Function
 
     ''' <summary>
     ''' An accounting handler (object 11) method's result bag, as bytes: sent with entity 2000 and then

@@ -26,12 +26,8 @@ Public Class ProgramTests
         Return sPrefix & Threading.Interlocked.Increment(miNext).ToString("0000")
     End Function
 
-    Private Function NewID(ByVal sSQL As String, ByVal ParamArray oaNamesAndValues() As Object) As Integer
-        Return CInt(mclsServer.Row("Agency", sSQL & "; SELECT CAST(SCOPE_IDENTITY() AS int) AS ID", oaNamesAndValues)("ID"))
-    End Function
-
     Private Function NewProfile(ByVal iClass As Integer, ByVal sName As String, Optional ByVal iEntityID As Object = Nothing) As Integer
-        Return NewID("INSERT INTO Profile (ProfileClassID, Name, Code, EntityID) VALUES (@Class, @Name, @Name, @EntityID)", _
+        Return mclsServer.NewID("INSERT INTO Profile (ProfileClassID, Name, Code, EntityID) VALUES (@Class, @Name, @Name, @EntityID)", _
             "@Class", iClass, "@Name", sName, "@EntityID", iEntityID)
     End Function
 
@@ -50,13 +46,13 @@ Public Class ProgramTests
         Dim w As New CWorld
         w.Name = Unique("PRG")
         w.NAIC = "N" & w.Name.Substring(w.Name.Length - 4)
-        w.EntityID = NewID("INSERT INTO Entity (ProfileID) VALUES (@P)", "@P", NewProfile(11, w.Name & "Entity"))
-        w.BranchID = NewID("INSERT INTO Branch (EntityID, ProfileID) VALUES (@E, @P)", "@E", w.EntityID, "@P", NewProfile(10, w.Name & "Branch"))
-        w.EmployeeID = NewID("INSERT INTO Employee (UserName, ProfileID, EntityID) VALUES (@U, @P, @E)", _
+        w.EntityID = mclsServer.NewID("INSERT INTO Entity (ProfileID) VALUES (@P)", "@P", NewProfile(11, w.Name & "Entity"))
+        w.BranchID = mclsServer.NewID("INSERT INTO Branch (EntityID, ProfileID) VALUES (@E, @P)", "@E", w.EntityID, "@P", NewProfile(10, w.Name & "Branch"))
+        w.EmployeeID = mclsServer.NewID("INSERT INTO Employee (UserName, ProfileID, EntityID) VALUES (@U, @P, @E)", _
             "@U", w.Name, "@P", NewProfile(7, w.Name & " Clerk"), "@E", w.EntityID)
         w.GroupProfileID = NewProfile(6, w.Name & "Group")
-        Dim iGroupID As Integer = NewID("INSERT INTO CompanyGroup (ProfileID, CSETName) VALUES (@P, @C)", "@P", w.GroupProfileID, "@C", w.Name)
-        w.CompanyNAICID = NewID("INSERT INTO CompanyNAIC (ProfileID, CompanyGroupID, NAICCode, EntityID) VALUES (@P, @G, @N, @E)", _
+        Dim iGroupID As Integer = mclsServer.NewID("INSERT INTO CompanyGroup (ProfileID, CSETName) VALUES (@P, @C)", "@P", w.GroupProfileID, "@C", w.Name)
+        w.CompanyNAICID = mclsServer.NewID("INSERT INTO CompanyNAIC (ProfileID, CompanyGroupID, NAICCode, EntityID) VALUES (@P, @G, @N, @E)", _
             "@P", NewProfile(13, w.Name & "Company"), "@G", iGroupID, "@N", w.NAIC, "@E", w.EntityID)
         Return w
     End Function

@@ -342,7 +342,7 @@ Public Class TaskTests
     Public Sub DownloadStartedByTheImportWizardBringsTheCompanysFilesAndListsThem()
         Dim iEmployee As Integer = NewEmployee(2170, "Dan Download", Nothing)
         Dim iClientID As Integer = mclsServer.AddSession(2170, CShort(iEmployee), "TSK70")
-        Dim iGroupProfileID As Integer = NewID("INSERT INTO Profile (ProfileClassID, Name) VALUES (6, 'Download group 2170')")
+        Dim iGroupProfileID As Integer = mclsServer.NewID("INSERT INTO Profile (ProfileClassID, Name) VALUES (6, 'Download group 2170')")
         mclsServer.Execute("Agency", "INSERT INTO CompanyGroup (ProfileID, CSETName) VALUES (@P, 'DL2170')", "@P", iGroupProfileID)
         Dim sFtpRoot As String = Path.Combine(mclsServer.Root, "ftp2170")
         Directory.CreateDirectory(Path.Combine(sFtpRoot, "al3"))
@@ -351,7 +351,7 @@ Public Class TaskTests
 
         Dim sRequestID As String
         Dim iPort As Integer
-        Using clsFtp As ServiceProvider = StartFtpServer(sFtpRoot, iPort)
+        Using clsFtp As ServiceProvider = ServerFixture.StartFtpServer(sFtpRoot, iPort)
             mclsServer.Execute("Agency", "INSERT INTO FTPSetting (EntityID, Group_ProfileID, FTPMethod, FTPAddress, FTPUID, FTPPWD, FTPDLPath) " & _
                 "VALUES (2170, @G, 'FTP', @Address, 'anonymous', 'test@agency.example', 'al3')", "@G", iGroupProfileID, "@Address", "127.0.0.1:" & iPort)
             Try
@@ -379,14 +379,14 @@ Public Class TaskTests
         Dim iClientID As Integer = mclsServer.AddSession(2171, 1, "TSK71")
 
         Dim iPort As Integer
-        Using clsFtp As ServiceProvider = StartFtpServer(sFtpRoot, iPort)
+        Using clsFtp As ServiceProvider = ServerFixture.StartFtpServer(sFtpRoot, iPort)
             ' The service reads the value from the registry's files, which closing the key writes.
             Using clsKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\SISFTP\Hosts")
                 clsKey.SetValue("ftp.vendor.example", "127.0.0.1:" & iPort)
             End Using
             mclsServer.Execute("Agency", "UPDATE Enterprise SET FTP_UID = 'anonymous', FTP_PWD = 'test@agency.example'")
             Try
-                Dim iProcessID As Integer = NewID("INSERT INTO SCHProcesses (ProcessName, ClassName) VALUES ('Messages2171', 'SELRENORTasks.CMessageDownloadTask')")
+                Dim iProcessID As Integer = mclsServer.NewID("INSERT INTO SCHProcesses (ProcessName, ClassName) VALUES ('Messages2171', 'SELRENORTasks.CMessageDownloadTask')")
                 mclsServer.Execute("Agency", "INSERT INTO SCHSchedules (SCHProcessesID, EnterpriseID, EmployeeID, ProcessType, StartTime, " & _
                     "RecurrenceIndicator, StartDt, EndDt) VALUES (@ID, 2171, 1, 1, '1900-01-01', 0, @Today, @Today)", "@ID", iProcessID, "@Today", Date.Today)
                 Dim clsRun = WaitForRow("Agency", "SELECT PMRequestID FROM SCHProcessHistory WHERE SCHProcessesID = @ID", "@ID", iProcessID)
@@ -477,7 +477,7 @@ Public Class TaskTests
 
         Dim iDownloadID As Integer
         Dim iPort As Integer
-        Using clsFtp As ServiceProvider = StartFtpServer(sFtpRoot, iPort)
+        Using clsFtp As ServiceProvider = ServerFixture.StartFtpServer(sFtpRoot, iPort)
             mclsServer.Execute("Agency", "INSERT INTO FTPSetting (EntityID, Group_ProfileID, FTPMethod, FTPAddress, FTPUID, FTPPWD, FTPDLPath) " & _
                 "VALUES (@E, @G, 'FTP', @Address, 'anonymous', 'test@agency.example', 'al3')", "@E", w.EntityID, "@G", w.GroupProfileID, "@Address", "127.0.0.1:" & iPort)
             Try
@@ -659,24 +659,20 @@ Public Class TaskTests
         Public CompanyNAICID As Integer
     End Class
 
-    Private Function NewID(ByVal sSQL As String, ByVal ParamArray oaNamesAndValues() As Object) As Integer
-        Return CInt(mclsServer.Row("Agency", sSQL & "; SELECT CAST(SCOPE_IDENTITY() AS int) AS ID", oaNamesAndValues)("ID"))
-    End Function
-
     Private Function NewPolicyWorld(ByVal iSessionID As Short) As CPolicyWorld
         Dim w As New CPolicyWorld
         Dim sName As String = "TSK" & iSessionID
         Const PROFILE As String = "INSERT INTO Profile (ProfileClassID, Name, Code, EntityID) VALUES (@Class, @Name, @Name, @E)"
-        w.EntityID = NewID("INSERT INTO Entity (ProfileID) VALUES (@P)", "@P", NewID(PROFILE, "@Class", 11, "@Name", sName & " Entity", "@E", Nothing))
-        NewID("INSERT INTO Branch (EntityID, ProfileID) VALUES (@E, @P)", "@E", w.EntityID, "@P", NewID(PROFILE, "@Class", 10, "@Name", sName & " Branch", "@E", Nothing))
-        w.ClientID = NewID(PROFILE, "@Class", 1, "@Name", sName & " Client", "@E", w.EntityID)
-        w.EmployeeID = NewID("INSERT INTO Employee (UserName, ProfileID, EntityID) VALUES (@U, @P, @E)", _
-            "@U", sName, "@P", NewID(PROFILE, "@Class", 7, "@Name", sName & " Clerk", "@E", w.EntityID), "@E", w.EntityID)
+        w.EntityID = mclsServer.NewID("INSERT INTO Entity (ProfileID) VALUES (@P)", "@P", mclsServer.NewID(PROFILE, "@Class", 11, "@Name", sName & " Entity", "@E", Nothing))
+        mclsServer.NewID("INSERT INTO Branch (EntityID, ProfileID) VALUES (@E, @P)", "@E", w.EntityID, "@P", mclsServer.NewID(PROFILE, "@Class", 10, "@Name", sName & " Branch", "@E", Nothing))
+        w.ClientID = mclsServer.NewID(PROFILE, "@Class", 1, "@Name", sName & " Client", "@E", w.EntityID)
+        w.EmployeeID = mclsServer.NewID("INSERT INTO Employee (UserName, ProfileID, EntityID) VALUES (@U, @P, @E)", _
+            "@U", sName, "@P", mclsServer.NewID(PROFILE, "@Class", 7, "@Name", sName & " Clerk", "@E", w.EntityID), "@E", w.EntityID)
         w.SessionClientID = mclsServer.AddSession(iSessionID, CShort(w.EmployeeID), sName)
-        w.GroupProfileID = NewID(PROFILE, "@Class", 6, "@Name", sName & " Group", "@E", Nothing)
-        Dim iGroupID As Integer = NewID("INSERT INTO CompanyGroup (ProfileID, CSETName) VALUES (@P, @C)", "@P", w.GroupProfileID, "@C", sName)
-        w.CompanyNAICID = NewID("INSERT INTO CompanyNAIC (ProfileID, CompanyGroupID, NAICCode, EntityID) VALUES (@P, @G, @N, @E)", _
-            "@P", NewID(PROFILE, "@Class", 13, "@Name", sName & " Company", "@E", Nothing), "@G", iGroupID, "@N", sName, "@E", w.EntityID)
+        w.GroupProfileID = mclsServer.NewID(PROFILE, "@Class", 6, "@Name", sName & " Group", "@E", Nothing)
+        Dim iGroupID As Integer = mclsServer.NewID("INSERT INTO CompanyGroup (ProfileID, CSETName) VALUES (@P, @C)", "@P", w.GroupProfileID, "@C", sName)
+        w.CompanyNAICID = mclsServer.NewID("INSERT INTO CompanyNAIC (ProfileID, CompanyGroupID, NAICCode, EntityID) VALUES (@P, @G, @N, @E)", _
+            "@P", mclsServer.NewID(PROFILE, "@Class", 13, "@Name", sName & " Company", "@E", Nothing), "@G", iGroupID, "@N", sName, "@E", w.EntityID)
         Return w
     End Function
 
@@ -746,7 +742,7 @@ Public Class TaskTests
     ''' </summary>
     Private Function AssignmentClient(ByVal w As CPolicyWorld, ByVal sName As String, ByVal sSortName As String, ByVal sAddr1 As String, _
             ByVal oCreated As Object) As Integer
-        Dim iProfileID As Integer = NewID("INSERT INTO Profile (ProfileClassID, EntityID, Name, SortName, CreatedDate) VALUES (1, @E, @Name, @Sort, @Created)", _
+        Dim iProfileID As Integer = mclsServer.NewID("INSERT INTO Profile (ProfileClassID, EntityID, Name, SortName, CreatedDate) VALUES (1, @E, @Name, @Sort, @Created)", _
             "@E", w.EntityID, "@Name", sName, "@Sort", sSortName, "@Created", oCreated)
         mclsServer.Execute("Agency", "INSERT INTO Address (ProfileID, Addr1, City) VALUES (@ID, @Addr1, 'Salem')", "@ID", iProfileID, "@Addr1", sAddr1)
         Return iProfileID
@@ -754,7 +750,7 @@ Public Class TaskTests
 
     ''' <summary>A policy of the client with the world's company.</summary>
     Private Function GroupPolicy(ByVal w As CPolicyWorld, ByVal iClient As Integer, ByVal sPolicyNo As String) As Integer
-        Return NewID("INSERT INTO Policy (Client_ProfileID, EntityID, CompanyNAICID, PolicyNo) VALUES (@C, @E, @N, @No)", _
+        Return mclsServer.NewID("INSERT INTO Policy (Client_ProfileID, EntityID, CompanyNAICID, PolicyNo) VALUES (@C, @E, @N, @No)", _
             "@C", iClient, "@E", w.EntityID, "@N", w.CompanyNAICID, "@No", sPolicyNo)
     End Function
 
@@ -815,25 +811,6 @@ Public Class TaskTests
             Thread.Sleep(200)
         Loop
         Return BagOf(Send(w.SessionClientID, 12, 54, sKey)).GetString()
-    End Function
-
-    ''' <summary>An FTP server on a free port of this machine serving the folder to anonymous users.</summary>
-    Private Shared Function StartFtpServer(ByVal sRoot As String, ByRef iPort As Integer) As ServiceProvider
-        Dim clsPort As New TcpListener(IPAddress.Loopback, 0)
-        clsPort.Start()
-        Dim iFree As Integer = CType(clsPort.LocalEndpoint, IPEndPoint).Port
-        clsPort.Stop()
-        iPort = iFree
-        Dim clsServices As New ServiceCollection()
-        clsServices.Configure(Of DotNetFileSystemOptions)(Sub(o) o.RootPath = sRoot)
-        clsServices.Configure(Of FtpServerOptions)(Sub(o)
-                                                      o.ServerAddress = "127.0.0.1"
-                                                      o.Port = iFree
-                                                  End Sub)
-        clsServices.AddFtpServer(Sub(b) b.UseDotNetFileSystem().EnableAnonymousAuthentication())
-        Dim clsProvider As ServiceProvider = clsServices.BuildServiceProvider()
-        clsProvider.GetRequiredService(Of IFtpServerHost)().StartAsync(CancellationToken.None).Wait()
-        Return clsProvider
     End Function
 
     Private Shared Function BagOf(ByVal clsParam As CPhxParam) As CRPCBag
