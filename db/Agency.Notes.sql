@@ -410,6 +410,22 @@ BEGIN
 END
 GO
 
+-- A user's access to an owner's notes (CNotes.GetUserAccess): 1 when the employee holds an access list
+-- (SecEmployeeBranch) in the branch of the owner (a client), or, for an owner in no branch, in a branch of the
+-- entity; else 0. @RefID is not read: its one caller passes NULL.
+CREATE FUNCTION dbo.fSYS_UserPermission (@EntityID int, @EmployeeID int, @OwnerID int, @RefID int) RETURNS bit
+AS
+BEGIN
+    DECLARE @BranchID int, @R bit
+    SET @R = 0
+    SELECT @BranchID = BranchID FROM Client WHERE ProfileID = @OwnerID
+    IF EXISTS (SELECT 1 FROM SecEmployeeBranch S JOIN Branch B ON B.BranchID = S.BranchID
+               WHERE S.EmployeeID = @EmployeeID AND B.EntityID = @EntityID AND S.BranchID = COALESCE(@BranchID, S.BranchID))
+        SET @R = 1
+    RETURN @R
+END
+GO
+
 -- ===== Calendar (CCalendar; CNotes adds reminder appointments) =====
 -- Times are UTC. An appointment is deleted by setting DeletedDt. The employees notified of an appointment are
 -- assigned to its note (NoteAssignment with the AppointmentID); a note's reminders are appointments the same way.

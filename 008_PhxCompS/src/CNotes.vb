@@ -364,6 +364,7 @@ Public Class CNotes
     Dim arr_sRefs() As String
     Dim arr_sRefTypes() As String
     Dim i As Long
+    Dim lFromNoteID As Long = lNoteID
 
     Try
       If sRefID <> "" Then
@@ -371,7 +372,7 @@ Public Class CNotes
         arr_sRefs = Split(sRefID, "|")
         arr_sRefTypes = Split(sRefType, "|")
         For i = 0 To UBound(arr_sRefs)
-          lNoteID = SaveNotesHeader(lNoteID, rsNote, arr_sOwners(i), arr_sRefs(i), arr_sRefTypes(i), UpdatedTs, clsTransaction)
+          lNoteID = SaveNotesHeader(lFromNoteID, rsNote, arr_sOwners(i), arr_sRefs(i), arr_sRefTypes(i), UpdatedTs, clsTransaction)
           If lNoteID > 0 Then
             If Not rsAssignedEmps Is Nothing Then
               If Not SaveAssignedEmps(lNoteID, rsAssignedEmps, bytaAppointmentData, UpdatedTs, clsTransaction, rsNote.Fields("SubTitle").Value & "") Then
@@ -391,11 +392,11 @@ Public Class CNotes
                 Throw New Exception("Failed while saving Notes History. ")
               End If
             End If
-            clsTransaction.CommitTransaction()
           Else
-            clsTransaction.RollbackTransaction()
+            Throw New Exception("Failed while saving Notes Header. ")
           End If
         Next
+        clsTransaction.CommitTransaction()
       End If
     Catch e As Exception
       lNoteID = 0

@@ -68,6 +68,48 @@ Public Class NotesTests
     End Sub
 
     <Fact>
+    Public Sub NoteSavedForTwoOwnersIsEachOwnersOwnNoteWithItsStepAndHistoryOnce()
+        Dim iWriter As Short = NewEmployee("Olga Owners")
+        Dim iClientID As Integer = mclsServer.AddSession(1307, iWriter, "NOTES7")
+        Dim iaOwners() As Integer = {NewProfile(1, "Owner One"), NewProfile(1, "Owner Two")}
+        Dim sOwners As String = String.Join("|", iaOwners), iType As Integer = NoteTypeID("Client")
+
+        Dim clsBag As CRPCBag = LongsBag(1, 0)
+        clsBag.AddRecordSet(Recordset({"NoteTitleID", "RefSubType", "SubTitle", "AllowClearOnDownload"}, {0, "GEN", "Rate notice", 0}))
+        clsBag.AddRecordSet(Nothing)
+        clsBag.AddRecordSet(Recordset({"SIS_MODFlag", "NoteStepID", "StepTemplateID", "Completed", "Steps", "Comments", "SortOrder"}, {1, 0, 0, 0, "Call", "", 1}))
+        clsBag.AddRecordSet(Recordset({"SIS_MODFlag", "Added_EmployeeID", "NoteActionTypeID", "Content"}, {1, CInt(iWriter), 6, "Rates go up."}))
+        clsBag.AddByteArray(New Byte() {})
+        clsBag.AddString(sOwners)
+        clsBag.AddString(sOwners)
+        clsBag.AddString(iType & "|" & iType)
+        CallOK(iClientID, NOTES, 3, clsBag)
+
+        For Each iOwner As Integer In iaOwners
+            Dim iNoteID As Integer = CInt(ServerFixture.Rows(CallOK(iClientID, NOTES, 1, 1, iOwner, "C").DeSerializeParamData()).Single()("NoteID"))
+            Dim colNote As Collection = ServerFixture.Bag(CallOK(iClientID, NOTES, 2, LongsBag(1, iNoteID))).GetRSCollection()
+            Assert.Equal({"Call", "Rates go up."}, {CStr(ServerFixture.Rows(colNote(3)).Single()("Steps")), CStr(ServerFixture.Rows(colNote(4)).Single()("Content"))})
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub UserHasAccessToAnOwnersNotesWhereTheUserHoldsAnAccessListInTheOwnersBranch()
+        Dim iInside As Short = NewEmployee("Ines Inside"), iOutside As Short = NewEmployee("Otto Outside")
+        Dim iClientID As Integer = mclsServer.AddSession(1308, iInside, "NOTES8")
+        Dim iaBranches() As Integer = {1, 2}.Select(Function(i) CInt(mclsServer.Row("Agency", _
+            "INSERT INTO Branch (EntityID) VALUES (30); SELECT CAST(SCOPE_IDENTITY() AS int) AS ID")("ID"))).ToArray()
+        mclsServer.Execute("Agency", "INSERT INTO SecEmployeeBranch (EmployeeID, BranchID) VALUES (@I, @B1), (@O, @B2)", _
+            "@I", CInt(iInside), "@B1", iaBranches(0), "@O", CInt(iOutside), "@B2", iaBranches(1))
+        Dim iBranchClient As Integer = NewProfile(1, "Branch Client"), iOtherOwner As Integer = NewProfile(1, "No Branch Client")
+        mclsServer.Execute("Agency", "INSERT INTO Client (ProfileID, BranchID) VALUES (@P, @B)", "@P", iBranchClient, "@B", iaBranches(0))
+
+        ' An owner of no branch: any branch of the entity.
+        Assert.Equal({1, 0, 1}, {CInt(CallOK(iClientID, NOTES, 21, 30, CInt(iInside), iBranchClient).DeSerializeParamData()), _
+                                 CInt(CallOK(iClientID, NOTES, 21, 30, CInt(iOutside), iBranchClient).DeSerializeParamData()), _
+                                 CInt(CallOK(iClientID, NOTES, 21, 30, CInt(iOutside), iOtherOwner).DeSerializeParamData())})
+    End Sub
+
+    <Fact>
     Public Sub ToDoListTitleIsSavedAndListedWithItsTemplateSteps()
         Dim iClientID As Integer = mclsServer.AddSession(1302, NewEmployee("Tia Titles"), "NOTES2")
 
