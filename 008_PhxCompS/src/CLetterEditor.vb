@@ -307,7 +307,7 @@ Public Class CLetterEditor
                         .MoveNext()
                     End While
                     sUniqueLevelList = Mid(sUniqueLevelList, 2)
-                    LoadUniqueData(iEntityID, sUniqueLevelList, rsTemp, rsLetStruct, rsMergeStruct, arrResolveList)
+                    LoadUniqueData(iEntityID, sUniqueLevelList, rsTemp, rsLetStruct, rsMergeStruct, arrResolveList, iLoop1)
                     iProcedureName = GetProcedureName(arrResolveList, .Fields.Item(iLoop1).Name)
                     If iProcedureName <> 0 Then
                         arrDetailList = Split(arrResolveList(iProcedureName), "~")
@@ -551,7 +551,7 @@ NextInt:
                                     ByRef rsReturnStruct As ADODB.Recordset, _
                                     ByVal rsLetStruct As ADODB.Recordset, _
                                     ByVal rsMergeStruct As ADODB.Recordset, _
-                                    ByVal sFieldList() As String) As Boolean
+                                    ByVal sFieldList() As String, ByVal iIDColumn As Integer) As Boolean
 
         Dim sLocalArray() As String
         Dim sResolveID As String = ""
@@ -590,6 +590,8 @@ NextInt:
             While Not rsMergeStruct.EOF     '  get the GEN Field Level 
                 If iCurLetParam <> rsMergeStruct.Fields(1).Value Then
                     iCurLetParam = CInt(rsMergeStruct.Fields(1).Value)
+                    rsTemp.MoveFirst()
+                    rsTemp.Find("ID = " & CStr(rsMergeStruct.Fields(iIDColumn).Value), , ADODB.SearchDirectionEnum.adSearchForward)
                     rsLetStruct.MoveFirst()
                     Do Until rsLetStruct.EOF
                         '                   Get seqID
@@ -957,6 +959,7 @@ NextInt:
                 End Select
             End If
         Next iRow
+        Return True
     End Function
     Private Function InputTagsDelete(ByVal iEntityID As Integer, ByVal iInputTagID As Integer) As Boolean
         Dim sSQL As String = "sLE_InputTags_Delete"

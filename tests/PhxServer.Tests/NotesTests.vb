@@ -310,7 +310,8 @@ Public Class NotesTests
         Dim iFirst As Integer = NewProfile(1, "Birch Bakery"), iSecond As Integer = NewProfile(1, "Cedar Cafe")
         Dim iFieldID As Integer = CInt(mclsServer.Row("Agency", "INSERT INTO UniqueDataField (EntityID, FieldName) VALUES (24, 'Pet Name'); " & _
             "SELECT CAST(SCOPE_IDENTITY() AS int) AS ID")("ID"))
-        mclsServer.Execute("Agency", "INSERT INTO ProfileUniqueData (ProfileID, UniqueDataFieldID, FieldValue) VALUES (@P, @F, 'Rex')", "@P", iFirst, "@F", iFieldID)
+        mclsServer.Execute("Agency", "INSERT INTO ProfileUniqueData (ProfileID, UniqueDataFieldID, FieldValue) VALUES (@P, @F, 'Rex'), (@Q, @F, 'Max')", _
+            "@P", iFirst, "@Q", iSecond, "@F", iFieldID)
 
         Dim rsMerge As ADODB.Recordset = CallOK(iClientID, LETTERS, 4, 24, "7", "LET-1321", "", "C", iFirst & "," & iSecond).DeSerializeParamData()
         Assert.Equal({"1:1:" & iFirst, "1:2:" & iSecond}, ServerFixture.Rows(rsMerge).Select(Function(r) r("DocBreak") & ":" & r("LetParam") & ":" & r("ClientID")))
@@ -323,14 +324,14 @@ Public Class NotesTests
 
         Dim Field = Function(iLetter As Integer, sName As String) clsFields.Single(Function(r) CInt(r("LetParam")) = iLetter AndAlso CStr(r("FieldName")) = sName)("FieldValue")
         Assert.Equal({"Walt Writer", "Birch Bakery", "Rex"}, {CStr(Field(1, "EmployeeName")), CStr(Field(1, "Name")), CStr(Field(1, "Pet Name"))})
-        Assert.Equal({"Walt Writer", "Cedar Cafe"}, {CStr(Field(2, "EmployeeName")), CStr(Field(2, "Name"))})
+        Assert.Equal({"Walt Writer", "Cedar Cafe", "Max"}, {CStr(Field(2, "EmployeeName")), CStr(Field(2, "Name")), CStr(Field(2, "Pet Name"))})
     End Sub
 
     <Fact>
     Public Sub InputTagsAreAddedAndDeleted()
         Dim iClientID As Integer = mclsServer.AddSession(1322, NewEmployee("Ivan Input"), "LE3")
 
-        CallOK(iClientID, LETTERS, 8, 25, "A~0~Due date~|~A~0~Policy number")
+        Assert.True(CBool(CallOK(iClientID, LETTERS, 8, 25, "A~0~Due date~|~A~0~Policy number").DeSerializeParamData()))
         Dim clsTags = ServerFixture.Rows(CallOK(iClientID, LETTERS, 7, 25).DeSerializeParamData())
         Assert.Equal({"Due date", "Policy number"}, clsTags.Select(Function(r) CStr(r("InputTag"))))
 
