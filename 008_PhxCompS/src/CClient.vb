@@ -1314,7 +1314,7 @@ Public Class CClient
                 .Parameters(.Parameters.Count - 1).Value = strDescription
                 .Parameters.Add("@DateAdded", SqlDbType.DateTime)
 
-                If strIssueDate = String.Empty Then
+                If strDateAdded = String.Empty Then
                     .Parameters(.Parameters.Count - 1).Value = Now
                 Else
                     .Parameters(.Parameters.Count - 1).Value = strDateAdded

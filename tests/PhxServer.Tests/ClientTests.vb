@@ -100,15 +100,18 @@ Public Class ClientTests
         ' description, date added, added by, document, holder addresses, policy IDs, delete, contact,
         ' signature, signature document, contact employee, attention.
         Dim oaCertificate() As Object = {0, 0, iInsuredID, iHolderID, "PA-9", iFormID, "Hauling", "", 30, True, "", "Bank cert", _
-            "", "clerk", 0, "Holder Bank", "Holder Bank, 1 Bank Plaza", "", False, "Pat", "", "", "", "Loans"}
+            "2026-05-15", "clerk", 0, "Holder Bank", "Holder Bank, 1 Bank Plaza", "", False, "Pat", "", "", "", "Loans"}
         Dim iCertificateID As Integer = CInt(Answer(iClientID, 8, 30, oaCertificate).Params(2).DeSerializeParamData())
 
         Dim clsCertificate As Dictionary(Of String, Object) = ServerFixture.Rows(CType(Answer(iClientID, 8, 29, 0, iInsuredID).Params(2).DeSerializeParamData(), ADODB.Recordset)).Single()
         Assert.Equal({iCertificateID, iHolderID}, {CInt(clsCertificate("CertificateID")), CInt(clsCertificate("CertHolderID"))})
-        Assert.Equal({"Holder Bank", "ACORD 25 CLN"}, {clsCertificate("CertHolderName"), clsCertificate("FormName")})
+        Assert.Equal({"Holder Bank", "ACORD 25 CLN", "2026-05-15"}, {clsCertificate("CertHolderName"), clsCertificate("FormName"), _
+                                                                   CDate(clsCertificate("DateAdded")).ToString("yyyy-MM-dd")})
 
-        ' Retired (saved with delete set), the holder leaves the list unless retired ones are asked for.
+        ' Retired (saved with delete set, an issue date and no date added), the holder leaves the list unless retired ones are asked for.
         oaCertificate(1) = iCertificateID
+        oaCertificate(7) = "2026-06-01"
+        oaCertificate(12) = ""
         oaCertificate(18) = True
         Answer(iClientID, 8, 30, oaCertificate)
         Assert.Empty(HolderList(iClientID, iInsuredID, iFormID, False))
