@@ -126,7 +126,8 @@ Public Class CPhxResponse
         Dim clsSession As CSession = mclsValidation.Validate((clsPacket.ClientID))
         Dim clsEncoder As CEncoding
         ' Login packets have no session yet and decode with a default CEncoding. A stale Client ID
-        ' also falls back to it, and decryption will then usually fail.
+        ' also falls back to it, which cannot decrypt: such a packet is returned unread, its status
+        ' PacketEncrypted.
         If (clsSession Is Nothing) Then
             clsEncoder = New CEncoding
         Else
@@ -135,6 +136,7 @@ Public Class CPhxResponse
         ' Decryption must come before decompression, because the payload was compressed before it
         ' was encrypted.
         If Not clsPacket.DecryptPayload(clsEncoder) Then
+            If clsPacket.Status = CCommPacket.enumPacketStatus.PacketEncrypted Then Return clsPacket
             Throw New Exception("CPhxResponse.ParseRequest: Unable to decrypt packet")
         End If
         If Not clsPacket.DecompressPayload(clsEncoder) Then
@@ -522,12 +524,12 @@ Public Class CPhxResponse
                 clsDispatcher.LogDispatch(sLogCurrentBasePrefix, "__Incoming Request__", mbytPhxRequest)
             End If
 
-            ' This is only assigned in the Catch. After a successful parse it keeps its default
-            ' value, so dispatch below happens only if that default is PacketGood.
+            ' The parsed packet's status; PacketBad when the parse fails.
             Dim eStatus As CCommPacket.enumPacketStatus
 
             Try
                 clsPhxRequest = ParseRequest()
+                eStatus = clsPhxRequest.Status
             Catch ex As Exception
                 Log.Warn("something not-quite-horrid happened in ParseRequest caller IP: " & msRemoteIP, ex)
                 clsDispatcher.LogDispatch(sLogCurrentBasePrefix, ex.ToString(), False)

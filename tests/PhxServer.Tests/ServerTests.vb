@@ -44,6 +44,14 @@ Public Class ServerTests
     End Sub
 
     <Fact>
+    Public Sub EncryptedRequestOfAnUnknownSessionIsAnswered500InTheClear()
+        Dim clsReply As ServerFixture.CReply = mclsServer.Send(99 * 65536 + 7, True, ServerFixture.Method(2, 2, "x"))
+
+        Assert.Equal(500, clsReply.MessageType)
+        Assert.False(clsReply.Encrypted)
+    End Sub
+
+    <Fact>
     Public Sub SpecialRoleSessionCallsOnlyWhatSECSpecialRoleAccessAllows()
         Dim iClientID As Integer = mclsServer.AddSession(12, 6, "ROLE", "WEB")
 
