@@ -776,6 +776,19 @@ BEGIN
 END
 GO
 
+-- The group of a reference (a policy version's tracking ID, a claim's XSet: the VersionRefID of its
+-- documents): that of its latest document in a group, 0 when none is.
+CREATE FUNCTION dbo.fTF_GetTFGroupID (@RefID int) RETURNS int
+AS
+BEGIN
+    DECLARE @TFGroupID int
+    SET @TFGroupID = 0
+    SELECT TOP 1 @TFGroupID = TFGroupID FROM TFDocument
+    WHERE VersionRefID = @RefID AND TFGroupID IS NOT NULL ORDER BY TFDocumentID DESC
+    RETURN @TFGroupID
+END
+GO
+
 -- The document store's one finder, by whichever identifiers are given (NULL or 0: not given):
 --   @TFItemID above 0: that version; @TFItemID -1: every version of @TFDocumentID;
 --   else @TFDocumentID: the document's current version;

@@ -93,6 +93,19 @@ Public Class LibraryTests
         Assert.Contains("Folder is closed", ServerFixture.ErrorText(clsReply.Methods(0).Params(1)))
     End Sub
 
+    <Fact>
+    Public Sub GroupOfAReferenceIsTheGroupOfItsDocuments()
+        Dim iClientID As Integer = Session(1640)
+        Dim iGroupID As Integer = CInt(Result(iClientID, 4, 15, "group 1640").DeSerializeParamData())
+        Dim iDocumentID As Integer = StoreDocument(iClientID, #1/13/2031#, "grouped.pdf", 1640, 12, 1, False, Contents(10, 14))
+        ' Moved to the same owner and object under the reference 16400, then into the group.
+        Result(iClientID, 4, 14, iDocumentID, 1640, 12, 1, 16400)
+        Result(iClientID, 4, 23, iDocumentID, iGroupID)
+
+        Assert.Equal(iGroupID, Result(iClientID, 4, 22, 16400).DeSerializeParamData())
+        Assert.Equal(0, Result(iClientID, 4, 22, 16401).DeSerializeParamData())
+    End Sub
+
     ''' <summary>Files a document through the store's Add (on the test media) and returns its TFDocumentID.</summary>
     Private Function StoreDocument(ByVal iClientID As Integer, ByVal dtDay As Date, ByVal sFileName As String, ByVal iOwnerID As Integer, _
             ByVal iObjectType As Integer, ByVal iObjectTypeID As Integer, ByVal bImmediate As Boolean, ByVal bytaContents() As Byte) As Integer
