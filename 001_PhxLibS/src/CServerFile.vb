@@ -110,6 +110,13 @@ Public Class CServerFile
 						DirectoryList(sPath, False, clsBag)
 						clsReply.SerializeRPCBag(clsBag)
 					Case enumMethodType.eAppendFile
+						' Third parameter should be the file data
+						Dim bytaStream() As Byte = CType(.Params(3).DeSerializeParamData(True), Byte())
+
+						Using stmFile As FileStream = OpenFile(sPath, FileMode.Append)
+							stmFile.Write(bytaStream, 0, bytaStream.Length)
+						End Using
+						clsReply.SerializeIntegerParam(-1)
 					Case enumMethodType.eFileExists
 						Try
 							' Return the data
@@ -118,7 +125,14 @@ Public Class CServerFile
 							Throw New Exception("Unable to read file: " & e.Message)
 						End Try
 					Case enumMethodType.eFileLength
+						Using stmFile As FileStream = OpenFile(sPath, FileMode.Open)
+							clsReply.SerializeIntegerParam(CInt(stmFile.Length))
+						End Using
 					Case enumMethodType.eDirectory
+						Dim clsBag As New CRPCBag
+
+						DirectoryList(sPath, True, clsBag)
+						clsReply.SerializeRPCBag(clsBag)
 					Case Else
 						Throw New Exception("Not implemented MethodRef: " & .ObjType * 1000 + .MethodType)
 				End Select
@@ -236,6 +250,7 @@ Public Class CServerFile
 					Else
 						clsBag.AddString("")
 					End If
+					If bReturnFiles Then clsBag.AddByteArray(My.Computer.FileSystem.ReadAllBytes(My.Computer.FileSystem.CombinePath(sDirectory, fileName)))
 				Next
 
 

@@ -181,6 +181,24 @@ Public Class LibraryTests
     End Sub
 
     <Fact>
+    Public Sub FileIsAppendedToAndItsLengthAndItsFolderAreRead()
+        Dim iClientID As Integer = Session(1641)
+        Dim sFile As String = "Library\Appended\log.bin"
+        Dim bytaFirst() As Byte = Contents(300, 15)
+        Dim bytaMore() As Byte = Contents(200, 16)
+        Result(iClientID, 3, 1, sFile, bytaFirst, True)
+
+        Assert.Equal(-1, Result(iClientID, 3, 6, sFile, bytaMore).DeSerializeParamData())
+        Assert.Equal(bytaFirst.Concat(bytaMore).ToArray(), Result(iClientID, 3, 2, sFile).DeSerializeParamData())
+        Assert.Equal(500, Result(iClientID, 3, 8, sFile).DeSerializeParamData())
+        Dim clsFolder As CRPCBag = ServerFixture.Bag(Result(iClientID, 3, 9, "Library\Appended"))
+        Assert.Equal(1, clsFolder.GetLong())
+        Assert.Equal("log.bin", clsFolder.GetString())
+        clsFolder.GetString()
+        Assert.Equal(bytaFirst.Concat(bytaMore).ToArray(), clsFolder.GetByteArray())
+    End Sub
+
+    <Fact>
     Public Sub DocumentAddedToAnArchiveInTheAgencyFolderIsReadByNameAndIndexAndDeleted()
         Dim iClientID As Integer = Session(1611)
         Dim sArchive As String = "Library\Archives\letters.sdb"
