@@ -216,7 +216,7 @@ Public Class CActivities
                         iParentActivityId = CType(.Params(2).DeSerializeParamData(), Integer)                     'ActivityID
                         strPolicyStatus = CType(.Params(3).DeSerializeParamData(), String)                   'PolicyStatus 
                         strPolicyNumber = CType(.Params(4).DeSerializeParamData(), String)                   'PolicyNumber 
-                        iMatchStatus = CType(.Params(5).DeSerializeParamData(), Integer)                    'TransactionType
+                        iMatchStatus = CType(.Params(5).DeSerializeParamData(), Integer)                    'MatchStatus
                         strInsuredName = CType(.Params(6).DeSerializeParamData(), String)                     'InsuredName 
                         dtStartTime = CType(.Params(7).DeSerializeParamData(), Date)
                         strTransaction = CType(.Params(8).DeSerializeParamData(), String)
@@ -229,7 +229,7 @@ Public Class CActivities
 
                         ' The trailing 0 is the company group profile id, and InsertPolicyActivity
                         ' sends any value of 0 or less as NULL.
-                        iActivityId = InsertPolicyActivity(iParentActivityId, strPolicyStatus, strPolicyNumber, iMatchStatus, strInsuredName, dtStartTime, strTransaction, dtTransactionEffectiveDate, strCompanyNAICID, iPolicyTrackingId, iPremiumChangeAmount, ewarnings, ePolActStatusId, 0)
+                        iActivityId = InsertPolicyActivity(iParentActivityId, strPolicyStatus, strPolicyNumber, strTransaction, strInsuredName, dtStartTime, iMatchStatus, dtTransactionEffectiveDate, strCompanyNAICID, iPolicyTrackingId, iPremiumChangeAmount, ewarnings, ePolActStatusId, 0)
 
                         objPhxParam.SerializeIntegerParam(iActivityId)
 

@@ -383,6 +383,17 @@ Public Class LibraryTests
         Next
     End Sub
 
+    <Fact>
+    Public Sub PolicyActivityKeepsItsTransactionTypeAndMatchStatus()
+        Dim iClientID As Integer = Session(1642)
+        Dim iDownloadID As Integer = LogActivity(iClientID, 0, "01/09/2031 09:00:00", 1642, CActivities.enumActivityStatus.eActivityStatusSuccess, "download", 1)
+
+        Result(iClientID, 19, 4, iDownloadID, "", "P-1642", 3, "Insured", "01/09/2031", "RWL", "01/09/2031", "0", 0, 0, "", 1)
+
+        Dim clsRow As Dictionary(Of String, Object) = mclsServer.Row("Agency", "SELECT * FROM LOGPolicyActivity WHERE ActivityID = @ID", "@ID", iDownloadID)
+        Assert.Equal({"RWL", "3"}, {CStr(clsRow("TransactionType")), CStr(clsRow("MatchStatus"))})
+    End Sub
+
     ''' <summary>Logs an activity of a minute (InsertActivity) and returns its ID.</summary>
     Private Function LogActivity(ByVal iClientID As Integer, ByVal iParentID As Integer, ByVal sStart As String, ByVal iUserID As Integer, _
             ByVal eStatus As CActivities.enumActivityStatus, ByVal sDescription As String, ByVal iModuleID As Integer) As Integer
