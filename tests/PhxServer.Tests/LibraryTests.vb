@@ -93,6 +93,19 @@ Public Class LibraryTests
         Assert.Contains("Folder is closed", ServerFixture.ErrorText(clsReply.Methods(0).Params(1)))
     End Sub
 
+    <Fact>
+    Public Sub GroupOfAReferenceIsTheGroupOfItsDocuments()
+        Dim iClientID As Integer = Session(1640)
+        Dim iGroupID As Integer = CInt(Result(iClientID, 4, 15, "group 1640").DeSerializeParamData())
+        Dim iDocumentID As Integer = StoreDocument(iClientID, #1/13/2031#, "grouped.pdf", 1640, 12, 1, False, Contents(10, 14))
+        ' Moved to the same owner and object under the reference 16400, then into the group.
+        Result(iClientID, 4, 14, iDocumentID, 1640, 12, 1, 16400)
+        Result(iClientID, 4, 23, iDocumentID, iGroupID)
+
+        Assert.Equal(iGroupID, Result(iClientID, 4, 22, 16400).DeSerializeParamData())
+        Assert.Equal(0, Result(iClientID, 4, 22, 16401).DeSerializeParamData())
+    End Sub
+
     ''' <summary>Files a document through the store's Add (on the test media) and returns its TFDocumentID.</summary>
     Private Function StoreDocument(ByVal iClientID As Integer, ByVal dtDay As Date, ByVal sFileName As String, ByVal iOwnerID As Integer, _
             ByVal iObjectType As Integer, ByVal iObjectTypeID As Integer, ByVal bImmediate As Boolean, ByVal bytaContents() As Byte) As Integer
@@ -165,6 +178,24 @@ Public Class LibraryTests
         Assert.True(CBool(Result(iClientID, 3, 7, sFile).DeSerializeParamData()))
         Assert.Equal(-1, Result(iClientID, 3, 3, sFile, True).DeSerializeParamData())
         Assert.False(CBool(Result(iClientID, 3, 7, sFile).DeSerializeParamData()))
+    End Sub
+
+    <Fact>
+    Public Sub FileIsAppendedToAndItsLengthAndItsFolderAreRead()
+        Dim iClientID As Integer = Session(1641)
+        Dim sFile As String = "Library\Appended\log.bin"
+        Dim bytaFirst() As Byte = Contents(300, 15)
+        Dim bytaMore() As Byte = Contents(200, 16)
+        Result(iClientID, 3, 1, sFile, bytaFirst, True)
+
+        Assert.Equal(-1, Result(iClientID, 3, 6, sFile, bytaMore).DeSerializeParamData())
+        Assert.Equal(bytaFirst.Concat(bytaMore).ToArray(), Result(iClientID, 3, 2, sFile).DeSerializeParamData())
+        Assert.Equal(500, Result(iClientID, 3, 8, sFile).DeSerializeParamData())
+        Dim clsFolder As CRPCBag = ServerFixture.Bag(Result(iClientID, 3, 9, "Library\Appended"))
+        Assert.Equal(1, clsFolder.GetLong())
+        Assert.Equal("log.bin", clsFolder.GetString())
+        clsFolder.GetString()
+        Assert.Equal(bytaFirst.Concat(bytaMore).ToArray(), clsFolder.GetByteArray())
     End Sub
 
     <Fact>
@@ -350,6 +381,17 @@ Public Class LibraryTests
         For Each oaList As Object() In {New Object() {1, "P-1622-WARN"}, New Object() {3, "P-1622-IN"}, New Object() {6, "P-1622-DPA"}}
             Assert.Equal({CStr(oaList(1))}, clsLists(CInt(oaList(0))).Where(Function(r) CInt(r("ActivityID")) = iDownloadID).Select(Function(r) CStr(r("PolicyNumber"))))
         Next
+    End Sub
+
+    <Fact>
+    Public Sub PolicyActivityKeepsItsTransactionTypeAndMatchStatus()
+        Dim iClientID As Integer = Session(1642)
+        Dim iDownloadID As Integer = LogActivity(iClientID, 0, "01/09/2031 09:00:00", 1642, CActivities.enumActivityStatus.eActivityStatusSuccess, "download", 1)
+
+        Result(iClientID, 19, 4, iDownloadID, "", "P-1642", 3, "Insured", "01/09/2031", "RWL", "01/09/2031", "0", 0, 0, "", 1)
+
+        Dim clsRow As Dictionary(Of String, Object) = mclsServer.Row("Agency", "SELECT * FROM LOGPolicyActivity WHERE ActivityID = @ID", "@ID", iDownloadID)
+        Assert.Equal({"RWL", "3"}, {CStr(clsRow("TransactionType")), CStr(clsRow("MatchStatus"))})
     End Sub
 
     ''' <summary>Logs an activity of a minute (InsertActivity) and returns its ID.</summary>
