@@ -210,7 +210,7 @@ Public Class CSISDBFile
 
       clsFile = mclsBRADATEC.GetDocument(lIndexID)
 
-      If Not clsFile Is Nothing Then
+      If Not clsFile Is Nothing AndAlso Not clsFile.Deleted Then
         clsReturn.AddedBy = clsFile.AddedBy
         clsReturn.BusinessID = clsFile.BusinessID
         clsReturn.DateAdded = clsFile.CreateTime
@@ -231,12 +231,33 @@ Public Class CSISDBFile
 
   Public Function DocumentListing() As String
     Dim sbXML As New StringBuilder
+    For Each clsInfo As CSISDBDocumentInfo In mclsBRADATEC.GetAllDocumentInfo()
+      If Not clsInfo.Deleted Then
+        sbXML.Append("<Document>" & XMLElement("IndexID", clsInfo.DocumentID) & XMLElement("FileName", clsInfo.FileName))
+        sbXML.Append(XMLElement("DocumentType", clsInfo.DocumentType) & XMLElement("BusinessID", clsInfo.BusinessID))
+        sbXML.Append(XMLElement("Description", clsInfo.Description) & XMLElement("AddedBy", clsInfo.AddedBy))
+        sbXML.Append(XMLElement("DateAdded", clsInfo.CreateTime.ToString("s")) & XMLElement("DataLength", clsInfo.Size) & "</Document>")
+      End If
+    Next
     Return "<BRADATEC>" & sbXML.ToString & "</BRADATEC>"
   End Function
 
+  Private Shared Function XMLElement(ByVal sName As String, ByVal sValue As String) As String
+    Return "<" & sName & ">" & Security.SecurityElement.Escape(sValue) & "</" & sName & ">"
+  End Function
+
+  ''' <summary>
+  ''' Stores the new contents as a new version (under the name given) with the old one's AddedBy, then
+  ''' deletes the old one; clsDoc is left with the new version's Index ID.
+  ''' </summary>
   Public Function UpdateDocument(ByVal clsDoc As BRADATECDocument) As Boolean
     If Not mclsBRADATEC Is Nothing Then
-      Throw New Exception("CSISDBFile.UpdateDocument is not implemented yet.")
+      Dim lOldIndexID As Integer = clsDoc.IndexID
+      clsDoc.AddedBy = mclsBRADATEC.GetDocumentInfo(lOldIndexID).AddedBy
+      If AddDocument(clsDoc) > 0 Then
+        mclsBRADATEC.DeleteDocument(lOldIndexID)
+        Return True
+      End If
     End If
   End Function
 

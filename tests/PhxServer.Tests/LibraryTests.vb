@@ -185,6 +185,69 @@ Public Class LibraryTests
         Assert.True(clsArchive.GetDocumentInfo(iIndex).Deleted)
     End Sub
 
+    <Fact>
+    Public Sub ArchiveListingHoldsEachDocumentNotDeleted()
+        Dim iClientID As Integer = Session(1671)
+        Dim sArchive As String = NewArchive(iClientID, "listed.sdb")
+        Dim iGone As Integer = AddToArchive(iClientID, sArchive, "gone.doc", Contents(10, 14))
+        Dim iKept As Integer = AddToArchive(iClientID, sArchive, "kept.doc", Contents(30, 15))
+        Result(iClientID, 13, 5, sArchive, iGone, 0)
+
+        Dim clsListing As Xml.Linq.XElement = Xml.Linq.XElement.Parse(CStr(Result(iClientID, 13, 2, sArchive).DeSerializeParamData()))
+        Assert.Equal("BRADATEC", clsListing.Name.LocalName)
+        Assert.Equal({iKept & "|kept.doc|3|B-kept.doc|about kept.doc & more|clerk|30"}, clsListing.Elements("Document").Select(Function(e) _
+            String.Join("|", {"IndexID", "FileName", "DocumentType", "BusinessID", "Description", "AddedBy", "DataLength"}.Select(Function(s) e.Element(s).Value))))
+        Assert.Equal(Date.Today, CDate(clsListing.Element("Document").Element("DateAdded").Value).Date)
+    End Sub
+
+    <Fact>
+    Public Sub UpdatedArchiveDocumentIsANewVersionReadByNameAndItsNewIndex()
+        Dim iClientID As Integer = Session(1672)
+        Dim sArchive As String = NewArchive(iClientID, "updated.sdb")
+        Dim iOld As Integer = AddToArchive(iClientID, sArchive, "memo.doc", Contents(10, 16))
+        Dim bytaNew() As Byte = Contents(20, 17)
+
+        Dim iNew As Integer = CInt(Result(iClientID, 13, 3, sArchive, iOld, 3, "memo.doc", "B-memo.doc", "the memo, again", bytaNew).DeSerializeParamData())
+
+        Assert.NotEqual(iOld, iNew)
+        Assert.Equal(bytaNew, Result(iClientID, 13, 1, sArchive, "memo.doc").DeSerializeParamData())
+        Assert.Equal(bytaNew, Result(iClientID, 13, 1, sArchive, iNew).DeSerializeParamData())
+        Assert.Contains("does not exist", ArchiveError(iClientID, sArchive, iOld))
+    End Sub
+
+    <Fact>
+    Public Sub DeletedArchiveDocumentIsFoundNeitherByIndexNorByName()
+        Dim iClientID As Integer = Session(1673)
+        Dim sArchive As String = NewArchive(iClientID, "deleted.sdb")
+        Dim iGone As Integer = AddToArchive(iClientID, sArchive, "gone.doc", Contents(10, 18))
+        Dim bytaKept() As Byte = Contents(10, 19)
+        Dim iKept As Integer = AddToArchive(iClientID, sArchive, "kept.doc", bytaKept)
+
+        Assert.Equal(-1, Result(iClientID, 13, 5, sArchive, iGone, 0).DeSerializeParamData())
+
+        Assert.Contains("does not exist", ArchiveError(iClientID, sArchive, iGone))
+        Assert.Contains("does not exist", ArchiveError(iClientID, sArchive, "gone.doc"))
+        Assert.Equal(bytaKept, Result(iClientID, 13, 1, sArchive, iKept).DeSerializeParamData())
+    End Sub
+
+    ''' <summary>Makes an archive of the name in Library\Archives (object 13, method 7) and returns its path.</summary>
+    Private Function NewArchive(ByVal iClientID As Integer, ByVal sName As String) As String
+        Directory.CreateDirectory(Path.Combine(mclsServer.AgencyFolder, "Library", "Archives"))
+        Result(iClientID, 13, 7, "Library\Archives\" & sName)
+        Return "Library\Archives\" & sName
+    End Function
+
+    ''' <summary>Adds a document of type 3 (method 4), described after its name, and returns its index.</summary>
+    Private Function AddToArchive(ByVal iClientID As Integer, ByVal sArchive As String, ByVal sFileName As String, ByVal bytaContents() As Byte) As Integer
+        Return CInt(Result(iClientID, 13, 4, sArchive, "clerk", DayBytes(#1/6/2031#), 3, sFileName, "B-" & sFileName, _
+            "about " & sFileName & " & more", bytaContents).DeSerializeParamData())
+    End Function
+
+    ''' <summary>The error that getting a document (method 1, by index or by name) gives.</summary>
+    Private Function ArchiveError(ByVal iClientID As Integer, ByVal sArchive As String, ByVal oDocument As Object) As String
+        Return ServerFixture.ErrorText(mclsServer.Send(iClientID, False, ServerFixture.Method(13, 1, sArchive, oDocument)).Methods(0).Params(1))
+    End Function
+
 #End Region
 
 #Region " Application settings "
