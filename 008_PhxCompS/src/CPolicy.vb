@@ -841,6 +841,16 @@ Imports SNU = MelviVan
         Dim cXSets As Collection
         oCoverter = New SISXMLXSETConv.CXml2Xset()
         cXSets = New Collection()
+        Dim clsXml As New Xml.XmlDocument
+        Dim clsXDB As New TalleVo.CXDB
+        clsXml.LoadXml(sXML)
+        clsXDB.Initialize(mclsPolConfig.GetNodeDef)
+        For Each elPolicy As Xml.XmlElement In clsXml.SelectNodes("//*[PolicyInfo or CommlPolicyInfo]")
+            Dim clsXSET As TalleVo.CXSet = mclsPolicy.CreateNewXSet(sLOB, Nothing)
+            oCoverter.XmlToXSet(elPolicy, clsXSET)
+            cXSets.Add(PhxPolenv.CPolicyUtility.PackBytesInRecordset(clsXDB.XSetToBytes(clsXSET)))
+        Next
+        If cXSets.Count = 0 Then Throw New Exception("The XML holds no policy.")
         Return cXSets
     End Function
 

@@ -630,4 +630,19 @@ Public Class PolicyTests
             "@E", w.EmployeeID)("N")))
     End Sub
 
+    <Fact>
+    Public Sub AcordXMLOfTwoPoliciesIsConvertedToAnXSetOfEach()
+        Dim w As CWorld = NewWorld(1780)
+        Dim sXML As String = "<ACORD><InsuranceSvcRq>" & _
+            "<PersAutoPolicyQuoteInqRq><PolicyInfo><PolicyNo>PA-1780</PolicyNo></PolicyInfo></PersAutoPolicyQuoteInqRq>" & _
+            "<PersAutoPolicyQuoteInqRq><PolicyInfo><PolicyNo>PA-1781</PolicyNo></PolicyInfo></PersAutoPolicyQuoteInqRq></InsuranceSvcRq></ACORD>"
+
+        Dim clsXSets As List(Of ADODB.Recordset) = Recordsets(Result(w.ClientIDOfSession, 12, "AUTOP", sXML))
+
+        Dim clsXDB As CXDB = XDB(w.ClientIDOfSession)
+        Assert.Equal({"PA-1780", "PA-1781"}, clsXSets.Select(Function(rs) CStr(clsXDB.BytesToXSet(Unpack(rs)).Node("PolicyInfo", "").Fields("PolicyNo").Value)).ToArray())
+        Dim ex As Exception = Assert.ThrowsAny(Of Exception)(Sub() Result(w.ClientIDOfSession, 12, "AUTOP", "<ACORD><Note>PA-1782</Note></ACORD>"))
+        Assert.Contains("The XML holds no policy.", ex.Message)
+    End Sub
+
 End Class
