@@ -41,6 +41,16 @@ namespace SqlServer
             throw new TSqlError(155, "'" + S(p) + "' is not a recognized datepart option.");
         }
 
+        // An identity column is SQLite's INTEGER PRIMARY KEY: one declared smallint, tinyint or bigint names its type
+        // as its collation (never used: its values are integers), for the type of its results (Interp.Materialize).
+        [SqliteFunction(Name = "smallint", FuncType = FunctionType.Collation)]
+        [SqliteFunction(Name = "tinyint", FuncType = FunctionType.Collation)]
+        [SqliteFunction(Name = "bigint", FuncType = FunctionType.Collation)]
+        public class IdentityType : SqliteFunction
+        {
+            public override int Compare(string a, string b) { return string.CompareOrdinal(a, b); }
+        }
+
         [SqliteFunction(Name = "tsql_dateadd", Arguments = 3, FuncType = FunctionType.Scalar)]
         public class DateAdd : SqliteFunction
         {

@@ -470,6 +470,8 @@ namespace SqlServer
         }
 
         static readonly HashSet<string> TextTypes = new HashSet<string>(StringComparer.OrdinalIgnoreCase) { "char", "varchar", "nchar", "nvarchar", "text", "ntext", "sysname", "uniqueidentifier", "xml" };
+        /// <summary>An identity column of these types keeps its type as its collation (Functions.IdentityType).</summary>
+        static readonly HashSet<string> IdentityTypes = new HashSet<string>(StringComparer.OrdinalIgnoreCase) { "smallint", "tinyint", "bigint" };
 
         public void CreateTable(List<Tok> t, bool forceTemp)
         {
@@ -558,7 +560,7 @@ namespace SqlServer
                     if (x.Is("CHECK") || x.Is("FOREIGN")) { k++; while (k < def.Count && !def[k].IsOp("(")) k++; int dd = 0; do { if (def[k].IsOp("(")) dd++; if (def[k].IsOp(")")) dd--; k++; } while (dd > 0 && k < def.Count); continue; }
                     k++;
                 }
-                if (isIdentity) { identity = col; sb.Append("INTEGER PRIMARY KEY AUTOINCREMENT"); }
+                if (isIdentity) { identity = col; sb.Append("INTEGER PRIMARY KEY AUTOINCREMENT" + (IdentityTypes.Contains(baseType) ? " COLLATE " + baseType : "")); }
                 else
                 {
                     sb.Append(type.Length > 0 ? type : "sql_variant");

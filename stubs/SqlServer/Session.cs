@@ -17,6 +17,7 @@ namespace SqlServer
         string loginCatalog = "master";
         bool rpcMode;
         long tranId;
+        bool idle;
 
         public Session(Server server, TcpClient client, int spid) : base(server)
         {
@@ -45,13 +46,14 @@ namespace SqlServer
                     if ((io.LastStatus & 0x18) != 0 && (type == 1 || type == 3 || type == 14)) ResetConnection((io.LastStatus & 0x08) != 0);
                     // SQLite lets one connection write at a time, where SQL Server locks rows: a request made
                     // while another session's transaction in the catalog waits for its client runs inside that
-                    // transaction (as a savepoint of it when it begins one), instead of waiting on its lock.
+                    // transaction (as a savepoint of it when it begins one), instead of waiting on its lock. One that
+                    // has run no request yet holds no lock, as on SQL Server, and lets nobody in.
                     Session host = null;
                     if ((type == 1 || type == 3) && TranCount == 0)
                         foreach (var s in Server.Sessions())
                             if (s != this && s.TranCount > 0 && string.Equals(s.Catalog, Catalog, StringComparison.OrdinalIgnoreCase) && Monitor.TryEnter(s))
                             {
-                                if (s.TranCount > 0) { host = s; break; }
+                                if (s.TranCount > 0 && !s.idle) { host = s; break; }
                                 Monitor.Exit(s);
                             }
                     var own = Db;
@@ -202,6 +204,7 @@ namespace SqlServer
             try
             {
                 var fr = new Frame { NoCount = SessionNoCount };
+                Begun();
                 RunBatch(sql, fr);
                 SessionNoCount = fr.NoCount;
                 w.Done(0xFD, 0, 0, 0);
@@ -241,6 +244,7 @@ namespace SqlServer
             rpcMode = true;
             try
             {
+                Begun();
                 while (!r.Eof)
                 {
                     int nameLen = r.U16();
@@ -299,6 +303,13 @@ namespace SqlServer
             return s;
         }
 
+        /// <summary>Takes SQLite's write lock for the transaction the client began, at its first request in it.</summary>
+        void Begun()
+        {
+            if (idle && TranCount > 0) { Exec0("COMMIT"); Exec0("BEGIN IMMEDIATE"); }
+            idle = false;
+        }
+
         void TransactionManager(byte[] d)
         {
             var r = new TdsReader(d);
@@ -310,10 +321,10 @@ namespace SqlServer
                 byte[] desc = BitConverter.GetBytes(tranId);
                 switch (req)
                 {
-                    case 5: // begin
+                    case 5: // begin: SQLite's write lock waits for the session's next request (Begun)
                         {
                             if (!r.Eof) { r.U8(); if (!r.Eof) TranName(r); }
-                            Tran("BEGIN", null);
+                            if (TranCount == 0) { Exec0("BEGIN"); TranCount = 1; idle = true; } else Tran("BEGIN", null);
                             tranId++;
                             w.EnvChangeBytes(8, BitConverter.GetBytes(tranId), new byte[0]);
                             break;

@@ -541,4 +541,33 @@ Public Class NotesTests
 
 #End Region
 
+#Region " A note saved without an owner "
+
+    <Fact>
+    Public Sub NoteSavedWithoutAnOwnerLeavesAnotherSessionSavingNotes()
+        Dim iEmployee As Short = NewEmployee("Olga Ownerless")
+        ' CNotes.SaveNote begins its transaction before it looks at the owners, and ends none when there are none.
+        mclsServer.Send(mclsServer.AddSession(1390, iEmployee, "NOTES90"), False, ServerFixture.Method(NOTES, 3, HeadingBag("", "")))
+
+        Dim sOwner As String = CStr(NewProfile(1, "Owner After Ownerless"))
+        Dim colNote As Collection = ServerFixture.Bag(CallOK(mclsServer.AddSession(1391, iEmployee, "NOTES91"), NOTES, 3, _
+            HeadingBag(sOwner, CStr(NoteTypeID("Client"))))).GetRSCollection()
+        Assert.Equal("Saved after an ownerless one", ServerFixture.Rows(colNote(1))(0)("SubTitle"))
+    End Sub
+
+    ''' <summary>A note save of a heading alone (no employees, steps, history or appointment) for the owners.</summary>
+    Private Shared Function HeadingBag(ByVal sOwners As String, ByVal sRefTypes As String) As CRPCBag
+        Dim clsBag As CRPCBag = LongsBag(1, 0)
+        clsBag.AddRecordSet(Recordset({"NoteTitleID", "RefSubType", "SubTitle", "AllowClearOnDownload"}, {0, "GEN", "Saved after an ownerless one", 0}))
+        For i As Integer = 1 To 4
+            clsBag.AddByteArray(New Byte() {})
+        Next
+        clsBag.AddString(sOwners)
+        clsBag.AddString(sOwners)
+        clsBag.AddString(sRefTypes)
+        Return clsBag
+    End Function
+
+#End Region
+
 End Class

@@ -71,6 +71,13 @@ Public Class ServerTests
     End Sub
 
     <Fact>
+    Public Sub LoginProcedureAnswersTheEmployeeIDAsTheSmallintThatValidationReads()
+        ' CPHXValidation reads it with GetInt16: Employee.EmployeeID is a smallint identity.
+        mclsServer.Execute("Agency", "INSERT INTO Employee (UserName, Password) VALUES ('srv-login', 'hash')")
+        Assert.IsType(Of Short)(mclsServer.Row("Agency", "exec sSYS_Login 'srv-login'")("EmployeeID"))
+    End Sub
+
+    <Fact>
     Public Sub RegistrationAndRoamingSlotsNeedTheInstallPassword()
         Assert.Matches("^\d+:\w{7}-\w{7}-\w{7}\|Agency\|" & Text.RegularExpressions.Regex.Escape(mclsServer.DBServer) & "$", _
             Register(ServerFixture.INSTALL_PASSWORD))
