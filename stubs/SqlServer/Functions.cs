@@ -42,7 +42,7 @@ namespace SqlServer
         }
 
         // An identity column is SQLite's INTEGER PRIMARY KEY: one declared smallint, tinyint or bigint names its type
-        // as its collation (never used: its values are integers), for the type of its results (Interp.Materialize).
+        // as its collation (which its integer values never call), for the type of its results (Interp.Materialize).
         [SqliteFunction(Name = "smallint", FuncType = FunctionType.Collation)]
         [SqliteFunction(Name = "tinyint", FuncType = FunctionType.Collation)]
         [SqliteFunction(Name = "bigint", FuncType = FunctionType.Collation)]

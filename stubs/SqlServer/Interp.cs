@@ -519,7 +519,7 @@ namespace SqlServer
             var rows = new List<object[]>();
             string[] decl = new string[n];
             for (int i = 0; i < n; i++) { try { decl[i] = r.GetDataTypeName(i); } catch { decl[i] = null; } }
-            if (decl.Contains("INTEGER"))
+            if (decl.Contains("INTEGER")) // an identity column: its declared type, when not int, is its collation
             {
                 var origin = r.GetSchemaTable();
                 for (int i = 0; i < n; i++) if (decl[i] == "INTEGER" && IdentityTypes.Contains(origin.Rows[i]["CollationType"] as string ?? "")) decl[i] = (string)origin.Rows[i]["CollationType"];
