@@ -229,6 +229,7 @@ Public Class AdminTests
         Dim clsUser As Dictionary(Of String, Object) = Rows(38, 2, "user1510").Single()
         Assert.Equal({"Ann Lee", "Entity 1510", "Main branch"}, {CStr(clsUser("FullName")), CStr(clsUser("EntityName")), CStr(clsUser("BranchName"))})
         Assert.Equal("Main branch", CStr(Rows(38, 1, iEntityID, "Branches").Single()("Description")))
+        Assert.Equal("Vermont", CStr(Rows(38, 1, iEntityID, "States").Single(Function(r) CStr(r("StateCode")) = "VT")("StateName")))
     End Sub
 
     <Fact>
@@ -259,7 +260,6 @@ Public Class AdminTests
 
     <Fact>
     Public Sub CachedItemsAreDefinedServedAndStamped()
-        mclsServer.Execute("Agency", "INSERT INTO State (StateCode, StateName) VALUES ('QZ', 'State 1512')")
         mclsServer.Execute("Agency", "INSERT INTO SYSCacheDBItem (DBName, ItemName, DataType, Source, LastUpdateTS) VALUES " & _
             "('C1512', 'States', 3, 'EXEC sSYS_LookupTables @EntityID, ''States''', '2001-01-01'), " & _
             "('C1512', 'Me', 3, 'EXEC sADM_LastAccessed_GET @EmployeeID', '2001-01-01')")
@@ -267,7 +267,7 @@ Public Class AdminTests
 
         Assert.Equal({"Me", "States"}, Rows(10, 4, "C1512").Select(Function(r) CStr(r("ItemName"))).ToArray())
         Assert.Contains(Rows(10, 3), Function(r) CStr(r("DBName")) = "C1512" AndAlso CStr(r("ItemName")) = "States")
-        Assert.Equal("State 1512", CStr(Rows(10, 1, 1512, 1, "C1512:States", "Agency").Single(Function(r) CStr(r("StateCode")) = "QZ")("StateName")))
+        Assert.Equal("Vermont", CStr(Rows(10, 1, 1512, 1, "C1512:States", "Agency").Single(Function(r) CStr(r("StateCode")) = "VT")("StateName")))
         Assert.Equal("C7", CStr(Rows(10, 1, 1, 1512, "C1512:Me", "AGENCY").Single()("ClientAccessed")))
 
         Assert.Equal(1, CInt(Result(10, 2, "C1512:Me")))

@@ -422,13 +422,12 @@ Public Class PolicyTests
     Public Sub CodeListsOfALineAreReadFromTheCodeArchiveAndStateCodesFromTheStates()
         Dim w As CWorld = NewWorld(1715)
         mclsServer.Execute("Agency", "INSERT INTO POLCodeList (LOBCd, SISCdName, SISAliasCdName, CodeType, TFileId) VALUES ('AUTOP', 'ST1715', 'Status1715', 'G', 1)")
-        mclsServer.Execute("Agency", "INSERT INTO State (StateCode, StateName) VALUES ('Z5', 'Zone 1715')")
 
         Dim clsCodes As List(Of ADODB.Recordset) = Recordsets(Result(w.ClientIDOfSession, 7, "AUTOP", "", "", "", "", "Status1715"))
 
         Assert.Equal("Status1715", clsCodes(0).Fields("RecordsetName").Value)
         Assert.Equal({"N", "R"}, ServerFixture.Rows(clsCodes(1)).Select(Function(r) CStr(r("Code"))).ToArray())
-        Assert.Contains(ServerFixture.Rows(Recordsets(Result(w.ClientIDOfSession, 19))(0)), Function(r) CStr(r("StateName")) = "Zone 1715")
+        Assert.Contains(ServerFixture.Rows(Recordsets(Result(w.ClientIDOfSession, 19))(0)), Function(r) CStr(r("StateName")) = "Maine")
     End Sub
 
     <Fact>
