@@ -185,7 +185,8 @@ Module Program
 
     ''' <summary>
     ''' Makes the environment key pair and the credential files of the system database and of each
-    ''' agency database in RegServers when they are absent.
+    ''' agency database in RegServers when they are absent, and the data folder of each agency's home
+    ''' path (where CPrintAcord composes the forms it prints).
     ''' </summary>
     Private Sub PrepareCredentials(ByVal sDBServer As String)
         Dim sMessage As String = ""
@@ -199,6 +200,8 @@ Module Program
         Using clsReader As IDataReader = clsSysDatabase.ExecuteReader("SELECT ISNULL(Server, 'localhost') AS Server, DBName FROM RegServers")
             While clsReader.Read()
                 PrepareCredential(clsReader.GetString(0), clsReader.GetString(1))
+                Dim clsAgencyDatabase As CDatabase = CDBSecure.GetSecuredDatabase(clsReader.GetString(0), clsReader.GetString(1))
+                Directory.CreateDirectory(Path.Combine(CStr(clsAgencyDatabase.ExecuteScalar("SELECT DefaultHomePath FROM Enterprise")), "data"))
             End While
         End Using
     End Sub

@@ -95,7 +95,12 @@ BEGIN
         INSERT INTO Employee (UserName, ProfileID, EntityID, BranchID, DepartmentID, DivisionID)
         VALUES (dbo.fADM_Field(@sData, 3), @ProfileID, @EntityID, CAST(dbo.fADM_Field(@sData, 7) AS int),
             CAST(dbo.fADM_Field(@sData, 8) AS int), CAST(dbo.fADM_Field(@sData, 9) AS int))
-        SELECT CAST(SCOPE_IDENTITY() AS int)
+        SET @EmployeeID = SCOPE_IDENTITY()
+        -- Its access list in the entity, keyed as CPermission.GetACLs' callers ask for it (BranchID = the
+        -- entity): 80 slots, none granted, in the encoded form that CEncryption decodes.
+        INSERT INTO SecEmployeeBranch (EmployeeID, BranchID, ACList)
+        VALUES (@EmployeeID, @EntityID, '00' + REPLICATE('40', 40) + '00' + REPLICATE('40', 40) + '05')
+        SELECT @EmployeeID
         RETURN
     END
     UPDATE Employee SET UserName = dbo.fADM_Field(@sData, 3), BranchID = CAST(dbo.fADM_Field(@sData, 7) AS int),

@@ -33,6 +33,10 @@ INSERT INTO PolConfig (ProcessName, LOBCd, AssociatedFileName) VALUES ('AL3Struc
 INSERT INTO PolConfig (ProcessName, LOBCd, AssociatedFileName) VALUES ('AL3Conv', 'AUTOP', 'AUTOP.MAP')
 INSERT INTO PolConfig (ProcessName, LOBCd, AssociatedFileName) VALUES ('AL3Hier', 'AUTOP', 'AUTOP.HIR')
 INSERT INTO PolConfig (ProcessName, LOBCd, AssociatedFileName) VALUES ('XSETSplit', 'AUTOP', 'AUTOP.SPL')
+-- What CPrintAcord prints for the line in every state ('XX'): its form and its ID card (IDCD), each the
+-- printing archive's one template (Global\Config\SISPRINT.SDB), a primary form of FormType 1.
+INSERT INTO PolConfig (ProcessName, LOBCd, StateCd, AssociatedFileName, FormName, FormType, RowType) VALUES
+    ('ACORDPRINT', 'AUTOP', 'XX', 'IDCARD.PDF', 'IDCARD', 1, 'P'), ('ACORDPRINT', 'IDCD', 'XX', 'IDCARD.PDF', 'IDCARD', 1, 'P')
 -- The AL3 layouts of what a download holds besides policies (009 CCommissionImportLogic and
 -- CCompanyMessageImportLogic): direct bill commission statements, and company messages (no line).
 INSERT INTO PolConfig (ProcessName, LOBCd, AssociatedFileName) VALUES ('AL3DBillStruct', '', 'DBILL.AL3')

@@ -299,9 +299,6 @@ Public Class ImportTests
     Public Sub IDCardPrintedForAPolicyIsTheComposedFileOfItsForms()
         Dim w As CWorld = NewWorld()
         Dim iPolicyID As Integer = ImportedPolicy(w, w.Name & "-P")
-        mclsServer.Execute("Agency", "INSERT INTO PolConfig (ProcessName, LOBCd, StateCd, AssociatedFileName, FormName, FormType, RowType) " & _
-            "SELECT 'ACORDPRINT', 'IDCD', 'VT', 'IDCARD.PDF', 'IDCARD', 1, 'P' WHERE NOT EXISTS (SELECT 1 FROM PolConfig WHERE ProcessName = 'ACORDPRINT' AND LOBCd = 'IDCD')")
-        Directory.CreateDirectory(Path.Combine(mclsServer.AgencyFolder, "data"))
         Dim iClientID As Integer = Session(w)
         Dim clsRead As CPhxParam = Result(iClientID, 12, 31, iPolicyID, False)
 

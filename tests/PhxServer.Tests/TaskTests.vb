@@ -412,25 +412,21 @@ Public Class TaskTests
                 x.ControllingState = "ME"
                 x.Field(x.AddNew("Insured")("XSETID").Value.ToString(), "InsTCd").Value = "I"
             End Sub)
-        ' The line's application form in the state (the printing archive's one template).
-        mclsServer.Execute("Agency", "INSERT INTO PolConfig (ProcessName, LOBCd, StateCd, AssociatedFileName, FormName, FormType, RowType) " & _
-            "VALUES ('ACORDPRINT', 'AUTOP', 'ME', 'IDCARD.PDF', 'ACORD90', 1, 'P')")
-        Directory.CreateDirectory(Path.Combine(mclsServer.AgencyFolder, "data"))
-        ' The clerk's permissions in the entity (none granted), which the print reads for the producers' data.
-        mclsServer.Execute("Agency", "INSERT INTO SecEmployeeBranch (EmployeeID, BranchID, ACList, RoleList) VALUES (@E, @B, @ACList, 0)", _
-            "@E", w.EmployeeID, "@B", w.EntityID, "@ACList", LibraryTests.EncodedACList(New String("@"c, 80)))
-        Dim clsRead As List(Of ADODB.Recordset) = Recordsets(CallOK(w.SessionClientID, 12, 31, iPolicyID, False))
+        ' A clerk of the entity made by the admin save (with its access list), who prints the line's shipped form.
+        CallOK(w.SessionClientID, 20, 3, w.EntityID, "Employee", "A~0~TSK2254~Pat~Print~~0~0~0", "")
+        Dim iClientID As Integer = mclsServer.AddSession(2254, CShort(mclsServer.Scalar("SELECT EmployeeID FROM Employee WHERE UserName = 'TSK2254'")), "TSK2254")
+        Dim clsRead As List(Of ADODB.Recordset) = Recordsets(CallOK(iClientID, 12, 31, iPolicyID, False))
 
-        Dim sRequestID As String = CStr(CallOK(w.SessionClientID, 12, 16, Unpack(clsRead(0)), clsRead(1)).DeSerializeParamData())
+        Dim sRequestID As String = CStr(CallOK(iClientID, 12, 16, Unpack(clsRead(0)), clsRead(1)).DeSerializeParamData())
 
-        Dim sFile As String = Path.Combine(mclsServer.AgencyFolder, "data", Results(w.SessionClientID, sRequestID).GetString())
+        Dim sFile As String = Path.Combine(mclsServer.AgencyFolder, "data", Results(iClientID, sRequestID).GetString())
         Dim sComposed As String = File.ReadAllText(sFile)
         Assert.StartsWith("XEPDF1", sComposed)
-        Assert.Contains("Form: ACORD90" & vbCrLf & "LOB: AUTOP" & vbCrLf & "State: ME", sComposed)
+        Assert.Contains("Form: IDCARD" & vbCrLf & "LOB: AUTOP" & vbCrLf & "State: ME", sComposed)
         Assert.Contains("PolicyNo: PA-2250", sComposed)
         Dim saManifest() As String = File.ReadAllLines(Path.ChangeExtension(sFile, ".manifest"))
         Assert.Equal("LOB|AUTOP", saManifest(0))
-        Assert.EndsWith("|ACORD90", saManifest(1))
+        Assert.EndsWith("|IDCARD", saManifest(1))
     End Sub
 
     <Fact>
