@@ -933,6 +933,21 @@ CREATE TABLE RptPrintSetting (
 )
 GO
 
+-- The operators of a filter, and the one report a fresh agency has: the list of the entity's clients
+-- (vMKT_Client), filtered on their name and address.
+INSERT INTO RptOperatorList (Operator, Description) VALUES ('=', 'Equal to'), ('<>', 'Not equal to'), ('<', 'Less than'),
+    ('<=', 'Less than or equal to'), ('>', 'Greater than'), ('>=', 'Greater than or equal to'), ('LIKE', 'Like'),
+    ('BETWEEN', 'Between'), ('IN', 'In list')
+DECLARE @ReportID int
+INSERT INTO RptCategory (Description, SortOrder) VALUES ('Clients', 1)
+INSERT INTO RptReportList (RptCategoryID, ReportName, RPXName, DefaultSelectStatement, DefaultOrderByClause)
+VALUES (SCOPE_IDENTITY(), 'Client list', 'ClientList', 'SELECT * FROM (SELECT ProfileID, Name, Addr1, City, State, ZipCode, Phone, ' +
+    'Email FROM vMKT_Client WHERE EntityID = @EntityID) C', 'ORDER BY Name')
+SET @ReportID = SCOPE_IDENTITY()
+INSERT INTO RptReportFilter (RptReportListID, FieldName, Caption, DataType) VALUES (@ReportID, 'Name', 'Name', 'String'),
+    (@ReportID, 'City', 'City', 'String'), (@ReportID, 'State', 'State', 'String'), (@ReportID, 'ZipCode', 'Zip code', 'String')
+GO
+
 -- What the agency's mailings name as their sender, per entity and mailing type.
 CREATE TABLE SYSMailingInfo (
     SYSMailingInfoID int IDENTITY(1,1) NOT NULL PRIMARY KEY,

@@ -154,41 +154,38 @@ Public Class MarketingTests
 #Region " Reports "
 
     <Fact>
-    Public Sub ReportRunOverTwoClientsReturnsBothRows()
+    Public Sub ShippedClientListIsListedAndRunOverTheEntitysClients()
         Dim iClient As Integer = mclsServer.AddSession(1410, 50, "RPT1")
         AddClient(1410, "Zeta", "Salem", Nothing)
         AddClient(1410, "Eta", "Salem", Nothing)
-        Dim iReportID As Integer = AddReport("Clients 1410", "SELECT Name, @EntityID AS ReportEntityID, EntityID FROM Profile")
+        AddClient(1411, "Iota", "Salem", Nothing)
+        Dim iCategoryID As Integer = CInt(Rows(Send(iClient, 37, 13, 1410)).Single(Function(r) CStr(r("Description")) = "Clients")("RptCategoryID"))
+        Dim iReportID As Integer = CInt(Rows(Send(iClient, 37, 14, 1410, iCategoryID)).First()("RptReportListID"))
 
-        Dim clsReports As Collection = Bag(Send(iClient, 37, 22, 1410, iReportID, "EntityID = 1410", "", "", "", Nothing, Nothing, _
+        Dim clsReports As Collection = Bag(Send(iClient, 37, 22, 1410, iReportID, "City = 'Salem'", "", "", "", Nothing, Nothing, _
             Nothing, Nothing, Nothing, 0, 0, Nothing, Nothing, 0S, 0, 0, 0, False, "", "", "", "", 0, 0, 0, 0, "")).GetRSCollection()
 
-        Dim clsRows = ServerFixture.Rows(CType(clsReports(1), ADODB.Recordset))
-        Assert.Equal({"Eta", "Zeta"}, clsRows.Select(Function(r) CStr(r("Name"))))
-        Assert.All(clsRows, Sub(r) Assert.Equal(1410, CInt(r("ReportEntityID"))))
+        Assert.Equal({"Eta", "Zeta"}, ServerFixture.Rows(CType(clsReports(1), ADODB.Recordset)).Select(Function(r) CStr(r("Name"))))
     End Sub
 
     <Fact>
     Public Sub CriteriaSavedUnderANameMakeASavedReportOfTheCategory()
         Dim iClient As Integer = mclsServer.AddSession(1411, 51, "RPT2")
-        Dim iReportID As Integer = AddReport("Policies 1411", "SELECT PolicyNo FROM Policy")
-        Dim iCategoryID As Integer = CInt(mclsServer.Row("Agency", "SELECT RptCategoryID FROM RptReportList WHERE RptReportListID = @ID", _
-            "@ID", iReportID)("RptCategoryID"))
-        mclsServer.Execute("Agency", "INSERT INTO RptReportFilter (RptReportListID, FieldName, Caption) VALUES (@ID, 'PolicyNo', 'Policy number')", _
-            "@ID", iReportID)
-        Dim iFilterID As Integer = CInt(Rows(Send(iClient, 37, 3, 1411, iReportID)).Single()("RptReportFilterID"))
+        Dim clsReport = mclsServer.Row("Agency", "SELECT RptReportListID, RptCategoryID FROM RptReportList WHERE ReportName = 'Client list'")
+        Dim iReportID As Integer = CInt(clsReport("RptReportListID")), iCategoryID As Integer = CInt(clsReport("RptCategoryID"))
+        Dim iFilterID As Integer = CInt(Rows(Send(iClient, 37, 3, 1411, iReportID)).Single(Function(r) CStr(r("FieldName")) = "City")("RptReportFilterID"))
+        Dim iEqualID As Integer = CInt(mclsServer.Scalar("SELECT RptOperatorListID FROM RptOperatorList WHERE Operator = '='"))
 
-        Dim iSavedID As Integer = CInt(Rows(Send(iClient, 37, 5, 1411, iReportID, "PolicyNo = 'P1'", "My policies", "", 0S, iFilterID, 0, _
-            "P1", "", "", "", "")).Single()("RptReportListID"))
-        Assert.Equal({"Policies 1411", "My policies"}, _
-            Rows(Send(iClient, 37, 14, 1411, iCategoryID)).Select(Function(r) CStr(r("ReportName"))).OrderByDescending(Function(s) s))
+        Dim iSavedID As Integer = CInt(Rows(Send(iClient, 37, 5, 1411, iReportID, "City = 'Salem'", "Salem clients", "", 0S, iFilterID, iEqualID, _
+            "Salem", "", "", "", "")).Single()("RptReportListID"))
+        Assert.Equal({"Client list", "Salem clients"}, Rows(Send(iClient, 37, 14, 1411, iCategoryID)).Select(Function(r) CStr(r("ReportName"))))
         Dim clsCriteria = Rows(Send(iClient, 37, 4, 1411, iSavedID)).Single()
-        Assert.Equal({"PolicyNo", "P1", "PolicyNo = 'P1'"}, {clsCriteria("FieldName"), clsCriteria("Value1"), clsCriteria("ReportCriteria")})
+        Assert.Equal({"City", "=", "Salem", "City = 'Salem'"}, {clsCriteria("FieldName"), clsCriteria("Operator"), clsCriteria("Value1"), clsCriteria("ReportCriteria")})
         ' A saved report is filtered on its parent's fields.
-        Assert.Equal(iFilterID, CInt(Rows(Send(iClient, 37, 3, 1411, iSavedID)).Single()("RptReportFilterID")))
+        Assert.Contains(Rows(Send(iClient, 37, 3, 1411, iSavedID)), Function(r) CInt(r("RptReportFilterID")) = iFilterID)
 
         Assert.True(Bag(Send(iClient, 37, 6, 1411, iSavedID)).GetBoolean())
-        Assert.Equal({"Policies 1411"}, Rows(Send(iClient, 37, 14, 1411, iCategoryID)).Select(Function(r) CStr(r("ReportName"))))
+        Assert.Equal({"Client list"}, Rows(Send(iClient, 37, 14, 1411, iCategoryID)).Select(Function(r) CStr(r("ReportName"))))
     End Sub
 
     <Fact>
