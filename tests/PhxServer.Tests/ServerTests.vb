@@ -90,14 +90,14 @@ Public Class ServerTests
 
     <Fact>
     Public Sub RequestIsLoggedWithItsStatisticsAndActivity()
-        Dim iClientID As Integer = mclsServer.AddSession(13, 21, "LOGGED")
+        Dim iClientID As Integer = mclsServer.AddSession(13, 9013, "LOGGED")
 
         Dim clsReply As ServerFixture.CReply = mclsServer.Send(iClientID, False, ServerFixture.Method(34, 7))
         Assert.Equal(100, clsReply.MessageType)
 
         Dim clsRequest As Dictionary(Of String, Object) = mclsServer.Row("PHXSYS", _
             "SELECT * FROM SYS_NetworkRequest WHERE StationName = @StationName", "@StationName", "LOGGED")
-        Assert.Equal({1, 21, 34, 7, clsReply.RequestSize}, _
+        Assert.Equal({1, 9013, 34, 7, clsReply.RequestSize}, _
             {CInt(clsRequest("AgencyID")), CInt(clsRequest("EmployeeID")), CInt(clsRequest("ObjectType")), _
              CInt(clsRequest("MethodType")), CInt(clsRequest("RequestSize"))})
         Assert.Equal("127.0.0.1", clsRequest("IPAddress"))
@@ -105,12 +105,12 @@ Public Class ServerTests
 
         Dim clsStatistics As Dictionary(Of String, Object) = mclsServer.Row("PHXSYS", _
             "SELECT * FROM SYS_NetworkStatistics WHERE SYSNetworkRequestID = @ID", "@ID", clsRequest("SYSNetworkRequestID"))
-        Assert.Equal({100, 21, clsReply.RequestSize}, _
+        Assert.Equal({100, 9013, clsReply.RequestSize}, _
             {CInt(clsStatistics("Status")), CInt(clsStatistics("EmployeeID")), CInt(clsStatistics("RequestSize"))})
         Assert.Equal("LOGGED", clsStatistics("StationName"))
 
         Dim clsActivity As Dictionary(Of String, Object) = mclsServer.Row("Agency", _
-            "SELECT * FROM zSYS_Activity WHERE EmployeeID = @EmployeeID", "@EmployeeID", 21)
+            "SELECT * FROM zSYS_Activity WHERE EmployeeID = @EmployeeID", "@EmployeeID", 9013)
         Assert.Equal({1, 100, 34, 7}, {CInt(clsActivity("AgencyID")), CInt(clsActivity("Status")), _
             CInt(clsActivity("ObjectType")), CInt(clsActivity("MethodType"))})
     End Sub
