@@ -1208,7 +1208,7 @@ Public Class AccountingTests
         clsAcct.Bag(77, 0, "Rent 1112", #12/31/2024#, Grid({iRent, 1000, "", "", "", "Rent"}, {iBank, -1000, "", "", "", "Paid"}))
         clsAcct.Bag(77, 0, "Old 1112", #1/31/2024#, Grid({iRent, 5, "", "", "", "Old"}, {iBank, -5, "", "", "", "Old"}))
         Dim iRentEntry As Integer = CInt(clsAcct.Value("SELECT ActAEListID FROM ActAEList WHERE Description = 'Rent 1112'"))
-        clsAcct.Execute("INSERT INTO RptReportList (ReportName, MonthEndInd) VALUES ('Month end 1112', 1)")
+        clsAcct.Execute("UPDATE RptReportList SET MonthEndInd = 1 WHERE ReportName = 'Client list'")
         clsAcct.Bag(73, Grid({"", 2024, 3, "2024-03-01", "2024-03-31", 0}))
 
         Assert.Equal({"Rent 1112:1000:False"}, clsAcct.Rows(137, #3/31/2024#).Select(Function(r) r("Description") & ":" & Amt(r("Amount")) & ":" & CBool(r("PostedInd"))))
@@ -1219,10 +1219,10 @@ Public Class AccountingTests
         Assert.Contains("Failed to Post Month End Journal Entries", clsAcct.Fails(119, #3/31/2024#, Grid({iRentEntry})))
         Assert.Equal("-1000", Amt(clsAcct.Rows(125, iBank, "JE", #3/1/2024#, #3/31/2024#).Single()("Amount")))
 
-        Dim clsReport = clsAcct.Rows(155).Single(Function(r) CStr(r("ReportName")) = "Month end 1112")
+        Dim clsReport = clsAcct.Rows(155).Single(Function(r) CStr(r("ReportName")) = "Client list")
         Assert.False(CBool(clsReport("PrintedInd")))
         clsAcct.Bag(164)
-        Assert.True(CBool(clsAcct.Rows(155).Single(Function(r) CStr(r("ReportName")) = "Month end 1112")("PrintedInd")))
+        Assert.True(CBool(clsAcct.Rows(155).Single(Function(r) CStr(r("ReportName")) = "Client list")("PrintedInd")))
     End Sub
 
     <Fact>
