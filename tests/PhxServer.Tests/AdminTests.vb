@@ -603,9 +603,8 @@ Public Class AdminTests
     <Fact>
     Public Sub IvansMailboxFilesAreReceivedAndSortedIntoCompanyFolders()
         Dim sHome As String = AgencyHome()
-        Dim sTM As String = Path.Combine(mclsServer.Root, "tm1552")
-        Directory.CreateDirectory(Path.Combine(sTM, "Data", "Config"))
-        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Transman.exe"), Path.Combine(sTM, "Transman.exE"))
+        ' The Transfer Manager where the build puts it: the server's folder.
+        Dim sTM As String = AppDomain.CurrentDomain.BaseDirectory
         Dim sInbox As String = Path.Combine(sTM, "Data", "Mailbox", "ACC1552.U1552", "AIDOWN", "IV1552")
         Directory.CreateDirectory(sInbox)
         File.WriteAllText(Path.Combine(sInbox, "P1.txt"), "1MHG ivans")
