@@ -1515,6 +1515,11 @@ CREATE TABLE SYSCacheDBItem (
 )
 GO
 
+-- The summaries' HTML templates (CClient's client, snapshot and individual summaries), from the system database.
+INSERT INTO SYSCacheDBItem (DBName, ItemName, DataType, Source, Description, LastUpdateTS) VALUES ('SYSTEM', 'HTMLTemplate', 3,
+    'SELECT HTMLTemplateID, TemplateName, TemplateHTML, RepeatingInd, FieldMapping FROM PHXSYS..HTMLTemplate', 'HTML templates', GETDATE())
+GO
+
 CREATE PROCEDURE sSYS_CacheDBDefinition
 AS
     SELECT DBName, ItemName, DataType, Description, LastUpdateTS FROM SYSCacheDBItem ORDER BY DBName, ItemName

@@ -89,11 +89,12 @@ CREATE VIEW vCLN_Policy AS
 SELECT PO.PolicyID, PO.Client_ProfileID AS ProfileID, PO.EntityID, PO.BranchID, PO.PolicyNo, PO.POLState,
     PO.EffDt, PO.ExpDt, PO.Premium, L.LOBCd AS LOBCode, L.LOBDescription AS POLDescription,
     CN.NAICCode, CP.Name AS CompanyName, PO.Prod_EmployeeID, PR.FullName AS Producer,
-    PO.CSR_EmployeeID, CS.FullName AS CSR,
+    PO.CSR_EmployeeID, CS.FullName AS CSR, PO.Status, G.ImagePath AS CompanyLogo,
     CASE WHEN EXISTS (SELECT 1 FROM Comment C WHERE C.ItemID = PO.PolicyID AND C.ItemType = 'P') THEN 1 ELSE 0 END AS CommentLogo
 FROM Policy PO
 LEFT JOIN PolLOB L ON L.PolLOBID = PO.PolLOBID
 LEFT JOIN CompanyNAIC CN ON CN.CompanyNAICID = PO.CompanyNAICID
+LEFT JOIN CompanyGroup G ON G.CompanyGroupID = CN.CompanyGroupID
 LEFT JOIN Profile CP ON CP.ProfileID = CN.ProfileID
 LEFT JOIN vSYS_Employee PR ON PR.EmployeeID = PO.Prod_EmployeeID
 LEFT JOIN vSYS_Employee CS ON CS.EmployeeID = PO.CSR_EmployeeID
@@ -938,7 +939,7 @@ BEGIN
     FROM vCLN_Claim WHERE ProfileID = @ProfileID ORDER BY LossDt DESC
 
     SELECT PolicyID, PolicyNo, Premium, EffDt, ExpDt, LOBCode, POLDescription, NAICCode, CompanyName, Producer, CSR,
-        ProfileID, CommentLogo
+        ProfileID, CommentLogo, Status, CompanyLogo, '' AS Display
     FROM vCLN_Policy WHERE ProfileID = @ProfileID ORDER BY EffDt DESC
 
     SELECT RollodexID, ProfileID, Type, Value, Ext, Description FROM vCLN_Rollodex WHERE ProfileID = @ProfileID ORDER BY RollodexID
@@ -1121,7 +1122,7 @@ BEGIN
         'Note' AS EditorType
     FROM vCLN_Note WHERE OwnerID = @ProfileID AND (@StartDt IS NULL OR LastUpdated >= @StartDt) ORDER BY LastUpdated DESC
     SELECT PolicyID, PolicyNo, Premium, EffDt, ExpDt, LOBCode, POLDescription, NAICCode, CompanyName, Producer, CSR,
-        ProfileID, CommentLogo
+        ProfileID, CommentLogo, Status, CompanyLogo, '' AS Display
     FROM vCLN_Policy WHERE ProfileID = @ProfileID ORDER BY EffDt DESC
     SELECT PolClaimID, ClaimCode, Status, LossDt, PolicyID, PolicyNo, ProfileID, CommentLogo
     FROM vCLN_Claim WHERE ProfileID = @ProfileID AND (@StartDt IS NULL OR LossDt IS NULL OR LossDt >= @StartDt) ORDER BY LossDt DESC

@@ -528,3 +528,71 @@ CREATE TABLE HTMLPolicySummary (
     Multiroot bit NOT NULL DEFAULT 0
 )
 GO
+
+-- The templates: ^^Token^^ is filled from the data row's column at the token's place in FieldMapping
+-- (CHTMLTemplate), ^^_sectionheader^^ and ^^_indention^^ from the section; a repeating template repeats
+-- its <tbody> part once a row. The sections of 009 CHTMLGenerator (client summary, snapshot, individual):
+INSERT INTO HTMLTemplate (TemplateName, RepeatingInd, FieldMapping, TemplateHTML) VALUES
+('SectionHeaderOnly', 0, '', '<h3 class=^^_indention^^>^^_sectionheader^^</h3>'),
+('WhiteSpace', 0, '', '<p class=^^_indention^^>^^_sectionheader^^</p>'),
+('Contacts4A', 0, 'FullName,Addr1,Addr2,City,State,Zip,Phone,Fax,Web,Email,ProfileID,CommentLogo,ProfileType,PhoneExt,FaxExt,OwnerID',
+ '<table class=^^_indention^^><tr><th colspan=2>^^_sectionheader^^</th></tr><tr><td>Name</td><td>^^FullName^^</td></tr>' +
+ '<tr><td>Address</td><td>^^Addr1^^ ^^Addr2^^<br>^^City^^ ^^State^^ ^^Zip^^</td></tr><tr><td>Phone</td><td>^^Phone^^ ^^PhoneExt^^</td></tr>' +
+ '<tr><td>Fax</td><td>^^Fax^^ ^^FaxExt^^</td></tr><tr><td>Web</td><td>^^Web^^</td></tr><tr><td>E-mail</td><td>^^Email^^</td></tr></table>'),
+('RollodexList', 1, 'Type,Value,Ext,Description',
+ '<table class=^^_indention^^><tr><th colspan=4>^^_sectionheader^^</th></tr><tbody><tr><td>^^Type^^</td><td>^^Value^^</td><td>^^Ext^^</td><td>^^Description^^</td></tr></tbody></table>'),
+('AccountingAccountInfo', 0, 'Producer,CSR,AccountingContact,YTDAgencyBill,YTDDirectBill,YTDTotal,CurrBalance,FIAgencyBill,FIDirectBill,FITotal,ACBal30,ACBal60,ACBal90,TotalBalance,ACBal90+,Class0,Class30,Class60,Class90,Class90Plus,ClientType,ClientStatus,ClientSince,ClassTotal,Terms,FinanceCharges,Statements,BalCurrentLabel,Bal30Label,Bal60Label,Bal90Label,Bal90PlusLabel',
+ '<table class=^^_indention^^><tr><th colspan=2>^^_sectionheader^^</th></tr><tr><td>Producer</td><td>^^Producer^^</td></tr><tr><td>CSR</td><td>^^CSR^^</td></tr>' +
+ '<tr><td>Type</td><td>^^ClientType^^</td></tr><tr><td>Status</td><td>^^ClientStatus^^</td></tr><tr><td>Since</td><td>^^ClientSince^^</td></tr></table>'),
+('ClientBranchSettings2', 0, 'BranchName,DivisionName,DepartmentName',
+ '<table class=^^_indention^^><tr><th colspan=2>^^_sectionheader^^</th></tr><tr><td>Branch</td><td>^^BranchName^^</td></tr>' +
+ '<tr><td>Division</td><td>^^DivisionName^^</td></tr><tr><td>Department</td><td>^^DepartmentName^^</td></tr></table>'),
+('ClientCrossReference_null', 1, 'ProfileID', '<table class=^^_indention^^><tr><th>^^_sectionheader^^</th></tr><tbody><tr><td>^^ProfileID^^</td></tr></tbody></table>'),
+('ClientCrossReference2', 1, 'ProfileID,RelationID,ClientRefName,ClientRefAddr1,ClientRefAddr2,ClientRefCity,ClientRefState,ClientRefZIP,ClientRefPhone,ClientRefEMail,ReferenceCount',
+ '<table class=^^_indention^^><tr><th colspan=4>^^_sectionheader^^</th></tr><tbody><tr><td>^^ClientRefName^^</td>' +
+ '<td>^^ClientRefAddr1^^ ^^ClientRefAddr2^^ ^^ClientRefCity^^ ^^ClientRefState^^ ^^ClientRefZIP^^</td><td>^^ClientRefPhone^^</td><td>^^ClientRefEMail^^</td></tr></tbody></table>'),
+('NotesList', 1, 'Notes,ReminderDate,NoteID,NoteTitle,RefType,EditorType,LastUpdated,RefDisplayName,AssignedTo',
+ '<table class=^^_indention^^><tr><th colspan=5>^^_sectionheader^^</th></tr><tbody><tr><td>^^ReminderDate^^</td><td>^^NoteTitle^^</td>' +
+ '<td>^^RefDisplayName^^</td><td>^^AssignedTo^^</td><td>^^LastUpdated^^</td></tr></tbody></table>'),
+('NotesList2', 1, 'ReminderDate,NoteID,NoteTitle,RefType,EditorType,LastUpdated',
+ '<table class=^^_indention^^><tr><th colspan=3>^^_sectionheader^^</th></tr><tbody><tr><td>^^ReminderDate^^</td><td>^^NoteTitle^^</td><td>^^LastUpdated^^</td></tr></tbody></table>'),
+('NotesList3', 1, 'LastUpdated,NoteID,NoteTitle,RefType,EditorType',
+ '<table class=^^_indention^^><tr><th colspan=2>^^_sectionheader^^</th></tr><tbody><tr><td>^^LastUpdated^^</td><td>^^NoteTitle^^</td></tr></tbody></table>'),
+('Claims', 1, 'PolClaimID,ClaimCode,Status,LossDt,PolicyNo,ProfileID,ProfileID,CommentLogo',
+ '<table class=^^_indention^^><tr><th colspan=4>^^_sectionheader^^</th></tr><tbody><tr><td>^^ClaimCode^^</td><td>^^Status^^</td><td>^^LossDt^^</td><td>^^PolicyNo^^</td></tr></tbody></table>'),
+('Claims2', 1, 'PolClaimID,ClaimCode,Status,LossDt,PolicyNo,ProfileID,ProfileID,CommentLogo',
+ '<table class=^^_indention^^><tr><th colspan=4>^^_sectionheader^^</th></tr><tbody><tr><td>^^ClaimCode^^</td><td>^^Status^^</td><td>^^LossDt^^</td><td>^^PolicyNo^^</td></tr></tbody></table>'),
+('Policies2', 1, 'PolicyID,PolicyNo,Premium,Status,EffDt,LOBCode,ProfileID,CommentLogo,Display,CompanyLogo,CompanyName,Producer,CSR,TSImagePath,ICompanyName,POLDescription,BillingMethod,ExpDt',
+ '<table class=^^_indention^^><tr><th colspan=8>^^_sectionheader^^</th></tr><tbody><tr><td>^^PolicyNo^^</td><td>^^Status^^</td><td>^^EffDt^^ - ^^ExpDt^^</td>' +
+ '<td>^^LOBCode^^ ^^POLDescription^^</td><td>^^CompanyName^^</td><td>^^Premium^^</td><td>^^Producer^^</td><td>^^CSR^^</td></tr></tbody></table>'),
+('SubContacts', 1, 'ProfileID,FullName,ProfileType,CommentLogo,OwnerID,Phone,PhoneExt,Email,Title,Relation',
+ '<table class=^^_indention^^><tr><th colspan=5>^^_sectionheader^^</th></tr><tbody><tr><td>^^FullName^^</td><td>^^Title^^</td><td>^^Relation^^</td>' +
+ '<td>^^Phone^^ ^^PhoneExt^^</td><td>^^Email^^</td></tr></tbody></table>'),
+('CompanyContractNo', 1, 'ContractNo,SubCode',
+ '<table class=^^_indention^^><tr><th colspan=2>^^_sectionheader^^</th></tr><tbody><tr><td>^^ContractNo^^</td><td>^^SubCode^^</td></tr></tbody></table>'),
+('IndividualSummary', 0, 'Salutation,Title,DOB,SSN,Relation,LicenseNo,ProfileID',
+ '<table class=^^_indention^^><tr><td>Salutation</td><td>^^Salutation^^</td></tr><tr><td>Title</td><td>^^Title^^</td></tr><tr><td>Date of birth</td><td>^^DOB^^</td></tr>' +
+ '<tr><td>Tax ID</td><td>^^SSN^^</td></tr><tr><td>Relation</td><td>^^Relation^^</td></tr><tr><td>Licence</td><td>^^LicenseNo^^</td></tr></table>'),
+('ClaimInformation', 0, 'LossDt,ClaimCode,Status,LossDesc,LossDetail,PolicyNo,EffDt,LOBCode,ReportDt,UpdateDt,Update_Employee,ProbableLossAmt,CoReserveAmt,CauseOfLoss,Catastrophe,Comments,polclaimid,ProfileID',
+ '<table class=^^_indention^^><tr><th colspan=2>^^_sectionheader^^</th></tr><tr><td>Claim</td><td>^^ClaimCode^^ ^^Status^^</td></tr><tr><td>Loss</td><td>^^LossDt^^ ^^LossDesc^^ ^^LossDetail^^</td></tr>' +
+ '<tr><td>Policy</td><td>^^PolicyNo^^ ^^LOBCode^^ ^^EffDt^^</td></tr><tr><td>Reported</td><td>^^ReportDt^^</td></tr><tr><td>Updated</td><td>^^UpdateDt^^ ^^Update_Employee^^</td></tr>' +
+ '<tr><td>Probable loss</td><td>^^ProbableLossAmt^^</td></tr><tr><td>Reserve</td><td>^^CoReserveAmt^^</td></tr><tr><td>Cause</td><td>^^CauseOfLoss^^ ^^Catastrophe^^</td></tr><tr><td>Comments</td><td>^^Comments^^</td></tr></table>'),
+('CommentOnly', 0, 'Comments,ItemName,CommentType,CommentLogo', '<p class=^^_indention^^>^^Comments^^</p>'),
+('LossRun', 1, 'LossDt,ClaimCode,ClaimStatus,TotalPymtAmt,LossDesc,CoReserveAmt,ClientName,PolicyNo,LOBCode,NAICCode',
+ '<table class=^^_indention^^><tr><th colspan=10>^^_sectionheader^^</th></tr><tbody><tr><td>^^LossDt^^</td><td>^^ClaimCode^^</td><td>^^ClaimStatus^^</td><td>^^TotalPymtAmt^^</td>' +
+ '<td>^^LossDesc^^</td><td>^^CoReserveAmt^^</td><td>^^ClientName^^</td><td>^^PolicyNo^^</td><td>^^LOBCode^^</td><td>^^NAICCode^^</td></tr></tbody></table>')
+GO
+
+-- The policy summary of the line AUTOP (CPolicySummarizer): the page SummaryAUTOP, whose FieldMapping
+-- names its sections, and each section's data, a link of the policy's XSet.
+INSERT INTO HTMLTemplate (TemplateName, RepeatingInd, FieldMapping, TemplateHTML) VALUES
+('PageAUTOP', 0, 'PolicyAUTOP,InsuredAUTOP', '<h1>Policy Summary</h1><table>^^PolicyAUTOP^^^^InsuredAUTOP^^</table>'),
+('PolicyAUTOP', 0, 'PolicyNo,CurTermAmt', '<tr><td>Policy No.</td><td>^^PolicyNo^^</td></tr><tr><td>Premium</td><td>^^CurTermAmt^^</td></tr>'),
+('InsuredAUTOP', 0, 'FName,LName', '<tr><td>Insured</td><td>^^FName^^ ^^LName^^</td></tr>')
+GO
+
+INSERT INTO HTMLPolicySummary (Name, ParentName, TemplateName, sectionheader, RelationshipString, fielddefinition, LOBFilter, Seq) VALUES
+('SummaryAUTOP', NULL, 'PageAUTOP', '', '', '', '', 0),
+('PolicyAUTOP', 'SummaryAUTOP', 'PolicyAUTOP', '', ':PolicyInfo::0', 'PolicyNo.1,CurTermAmt.1', '', 1),
+('InsuredAUTOP', 'SummaryAUTOP', 'InsuredAUTOP', '', ':Insured::0', 'FName.1,LName.1', '', 2)
+GO

@@ -363,6 +363,49 @@ Public Class ClientTests
         Assert.Null(mclsServer.Row("Agency", "SELECT ProfileID FROM Profile WHERE ProfileID = @ID OR ParentProfileID = @ID", "@ID", iParentID))
     End Sub
 
+    <Fact>
+    Public Sub ClientSummaryShowsTheClientItsPhonesAndPoliciesAsHTML()
+        Dim iClientID As Integer = mclsServer.AddSession(1219, 1219, "CLN-SUMMARY")
+        Dim iProfileID As Integer = CInt(ServerFixture.Rows(Recordsets(Answer(iClientID, 8, 4, 1, 0, ProfileRow("A", 0, 1, 0, "Summed Client"), _
+            "A~0~1~5 Pine Rd~~Springfield~IL~62701~~", "A~0~Cell~217-555-0300~~Mobile", "", 1).Params(2))(0))(0)("ProfileID"))
+        mclsServer.Execute("Agency", "INSERT INTO Policy (Client_ProfileID, PolicyNo, Status) VALUES (@ID, 'SUM-1', 'A')", "@ID", iProfileID)
+
+        ' CClient ClientSummary: entity, profile, class in a bag; answers the HTML and the company icons.
+        Dim sHTML As String = ServerFixture.Bag(Answer(iClientID, 8, 25, NewBag(1, iProfileID, "C")).Params(2)).GetString()
+        Assert.Contains("<td>Summed Client</td>", sHTML)
+        Assert.Contains("5 Pine Rd", sHTML)
+        Assert.Contains("<td>Mobile</td>", sHTML)
+        Assert.Contains("<td>SUM-1</td><td>A</td>", sHTML)
+    End Sub
+
+    <Fact>
+    Public Sub ClientSnapshotShowsEachPolicyWithItsClaims()
+        Dim iClientID As Integer = mclsServer.AddSession(1220, 1220, "CLN-SNAP")
+        Dim iProfileID As Integer = AddClient(iClientID, "Snapshot Client")
+        mclsServer.Execute("Agency", "INSERT INTO Policy (Client_ProfileID, PolicyNo) VALUES (@ID, 'SNAP-1')", "@ID", iProfileID)
+
+        ' CClient ClientSnapShot: entity, profile, from date, policy filter.
+        Dim sHTML As String = ServerFixture.Bag(Answer(iClientID, 8, 26, NewBag(1, iProfileID, "1/1/2000", "")).Params(2)).GetString()
+        Assert.Contains("<td>SNAP-1</td>", sHTML)
+        Assert.Contains("No Claim Data", sHTML)
+    End Sub
+
+    <Fact>
+    Public Sub IndividualSummaryShowsTheIndividualsDetails()
+        Dim iClientID As Integer = mclsServer.AddSession(1221, 1221, "CLN-INDSUM")
+        Dim iParentID As Integer = AddClient(iClientID, "Individual Parent")
+        Answer(iClientID, 7, 3, 1, 0, 0, 9, ProfileRow("A", 0, 9, iParentID, "Iris Summary"), "", "", "", "", 1, False, iParentID)
+        Dim iProfileID As Integer = CInt(mclsServer.Scalar("SELECT ProfileID FROM Profile WHERE ParentProfileID = @ID", "@ID", iParentID))
+        ' The clerk's permissions in the entity: none granted.
+        mclsServer.Execute("Agency", "INSERT INTO SecEmployeeBranch (EmployeeID, BranchID, ACList, RoleList) VALUES (1221, 1, @ACList, 0)", _
+            "@ACList", LibraryTests.EncodedACList(New String("@"c, 80)))
+
+        ' CClient IndividualSummary: entity, profile, type, owner.
+        Dim sHTML As String = CStr(Answer(iClientID, 8, 27, 1, iProfileID, "I", 0).Params(2).DeSerializeParamData())
+        Assert.Contains("<td>Iris Summary</td>", sHTML)
+        Assert.Contains("<td>Tax ID</td>", sHTML)
+    End Sub
+
 #Region " Helpers "
 
     ''' <summary>Sends one method of the session and returns the answered method (it must succeed).</summary>
@@ -417,6 +460,15 @@ Public Class ClientTests
             If TypeOf oValue Is String Then clsBag.AddString(CStr(oValue)) Else clsBag.AddLong(CInt(oValue))
         Next
         Return ServerFixture.Bag(Answer(iClientID, 27, iMethodType, clsBag).Params(2))
+    End Function
+
+    ''' <summary>A bag of longs and strings.</summary>
+    Private Shared Function NewBag(ByVal ParamArray oaValues() As Object) As CRPCBag
+        Dim clsBag As New CRPCBag
+        For Each oValue As Object In oaValues
+            If TypeOf oValue Is String Then clsBag.AddString(CStr(oValue)) Else clsBag.AddLong(CInt(oValue))
+        Next
+        Return clsBag
     End Function
 
     ''' <summary>Sends a CACL method with two longs in its bag and returns the answered bag.</summary>
