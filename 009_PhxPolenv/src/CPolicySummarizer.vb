@@ -482,6 +482,12 @@ Imports MelviVan
 
         sHTML = mclsParentTemplate.HTML
 
+        ' The page's columns hold its sections' HTML, which the template fills in encoded as text:
+        ' each section goes back in as HTML.
+        For Each fld As ADODB.Field In mclsParentTemplate.recordset.Fields
+            If fld.Value & "" <> "" Then sHTML = sHTML.Replace(System.Net.WebUtility.HtmlEncode(fld.Value & ""), fld.Value & "")
+        Next
+
         ' Tokens are replaced across the whole rendered page, so any other text containing
         ' Commission1–5 or ProdName2–5 is replaced too.
         sHTML = sHTML.Replace("Commission1", msCommission1)

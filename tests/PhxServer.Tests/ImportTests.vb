@@ -284,14 +284,11 @@ Public Class ImportTests
     Public Sub PolicySummaryIsWrittenForTheSavedPolicy()
         Dim w As CWorld = NewWorld()
         Dim iPolicyID As Integer = ImportedPolicy(w, w.Name & "-S")
-        ' The summary of a line is configured once for all (PHXSYS); it is put in unless another test did.
-        mclsServer.Execute("PHXSYS", "INSERT INTO HTMLTemplate (TemplateName, TemplateHTML, FieldMapping) SELECT 'PageAUTOP', '<p>Summary</p>', '' " & _
-            "WHERE NOT EXISTS (SELECT 1 FROM HTMLPolicySummary WHERE Name = 'SummaryAUTOP'); " & _
-            "INSERT INTO HTMLPolicySummary (Name, TemplateName) SELECT 'SummaryAUTOP', 'PageAUTOP' WHERE NOT EXISTS (SELECT 1 FROM HTMLPolicySummary WHERE Name = 'SummaryAUTOP')")
 
         Dim sSummary As String = ServerFixture.Bag(Result(Session(w), 12, 87, Bag(iPolicyID, w.BranchID))).GetString()
 
-        Assert.Contains("<p>", sSummary)
+        Assert.Contains("<td>" & w.Name & "-S</td>", sSummary)
+        Assert.Contains("<td>ANN LEE", sSummary)
         Assert.Equal(sSummary, CStr(mclsServer.Scalar("SELECT SummaryData FROM PolicySummary WHERE PolicyID = @P", "@P", iPolicyID)))
     End Sub
 

@@ -504,17 +504,11 @@ Public Class PolicyTests
         ' The clerk's permissions in the policy's entity: none granted (the SSN and commission checks read them).
         mclsServer.Execute("Agency", "INSERT INTO SecEmployeeBranch (EmployeeID, BranchID, ACList, RoleList) VALUES (@E, @B, @ACList, 0)", _
             "@E", w.EmployeeID, "@B", w.EntityID, "@ACList", LibraryTests.EncodedACList(New String("@"c, 80)))
-        ' The line's page and its one section, the policy row's number.
-        mclsServer.Execute("PHXSYS", "INSERT INTO HTMLTemplate (TemplateName, TemplateHTML, FieldMapping) VALUES ('Page1720', '<p>Summary</p>^^Number1720^^', 'Number1720')")
-        mclsServer.Execute("PHXSYS", "INSERT INTO HTMLTemplate (TemplateName, TemplateHTML, FieldMapping) VALUES ('Policy1720', '<p>No. ^^PolicyNo^^</p>', 'PolicyNo')")
-        mclsServer.Execute("PHXSYS", "INSERT INTO HTMLPolicySummary (Name, TemplateName) VALUES ('SummaryAUTOP', 'Page1720')")
-        mclsServer.Execute("PHXSYS", "INSERT INTO HTMLPolicySummary (Name, ParentName, TemplateName, RelationshipString, fielddefinition, LOBFilter, sectionheader) " & _
-            "VALUES ('Number1720', 'SummaryAUTOP', 'Policy1720', ':PolicyInfo::0', 'PolicyNo.1', '', '')")
-
+        ' The line's shipped page (PHXSYS) and its sections, as HTML.
         Dim sSummary As String = ServerFixture.Bag(Result(w.ClientIDOfSession, 87, NewBag(iPolicyID, w.BranchID))).GetString()
 
-        Assert.Contains("<p>Summary</p>", sSummary)
-        Assert.Contains("No. PA-220", sSummary)
+        Assert.Contains("<td>PA-220</td>", sSummary)
+        Assert.Contains("<td>100.0000</td>", sSummary)
         Assert.Equal(sSummary, CStr(mclsServer.Row("Agency", "SELECT SummaryData FROM PolicySummary WHERE PolicyID = @P", "@P", iPolicyID)("SummaryData")))
     End Sub
 

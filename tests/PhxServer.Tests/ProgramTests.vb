@@ -193,29 +193,16 @@ Public Class ProgramTests
         ' The clerk's permissions in the entity: none granted (the summary's SSN and commission checks read them).
         mclsServer.Execute("Agency", "INSERT INTO SecEmployeeBranch (EmployeeID, BranchID, ACList, RoleList) VALUES (@E, @B, @ACList, 0)", _
             "@E", w.EmployeeID, "@B", w.EntityID, "@ACList", LibraryTests.EncodedACList(New String("@"c, 80)))
-        ' The line's summary page and its one section, the policy row's number, unless the line has a
-        ' page already (another test's); they are taken away after the test.
-        mclsServer.Execute("PHXSYS", "INSERT INTO HTMLTemplate (TemplateName, TemplateHTML, FieldMapping) VALUES ('Page2290', '^^Number2290^^', 'Number2290'), " & _
-            "('Policy2290', '<p>No. ^^PolicyNo^^</p>', 'PolicyNo')")
-        mclsServer.Execute("PHXSYS", "INSERT INTO HTMLPolicySummary (Name, TemplateName) SELECT 'SummaryAUTOP', 'Page2290' " & _
-            "WHERE NOT EXISTS (SELECT 1 FROM HTMLPolicySummary WHERE Name = 'SummaryAUTOP')")
-        mclsServer.Execute("PHXSYS", "INSERT INTO HTMLPolicySummary (Name, ParentName, TemplateName, RelationshipString, fielddefinition, LOBFilter, sectionheader) " & _
-            "SELECT 'Number2290', 'SummaryAUTOP', 'Policy2290', ':PolicyInfo::0', 'PolicyNo.1', '', '' " & _
-            "WHERE EXISTS (SELECT 1 FROM HTMLPolicySummary WHERE Name = 'SummaryAUTOP' AND TemplateName = 'Page2290')")
         Dim iPolicyID As Integer = SaveNewPolicy(Agency(), w, iClientID, 100D, True)
 
         Dim clsRow As Dictionary(Of String, Object) = Nothing
         Dim dtEnd As Date = Date.UtcNow.AddSeconds(60)
-        Try
-            Do While clsRow Is Nothing AndAlso Date.UtcNow < dtEnd
-                Threading.Thread.Sleep(200)
-                clsRow = mclsServer.Row("Agency", "SELECT SummaryData FROM PolicySummary WHERE PolicyID = @P", "@P", iPolicyID)
-            Loop
-        Finally
-            mclsServer.Execute("PHXSYS", "DELETE FROM HTMLPolicySummary WHERE TemplateName IN ('Page2290', 'Policy2290')")
-        End Try
+        Do While clsRow Is Nothing AndAlso Date.UtcNow < dtEnd
+            Threading.Thread.Sleep(200)
+            clsRow = mclsServer.Row("Agency", "SELECT SummaryData FROM PolicySummary WHERE PolicyID = @P", "@P", iPolicyID)
+        Loop
         Assert.NotNull(clsRow)
-        Assert.Contains(w.Name, CStr(clsRow("SummaryData")))
+        Assert.Contains("<td>" & w.Name & "</td>", CStr(clsRow("SummaryData")))
     End Sub
 
     <Fact>
