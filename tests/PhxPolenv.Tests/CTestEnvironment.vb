@@ -2,9 +2,6 @@ Imports System.Reflection
 Imports System.Runtime.ExceptionServices
 Imports System.Runtime.Serialization
 
-' Mono can crash when the compare test starts its program while another test class is loading.
-<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
-
 ''' <summary>
 ''' Shared set-up: fresh folders under one temp root, an agency that knows only its server folder
 ''' (no database is opened), and calls into a class's private steps.
