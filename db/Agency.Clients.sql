@@ -2140,8 +2140,9 @@ GO
 
 -- ===== Access lists (CACL) =====
 
--- The employee's default branch in the entity: its own branch when that is of the entity, else
--- the first branch of the entity it has an access list in.
+-- The employee's default branch in the entity: its own branch when that is of the entity, else the
+-- entity's first branch when it holds an access list in the entity (SecEmployeeBranch, keyed by the
+-- entity as sADM_Employee_MOD writes it).
 CREATE PROCEDURE sSEC_DefaultBranchID_Get
     @EntityID int,
     @EmployeeID int
@@ -2152,7 +2153,7 @@ BEGIN
     SELECT @BranchID = B.BranchID FROM Employee E JOIN Branch B ON B.BranchID = E.BranchID
     WHERE E.EmployeeID = @EmployeeID AND B.EntityID = @EntityID
     IF @BranchID IS NULL
-        SELECT @BranchID = MIN(S.BranchID) FROM SecEmployeeBranch S JOIN Branch B ON B.BranchID = S.BranchID
+        SELECT @BranchID = MIN(B.BranchID) FROM SecEmployeeBranch S JOIN Branch B ON B.EntityID = S.BranchID
         WHERE S.EmployeeID = @EmployeeID AND B.EntityID = @EntityID
     SELECT @BranchID AS BranchID WHERE @BranchID IS NOT NULL
 END

@@ -669,7 +669,8 @@ CREATE TABLE ActAROpen (
 GO
 
 -- Access lists: the permission items (by ordinal position in an ACList) and, per employee and
--- branch, the encoded ACList and the role bits (RoleList) of 001 CPermission.
+-- entity (BranchID holds the entity, as CPermission.GetACLs' callers pass it), the encoded ACList and
+-- the role bits (RoleList) of 001 CPermission.
 CREATE TABLE SecACLItem (
     OrdinalPos int NOT NULL PRIMARY KEY,
     Description varchar(100) NOT NULL

@@ -253,9 +253,11 @@ Public Class ClientTests
         clsBag = AclBag(iClientID, 1, iBranchID, iEmployeeID + 1)
         Assert.Equal({"", "0"}, {clsBag.GetString(), CStr(clsBag.GetInteger())})
 
-        ' CACL GetDefaultBranchID: entity, employee.
-        Assert.Equal(CShort(iBranchID), AclBag(iClientID, 2, 1210, iEmployeeID).GetInteger())
-        Assert.Equal(0S, AclBag(iClientID, 2, 1210, iEmployeeID + 1).GetInteger())
+        ' CACL GetDefaultBranchID: entity, employee. Of two entities made by the admin handler, each employee (of no
+        ' branch) gets its own entity's branch there, and none in the other entity.
+        Dim iaaEntities()() As Integer = mclsServer.NewEntities(iClientID, "CLN1210"), iaOne() As Integer = iaaEntities(0), iaTwo() As Integer = iaaEntities(1)
+        Dim Branch = Function(iEntityID As Integer, iEmployee As Integer) CInt(AclBag(iClientID, 2, iEntityID, iEmployee).GetInteger())
+        Assert.Equal({iaOne(1), 0, iaTwo(1), 0}, {Branch(iaOne(0), iaOne(2)), Branch(iaTwo(0), iaOne(2)), Branch(iaTwo(0), iaTwo(2)), Branch(iaOne(0), iaTwo(2))})
     End Sub
 
     <Fact>

@@ -93,20 +93,18 @@ Public Class NotesTests
     End Sub
 
     <Fact>
-    Public Sub UserHasAccessToAnOwnersNotesWhereTheUserHoldsAnAccessListInTheOwnersBranch()
-        Dim iInside As Short = NewEmployee("Ines Inside"), iOutside As Short = NewEmployee("Otto Outside")
-        Dim iClientID As Integer = mclsServer.AddSession(1308, iInside, "NOTES8")
-        Dim iaBranches() As Integer = {1, 2}.Select(Function(i) CInt(mclsServer.Row("Agency", _
-            "INSERT INTO Branch (EntityID) VALUES (30); SELECT CAST(SCOPE_IDENTITY() AS int) AS ID")("ID"))).ToArray()
-        mclsServer.Execute("Agency", "INSERT INTO SecEmployeeBranch (EmployeeID, BranchID) VALUES (@I, @B1), (@O, @B2)", _
-            "@I", CInt(iInside), "@B1", iaBranches(0), "@O", CInt(iOutside), "@B2", iaBranches(1))
-        Dim iBranchClient As Integer = NewProfile(1, "Branch Client"), iOtherOwner As Integer = NewProfile(1, "No Branch Client")
-        mclsServer.Execute("Agency", "INSERT INTO Client (ProfileID, BranchID) VALUES (@P, @B)", "@P", iBranchClient, "@B", iaBranches(0))
+    Public Sub UserHasAccessToTheNotesOfItsOwnEntitysClientsOnly()
+        Dim iClientID As Integer = mclsServer.AddSession(1308, 1308, "NOTES8")
+        ' Two entities made by the admin handler, each with a client in its branch; one more client in no branch.
+        Dim iaaEntities()() As Integer = mclsServer.NewEntities(iClientID, "NOTES8"), iaOne() As Integer = iaaEntities(0), iaTwo() As Integer = iaaEntities(1)
+        Dim iOne As Integer = NewClient(iClientID, iaOne(0), iaOne(1), "Branch Client A"), iTwo As Integer = NewClient(iClientID, iaTwo(0), iaTwo(1), "Branch Client B")
+        Dim iNoBranch As Integer = NewClient(iClientID, iaOne(0), 0, "No Branch Client")
+        Dim Access = Function(iEntityID As Integer, iEmployee As Integer, iOwner As Integer) _
+            CInt(CallOK(iClientID, NOTES, 21, iEntityID, iEmployee, iOwner).DeSerializeParamData())
 
-        ' An owner of no branch: any branch of the entity.
-        Assert.Equal({1, 0, 1}, {CInt(CallOK(iClientID, NOTES, 21, 30, CInt(iInside), iBranchClient).DeSerializeParamData()), _
-                                 CInt(CallOK(iClientID, NOTES, 21, 30, CInt(iOutside), iBranchClient).DeSerializeParamData()), _
-                                 CInt(CallOK(iClientID, NOTES, 21, 30, CInt(iOutside), iOtherOwner).DeSerializeParamData())})
+        ' Entity, employee, owner: the employee's own entity's clients (an owner of no branch too), in its own entity only.
+        Assert.Equal({1, 1, 0, 0, 1}, {Access(iaOne(0), iaOne(2), iOne), Access(iaOne(0), iaOne(2), iNoBranch), Access(iaOne(0), iaOne(2), iTwo), _
+                                       Access(iaTwo(0), iaOne(2), iTwo), Access(iaTwo(0), iaTwo(2), iTwo)})
     End Sub
 
     <Fact>
@@ -465,6 +463,12 @@ Public Class NotesTests
         Dim iProfileID As Integer = NewProfile(7, sName)
         Return CShort(mclsServer.Row("Agency", "INSERT INTO Employee (UserName, ProfileID, EntityID) VALUES (@Name, @ProfileID, 1); " & _
             "SELECT CAST(SCOPE_IDENTITY() AS int) AS ID", "@Name", sName, "@ProfileID", iProfileID)("ID"))
+    End Function
+
+    ''' <summary>A client of the entity in the branch (0: none), added by the client handler (8, SaveAddressBook).</summary>
+    Private Function NewClient(ByVal iClientID As Integer, ByVal iEntityID As Integer, ByVal iBranchID As Integer, ByVal sName As String) As Integer
+        CallOK(iClientID, 8, 4, iEntityID, 0, "A~0~1~~0~~" & sName & New String("~"c, 13) & iBranchID & "~0~0~", "", "", "", 1)
+        Return CInt(mclsServer.Scalar("SELECT ProfileID FROM Profile WHERE Name = @N", "@N", sName))
     End Function
 
     Private Function NewProfile(ByVal iClass As Integer, ByVal sName As String) As Integer
