@@ -491,7 +491,7 @@ AS
 GO
 
 -- ----- Code lists kept per entity (CodeType = the section): cause of loss, catastrophe codes, status codes,
--- LOB groups, unique data fields, other settings and the descriptions of transformed policies.
+-- LOB groups, other settings and the descriptions of transformed policies (unique data fields: UniqueDataField).
 -- Rows: 'A~0~Code~Description', 'U~ADMCodeID~Code~Description', 'D~ADMCodeID'.
 CREATE TABLE ADMCode (
     ADMCodeID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
@@ -581,13 +581,29 @@ CREATE PROCEDURE sADM_LOBGroups_DELETE @ID int AS EXEC sADM_Code_DELETE @ID
 GO
 CREATE PROCEDURE sADM_LOBGroups_SELECT @EntityID int AS SELECT ADMCodeID AS ID, Description, Code FROM ADMCode WHERE CodeType = 'LOBGroups' AND EntityID = @EntityID ORDER BY Description
 GO
-CREATE PROCEDURE sADM_UniqueData_GET @EntityID int, @sFilter varchar(500) AS EXEC sADM_Code_GET 'UniqueData', @EntityID, @sFilter
+-- Unique data fields: the UniqueDataField rows that the client's unique data, the desktop search and the letter
+-- editor read, under the code lists' names (Description = FieldName).
+CREATE VIEW vADM_UniqueData AS SELECT UniqueDataFieldID AS ADMCodeID, EntityID, Code, FieldName AS Description FROM UniqueDataField
 GO
-CREATE PROCEDURE sADM_UniqueData_INSERT @EntityID int, @Code varchar(50), @Description varchar(255) AS EXEC sADM_Code_INSERT 'UniqueData', @EntityID, @Code, @Description
+CREATE PROCEDURE sADM_UniqueData_GET @EntityID int, @sFilter varchar(500)
+AS
+BEGIN
+    DECLARE @sWhere varchar(50)
+    SET @sWhere = 'EntityID = ' + CAST(@EntityID AS varchar(10))
+    EXEC sADM_Select 'vADM_UniqueData', @sWhere, @sFilter
+END
 GO
-CREATE PROCEDURE sADM_UniqueData_Update @ID int, @Code varchar(50), @Description varchar(255) AS EXEC sADM_Code_Update @ID, @Code, @Description
+CREATE PROCEDURE sADM_UniqueData_INSERT @EntityID int, @Code varchar(50), @Description varchar(255)
+AS
+BEGIN
+    SET NOCOUNT ON
+    INSERT INTO UniqueDataField (EntityID, Code, FieldName) VALUES (@EntityID, @Code, @Description)
+    SELECT CAST(SCOPE_IDENTITY() AS int)
+END
 GO
-CREATE PROCEDURE sADM_UniqueData_DELETE @ID int AS EXEC sADM_Code_DELETE @ID
+CREATE PROCEDURE sADM_UniqueData_Update @ID int, @Code varchar(50), @Description varchar(255) AS UPDATE UniqueDataField SET Code = @Code, FieldName = @Description WHERE UniqueDataFieldID = @ID
+GO
+CREATE PROCEDURE sADM_UniqueData_DELETE @ID int AS DELETE FROM UniqueDataField WHERE UniqueDataFieldID = @ID
 GO
 CREATE PROCEDURE sADM_Other_GET @EntityID int, @sFilter varchar(500) AS EXEC sADM_Code_GET 'Other', @EntityID, @sFilter
 GO

@@ -1032,11 +1032,12 @@ GO
 -- ===== END shared: notes =====
 -- ===== BEGIN shared: unique data and unique coverage codes =====
 
--- The unique data fields an entity defines, and each party's values of them (008 CProfile saves a party's
--- unique data; the letter editor merges it).
+-- The unique data fields an entity defines (008 CAdmin's UniqueData section), and each party's values of them
+-- (008 CProfile saves a party's unique data; the letter editor merges it).
 CREATE TABLE UniqueDataField (
     UniqueDataFieldID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
     EntityID int NOT NULL,
+    Code varchar(50) NULL,
     FieldName varchar(50) NOT NULL,
     SortOrder int NULL
 )

@@ -315,8 +315,7 @@ Public Class ClientTests
     Public Sub ProfileCommentAndUniqueDataAreSavedAndRead()
         Dim iClientID As Integer = mclsServer.AddSession(1216, 1216, "CLN-UNIQUE")
         Dim iProfileID As Integer = AddClient(iClientID, "Client With Extras")
-        mclsServer.Execute("Agency", "INSERT INTO UniqueDataField (EntityID, FieldName) VALUES (1, 'CLN Fleet size')")
-        Dim iFieldID As Integer = CInt(mclsServer.Row("Agency", "SELECT UniqueDataFieldID FROM UniqueDataField WHERE FieldName = 'CLN Fleet size'")("UniqueDataFieldID"))
+        Dim iFieldID As Integer = CInt(Answer(iClientID, 20, 3, 1, "UniqueData", "A~0~FLEET~CLN Fleet size", "").Params(2).DeSerializeParamData())
 
         ' CProfile SaveComment: item, type, comment, auto open; GetComment: item, type.
         Assert.True(CBool(Answer(iClientID, 7, 5, 1, iProfileID, "C", "Pays late", 1).Params(2).DeSerializeParamData()))

@@ -308,8 +308,7 @@ Public Class NotesTests
         Dim iEmployee As Short = NewEmployee("Walt Writer")
         Dim iClientID As Integer = mclsServer.AddSession(1321, iEmployee, "LE2")
         Dim iFirst As Integer = NewProfile(1, "Birch Bakery"), iSecond As Integer = NewProfile(1, "Cedar Cafe")
-        Dim iFieldID As Integer = CInt(mclsServer.Row("Agency", "INSERT INTO UniqueDataField (EntityID, FieldName) VALUES (24, 'Pet Name'); " & _
-            "SELECT CAST(SCOPE_IDENTITY() AS int) AS ID")("ID"))
+        Dim iFieldID As Integer = CInt(CallOK(iClientID, 20, 3, 24, "UniqueData", "A~0~PET~Pet Name", "").DeSerializeParamData())
         mclsServer.Execute("Agency", "INSERT INTO ProfileUniqueData (ProfileID, UniqueDataFieldID, FieldValue) VALUES (@P, @F, 'Rex'), (@Q, @F, 'Max')", _
             "@P", iFirst, "@Q", iSecond, "@F", iFieldID)
 
@@ -342,7 +341,8 @@ Public Class NotesTests
     <Fact>
     Public Sub UniqueDataFieldsOfTheEntityAreListed()
         Dim iClientID As Integer = mclsServer.AddSession(1323, NewEmployee("Uma Unique"), "LE4")
-        mclsServer.Execute("Agency", "INSERT INTO UniqueDataField (EntityID, FieldName, SortOrder) VALUES (26, 'Shoe Size', 2), (26, 'Birthday', 1), (27, 'Other', 1)")
+        CallOK(iClientID, 20, 3, 26, "UniqueData", "A~0~SHOE~Shoe Size~|~A~0~BDAY~Birthday", "")
+        CallOK(iClientID, 20, 3, 27, "UniqueData", "A~0~OTH~Other", "")
 
         Assert.Equal({"Birthday", "Shoe Size"}, ServerFixture.Rows(CallOK(iClientID, LETTERS, 9, 26).DeSerializeParamData()).Select(Function(r) CStr(r("FieldName"))))
     End Sub

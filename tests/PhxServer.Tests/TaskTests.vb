@@ -178,9 +178,10 @@ Public Class TaskTests
         Dim iBooks As Integer = NewClient(2108, "Harbor Books", False)
         Dim iCafe As Integer = NewClient(2108, "Bayside Cafe", False)
         NewPolicy(iBooks, "HB-2108-1")
-        Dim iFieldID As Integer = CInt(mclsServer.Row("Agency", "INSERT INTO UniqueDataField (EntityID, FieldName, SortOrder) VALUES (2108, 'Fleet', 1); " & _
-            "SELECT CAST(SCOPE_IDENTITY() AS int) AS ID")("ID"))
-        mclsServer.Execute("Agency", "INSERT INTO ProfileUniqueData (ProfileID, UniqueDataFieldID, FieldValue) VALUES (@P, @F, 'Yes')", "@P", iCafe, "@F", iFieldID)
+        ' A unique data field made by the admin (20) is in the client's unique data (8/7) and takes a value (8/5).
+        Dim sFieldID As String = CStr(CallOK(iClientID, 20, 3, 2108, "UniqueData", "A~0~FLT~Fleet", "").DeSerializeParamData())
+        CallOK(iClientID, 8, 5, 2108, iCafe, "A~0~" & sFieldID & "~Yes")
+        Assert.Equal({"Fleet:Yes"}, ServerFixture.Rows(CallOK(iClientID, 8, 7, 2108, iCafe).DeSerializeParamData()).Select(Function(r) r("Description") & ":" & r("Value")))
         mclsServer.Execute("Agency", "CREATE PROCEDURE sLST_Cafes2108 @EntityID int, @Values varchar(5000) AS " & _
             "SELECT ProfileID AS ViewID, Name FROM Profile WHERE EntityID = @EntityID AND Name LIKE '%' + @Values ORDER BY Name")
         mclsServer.Execute("Agency", "INSERT INTO LSTQuery (Caption, SPName, QueryType) VALUES ('Cafes', 'sLST_Cafes2108', 'C')")
