@@ -499,7 +499,7 @@ Public Class CNotes
               Dim oCal As CCalendar = New CCalendar(mclsAgency, miEmployeeID)
               Dim bytSerialized As Byte()
 
-              bytSerialized = System.Text.Encoding.Default.GetBytes(rsAssignedEmps.Fields("AppointmentData").Value)
+              bytSerialized = System.Text.Encoding.GetEncoding(1252).GetBytes(rsAssignedEmps.Fields("AppointmentData").Value)
               oAppt.Serialized = bytSerialized
 
               ' set employee id if appointment and assign was for another employee

@@ -29,6 +29,9 @@ Public Class NotesTests
         Dim iHelper As Short = NewEmployee("Hal Helper")
         Dim iClient As Integer = NewProfile(1, "Notes Client One")
         Dim iClientID As Integer = mclsServer.AddSession(1301, iWriter, "NOTES1")
+        ' The helper's reminder at 14:00 for 180 minutes, its appointment as the client gives it: the bytes read in code page 1252.
+        Dim dtReminder As Date = Date.Today.AddDays(1).AddHours(14)
+        Dim sReminder As String = Text.Encoding.GetEncoding(1252).GetString(Appointment(iHelper, dtReminder, "Renewal call", iDuration:=180))
 
         Dim clsBag As New CRPCBag
         clsBag.AddLong(1)
@@ -36,7 +39,7 @@ Public Class NotesTests
         clsBag.AddRecordSet(Recordset({"NoteTitleID", "RefSubType", "SubTitle", "AllowClearOnDownload"}, {0, "GEN", "Renewal call", 0}))
         clsBag.AddRecordSet(Recordset({"EmployeeID", "AssignedToName", "Select", "AppointmentID", "Reminder", "Priority", _
                                        "AppointmentData", "ClearReminder", "SIS_MODFlag"}, _
-                                      {CInt(iHelper), "Hal Helper", True, 0, "", 1, "", False, 0}))
+                                      {CInt(iHelper), "Hal Helper", True, 0, "", 1, sReminder, False, 0}))
         clsBag.AddRecordSet(Recordset({"SIS_MODFlag", "NoteStepID", "StepTemplateID", "Completed", "Steps", "Comments", "SortOrder"}, _
                                       {1, 0, 0, 0, "Call the client", "", 1}, {1, 0, 0, 1, "Send the quote", "sent", 2}))
         clsBag.AddRecordSet(Recordset({"SIS_MODFlag", "Added_EmployeeID", "NoteActionTypeID", "Content"}, _
@@ -56,8 +59,10 @@ Public Class NotesTests
                      ServerFixture.Rows(colNote(3)).Select(Function(r) CStr(r("Steps")) & ":" & CBool(r("Completed"))))
         Assert.Equal({"Client asked for a renewal quote."}, ServerFixture.Rows(colNote(4)).Select(Function(r) CStr(r("Content"))))
 
-        ' Read again, then listed by its owner and type, and its title by the type.
+        ' Read again, with the reminder's appointment, then listed by its owner and type, and its title by the type.
         Dim iNoteID As Integer = CInt(clsHeader("NoteID"))
+        Assert.Equal({dtReminder & ":180:" & CInt(clsAssigned(0)("AppointmentID"))}, ServerFixture.Rows(CallOK(iClientID, CALENDAR, 8, iNoteID) _
+            .DeSerializeParamData()).Select(Function(r) CDate(r("StartDt")) & ":" & r("Duration") & ":" & r("AppointmentID")))
         Assert.Equal(4, ServerFixture.Bag(CallOK(iClientID, NOTES, 2, LongsBag(1, iNoteID))).GetRSCollection().Count)
         Dim clsList = ServerFixture.Rows(CallOK(iClientID, NOTES, 1, 1, iClient, "C").DeSerializeParamData())
         Assert.Equal({iNoteID}, clsList.Select(Function(r) CInt(r("NoteID"))))
@@ -483,9 +488,9 @@ Public Class NotesTests
 
     ''' <summary>An appointment packet of the owner: a meeting when it has attendees, notifying others when named.</summary>
     Private Shared Function Appointment(ByVal iOwner As Integer, ByVal dtStart As Date, ByVal sTitle As String, _
-            Optional ByVal sAttendees As String = "", Optional ByVal sNotified As String = "") As Byte()
+            Optional ByVal sAttendees As String = "", Optional ByVal sNotified As String = "", Optional ByVal iDuration As Integer = 60) As Byte()
         Dim clsAppointment As New CCalendar.CCalendarAppointment With {.EmployeeID = iOwner, .CreatedBy = iOwner, .StartDate = dtStart, _
-            .Duration = 60, .Title = sTitle, .Description = "", .Location = "", .AttendeesList = sAttendees, .MeetingInd = sAttendees <> "", _
+            .Duration = iDuration, .Title = sTitle, .Description = "", .Location = "", .AttendeesList = sAttendees, .MeetingInd = sAttendees <> "", _
             .NotifiedOthersList = sNotified, .NotifiedOthers = sNotified <> ""}
         Return clsAppointment.Serialized
     End Function
