@@ -933,7 +933,8 @@ END
 GO
 
 -- Makes the merge structure of a letter run from the templates (@DocIDList, or @DocID alone) and the IDs of
--- @IDType (C clients, P policies, L claims) in @IDList, and returns it.
+-- @IDType (C clients, P policies, L claims) in @IDList, and returns it: one letter (LetParam, numbered on across
+-- the templates) for each template (DocBreak) and ID.
 CREATE PROCEDURE sLE_CreateMergeStructure
     @EntityID int,
     @DocID varchar(20),
@@ -948,6 +949,7 @@ BEGIN
     DELETE FROM LEMergeDetail WHERE LetID = @LetID
     SET @Docs = CASE WHEN COALESCE(@DocIDList, '') = '' THEN @DocID ELSE @DocIDList END
     SET @DocBreak = 0
+    SET @LetParam = 0
     WHILE LEN(COALESCE(@Docs, '')) > 0
     BEGIN
         SET @Pos = CHARINDEX(',', @Docs)
@@ -956,7 +958,6 @@ BEGIN
         SET @Docs = SUBSTRING(@Docs, @Pos + 1, 8000)
         SET @DocBreak = @DocBreak + 1
         SET @IDs = @IDList
-        SET @LetParam = 0
         WHILE LEN(COALESCE(@IDs, '')) > 0
         BEGIN
             SET @Pos = CHARINDEX(',', @IDs)

@@ -330,6 +330,14 @@ Public Class NotesTests
         Dim Field = Function(iLetter As Integer, sName As String) clsFields.Single(Function(r) CInt(r("LetParam")) = iLetter AndAlso CStr(r("FieldName")) = sName)("FieldValue")
         Assert.Equal({"Walt Writer", "Birch Bakery", "Rex"}, {CStr(Field(1, "EmployeeName")), CStr(Field(1, "Name")), CStr(Field(1, "Pet Name"))})
         Assert.Equal({"Walt Writer", "Cedar Cafe", "Max"}, {CStr(Field(2, "EmployeeName")), CStr(Field(2, "Name")), CStr(Field(2, "Pet Name"))})
+
+        ' Two templates for the first client alone: two letters, each with its own fields.
+        rsMerge = CallOK(iClientID, LETTERS, 4, 24, "7", "LET-1321", "7,8", "C", CStr(iFirst)).DeSerializeParamData()
+        Assert.Equal({"1:1:" & iFirst, "2:2:" & iFirst}, ServerFixture.Rows(rsMerge).Select(Function(r) r("DocBreak") & ":" & r("LetParam") & ":" & r("ClientID")))
+        rsMerge.MoveFirst()
+        clsFields = ServerFixture.Rows(CallOK(iClientID, LETTERS, 5, 24, CInt(iEmployee), rsLetter, rsMerge, "Client", "").DeSerializeParamData())
+        Assert.Equal({"Walt Writer", "Birch Bakery", "Rex"}, {CStr(Field(1, "EmployeeName")), CStr(Field(1, "Name")), CStr(Field(1, "Pet Name"))})
+        Assert.Equal({"Walt Writer", "Birch Bakery", "Rex"}, {CStr(Field(2, "EmployeeName")), CStr(Field(2, "Name")), CStr(Field(2, "Pet Name"))})
     End Sub
 
     <Fact>
