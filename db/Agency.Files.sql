@@ -707,8 +707,10 @@ BEGIN
 END
 GO
 
--- Copies a document and its current version (the same stored contents) to another owner and object.
--- Returns the copy's TFDocumentID.
+-- Copies a document and its current version to another owner and object. An archived version's copy
+-- reads the same archive index; the copy of one still in the open day's media directory gets its own
+-- file there, named by its new TFItemID, from the caller (CTFileRequest.CopyTo). Returns the copy's
+-- TFDocumentID.
 CREATE PROCEDURE sTF_CopyTFDocument
     @TFDocumentID int,
     @NewOwnerID int,

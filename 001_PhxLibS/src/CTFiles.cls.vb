@@ -497,6 +497,12 @@ Public Class CTFileRequest
 
         'Execute and return recordset
         rs = mclsAgencyDB.OpenADOCommand(cmd, False)
+        'A copy not yet archived needs its own file in the open folder, named by its new item
+        Dim clsCopy As CTFDocument = mclsTFileSystem.GetTFDocument(rs.Fields("TFDocumentID").Value)
+        If clsCopy.TFIndexID = 0 Then
+            Dim clsFile As New CServerFile(mclsAgency)
+            clsFile.SaveFile(mclsTFileSystem.Folder(clsCopy.PurgeCycle, clsCopy.FolderDate).FolderPath & clsCopy.TFItemID, mclsTFileSystem.GetContents(lTFDocumentID, False))
+        End If
         Return rs.Fields("TFDocumentID").Value
     End Function
     Function MoveOwner(ByVal lTFDocumentID As Integer, ByVal lNewOwnerID As Integer, ByVal eNewObjectType As CTFileSystem.enumTFObjectTypes, ByVal lNewObjectTypeID As Integer, ByVal lNewVersionID As Integer) As Boolean

@@ -62,6 +62,26 @@ Public Class LibraryTests
     End Sub
 
     <Fact>
+    Public Sub CopiesOfADocumentInTheOpenDayAndOfAnArchivedOneCarryTheirContentsIntoTheClosedDay()
+        Dim iClientID As Integer = Session(1607)
+        Dim dtDay As Date = #1/14/2031#
+        Dim bytaMedia() As Byte = Contents(100, 15)
+        Dim bytaArchived() As Byte = Contents(100, 16)
+        Dim iInMedia As Integer = StoreDocument(iClientID, dtDay, "open.txt", 1607, 12, 1, False, bytaMedia)
+        Dim iArchived As Integer = StoreDocument(iClientID, dtDay, "archived.txt", 1607, 12, 1, True, bytaArchived)
+
+        Dim iCopy As Integer = CInt(Result(iClientID, 4, 13, iInMedia, 1608, 12, 2, 0).DeSerializeParamData())
+        Dim iArchivedCopy As Integer = CInt(Result(iClientID, 4, 13, iArchived, 1608, 12, 2, 0).DeSerializeParamData())
+        Assert.Equal(bytaMedia, ReadDocument(iClientID, iCopy))
+        Assert.True(CInt(Result(iClientID, 4, 21, iCopy).DeSerializeParamData()) > 0)
+
+        Assert.Equal(-1, Result(iClientID, 4, 4, "01/14/2031", 1607).DeSerializeParamData())
+        Assert.Equal(bytaMedia, ReadDocument(iClientID, iInMedia))
+        Assert.Equal(bytaMedia, ReadDocument(iClientID, iCopy))
+        Assert.Equal(bytaArchived, ReadDocument(iClientID, iArchivedCopy))
+    End Sub
+
+    <Fact>
     Public Sub DeleteRemovesADocumentAndItsFileButNotAnArchivedOne()
         Dim iClientID As Integer = Session(1605)
         Dim dtDay As Date = #1/9/2031#
