@@ -453,7 +453,7 @@ Public Class CTFFolder
 
             'When closing a folder we need to MOVE everything. We want to work ourselves out of a job
 
-            Dim clsDocList As CTFDocuments = DocumentList()
+            Dim clsDocList As CTFDocuments = DocumentList(True)
 
             For Each oEntry As DictionaryEntry In clsDocList
                 Dim clsTFDoc As CTFDocument = CType(oEntry.Value, CTFDocument)

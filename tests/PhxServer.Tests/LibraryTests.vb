@@ -114,6 +114,23 @@ Public Class LibraryTests
     End Sub
 
     <Fact>
+    Public Sub ClosedDayArchivesEveryVersionFiledInIt()
+        Dim iClientID As Integer = Session(1608)
+        Dim dtDay As Date = #1/15/2031#
+        Dim bytaFirst() As Byte = Contents(100, 17)
+        Dim bytaSecond() As Byte = Contents(100, 18)
+        Dim iDocumentID As Integer = StoreDocument(iClientID, dtDay, "versions.txt", 1608, 12, 1, False, bytaFirst)
+        Dim iFirstItem As Integer = ItemOf(iDocumentID)
+        ' A new version (Update) goes into the archive at once; the first stays in the media directory until the close.
+        Result(iClientID, 4, 3, iDocumentID, iFirstItem, "versions.txt", "txt", "a test document", 0, 1608, 12, 1, 0, 1608, 0, _
+               DayBytes(dtDay), bytaSecond, DayBytes(#1/1/1900#))
+
+        Assert.Equal(-1, Result(iClientID, 4, 4, "01/15/2031", 1608).DeSerializeParamData())
+        Assert.Equal(bytaFirst, ReadDocument(iClientID, iFirstItem, True))
+        Assert.Equal(bytaSecond, ReadDocument(iClientID, iDocumentID))
+    End Sub
+
+    <Fact>
     Public Sub GroupOfAReferenceIsTheGroupOfItsDocuments()
         Dim iClientID As Integer = Session(1640)
         Dim iGroupID As Integer = CInt(Result(iClientID, 4, 15, "group 1640").DeSerializeParamData())
@@ -142,17 +159,17 @@ Public Class LibraryTests
     End Function
 
     ''' <summary>
-    ''' Reads a document's current contents through the store's Fetch, page by page (the first call
-    ''' names the fetch, the following ones ask for its next pages).
+    ''' Reads a document's current contents (or, with bVersion, those of the version iDocumentID names) through the
+    ''' store's Fetch, page by page (the first call names the fetch, the following ones ask for its next pages).
     ''' </summary>
-    Private Function ReadDocument(ByVal iClientID As Integer, ByVal iDocumentID As Integer) As Byte()
+    Private Function ReadDocument(ByVal iClientID As Integer, ByVal iDocumentID As Integer, Optional ByVal bVersion As Boolean = False) As Byte()
         Dim clsContents As New List(Of Byte)
         Dim sFetchID As String = ""
         Dim iLast As Integer
         Do
             Dim clsRequest As New CRPCBag
             clsRequest.AddLong(iDocumentID)
-            clsRequest.AddBoolean(False)
+            clsRequest.AddBoolean(bVersion)
             clsRequest.AddLong(0)
             clsRequest.AddBoolean(False)
             clsRequest.AddString(sFetchID)

@@ -100,16 +100,17 @@ Public Class NotesTests
     <Fact>
     Public Sub UserHasAccessToTheNotesOfItsOwnEntitysClientsOnly()
         Dim iClientID As Integer = mclsServer.AddSession(1308, 1308, "NOTES8")
-        ' Two entities made by the admin handler, each with a client in its branch; one more client in no branch.
+        ' Two entities made by the admin handler, each with a client in its branch and one in no branch.
         Dim iaaEntities()() As Integer = mclsServer.NewEntities(iClientID, "NOTES8"), iaOne() As Integer = iaaEntities(0), iaTwo() As Integer = iaaEntities(1)
         Dim iOne As Integer = NewClient(iClientID, iaOne(0), iaOne(1), "Branch Client A"), iTwo As Integer = NewClient(iClientID, iaTwo(0), iaTwo(1), "Branch Client B")
-        Dim iNoBranch As Integer = NewClient(iClientID, iaOne(0), 0, "No Branch Client")
+        Dim iNoBranch As Integer = NewClient(iClientID, iaOne(0), 0, "No Branch Client"), iNoBranchTwo As Integer = NewClient(iClientID, iaTwo(0), 0, "No Branch Client B")
         Dim Access = Function(iEntityID As Integer, iEmployee As Integer, iOwner As Integer) _
             CInt(CallOK(iClientID, NOTES, 21, iEntityID, iEmployee, iOwner).DeSerializeParamData())
 
-        ' Entity, employee, owner: the employee's own entity's clients (an owner of no branch too), in its own entity only.
-        Assert.Equal({1, 1, 0, 0, 1}, {Access(iaOne(0), iaOne(2), iOne), Access(iaOne(0), iaOne(2), iNoBranch), Access(iaOne(0), iaOne(2), iTwo), _
-                                       Access(iaTwo(0), iaOne(2), iTwo), Access(iaTwo(0), iaTwo(2), iTwo)})
+        ' Entity, employee, owner: the employee's own entity's clients (an owner of no branch by its profile's entity), in its own entity only.
+        Assert.Equal({1, 1, 0, 0, 1, 0, 0}, {Access(iaOne(0), iaOne(2), iOne), Access(iaOne(0), iaOne(2), iNoBranch), Access(iaOne(0), iaOne(2), iTwo), _
+                                       Access(iaTwo(0), iaOne(2), iTwo), Access(iaTwo(0), iaTwo(2), iTwo), _
+                                       Access(iaTwo(0), iaTwo(2), iNoBranch), Access(iaOne(0), iaOne(2), iNoBranchTwo)})
     End Sub
 
     <Fact>
