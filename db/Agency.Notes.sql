@@ -411,16 +411,16 @@ END
 GO
 
 -- A user's access to an owner's notes (CNotes.GetUserAccess): 1 when the employee holds an access list in the
--- entity (SecEmployeeBranch, keyed by the entity as sADM_Employee_MOD writes it) and the owner (a client) is in a
--- branch of the entity, or in no branch and of the entity (Profile.EntityID); else 0. @RefID is not read: its one
--- caller passes NULL.
+-- entity (SecEmployeeBranch, keyed by the entity as sADM_Employee_MOD writes it) and the owner (a client, or another
+-- profile) is in a branch of the entity, or in no branch and of the entity (Profile.EntityID); else 0. @RefID is not
+-- read: its one caller passes NULL.
 CREATE FUNCTION dbo.fSYS_UserPermission (@EntityID int, @EmployeeID int, @OwnerID int, @RefID int) RETURNS bit
 AS
 BEGIN
     DECLARE @BranchID int, @OwnerEntityID int, @R bit
     SET @R = 0
-    SELECT @BranchID = C.BranchID, @OwnerEntityID = P.EntityID FROM Client C INNER JOIN Profile P ON P.ProfileID = C.ProfileID
-    WHERE C.ProfileID = @OwnerID
+    SELECT @BranchID = C.BranchID, @OwnerEntityID = P.EntityID FROM Profile P LEFT JOIN Client C ON C.ProfileID = P.ProfileID
+    WHERE P.ProfileID = @OwnerID
     IF EXISTS (SELECT 1 FROM SecEmployeeBranch S LEFT JOIN Branch B ON B.BranchID = @BranchID
                WHERE S.EmployeeID = @EmployeeID AND S.BranchID = @EntityID
                    AND ((@BranchID IS NULL AND @OwnerEntityID = @EntityID) OR B.EntityID = @EntityID))
