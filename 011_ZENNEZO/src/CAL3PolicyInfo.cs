@@ -819,7 +819,7 @@ namespace ZENNEZO
 								string[] arrTemp = sTemp.Split(' ');
 								mstrInsuredFax = arrTemp[0];
 								i = 1;
-								while (mstrInsuredFax.Length < 10)
+								while (mstrInsuredFax.Length < 10 && i < arrTemp.Length)
 								{
 									mstrInsuredFax = mstrInsuredFax + arrTemp[i];
 									i += 1;
