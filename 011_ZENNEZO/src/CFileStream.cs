@@ -20,7 +20,7 @@ namespace ZENNEZO
         {
             sFileName = FileName;
             mlFilePos = 0;
-            Doc = new FileStream(FileName, FileMode.Open, FileAccess.ReadWrite);
+            Doc = new FileStream(FileName, FileMode.Open, FileAccess.Read, FileShare.ReadWrite);
             mlFileSize = (int)Doc.Length;
             Doc.Position = 0;
         }
@@ -41,9 +41,7 @@ namespace ZENNEZO
                 first = false;
             }
 
-            // mlFilePos is passed as the array offset, not the file offset, so reading depends on
-            // the array only when mlFilePos is 0.
-            Doc.Read(b1252, (int)mlFilePos, lCount);
+            Doc.Read(b1252, 0, lCount);
             string sANSI;
             int nLength;
 
@@ -70,7 +68,7 @@ namespace ZENNEZO
                 this.mlFilePos = mlFileSize;
             }
 
-            if (nLength < lCount)
+            if (sANSI.Length < lCount)
             {
                 mlFilePos = mlFileSize;
             }
@@ -80,7 +78,7 @@ namespace ZENNEZO
 
         /// <summary>
         /// Reopens the file as text to read one line from mlFilePos, then reopens the FileStream at
-        /// the new position. The position does not count the line break.
+        /// the new position. The position counts the line break.
         /// </summary>
         public string ReadLine()
         {
@@ -92,11 +90,24 @@ namespace ZENNEZO
             sRet = readLine.ReadLine(); //Read the line
             //Calculate the new position after the line is read.
             this.mlFilePos = (this.mlFilePos + sRet.Length);
+            this.mlFilePos = (this.mlFilePos + LineBreakLength(this.mlFilePos));
             readLine.Close();//Close The Stream and open it back up as the FileStream
-            Doc = new FileStream(sFileName, FileMode.Open, FileAccess.ReadWrite);
+            Doc = new FileStream(sFileName, FileMode.Open, FileAccess.Read, FileShare.ReadWrite);
             Doc.Seek(mlFilePos, SeekOrigin.Begin); //Set the FileStream to its last known position.
 
             return sRet;
+        }
+
+        private int LineBreakLength(int pos)
+        {
+            using (StreamReader r = new StreamReader(sFileName))
+            {
+                char[] buf = new char[pos + 2];
+                int n = r.ReadBlock(buf, 0, pos + 2);
+                if (n > pos && buf[pos] == '\r') return (n > pos + 1 && buf[pos + 1] == '\n') ? 2 : 1;
+                if (n > pos && buf[pos] == '\n') return 1;
+                return 0;
+            }
         }
 
         public int StreamSeek(int lOffset)

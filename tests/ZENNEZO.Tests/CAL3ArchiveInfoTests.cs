@@ -16,8 +16,12 @@ namespace ZENNEZO.Tests
         public void LoadSplitsTheFileIntoPoliciesAndFlagsTheInvalidOne()
         {
             CAL3ArchiveInfo clsArchive = new CAL3ArchiveInfo();
+            string sFile = TempFile(TwoPolicies);
 
-            Assert.Equal(CAL3ArchiveInfo.eAL3LoadResult.lrInvalidPolicies, clsArchive.Load(TempFile(TwoPolicies)));
+            using (File.Open(sFile, FileMode.Open, FileAccess.Read, FileShare.Read))
+            {
+                Assert.Equal(CAL3ArchiveInfo.eAL3LoadResult.lrInvalidPolicies, clsArchive.Load(sFile));
+            }
 
             Assert.Equal(2, clsArchive.PolicyCount);
             Assert.Equal(0, clsArchive.GetErrorMessages().Count);
