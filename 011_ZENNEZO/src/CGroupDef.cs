@@ -52,7 +52,10 @@ namespace ZENNEZO
                 mrsDefinition.Filter = "GroupID='" + sGroupName + "' AND Seq='" + sSeq + "'" ;
 
                 if (mrsDefinition.EOF)
+                {
+                    mrsDefinition.Filter = "";
                     return false;
+                }
 
                 if (mrsDefinition.Fields["GroupID"].Value.ToString() == sGroupName)
                 {
@@ -67,6 +70,7 @@ namespace ZENNEZO
                     mrsDefinition.Filter = "";
                     return true;
                 }
+                mrsDefinition.Filter = "";
                 return false;
             }
             catch

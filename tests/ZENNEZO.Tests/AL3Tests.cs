@@ -75,6 +75,7 @@ namespace ZENNEZO.Tests
             Assert.Equal("PCH", clsAL3.TransactionFunction);
 
             clsAL3.PolicyNo = "POL-10";
+            Assert.Equal("", clsAL3.ValueGet("F15BPI0001", "5BPI99"));
             string sKey = clsAL3.AddNew("B15BIS", "F15BPI0001");
             clsAL3.ValueSet(sKey, "5BIS01", "CACME WIDGETS");
             string sSaved = clsAL3.SaveString(Header("C1", "1"), Trailer());
