@@ -53,13 +53,14 @@ namespace ZENNEZO
 
             sFName = sFName.ToUpper();
 
+            sSuffix = sFName.Trim();
             lStart = sFName.LastIndexOf(" ");
             if (lStart > 0)
             {
                 sSuffix = sFName.Substring(lStart + 1).ToUpper().Trim();
-                // The list begins with a comma, so a match always returns an index above 0, and
-                // the > 0 test is enough.
-                if (",JR,JR.,SR,SR.,I,II,III,IV,V,2ND,3RD,ESQ,ESQ.,MD,MD.,M.D.,PHD,PHD.,PH.D,PH.D.,RN,RN.,R.N.,JD,J.D.,CPCU,CPCU.,".IndexOf("," + sSuffix + ",") > 0)
+                // The list begins and ends with a comma, so only whole entries match, and a match
+                // returns an index of 0 or more.
+                if (",JR,JR.,SR,SR.,I,II,III,IV,V,2ND,3RD,ESQ,ESQ.,MD,MD.,M.D.,PHD,PHD.,PH.D,PH.D.,RN,RN.,R.N.,JD,J.D.,CPCU,CPCU.,".IndexOf("," + sSuffix + ",") >= 0)
                 {
                     lSpace2 = sFName.LastIndexOf(" ", lStart - 1);
                     if (lSpace2 > 0)

@@ -30,6 +30,23 @@ namespace ZENNEZO.Tests
         }
 
         [Theory]
+        [InlineData("ACME", "555 123 456", "ACME", "555123456")]
+        [InlineData("JOHN SMITH JR", "555 123 4567", "SMITH", "5551234567")]
+        public void LoadSortsACompanyInsuredByItsNameAndTakesAShortFax(string sName, string sFax, string sSortName, string sFaxNumber)
+        {
+            string sText = Lines(Transaction("PCH", "3", "P"), PolicyInfo("FL-778", "FLOOD"),
+                Group("5BIS", 200, 11, "B10001", 17, "5BPIF10001", 31, "C", 32, sName),
+                Group("6COM", 340, 31, "FAX", 36, sFax));
+            CAL3PolicyInfo clsPolicy = new CAL3PolicyInfo();
+            bool bFatal = false;
+
+            Assert.True(clsPolicy.Load(sText, ref bFatal));
+
+            Assert.Equal(sSortName, clsPolicy.InsuredSortName);
+            Assert.Equal(sFaxNumber, clsPolicy.InsuredFax);
+        }
+
+        [Theory]
         [InlineData("1", "PCH", CAL3PolicyInfo.enumPolicyProcessorTypes.CompanyMessages, true)]
         [InlineData("3", "COM", CAL3PolicyInfo.enumPolicyProcessorTypes.Commission, true)]
         [InlineData("3", "BND", CAL3PolicyInfo.enumPolicyProcessorTypes.eProcessorCImportOtherLogic, true)]
