@@ -31,7 +31,7 @@ namespace ZENNEZO
                     byte[] b1252;
 
                     System.IO.FileStream Doc = new System.IO.FileStream(@sFileName,
-                            System.IO.FileMode.Open, System.IO.FileAccess.ReadWrite);
+                            System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.ReadWrite);
                     System.IO.FileInfo fi = new System.IO.FileInfo(@sFileName);
 
                     lFileSize = (int) fi.Length;
