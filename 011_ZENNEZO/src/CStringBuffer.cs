@@ -19,9 +19,8 @@ namespace ZENNEZO
         {
             int nAppendLength = strAppend.Length;
 
-            // Doubles the buffer only once, so a single append that is longer than the current
-            // size would still overflow the Remove below.
-            if ((m_nLength + nAppendLength) > m_nBufferSize)
+            // Doubles the buffer until it is large enough to hold the whole append.
+            while ((m_nLength + nAppendLength) > m_nBufferSize)
             {
                 string strNewBuffer;
                 strNewBuffer = new string(' ', m_nBufferSize * 2);
