@@ -296,10 +296,9 @@ namespace MelnoZa
 
                             if (iReturnCodeType == enumCodeType.ectAL3 || iReturnCodeType == enumCodeType.ectXML)
                             {
-                                // This branch reads column 9 without the column-count guard used
-                                // in the code-only branch, so it needs a table with at least ten
-                                // columns.
-                                if ((this.maData[9, lTempStringIndex].ToString() ?? "").Equals("S"))
+                                // As in the code-only branch, a table without a column 9 uses
+                                // column 5 as the returned code.
+                                if (this.maData.GetLength(0) < 10 || (this.maData[9, lTempStringIndex].ToString() ?? "").Equals("S"))
                                 {
                                     // The code and the description are joined with "~". For
                                     // example, code "X1" with description "Auto" gives "X1~Auto".

@@ -57,6 +57,12 @@ namespace MelnoZa.Tests
             Assert.Equal("P~Primary", clsCodes.GetSISCode("HOME", "Use", "P", CCodeList.enumCodeType.CODE, CCodeList.enumCodeType.SISCODE, CCodeList.enumDescription.edCodeAndDescription));
             Assert.Equal("X", clsCodes.GetSISCode("HOME", "Constr", "X", CCodeList.enumCodeType.CODE, CCodeList.enumCodeType.SISCODE, CCodeList.enumDescription.SHORT));
             Assert.Equal("", clsCodes.GetSISCode("AUTO", "Constr", "M", CCodeList.enumCodeType.CODE, CCodeList.enumCodeType.SISCODE, CCodeList.enumDescription.SHORT));
+
+            // A code table without the flag column sends the product code out.
+            clsCodes.SetSISData(NewRecordset(new[] { "LOBAliasKey", "VELTEVIKCdName" }, new object[] { "HOMEUse", "USE" }),
+                NewRecordset(new[] { "CodeId", "CodeName", "Alias", "C3", "C4", "Code", "OutCode", "Description" },
+                    new object[] { 2, "USE", "Use", "", "", "P", "PRI", "Primary" }));
+            Assert.Equal("P~Primary", clsCodes.GetSISCode("HOME", "Use", "P", CCodeList.enumCodeType.CODE, CCodeList.enumCodeType.SISCODE, CCodeList.enumDescription.edCodeAndDescription));
         }
     }
 }
