@@ -1280,12 +1280,14 @@ namespace GalbeNia
 											{
 												sIDXSet = "" + ((System.Array)mclsXSet.QueryLocationRef(currnode, null)).GetValue(0);
 
-												// If QueryLocationRef fails the filter is not set
-												// and the clone stays unfiltered.
+												// If QueryLocationRef fails the filter matches no
+												// rows, so no vehicles are taken for this node.
 												oQueue.IDRef.Filter = "IDXSetID=" + sIDXSet + " AND IDRefNodeName='VehicleInfo'";
 											}
 											catch
-											{ }
+											{
+												oQueue.IDRef.Filter = "IDXSetID=0";
+											}
 										}
 										else if ((rsAL3Group.Fields["group"].Value.ToString() == "5CAR"))
 										{
@@ -1302,7 +1304,9 @@ namespace GalbeNia
 													oQueue.IDRef.Filter = "IDXSetID=" + sIDXSet + " AND IDRefNodeName='CommlVehicle'";
 												}
 												catch
-												{ }
+												{
+													oQueue.IDRef.Filter = "IDXSetID=0";
+												}
 											}
 										}
 										else if ((rsAL3Group.Fields["group"].Value.ToString() == "5PPS"))
@@ -1318,7 +1322,9 @@ namespace GalbeNia
 												oQueue.IDRef.Filter = "IDXSetID=" + sIDXSet + " AND IDRefNodeName='PropertySchedule'";
 											}
 											catch
-											{ }
+											{
+												oQueue.IDRef.Filter = "IDXSetID=0";
+											}
 										}
 										else if ((rsAL3Group.Fields["group"].Value.ToString() == "6WAL"))
 										{
@@ -1333,7 +1339,9 @@ namespace GalbeNia
 												oQueue.IDRef.Filter = "IDXSetID=" + sIDXSet + " AND IDRefNodeName='WaterCraft'";
 											}
 											catch
-											{ }
+											{
+												oQueue.IDRef.Filter = "IDXSetID=0";
+											}
 										}
 										else if ((rsAL3Group.Fields["group"].Value.ToString() == "6HRU" || rsAL3Group.Fields["group"].Value.ToString() == "APTI"))
 										{
@@ -1348,7 +1356,9 @@ namespace GalbeNia
 												oQueue.IDRef.Filter = "IDXSetID=" + sIDXSet + " AND IDRefNodeName='Dwell'";
 											}
 											catch
-											{ }
+											{
+												oQueue.IDRef.Filter = "IDXSetID=0";
+											}
 										}
 										else if ((rsAL3Group.Fields["group"].Value.ToString() == "RVEH"))
 										{
@@ -1363,7 +1373,9 @@ namespace GalbeNia
 												oQueue.IDRef.Filter = "IDXSetID=" + sIDXSet + " AND IDRefNodeName='RecVehicleInfo'";
 											}
 											catch
-											{ }
+											{
+												oQueue.IDRef.Filter = "IDXSetID=0";
+											}
 										}
 										else if ((rsAL3Group.Fields["group"].Value.ToString() == "5PUL"))
 										{
@@ -1378,7 +1390,9 @@ namespace GalbeNia
 												oQueue.IDRef.Filter = "IDXSetID=" + sIDXSet + " AND IDRefNodeName='PersUmbrella'";
 											}
 											catch
-											{ }
+											{
+												oQueue.IDRef.Filter = "IDXSetID=0";
+											}
 										}
 										else
 										{
@@ -1630,7 +1644,7 @@ namespace GalbeNia
 									{
 										oQueue.IndexEnd = Convert.ToInt32(rsAL3Group.Fields["LC"].Value);
 									}
-									oQueue.ProcType = Convert.ToInt32(rsAL3Group.Fields["ProcType"].Value);
+									oQueue.ProcType = Convert.ToInt32(rsAL3Group.Fields["ProcType"].Value == null || rsAL3Group.Fields["ProcType"].Value.ToString() == "" ? 0 : rsAL3Group.Fields["ProcType"].Value);
 								}
 							}
 							else if (iQueueItem == 1)
@@ -1639,7 +1653,7 @@ namespace GalbeNia
 								colProcessing.Remove(iQueueItem.ToString());
 								bEOF = true;
 							}
-							else if ((int)rsAL3Group.Fields["ProcType"].Value > 0 || Convert.ToInt32(rsAL3Group.Fields["ID"].Value) == oQueue.IndexEnd)
+							else if (Convert.ToInt32(rsAL3Group.Fields["ProcType"].Value == null || rsAL3Group.Fields["ProcType"].Value.ToString() == "" ? 0 : rsAL3Group.Fields["ProcType"].Value) > 0 || Convert.ToInt32(rsAL3Group.Fields["ID"].Value) == oQueue.IndexEnd)
 							{
 								//--- Check to see if there are more members of the XLink collection
 								if (oQueue.ProcType < 2)
@@ -1772,7 +1786,7 @@ namespace GalbeNia
 											{
 												oQueue.IndexEnd = Convert.ToInt32(rsAL3Group.Fields["LC"].Value);
 											}
-											oQueue.ProcType = Convert.ToInt32(rsAL3Group.Fields["ProcType"].Value);
+											oQueue.ProcType = Convert.ToInt32(rsAL3Group.Fields["ProcType"].Value == null || rsAL3Group.Fields["ProcType"].Value.ToString() == "" ? 0 : rsAL3Group.Fields["ProcType"].Value);
 										}
 									}
 								}

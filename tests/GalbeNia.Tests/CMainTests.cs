@@ -131,5 +131,36 @@ namespace GalbeNia.Tests
             Assert.Equal("R1 Moved               R2 Sold car            Y", clsReader.GetField(31, 47));
             Assert.False(clsReader.MoveNext());
         }
+
+        // A hierarchy row with no range end and no ProcType, between the policy and its reasons, is read as
+        // ProcType 0 and the reasons after it are still exported.
+        [Fact]
+        public void ConvertGoesOnPastAHierarchyRowWithoutProcType()
+        {
+            Recordset rsConfig = Table(new object[] { "GroupID", DataTypeEnum.adVarChar, 4, "RelationString", DataTypeEnum.adVarChar, 100,
+                    "Seq", DataTypeEnum.adVarChar, 3, "XSetPath", DataTypeEnum.adVarChar, 50, "RowRelation", DataTypeEnum.adInteger, 0,
+                    "SISCdName", DataTypeEnum.adVarChar, 30, "XOR", DataTypeEnum.adVarChar, 10 },
+                new object[] { "5BPI", ":PolicyInfo::0", "", "", DBNull.Value, "", DBNull.Value },
+                new object[] { "5BPI", DBNull.Value, "01", "PolicyNumber", 1, "", DBNull.Value },
+                new object[] { "5CSI", ":Reason::0", "", "", DBNull.Value, "", DBNull.Value });
+            Recordset rsHierarchy = Table(new object[] { "ID", DataTypeEnum.adInteger, 0, "LC", DataTypeEnum.adVarChar, 10,
+                    "ProcType", DataTypeEnum.adInteger, 0, "RelType", DataTypeEnum.adInteger, 0, "Level", DataTypeEnum.adVarChar, 2,
+                    "Group", DataTypeEnum.adVarChar, 4, "Filter", DataTypeEnum.adVarChar, 50, "Repeating", DataTypeEnum.adBoolean, 0,
+                    "Parent_GroupName", DataTypeEnum.adVarChar, 4 },
+                new object[] { 1, "1", 0, 0, "F1", "5BPI", "", false, "" },
+                new object[] { 2, DBNull.Value, DBNull.Value, 0, "G1", "5DRV", "", false, "5BPI" },
+                new object[] { 3, "3", 0, 0, "G1", "5CSI", "", false, "5BPI" });
+            IXSetToAL3Converter clsConverter = new CMain();
+
+            string sAL3 = clsConverter.Convert(PolicyXSet(), "AUTOP", rsConfig, NewAL3(), StatusCodes(), rsHierarchy);
+
+            CAL3Reader clsReader = new CAL3Reader();
+            clsReader.OpenString(sAL3);
+            Assert.True(clsReader.MoveFirst());
+            Assert.Equal("5BPI", clsReader.Group);
+            Assert.True(clsReader.MoveNext());
+            Assert.Equal("5CSI", clsReader.Group);
+            Assert.Equal("5BPIF10001", clsReader.GetField(17, 10));
+        }
     }
 }
