@@ -171,10 +171,9 @@ namespace GalbeNia {
 			CopyToBaseXSetRecord(clsTransaction, objFields);
 			int lResult = (int) objFields[RS_XSET_ID].Value;
 			if (clsTransaction.ContainsUpdatedXSetID((int)objFields[RS_XSET_ID].Value)) {
-				// The holder list is searched with commas around the node name. Because the test
-				// is "> 0", a match at index 0 is not counted, so the list is expected to start
-				// with a comma.
-				if (NODE_HOLDER_LIST.ToUpper().IndexOf("," + clsXSet.NodeName(objFields[RS_XSET_ID].Value.ToString()) + ",", 0) > 0) {
+				// The holder list is searched with commas around the node name. Both sides are
+				// upper-cased, and a match at any index, including 0, is counted.
+				if (NODE_HOLDER_LIST.ToUpper().IndexOf(("," + clsXSet.NodeName(objFields[RS_XSET_ID].Value.ToString()) + ",").ToUpper(), 0) >= 0) {
 					// When a holder node is updated, its parent and VRef xSETs are also marked as
 					// updated.
 					clsTransaction.AddUpdatedXSetID((int)objFields["ParentXsetID"].Value);
@@ -315,6 +314,8 @@ namespace GalbeNia {
 			} catch (System.Data.SqlClient.SqlException e) {
 				LogErrors(e.Number, e.Message, e.Source);
 				lResult = enumCompareResults.crError;
+			} catch (FormatException) {
+				lResult = enumCompareResults.crError;
 			};
 			return lResult;
 		}
@@ -408,6 +409,9 @@ namespace GalbeNia {
 				// trimmed to a string before the compare, so the typed branches of CompareValues
 				// see strings here.
 				vOri = objFields[oChangedField.FieldName].Value.ToString().Trim();
+				if (oChangedField.NewValue != null && oChangedField.NewValue.ToString() == "?") {
+					oChangedField.NewValue = vOri;
+				};
 				switch (CompareValues(vOri, oChangedField.NewValue)) {
 					case enumCompareResults.crEmpty:
 					break;
@@ -632,9 +636,9 @@ namespace GalbeNia {
 							bool blnMatch = true;
 							for (int i = 0; i <= vSeqArray.GetUpperBound(0); i++) {
 								// A key column only matches when the recordset name of this call
-								// equals the field name from the configuration. Any other key
+								// equals the recordset name from the configuration. Any other key
 								// makes the row a non-match, so a new row is added.
-								if (sRecordset.ToUpper() == vSeqArray[i].ToUpper()) {
+								if (sRecordset.ToUpper() == vSearchArray[i].ToUpper()) {
 									if (HasFieldChanged(rs.Fields[vSeqArray[i]].Value.ToString(), GetNewValue(vSeqArray[i], 0))) {
 										blnMatch = false;
 										break;

@@ -11,8 +11,15 @@ namespace GalbeNia.Tests
 {
     public class AL3ToXSetTests
     {
-        // A personal auto policy data set: one PolicyInfo row (100100001) with the given Reason rows, and CompanyUnique.
+        // A personal auto policy data set: one PolicyInfo row (100100001) with the given Reason rows, its Forms holder row
+        // (100400001), and CompanyUnique.
         private static CXSet PolicyXSet(string sPolicyNumber, params object[][] aaReasons)
+        {
+            return PolicyXSetWithForms(sPolicyNumber, new object[0][], aaReasons);
+        }
+
+        // The same with the given Form rows in the holder row (holder items: vrefXSetID names the row they belong to).
+        private static CXSet PolicyXSetWithForms(string sPolicyNumber, object[][] aaForms, params object[][] aaReasons)
         {
             CXDB clsXDB = new CXDB();
             clsXDB.Initialize(Table(new object[] { "NodeID", DataTypeEnum.adInteger, 0, "NodeName", DataTypeEnum.adVarChar, 50, "NodePath", DataTypeEnum.adVarChar, 100,
@@ -20,6 +27,8 @@ namespace GalbeNia.Tests
                     "KeyCol", DataTypeEnum.adVarChar, 100, "VirtHide", DataTypeEnum.adVarChar, 1 },
                 new object[] { 1001, "PolicyInfo", "PolicyInfo", "1003", "Reason", "", "PolicyNumber", "0" },
                 new object[] { 1003, "Reason", "PolicyInfo.Reason", "", "", "", "ReasonCd", "0" },
+                new object[] { 1004, "Forms", "Forms", "1005", "Form", "", "", "1" },
+                new object[] { 1005, "Form", "Forms.Form", "", "", "", "FormNumber", "0" },
                 new object[] { 1010, "IdRef", "IdRef", "", "", "", "IDNodeName", "1" },
                 new object[] { 1020, "CompanyUnique", "CompanyUnique", "", "", "", "GroupName", "1" },
                 new object[] { DBNull.Value, "Policies", "Policies", "", "", "", "", "1" }));
@@ -30,13 +39,16 @@ namespace GalbeNia.Tests
                     "XSETVersion", DataTypeEnum.adSmallInt, 0 },
                 new object[] { "S", "NY", "AUTOP", "P", "ACME", "12345", 10, "N", 7, 3 }), "XSETHeader");
             Recordset rsReasons = Table(NodeSpec("ReasonCd", DataTypeEnum.adVarChar, 3, "ReasonDesc", DataTypeEnum.adVarChar, 20), aaReasons);
+            Recordset rsForms = Table(NodeSpec("vrefXSetID", DataTypeEnum.adInteger, 0, "FormNumber", DataTypeEnum.adVarChar, 3, "FormDesc", DataTypeEnum.adVarChar, 20), aaForms);
             Recordset rsPolicy = Table(NodeSpec("PolicyNumber", DataTypeEnum.adVarChar, 20, "PolicyStatusCd", DataTypeEnum.adVarChar, 5,
                     "EffDt", DataTypeEnum.adDate, 0, "Reason", DataTypeEnum.adChapter, 0),
                 new object[] { "100100001", DBNull.Value, DBNull.Value, DBNull.Value, false, sPolicyNumber, "X", new DateTime(2020, 1, 1), rsReasons });
+            Recordset rsFormHolder = Table(NodeSpec("Form", DataTypeEnum.adChapter, 0),
+                new object[] { "100400001", DBNull.Value, "100100001", DBNull.Value, false, rsForms });
             Recordset rsIdRef = Table(NodeSpec("IDNodeName", DataTypeEnum.adVarChar, 30, "IDXSetID", DataTypeEnum.adInteger, 0,
                 "IDRefNodeName", DataTypeEnum.adVarChar, 30, "IDRefXSetID", DataTypeEnum.adInteger, 0));
             Recordset rsUnique = Table(NodeSpec("GroupName", DataTypeEnum.adVarChar, 30, "RawData", DataTypeEnum.adVarChar, 200));
-            foreach (object[] a in new[] { new object[] { rsPolicy, "PolicyInfo" }, new object[] { rsIdRef, "IdRef" }, new object[] { rsUnique, "CompanyUnique" } })
+            foreach (object[] a in new[] { new object[] { rsPolicy, "PolicyInfo" }, new object[] { rsIdRef, "IdRef" }, new object[] { rsUnique, "CompanyUnique" }, new object[] { rsFormHolder, "Forms" } })
             {
                 ((Recordset)a[0]).Properties["Reshape Name"].Value = a[1];
                 colNodes.Add(a[0], a[1]);
@@ -72,6 +84,8 @@ namespace GalbeNia.Tests
                 new object[] { "5BPI", "01", (31 << 18) | (25 << 8) | (4 << 4), 100 },
                 new object[] { "5BPI", "02", (56 << 18) | (3 << 8) | (4 << 4), 100 },
                 new object[] { "5BPI", "03", (59 << 18) | (8 << 8) | (2 << 4), 100 },
+                new object[] { "5BPI", "04", (77 << 18) | (3 << 8) | (4 << 4), 100 },
+                new object[] { "5BPI", "05", (80 << 18) | (20 << 8) | (4 << 4), 100 },
                 new object[] { "5CSI", "01", (31 << 18) | (3 << 8) | (4 << 4), 60 },
                 new object[] { "5CSI", "02", (34 << 18) | (20 << 8) | (4 << 4), 60 });
             ADODB.Stream clsStream = new ADODB.Stream();
@@ -198,6 +212,62 @@ namespace GalbeNia.Tests
             Recordset rsUnique = clsXSet.Node("CompanyUnique", "");
             Assert.Equal(1, rsUnique.RecordCount);
             Assert.Equal(rsReasons.Fields["XSetID"].Value.ToString(), rsUnique.Fields["refXSetID"].Value.ToString());
+        }
+
+        // The policy group also carries a code (5BPI 04 at 77) and a description (05 at 80), mapped to a row of
+        // the given recordset of the policy row and keyed on the code.
+        private static void ConvertWithRecordsetInPolicy(CPhxAL3ToXSet clsConverter, CXSet clsXSet, string sRecordset, string sCodeField, string sDescField, string sData)
+        {
+            Recordset rsMapping = Mapping();
+            string[] asColumns = { "GroupID", "Seq", "XSetPath", "RowRelation", "Recordset" };
+            rsMapping.AddNew(asColumns, new object[] { "5BPI", "04", sCodeField, 0, sRecordset });
+            rsMapping.AddNew(asColumns, new object[] { "5BPI", "05", sDescField, 0, sRecordset });
+            CAL3Config clsConfig = new CAL3Config();
+            clsConfig.Configure(Table(new object[] { "PolAL3TransactionTypeID", DataTypeEnum.adInteger, 0, "AL3Group", DataTypeEnum.adVarChar, 4 }),
+                Table(new object[] { "PolAL3TransactionTypeID", DataTypeEnum.adInteger, 0, "PolAL3FlagTypeID", DataTypeEnum.adInteger, 0,
+                    "AL3Group", DataTypeEnum.adVarChar, 4, "FieldSequence", DataTypeEnum.adInteger, 0 }, new object[] { 1, 2, "5BPI", 4 }), null);
+            clsConverter.Convert(Parsed(Record("2TRG", "", "", 40, "") + Record("5BPI", "F10001", "", 100, "PA-77".PadRight(25) + "NBS20240315     AUTOP" + sData)),
+                "", clsXSet, rsMapping, StatusCodes(), clsConfig);
+        }
+
+        [Fact]
+        public void ARecordsetRowIsFoundByItsKeyAndUpdated()
+        {
+            CXSet clsXSet = PolicyXSet("PA-77", new object[] { "100300002", "100100001", DBNull.Value, DBNull.Value, false, "R1", "Moved" });
+            CPhxAL3ToXSet clsConverter = new CPhxAL3ToXSet();
+
+            ConvertWithRecordsetInPolicy(clsConverter, clsXSet, "Reason", "ReasonCd", "ReasonDesc", "R1 Sold car");
+
+            Assert.Equal(0, clsConverter.Exceptions.Count);
+            Recordset rsReasons = clsXSet.Node("100100001.Reason", "");
+            Assert.Equal(1, rsReasons.RecordCount);
+            // The stored row is updated, not replaced by a new one.
+            Assert.Equal(100300002, rsReasons.Fields["XSetID"].Value);
+            Assert.Equal("Sold car", rsReasons.Fields["ReasonDesc"].Value);
+        }
+
+        [Fact]
+        public void AnUnknownValueKeepsTheStoredValueOfARecordsetRow()
+        {
+            CXSet clsXSet = PolicyXSet("PA-77", new object[] { "100300002", "100100001", DBNull.Value, DBNull.Value, false, "R1", "Moved" });
+            CPhxAL3ToXSet clsConverter = new CPhxAL3ToXSet();
+            clsConverter.QMProcessing = true;
+
+            ConvertWithRecordsetInPolicy(clsConverter, clsXSet, "Reason", "ReasonCd", "ReasonDesc", "R1 ?");
+
+            Assert.Equal("Moved", clsXSet.Field("100300002", "ReasonDesc").Value);
+        }
+
+        [Fact]
+        public void AnUpdatedHolderItemKeepsItsHolderRow()
+        {
+            CXSet clsXSet = PolicyXSetWithForms("PA-77", new[] { new object[] { "100500002", "100400001", DBNull.Value, DBNull.Value, false, 100100001, "F1", "Old" } });
+
+            ConvertWithRecordsetInPolicy(new CPhxAL3ToXSet(), clsXSet, "Form", "FormNumber", "FormDesc", "F1 New");
+
+            // The holder row is not in the message; the updated form keeps it from the removal of old rows.
+            Assert.Equal(1, clsXSet.Node("Forms", "").RecordCount);
+            Assert.Equal("New", clsXSet.Field("100500002", "FormDesc").Value);
         }
 
         [Fact]
