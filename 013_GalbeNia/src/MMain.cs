@@ -744,7 +744,7 @@ namespace GalbeNia
                         if (clsQueueLocal.XLink.GetXSetField("GroupName", 1).ToString() != "com.SISUnique")
                         {
                             sAL3NLevel = clsAl3.AddNew(sAL3Level + sCUData.Substring(0, 4), sAL3Key);
-                            clsAl3.ValueSet(sAL3Key, "7UNQ01", sCUData);
+                            clsAl3.ValueSet(sAL3NLevel, "7UNQ01", sCUData);
                         }
                         clsQueueLocal.XLink.MoveNext();
                         iCounter++;
@@ -1051,7 +1051,7 @@ namespace GalbeNia
                     }
                     // An empty main link for 5BPI leaves the first-pass link on the queue, so
                     // later groups still have a policy row to anchor to.
-                    if (clsQueueLocal.XLink.RecordCount() == 0 && sAL3Node == "5BPI")
+                    if ((clsQueueLocal.XLink == null || clsQueueLocal.XLink.RecordCount() == 0) && sAL3Node == "5BPI")
                     {
                         clsQueue.XLink = clsQueue5BPINested.XLink;
                     }
@@ -2010,11 +2010,11 @@ namespace GalbeNia
 
                     // Separate search just for watercraft
                     clsQueue.XLink = clsXSet.CreateXlink(":WaterCraft:WaterUnitTcd='PA':0", null, null, false, sLinkParentXMark, sLinkRootXMark, sLinkFilter, null, null);
-                    // The cursor is advanced once before EOF is checked, so the watercraft pass
-                    // reads the row after the link's starting position.
-                    clsQueue.XLink.MoveNext();
+                    // The cursor is placed on the first row once the link is known to have rows,
+                    // so the watercraft pass reads the first matching row.
                     if (!(clsQueue.XLink.EOF()))
                     {
+                        clsQueue.XLink.MoveFirst();
                         while (!(rsConfig.EOF))
                         {
                             sXsetValue = (rsConfig.Fields["SISCdName"].Value.ToString()).Trim();

@@ -12,8 +12,9 @@ namespace GalbeNia.Tests
 {
     public class CMainTests
     {
-        // A personal auto policy data set: one PolicyInfo row with two change reasons, and its package node.
-        private static CXSet PolicyXSet()
+        // A personal auto policy data set: one PolicyInfo row with two change reasons, its AUTOP package row,
+        // and aaUnique as its CompanyUnique rows.
+        private static CXSet PolicyXSet(params object[][] aaUnique)
         {
             CXDB clsXDB = new CXDB();
             clsXDB.Initialize(Table(new object[] { "NodeID", DataTypeEnum.adInteger, 0, "NodeName", DataTypeEnum.adVarChar, 50, "NodePath", DataTypeEnum.adVarChar, 100,
@@ -36,10 +37,11 @@ namespace GalbeNia.Tests
                 new object[] { "100300003", "100100001", DBNull.Value, DBNull.Value, false, "R2", "Sold car" });
             Recordset rsPolicy = Table(NodeSpec("PolicyNumber", DataTypeEnum.adVarChar, 20, "PolicyStatusCd", DataTypeEnum.adVarChar, 5, "Reason", DataTypeEnum.adChapter, 0),
                 new object[] { "100100001", DBNull.Value, DBNull.Value, DBNull.Value, false, "PA-55", "N", rsReasons });
-            Recordset rsPackage = Table(NodeSpec("LOBCd", DataTypeEnum.adVarChar, 6));
+            Recordset rsPackage = Table(NodeSpec("LOBCd", DataTypeEnum.adVarChar, 6),
+                new object[] { "100200001", DBNull.Value, DBNull.Value, DBNull.Value, false, "AUTOP" });
             Recordset rsIdRef = Table(NodeSpec("IDNodeName", DataTypeEnum.adVarChar, 30, "IDXSetID", DataTypeEnum.adInteger, 0,
                 "IDRefNodeName", DataTypeEnum.adVarChar, 30, "IDRefXSetID", DataTypeEnum.adInteger, 0));
-            Recordset rsUnique = Table(NodeSpec("GroupName", DataTypeEnum.adVarChar, 30, "RawData", DataTypeEnum.adVarChar, 200));
+            Recordset rsUnique = Table(NodeSpec("GroupName", DataTypeEnum.adVarChar, 30, "RawData", DataTypeEnum.adVarChar, 200), aaUnique);
             foreach (object[] a in new[] { new object[] { rsPolicy, "PolicyInfo" }, new object[] { rsPackage, "PackageInfo" }, new object[] { rsIdRef, "IdRef" }, new object[] { rsUnique, "CompanyUnique" } })
             {
                 ((Recordset)a[0]).Properties["Reshape Name"].Value = a[1];
@@ -161,6 +163,38 @@ namespace GalbeNia.Tests
             Assert.True(clsReader.MoveNext());
             Assert.Equal("5CSI", clsReader.Group);
             Assert.Equal("5BPIF10001", clsReader.GetField(17, 10));
+        }
+
+        // A company unique row attached to no other row becomes its own group under the policy record,
+        // which keeps its own data.
+        [Fact]
+        public void ConvertExportsACompanyUniqueRowAsItsOwnGroup()
+        {
+            Recordset rsConfig = Table(new object[] { "GroupID", DataTypeEnum.adVarChar, 4, "RelationString", DataTypeEnum.adVarChar, 100,
+                    "Seq", DataTypeEnum.adVarChar, 3, "XSetPath", DataTypeEnum.adVarChar, 50, "RowRelation", DataTypeEnum.adInteger, 0,
+                    "SISCdName", DataTypeEnum.adVarChar, 30, "XOR", DataTypeEnum.adVarChar, 10 },
+                new object[] { "5BPI", ":PolicyInfo::0", "", "", DBNull.Value, "", DBNull.Value },
+                new object[] { "5BPI", DBNull.Value, "01", "PolicyNumber", 1, "", DBNull.Value });
+            Recordset rsHierarchy = Table(new object[] { "ID", DataTypeEnum.adInteger, 0, "LC", DataTypeEnum.adVarChar, 10,
+                    "ProcType", DataTypeEnum.adInteger, 0, "RelType", DataTypeEnum.adInteger, 0, "Level", DataTypeEnum.adVarChar, 2,
+                    "Group", DataTypeEnum.adVarChar, 4, "Filter", DataTypeEnum.adVarChar, 50, "Repeating", DataTypeEnum.adBoolean, 0,
+                    "Parent_GroupName", DataTypeEnum.adVarChar, 4 },
+                new object[] { 1, "1", 0, 0, "F1", "5BPI", "", false, "" });
+            IXSetToAL3Converter clsConverter = new CMain();
+            CXSet clsXSet = PolicyXSet(new object[] { "102000001", DBNull.Value, 0, "100200001", false, "ACME.Discount",
+                "9ACM000   G100015BPIF10001    ACME DISCOUNT" });
+
+            string sAL3 = clsConverter.Convert(clsXSet, "AUTOP", rsConfig, NewAL3(), StatusCodes(), rsHierarchy);
+
+            CAL3Reader clsReader = new CAL3Reader();
+            clsReader.OpenString(sAL3);
+            Assert.True(clsReader.MoveFirst());
+            Assert.Equal("5BPI", clsReader.Group);
+            Assert.Equal("PA-55", clsReader.GetNiceField(31, 25));
+            Assert.True(clsReader.MoveNext());
+            Assert.Equal("9ACM", clsReader.Group);
+            Assert.Equal("5BPIF10001", clsReader.GetField(17, 10));
+            Assert.Equal("ACME DISCOUNT", clsReader.GetNiceField(31, 13));
         }
     }
 }
