@@ -995,12 +995,13 @@ namespace TalleVo
                                 SearchDirectionEnum.adSearchForward, 1);
 
                             // For a holder item the parent is the holder row, and the holder's
-                            // refXSetID is returned. The holder row is searched in the same record
-                            // set as the item, so it must share the item's NodeID.
+                            // refXSetID is returned. The holder row is searched in the record set
+                            // of its own NodeID.
                             if (NODE_HOLDER_LIST.Contains("," + stNodeName + ","))
                             {
                                 stParentXSetID = ((ADODB.Recordset)mcolNode.Item(ref stKEY)).Fields["ParentXSetID"].Value.ToString();
                                 stNodeID = GetNodeID(stParentXSetID);
+                                stKEY = stNodeID;
 
                                 if (!(((ADODB.Recordset)mcolNode.Item(ref stKEY)).Filter).Equals(0))
                                 {

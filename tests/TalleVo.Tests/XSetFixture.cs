@@ -4,7 +4,8 @@ using TalleVo;
 
 /// <summary>
 /// A small node definition and policy data set of its own: Policy (1001) with its Driver (1002)
-/// chapter, Remarks (1003, also a virtual chapter), IdRef (1010) and CompanyUnique (1020).
+/// chapter, Remarks (1003, also a virtual chapter), IdRef (1010), CompanyUnique (1020) and, on request,
+/// the holder coverages (1004) of the policy's coverage items (1005).
 /// </summary>
 internal static class XSetFixture
 {
@@ -13,6 +14,8 @@ internal static class XSetFixture
     public const string DRIVER2 = "100200003";
     public const string REMARK = "100300004";
     public const string CU = "102000005";
+    public const string COVERAGES = "100400006";
+    public const string COVERAGE = "100500007";
 
     private static readonly object M = Type.Missing;
 
@@ -25,6 +28,8 @@ internal static class XSetFixture
         Row(rs, 1001, "Policy", "Policy", "1002", "Driver", "", "PolicyNumber", "0");
         Row(rs, 1002, "Driver", "Policy.Driver", "", "", "", "Name", "0");
         Row(rs, 1003, "Remarks", "Remarks", "", "", "", "RemarkText", "1");
+        Row(rs, 1004, "coverages", "coverages", "1005", "coverage", "", "", "0");
+        Row(rs, 1005, "coverage", "coverages.coverage", "", "", "", "CovCd", "0");
         Row(rs, 1010, "IdRef", "IdRef", "", "", "", "IDNodeName", "1");
         Row(rs, 1020, "CompanyUnique", "CompanyUnique", "", "", "", "GroupName", "1");
         Row(rs, DBNull.Value, "Remarks", "Remarks", "", "", "", "", "1");
@@ -32,7 +37,7 @@ internal static class XSetFixture
     }
 
     /// <summary>Builds the XSet the way the program does: recordsets in, bytes out and back.</summary>
-    public static CXSet Build(CXDB db, string sSourceType = "S", string sCompanyUniqueData = "AB0042")
+    public static CXSet Build(CXDB db, string sSourceType = "S", string sCompanyUniqueData = "AB0042", bool bCoverage = false)
     {
         Assert(db.Initialize(NodeDef()));
         VBA.Collection col = db.CreateVBACollection();
@@ -62,6 +67,15 @@ internal static class XSetFixture
             Recordset rs = (Recordset)pair[0];
             rs.Properties["Reshape Name"].Value = pair[1];
             col.Add(rs, (string)pair[1]);
+        }
+        if (bCoverage)
+        {
+            Recordset coverage = Node("CovCd", DataTypeEnum.adVarChar, 10);
+            Row(coverage, COVERAGE, COVERAGES, DBNull.Value, DBNull.Value, false, "BI");
+            Recordset coverages = Node("coverage", DataTypeEnum.adChapter, 0);
+            Row(coverages, COVERAGES, DBNull.Value, POLICY, DBNull.Value, false, coverage);
+            coverages.Properties["Reshape Name"].Value = "coverages";
+            col.Add(coverages, "coverages");
         }
         Recordset nodeHeader = Open(new object[] { "NodeID", DataTypeEnum.adVarChar, 4, "NodeName", DataTypeEnum.adVarChar, 50,
             "NodeStart", DataTypeEnum.adInteger, 0, "NodeSize", DataTypeEnum.adInteger, 0 });

@@ -84,6 +84,13 @@ public class XSetTests
     }
 
     [Fact]
+    public void ParentOfAHolderItemIsTheRowItsHolderReferences()
+    {
+        CXSet xset = Build(new CXDB(), bCoverage: true);
+        Assert.Equal(POLICY, xset.ParentXSetID(COVERAGE));
+    }
+
+    [Fact]
     public void SaveToBytesAndFileThenLoadBack()
     {
         CXDB db = new CXDB();
