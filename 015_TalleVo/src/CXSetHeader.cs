@@ -70,11 +70,11 @@ namespace TalleVo
                 strDate = strDate.Substring(0, 2) + "/" + strDate.Substring(2, 2) + "/" + strDate.Substring(4);
 
                 string strTime = ByteArrayToNum((byte[])mstrmXSet.Read(3), 0, 3).ToString();
-                // A time of 93015 is padded to 093015 and read as "09:30:15"; at most one zero is
-                // added.
+                // A time of 93015 is padded to 093015 and read as "09:30:15"; leading zeros are
+                // added up to six digits.
                 if (!(strTime.Length >= 6))
                 {
-                    strTime = "0" + strTime;
+                    strTime = strTime.PadLeft(6, '0');
                 }
                 strTime = strTime.Substring(0, 2) + ":" + strTime.Substring(2, 2) + ":" + strTime.Substring(4, 2);
 
@@ -176,7 +176,7 @@ namespace TalleVo
                 string strTime = ByteArrayToNum((byte[])mstrmXSet.Read(3), 0, 3).ToString();
                 if (!(strTime.Length >= 6))
                 {
-                    strTime = "0" + strTime;
+                    strTime = strTime.PadLeft(6, '0');
                 }
                 strTime = strTime.Substring(0, 2) + ":" + strTime.Substring(2, 2) + ":" + strTime.Substring(4, 2);
 
