@@ -1,7 +1,12 @@
 -- ===== Accounting: 008 PhxCompS CAccounting (object 11) =====
 -- Serves the accounting handler, one partial class over 008_PhxCompS/src/CAccounting.vb and its pieces.
--- Part one: CAccounting.vb, CAccounting.3.vb … CAccounting.11.vb and cAccounting.4.vb. Part two
--- (CAccounting.2.vb, .12 … .22) adds its procedures to this script and reuses these tables.
+-- Part one: CAccounting.vb, CAccounting.ScreenInformation.vb, .PrintingAndVendorPayables.vb,
+-- .VendorBillsAndChartOfAccounts.vb, .Postings.vb, .InvoicesAndDirectAdvances.vb, .DirectBillsAndSetup.vb,
+-- .SetupListsAndBankReconciliation.vb, .Reconciliations.vb and CAccounting.RecordInformation.vb. Part two
+-- (CAccounting.HandleCall.vb, .ChecksAndReceipts.vb, .ReceiptsAndClientLedger.vb, .MonthEndAndScreens.vb,
+-- .ListsAndDetails.vb, .EntryData.vb, .FiscalCloseAndClientJournal.vb, .StatusQueries.vb, .Lookups.vb,
+-- .DefaultsAndProcessManager.vb, .ProcessManagerAndAllocations.vb, .MethodTypes.vb) adds its procedures to this
+-- script and reuses these tables.
 --
 -- Conventions of the accounting area
 -- * Every table carries the EntityID (the agency location) that the handler reads first from each request;
@@ -932,7 +937,7 @@ BEGIN
 END
 GO
 
--- ===== Set-up: chart of accounts, lists, defaults, periods, budgets (CAccounting.6, .9, .10, .3, cAccounting.4) =====
+-- ===== Set-up: chart of accounts, lists, defaults, periods, budgets (CAccounting.VendorBillsAndChartOfAccounts, .DirectBillsAndSetup, .SetupListsAndBankReconciliation, .ScreenInformation, .RecordInformation) =====
 
 -- Adds an account; refuses an account number the entity already has.
 CREATE PROCEDURE sACT_ChartOfAcct_Add
@@ -1743,7 +1748,7 @@ BEGIN
 END
 GO
 
--- ===== Invoices (CAccounting.8, .7, .3, cAccounting.4) =====
+-- ===== Invoices (CAccounting.InvoicesAndDirectAdvances, .Postings, .ScreenInformation, .RecordInformation) =====
 
 -- The invoice number a new invoice gets when none is given: one above the highest numeric one.
 CREATE FUNCTION dbo.fACT_NextInvNo (@EntityID int) RETURNS varchar(10)
@@ -2081,7 +2086,7 @@ BEGIN
 END
 GO
 
--- ===== Receipts, deposits and miscellaneous bank transactions (CAccounting.3, .5, .6, .7, .8, .10) =====
+-- ===== Receipts, deposits and miscellaneous bank transactions (CAccounting.ScreenInformation, .PrintingAndVendorPayables, .VendorBillsAndChartOfAccounts, .Postings, .InvoicesAndDirectAdvances, .SetupListsAndBankReconciliation) =====
 
 -- A new receipt from a party: the party with its unapplied credit, then what it can be applied to
 -- (a client's open items, or a company's direct bill entries not yet reconciled); the items whose IDs
@@ -2487,7 +2492,7 @@ BEGIN
 END
 GO
 
--- ===== Checks, vendor bills, repeating bills and notes payable (CAccounting.3, .5, .6, .7, .8, .11) =====
+-- ===== Checks, vendor bills, repeating bills and notes payable (CAccounting.ScreenInformation, .PrintingAndVendorPayables, .VendorBillsAndChartOfAccounts, .Postings, .InvoicesAndDirectAdvances, .Reconciliations) =====
 
 -- Whether a check number is already used on a bank account.
 CREATE FUNCTION dbo.fACT_CheckNoUsed (@EntityID int, @Bank_ActChartOfAcctID int, @CheckNo varchar(20)) RETURNS bit
@@ -3057,7 +3062,7 @@ BEGIN
 END
 GO
 
--- ===== Journal entries and the general ledger (CAccounting.7, cAccounting.4) =====
+-- ===== Journal entries and the general ledger (CAccounting.Postings, .RecordInformation) =====
 
 -- Posts a journal entry (grid C1 ActChartOfAcctID, C2 Debit, C3 Credit, C4 ActBranchID, C5 ActDivisionID,
 -- C6 ActDepartmentID, C7 Description); lines on bank accounts also go to the bank's transactions. With
@@ -3158,7 +3163,7 @@ BEGIN
 END
 GO
 
--- ===== Bank reconciliation (CAccounting.10, cAccounting.4) =====
+-- ===== Bank reconciliation (CAccounting.SetupListsAndBankReconciliation, .RecordInformation) =====
 
 -- The reconciliation of a bank account as it stands: the account with its book balance, the last posted
 -- statement and the saved (not posted) reconciliation; then the deposits and the withdrawals no posted
@@ -3277,7 +3282,7 @@ BEGIN
 END
 GO
 
--- ===== Direct bill (CAccounting.8, .9, .3) =====
+-- ===== Direct bill (CAccounting.InvoicesAndDirectAdvances, .DirectBillsAndSetup, .ScreenInformation) =====
 
 -- Adds a direct bill entry: the premium the company billed the client and the commission due to the
 -- agency, with up to five producers' shares, posted on @TrnDt (direct bill commission receivable against
@@ -3472,7 +3477,7 @@ BEGIN
 END
 GO
 
--- ===== Producer, direct bill and account current reconciliations (CAccounting.11) =====
+-- ===== Producer, direct bill and account current reconciliations (CAccounting.Reconciliations) =====
 -- A reconciliation is saved (the selection kept) and posted under a post group, the next number of the
 -- entity's groups; unposting a post group makes its items outstanding again.
 
@@ -3628,7 +3633,7 @@ BEGIN
 END
 GO
 
--- ===== The client ledger: beginning balances, transferred credits, client journal entries (CAccounting.7, .8, .3, cAccounting.4) =====
+-- ===== The client ledger: beginning balances, transferred credits, client journal entries (CAccounting.Postings, .InvoicesAndDirectAdvances, .ScreenInformation, .RecordInformation) =====
 
 -- A client's beginning balances (what it owed when the books started), one open item per grid row:
 -- C1 InvNo, C2 TrnDt, C3 DueDt, C4 Amount, C5 Description, C6 PolTrackingID.
@@ -3765,7 +3770,7 @@ BEGIN
 END
 GO
 
--- ===== Finance charges (CAccounting.3, .7) =====
+-- ===== Finance charges (CAccounting.ScreenInformation, .Postings) =====
 
 -- The finance charges as of @FinChargeDt: each client's balance overdue by more than the grace days
 -- (default 23) with its charge (the annual rate, default 21, for a month; at least the minimum, default
@@ -3854,7 +3859,7 @@ BEGIN
 END
 GO
 
--- ===== Screens (CAccounting.5, .3) =====
+-- ===== Screens (CAccounting.PrintingAndVendorPayables, .ScreenInformation) =====
 
 -- The counts of the daily processing screen as of @CurrentSystemDt.
 CREATE PROCEDURE sACT_frmMain_SelDailyProcessingCounts
@@ -3915,7 +3920,7 @@ BEGIN
 END
 GO
 
--- ===== Part two: CAccounting.2.vb, CAccounting.12.vb … CAccounting.22.vb =====
+-- ===== Part two: CAccounting.HandleCall.vb, CAccounting.ChecksAndReceipts.vb, .ReceiptsAndClientLedger.vb, .MonthEndAndScreens.vb, .ListsAndDetails.vb, .EntryData.vb, .FiscalCloseAndClientJournal.vb, .StatusQueries.vb, .Lookups.vb, .DefaultsAndProcessManager.vb, .ProcessManagerAndAllocations.vb, .MethodTypes.vb =====
 
 -- The current fiscal year (see the conventions above).
 CREATE FUNCTION dbo.fACT_FiscalYear (@EntityID int) RETURNS int
@@ -4003,7 +4008,7 @@ BEGIN
 END
 GO
 
--- ----- Checks and receipts (CAccounting.12, .13) -----
+-- ----- Checks and receipts (CAccounting.ChecksAndReceipts, .ReceiptsAndClientLedger) -----
 
 -- Edits a check with the fields and lines of sACT_Check_Add, posting it anew (an empty number keeps its own).
 -- Refuses another check's number, a check that is void, reconciled or posted with another document (a direct
@@ -4285,7 +4290,7 @@ BEGIN
 END
 GO
 
--- ----- Lists and screens (CAccounting.13 … .16) -----
+-- ----- Lists and screens (CAccounting.ReceiptsAndClientLedger, .MonthEndAndScreens, .ListsAndDetails, .EntryData) -----
 
 -- The checks of a bank account (0: of all) dated between two dates, with @OnlyChecksNeedingPrintedInd only
 -- those still to print; each with its payee and whether void or reconciled.
@@ -4840,7 +4845,7 @@ BEGIN
 END
 GO
 
--- ----- Vendor allocations (CAccounting.21, .16) -----
+-- ----- Vendor allocations (CAccounting.ProcessManagerAndAllocations, .EntryData) -----
 
 -- Saves a vendor's terms and account number and one of its expense allocations ('VA' list @ActAEListID,
 -- 0 adds one): grid C1 ActChartOfAcctID, C2 Pct, C3 ActBranchID, C4 ActDivisionID, C5 ActDepartmentID, C6 Description.
@@ -4908,7 +4913,7 @@ BEGIN
 END
 GO
 
--- ----- The ledger and balances (CAccounting.13, .15, .19, .21) -----
+-- ----- The ledger and balances (CAccounting.ReceiptsAndClientLedger, .ListsAndDetails, .Lookups, .ProcessManagerAndAllocations) -----
 
 -- The chart of accounts with each account's balance through @BalanceThruDt; inactive accounts only with
 -- @IncludeInactiveInd, accounts of no balance not with @HideZeroBalances.
@@ -5106,7 +5111,7 @@ BEGIN
 END
 GO
 
--- ----- Month end and fiscal-year close (CAccounting.14, .15, .16, .17, .18, .19) -----
+-- ----- Month end and fiscal-year close (CAccounting.MonthEndAndScreens, .ListsAndDetails, .EntryData, .FiscalCloseAndClientJournal, .StatusQueries, .Lookups) -----
 
 -- The period (ActPeriodID) a date falls in, 0 when none.
 CREATE PROCEDURE sACT_GetPeriodByDate
@@ -5350,7 +5355,7 @@ BEGIN
 END
 GO
 
--- ----- Reconciliations (CAccounting.18, .21) -----
+-- ----- Reconciliations (CAccounting.StatusQueries, .ProcessManagerAndAllocations) -----
 
 -- Whether the entity reconciles producer (direct bill) statements and has commissions (entries) outstanding.
 CREATE PROCEDURE sACT_AnyProducerStatementsNeedingReconciled
@@ -5459,7 +5464,7 @@ BEGIN
 END
 GO
 
--- ----- Client journal entries (CAccounting.16, .17, .19) -----
+-- ----- Client journal entries (CAccounting.EntryData, .FiscalCloseAndClientJournal, .Lookups) -----
 
 -- Whether a client journal entry may still be changed: not when its date is in a closed period or its
 -- refund check has been reconciled.
@@ -5579,7 +5584,7 @@ BEGIN
 END
 GO
 
--- ----- Direct bill commission downloads (CAccounting.14, .15, .17, .21) -----
+-- ----- Direct bill commission downloads (CAccounting.MonthEndAndScreens, .ListsAndDetails, .FiscalCloseAndClientJournal, .ProcessManagerAndAllocations) -----
 
 -- The companies with downloaded direct bill commission lines not yet processed: how many, and their totals.
 CREATE PROCEDURE sACT_frmGridView_SelDBCommDLCompanies
@@ -5659,7 +5664,7 @@ BEGIN
 END
 GO
 
--- ----- Look-ups (CAccounting.15, .17 … .21) -----
+-- ----- Look-ups (CAccounting.ListsAndDetails, .FiscalCloseAndClientJournal, .StatusQueries, .Lookups, .DefaultsAndProcessManager, .ProcessManagerAndAllocations) -----
 
 -- A system default's value (see the DefaultIDs above); @CurrentSystemDt is not needed for a stored value.
 CREATE PROCEDURE sACT_GetSystemDefaults

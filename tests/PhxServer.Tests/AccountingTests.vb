@@ -3,8 +3,12 @@ Imports MelviVan
 Imports PhxLibS
 
 ''' <summary>
-''' The accounting handler (object 11), part one (CAccounting.vb, .3 … .11, cAccounting.4) and part two
-''' (CAccounting.2, .12 … .22): each job sent as a request packet of a session to the started server, on
+''' The accounting handler (object 11), part one (CAccounting.vb, .ScreenInformation, .PrintingAndVendorPayables,
+''' .VendorBillsAndChartOfAccounts, .Postings, .InvoicesAndDirectAdvances, .DirectBillsAndSetup,
+''' .SetupListsAndBankReconciliation, .Reconciliations, .RecordInformation) and part two (CAccounting.HandleCall,
+''' .ChecksAndReceipts, .ReceiptsAndClientLedger, .MonthEndAndScreens, .ListsAndDetails, .EntryData,
+''' .FiscalCloseAndClientJournal, .StatusQueries, .Lookups, .DefaultsAndProcessManager, .ProcessManagerAndAllocations,
+''' .MethodTypes): each job sent as a request packet of a session to the started server, on
 ''' rows the test put in. Each test works in an entity of its own (its session number), so the tests share
 ''' the agency database without meeting.
 ''' </summary>
