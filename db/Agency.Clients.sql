@@ -1,5 +1,5 @@
 -- ===== Clients, profiles, moves, reassignment and access lists =====
--- Serves 008 PhxCompS CClient.vb (object 8), CProfile.vb and CProfile.2.vb (object 7), CMove.vb,
+-- Serves 008 PhxCompS CClient.vb (object 8), CProfile.vb and CProfile.Saving.vb (object 7), CMove.vb,
 -- CReassign.vb (object 27) and CACL.vb (object 26). The parties themselves (Profile, Address,
 -- Phone, Client, ProfileUniqueData ...) are shared tables of Agency.sql.
 --
@@ -8,7 +8,7 @@
 -- 6 'G' company group, 7 'E' employee, 8 'KI' contact individual, 9 'CI' client individual,
 -- 10 'BR' branch, 11 'EN' entity, 12 'EP' enterprise, 13 'O' company NAIC, 14 'SK' sub-contact.
 --
--- Row data strings (CProfile.2's convention): rows split by '~|~', columns by '~', the action
+-- Row data strings (CProfile.Saving's convention): rows split by '~|~', columns by '~', the action
 -- first (A add, U update, D delete):
 --   profile:     A|U|D~ProfileID~ProfileClassID~ProfileTypeID~ParentProfileID~Code~Name~FName~MName~
 --                LName~Email~Web~Salutation~Title~DOB~TaxID~Relation~LicenseNo~ClientTypeID~
