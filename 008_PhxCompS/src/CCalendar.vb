@@ -71,7 +71,7 @@ Public Class CCalendar
         Dim paramResponse As PhxLibS.CPhxParam = New PhxLibS.CPhxParam()
         mclsAgency = clsAgency
         Dim rsData As Recordset
-        Dim dtEmployeeID As DateTime
+        Dim dtStartDate As DateTime
         Dim dtEndDate As DateTime
         Dim clsAppointment As CCalendarAppointment
         Dim sCmd As String
@@ -103,10 +103,10 @@ Public Class CCalendar
                         Dim dt() As Byte
 
                         dt = .Params(2).DeSerializeParamData(True)
-                        dtEmployeeID = PhxLibS.CPhxCommUtil.BytesToDate(dt, 0)
+                        dtStartDate = PhxLibS.CPhxCommUtil.BytesToDate(dt, 0)
                         dt = .Params(3).DeSerializeParamData(True)
                         dtEndDate = PhxLibS.CPhxCommUtil.BytesToDate(dt, 0)
-                        rsData = GetAppointments(miEmployeeID, enumCalendarLoadType.calLoadEmployee, dtEmployeeID, dtEndDate)
+                        rsData = GetAppointments(miEmployeeID, enumCalendarLoadType.calLoadEmployee, dtStartDate, dtEndDate)
                         paramResponse.SerializeRecordsetParam(rsData)
 
                     Case enumMethodType.efuncUpdateAppointment
