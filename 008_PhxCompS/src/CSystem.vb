@@ -39,7 +39,7 @@ Public Class CSystem
 	''' state string.
 	''' </summary>
 	Private Enum enumMethodType
-		mtGetSomething = 1
+		mtGetLookupInfo = 1
 		mtGetLoginUserData = 2
 		mtGetEntityData = 3
 		mtGetACORDFormList = 4
@@ -72,7 +72,7 @@ Public Class CSystem
             State = CStr(clsMeth.Params(1).DeSerializeParamData(False))
 
             Select Case clsMeth.MethodType
-                Case enumMethodType.mtGetSomething
+                Case enumMethodType.mtGetLookupInfo
                     'lookup table data for an entity, returned as a record set
                     clsParam.SerializeRecordsetParam(GetLookupInfo(CInt(CLng(clsMeth.Params(2).DeSerializeParamData(False))), CStr(clsMeth.Params(3).DeSerializeParamData(False))))
 
