@@ -862,7 +862,7 @@ SkipRecord:
         End If
 
         mobjaDELParam.objParam = mcmdDelete.Parameters.Add("@" & msPKColumn, SQLType(fld.Type), fld.DefinedSize)
-        mobjaDELParam.objField = CType(fld, ADODB.Field)
+        mobjaDELParam.objField = fld
 
         With mcmdDelete
             Try
