@@ -607,7 +607,7 @@ Public Class CClient
 		'FETCH SYSTEM TEMPLATES
 		Dim clsCCacheDB As CCacheDB
 		Dim sField As String = ""
-		Dim rsSystemTemplates As New ADODB.Recordset
+		Dim rsSystemTemplates As ADODB.Recordset
 		Dim dStatic As Byte
 
 
@@ -1948,7 +1948,7 @@ Public Class CClient
 
 
 		Dim cmd As New ADODB.Command
-		Dim rs As New ADODB.Recordset
+		Dim rs As ADODB.Recordset
 
 
 		Try

@@ -103,7 +103,7 @@ Public Class CCoverageTemplates
                                  ByVal iIncludeAllCompanyTemplatesInd As Integer, _
                                  ByVal eMode As Integer) As ADODB.Recordset
         Dim clsCommand As New ADODB.Command
-        Dim rsTemplate As New ADODB.Recordset
+        Dim rsTemplate As ADODB.Recordset
         Dim IncludeAllCompanyTemplates As Boolean
 
         Try
@@ -134,7 +134,7 @@ Public Class CCoverageTemplates
 
     Private Function GetTemplateCoverages(ByVal iTemplateId As Integer) As ADODB.Recordset
         Dim clsCommand As New ADODB.Command
-        Dim rsTemplate As New ADODB.Recordset
+        Dim rsTemplate As ADODB.Recordset
 
         Try
             With clsCommand

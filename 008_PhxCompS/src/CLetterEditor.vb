@@ -212,7 +212,7 @@ Public Class CLetterEditor
         ' This function is tweaked, so it will give back this structure rather than writing to temp 72'
         ' Further this will only give back the completed Structure not the Incomplete Part. 
 
-        Dim rsFinalStruct As New ADODB.Recordset
+        Dim rsFinalStruct As ADODB.Recordset
         Try
             If iEntityID = 0 Then
                 iEntityID = 2
@@ -487,7 +487,7 @@ NextInt:
         Dim iCurLetParam As Integer
         Dim bSuccess As Boolean
         Dim lCurSeqNum As Long
-        Dim rsTemp As New ADODB.Recordset
+        Dim rsTemp As ADODB.Recordset
         Dim sCurResolveID As String
 
         Try
@@ -559,7 +559,7 @@ NextInt:
         Dim iLoop1 As Integer
         Dim bSuccess As Boolean
         Dim lCurSeqNum As Long
-        Dim rsTemp As New ADODB.Recordset
+        Dim rsTemp As ADODB.Recordset
         Dim bCallUniqueData As Boolean
         Dim sCurResolveID As String
         Try

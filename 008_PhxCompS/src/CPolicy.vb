@@ -1284,7 +1284,7 @@ Imports SNU = MelviVan
 
     Private Function GetAttachments(ByVal iPolicyID As Integer) As ADODB.Recordset
         Dim cmd As New ADODB.Command
-        Dim rs As New ADODB.Recordset
+        Dim rs As ADODB.Recordset
         Const ERR_REFERENCE As String = "CPolicy.GetAttachments: "
 
         Try
@@ -1310,7 +1310,7 @@ Imports SNU = MelviVan
 
     Private Function GetClaimAttachments(ByVal iClaimID As Integer) As ADODB.Recordset
         Dim cmd As New ADODB.Command
-        Dim rs As New ADODB.Recordset
+        Dim rs As ADODB.Recordset
         Const ERR_REFERENCE As String = "CPolicy.GetClaimAttachments: "
 
         Try
@@ -1378,7 +1378,7 @@ Imports SNU = MelviVan
     Private Function GetObjectNameAndNumber(ByVal iObjectId As Integer,
                                             ByVal eObjectType As PhxLibS.enumObjectTypes) As ADODB.Recordset
         Dim cmd As New ADODB.Command
-        Dim rs As New ADODB.Recordset
+        Dim rs As ADODB.Recordset
         Const ERR_REFERENCE As String = "CPolicy.GetObjectNameAndNumber: "
 
         Try
@@ -1570,7 +1570,7 @@ Imports SNU = MelviVan
     Private Function GetCUGroupLongDescription( _
     Optional ByVal sGroup As String = "") As ADODB.Recordset
         Dim cmd As New ADODB.Command
-        Dim rs As New ADODB.Recordset
+        Dim rs As ADODB.Recordset
         Const ERR_REFERENCE As String = "CPolicy.GetCUGroupLongDescription: "
 
         Try
