@@ -883,7 +883,7 @@ Public Class CClient
 				lACCode = -255
 
 				clsPerm.Load(sAC, lACCode)
-				bFinUnlocked = clsPerm.GetPermission(PhxLibS.CPermission.ACLEnum.mskAccFIN) = 2
+				bFinUnlocked = clsPerm.GetPermission(PhxLibS.CPermission.ACLEnum.mskAccFIN) = PhxLibS.CPermission.ACLReturns.ePerm_Granted
 
 
 				sStep = "Generating HTML"
