@@ -907,7 +907,7 @@ namespace TalleVo
 			long   indexSize;
 
 			byte[][] bytsDtm;
-			object apple;
+			object ChildName;
 			object ChildID;
 			string sCUIDs = "";
 			string sCUChapters = "";
@@ -984,7 +984,7 @@ namespace TalleVo
 				while(rsXSetIndex.EOF == false)
 				{	
 					ChildID  = rsXSetIndex.Fields["NodeID"].Value;       
-					apple    = rsXSetIndex.Fields["NodeName"].Value;       
+					ChildName = rsXSetIndex.Fields["NodeName"].Value;       
 
 					// Confirm that all recordsets are unfiltered.
 					((ADODB.Recordset) colRS.Item(ref ChildID)).Filter = 0;
