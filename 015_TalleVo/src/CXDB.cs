@@ -601,7 +601,7 @@ namespace TalleVo
 				// Go back to the beginning, to check if this is a valid XSet
 				strmXSet.Position = 0;
 				sSourceType      = ByteArrayToString((byte[]) strmXSet.Read(1));
-				dXMLFileDate				  = GetYangishDateTimeFromStream(strmXSet);
+				dXMLFileDate				  = GetDateTimeFromStream(strmXSet);
 				sControllingStateCd           = ByteArrayToString((byte[]) strmXSet.Read(3)).Trim();
 				// Despite its name, this field is the byte offset where the index recordset
 				// starts.
@@ -614,7 +614,7 @@ namespace TalleVo
 				// from offset 40.
 				strmXSet.Position = strmXSet.Position + 10; // Skip blank
 				nNAICCode                     = ByteArrayToNum((byte[]) strmXSet.Read(4), 0, 4);
-				dDateTimeStamp                = GetYangishDateTimeFromStream(strmXSet);
+				dDateTimeStamp                = GetDateTimeFromStream(strmXSet);
 				sTransactionStatus            = ByteArrayToString((byte[]) strmXSet.Read(1)).Trim();
 				nDatabaseKey                  = ByteArrayToNum((byte[]) strmXSet.Read(4), 0, 4);
 				btSetFormat                   = (byte) ByteArrayToNum((byte[]) strmXSet.Read(1), 0, 1);
@@ -778,7 +778,7 @@ namespace TalleVo
 		/// 1, day 15, year 2010. The time packs HHMMSS, so 235959 gives 23:59:59. Values that do
 		/// not form a valid date make the DateTime constructor throw.
 		/// </summary>
-		private DateTime GetYangishDateTimeFromStream(ADODB.Stream clsStream)
+		private DateTime GetDateTimeFromStream(ADODB.Stream clsStream)
 		{
 			long unpack=ByteArrayToNum((byte[]) clsStream.Read(3), 0, 3);
 			long year;
