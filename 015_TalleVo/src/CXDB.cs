@@ -792,11 +792,8 @@ namespace TalleVo
 			int appyear=(int) year;
 			int appmonth=(int)month;
 			int appday=(int)day;
-			int apphour=(int)hour;
-			int appmin=(int)minute;
-			int appsec=(int)second;
 			
-			DateTime retval=new DateTime(appyear,appmonth,appday,apphour,appmin,appsec);
+			DateTime retval=new DateTime(appyear,appmonth,appday,hour,minute,second);
 			return retval;
 		}
 				
