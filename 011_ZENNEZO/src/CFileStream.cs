@@ -141,8 +141,8 @@ namespace ZENNEZO
 
         public bool EOF()
         {
-            bool needSPARC = (mlFilePos == mlFileSize || mlFileSize == 0);
-            return needSPARC;
+            bool bEOF = (mlFilePos == mlFileSize || mlFileSize == 0);
+            return bEOF;
         }
 
         public ZENNEZO.CStreamFactory.enumStreamType GetType()
