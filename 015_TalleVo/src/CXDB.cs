@@ -2067,10 +2067,10 @@ namespace TalleVo
 			{
 				//brute force floater check
 				parentid = rsToIndex.Fields["Parent"].Value.ToString();
-				string floaer;
+				string strFloater;
 				if (string.IsNullOrEmpty(parentid))
 				{
-					floaer = " ";
+					strFloater = " ";
 				}
 				else
 				{		
@@ -2081,19 +2081,19 @@ namespace TalleVo
 					{
 						parentid = rsToIndex.Fields["Parent"].Value.ToString();
 
-						floaer = "#";
+						strFloater = "#";
 					}
 					else
 					{
 						parentid = rsMatchIndex.Fields["FromID"].Value.ToString();
-						floaer = " ";
+						strFloater = " ";
 					}
 				}
 
 				strToID = rsToIndex.Fields["ID"].Value.ToString();
 				strChange = strChange + "INSERT: " + rsToIndex.Fields["KeyChange"].Value.ToString() + "\n";
 
-				strDiff = strDiff + "A" + string.Format("{0,9}#", strToID) + string.Format("{0,9}", parentid) + floaer + "\n";
+				strDiff = strDiff + "A" + string.Format("{0,9}#", strToID) + string.Format("{0,9}", parentid) + strFloater + "\n";
 
 				ToRow = clsXSetTo.Row(rsToIndex.Fields["ID"].Value.ToString());
 				// An inserted node lists each non-empty field as an update after its insert line.
