@@ -567,7 +567,7 @@ namespace TalleVo
 			string          sCUList        = "";
 			string          recNodeID      = "";
 			string          sSourceType;
-			long            nLastXSetID;
+			long            nIndexStart;
 			DateTime        dDateTimeStamp;
 			// Placeholder value; the real date is read from the header below.
 			DateTime        dXMLFileDate=DateTime.Now;
@@ -603,9 +603,8 @@ namespace TalleVo
 				sSourceType      = ByteArrayToString((byte[]) strmXSet.Read(1));
 				dXMLFileDate				  = GetDateTimeFromStream(strmXSet);
 				sControllingStateCd           = ByteArrayToString((byte[]) strmXSet.Read(3)).Trim();
-				// Despite its name, this field is the byte offset where the index recordset
-				// starts.
-				nLastXSetID                   = ByteArrayToNum((byte[]) strmXSet.Read(4), 0, 4);
+				// This field is the byte offset where the index recordset starts.
+				nIndexStart                   = ByteArrayToNum((byte[]) strmXSet.Read(4), 0, 4);
 				sLOB1                         = ByteArrayToString((byte[]) strmXSet.Read(6)).Trim();
 				sLOBType1                     = ByteArrayToString((byte[]) strmXSet.Read(1)).Trim();
 				sCompanyId                    = ByteArrayToString((byte[]) strmXSet.Read(4)).Trim();
@@ -624,10 +623,10 @@ namespace TalleVo
 				// SetEOS at position 0 empties the scratch stream, so no earlier content stays
 				// behind the new data.
 				strmTmp.SetEOS();
-				strmXSet.Position = (int) nLastXSetID;
+				strmXSet.Position = (int) nIndexStart;
 				// The index runs from its offset to the end of the stream. For example, a stream
 				// of 5000 bytes with offset 4200 gives 800 bytes.
-				byte[] btaData  = (byte[]) strmXSet.Read(((int) (strmXSet.Size - nLastXSetID)));
+				byte[] btaData  = (byte[]) strmXSet.Read(((int) (strmXSet.Size - nIndexStart)));
 				strmTmp.Write(btaData);
 				strmTmp.Position = 0;
 
