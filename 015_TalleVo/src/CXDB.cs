@@ -1847,7 +1847,7 @@ namespace TalleVo
 						object cuKey = colCUName.Item(ref acolist2);
 						ADODB.Recordset cutrs = (ADODB.Recordset) colNode.Item(ref cuKey);
 						cutrs.AddNew(null, null);
-						cutrs.Fields[0].Value = (string) strGroup;
+						cutrs.Fields[0].Value = strGroup;
 						cutrs.Fields[1].Value = strGID;
 						cutrs.Fields[2].Value = strNGID;
 						cutrs.Fields[3].Value = strPID;
