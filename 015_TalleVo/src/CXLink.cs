@@ -386,7 +386,7 @@ namespace TalleVo
                     if (!mrsXMark.Fields[XCol].Value.Equals(null))
                     {
                         ADODB.Fields lclsFieldRow = this.mclsXSet.Row(Convert.ToString(mrsXMark.Fields[XCol].Value));
-                        bool empified = true;
+                        bool bEmpty = true;
                         for (var i = 5; i <= lclsFieldRow.Count - 1; i++)
                         {
                             // Fields named in the column's parent entry are ignored when deciding
@@ -395,7 +395,7 @@ namespace TalleVo
                             {
                                 if (!lclsFieldRow[i].Value.Equals(null))
                                 {
-                                    empified = false;
+                                    bEmpty = false;
                                     break;
                                 }
                             }
@@ -404,7 +404,7 @@ namespace TalleVo
 
                         lclsFieldRow = null;
 
-                        if (empified == true)
+                        if (bEmpty == true)
                         {
                             this.mclsXSet.Delete(Convert.ToString(mrsXMark.Fields[XCol].Value));
                             return;
