@@ -1655,7 +1655,7 @@ namespace TalleVo
                 var cls = new SISXVBA.Main();
 
 
-                object neverex = Type.Missing;
+                object varMissing = Type.Missing;
 
                 mcolField = cls.CreateVBACollection();
 
@@ -1670,7 +1670,7 @@ namespace TalleVo
                     mvField[i] = CleanFieldArr;
                     // The collection maps alias to index; a repeated alias makes the VBA Add
                     // throw, which is rethrown prefixed with the method name.
-                    this.mcolField.Add(i, CleanFieldArr[2], neverex, neverex);
+                    this.mcolField.Add(i, CleanFieldArr[2], varMissing, varMissing);
                 }
 
             }
