@@ -168,7 +168,7 @@ namespace TalleVo
             }
         }
 
-        public string ParkXMark
+        public string PackageXMark
         {
             get
             {
@@ -1613,7 +1613,7 @@ namespace TalleVo
                     }
                 }
 
-                // These fields are read during parsing, so ParkXMark, RootFilter and the root mark
+                // These fields are read during parsing, so PackageXMark, RootFilter and the root mark
                 // must be set before RelationString or they do not reach mvPath.
                 if (!(string.IsNullOrEmpty(this.msPackageXMark)))
                 {
