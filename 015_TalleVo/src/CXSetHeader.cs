@@ -53,7 +53,7 @@ namespace TalleVo
         }
 
         //----------------------------------------------------------------------
-        public System.DateTime FilteDateTime
+        public System.DateTime FileDateTime
         {
             get
             {
@@ -164,7 +164,7 @@ namespace TalleVo
         {
             get
             {
-                // Bytes 44-46 hold the date and bytes 47-49 the time, decoded as in FilteDateTime.
+                // Bytes 44-46 hold the date and bytes 47-49 the time, decoded as in FileDateTime.
                 mstrmXSet.Position = 44;
                 string strDate = ByteArrayToNum((byte[])mstrmXSet.Read(3), 0, 3).ToString();
                 if (!(strDate.Length >= 8))
