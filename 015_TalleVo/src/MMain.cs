@@ -95,7 +95,6 @@ namespace TalleVo
             string sChar;
             var vBytes = new char[lCount];
             
-            sChar = new string(' ', Convert.ToInt32(lCount) + 1);
             for (var i = 0; i < lCount; i++)
             {
                 vBytes[i] = (char) vValue[i];
