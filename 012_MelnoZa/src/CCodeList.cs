@@ -49,9 +49,8 @@ namespace MelnoZa
         {
             try
             {
-                // This instance is replaced at once by the passed recordset, which is shared
-                // rather than copied. Its cursor position therefore carries over between lookups.
-                this.mrsLOBCode = new ADODB.RecordsetClass();
+                // The passed recordset is shared rather than copied. Its cursor position
+                // therefore carries over between lookups.
                 this.mrsLOBCode = rsLOBList;
 
                 //Fill MaData Array with Code List
