@@ -79,8 +79,8 @@ namespace MelnoZa
                 // The first row seeds the first run. An empty code table has no row 0, so this
                 // throws and gets wrapped.
                 iCodeID = (int)this.maData[0, 0];
-                sCodeName = this.maData[1, 0].ToString();
-                sAlias = this.maData[2, 0].ToString();
+                sCodeName = this.maData[(int)enumFields.efSISCDName, 0].ToString();
+                sAlias = this.maData[(int)enumFields.efAlias, 0].ToString();
                 iStartIndex = 0;
                 // This value is never used. The real row count comes from the probe loop below.
                 iEndIndex = this.maData.Length;
@@ -105,7 +105,7 @@ namespace MelnoZa
                 {
                     // A change of name closes the previous run at the row before this one. For
                     // example, names A,A,B give A = rows 0..1, and B then starts at 2.
-                    if (sCodeName != this.maData[1, lTempStringIndex].ToString())
+                    if (sCodeName != this.maData[(int)enumFields.efSISCDName, lTempStringIndex].ToString())
                     {
                         mrsBookMark.AddNew(missingArgument, missingArgument);
                         mrsBookMark.Fields[0].Value = iCodeID;
@@ -117,8 +117,8 @@ namespace MelnoZa
                         iStartIndex = lTempStringIndex;
 
                         iCodeID = (int)this.maData[0, lTempStringIndex];
-                        sCodeName = this.maData[1, lTempStringIndex].ToString();
-                        sAlias = this.maData[2, lTempStringIndex].ToString();
+                        sCodeName = this.maData[(int)enumFields.efSISCDName, lTempStringIndex].ToString();
+                        sAlias = this.maData[(int)enumFields.efAlias, lTempStringIndex].ToString();
                     }
 
                     // The last row always closes the open run, so a table with a single name still
@@ -263,7 +263,7 @@ namespace MelnoZa
                                 // test, so column 5 is returned.
                                 if (Temp < 9)
                                 {
-                                    strReturnValue = this.maData[5, lTempStringIndex].ToString();
+                                    strReturnValue = this.maData[(int)enumFields.efVELTEVIKCode, lTempStringIndex].ToString();
                                 }
                                 else
                                 {
@@ -272,23 +272,23 @@ namespace MelnoZa
                                     // the returned code.
                                     if ((this.maData[9, lTempStringIndex].ToString() ?? "").Equals("S"))
                                     {
-                                        strReturnValue = this.maData[5, lTempStringIndex].ToString();
+                                        strReturnValue = this.maData[(int)enumFields.efVELTEVIKCode, lTempStringIndex].ToString();
                                     }
                                     else
                                     {
-                                        strReturnValue = this.maData[6, lTempStringIndex].ToString();
+                                        strReturnValue = this.maData[(int)enumFields.efOutCode, lTempStringIndex].ToString();
                                     }
                                 }
                             }
                             else if (iReturnCodeType == enumCodeType.ectVELTEVIK)
                             {
-                                strReturnValue = this.maData[5, lTempStringIndex].ToString();
+                                strReturnValue = this.maData[(int)enumFields.efVELTEVIKCode, lTempStringIndex].ToString();
                             }
 
                         }
                         else if (iReturnType == enumDescription.edDescriptionOnly)
                         {
-                            strReturnValue = this.maData[7, lTempStringIndex].ToString();
+                            strReturnValue = this.maData[(int)enumFields.efDescription, lTempStringIndex].ToString();
                         }
                         else if (iReturnType == enumDescription.edCodeAndDescription)
                         {
@@ -301,16 +301,16 @@ namespace MelnoZa
                                 {
                                     // The code and the description are joined with "~". For
                                     // example, code "X1" with description "Auto" gives "X1~Auto".
-                                    strReturnValue = this.maData[5, lTempStringIndex].ToString() + "~" + this.maData[7, lTempStringIndex].ToString();
+                                    strReturnValue = this.maData[(int)enumFields.efVELTEVIKCode, lTempStringIndex].ToString() + "~" + this.maData[(int)enumFields.efDescription, lTempStringIndex].ToString();
                                 }
                                 else
                                 {
-                                    strReturnValue = this.maData[6, lTempStringIndex].ToString() + "~" + this.maData[7, lTempStringIndex].ToString();
+                                    strReturnValue = this.maData[(int)enumFields.efOutCode, lTempStringIndex].ToString() + "~" + this.maData[(int)enumFields.efDescription, lTempStringIndex].ToString();
                                 }
                             }
                             else if (iReturnCodeType == enumCodeType.ectVELTEVIK)
                             {
-                                strReturnValue = this.maData[5, lTempStringIndex].ToString() + "~" + this.maData[7, lTempStringIndex].ToString();
+                                strReturnValue = this.maData[(int)enumFields.efVELTEVIKCode, lTempStringIndex].ToString() + "~" + this.maData[(int)enumFields.efDescription, lTempStringIndex].ToString();
                             }
                         }
                         break;
