@@ -66,17 +66,17 @@ namespace ZENNEZO
             }
             else
             {
-                long lIndex = msBuffer.IndexOf("\r\n", (int)mlOffset);
+                long lIndex = msBuffer.IndexOf("\r\n", mlOffset);
                 // IndexOf gives -1 when there is no line break, so this branch only runs on a
                 // break at index 0.
                 if (lIndex == 0)
                 {
-                    string sRet1 = msBuffer.Substring((int)mlOffset - 1, mlBufferLen - (int)mlOffset);
+                    string sRet1 = msBuffer.Substring(mlOffset - 1, mlBufferLen - mlOffset);
                     mlOffset = mlBufferLen;
                     return sRet1;
                 }
 
-                string sRet = msBuffer.Substring((int)mlOffset - 1, (int)lIndex - (int)mlOffset);
+                string sRet = msBuffer.Substring(mlOffset - 1, (int)lIndex - mlOffset);
                 if (lIndex + 2 <= mlBufferLen)
                 {
                     mlOffset = (int)lIndex + 2;
