@@ -176,37 +176,37 @@ namespace ZENNEZO
 		{
 			get
 			{
-				CAL3PolicyInfo.enumPolicyProcessorTypes enumUnnamed;
+				CAL3PolicyInfo.enumPolicyProcessorTypes eRet;
 
 				if ((mnAutomationLevel == 1) || (mnAutomationLevel == 2))
 				{
-					enumUnnamed = enumPolicyProcessorTypes.eProcessorCImportMsgLogic;
+					eRet = enumPolicyProcessorTypes.eProcessorCImportMsgLogic;
 				}
 				else
 				{
 					if (mvarTransactionType.Equals("COM"))
 					{
-						enumUnnamed = enumPolicyProcessorTypes.eProcessorCImportCommissionLogic;
+						eRet = enumPolicyProcessorTypes.eProcessorCImportCommissionLogic;
 					}
 					else
 					{
 						switch (ProcessingCategory)
 						{
 							case enumPolicyProcessingCategory.eNotPolicyDataRequiresExisting:
-								enumUnnamed = enumPolicyProcessorTypes.eProcessorCImportOtherLogic;
+								eRet = enumPolicyProcessorTypes.eProcessorCImportOtherLogic;
 								break;
 							case enumPolicyProcessingCategory.eUnknownProcessingCategory:
-								enumUnnamed = enumPolicyProcessorTypes.eProcessorCImportOtherLogic;
+								eRet = enumPolicyProcessorTypes.eProcessorCImportOtherLogic;
 								break;
 							default:
-								enumUnnamed = enumPolicyProcessorTypes.eProcessorCImportPolicyLogic;
+								eRet = enumPolicyProcessorTypes.eProcessorCImportPolicyLogic;
 								break;
 						}
 
 					}
 					
 				}
-				return enumUnnamed;
+				return eRet;
 			}
 		}
 		/// <summary>
@@ -217,78 +217,78 @@ namespace ZENNEZO
 		{
 			get
 			{
-				CAL3PolicyInfo.enumPolicyProcessingCategory enumUnnamed;
+				CAL3PolicyInfo.enumPolicyProcessingCategory eRet;
 				
 				switch(mvarTransactionType)
 				{
-					case "ARR" : enumUnnamed = enumPolicyProcessingCategory.eRequiresPreviousToExist; break;
-					case "NRA" : enumUnnamed = enumPolicyProcessingCategory.eRequiresPreviousToExist; break;
-					case "PCH" : enumUnnamed = enumPolicyProcessingCategory.eRequiresPreviousToExist; break;
-					case "PNQ" : enumUnnamed = enumPolicyProcessingCategory.eRequiresPreviousToExist; break;
-					case "POL" : enumUnnamed = enumPolicyProcessingCategory.eRequiresPreviousToExist; break;
-					case "REI" : enumUnnamed = enumPolicyProcessingCategory.eRequiresPreviousToExist; break;
-					case "REW" : enumUnnamed = enumPolicyProcessingCategory.eRequiresPreviousToExist; break;
-					case "RIX" : enumUnnamed = enumPolicyProcessingCategory.eRequiresPreviousToExist; break;
-					case "RNR" : enumUnnamed = enumPolicyProcessingCategory.eRequiresPreviousToExist; break;
-					case "RWR" : enumUnnamed = enumPolicyProcessingCategory.eRequiresPreviousToExist; break;
-					case "RWX" : enumUnnamed = enumPolicyProcessingCategory.eRequiresPreviousToExist; break;
-					case "XLC" : enumUnnamed = enumPolicyProcessingCategory.eRequiresPreviousToExist; break;
-					case "XLN" : enumUnnamed = enumPolicyProcessingCategory.eRequiresPreviousToExist; break;
-					case "NOT" : enumUnnamed = enumPolicyProcessingCategory.eRequiresPreviousToExist; break;
-					case "RES" : enumUnnamed = enumPolicyProcessingCategory.eRequiresPreviousToExist; break;
-					case "XLP" : enumUnnamed = enumPolicyProcessingCategory.eRequiresPreviousToExist; break;
-					case "NBS" : enumUnnamed = enumPolicyProcessingCategory.eRequiresPreviousToExist; break;
-					case "OVN" : enumUnnamed = enumPolicyProcessingCategory.eRequiresPreviousToExist; break;
-					case "SYN" : enumUnnamed = enumPolicyProcessingCategory.eRequiresPreviousToExist; break;
+					case "ARR" : eRet = enumPolicyProcessingCategory.eRequiresPreviousToExist; break;
+					case "NRA" : eRet = enumPolicyProcessingCategory.eRequiresPreviousToExist; break;
+					case "PCH" : eRet = enumPolicyProcessingCategory.eRequiresPreviousToExist; break;
+					case "PNQ" : eRet = enumPolicyProcessingCategory.eRequiresPreviousToExist; break;
+					case "POL" : eRet = enumPolicyProcessingCategory.eRequiresPreviousToExist; break;
+					case "REI" : eRet = enumPolicyProcessingCategory.eRequiresPreviousToExist; break;
+					case "REW" : eRet = enumPolicyProcessingCategory.eRequiresPreviousToExist; break;
+					case "RIX" : eRet = enumPolicyProcessingCategory.eRequiresPreviousToExist; break;
+					case "RNR" : eRet = enumPolicyProcessingCategory.eRequiresPreviousToExist; break;
+					case "RWR" : eRet = enumPolicyProcessingCategory.eRequiresPreviousToExist; break;
+					case "RWX" : eRet = enumPolicyProcessingCategory.eRequiresPreviousToExist; break;
+					case "XLC" : eRet = enumPolicyProcessingCategory.eRequiresPreviousToExist; break;
+					case "XLN" : eRet = enumPolicyProcessingCategory.eRequiresPreviousToExist; break;
+					case "NOT" : eRet = enumPolicyProcessingCategory.eRequiresPreviousToExist; break;
+					case "RES" : eRet = enumPolicyProcessingCategory.eRequiresPreviousToExist; break;
+					case "XLP" : eRet = enumPolicyProcessingCategory.eRequiresPreviousToExist; break;
+					case "NBS" : eRet = enumPolicyProcessingCategory.eRequiresPreviousToExist; break;
+					case "OVN" : eRet = enumPolicyProcessingCategory.eRequiresPreviousToExist; break;
+					case "SYN" : eRet = enumPolicyProcessingCategory.eRequiresPreviousToExist; break;
 
-					case "RWL" : enumUnnamed = enumPolicyProcessingCategory.eRepresentsNewPolicy; break;
+					case "RWL" : eRet = enumPolicyProcessingCategory.eRepresentsNewPolicy; break;
 					
-					case "NBQ" : enumUnnamed = enumPolicyProcessingCategory.eCreatesNewImageNoOverwriteExisting; break;
-					case "PCQ": enumUnnamed = enumPolicyProcessingCategory.eCreatesNewImageNoOverwriteExisting; break;
-					case "RRQ": enumUnnamed = enumPolicyProcessingCategory.eCreatesNewImageNoOverwriteExisting; break;
-					case "RWQ": enumUnnamed = enumPolicyProcessingCategory.eCreatesNewImageNoOverwriteExisting; break;
+					case "NBQ" : eRet = enumPolicyProcessingCategory.eCreatesNewImageNoOverwriteExisting; break;
+					case "PCQ": eRet = enumPolicyProcessingCategory.eCreatesNewImageNoOverwriteExisting; break;
+					case "RRQ": eRet = enumPolicyProcessingCategory.eCreatesNewImageNoOverwriteExisting; break;
+					case "RWQ": eRet = enumPolicyProcessingCategory.eCreatesNewImageNoOverwriteExisting; break;
 
-					case "ACR": enumUnnamed = enumPolicyProcessingCategory.eNotPolicyDataRequiresExisting; break;
-					case "BND": enumUnnamed = enumPolicyProcessingCategory.eNotPolicyDataRequiresExisting; break;
-					case "CLI": enumUnnamed = enumPolicyProcessingCategory.eNotPolicyDataRequiresExisting; break;
-					case "CSQ": enumUnnamed = enumPolicyProcessingCategory.eNotPolicyDataRequiresExisting; break;
-					case "DBR": enumUnnamed = enumPolicyProcessingCategory.eNotPolicyDataRequiresExisting; break;
-					case "DBS": enumUnnamed = enumPolicyProcessingCategory.eNotPolicyDataRequiresExisting; break;
-					case "LNT": enumUnnamed = enumPolicyProcessingCategory.eNotPolicyDataRequiresExisting; break;
-					case "APV": enumUnnamed = enumPolicyProcessingCategory.eNotPolicyDataRequiresExisting; break;
-					case "BDC": enumUnnamed = enumPolicyProcessingCategory.eNotPolicyDataRequiresExisting; break;
-					case "BOR": enumUnnamed = enumPolicyProcessingCategory.eNotPolicyDataRequiresExisting; break;
-					case "BRQ": enumUnnamed = enumPolicyProcessingCategory.eNotPolicyDataRequiresExisting; break;
-					case "BRS": enumUnnamed = enumPolicyProcessingCategory.eNotPolicyDataRequiresExisting; break;
-					case "CER": enumUnnamed = enumPolicyProcessingCategory.eNotPolicyDataRequiresExisting; break;
-					case "COM": enumUnnamed = enumPolicyProcessingCategory.eNotPolicyDataRequiresExisting; break;
-					case "CON": enumUnnamed = enumPolicyProcessingCategory.eNotPolicyDataRequiresExisting; break;
-					case "DIV": enumUnnamed = enumPolicyProcessingCategory.eNotPolicyDataRequiresExisting; break;
-					case "DSP": enumUnnamed = enumPolicyProcessingCategory.eNotPolicyDataRequiresExisting; break;
-					case "EPI": enumUnnamed = enumPolicyProcessingCategory.eNotPolicyDataRequiresExisting; break;
-					case "ERR": enumUnnamed = enumPolicyProcessingCategory.eNotPolicyDataRequiresExisting; break;
-					case "IID": enumUnnamed = enumPolicyProcessingCategory.eNotPolicyDataRequiresExisting; break;
-					case "MEM": enumUnnamed = enumPolicyProcessingCategory.eNotPolicyDataRequiresExisting; break;
+					case "ACR": eRet = enumPolicyProcessingCategory.eNotPolicyDataRequiresExisting; break;
+					case "BND": eRet = enumPolicyProcessingCategory.eNotPolicyDataRequiresExisting; break;
+					case "CLI": eRet = enumPolicyProcessingCategory.eNotPolicyDataRequiresExisting; break;
+					case "CSQ": eRet = enumPolicyProcessingCategory.eNotPolicyDataRequiresExisting; break;
+					case "DBR": eRet = enumPolicyProcessingCategory.eNotPolicyDataRequiresExisting; break;
+					case "DBS": eRet = enumPolicyProcessingCategory.eNotPolicyDataRequiresExisting; break;
+					case "LNT": eRet = enumPolicyProcessingCategory.eNotPolicyDataRequiresExisting; break;
+					case "APV": eRet = enumPolicyProcessingCategory.eNotPolicyDataRequiresExisting; break;
+					case "BDC": eRet = enumPolicyProcessingCategory.eNotPolicyDataRequiresExisting; break;
+					case "BOR": eRet = enumPolicyProcessingCategory.eNotPolicyDataRequiresExisting; break;
+					case "BRQ": eRet = enumPolicyProcessingCategory.eNotPolicyDataRequiresExisting; break;
+					case "BRS": eRet = enumPolicyProcessingCategory.eNotPolicyDataRequiresExisting; break;
+					case "CER": eRet = enumPolicyProcessingCategory.eNotPolicyDataRequiresExisting; break;
+					case "COM": eRet = enumPolicyProcessingCategory.eNotPolicyDataRequiresExisting; break;
+					case "CON": eRet = enumPolicyProcessingCategory.eNotPolicyDataRequiresExisting; break;
+					case "DIV": eRet = enumPolicyProcessingCategory.eNotPolicyDataRequiresExisting; break;
+					case "DSP": eRet = enumPolicyProcessingCategory.eNotPolicyDataRequiresExisting; break;
+					case "EPI": eRet = enumPolicyProcessingCategory.eNotPolicyDataRequiresExisting; break;
+					case "ERR": eRet = enumPolicyProcessingCategory.eNotPolicyDataRequiresExisting; break;
+					case "IID": eRet = enumPolicyProcessingCategory.eNotPolicyDataRequiresExisting; break;
+					case "MEM": eRet = enumPolicyProcessingCategory.eNotPolicyDataRequiresExisting; break;
 					// PRT and PAB sit in this block but map to requires-previous, not to the
 					// non-policy category around them.
-					case "PRT": enumUnnamed = enumPolicyProcessingCategory.eRequiresPreviousToExist; break;
-					case "REV": enumUnnamed = enumPolicyProcessingCategory.eNotPolicyDataRequiresExisting; break;
-					case "SNL": enumUnnamed = enumPolicyProcessingCategory.eNotPolicyDataRequiresExisting; break;
-					case "SOV": enumUnnamed = enumPolicyProcessingCategory.eNotPolicyDataRequiresExisting; break;
-					case "SYR": enumUnnamed = enumPolicyProcessingCategory.eNotPolicyDataRequiresExisting; break;
-					case "ADJ": enumUnnamed = enumPolicyProcessingCategory.eNotPolicyDataRequiresExisting; break;
-					case "BBA": enumUnnamed = enumPolicyProcessingCategory.eNotPolicyDataRequiresExisting; break;
-					case "BIL": enumUnnamed = enumPolicyProcessingCategory.eNotPolicyDataRequiresExisting; break;
-					case "SWP": enumUnnamed = enumPolicyProcessingCategory.eNotPolicyDataRequiresExisting; break;
-					case "PAB": enumUnnamed = enumPolicyProcessingCategory.eRequiresPreviousToExist; break;
-					case "PMT": enumUnnamed = enumPolicyProcessingCategory.eNotPolicyDataRequiresExisting; break;
-					case "PAY": enumUnnamed = enumPolicyProcessingCategory.eNotPolicyDataRequiresExisting; break;
+					case "PRT": eRet = enumPolicyProcessingCategory.eRequiresPreviousToExist; break;
+					case "REV": eRet = enumPolicyProcessingCategory.eNotPolicyDataRequiresExisting; break;
+					case "SNL": eRet = enumPolicyProcessingCategory.eNotPolicyDataRequiresExisting; break;
+					case "SOV": eRet = enumPolicyProcessingCategory.eNotPolicyDataRequiresExisting; break;
+					case "SYR": eRet = enumPolicyProcessingCategory.eNotPolicyDataRequiresExisting; break;
+					case "ADJ": eRet = enumPolicyProcessingCategory.eNotPolicyDataRequiresExisting; break;
+					case "BBA": eRet = enumPolicyProcessingCategory.eNotPolicyDataRequiresExisting; break;
+					case "BIL": eRet = enumPolicyProcessingCategory.eNotPolicyDataRequiresExisting; break;
+					case "SWP": eRet = enumPolicyProcessingCategory.eNotPolicyDataRequiresExisting; break;
+					case "PAB": eRet = enumPolicyProcessingCategory.eRequiresPreviousToExist; break;
+					case "PMT": eRet = enumPolicyProcessingCategory.eNotPolicyDataRequiresExisting; break;
+					case "PAY": eRet = enumPolicyProcessingCategory.eNotPolicyDataRequiresExisting; break;
 
 
-					default: enumUnnamed = enumPolicyProcessingCategory.eUnknownProcessingCategory; break;
+					default: eRet = enumPolicyProcessingCategory.eUnknownProcessingCategory; break;
 				}
 				
-				return enumUnnamed;
+				return eRet;
 			}
 		}
 		public string ContractNo
@@ -482,18 +482,18 @@ namespace ZENNEZO
 		{
 			get
 			{
-				bool enumUnnamed;
+				bool eRet;
 				// Matches the codes mapped to the new-image, no-overwrite category in
 				// ProcessingCategory; keep the two lists in step.
 				if (mvarTransactionType.Equals("NBQ") || mvarTransactionType.Equals("PCQ") || mvarTransactionType.Equals("RRQ") || mvarTransactionType.Equals("RWQ"))
 				{
-					enumUnnamed = true;
+					eRet = true;
 				}
 				else
 				{
-					enumUnnamed = false;
+					eRet = false;
 				}
-				return enumUnnamed;
+				return eRet;
 			}
 		}
 		public string PreviousPolicyNumber
