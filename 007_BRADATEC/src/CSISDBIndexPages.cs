@@ -96,8 +96,7 @@ namespace BRADATEC
                 using (var av = CTFileIO.Open(msFileSpec, FileMode.Open, FileAccess.ReadWrite))
                 {
                     sSection = "Intializing muaEntries";
-                    typeIndexEntry stIndexEntry = new typeIndexEntry();
-                    stIndexEntry = muaEntries[lNexIndex];
+                    typeIndexEntry stIndexEntry = muaEntries[lNexIndex];
 
 
                     // Populate index entry data for Page tracking
