@@ -93,7 +93,7 @@ namespace BRADATEC
 
             try
             {
-                using (var av = CTFileIO.Open(msFileSpec, FileMode.Open, FileAccess.ReadWrite))
+                using (var oStream = CTFileIO.Open(msFileSpec, FileMode.Open, FileAccess.ReadWrite))
                 {
                     sSection = "Intializing muaEntries";
                     typeIndexEntry stIndexEntry = muaEntries[lNexIndex];
@@ -134,7 +134,7 @@ namespace BRADATEC
                     // The entry is written first, then the page's used count is raised and the
                     // header is rewritten, so the count on disk includes the new entry.
                     byte[] newBuffer = ToByteArray(stIndexEntry.uIndexData);
-                    av.WriteAt(newBuffer, stIndexEntry.lEntryPos, newBuffer.Length);
+                    oStream.WriteAt(newBuffer, stIndexEntry.lEntryPos, newBuffer.Length);
                     mlEntriesUsed++;
 
                     typeIndexPages stPage = muaPages[stIndexEntry.lPageNumber];
@@ -143,8 +143,8 @@ namespace BRADATEC
                     // Update the TFile index page header's index in use count
                     sSection = "Updating Page Header";
                     byte[] newBuffer2 = ToByteArray(stPage.uPageHeader);
-                    av.WriteAt(newBuffer2, stPage.lPagePos, newBuffer2.Length);
-                    av.Close();
+                    oStream.WriteAt(newBuffer2, stPage.lPagePos, newBuffer2.Length);
+                    oStream.Close();
 
                     return true;
                 }
@@ -182,7 +182,7 @@ namespace BRADATEC
 
             try
             {
-                using (var av = CTFileIO.Open(msFileSpec, FileMode.Open, FileAccess.ReadWrite))
+                using (var oStream = CTFileIO.Open(msFileSpec, FileMode.Open, FileAccess.ReadWrite))
                 {
                     typeIndexEntry stIndexEntry = muaEntries[lVersionIndex];
                     // A numeric status holds the index of the entry that replaces this version.
@@ -190,8 +190,8 @@ namespace BRADATEC
                     stIndexEntry.uIndexData.sCheckOutID = string.Format("{0,0000}", lNewIndex);
 
                     byte[] newBuffer = ToByteArray(stIndexEntry.uIndexData);
-                    av.WriteAt(newBuffer, stIndexEntry.lEntryPos, newBuffer.Length);
-                    av.Close();
+                    oStream.WriteAt(newBuffer, stIndexEntry.lEntryPos, newBuffer.Length);
+                    oStream.Close();
 
                     return true;
                 }
@@ -209,7 +209,7 @@ namespace BRADATEC
         {
             try
             {
-                using (var av = CTFileIO.Open(msFileSpec, FileMode.Open, FileAccess.ReadWrite))
+                using (var oStream = CTFileIO.Open(msFileSpec, FileMode.Open, FileAccess.ReadWrite))
                 {
                     typeIndexEntry stIndexEntry = muaEntries[lVersionIndex];
                     string sBlank = new String(' ', 4);
@@ -218,9 +218,9 @@ namespace BRADATEC
                     stIndexEntry.uIndexData.sCheckOutID = ("O" + sIntials + sBlank).Substring(0, 4);
 
                     byte[] newBuffer = ToByteArray(stIndexEntry.uIndexData);
-                    av.WriteAt(newBuffer, stIndexEntry.lEntryPos, newBuffer.Length);
+                    oStream.WriteAt(newBuffer, stIndexEntry.lEntryPos, newBuffer.Length);
 
-                    av.Close();
+                    oStream.Close();
 
                     return true;
                 }
@@ -253,7 +253,7 @@ namespace BRADATEC
 
             try
             {
-                using (var av = CTFileIO.Open(msFileSpec, FileMode.Open, FileAccess.ReadWrite))
+                using (var oStream = CTFileIO.Open(msFileSpec, FileMode.Open, FileAccess.ReadWrite))
                 {
                     lDocWritePos = muaPages[lPage].lPagePos + muaPages[lPage].uPageHeader.lPageSize;
                     for (lPagePos = 1; lPagePos <= mlEntriesUsed; lPagePos++)
@@ -311,18 +311,18 @@ namespace BRADATEC
                     for (lPageIndex = 1; lPageIndex <= lPage; lPageIndex++)
                     {
                         byte[] newBuffer = ToByteArray(muaPages[lPageIndex].uPageHeader);
-                        av.WriteAt(newBuffer, muaPages[lPageIndex].lPagePos, newBuffer.Length);
+                        oStream.WriteAt(newBuffer, muaPages[lPageIndex].lPagePos, newBuffer.Length);
                     }
 
                     for (lPagePos = 1; lPagePos <= lEntryIndex; lPagePos++)
                     {
                         byte[] newBuffer = ToByteArray(muaEntries[lPagePos].uIndexData);
-                        av.WriteAt(newBuffer, muaEntries[lPagePos].lEntryPos, newBuffer.Length);
+                        oStream.WriteAt(newBuffer, muaEntries[lPagePos].lEntryPos, newBuffer.Length);
                     }
 
                     mlPages = lPage;
                     mlEntriesUsed = lEntryIndex;
-                    av.Close();
+                    oStream.Close();
                     return true;
                 }
             }
@@ -339,7 +339,7 @@ namespace BRADATEC
         {
             try
             {
-                using (var av = CTFileIO.Open(msFileSpec, FileMode.Open, FileAccess.ReadWrite))
+                using (var oStream = CTFileIO.Open(msFileSpec, FileMode.Open, FileAccess.ReadWrite))
                 {
                     typeIndexEntry stIndexEntry = muaEntries[lVersionIndex];
                     // A status starting with "X" marks the entry as deleted. CompressQuick drops
@@ -348,8 +348,8 @@ namespace BRADATEC
                     stIndexEntry.uIndexData.dtDocumentCreated = DateTime.Now;
 
                     byte[] newBuffer = ToByteArray(stIndexEntry.uIndexData);
-                    av.WriteAt(newBuffer, stIndexEntry.lEntryPos, newBuffer.Length);
-                    av.Close();
+                    oStream.WriteAt(newBuffer, stIndexEntry.lEntryPos, newBuffer.Length);
+                    oStream.Close();
 
                     return true;
                 }
@@ -374,7 +374,7 @@ namespace BRADATEC
 
             try
             {
-                using (var av = CTFileIO.Open(msFileSpec, FileMode.Open, FileAccess.ReadWrite))
+                using (var oStream = CTFileIO.Open(msFileSpec, FileMode.Open, FileAccess.ReadWrite))
                 {
                     // Pages and entries are numbered from 1, and slot 0 of each array is left
                     // unused, hence the arrays are sized reserved + 1.
@@ -398,7 +398,7 @@ namespace BRADATEC
 
                     byte[] newBuffer2 = ToByteArray(muaPages[mlPages].uPageHeader);
 
-                    av.WriteAt(newBuffer2, lPosition, newBuffer2.Length);
+                    oStream.WriteAt(newBuffer2, lPosition, newBuffer2.Length);
 
                     lIndexPos = lPosition + PAGE_HEADER_LENGTH;
                     string sAddedby = new String(' ', EMPLOYEENAME_LENGTH); ;
@@ -428,12 +428,12 @@ namespace BRADATEC
 
                         byte[] lpIndexBuffer = ToByteArray(stEntry);
 
-                        av.WriteAt(lpIndexBuffer, lIndexPos, lpIndexBuffer.Length);
+                        oStream.WriteAt(lpIndexBuffer, lIndexPos, lpIndexBuffer.Length);
 
                         lIndexPos = lIndexPos + INDEX_ENTRY_LENGTH;
                     }
 
-                    av.Close();
+                    oStream.Close();
 
                     return true;
                 }
@@ -633,7 +633,7 @@ namespace BRADATEC
         public virtual long NextFreeIndex(string msFileSpec, long FileSize)
         {
             long lPos;
-            using (var av = CTFileIO.Open(msFileSpec, FileMode.Open, FileAccess.ReadWrite))
+            using (var oStream = CTFileIO.Open(msFileSpec, FileMode.Open, FileAccess.ReadWrite))
             {
                 // When every allocated slot is in use, a new page is appended past the current end
                 // of the file. The last page's header is first relinked to point at it. Returns 0
@@ -643,8 +643,8 @@ namespace BRADATEC
                     lPos = FileSize + 1L;
                     muaPages[mlPages].uPageHeader.lNextPagePos = lPos;
                     byte[] newBuffer = ToByteArray(muaPages[mlPages].uPageHeader);
-                    av.WriteAt(newBuffer, muaPages[mlPages].lPagePos, newBuffer.Length);
-                    av.Close();
+                    oStream.WriteAt(newBuffer, muaPages[mlPages].lPagePos, newBuffer.Length);
+                    oStream.Close();
                     if (CreateIndexPage(lPos, msFileSpec))
                     {
                         return mlEntriesUsed + 1L;
@@ -668,7 +668,7 @@ namespace BRADATEC
                 long lPagePosition, lPosition;
                 typeFILELeafIndex stEntry = null;
 
-                using (var av = CTFileIO.Open(msFileSpec, FileMode.Open, FileAccess.ReadWrite))
+                using (var oStream = CTFileIO.Open(msFileSpec, FileMode.Open, FileAccess.ReadWrite))
                 {
                     // Pages must follow each other forward in the file. Any loaded page at or
                     // beyond the requested position is rejected as a loop in the chain.
@@ -694,7 +694,7 @@ namespace BRADATEC
                     sSection = "Reading index page header";
 
                     byte[] header = ToByteArray(muaPages[mlPages].uPageHeader);
-                    av.ReadAt(header, lPagePos, header.Length);
+                    oStream.ReadAt(header, lPagePos, header.Length);
 
 
                     sSection = "Verifying page integrity";
@@ -736,7 +736,7 @@ namespace BRADATEC
                         for (lPosition = 1L; lPosition <= stHeader.iIndexesUsed; lPosition++)
                         {
                             byte[] lpIndexBuffer = ToByteArray(stEntry);
-                            av.ReadAt(lpIndexBuffer, lPagePosition, lpIndexBuffer.Length);
+                            oStream.ReadAt(lpIndexBuffer, lPagePosition, lpIndexBuffer.Length);
 
                             if ((lPosition + mlEntriesAllocated) >= mlEntriesReserved)
                             {
@@ -767,7 +767,7 @@ namespace BRADATEC
                         }
                         bIsValid = true;
                     }
-                    av.Close();
+                    oStream.Close();
                 }
 
                 return bIsValid;
