@@ -264,7 +264,7 @@ namespace BRADATEC
 			// INDEX INDICATOR
 			for(intStart = 0, bytes = new byte[2]; intStart <= 1; intStart ++)
 			{
-				bytes[intIdx] = (byte)ByteBA[intStart];
+				bytes[intIdx] = ByteBA[intStart];
 				intIdx++;
 				intTotal++;
 			}
@@ -275,7 +275,7 @@ namespace BRADATEC
 			// PAGE SIZE
 			for(intStart = intTotal, bytes = new byte[4]; intIdx < 4; intStart ++)
 			{
-				bytes[intIdx] = (byte)ByteBA[intStart];
+				bytes[intIdx] = ByteBA[intStart];
 				intIdx ++;
 				intTotal ++;
 			}
@@ -286,7 +286,7 @@ namespace BRADATEC
 			// NEXT PAGE POSITION
 			for(intStart = intTotal, bytes = new byte[4]; intIdx < 4; intStart ++)
 			{
-				bytes[intIdx] = (byte)ByteBA[intStart];
+				bytes[intIdx] = ByteBA[intStart];
 				intIdx ++;
 				intTotal ++;
 			}
@@ -297,7 +297,7 @@ namespace BRADATEC
 			// ENTRY BUFFER
 			for(intStart = intTotal, bytes = new byte[2]; intIdx < 2; intStart ++)
 			{
-				bytes[intIdx] = (byte)ByteBA[intStart];
+				bytes[intIdx] = ByteBA[intStart];
 				intIdx ++;
 				intTotal ++;
 			}
@@ -308,7 +308,7 @@ namespace BRADATEC
 			// INDEXES USED
 			for(intStart = intTotal, bytes = new byte[2]; intIdx < 2; intStart ++)
 			{
-				bytes[intIdx] = (byte)ByteBA[intStart];
+				bytes[intIdx] = ByteBA[intStart];
 				intIdx ++;
 				intTotal ++;
 			}
@@ -569,7 +569,7 @@ namespace BRADATEC
                     this.muaEntries[(int)lVersionIndex].uIndexData.sCheckOutID = string.Format("{0:0000}", lNewIndex);
 					byte[] baseData = this.ToByteArray(this.muaEntries[(int)lVersionIndex].uIndexData);
 
-					fs.WriteAt(baseData, (int)this.muaEntries[(int)lVersionIndex].lEntryPos, INDEX_ENTRY_LENGTH);
+					fs.WriteAt(baseData, this.muaEntries[(int)lVersionIndex].lEntryPos, INDEX_ENTRY_LENGTH);
 					fs.Close();
 				}
 			}
@@ -601,7 +601,7 @@ namespace BRADATEC
 					string sCheckOut = new String(' ',4);
 					// The 4 spaces added before Substring ensure that short or empty initials
 					// still yield 4 characters.
-					this.muaEntries[(int)lVersionIndex].uIndexData.sCheckOutID = ("O" + sInitials + sCheckOut).Substring(0,4);
+					this.muaEntries[lVersionIndex].uIndexData.sCheckOutID = ("O" + sInitials + sCheckOut).Substring(0,4);
 
 					byte[] baseData = this.ToByteArray(this.muaEntries[lVersionIndex].uIndexData);
 

@@ -195,7 +195,7 @@ namespace BRADATEC
                     newDocument.BusinessID = oNew.sBusinessID.TrimEnd();
                     newDocument.Created = oNew.dtDocumentCreated;
                     newDocument.DocumentName = oNew.sFilename.TrimEnd();
-                    newDocument.Size = (int)oNew.lDocumentSize;
+                    newDocument.Size = oNew.lDocumentSize;
                     newDocument.DocumentType = oNew.bytDocumnentType;
                     newDocument.Source = this;
 

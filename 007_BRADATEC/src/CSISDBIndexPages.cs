@@ -305,7 +305,7 @@ namespace BRADATEC
                             }
                             // Advances past the document's buffer whether or not it was moved, so
                             // the next document is placed right after this one.
-                            lDocWritePos = lDocWritePos + clsDocuments.CalcDocumentBuffer(stIndexEntry.uIndexData.lDocumentSize, (Int32)stIndexEntry.uIndexData.iDescriptionSize);
+                            lDocWritePos = lDocWritePos + clsDocuments.CalcDocumentBuffer(stIndexEntry.uIndexData.lDocumentSize, stIndexEntry.uIndexData.iDescriptionSize);
                         }
                     }
                     for (lPageIndex = 1; lPageIndex <= lPage; lPageIndex++)
