@@ -128,7 +128,7 @@ namespace BRADATEC
 			idx = 0;
 			startIdx = 0;
 
-			for(startIdx = 0, bytes = new byte[EMPLOYEENAME_LENGTH]; startIdx <= 20 - 1; startIdx ++)
+			for(startIdx = 0, bytes = new byte[EMPLOYEENAME_LENGTH]; startIdx <= EMPLOYEENAME_LENGTH - 1; startIdx ++)
 			{
 				bytes[startIdx] = ByteBA[startIdx];
 				TotalBytes ++;
@@ -138,7 +138,7 @@ namespace BRADATEC
 			startIdx = TotalBytes;
 
 			// CHECK OUT
-			for(startIdx = TotalBytes, bytes = new byte[4]; idx < 4; startIdx ++)
+			for(startIdx = TotalBytes, bytes = new byte[DOCUMENT_STATUS_LENGTH]; idx < DOCUMENT_STATUS_LENGTH; startIdx ++)
 			{
 				bytes[idx] = ByteBA[startIdx];
 				idx ++;
@@ -204,7 +204,7 @@ namespace BRADATEC
 			startIdx = TotalBytes;
 
 			// FILENAME
-			for(startIdx = TotalBytes, bytes = new byte[80]; idx < 80; startIdx ++)
+			for(startIdx = TotalBytes, bytes = new byte[FILENAME_LENGTH]; idx < FILENAME_LENGTH; startIdx ++)
 			{
 				bytes[idx] = ByteBA[startIdx];
 				idx ++;
@@ -215,7 +215,7 @@ namespace BRADATEC
 			startIdx = TotalBytes;
 
 			// BUSINESSID
-			for(startIdx = TotalBytes, bytes = new byte[40]; idx < 40; startIdx ++)
+			for(startIdx = TotalBytes, bytes = new byte[BUSINESS_ID_LENGTH]; idx < BUSINESS_ID_LENGTH; startIdx ++)
 			{
 				bytes[idx] = ByteBA[startIdx];
 				idx ++;
@@ -237,7 +237,7 @@ namespace BRADATEC
 			startIdx = TotalBytes;
 
 			// RESERVED
-			for(startIdx = TotalBytes, bytes = new byte[20]; idx < 20; startIdx ++)
+			for(startIdx = TotalBytes, bytes = new byte[RESERVED_LEAF_SIZE]; idx < RESERVED_LEAF_SIZE; startIdx ++)
 			{
 				bytes[idx] = ByteBA[startIdx];
 				idx ++;
@@ -504,7 +504,7 @@ namespace BRADATEC
 					typEntry.lEntryPos = this.muaPages[typEntry.lPageNumber].lPagePos + PAGE_HEADER_LENGTH + (this.muaPages[typEntry.lPageNumber].uPageHeader.iIndexesUsed * INDEX_ENTRY_LENGTH);
 					// A blank 4-character check-out field marks a version that is neither checked
 					// out nor superseded nor deleted.
-					string sCheckOut = new String(' ', 4);
+					string sCheckOut = new String(' ', DOCUMENT_STATUS_LENGTH);
 					sErrState = "Popultation Index Entry Data";
 					typEntry.uIndexData.sAddedBy = clsDocument.AddedBy;
 					typEntry.uIndexData.sCheckOutID = sCheckOut;
@@ -516,7 +516,7 @@ namespace BRADATEC
 					typEntry.uIndexData.sFileName = clsDocument.DocumentName;
 					typEntry.uIndexData.sBusinessID = clsDocument.BusinessID;
 					typEntry.uIndexData.lDocumentFlags = 0;
-					typEntry.uIndexData.sReserved = new string('\0',20);
+					typEntry.uIndexData.sReserved = new string('\0',RESERVED_LEAF_SIZE);
 					clsDocument.Created = DateTime.Now;
 					clsDocument.DocumentPosition = typEntry.uIndexData.lDocumentPos;
 					sErrState = "Writing index entry";
@@ -598,10 +598,10 @@ namespace BRADATEC
 						//Activate Read / Write process
 						this.ActivateIndexArrays(FilePath, true);
 					}
-					string sCheckOut = new String(' ',4);
+					string sCheckOut = new String(' ',DOCUMENT_STATUS_LENGTH);
 					// The 4 spaces added before Substring ensure that short or empty initials
 					// still yield 4 characters.
-					this.muaEntries[lVersionIndex].uIndexData.sCheckOutID = ("O" + sInitials + sCheckOut).Substring(0,4);
+					this.muaEntries[lVersionIndex].uIndexData.sCheckOutID = ("O" + sInitials + sCheckOut).Substring(0,DOCUMENT_STATUS_LENGTH);
 
 					byte[] baseData = this.ToByteArray(this.muaEntries[lVersionIndex].uIndexData);
 
@@ -1418,17 +1418,17 @@ namespace BRADATEC
 		private struct typeFILELeafIndex
 		{
 			public typeFILELeafIndex() { }
-			public string sAddedBy = new String(' ' , 20);
-			public string sCheckOutID = new String(' ',  4);
+			public string sAddedBy = new String(' ' , EMPLOYEENAME_LENGTH);
+			public string sCheckOutID = new String(' ',  DOCUMENT_STATUS_LENGTH);
 			public int lDocumentPos;
 			public short iDescriptionSize;
 			public int lDocumentSize;
 			public DateTime dtDocumentCreated;
-			public string sFileName = new String(' ',80);
-			public string sBusinessID = new String(' ',40);
+			public string sFileName = new String(' ',FILENAME_LENGTH);
+			public string sBusinessID = new String(' ',BUSINESS_ID_LENGTH);
 			public byte bytDocumentType;
 			public int lDocumentFlags;
-			public string sReserved = new String(' ',20);
+			public string sReserved = new String(' ',RESERVED_LEAF_SIZE);
 		}
 
 		private struct typeIndexPages

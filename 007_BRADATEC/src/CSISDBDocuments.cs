@@ -299,8 +299,8 @@ namespace BRADATEC
                         }
 
                         //----- Read then Write buffer
-                        oStream.ReadAt(abtBuffer, lOldPosition + 137 + lPosition - 1, abtBuffer.Length);
-                        oStream.WriteAt(abtBuffer, lNewPosition + 137 + lPosition - 1, abtBuffer.Length);
+                        oStream.ReadAt(abtBuffer, lOldPosition + DOCUMENT_HEADER_LENGTH + lPosition - 1, abtBuffer.Length);
+                        oStream.WriteAt(abtBuffer, lNewPosition + DOCUMENT_HEADER_LENGTH + lPosition - 1, abtBuffer.Length);
 
                         //----- Increment Position
                         lPosition += COPY_BUFFER_SIZE;

@@ -212,10 +212,10 @@ namespace BRADATEC
                 using (var oStream = CTFileIO.Open(msFileSpec, FileMode.Open, FileAccess.ReadWrite))
                 {
                     typeIndexEntry stIndexEntry = muaEntries[lVersionIndex];
-                    string sBlank = new String(' ', 4);
+                    string sBlank = new String(' ', DOCUMENT_STATUS_LENGTH);
                     // The status becomes "O" followed by the initials, padded with blanks and cut
                     // to 4 characters. For example, "AB" gives "OAB " and "ABCD" gives "OABC".
-                    stIndexEntry.uIndexData.sCheckOutID = ("O" + sIntials + sBlank).Substring(0, 4);
+                    stIndexEntry.uIndexData.sCheckOutID = ("O" + sIntials + sBlank).Substring(0, DOCUMENT_STATUS_LENGTH);
 
                     byte[] newBuffer = ToByteArray(stIndexEntry.uIndexData);
                     oStream.WriteAt(newBuffer, stIndexEntry.lEntryPos, newBuffer.Length);
@@ -708,7 +708,7 @@ namespace BRADATEC
                         mlLastError = -1L;
                         msLastError = "Invalid index page detected: indicator missing";
                     }
-                    else if (stHeader.lPageSize > PAGE_HEADER_LENGTH + (100L * INDEX_ENTRY_LENGTH))
+                    else if (stHeader.lPageSize > PAGE_HEADER_LENGTH + (MAX_INDEXES_PER_PAGE * INDEX_ENTRY_LENGTH))
                     {
                         mlLastError = -1L;
                         msLastError = "Invalid index page detected: page size corrupted";
