@@ -1311,15 +1311,15 @@ namespace BRADATEC
 					{
 						//Map the Index entries on the page
 						this.CSISDBIndexPages_ClearError();
-						typeIndexPages typeIndediesPages = this.muaPages[this.mlPages];
-						typeIndediesPages.lPagePos = lPagePos;
-						this.muaPages[this.mlPages] = typeIndediesPages;
+						typeIndexPages typIndexPage = this.muaPages[this.mlPages];
+						typIndexPage.lPagePos = lPagePos;
+						this.muaPages[this.mlPages] = typIndexPage;
 						intWorking = lPagePos + PAGE_HEADER_LENGTH;
 						
 						//Loop through the page transferring the index entry chunks to the array
 						//as structures
 						intWorking2 = 0;
-						for(intWorking2 = 1; intWorking2 <= typeIndediesPages.uPageHeader.iIndexesUsed; intWorking2 ++)
+						for(intWorking2 = 1; intWorking2 <= typIndexPage.uPageHeader.iIndexesUsed; intWorking2 ++)
 						{
 							byte[] leaf = this.ToByteArray(typLeaf);
 							fs.ReadAt(leaf, intWorking, INDEX_ENTRY_LENGTH);
