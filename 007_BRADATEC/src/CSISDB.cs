@@ -106,8 +106,7 @@ public class CSISDB
         get
         {
             System.IO.FileInfo TFileInfo = new System.IO.FileInfo(msFileSpec);
-            int FileInfoG = (int)TFileInfo.Length;
-            return FileInfoG;
+            return (int)TFileInfo.Length;
         }
         // Assignments are discarded, so CloseFile setting FileSize has no effect.
         set
