@@ -429,7 +429,7 @@ public class CSISDB
     /// </summary>
     public bool Refresh()
     {
-        bool CloseFile = false;
+        bool bCloseFile = false;
         DateTime dtDateLocModified = default;
         long lInstanctLocCount = 0;
         string sLocState = "";
@@ -443,7 +443,7 @@ public class CSISDB
             if (!mbFileOpen)
             {
                 sLocState = "Opening file";
-                CloseFile = true;
+                bCloseFile = true;
             }
 
             mbFileOpen = true;
@@ -504,7 +504,7 @@ public class CSISDB
                     bLocValidFile = true;
                 }
             }
-            if (CloseFile)
+            if (bCloseFile)
             {
                 this.CloseFile();
             }
@@ -517,7 +517,7 @@ public class CSISDB
             mlLastError = e.HResult;
             msLastError = e.Message;
             msLastState = sLocState;
-            if (CloseFile)
+            if (bCloseFile)
             {
                 this.CloseFile();
             }
