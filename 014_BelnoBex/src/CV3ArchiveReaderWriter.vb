@@ -1005,7 +1005,7 @@ Friend Class CV3ArchiveReaderWriter
 
   Private Function GetIndexEntry(ByVal clsStream As System.IO.FileStream, _
                                  ByVal iDocumentIndex As Integer) As CV3IndexEntry
-    Dim clsEntry As New CV3IndexEntry
+    Dim clsEntry As CV3IndexEntry
     Dim lIndexEntryPosition As Long
 
     lIndexEntryPosition = GetIndexEntryPosition(clsStream, iDocumentIndex)

@@ -839,7 +839,7 @@ Friend Class CV4ArchiveReaderWriter
 
 
     Private Function GetIndexEntry(ByVal clsStream As FileStream, ByVal iDocumentIndex As Integer) As CV4IndexEntry
-        Dim clsReturn As New CV4IndexEntry
+        Dim clsReturn As CV4IndexEntry
         Dim lIndexEntryPosition As Long
 
         ' Find the position of the index entry
