@@ -866,7 +866,7 @@ Partial Friend Class CV2ArchiveReaderWriter
 		clsReader = New BinaryReader(clsStream)
 		' Pointer slot for page n is at 26 + 4n. An unset slot holds zero, so this returns -1.
 		clsStream.Position = INDEX_PAGE_POINTERS_POSITION + (iIndexPage * 4)
-		iStoredPosition = CType(clsReader.ReadInt32(), Integer)
+		iStoredPosition = clsReader.ReadInt32()
 
 		' Subtract offset
 		lPosition = iStoredPosition - 1
@@ -1036,7 +1036,7 @@ Partial Friend Class CV2ArchiveReaderWriter
 		clsDocInfo.AddedBy = clsEntry.AddedBy
 		clsDocInfo.CreateTime = clsHeader.CreateTime
 		clsDocInfo.DocumentType = clsHeader.DocumentType
-		clsDocInfo.Size = CType(clsEntry.DocumentSize, Integer)
+		clsDocInfo.Size = clsEntry.DocumentSize
 
 		clsDocInfo.FileName = clsHeader.FileName
 

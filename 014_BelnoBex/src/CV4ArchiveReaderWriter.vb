@@ -77,19 +77,19 @@ Friend Class CV4ArchiveReaderWriter
     Private Const DOCUMENT_HEADER_LENGTH As Long = 4 + 4 + 8 + 8 + 4 + 4 + 4 + FILENAME_LENGTH + BUSINESS_ID_LENGTH + ADDED_BY_LENGTH
     '
     'Indicator Values
-    Private Const INDEX_TABLE_INDICATOR As Int32 = CType(&HFFFFFF00, Int32)
+    Private Const INDEX_TABLE_INDICATOR As Int32 = &HFFFFFF00
     ''' <summary>
     ''' The next-table pointer is 8 bytes, so page pointers start at table position + 12.
     ''' </summary>
     Private Const INDEX_TABLE_HEADER_LENGTH As Long = 4 + 4 + 4 ' Indicator, location of next table
     Private Const INDEX_TABLE_NEXT_PAGE_POINTER_POSITION As Integer = 4    'Position of location of next page
-    Private Const INDEX_INDICATOR As Int32 = CType(&HFFFFFF01, Int32)
+    Private Const INDEX_INDICATOR As Int32 = &HFFFFFF01
     Private Const INDEX_HEADER_LENGTH As Long = 4 'Indicator
     ''' <summary>
     ''' Checked at each document position, to confirm that an index entry really points at a
     ''' document header.
     ''' </summary>
-    Private Const DOCUMENT_START_INDICATOR As Int32 = CType(&HFFFFFF02, Int32)
+    Private Const DOCUMENT_START_INDICATOR As Int32 = &HFFFFFF02
 
 
     Friend Sub New(ByVal sArchivePath As String)
