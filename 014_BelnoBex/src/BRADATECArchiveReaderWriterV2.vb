@@ -360,8 +360,8 @@ Friend Class CV2IndexEntry
     Private miDocumentSize As Integer
     Private mdtCreateTime As Date = New Date(1900, 1, 1, 0, 0, 0)
     Private mbytDocumentType As Byte
-    Private msFileName As String = New String("-"c, 80)
-    Private msBusinessID As String = New String("-"c, 40)
+    Private msFileName As String = New String("-"c, CV2ArchiveReaderWriter.FILENAME_LENGTH)
+    Private msBusinessID As String = New String("-"c, CV2ArchiveReaderWriter.BUSINESS_ID_LENGTH)
     Private miDocumentFlags As Integer
     Private msReserved As String = ""
 
@@ -376,7 +376,7 @@ Friend Class CV2IndexEntry
         Set(value As String)
             ' Limits are inclusive. A 20-character AddedBy is accepted and 21 characters
             ' throws. A Nothing value fails on Length before the check.
-            If value.Length > 20 Then Throw New ArgumentException(String.Format("AddedBy '{0}' is longer than the allowed length of {1} characters.", value, 20))
+            If value.Length > CV2ArchiveReaderWriter.ADDED_BY_LENGTH Then Throw New ArgumentException(String.Format("AddedBy '{0}' is longer than the allowed length of {1} characters.", value, CV2ArchiveReaderWriter.ADDED_BY_LENGTH))
             msAddedBy = value
         End Set
     End Property
@@ -387,7 +387,7 @@ Friend Class CV2IndexEntry
         End Get
         Set(value As String)
             ' CheckOutID is limited to 4 characters, inclusive.
-            If value.Length > 4 Then Throw New ArgumentException(String.Format("CheckOutID '{0}' is longer than the allowed length of {1} characters.", value, 4))
+            If value.Length > CV2ArchiveReaderWriter.CHECKOUT_ID_LENGTH Then Throw New ArgumentException(String.Format("CheckOutID '{0}' is longer than the allowed length of {1} characters.", value, CV2ArchiveReaderWriter.CHECKOUT_ID_LENGTH))
             msCheckOutID = value
         End Set
     End Property
@@ -443,7 +443,7 @@ Friend Class CV2IndexEntry
         End Get
         Set(value As String)
             ' Limited to 80 characters, the same length as the dash-filled default.
-            If value.Length > 80 Then Throw New ArgumentException(String.Format("Filename '{0}' is longer than the allowed length of {1} characters.", value, 80))
+            If value.Length > CV2ArchiveReaderWriter.FILENAME_LENGTH Then Throw New ArgumentException(String.Format("Filename '{0}' is longer than the allowed length of {1} characters.", value, CV2ArchiveReaderWriter.FILENAME_LENGTH))
             msFileName = value
         End Set
     End Property
@@ -454,7 +454,7 @@ Friend Class CV2IndexEntry
         End Get
         Set(value As String)
             ' Limited to 40 characters, the same length as the dash-filled default.
-            If value.Length > 40 Then Throw New ArgumentException(String.Format("BusinessID '{0}' is longer than the allowed length of {1} characters.", value, 40))
+            If value.Length > CV2ArchiveReaderWriter.BUSINESS_ID_LENGTH Then Throw New ArgumentException(String.Format("BusinessID '{0}' is longer than the allowed length of {1} characters.", value, CV2ArchiveReaderWriter.BUSINESS_ID_LENGTH))
             msBusinessID = value
         End Set
     End Property
@@ -474,7 +474,7 @@ Friend Class CV2IndexEntry
         End Get
         Set(value As String)
             ' Reserved is limited to 20 characters, inclusive.
-            If value.Length > 20 Then Throw New ArgumentException(String.Format("Reserved '{0}' is longer than the allowed length of {1} characters.", value, 20))
+            If value.Length > CV2ArchiveReaderWriter.INDEX_ENTRY_RESERVED_LENGTH Then Throw New ArgumentException(String.Format("Reserved '{0}' is longer than the allowed length of {1} characters.", value, CV2ArchiveReaderWriter.INDEX_ENTRY_RESERVED_LENGTH))
             msReserved = value
         End Set
     End Property
@@ -543,7 +543,7 @@ Friend Class CV2DocumentHeader
         Set(value As String)
             ' Same 80-character limit as the index entry's FileName. A Nothing value fails on
             ' Length before the check.
-            If value.Length > 80 Then Throw New ArgumentException(String.Format("Filename '{0}' is longer than the allowed length of {1} characters.", value, 80))
+            If value.Length > CV2ArchiveReaderWriter.FILENAME_LENGTH Then Throw New ArgumentException(String.Format("Filename '{0}' is longer than the allowed length of {1} characters.", value, CV2ArchiveReaderWriter.FILENAME_LENGTH))
             msFileName = value
         End Set
     End Property
@@ -554,7 +554,7 @@ Friend Class CV2DocumentHeader
         End Get
         Set(value As String)
             ' Same 40-character limit as the index entry's BusinessID.
-            If value.Length > 40 Then Throw New ArgumentException(String.Format("BusinessID '{0}' is longer than the allowed length of {1} characters.", value, 40))
+            If value.Length > CV2ArchiveReaderWriter.BUSINESS_ID_LENGTH Then Throw New ArgumentException(String.Format("BusinessID '{0}' is longer than the allowed length of {1} characters.", value, CV2ArchiveReaderWriter.BUSINESS_ID_LENGTH))
             msBusinessID = value
         End Set
     End Property

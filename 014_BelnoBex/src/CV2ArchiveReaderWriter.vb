@@ -698,11 +698,11 @@ Partial Friend Class CV2ArchiveReaderWriter
 		clsWriter = New BinaryWriter(clsStream, GetEncoding())
 
 		' Write the addedby
-		stPadded = clsEntry.AddedBy.PadRight(20)
+		stPadded = clsEntry.AddedBy.PadRight(ADDED_BY_LENGTH)
 		clsWriter.Write(stPadded.ToCharArray())
 
 		' Write the checkout ID
-		stPadded = clsEntry.CheckOutID.PadRight(4)
+		stPadded = clsEntry.CheckOutID.PadRight(CHECKOUT_ID_LENGTH)
 		clsWriter.Write(stPadded.ToCharArray())
 
 		' Always store position with extra byte so we can easily identify an unused entry (which would have value of zero)
@@ -723,7 +723,7 @@ Partial Friend Class CV2ArchiveReaderWriter
 
 		clsWriter.Write(clsEntry.DocumentFlags)
 
-		stPadded = clsEntry.Reserved.PadRight(20)
+		stPadded = clsEntry.Reserved.PadRight(INDEX_ENTRY_RESERVED_LENGTH)
 		clsWriter.Write(stPadded.ToCharArray())
 
 	End Sub
