@@ -46,7 +46,7 @@ Friend Class CV3ArchiveReaderWriter
       8 + _
       4 + _
       4 + _
-      80
+      FILENAME_LENGTH
 #End Region
 
 #Region "Document header etc."

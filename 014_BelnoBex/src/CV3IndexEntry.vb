@@ -6,7 +6,7 @@ Public Class CV3IndexEntry
   Private mlDocumentPosition As Long
   Private meEntryFlags As enumV3EntryFlags
   Private miVersion As Integer
-  Private msFileName As String = New String("-"c, 80)
+  Private msFileName As String = New String("-"c, CV3ArchiveReaderWriter.FILENAME_LENGTH)
 
   Public Property DocumentPosition As Long
     Get

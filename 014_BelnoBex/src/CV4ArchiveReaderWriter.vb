@@ -423,7 +423,7 @@ Friend Class CV4ArchiveReaderWriter
         If iIndexTable > 0 Then
             lPrevPosition = GetIndexTablePosition(clsStream, iIndexTable - 1)
             ' The next-table pointer sits right after the 4-byte indicator.
-            lPrevPointer = lPrevPosition + 4
+            lPrevPointer = lPrevPosition + INDEX_TABLE_NEXT_PAGE_POINTER_POSITION
         Else
             lPrevPointer = INDEX_TABLE_0_POINTER_POSITION
         End If
@@ -463,9 +463,9 @@ Friend Class CV4ArchiveReaderWriter
         ' Index Table
         iIndexTable = iDocumentID \ 10000
         '  Index Page
-        iIndexPage = iDocumentID \ 100
+        iIndexPage = iDocumentID \ ENTRIES_PER_INDEX_PAGE
         ' Find the document index
-        iDocumentIndex = iDocumentID Mod 100
+        iDocumentIndex = iDocumentID Mod ENTRIES_PER_INDEX_PAGE
 
         ' Get a pointer to the possible index table if the current block exists
         lIndexTablePosition = GetIndexTablePosition(clsStream, iIndexTable)
@@ -506,8 +506,8 @@ Friend Class CV4ArchiveReaderWriter
         ' Each Index Page holds 100 index entries.
         ' This strcture allows individual IndexEntries to be entered.
 
-        iIndexTable = iIndexPage \ 100
-        iIndexPageEntry = iIndexPage Mod 100
+        iIndexTable = iIndexPage \ ENTRIES_PER_INDEX_TABLE_PAGE
+        iIndexPageEntry = iIndexPage Mod ENTRIES_PER_INDEX_TABLE_PAGE
 
         ' Find the address of the index table
         lIndexTablePosition = GetIndexTablePosition(clsStream, iIndexTable)
@@ -756,7 +756,7 @@ Friend Class CV4ArchiveReaderWriter
                 Exit Do
             End If
             ' This is the next-table pointer of the current table.
-            lPointerLocation = lIndexTablePosition + 4
+            lPointerLocation = lIndexTablePosition + INDEX_TABLE_NEXT_PAGE_POINTER_POSITION
             clsStream.Position = lPointerLocation
             iTable += 1
         Loop
@@ -779,8 +779,8 @@ Friend Class CV4ArchiveReaderWriter
         Dim lIndexPageEntryPositionPointer As Long
         Dim lIndexPagePosition As Long
 
-        iIndexTable = iIndexPage \ 100
-        iIndexPageEntry = iIndexPage Mod 100
+        iIndexTable = iIndexPage \ ENTRIES_PER_INDEX_TABLE_PAGE
+        iIndexPageEntry = iIndexPage Mod ENTRIES_PER_INDEX_TABLE_PAGE
 
         lIndexTablePosition = GetIndexTablePosition(clsStream, iIndexTable)
         If lIndexTablePosition <= 0 Then
@@ -814,8 +814,8 @@ Friend Class CV4ArchiveReaderWriter
         Dim iDocumentIndexEntry As Integer
         Dim lIndexEntryPosition As Long
 
-        iIndexPage = iDocumentIndex \ 100
-        iDocumentIndexEntry = iDocumentIndex Mod 100
+        iIndexPage = iDocumentIndex \ ENTRIES_PER_INDEX_PAGE
+        iDocumentIndexEntry = iDocumentIndex Mod ENTRIES_PER_INDEX_PAGE
 
         ' Find the index page pointer
         lIndexPagePosition = GetIndexPagePosition(clsStream, iIndexPage)
