@@ -453,7 +453,7 @@ Friend Class CV4ArchiveReaderWriter
     ''' page, and returns the byte position of the slot. For example, index 12,344 is table 1, page
     ''' 123 (entry 23 of table 1) and entry 44 of that page.
     ''' </summary>
-    Private Function EnsureIndexEntryAvailable(ByVal clsStream As FilestREAM, ByVal iDocumentID As Integer) As Long
+    Private Function EnsureIndexEntryAvailable(ByVal clsStream As FileStream, ByVal iDocumentID As Integer) As Long
         Dim clsReader As New BinaryReader(clsStream, GetEncoding)
         Dim lIndexTablePosition, lIndexPagePosition, lIndexEntryPosition As Long
         Dim iIndexTable As Integer
