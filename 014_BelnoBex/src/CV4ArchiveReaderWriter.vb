@@ -325,10 +325,10 @@ Friend Class CV4ArchiveReaderWriter
     ''' removed.
     ''' </summary>
     Friend Overrides Function GetArchiveSize() As Long
-        Dim clsReader As New FileInfo(ArchivePath)
+        Dim clsFileInfo As New FileInfo(ArchivePath)
         Dim lByteCount As Long
 
-        lByteCount = clsReader.Length
+        lByteCount = clsFileInfo.Length
 
 
         Return lByteCount
