@@ -59,17 +59,17 @@ Friend MustInherit Class CArchiveReaderWriter
   End Function
 
   Protected Friend Function OpenArchiveForWriting() As FileStream
-    Dim bSuccess As Boolean
+    Dim bRetry As Boolean
     Dim clsStream As Stream = Nothing
 
-    bSuccess = True
+    bRetry = True
     ' Retries until the open succeeds. Only a sharing violation (error 32) is retried; any other
     ' IOException propagates. The loop has no limit, so it waits for as long as another process
     ' keeps the file.
-    Do While bSuccess
+    Do While bRetry
       Try
         clsStream = New FileStream(msArchivePath, FileMode.Open, FileAccess.ReadWrite, FileShare.Read)
-        bSuccess = False
+        bRetry = False
 
       Catch ex As IOException
         ' A sharing violation is recognised by its error code, whatever the message text.
@@ -78,7 +78,7 @@ Friend MustInherit Class CArchiveReaderWriter
         End If
       End Try
 
-      If bSuccess Then
+      If bRetry Then
         ' Sleep(0) gives up the rest of the time slice before the next attempt.
         Thread.Sleep(0)
       End If
