@@ -1,5 +1,5 @@
 -- ===== Policies: storing, reading, saving, copying, locking, history, configuration and code lists =====
--- Serves 008 PhxCompS CPolicy (object 12), 009 PhxPolenv CPolicy (CPolicy.vb ... CPolicy.9.vb), CCodeList,
+-- Serves 008 PhxCompS CPolicy (object 12), 009 PhxPolenv CPolicy (CPolicy.vb and its partial files CPolicy.*.vb), CCodeList,
 -- CXForm, CConversion, CAL3, CPolicySummarizer and CPolicyImportLogic, 005 JaltaVo (CXSETData,
 -- CBuildXSETStream, CLOBInfo) and 010 PHXPolicyCfg (CPolConfig, CPolConfigAL3). The policies, their
 -- versions and locks and the stored XSets are in db/Agency.sql; the data files the configuration rows
