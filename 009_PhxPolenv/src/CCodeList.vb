@@ -446,7 +446,7 @@ Public Class CCodeList
     Private Function AppendRecset(ByVal lDocId As Integer, ByVal sDocName As String, ByVal rsColCodes As ADODB.Recordset, ByRef clsTFile As PhxLibS.CSISDBFile) As ADODB.Recordset
 
         Dim clsDoc As PhxLibS.CSISDBFile.BRADATECDocument
-        Dim rs As New Recordset
+        Dim rs As Recordset
         Dim rsTmp As ADODB.Recordset
         'Get the document
         clsDoc = clsTFile.GetDocument(lDocId)

@@ -285,7 +285,7 @@ Imports Sis_XSet = TalleVo
 
         Dim asDLAssingToId() As String
         Dim adrDLAssignStatus As SqlClient.SqlDataReader
-        Dim adcDLAssignStatus As New SqlClient.SqlCommand
+        Dim adcDLAssignStatus As SqlClient.SqlCommand
         Dim i As Integer
 
         If Not (GetActiveDownloadAssignStatus()) Then
@@ -340,7 +340,7 @@ Imports Sis_XSet = TalleVo
     Private Function GetActiveDownloadAssignStatus() As Boolean
         Dim bIsActive As Boolean = False
         Dim adrDLAssign As SqlClient.SqlDataReader
-        Dim cDLAssign As New SqlClient.SqlCommand
+        Dim cDLAssign As SqlClient.SqlCommand
 
         Try
             cDLAssign = New SqlClient.SqlCommand

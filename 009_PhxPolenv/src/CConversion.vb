@@ -126,11 +126,11 @@ Imports GalbeNia
         'Input: Xset object
         'Output: AL String
 
-        Dim rsTemp As New ADODB.Recordset
+        Dim rsTemp As ADODB.Recordset
         Dim auAL3Struct As Byte()
         Dim clsCodeList As New MelnoZa.CCodeList
         Dim clsAL3Struct As New AL3
-        Dim clsAL3Hierarchy As New ADODB.Recordset
+        Dim clsAL3Hierarchy As ADODB.Recordset
         Dim sLineOfBusiness As String
         Dim clsLOBInfo As JaltaVo.CLOBInfo
 

@@ -280,7 +280,7 @@ Partial Public Class CPolicy
     ''' </summary>
     Friend Function GetCompanyCSETID(ByVal lProfileID As Long, ByVal iEntityID As Integer, ByRef sCompanyNAICCode As String) As String
         'sCompanyNAICCode is a return value we fill in in this subroutine
-        Dim cmdGetCompanyCSETID As New SqlCommand
+        Dim cmdGetCompanyCSETID As SqlCommand
         Dim sCompanyCSETID As String = ""
 
         ' Any failure returns whatever was found before it, so callers cannot tell an error from
@@ -400,7 +400,7 @@ Partial Public Class CPolicy
     ''' </summary>
     Friend Function GetDisableNAICMatchSetting() As Boolean
         Dim bValue As Boolean
-        Dim cmdGetDisableNAICMatchSetting As New SqlCommand
+        Dim cmdGetDisableNAICMatchSetting As SqlCommand
 
         Try
             cmdGetDisableNAICMatchSetting = New SqlCommand

@@ -1566,7 +1566,7 @@ Imports ZENNEZO
     Private Function GetProtectedXSetIDs(ByVal XSETHeaderID As Integer, ByVal sLOB As String) As ADODB.Recordset
         Dim rs As New ADODB.Recordset
         Try
-            Dim clsCmd As New SqlClient.SqlCommand
+            Dim clsCmd As SqlClient.SqlCommand
             clsCmd = New SqlClient.SqlCommand
             With clsCmd
                 .CommandType = CommandType.StoredProcedure
@@ -1604,7 +1604,7 @@ Imports ZENNEZO
         Dim bReturn As Boolean
         Dim rdr As SqlClient.SqlDataReader
         Try
-            Dim clsCmd As New SqlClient.SqlCommand
+            Dim clsCmd As SqlClient.SqlCommand
             clsCmd = New SqlClient.SqlCommand
             With clsCmd
                 .CommandType = CommandType.StoredProcedure

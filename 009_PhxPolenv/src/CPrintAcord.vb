@@ -464,7 +464,7 @@ Public Class CPrintAcord
                 ' A DBNull result or a zero document ID leaves sSignatureFile unchanged.
                 If Not IsDBNull(mclsAgency.DatabaseProxy.ExecuteScalar(sSQLPoint)) Then
                     signatureItemID = CInt(mclsAgency.DatabaseProxy.ExecuteScalar(sSQLPoint))
-                    Dim tfDoc As New CTFDocument
+                    Dim tfDoc As CTFDocument
                     If signatureItemID <> 0 Then
                         tfDoc = mclsAgency.TFileSystem.GetTFDocument(signatureItemID, False)
 
@@ -1133,8 +1133,8 @@ NextLOB2:
         Dim bHasItemPermission As Boolean
         Dim sACList As String
         Dim sSQL As String
-        Dim rsProdProfile As New ADODB.Recordset
-        Dim rsACLs As New ADODB.Recordset
+        Dim rsProdProfile As ADODB.Recordset
+        Dim rsACLs As ADODB.Recordset
         Dim iProdProfileID As Integer
 
         clsPermission = New CPermission

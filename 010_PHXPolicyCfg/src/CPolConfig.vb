@@ -213,7 +213,7 @@ Partial Public Class CPolConfig
 	, Optional ByVal sCompanyID As String = "" _
 	, Optional ByVal sNAICCd As String = "") As ZENNEZO.CAL3Config
 
-		Dim clsAL3Config As New ZENNEZO.CAL3Config
+		Dim clsAL3Config As ZENNEZO.CAL3Config
 		Dim sConfigKey As String
 
 		' Set config key
