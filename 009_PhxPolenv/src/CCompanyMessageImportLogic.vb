@@ -22,7 +22,7 @@ Imports Sis_XSet = TalleVo
     Public Function Process(ByVal clsPolicy As ZENNEZO.CAL3PolicyInfo, Optional ByVal iEntityID As Integer = 0, Optional ByVal iBranchID As Integer = 0, Optional ByVal eActivityStatus As enumPolActivity = enumPolActivity.paImport, Optional ByVal bIsDownload As Boolean = False) As enumImportAL3PolicyResults Implements IImportLogic.Process
 
         Dim clsAL3 As New ZenneZo.AL3
-        Dim clsGPCfg As PHXPolicyCfg.CPolConfig = CType(mclsAgency.PolicyConfig.getPolConfig(), PHXPolicyCfg.CPolConfig)
+        Dim clsGPCfg As PHXPolicyCfg.CPolConfig = mclsAgency.PolicyConfig.getPolConfig()
         Dim bSaveNote As Boolean = False
         Dim iNext As Integer
         Dim bDataFound As Boolean

@@ -15,7 +15,7 @@ Partial Public Class CPolicy
     Public Sub New(ByVal clsAgency As CAgency, ByVal iEmployeeId As Integer)
         mclsAgency = clsAgency
         mclsAgencyDB = clsAgency.DatabaseProxy
-        mclsPolConfig = CType(clsAgency.PolicyConfig.getPolConfig, PHXPolicyCfg.CPolConfig)
+        mclsPolConfig = clsAgency.PolicyConfig.getPolConfig
         miEmployeeId = iEmployeeId
         mclsLog = New MelviVan.CLog(Me.GetType())
     End Sub

@@ -434,7 +434,7 @@ Partial Public Class CPolicy
         clsPolTrak.Update()
 
         ' create a new XSet file
-        aFile = CPolicyUtility.SerializeXSet(CType(mclsAgency.PolicyConfig.getPolConfig, CPolConfig), clsXSet)
+        aFile = CPolicyUtility.SerializeXSet(mclsAgency.PolicyConfig.getPolConfig, clsXSet)
 
         ' flgCopyType starts at the enum's zero value, so after this OR it is exactly
         ' precSaveNewTranOnly.

@@ -815,7 +815,7 @@ Imports ZENNEZO
             Dim clsConverter As CConversion = New CConversion()
 
             Dim polConfig As PHXPolicyCfg.CPolConfig
-            polConfig = CType(mclsAgency.PolicyConfig.getPolConfig, PHXPolicyCfg.CPolConfig)
+            polConfig = mclsAgency.PolicyConfig.getPolConfig
 
             'XSET's base info needs for base info's protected node 'LimitDetail' elements, base PolicyNumber
             Dim clsPolicyXSET As TalleVo.CXSet = Nothing
@@ -1236,7 +1236,7 @@ Imports ZENNEZO
                 Not clsConvert.Node("CommlPackageInfo", "LOBCd='INMRC'").EOF Then
                 clsConvert.Node("CommlPackageInfo", "LOBCd='INMRC'").Fields("LOBCd").Value = "IMRCX"
             End If
-            XmlData = CPolicyUtility.SerializeXSet(CType(mclsAgency.PolicyConfig.getPolConfig, PHXPolicyCfg.CPolConfig), clsConvert)
+            XmlData = CPolicyUtility.SerializeXSet(mclsAgency.PolicyConfig.getPolConfig, clsConvert)
             Dim nSaveFlags As MelviVan.enumSavePolicyFlags = 0
             ' UnlockWhenDone is passed to SavePolicy. The matched term's lock is still released
             ' explicitly below.

@@ -303,7 +303,7 @@ Public Class CPrintAcord
 
         clsXDB = New TalleVo.CXDB
 
-        clsConfig = CType(mclsAgency.PolicyConfig.getPolConfig(), PHXPolicyCfg.CPolConfig)
+        clsConfig = mclsAgency.PolicyConfig.getPolConfig()
 
         clsXDB.Initialize(clsConfig.GetNodeDef)
 
@@ -507,7 +507,7 @@ Public Class CPrintAcord
         End If
 
         'Get PHX CLASS
-        clsPolicyConfig = CType(mclsAgency.PolicyConfig.getPolConfig(), PHXPolicyCfg.CPolConfig)
+        clsPolicyConfig = mclsAgency.PolicyConfig.getPolConfig()
         'Get CompanyCode
         sCompanyCode = CStr(rsPolicyHeader.Fields("Company").Value)
 
