@@ -792,7 +792,7 @@ Imports ZENNEZO
                                     nTrackingID, _
                                     CPolicyUtility.Al3CurrencyToDecimal(clsPolicy.NetChangeAmount), _
                                     sImportWarning, _
-                                    CType(5, PhxLibS.enumPolicyActivityType), _
+                                    PhxLibS.enumPolicyActivityType.ipDPA, _
                                     mnCompanyGroupID, _
                                     msName, _
                                     lmsgno, _
