@@ -274,7 +274,7 @@ Public Class CPrintAcord
         Dim clsXSETLeg As SISXSet.CXSet
 
         Dim clsVBARetVals As SISXVBA.Main
-        Dim cdeclVBARetVals As VBA.Collection
+        Dim colVBARetVals As VBA.Collection
         Dim clsXDB As TalleVo.CXDB
         Dim entryRet As DictionaryEntry
         Dim rsAdditionalFormConfig As ADODB.Recordset
@@ -560,7 +560,7 @@ Public Class CPrintAcord
         If rsPHXPrintConfig.RecordCount = 0 Then Return Nothing
 
         clsVBARetVals = New SISXVBA.Main
-        cdeclVBARetVals = clsVBARetVals.CreateVBACollection()
+        colVBARetVals = clsVBARetVals.CreateVBACollection()
         sTempFileName = Nothing
 
         'Need to add the legacy XSET
@@ -607,12 +607,12 @@ Public Class CPrintAcord
 
                 ' instead of using the XML file, use an XSET to populate the VBA object
                 For Each entryRet In listPrintConfig
-                    cdeclVBARetVals.Add(entryRet.Value, entryRet.Key)
+                    colVBARetVals.Add(entryRet.Value, entryRet.Key)
                 Next
 
                 rsPHXPrintConfig.MoveFirst()
                 Try
-                    strFileName = util.PrintTFileXSET(clsXSETLeg, rsPHXPrintConfig, cdeclVBARetVals, rsCodes, _
+                    strFileName = util.PrintTFileXSET(clsXSETLeg, rsPHXPrintConfig, colVBARetVals, rsCodes, _
                         rsPolicyHeader, bPrintCompanyUnique, sPDFTemplateName, _
                         sSignatureFile, sFilenameToMerge, sTempFileName, sOutputPDFFilename)
 
@@ -685,14 +685,14 @@ Public Class CPrintAcord
                     For Each entryRet In listPrintConfig
                         ' VBA.Collection.Add raises an error on a repeated key, so the collection
                         ' is replaced after each print.
-                        cdeclVBARetVals.Add(entryRet.Value, entryRet.Key)
+                        colVBARetVals.Add(entryRet.Value, entryRet.Key)
                     Next
 
                     Try
                         rsPHXPrintConfig.MoveFirst()
 
                         If Len(strFileName) = 0 Then
-                            strFileName = util.PrintTFileXSET(clsXSETLeg, rsPHXPrintConfig, cdeclVBARetVals,
+                            strFileName = util.PrintTFileXSET(clsXSETLeg, rsPHXPrintConfig, colVBARetVals,
                                 rsCodes, rsPolicyHeader, bPrintCompanyUnique, sPDFTemplateName,
                                 sSignatureFile, sFilenameToMerge, sTempFileName, sOutputPDFFilename)
                         Else
@@ -700,7 +700,7 @@ Public Class CPrintAcord
                             ' sTempFileName went on the first call, and strFileName keeps the
                             ' newest result.
                             sTempFileName = strFileName
-                            strFileName = util.PrintTFileXSET(clsXSETLeg, rsPHXPrintConfig, cdeclVBARetVals,
+                            strFileName = util.PrintTFileXSET(clsXSETLeg, rsPHXPrintConfig, colVBARetVals,
                                 rsCodes, rsPolicyHeader, bPrintCompanyUnique, sPDFTemplateName,
                                 sSignatureFile, sFilenameToMerge, strFileName, sOutputPDFFilename)
                         End If
@@ -708,7 +708,7 @@ Public Class CPrintAcord
                         ' for this sub-line do not carry into the next one.
                         rsPHXPrintConfig = FetchPrintConfig(strControllingState, sLOB)
                         rsPHXPrintConfig.MoveFirst()
-                        cdeclVBARetVals = util.CreateVBACollection()
+                        colVBARetVals = util.CreateVBACollection()
 
                     Catch ex As Exception
 
@@ -766,25 +766,25 @@ NextCPKGELOB:
                     listPrintConfig = clsConfig.getPrintConfig(rsPHXPrintConfig, sCompanyCode)
 
                     For Each entryRet In listPrintConfig
-                        cdeclVBARetVals.Add(entryRet.Value, entryRet.Key)
+                        colVBARetVals.Add(entryRet.Value, entryRet.Key)
                     Next
 
                     Try
                         rsPHXPrintConfig.MoveFirst()
 
                         If Len(strFileName) = 0 Then
-                            strFileName = util.PrintTFileXSET(clsXSETLeg, rsPHXPrintConfig, cdeclVBARetVals, _
+                            strFileName = util.PrintTFileXSET(clsXSETLeg, rsPHXPrintConfig, colVBARetVals, _
                                 rsCodes, rsPolicyHeader, bPrintCompanyUnique, sPDFTemplateName, _
                                 sSignatureFile, sFilenameToMerge, sTempFileName, sOutputPDFFilename)
                         Else
                             sTempFileName = strFileName
-                            strFileName = util.PrintTFileXSET(clsXSETLeg, rsPHXPrintConfig, cdeclVBARetVals, _
+                            strFileName = util.PrintTFileXSET(clsXSETLeg, rsPHXPrintConfig, colVBARetVals, _
                                 rsCodes, rsPolicyHeader, bPrintCompanyUnique, sPDFTemplateName, _
                                 sSignatureFile, sFilenameToMerge, strFileName, sOutputPDFFilename)
                         End If
                         rsPHXPrintConfig = FetchPrintConfig(strControllingState, sLOB)
                         rsPHXPrintConfig.MoveFirst()
-                        cdeclVBARetVals = util.CreateVBACollection()
+                        colVBARetVals = util.CreateVBACollection()
 
                     Catch ex As Exception
 
@@ -842,25 +842,25 @@ NextLOB:
                     listPrintConfig = clsConfig.getPrintConfig(rsPHXPrintConfig, sCompanyCode)
 
                     For Each entryRet In listPrintConfig
-                        cdeclVBARetVals.Add(entryRet.Value, entryRet.Key)
+                        colVBARetVals.Add(entryRet.Value, entryRet.Key)
                     Next
 
                     Try
                         rsPHXPrintConfig.MoveFirst()
 
                         If Len(strFileName) = 0 Then
-                            strFileName = util.PrintTFileXSET(clsXSETLeg, rsPHXPrintConfig, cdeclVBARetVals, _
+                            strFileName = util.PrintTFileXSET(clsXSETLeg, rsPHXPrintConfig, colVBARetVals, _
                                 rsCodes, rsPolicyHeader, bPrintCompanyUnique, sPDFTemplateName, _
                                 sSignatureFile, sFilenameToMerge, sTempFileName, sOutputPDFFilename)
                         Else
                             sTempFileName = strFileName
-                            strFileName = util.PrintTFileXSET(clsXSETLeg, rsPHXPrintConfig, cdeclVBARetVals, _
+                            strFileName = util.PrintTFileXSET(clsXSETLeg, rsPHXPrintConfig, colVBARetVals, _
                                 rsCodes, rsPolicyHeader, bPrintCompanyUnique, sPDFTemplateName, _
                                 sSignatureFile, sFilenameToMerge, strFileName, sOutputPDFFilename)
                         End If
                         rsPHXPrintConfig = FetchPrintConfig(strControllingState, sLOB)
                         rsPHXPrintConfig.MoveFirst()
-                        cdeclVBARetVals = util.CreateVBACollection()
+                        colVBARetVals = util.CreateVBACollection()
 
                     Catch ex As Exception
 
@@ -983,12 +983,12 @@ NextLOB2:
                 listPrintConfig = clsConfig.getPrintConfig(rsPHXPrintConfig, sCompanyCode)
 
                 For Each entryRet In listPrintConfig
-                    cdeclVBARetVals.Add(entryRet.Value, entryRet.Key)
+                    colVBARetVals.Add(entryRet.Value, entryRet.Key)
                 Next
 
                 rsPHXPrintConfig.MoveFirst()
                 Try
-                    strFileName = util.PrintTFileXSET(clsXSETLeg, rsPHXPrintConfig, cdeclVBARetVals, _
+                    strFileName = util.PrintTFileXSET(clsXSETLeg, rsPHXPrintConfig, colVBARetVals, _
                          rsCodes, rsPolicyHeader, bPrintCompanyUnique, sPDFTemplateName, _
                          sSignatureFile, sFilenameToMerge, sTempFileName, sOutputPDFFilename)
                 Catch ex As Exception
@@ -1050,8 +1050,8 @@ NextLOB2:
         Dim entryRet As DictionaryEntry
 
         Dim clsVBARetVals As New SISXVBA.Main
-        Dim cdeclVBARetVals As VBA.Collection
-        cdeclVBARetVals = clsVBARetVals.CreateVBACollection()
+        Dim colVBARetVals As VBA.Collection
+        colVBARetVals = clsVBARetVals.CreateVBACollection()
 
         Dim listPrintConfig As ListDictionary
         Dim strValue As String
@@ -1099,14 +1099,14 @@ NextLOB2:
         listPrintConfig = clsPolConfig.getPrintConfig(rsPHXPrintConfig, sCompanyCode)
 
         For Each entryRet In listPrintConfig
-            cdeclVBARetVals.Add(entryRet.Value, entryRet.Key)
+            colVBARetVals.Add(entryRet.Value, entryRet.Key)
         Next
 
         rsPHXPrintConfig.MoveFirst()
         Try
             ' The vehicle ID list is handed to the printer before the print call.
             util.let_Property1(sXSETParams)
-            util.PrintTFileXSET(clsXSETLegacy, rsPHXPrintConfig, cdeclVBARetVals, _
+            util.PrintTFileXSET(clsXSETLegacy, rsPHXPrintConfig, colVBARetVals, _
                 rsCodes, rsPolicyHeader, False, sTemplate, _
                 sSignatureFile, String.Empty, actStateCd, sOutputPDFFilename)
         Catch ex As Exception
