@@ -2704,11 +2704,10 @@ Imports SNU = MelviVan
         mtGetPolicyList = 72  'Retrieve Policy list for the Filter Principal
         mtGetCompanyGroupIcon = 73
         mtGetCompanyGroupProfileCode = 74
-        mtGetPolicyAppendedForms = 75 ' PXP-304 12000,75
-        mtGetFuturePolicyHeader = 76 ' 12000,76 SUN-187
+        mtGetPolicyAppendedForms = 75 ' 12000,75
+        mtGetFuturePolicyHeader = 76 ' 12000,76
 
         mtUnlockPolicy = 77
-        ' OPWR-2030
         mtGetEmployeeSignatureList = 78
         mtGetNextClaimCode = 79
         mtGetFormClaimInfo = 80
@@ -2720,7 +2719,7 @@ Imports SNU = MelviVan
         mtGetAdditionalInterestList = 86
         mtGetPolicySummary = 87
         mtGetCompanyGroupID = 88
-        mtGetAllCompanyGroupCSetNames = 89 'COST-20
+        mtGetAllCompanyGroupCSetNames = 89
         mtGetProdCommission = 90
         mtImportDebugFile = 91
         mtDeleteFromDEA = 92

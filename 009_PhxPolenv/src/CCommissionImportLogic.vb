@@ -306,7 +306,7 @@ Imports ZENNEZO
 
             'If coming from policy file it was NONE, try to find the entity id from the contract number in the dbill.
             'If coming from a policy file and policy number in DBill file by chance matches an EntityID of another Policy then
-            'it creates trouble. So use the EntityID obtained from the Policy file.Related to HRBF-1695/HRBF-2595
+            'it creates trouble. So use the EntityID obtained from the Policy file.
             If iEntityId = -1 Then
                 mclsPolicy.GetEntityIDWithContractNo(clsLineItemDetails.EmployeeID, miGroupProfileID, clsPolicy.ContractNo, iEntityId, 0, 0)
                 If iEntityId = -1 Then

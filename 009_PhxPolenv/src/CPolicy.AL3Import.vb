@@ -88,7 +88,6 @@ Partial Public Class CPolicy
 
         ExamineImportFileValidity(iGroupProfileID, iParentActivityID, eLoadResults, clsAL3Archive, clsTask, clsActivities, sInputFile, sErrorFolder)
 
-        'AIJ-156    [AL3] Policy file validation is slow
         Dim iPolicyCount As Integer = clsAL3Archive.PolicyCount
 
         'Import all policies (until there are no more"

@@ -780,7 +780,6 @@ Partial Public Class CPolicy
 
     ''' <summary>
     ''' Retrieving a Profile ID for the given CompanyNAICId if passing in the valid CompanyNAICID.
-    ''' This is regarding GCCPOL-36.
     ''' </summary>
     ''' <param name="iCompanyNAICID"></param>
     ''' <returns>An integer GroupProfileID.</returns>

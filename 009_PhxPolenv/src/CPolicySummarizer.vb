@@ -1511,7 +1511,7 @@ Imports MelviVan
                                     If Not rsCodeList.EOF Or Not rsCodeList.BOF Then
                                         sFieldVal = rsCodeList.Fields("description").Value
                                     Else
-                                        'Added code to match the FloodCovCd mapped with XSetID's when there are multiple FloodCoverages. MPLPROD-3569
+                                        'Added code to match the FloodCovCd mapped with XSetID's when there are multiple FloodCoverages.
                                         If (fldUnFormatted.Name.Contains("CoverageCd") And Not String.IsNullOrEmpty(sCovCode)) Then
                                             ' LookupCovDesc returns the code itself when nothing
                                             ' is found, so only a different string counts as a
@@ -1594,7 +1594,7 @@ Imports MelviVan
                                 Else
                                     fldFormatted.Value = sFieldVal
                                 End If
-                                'Added - Additional DeductibleTCd to handle MPLPROD-3934
+                                'Added - Additional DeductibleTCd
                             Case "%%$"
                                 If IsNumeric(sFieldVal) Then
                                     Dim sDeductibleTCd As String = ""

@@ -224,7 +224,7 @@ Public Class CPrintAcord
 
 
             sReturn = sFilePath & ".xepdf"
-            'LDM-525 sniff out and delete all the .xxx files associated with the CBindingFactH component
+            'sniff out and delete all the .xxx files associated with the CBindingFactH component
             On Error Resume Next
             Dim iFileNo As Integer = 1
             Dim sFileName2 As String = sFilePath
@@ -588,7 +588,7 @@ Public Class CPrintAcord
                         End If
                     End If
 
-                    If fOwners Then 'LDM-707 also print XX INMRP
+                    If fOwners Then 'also print XX INMRP
                         rsAdditionalFormConfig = FetchPrintConfig(strControllingState, "INMRP")
 
                         If rsAdditionalFormConfig.RecordCount > 0 Then
