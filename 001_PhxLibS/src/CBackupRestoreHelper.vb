@@ -150,41 +150,41 @@ Public Class CBackupRestoreHelper
 
 
     Public Function GetTrueDBDir() As String
-        Dim buckyTry As String = ""
+        Dim sRetVal As String = ""
 
         ' Lookup errors, including a registry value that cannot convert to String, are logged and
         ' "" is returned, never thrown.
         Try
-            buckyTry = Registry.GetValue(REG_BASE_PATH, REG_TRUE_DATABASE_DIR, "")
+            sRetVal = Registry.GetValue(REG_BASE_PATH, REG_TRUE_DATABASE_DIR, "")
         Catch ex As Exception
             mclsLog.LogError("CBackupRestoreHelper had error looking up registry value for database information: ", ex)
         End Try
 
-        Return buckyTry
+        Return sRetVal
     End Function
 
     Public Function GetServerTempDBDir() As String
-        Dim buckyTry As String = ""
+        Dim sRetVal As String = ""
 
         Try
-            buckyTry = Registry.GetValue(REG_BASE_PATH, REG_SERVER_TEMP_DIR, "")
+            sRetVal = Registry.GetValue(REG_BASE_PATH, REG_SERVER_TEMP_DIR, "")
         Catch ex As Exception
             mclsLog.LogError("CBackupRestoreHelper had error looking up registry value for database information: ", ex)
         End Try
 
-        Return buckyTry
+        Return sRetVal
     End Function
 
     Public Function GetDatabaseTempDBDir() As String
-        Dim buckyTry As String = ""
+        Dim sRetVal As String = ""
 
         Try
-            buckyTry = Registry.GetValue(REG_BASE_PATH, REG_DB_TEMP_DIR, "")
+            sRetVal = Registry.GetValue(REG_BASE_PATH, REG_DB_TEMP_DIR, "")
         Catch ex As Exception
             mclsLog.LogError("CBackupRestoreHelper had error looking up registry value for database information: ", ex)
         End Try
 
-        Return buckyTry
+        Return sRetVal
     End Function
 
 End Class
