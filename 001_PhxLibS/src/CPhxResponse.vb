@@ -168,7 +168,7 @@ Public Class CPhxResponse
         ' Any database or conversion failure is swallowed and returns 0, so logging never fails
         ' the request itself.
         Try
-            Dim dbPROWR As CDatabase = mclsValidation.Agencies.SysDatabaseProxy
+            Dim clsSysDatabase As CDatabase = mclsValidation.Agencies.SysDatabaseProxy
             Cmd = New SqlClient.SqlCommand("sSYS_InsertNetworkRequest")
             Prm = New SqlClient.SqlParameter("@AgencyID", SqlDbType.Int)
             Prm.Direction = ParameterDirection.Input
@@ -217,7 +217,7 @@ Public Class CPhxResponse
             Cmd.Parameters.Add(Prm)
 
             Cmd.CommandType = CommandType.StoredProcedure
-            lSYSNetworkRequestID = CLng(dbPROWR.ExecuteScalar(Cmd))
+            lSYSNetworkRequestID = CLng(clsSysDatabase.ExecuteScalar(Cmd))
 
         Catch Ex As Exception
             lSYSNetworkRequestID = 0
@@ -246,7 +246,7 @@ Public Class CPhxResponse
         If Not mbLogStatistics Then Return True
 
         Try
-            Dim dbPROWR As CDatabase = mclsValidation.Agencies.SysDatabaseProxy
+            Dim clsSysDatabase As CDatabase = mclsValidation.Agencies.SysDatabaseProxy
             Cmd = New SqlClient.SqlCommand("sSYS_InsertNetworkStatistics")
             Prm = New SqlClient.SqlParameter("@AgencyID", SqlDbType.Int)
             Prm.Direction = ParameterDirection.Input
@@ -322,7 +322,7 @@ Public Class CPhxResponse
 
             Cmd.CommandType = CommandType.StoredProcedure
             'Execute the Query
-            dbPROWR.ExecuteNonQuery(Cmd)
+            clsSysDatabase.ExecuteNonQuery(Cmd)
 
         Catch Ex As Exception
             bRet = False
