@@ -76,7 +76,7 @@ Public Class CBuildXSETStream
         ' each node's rows onto the base LOB's structure XSet. The header goes into the collection
         ' first under the key "XSETHeader", followed by one entry per top set.
         Dim clsCollection As VBA.Collection = mclsXDB.CreateVBACollection
-        Dim dsSXGDF As DataSet
+        Dim dsNodeData As DataSet
         Dim clsXSetBytes As Byte()
         Dim rsXSETHeader As ADODB.Recordset
         Dim sLOB As String
@@ -134,8 +134,8 @@ Public Class CBuildXSETStream
         ' starts. CopyData looks up child nodes by name in clsNodeList and selects from their
         ' DataSource.
         For Each clsNodeInfo In clsNodeList.Values
-            dsSXGDF = GetNodeData(mclsDatabase, iXSetHeaderId, clsNodeInfo.NodeName)
-            clsNodeInfo.DataSource = dsSXGDF.Tables(0)
+            dsNodeData = GetNodeData(mclsDatabase, iXSetHeaderId, clsNodeInfo.NodeName)
+            clsNodeInfo.DataSource = dsNodeData.Tables(0)
         Next
 
         ' Only top sets are added to the collection. Child nodes reach the XSet through the
