@@ -166,7 +166,7 @@ Public Class CDBSecure
             If sPHXSYSServer.ToLowerInvariant() <> sServer.ToLowerInvariant() Then
                 ' connect to the destination server and grant access to the PHXSYS database (an alias)
                 dbToSever = New CDatabase("Integrated Security=SSPI;Persist Security Info=False;" & _
-                           "Data Source=" & CStr(sServer) & ";Initial Catalog=PHXSYS")
+                           "Data Source=" & sServer & ";Initial Catalog=PHXSYS")
                 cmdNew = New SqlClient.SqlCommand("EXEC sp_grantdbaccess @login")
                 prmNew = New SqlClient.SqlParameter("@login", objCredential.UserName)
                 cmdNew.Parameters.Add(prmNew)
@@ -179,7 +179,7 @@ Public Class CDBSecure
 
             ' connect to PHXSYS database on the server where it really resides
             dbToSever = New CDatabase("Integrated Security=SSPI;Persist Security Info=False;" &
-                                      "Data Source=" & CStr(sPHXSYSServer) & ";Initial Catalog=PHXSYS")
+                                      "Data Source=" & sPHXSYSServer & ";Initial Catalog=PHXSYS")
 
             ' make sure the login is also defined on the server where PHXSYS resides (if present)
             If sPHXSYSServer.ToLowerInvariant() <> sServer.ToLowerInvariant() Then
