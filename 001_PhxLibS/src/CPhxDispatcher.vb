@@ -286,7 +286,7 @@ Public Class CPhxDispatcher
             sType = "File Ordinal: " & CType(eCompType, Integer)
             ' An unknown type id makes the lookup return Nothing. The NullReferenceException that
             ' follows is reported as an undefined type.
-            lio = DirectCast(mcolObjects(CType("K" & CType(eCompType, Integer), String)), CPhxDispatchObject)
+            lio = DirectCast(mcolObjects("K" & CType(eCompType, Integer)), CPhxDispatchObject)
             If lio.TypeReference Is Nothing Then
 
                 'assume first name portion is assembly name
