@@ -220,7 +220,7 @@ namespace MelviNor
 		public object Value(string sValueName, enumRegValueTypes eValueType)
 		{
 			int lReturn;
-			int lValueType = (int) REG_NONE;
+			int lValueType = REG_NONE;
 			string sBuffer;
 			int lBufferSize;
 			int i;
