@@ -331,8 +331,6 @@ Public Class CBuildXSETStream
 
         Try
 
-            GetXSETHeader = modDBCommon.NewRecordset
-
             GetXSETHeader = mclsDatabase.OpenADORecordset(sSQL, False)
 
         Catch ex As Exception
