@@ -350,12 +350,10 @@ Public Class CBuildXSETStream
     Private Function CopyTopset(ByVal clsNodeList As Dictionary(Of String, CNodeInfo), ByVal clsNodeInfo As CNodeInfo, ByVal clsXSet As CXSet) As ADODB.Recordset
         Dim clsRows As DataTable = clsNodeInfo.DataSource
         Dim rsOut As ADODB.Recordset
-        Dim oDest As Object
 
         Try
             rsOut = clsXSet.Node(Trim(clsNodeInfo.NodeName), "")
             CopyData(clsNodeList, clsRows.Select(), rsOut)
-            oDest = rsOut
             Return rsOut
         Catch ex As Exception
             ' Wrap and re-throw the exception
