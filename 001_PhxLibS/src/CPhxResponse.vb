@@ -871,7 +871,7 @@ Public Class CPhxResponse
             Dim lErr() As Byte = CPhxCommUtil.MakeErrParam("Bad PhxRequest: " & sErrorDescription)
             ' Any failure is swallowed, leaving mbytResponseData in whatever state it reached.
             ReDim mbytResponseData(42 + 10 + lErr.Length)
-            CPhxCommUtil.NumberToBytes(200, 4, mbytResponseData, 0)
+            CPhxCommUtil.NumberToBytes(MPhxDefs.enumcommMsgType.msgRespFailure, 4, mbytResponseData, 0)
             CPhxCommUtil.NumberToBytes(0, 2, mbytResponseData, 40)
             CPhxCommUtil.ModifyMethodHeader(10 + lErr.Length, 0, 0, 1, mbytResponseData, 42)
             Array.Copy(lErr, 0, mbytResponseData, 52, lErr.Length)
