@@ -107,7 +107,7 @@ Friend Class CCommPacket
 
 
         'Validate the header values
-        If miMsgType <> 0 Then
+        If miMsgType <> MPhxDefs.enumcommMsgType.msgReq Then
             Throw New Exception("Invalid message type: " & miMsgType)
         End If
 
