@@ -275,7 +275,7 @@ Public Class CPhxDispatcher
 
     Public Function GetHandler(ByVal eCompType As MPhxDefs.enumcommObjType) As IPhxHandler
 
-        Dim lio As CPhxDispatchObject
+        Dim clsDispatchObject As CPhxDispatchObject
         Dim ass As Reflection.Assembly
         Dim ich As Object
         Dim sType As String = ""
@@ -286,36 +286,36 @@ Public Class CPhxDispatcher
             sType = "File Ordinal: " & CType(eCompType, Integer)
             ' An unknown type id makes the lookup return Nothing. The NullReferenceException that
             ' follows is reported as an undefined type.
-            lio = DirectCast(mcolObjects("K" & CType(eCompType, Integer)), CPhxDispatchObject)
-            If lio.TypeReference Is Nothing Then
+            clsDispatchObject = DirectCast(mcolObjects("K" & CType(eCompType, Integer)), CPhxDispatchObject)
+            If clsDispatchObject.TypeReference Is Nothing Then
 
                 'assume first name portion is assembly name
-                sType = lio.AssemblyName
+                sType = clsDispatchObject.AssemblyName
 
                 ' A class whose first dot-separated segment is PhxLibS, in any case, is taken from
                 ' this assembly, for example "PhxLibS.CFoo". Any other class is loaded from
                 ' AssemblyName by path.
-                If UCase(ExtractField(lio.ClassName, 1, ".")) = "PHXLIBS" Then
+                If UCase(ExtractField(clsDispatchObject.ClassName, 1, ".")) = "PHXLIBS" Then
                     'special case -- class in this assembly
                     ass = Reflection.Assembly.GetExecutingAssembly()
                 Else
                     'class is in a different assembly
-                    ass = Reflection.Assembly.LoadFrom(lio.AssemblyName)
+                    ass = Reflection.Assembly.LoadFrom(clsDispatchObject.AssemblyName)
                 End If
 
-                sType = sType & " :: " & lio.ClassName
-                typ = ass.GetType(lio.ClassName)
+                sType = sType & " :: " & clsDispatchObject.ClassName
+                typ = ass.GetType(clsDispatchObject.ClassName)
 
                 ' The resolved type is cached on the entry, so later calls skip assembly loading.
                 ' Assembly.GetType returns Nothing for an unknown name, and CreateInstance then
                 ' fails.
-                lio.TypeReference = typ
+                clsDispatchObject.TypeReference = typ
 
             Else
 
-                sType = lio.AssemblyName
-                sType = sType & " :: " & lio.ClassName
-                typ = lio.TypeReference
+                sType = clsDispatchObject.AssemblyName
+                sType = sType & " :: " & clsDispatchObject.ClassName
+                typ = clsDispatchObject.TypeReference
 
             End If
 
