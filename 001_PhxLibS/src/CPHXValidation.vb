@@ -678,7 +678,7 @@ Public Class CPHXValidation
                     End If
                 Else
                     If bSwitchSession Then
-                        'Drop the session used (VELTEVIK-579)
+                        'Drop the session used
                         mclsSessionManager.DropSession(objSession.ClientID)
                     Else
                         Login.SerializeStringParam("-2:Station seat inuse by '" & objSession.StationName & "'")

@@ -150,7 +150,7 @@ Public Class CBuildXSETStream
 
         ' The LOB label is the header's LOB, while the LOB type comes from the base LOB structure.
         clsXSet = mclsXDB.CreatePolicyXSetAsXSet(clsCollection, sLOB, clsStructXSet.LOBType, XSET_VERSION, mrsNodeHeader)
-        ' The following two lines are temporary until AV-7--XSET hydration is implemented
+        ' The following two lines are temporary until XSET hydration is implemented
         clsXSetBytes = mclsXDB.XSetToBytes(clsXSet)
         clsXSet = mclsXDB.BytesToXSet(clsXSetBytes)
         Return clsXSet
@@ -218,7 +218,7 @@ Public Class CBuildXSETStream
         Next
 
         clsXSet = mclsXDB.CreatePolicyXSetAsXSet(clsCollection, sLOBCd, clsStructXSet.LOBType, XSET_VERSION, mrsNodeHeader)
-        ' The following two lines are temporary until AV-7--XSET hydration is implemented
+        ' The following two lines are temporary until XSET hydration is implemented
         clsXSetBytes = mclsXDB.XSetToBytes(clsXSet)
         clsXSet = mclsXDB.BytesToXSet(clsXSetBytes)
 
