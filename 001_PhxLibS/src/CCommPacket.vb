@@ -86,21 +86,21 @@ Friend Class CCommPacket
 
         Try
             sLastElementDecoded = "Message Type"
-            miMsgType = CPhxCommUtil.BytesToNumber(abPacket, 0, 4)
+            miMsgType = CPhxCommUtil.BytesToNumber(abPacket, COMM_MSG_TYPE_OFFSET, COMM_MSG_TYPE_SIZE)
             sLastElementDecoded = "Client ID"
-            miClientID = CPhxCommUtil.BytesToNumber(abPacket, 4, 4)
+            miClientID = CPhxCommUtil.BytesToNumber(abPacket, COMM_CLIENT_ID_OFFSET, COMM_CLIENT_ID_SIZE)
             sLastElementDecoded = "Reserved"
-            lUnused = CPhxCommUtil.BytesToNumber(abPacket, 8, 4)
+            lUnused = CPhxCommUtil.BytesToNumber(abPacket, COMM_RESERVED_OFFSET, COMM_RESERVED_SIZE)
             sLastElementDecoded = "Flags"
-            miFlags = CPhxCommUtil.BytesToNumber(abPacket, 12, 4)
+            miFlags = CPhxCommUtil.BytesToNumber(abPacket, COMM_FLAGS_OFFSET, COMM_FLAGS_SIZE)
             sLastElementDecoded = "Original Size"
-            miOriginalSize = CPhxCommUtil.BytesToNumber(abPacket, 16, 4)
+            miOriginalSize = CPhxCommUtil.BytesToNumber(abPacket, COMM_ORIGSIZE_OFFSET, COMM_ORIGSIZE_SIZE)
             sLastElementDecoded = "Checksum"
-            miChecksum = CPhxCommUtil.BytesToNumber(abPacket, 20, 4)
+            miChecksum = CPhxCommUtil.BytesToNumber(abPacket, COMM_CHECKSUM_OFFSET, COMM_CHECKSUM_SIZE)
             sLastElementDecoded = "GUID"
-            msGUID = System.Text.Encoding.ASCII.GetString(abPacket, 24, 16)
+            msGUID = System.Text.Encoding.ASCII.GetString(abPacket, COMM_GUID_OFFSET, COMM_GUID_SIZE)
             sLastElementDecoded = "Method Count"
-            miMethodCount = CPhxCommUtil.BytesToNumber(abPacket, 40, 2)
+            miMethodCount = CPhxCommUtil.BytesToNumber(abPacket, COMM_COMMAND_COUNT_OFFSET, COMM_METHOD_COUNT_SIZE)
         Catch ex
             Throw New Exception("Exception thrown while parsing " & sLastElementDecoded & " - " & ex.Message)
         End Try
@@ -134,10 +134,10 @@ Friend Class CCommPacket
         End If
 
         'Extract the payload
-        mlPayloadSize = lEndOfPacketMarker - 42
+        mlPayloadSize = lEndOfPacketMarker - COMM_MSG_HEADER_SIZE
         Try
             ReDim mabPayload(CInt(mlPayloadSize - 1))
-            Array.Copy(abPacket, 42, mabPayload, 0, mlPayloadSize)
+            Array.Copy(abPacket, COMM_FIRST_COMMAND_OFFSET, mabPayload, 0, mlPayloadSize)
         Catch ex
             Throw New Exception("Failed to extract the raw payload... " & ex.Message)
         End Try
@@ -219,7 +219,7 @@ Friend Class CCommPacket
 	
 	Public Function Serialize(ByVal clsEncoder As CEncoding) As Byte()
         'Turns this comm packet and its methods into a serialzed message in a byte array.
-        Dim lPacketSize As Integer = 42
+        Dim lPacketSize As Integer = COMM_MSG_HEADER_SIZE
         Dim abTemp() As Byte
         Dim abResult() As Byte
 
@@ -238,26 +238,26 @@ Friend Class CCommPacket
         'Copy the header fields into the final message buffer
 
         'Original Size
-        Call CPhxCommUtil.NumberToBytes(miOriginalSize, 4, abResult, 16)
+        Call CPhxCommUtil.NumberToBytes(miOriginalSize, COMM_ORIGSIZE_SIZE, abResult, COMM_ORIGSIZE_OFFSET)
 
         'Message Type
-        Call CPhxCommUtil.NumberToBytes(miMsgType, 4, abResult, 0)
+        Call CPhxCommUtil.NumberToBytes(miMsgType, COMM_MSG_TYPE_SIZE, abResult, COMM_MSG_TYPE_OFFSET)
 
         'Checksum
-        Call CPhxCommUtil.NumberToBytes(miChecksum, 4, abResult, 20)
+        Call CPhxCommUtil.NumberToBytes(miChecksum, COMM_CHECKSUM_SIZE, abResult, COMM_CHECKSUM_OFFSET)
 
         'Flags
-        Call CPhxCommUtil.NumberToBytes(miFlags, 4, abResult, 12)
+        Call CPhxCommUtil.NumberToBytes(miFlags, COMM_FLAGS_SIZE, abResult, COMM_FLAGS_OFFSET)
 
         'ClientID
-        Call CPhxCommUtil.NumberToBytes(miClientID, 4, abResult, 4)
+        Call CPhxCommUtil.NumberToBytes(miClientID, COMM_CLIENT_ID_SIZE, abResult, COMM_CLIENT_ID_OFFSET)
 
         'Method Count
-        Call CPhxCommUtil.NumberToBytes(miMethodCount, 2, abResult, 40)
+        Call CPhxCommUtil.NumberToBytes(miMethodCount, COMM_METHOD_COUNT_SIZE, abResult, COMM_COMMAND_COUNT_OFFSET)
 
 
         If mlPayloadSize > 0 Then
-            Array.Copy(abTemp, 0, abResult, 42, mlPayloadSize)
+            Array.Copy(abTemp, 0, abResult, COMM_FIRST_COMMAND_OFFSET, mlPayloadSize)
         End If
 
         Return abResult

@@ -509,7 +509,7 @@ Public Class CPhxResponse
             lRequestSize = mbytPhxRequest.Length
             ' 42 bytes is the fixed packet header, the same length MakePhxResponseHeader copies.
             ' Anything shorter cannot carry a header.
-            If lRequestSize < 42 Then
+            If lRequestSize < COMM_MSG_HEADER_SIZE Then
                 Return System.Text.Encoding.ASCII.GetBytes("<xml><error>Malformed Request - REQUEST is invalid.</error></xml>")
             End If
 
@@ -870,11 +870,11 @@ Public Class CPhxResponse
         Try
             Dim lErr() As Byte = CPhxCommUtil.MakeErrParam("Bad PhxRequest: " & sErrorDescription)
             ' Any failure is swallowed, leaving mbytResponseData in whatever state it reached.
-            ReDim mbytResponseData(42 + 10 + lErr.Length)
-            CPhxCommUtil.NumberToBytes(MPhxDefs.enumcommMsgType.msgRespFailure, 4, mbytResponseData, 0)
-            CPhxCommUtil.NumberToBytes(0, 2, mbytResponseData, 40)
-            CPhxCommUtil.ModifyMethodHeader(10 + lErr.Length, 0, 0, 1, mbytResponseData, 42)
-            Array.Copy(lErr, 0, mbytResponseData, 52, lErr.Length)
+            ReDim mbytResponseData(COMM_MSG_HEADER_SIZE + COMM_METHOD_HEADER_SIZE + lErr.Length)
+            CPhxCommUtil.NumberToBytes(MPhxDefs.enumcommMsgType.msgRespFailure, COMM_MSG_TYPE_SIZE, mbytResponseData, COMM_MSG_TYPE_OFFSET)
+            CPhxCommUtil.NumberToBytes(0, COMM_METHOD_COUNT_SIZE, mbytResponseData, COMM_COMMAND_COUNT_OFFSET)
+            CPhxCommUtil.ModifyMethodHeader(COMM_METHOD_HEADER_SIZE + lErr.Length, 0, 0, 1, mbytResponseData, COMM_FIRST_COMMAND_OFFSET)
+            Array.Copy(lErr, 0, mbytResponseData, COMM_FIRST_PARAM_OFFSET, lErr.Length)
         Catch ex As Exception
 
         End Try
@@ -884,7 +884,7 @@ Public Class CPhxResponse
         ' This function makes a copy of the header 
         ' of the PHXRequest into the response
         ReDim mbytResponseData(41)
-        Array.Copy(mbytPhxRequest, 0, mbytResponseData, 0, 42)
+        Array.Copy(mbytPhxRequest, 0, mbytResponseData, 0, COMM_MSG_HEADER_SIZE)
     End Sub
 
     Private Sub ModifyMsgHeader(ByVal iErrorCount As Integer, _
@@ -906,7 +906,7 @@ Public Class CPhxResponse
                 eMsgType = MPhxDefs.enumcommMsgType.msgRespPartialSuccess
         End Select
         ' Now pack the number into the message array
-        CPhxCommUtil.NumberToBytes(eMsgType, 4, mbytResponseData, 0)
+        CPhxCommUtil.NumberToBytes(eMsgType, COMM_MSG_TYPE_SIZE, mbytResponseData, COMM_MSG_TYPE_OFFSET)
     End Sub
 
     ''' <param name="clsHandler">Our IDispatcher Object</param>
