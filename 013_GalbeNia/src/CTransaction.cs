@@ -366,7 +366,7 @@ namespace GalbeNia
             // The LOB filter is cleared before relationship links are built, so lookups are not
             // limited to a single line of business.
             clsXSet.LOBFilter = "";
-            string sSpecFilePath;
+            string sRelationString;
             long lXSetID;
             int lXSetIDsCount = 0;
 
@@ -413,8 +413,8 @@ namespace GalbeNia
                 while (!rsConfig.EOF)
                 {
                 
-                    sSpecFilePath = rsConfig.Fields[RS_RELATION_STRING].Value.ToString().Trim();
-                    if (sSpecFilePath.Length > 0)
+                    sRelationString = rsConfig.Fields[RS_RELATION_STRING].Value.ToString().Trim();
+                    if (sRelationString.Length > 0)
                     {
                         // Protected groups keep only those of their records that were also
                         // updated. Other records in the group stay open to deletion.
@@ -422,7 +422,7 @@ namespace GalbeNia
                         {
                             lXSetIDsCount = 0;
 
-                            Collection colTemp = GetAllXSetIds(sSpecFilePath, clsXSet);
+                            Collection colTemp = GetAllXSetIds(sRelationString, clsXSet);
 
                             lXSetIDsCount = colTemp.Count();
 
@@ -458,7 +458,7 @@ namespace GalbeNia
                                 sOmittedLOB = mcolOmittedGroupsParentLOB.ElementAt(lOmittedCount);
                                 sOmittedParentXSetID = mcolOmittedGroupsParentXSetID.ElementAt(lOmittedCount);
 
-                                Collection colTemp2 = GetAllXSetIds(sSpecFilePath, clsXSet, 
+                                Collection colTemp2 = GetAllXSetIds(sRelationString, clsXSet, 
                                                                 sOmittedLOB, sOmittedParentXSetID, sGroup);
                                 
                                 lXSetIDsCount = colTemp2.Count();
