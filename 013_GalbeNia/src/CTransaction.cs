@@ -340,7 +340,7 @@ namespace GalbeNia
 
             int lOmittedCount = 0;
             string sOmittedLOB = "";
-            int sOmittedParentXSetID = 0;
+            int iOmittedParentXSetID = 0;
             try
             {
                 // For a PUMBR download from ERIE, vehicle and driver groups 5VEH and 5DRV are kept
@@ -354,10 +354,10 @@ namespace GalbeNia
                         // The count is set directly to 2 rather than through AddOmittedGroup, so
                         // that the next call attaches both names to the same parent.
                         iOmittedCount = 2;
-                        sOmittedParentXSetID = GetPackageInfoXSetID(ref clsXSet, "PUMBR");
-                        AddOmittedGroupParentLOB("PUMBR", sOmittedParentXSetID);
+                        iOmittedParentXSetID = GetPackageInfoXSetID(ref clsXSet, "PUMBR");
+                        AddOmittedGroupParentLOB("PUMBR", iOmittedParentXSetID);
                         ResetOmittedCount();
-                        sOmittedParentXSetID = 0;
+                        iOmittedParentXSetID = 0;
                     }
                 }
             }
@@ -456,10 +456,10 @@ namespace GalbeNia
                                 // was never called for this group.
                                 lOmittedCount = mcolOmittedGroups.IndexOf(sGroup);
                                 sOmittedLOB = mcolOmittedGroupsParentLOB.ElementAt(lOmittedCount);
-                                sOmittedParentXSetID = mcolOmittedGroupsParentXSetID.ElementAt(lOmittedCount);
+                                iOmittedParentXSetID = mcolOmittedGroupsParentXSetID.ElementAt(lOmittedCount);
 
                                 Collection colTemp2 = GetAllXSetIds(sRelationString, clsXSet, 
-                                                                sOmittedLOB, sOmittedParentXSetID, sGroup);
+                                                                sOmittedLOB, iOmittedParentXSetID, sGroup);
                                 
                                 lXSetIDsCount = colTemp2.Count();
 
