@@ -1836,20 +1836,20 @@ namespace GalbeNia
                             {
                                 string sXsetValue = rsConfig.Fields["SISCdName"].Value.ToString();
 
-                                object iXSetIDLocal = "";
+                                object vXSetValue = "";
                                 // Get data from XLink if it is defined and assigned on AL3 according to definition
                                 try
                                 {
-                                    iXSetIDLocal = clsQueue.XLink.GetXSetField(rsConfig.Fields["XSetPath"].Value.ToString(), System.Convert.ToInt32(rsConfig.Fields[RS_XSET_LEVEL].Value));
+                                    vXSetValue = clsQueue.XLink.GetXSetField(rsConfig.Fields["XSetPath"].Value.ToString(), System.Convert.ToInt32(rsConfig.Fields[RS_XSET_LEVEL].Value));
                                 }
                                 catch { }
-                                if ((iXSetIDLocal.ToString() != "") && (iXSetIDLocal.ToString() != "N"))
+                                if ((vXSetValue.ToString() != "") && (vXSetValue.ToString() != "N"))
                                 {
                                     clsAL3.ValueSet(sAL3Key, sAL3Node + rsConfig.Fields[RS_SEQ].Value, "Y");
                                 }
-                                else if (iXSetIDLocal.ToString() != "")
+                                else if (vXSetValue.ToString() != "")
                                 {
-                                    clsAL3.ValueSet(sAL3Key, sAL3Node + rsConfig.Fields[RS_SEQ].Value, iXSetIDLocal);
+                                    clsAL3.ValueSet(sAL3Key, sAL3Node + rsConfig.Fields[RS_SEQ].Value, vXSetValue);
                                 }
                                 rsConfig.MoveNext();
                             }
