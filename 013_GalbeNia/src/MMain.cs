@@ -777,7 +777,7 @@ namespace GalbeNia
             string sXSetID;
             string[] sXORArray = new string[2];
             string sXsetValue;
-            string sRelationStringLocal;
+            string sConfigFilter;
             object vXSetValue;
             object vName = 0;
             CQueue clsQueue5BPINested = new CQueue();
@@ -844,8 +844,8 @@ namespace GalbeNia
                 }
 
                 // Execute the real XOR
-                sRelationStringLocal = "XOR=" + sXORArray[1];
-                if (FilterConfigFile(ref rsConfig, sAL3Node, sRelationStringLocal))
+                sConfigFilter = "XOR=" + sXORArray[1];
+                if (FilterConfigFile(ref rsConfig, sAL3Node, sConfigFilter))
                 {
                     // These groups are anchored at the caller's parent row. All others are
                     // anchored at the policy.
