@@ -897,7 +897,7 @@ namespace GalbeNia
                                     // Driver and use-percentage pairs fill fields 26/27, 28/29 and
                                     // so on up to 34/35, so at most five vehicle-driver pairs are
                                     // written. Further pairs are dropped.
-                                    int te = 26;
+                                    int iSeq = 26;
 
                                     if (oRsDeclared != null)
                                     {
@@ -908,14 +908,14 @@ namespace GalbeNia
                                         {
                                             //Get CompanyDrvNo For Driver XSETID
                                             clsXSet.Node(gsCommlPrefix + "DriverInfo", "").Filter = "XSetID=" + oRsDeclared.Fields["DrvRefXSETID"].Value;
-                                            clsAL3.ValueSet(sAL3Key, sAL3Node + te.ToString(), clsXSet.Node(gsCommlPrefix + "DriverInfo", "").Fields["CompanyDrvNo"].Value);
-                                            clsAL3.ValueSet(sAL3Key, sAL3Node + (te + 1).ToString(), oRsDeclared.Fields["UsePct"].Value);
-                                            te += 2;
+                                            clsAL3.ValueSet(sAL3Key, sAL3Node + iSeq.ToString(), clsXSet.Node(gsCommlPrefix + "DriverInfo", "").Fields["CompanyDrvNo"].Value);
+                                            clsAL3.ValueSet(sAL3Key, sAL3Node + (iSeq + 1).ToString(), oRsDeclared.Fields["UsePct"].Value);
+                                            iSeq += 2;
                                             oRsDeclared.MoveNext();
                                             // The main link is advanced in step with the
                                             // DriverVehicle rows.
                                             clsQueueLocal.XLink.MoveNext();
-                                            if (te > 35) { break; }
+                                            if (iSeq > 35) { break; }
                                         }
                                     }
                                     break;
