@@ -329,7 +329,7 @@ namespace GalbeNia {
 //           called prior to this function being called.  FindBase... positions
 //           the xlink recordset at the appropriate record.
 //----------------------------------------------------------------------
-		private void CopyToBaseXLinkRecord (CExceptionCollection clsExcpetions, CTransaction clsTransaction, CXLink clsXLink)
+		private void CopyToBaseXLinkRecord (CExceptionCollection clsExceptions, CTransaction clsTransaction, CXLink clsXLink)
 		{
 			object vOri;
 			int lErrCnt;
@@ -383,7 +383,7 @@ namespace GalbeNia {
 				} catch (NullReferenceException) {
 					// Do nothing
 				} catch (Exception ex) {
-					clsExcpetions.AddNew(CException.enumExceptionSeverity.esWarning, "CTransactionRecord.CopyToBaseXLinkRecord. Unexpected error : " + ex.Message);
+					clsExceptions.AddNew(CException.enumExceptionSeverity.esWarning, "CTransactionRecord.CopyToBaseXLinkRecord. Unexpected error : " + ex.Message);
 				};
 			};
 		}
