@@ -750,7 +750,7 @@ namespace GalbeNia
         }
         private void GetChildId(CXSet clsXSet, string sFromPath)
         {
-            object varChildId = new object();
+            object varChildId;
             object[,] aValues;
             int iRowCount;
             Recordset rsSuperNode = clsXSet.SuperNode(sFromPath);
