@@ -630,7 +630,6 @@ namespace GalbeNia
         {
             CXLink Xlink;
             
-            CPhxAL3ToXSet PhxToXSet = new CPhxAL3ToXSet();
             Collection colReturns;
 
             SISXVBA.Main initializer = new SISXVBA.MainClass();
