@@ -589,8 +589,7 @@ namespace GalbeNia
                                                     "", "", "",
                                                     "", "");
                 //The Relationship String
-                string strRelationship = sRelationString;
-                object[] arrRelations = strRelationship.Split(',');
+                object[] arrRelations = sRelationString.Split(',');
                 
                 while (!Xlink.EOF())
                 {
@@ -659,8 +658,7 @@ namespace GalbeNia
                         break;
                 }
 
-                string strRelationship = sRelationString;
-                object[] arrRelations = strRelationship.Split(',');
+                object[] arrRelations = sRelationString.Split(',');
 
                 while (!Xlink.EOF())
                 {
