@@ -1907,7 +1907,6 @@ namespace GalbeNia
                             while (!(rsConfig.EOF))
                             {
                                 sXsetValue = (rsConfig.Fields["SISCdName"].Value + "").Trim();
-                                vXSetValue = "";
 
                                 vXSetValue = clsQueue.XLink.GetXSetField(rsConfig.Fields["XSetPath"].Value.ToString(), (int)rsConfig.Fields[RS_XSET_LEVEL].Value);
                                 object n = oCodeList.GetSISCode(clsXSet.LOBFilter, sXsetValue, vXSetValue.ToString(),
@@ -2018,7 +2017,6 @@ namespace GalbeNia
                         while (!(rsConfig.EOF))
                         {
                             sXsetValue = (rsConfig.Fields["SISCdName"].Value.ToString()).Trim();
-                            vXSetValue = "";
                             vXSetValue = clsQueue.XLink.GetXSetField(rsConfig.Fields["XSetPath"].Value.ToString(), 1);
                             vName = oCodeList.GetSISCode(clsXSet.LOBFilter, sXsetValue, vXSetValue.ToString(),
                                                        CCodeList.enumCodeType.CODE, CCodeList.enumCodeType.SISCODE,
