@@ -780,7 +780,7 @@ namespace GalbeNia
             string sConfigFilter;
             object vXSetValue;
             object vName = 0;
-            CQueue clsQueue5BPINested = new CQueue();
+            CQueue clsQueue5BPINested;
             CQueue clsQueueLocal = new CQueue();
 
             try
