@@ -1453,7 +1453,7 @@ namespace GalbeNia
         {
             string sLocalParentXMark;
             string sAL3Key;
-            Recordset oRs = new Recordset();
+            Recordset oRs;
             Recordset oRsLocal = new Recordset();
 
             try
