@@ -1623,7 +1623,6 @@ namespace GalbeNia
 							if (((rsAL3Group.Fields["LC"].Value).ToString()) != "")
 							{
 								//=== new xlink or IDRef
-								oQueue = null;
 								iQueueItem = iQueueItem + 1;
 								oQueue = new CQueue();
 								colProcessing.Add(oQueue, iQueueItem.ToString());
@@ -1765,7 +1764,6 @@ namespace GalbeNia
 									{
 										//=== CREATE NEW QUEUE,Try to move to the next item
 
-										oQueue = null;
 										iQueueItem = iQueueItem + 1;
 										oQueue = new CQueue();
 										colProcessing.Add(oQueue, iQueueItem.ToString());
