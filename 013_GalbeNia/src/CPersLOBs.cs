@@ -217,7 +217,7 @@ namespace GalbeNia
 								{
 									// A clone is searched so the package node's own cursor
 									// position is not moved by Find.
-									var rsPacks = ((ADODB._Recordset)mclsXSet.PackageNode()).Clone(LockTypeEnum.adLockUnspecified); //PackageNode()
+									var rsPacks = mclsXSet.PackageNode().Clone(LockTypeEnum.adLockUnspecified); //PackageNode()
 									switch (rsAL3Group.Fields["ID"].Value.ToString().Substring(0, 1))
 									{
 										case "1":
@@ -323,7 +323,7 @@ namespace GalbeNia
 								}
 								else if (mclsXSet.LOB == "BOP" && rsAL3Group.Fields["ID"].Value.ToString().Length == 4)
 								{
-									var rsPacks = ((ADODB._Recordset)mclsXSet.PackageNode()).Clone(LockTypeEnum.adLockUnspecified);
+									var rsPacks = mclsXSet.PackageNode().Clone(LockTypeEnum.adLockUnspecified);
 									switch (rsAL3Group.Fields["ID"].Value.ToString().Substring(0, 1))
 									{
 										case "1":
@@ -357,7 +357,7 @@ namespace GalbeNia
 								else if ((mclsXSet.LOB == "CPKGE") && (rsAL3Group.Fields["ID"].Value.ToString().Length == 4))
 								{
 									//== Selected component is numeric
-									var rsPacks = ((ADODB._Recordset)mclsXSet.PackageNode()).Clone(LockTypeEnum.adLockUnspecified); //PackageNode()
+									var rsPacks = mclsXSet.PackageNode().Clone(LockTypeEnum.adLockUnspecified); //PackageNode()
 									// Commercial package IDs are numeric and the thousands digit
 									// picks the component, for example ID 3045 / 1000 = 3 selects
 									// PROP.
@@ -969,7 +969,7 @@ namespace GalbeNia
 													// The sub-location is looked up by reference to the
 													// current location; an empty result makes the field
 													// read fail.
-													currnode = "" + ((ADODB._Recordset)mclsXSet.Node("CommlSubLocation", "RefXSETID = " + currnode)).Fields["XSETID"].Value;
+													currnode = "" + mclsXSet.Node("CommlSubLocation", "RefXSETID = " + currnode).Fields["XSETID"].Value;
 
 													sAL3Data = "" + ((CQueue)colProcessing.Item((iQueueItem - 1).ToString())).AL3ID;
 													oQueue.AL3ID =
@@ -1268,7 +1268,7 @@ namespace GalbeNia
 										// IDRef groups use a clone of the IDRef table so each
 										// queue keeps its own filter and cursor for repeats.
 										oQueue.IDRef =
-											((ADODB._Recordset)mclsXSet.Node("IDRef", "")).Clone(LockTypeEnum.adLockUnspecified);
+											mclsXSet.Node("IDRef", "").Clone(LockTypeEnum.adLockUnspecified);
 										var sIDXSet = "";
 										if ((rsAL3Group.Fields["group"].Value.ToString() == "5VEH"))
 										{
