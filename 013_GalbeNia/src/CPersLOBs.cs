@@ -701,7 +701,7 @@ namespace GalbeNia
 															// QueryLocationRef returns an array; the first
 															// element is taken, and an empty result or failure
 															// leaves currnode unchanged.
-															currnode = "" + ((System.Array)mclsXSet.QueryLocationRef(currnode, null)).GetValue(0);
+															currnode = "" + mclsXSet.QueryLocationRef(currnode, null).GetValue(0);
 														}
 														catch
 														{ }
@@ -723,7 +723,7 @@ namespace GalbeNia
 												{
 													try
 													{
-														currnode = "" + ((System.Array)mclsXSet.QueryLocationRef(currnode, null)).GetValue(0);
+														currnode = "" + mclsXSet.QueryLocationRef(currnode, null).GetValue(0);
 													}
 													catch
 													{ }
@@ -1120,7 +1120,7 @@ namespace GalbeNia
 												{
 													try
 													{
-														currnode = "" + ((System.Array)mclsXSet.QueryLocationRef(currnode, null)).GetValue(0);
+														currnode = "" + mclsXSet.QueryLocationRef(currnode, null).GetValue(0);
 													}
 													catch
 													{ }
@@ -1201,7 +1201,7 @@ namespace GalbeNia
 													//=== Get the XSet dwelling information.  Take record 0, so it may be the incorrect one.
 													try
 													{
-														currnode = "" + ((System.Array)mclsXSet.QueryLocationRef(currnode, null)).GetValue(0);
+														currnode = "" + mclsXSet.QueryLocationRef(currnode, null).GetValue(0);
 													}
 													catch
 													{ }
@@ -1278,7 +1278,7 @@ namespace GalbeNia
 											}
 											try
 											{
-												sIDXSet = "" + ((System.Array)mclsXSet.QueryLocationRef(currnode, null)).GetValue(0);
+												sIDXSet = "" + mclsXSet.QueryLocationRef(currnode, null).GetValue(0);
 
 												// If QueryLocationRef fails the filter matches no
 												// rows, so no vehicles are taken for this node.
@@ -1299,7 +1299,7 @@ namespace GalbeNia
 												}
 												try
 												{
-													sIDXSet = "" + ((System.Array)mclsXSet.QueryLocationRef(currnode, null)).GetValue(0);
+													sIDXSet = "" + mclsXSet.QueryLocationRef(currnode, null).GetValue(0);
 
 													oQueue.IDRef.Filter = "IDXSetID=" + sIDXSet + " AND IDRefNodeName='CommlVehicle'";
 												}
@@ -1317,7 +1317,7 @@ namespace GalbeNia
 											}
 											try
 											{
-												sIDXSet = "" + ((System.Array)mclsXSet.QueryLocationRef(currnode, null)).GetValue(0);
+												sIDXSet = "" + mclsXSet.QueryLocationRef(currnode, null).GetValue(0);
 
 												oQueue.IDRef.Filter = "IDXSetID=" + sIDXSet + " AND IDRefNodeName='PropertySchedule'";
 											}
@@ -1334,7 +1334,7 @@ namespace GalbeNia
 											}
 											try
 											{
-												sIDXSet = "" + ((System.Array)mclsXSet.QueryLocationRef(currnode, null)).GetValue(0);
+												sIDXSet = "" + mclsXSet.QueryLocationRef(currnode, null).GetValue(0);
 
 												oQueue.IDRef.Filter = "IDXSetID=" + sIDXSet + " AND IDRefNodeName='WaterCraft'";
 											}
@@ -1351,7 +1351,7 @@ namespace GalbeNia
 											}
 											try
 											{
-												sIDXSet = "" + ((System.Array)mclsXSet.QueryLocationRef(currnode, null)).GetValue(0);
+												sIDXSet = "" + mclsXSet.QueryLocationRef(currnode, null).GetValue(0);
 
 												oQueue.IDRef.Filter = "IDXSetID=" + sIDXSet + " AND IDRefNodeName='Dwell'";
 											}
@@ -1368,7 +1368,7 @@ namespace GalbeNia
 											}
 											try
 											{
-												sIDXSet = "" + ((System.Array)mclsXSet.QueryLocationRef(currnode, null)).GetValue(0);
+												sIDXSet = "" + mclsXSet.QueryLocationRef(currnode, null).GetValue(0);
 
 												oQueue.IDRef.Filter = "IDXSetID=" + sIDXSet + " AND IDRefNodeName='RecVehicleInfo'";
 											}
@@ -1385,7 +1385,7 @@ namespace GalbeNia
 											}
 											try
 											{
-												sIDXSet = "" + ((System.Array)mclsXSet.QueryLocationRef(currnode, null)).GetValue(0);
+												sIDXSet = "" + mclsXSet.QueryLocationRef(currnode, null).GetValue(0);
 
 												oQueue.IDRef.Filter = "IDXSetID=" + sIDXSet + " AND IDRefNodeName='PersUmbrella'";
 											}
