@@ -620,7 +620,7 @@ namespace GalbeNia
                             // Check for remarks recordset
                             if (clsXSet.NodePath(clsXSet.NodeID(sXSetID.ToString())) == "Location")
                             {
-                                string[] locNode = (string[])(object[])clsXSet.QueryLocationRef(sXSetID, "");
+                                string[] locNode = (string[])clsXSet.QueryLocationRef(sXSetID, "");
                                 sURL = ":Remarks:refxsetid=" + locNode[0] + ":0";
                                 clsQueueLocal.XLink = clsXSet.CreateXlink(sURL.ToString(), null, null, true, null, null, null, null, null);
 
@@ -656,7 +656,7 @@ namespace GalbeNia
                         // Now do the Company Unique Recordset
                         if (clsXSet.NodePath(clsXSet.NodeID(sXSetID.ToString())) == "Location")
                         {
-                            object[] locNode = (object[])clsXSet.QueryLocationRef(sXSetID, "");
+                            object[] locNode = clsXSet.QueryLocationRef(sXSetID, "");
                             sURL = ":CompanyUnique::0";
                             clsQueueLocal.XLink = clsXSet.CreateXlink(sURL.ToString(), null, null, false, null,
                                                                         null, "refXSetID=" + locNode[0].ToString(), null, null);
