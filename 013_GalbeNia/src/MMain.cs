@@ -235,7 +235,6 @@ namespace GalbeNia
                                     string sAL3Node, bool bRepeating, ref CCodeList oCodeList)
         {
             string sAL3Key = "";
-            string sXKey = "";
 
             try
             {
