@@ -1,5 +1,5 @@
 -- ===== Accounting: 008 PhxCompS CAccounting (object 11) =====
--- Serves the accounting handler, one partial class over 008_PhxCompS/src/CAccounting.vb and its pieces.
+-- Serves the accounting handler, one partial class over PhxCompS/CAccounting.vb and its pieces.
 -- Part one: CAccounting.vb, CAccounting.ScreenInformation.vb, .PrintingAndVendorPayables.vb,
 -- .VendorBillsAndChartOfAccounts.vb, .Postings.vb, .InvoicesAndDirectAdvances.vb, .DirectBillsAndSetup.vb,
 -- .SetupListsAndBankReconciliation.vb, .Reconciliations.vb and CAccounting.RecordInformation.vb. Part two

@@ -1,5 +1,5 @@
 -- ===== 001 PhxLibS: the library's own procedures in the agency database =====
--- Serves 001_PhxLibS/src: the document store (CTFiles.cls.vb CTFileRequest, CTFileSystem.vb, CTFFolder.vb,
+-- Serves PhxLibS: the document store (CTFiles.cls.vb CTFileRequest, CTFileSystem.vb, CTFFolder.vb,
 -- CTFSearches.vb), the activity log (CActivities.vb), application settings (clsAppSettings.vb), the licence
 -- slots (CSlots.vb) and the agency (CAgency.vb). Their tables (TF*, LOG*, XESetting, LICKEY, Employee) are in
 -- Agency.sql. Times that these procedures stamp are UTC; times that the callers pass are stored as given.

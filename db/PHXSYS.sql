@@ -276,7 +276,7 @@ GO
 -- ===== END 001 PhxLibS / the start =====
 
 -- ===== BEGIN 001 PhxLibS: the agency's licence key and the server manager's network statistics =====
--- Serves 001_PhxLibS/src/cLicense.vb (CLicense) and ServerManager.vb (CServerManager).
+-- Serves PhxLibS/cLicense.vb (CLicense) and ServerManager.vb (CServerManager).
 
 -- Stores an agency's new licence key and the number of sessions it allows.
 CREATE PROCEDURE sSYS_LicenseUpdateAgencyKey
