@@ -190,10 +190,10 @@ Public Class CDBSchema
           Next
         Next clsTable
       Catch ex As Exception
-
+        Throw
       End Try
 
-      ' The table list is stored even if reading the columns failed partway.
+      ' The table list is stored only once all columns have been read.
       CAgencies.DBTables = clsTables
 
     End If
