@@ -282,13 +282,16 @@ Public Class CDBSecure
             prmRemove = New SqlClient.SqlParameter("@login", objCredential.UserName)
             cmdRemove.Parameters.Add(prmRemove)
             dbToRemove.ExecuteNonQuery(cmdRemove)
+        Catch exc As SqlClient.SqlException When exc.Number = 15007 OrElse exc.Number = 15151
+            ' the login is not on the server (any more)
         Catch exc As Exception
-            ' will get an exception if the user or the database is not available
-            ' just do nothing
+            ' will get an exception if the database is not available or the login is still in use
+            ' keep the .cred file so the login can still be removed later
+            Throw
         End Try
 
-        ' Runs even if every server step above failed, so the .cred file is always deleted once it
-        ' has been read.
+        ' Runs only once the login is gone from the server; the revoke steps above may still have
+        ' failed.
         RemoveSecuredDatabaseCredential(sServer, sCatalog)
 
     End Sub
@@ -319,10 +322,10 @@ Public Class CDBSecure
         clsParams.Flags = eFlags
         clsParams.KeyContainerName = sContainerName
         clsParams.CryptoKeySecurity = clsSecurity
-        ' The 512-bit size applies only when a new key is generated; with UseExistingKey the
-        ' stored key is loaded. With PKCS#1 v1.5 padding, a 512-bit key can encrypt at most 64 -
-        ' 11 = 53 bytes.
-        Dim objProvider As New RSACryptoServiceProvider(512, clsParams)
+        ' The 2048-bit size applies only when a new key is generated; with UseExistingKey the
+        ' stored key is loaded. With PKCS#1 v1.5 padding, a 2048-bit key can encrypt at most 256 -
+        ' 11 = 245 bytes, and an older 512-bit key at most 64 - 11 = 53 bytes.
+        Dim objProvider As New RSACryptoServiceProvider(2048, clsParams)
         Return objProvider
 
     End Function
