@@ -93,8 +93,7 @@ Public Class CMarketingTask
         mclsLog = New MelviVan.CLog(Me.GetType, "AGENCY")
 
 
-        ' Any exception is logged and not rethrown. Fields set before the failure keep their
-        ' values, and the rest stay at their type defaults (0, Nothing, Date.MinValue).
+        ' Any exception is logged and rethrown, so a partly loaded task never reaches the caller.
         Try
             With drReader
                 ' MktTaskID, ProcessName, ClassName, SendDt, OwnerIDList and EntityID are read
@@ -283,6 +282,7 @@ Public Class CMarketingTask
 
         Catch ex As Exception
             mclsLog.LogInfo("CMarketingTask-Load error: ", ex)
+            Throw
         End Try
     End Sub
 
