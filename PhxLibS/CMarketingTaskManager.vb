@@ -3,25 +3,27 @@
 ''' </summary>
 Public Class CMarketingTaskManager
     Private mclsAgencyFactory As CAgencyFactory
+    Private mclsLog As New MelviVan.CLog(Me.GetType, "ENTERPRISE")
 
     Public Sub New(ByVal clsAgencyFactory As CAgencyFactory)
         mclsAgencyFactory = clsAgencyFactory
     End Sub
 
     Public Function GetDueMarketingTask() As CMarketingTask
-        ' If no enabled agency is reached, this blank instance is returned. Otherwise the result
+        ' If no enabled agency is reached, Nothing is returned. Otherwise the result
         ' of the last agency queried is returned, which is Nothing when none was due.
-        Dim clsMarketingTask As New CMarketingTask
+        Dim clsMarketingTask As CMarketingTask = Nothing
         Dim alAgencyIDs As IList(Of Integer) = mclsAgencyFactory.GetAgencyIDs
         Dim clsAgency As CAgency
 
         For Each iAgencyId As Integer In alAgencyIDs
             clsAgency = Nothing
 
-            ' An agency that cannot be loaded is skipped and its exception discarded.
+            ' An agency that cannot be loaded is skipped and its exception logged.
             Try
                 clsAgency = mclsAgencyFactory.GetAgency(iAgencyId)
             Catch ex As Exception
+                mclsLog.LogError("Agency " & iAgencyId & " could not be loaded.", ex)
             End Try
 
             If Not clsAgency Is Nothing Then
