@@ -560,11 +560,11 @@ Public Class CPHXValidation
             Dim os As String
             myFileVersionInfo = FileVersionInfo.GetVersionInfo(Me.GetType.Assembly.Location)
             os = CStr(Microsoft.Win32.Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\VELTEVIK\PartnerXEServer\Install\", "OverrideVersionCheck", ""))
-            If Not os.ToLower.Equals("true") Then
+            If os Is Nothing OrElse Not os.ToLower.Equals("true") Then
                 mine = Split(myFileVersionInfo.FileVersion, ".")
                 theirs = Split(strClientVersion, ".")
                 major = (mine(0) = theirs(0))
-                minor = (mine(1) = theirs(1))
+                minor = (theirs.Length > 1 AndAlso mine(1) = theirs(1))
                 If major = False Or minor = False Then
                     Login.SerializeStringParam( _
                          String.Format( _
@@ -738,6 +738,7 @@ Public Class CPHXValidation
 
 
             mclsAgencies.Shutdown()
+            Shutdown = True
 
         Catch ex As Exception
             Dim msg As String
