@@ -32,7 +32,9 @@ Public Class CPhxResponse
     Public Shared Function GetNextLogAtom() As Integer
         ' A Static local in a Shared function, so the whole process shares this one generator.
         Static rndAtom As New Random
-        Return rndAtom.Next
+        SyncLock rndAtom
+            Return rndAtom.Next
+        End SyncLock
     End Function
 
     ''' <summary>
@@ -932,6 +934,7 @@ Public Class CPhxResponse
                 Return 0
             End If
         End With
+        Return 1
     End Function
 
 End Class
