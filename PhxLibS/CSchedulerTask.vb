@@ -45,7 +45,7 @@ Public Class CSchedulerTask
     Private miEvery As Integer
     ''' <summary>
     ''' Sized 0 to 7 so the 1 to 7 result of Weekday can index it directly. CalculateDayBits
-    ''' fills slots 0 to 6.
+    ''' fills slots 1 to 7.
     ''' </summary>
     Private mbaDayBit() As Boolean = New Boolean(7) {}
     Private msDayFound As String = ""
@@ -307,9 +307,9 @@ Public Class CSchedulerTask
             For l = 0 To tpsDifference.Days
                 dtIterateDate = dtBeginDate.AddDays(l)
                 dtIterateDate = AddTimeToDate(dtIterateDate, mdtStartTime)
-                ' Monday-first numbering gives 1 to 7, which is used straight as the mbaDayBit
+                ' Sunday-first numbering gives 1 to 7, which is used straight as the mbaDayBit
                 ' index.
-                iDayIndex = Weekday(dtIterateDate, FirstDayOfWeek.Monday)
+                iDayIndex = Weekday(dtIterateDate, FirstDayOfWeek.Sunday)
 
                 'is day in day flag?
                 If mbaDayBit(iDayIndex) = True Then
@@ -381,14 +381,14 @@ Public Class CSchedulerTask
             'adjust for whatever time of day for this task. Set.
             dtIterateDate = AddTimeToDate(dtIterateDate, mdtStartTime)
             'get day index for day concerned
-            iDayIndex = Weekday(dtIterateDate, FirstDayOfWeek.Monday)
+            iDayIndex = Weekday(dtIterateDate, FirstDayOfWeek.Sunday)
 
             If mbaDayBit(iDayIndex) = True Then
                 If dtIterateDate > dtIntervalStart AndAlso dtIterateDate <= dtIntervalEnd Then
                     tpsSpan = dtIterateDate - mdtStartDate
                     ' Whole weeks since StartDt. With Every = 2, weeks 0, 2, 4 and so on
                     ' qualify, and weeks 1, 3 are skipped.
-                    lWeek = tpsSpan.TotalDays \ 7
+                    lWeek = tpsSpan.Days \ 7
 
                     If lWeek Mod miEvery = 0 Then
                         Return True
@@ -428,7 +428,7 @@ Public Class CSchedulerTask
             dtEndDate = dtIntervalEnd.Date
         End If
 
-        dtBeginDate = dtIterateBegin
+        dtBeginDate = DateSerial(Year(dtIterateBegin), Month(dtIterateBegin), 1)
 
         Do
             ' Months elapsed since StartDt's month, carried across years. With StartDt in
@@ -445,7 +445,7 @@ Public Class CSchedulerTask
 
                 dtIterateDate = AddTimeToDate(dtIterateDate, mdtStartTime)
 
-                If dtIterateDate > dtIntervalStart AndAlso dtIterateDate <= dtIntervalEnd Then
+                If dtIterateDate >= mdtStartDate AndAlso dtIterateDate.Date <= dtEndDate AndAlso dtIterateDate > dtIntervalStart AndAlso dtIterateDate <= dtIntervalEnd Then
                     Return True
                 End If
             End If
@@ -453,7 +453,7 @@ Public Class CSchedulerTask
             ' Do/Loop While always checks the first month, even when the begin and end dates
             ' fall in the same month.
             dtBeginDate = DateAdd("m", 1, dtBeginDate)
-        Loop While dtBeginDate < dtEndDate
+        Loop While dtBeginDate <= dtEndDate
         Return False
     End Function
 
@@ -485,7 +485,7 @@ Public Class CSchedulerTask
             dtEndDate = dtIntervalEnd.Date
         End If
 
-        dtBeginDate = dtIterateBegin
+        dtBeginDate = DateSerial(Year(dtIterateBegin), Month(dtIterateBegin), 1)
 
         Do
             ' Month() returns 1 to 12, so a MonthNo outside that range never matches.
@@ -498,12 +498,12 @@ Public Class CSchedulerTask
 
                 dtIterateDate = AddTimeToDate(dtIterateDate, mdtStartTime)
 
-                If dtIterateDate > dtIntervalStart AndAlso dtIterateDate <= dtIntervalEnd Then
+                If dtIterateDate >= mdtStartDate AndAlso dtIterateDate.Date <= dtEndDate AndAlso dtIterateDate > dtIntervalStart AndAlso dtIterateDate <= dtIntervalEnd Then
                     Return True
                 End If
             End If
             dtBeginDate = DateAdd("m", 1, dtBeginDate)
-        Loop While dtBeginDate < dtEndDate
+        Loop While dtBeginDate <= dtEndDate
         Return False
     End Function
 
@@ -724,8 +724,9 @@ Public Class CSchedulerTask
 
         iValue = 1
         For i = 0 To 6
-            ' Bit i of DayFlags sets slot i. For example, DayFlags 5 sets slots 0 and 2.
-            mbaDayBit(i) = CBool(meDayFlags And iValue) 'if =0 then false else true
+            ' Bit i of DayFlags sets slot i + 1. For example, DayFlags 5 (Sunday and Tuesday) sets
+            ' slots 1 and 3.
+            mbaDayBit(i + 1) = CBool(meDayFlags And iValue) 'if =0 then false else true
             iValue = iValue * 2
         Next i
     End Sub
