@@ -274,10 +274,14 @@ Public Class CServerFile
 
 		Try
 			If clsStream.Length = 0 AndAlso sFileAddedID.Length > 0 Then
+				Dim sTempPath As String = mclsAgency.ResolvePath("Temp")
+				Dim sTempRoot As String = Path.GetFullPath(sTempPath).TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
+				If Not Path.GetFullPath(sTempPath & "\" & sFileAddedID).StartsWith(sTempRoot, StringComparison.OrdinalIgnoreCase) Then
+					Throw New Exception("Invalid temp file ID '" & sFileAddedID & "'.")
+				End If
 				Dim clsServerFile As New CServerFile(mclsAgency)
 				clsStream = clsServerFile.ReadFile("Temp\" & sFileAddedID)
 				clsServerFile = Nothing
-				Dim sTempPath As String = mclsAgency.ResolvePath("Temp")
 				If System.IO.File.Exists(sTempPath & "\" & sFileAddedID) Then
 					System.IO.File.Delete(sTempPath & "\" & sFileAddedID)
 				End If
