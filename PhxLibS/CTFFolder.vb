@@ -363,6 +363,7 @@ Public Class CTFFolder
 
         If Opened = False Then Throw New Exception("CTFFolder.Update: Unable to add a document to a closed folder (" & FolderDate & ")")
         Dim nTFItemID As Integer
+        Dim bLocked As Boolean = False
         Try
             Dim sSQL As String
             Dim dbID As Integer
@@ -371,6 +372,7 @@ Public Class CTFFolder
             If mclsAgency.TFileSystem.LockFile(clsTFDoc.TFDocumentID, clsTFDoc.EmployeeID) = False Then
                 Throw New Exception("Unable to obtain a lock for BRADATEC: " & clsTFDoc.Filename)
             End If
+            bLocked = True
 
 
             sDoc = New BelnoBex.CSISDBDocument
@@ -425,16 +427,14 @@ Public Class CTFFolder
 
             ' -----  This updates the parent T-File.Document Record
             sSQL = String.Format("EXEC sTF_ModifyTFDocument {0}, '{1}', {2}", clsTFDoc.TFDocumentID.ToString, clsTFDoc.Filename.Replace("'", "''"), clsTFDoc.EmployeeID.ToString, clsTFDoc.Ext)
-            mclsAgency.DatabaseProxy.ExecuteReader(sSQL)
-
-            'Update to the updated version
-            mclsAgency.TFileSystem.UnlockFile(clsTFDoc.TFDocumentID)
+            mclsAgency.DatabaseProxy.ExecuteReader(sSQL).Close()
 
         Catch exAdd As System.Exception
             Throw New Exception("CTFFolder.Update: Unable to add the document to the T-Filing system:" & vbCrLf & exAdd.Message)
 
         Finally
-
+            'Update to the updated version
+            If bLocked Then mclsAgency.TFileSystem.UnlockFile(clsTFDoc.TFDocumentID)
         End Try
 
         Return nTFItemID
