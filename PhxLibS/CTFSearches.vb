@@ -189,8 +189,8 @@ Public Class CTFSearches
 	End Function
 
 	''' <summary>
-	''' Fetches documents for whichever of these identifiers the procedure uses. Nothing is thrown:
-	''' on any failure the caller gets the documents added so far, which may be none.
+	''' Fetches documents for whichever of these identifiers the procedure uses. Any failure is
+	''' thrown to the caller with its own context message.
 	''' </summary>
 	Friend Function CreateCollection(ByVal lTFDocumentID As Long, ByVal lTFItemID As Long, ByVal lOwnerID As Long, ByVal eObjectType As CTFileSystem.enumTFObjectTypes, ByVal lObjectTypeID As Long, ByVal eClassType As CTFileSystem.enumTFObjectClass) As CTFDocuments
 
@@ -283,6 +283,9 @@ Public Class CTFSearches
       End Using
 
 		Catch ex As Exception
+
+			Throw New Exception("Failed to create document collection." & vbNewLine & ex.ToString())
+
 		End Try
 
 		Return clsTFInstance
