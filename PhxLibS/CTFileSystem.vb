@@ -135,6 +135,7 @@ Public Class CTFileSystem
       End While
     End If
     mclsOpenFolders = New Collections.SortedList
+    Return True
 
   End Function
 
@@ -218,7 +219,7 @@ Public Class CTFileSystem
       FetchFolder = New CTFFolder(mclsAgency, ePurgeCycle, dtFolder)
 
       'Find the requested folder in the database
-      sSQL = "exec sTF_OpenFolder " & Val(ePurgeCycle) & ",'" & dtFolder.ToString("MM/dd/yyyy") & "'"
+      sSQL = "exec sTF_OpenFolder " & Val(ePurgeCycle) & ",'" & dtFolder.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "'"
       dr = mclsAgency.DatabaseProxy.ExecuteReader(sSQL)
       Using dr
         With dr
