@@ -178,8 +178,8 @@ Public Class CServerManager
                         rsSessions.Fields("Username").Value = .UserName
                         rsSessions.Fields("StationName").Value = .StationName
                         rsSessions.Fields("StationCode").Value = .StationCode
-                        rsSessions.Fields("Assigned").Value = .Assigned.ToString("dd/MM/yyyy hh:mm:ss")
-                        rsSessions.Fields("LastUsed").Value = .LastUsed.ToString("dd/MM/yyyy hh:mm:ss")
+                        rsSessions.Fields("Assigned").Value = .Assigned.ToString("dd/MM/yyyy HH:mm:ss")
+                        rsSessions.Fields("LastUsed").Value = .LastUsed.ToString("dd/MM/yyyy HH:mm:ss")
                     End With
                     rsSessions.Update()
                 End If
