@@ -18,6 +18,7 @@ Friend Class CPMServerCluster
   ''' pass causes one more pass.
   ''' </summary>
   Private mbReleaseQueuePending As Boolean
+  Private ReadOnly mobjThreadLock As New Object()
 
 
   'The cluster starts by retrieving all server proxies from the database
@@ -29,14 +30,31 @@ Friend Class CPMServerCluster
   Public Sub ReleaseQueue() Implements IPMServer.ReleaseQueue
     'We use a releaseQueuePending variable so that we can set that to true as many times as we want,
     'so that we don't do something, only to needlessly release the queue again.
-    mbReleaseQueuePending = True
-    ' Only one release thread runs at a time; later calls just set the flag, and the running
-    ' thread picks it up.
-    If mclsThread Is Nothing Then
-      mclsThread = New Thread(AddressOf ReleaseQueueThreadMain)
-      mclsThread.Start()
-    End If
+    SyncLock mobjThreadLock
+      mbReleaseQueuePending = True
+      ' Only one release thread runs at a time; later calls just set the flag, and the running
+      ' thread picks it up.
+      If mclsThread Is Nothing Then
+        mclsThread = New Thread(AddressOf ReleaseQueueThreadMain)
+        mclsThread.Start()
+      End If
+    End SyncLock
   End Sub
+
+  ''' <summary>
+  ''' Clears the pending flag and returns True when another pass is needed; otherwise clears the
+  ''' thread field under the same lock, so the next ReleaseQueue call starts a new thread.
+  ''' </summary>
+  Private Function ContinueReleasePass() As Boolean
+    SyncLock mobjThreadLock
+      If mbReleaseQueuePending Then
+        mbReleaseQueuePending = False
+        Return True
+      End If
+      mclsThread = Nothing
+      Return False
+    End SyncLock
+  End Function
 
   Private Sub ReleaseQueueThreadMain()
     Dim clsServer As IPMServer
@@ -48,8 +66,7 @@ Friend Class CPMServerCluster
 
       ' Repeats until no call arrived during the last pass, so the last ReleaseQueue call is
       ' always followed by a full pass.
-      While mbReleaseQueuePending
-        mbReleaseQueuePending = False
+      While ContinueReleasePass()
 
         For Each clsServer In mclsServerMap.Values
           If clsServer.IsOnline = True Then
@@ -63,9 +80,6 @@ Friend Class CPMServerCluster
           End If
         Next
       End While
-
-      ' Cleared while still holding the lock, so the next ReleaseQueue call starts a new thread.
-      mclsThread = Nothing
 
     End SyncLock
 
@@ -82,13 +96,15 @@ Friend Class CPMServerCluster
 
     RefreshServers()
 
-    For Each clsProxy In mclsServerMap.Values
-      If clsProxy.IsOnline = True Then
-        'Retrieve the status and add it to the aggregate set
-        clsStatusSet = clsProxy.GetWorkerStatus
-        clsProxieStatuses.AddRange(clsStatusSet)
-      End If
-    Next
+    SyncLock mclsServerMap
+      For Each clsProxy In mclsServerMap.Values
+        If clsProxy.IsOnline = True Then
+          'Retrieve the status and add it to the aggregate set
+          clsStatusSet = clsProxy.GetWorkerStatus
+          clsProxieStatuses.AddRange(clsStatusSet)
+        End If
+      Next
+    End SyncLock
 
     Return clsProxieStatuses
   End Function
@@ -120,17 +136,19 @@ Friend Class CPMServerCluster
 
     Dim clsServer As IPMServer
     Dim bSuccess As Boolean
-    For Each clsServer In mclsServerMap.Values
-      If (clsServer.IsOnline = True) Then
-        'Try the abort
-        bSuccess = clsServer.AbortRequest(iRequestId)
+    SyncLock mclsServerMap
+      For Each clsServer In mclsServerMap.Values
+        If (clsServer.IsOnline = True) Then
+          'Try the abort
+          bSuccess = clsServer.AbortRequest(iRequestId)
 
-        'If it succeeeded, stop trying
-        If (bSuccess = True) Then
-          Exit For
+          'If it succeeeded, stop trying
+          If (bSuccess = True) Then
+            Exit For
+          End If
         End If
-      End If
-    Next
+      Next
+    End SyncLock
 
     Return bSuccess
 
@@ -145,11 +163,13 @@ Friend Class CPMServerCluster
 
       RefreshServers()
 
-      For Each clsServer In mclsServerMap.Values
-        If clsServer.IsOnline = True Then
-          Return True
-        End If
-      Next
+      SyncLock mclsServerMap
+        For Each clsServer In mclsServerMap.Values
+          If clsServer.IsOnline = True Then
+            Return True
+          End If
+        Next
+      End SyncLock
 
       Return False
     End Get
