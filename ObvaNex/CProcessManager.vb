@@ -150,7 +150,7 @@ Public Class CProcessManager
     'Only requeue if the request isn't running or waiting
     Dim clsRequest As CRequest = GetRequestById(iRequestId)
     ' Only Success, Error and Aborted requests, or other states, can be put back to Waiting.
-    If clsRequest.Status <> enumRequestStatus.Waiting And clsRequest.Status <> enumRequestStatus.Running Then
+    If clsRequest IsNot Nothing AndAlso clsRequest.Status <> enumRequestStatus.Waiting AndAlso clsRequest.Status <> enumRequestStatus.Running Then
       clsRequest.Status = enumRequestStatus.Waiting
       ' The queue is not released here; the request waits for the next release.
       mclsQueue.UpdateRequest(clsRequest)
