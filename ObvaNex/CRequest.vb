@@ -683,7 +683,18 @@ Public Class CRequest
     If (iRequestId > 0I) Then
       ' The request is reloaded through RetrieveById, so its local times hold UTC values. This can
       ' still return Nothing if the row is gone.
-      clsRequest = RetrieveById(clsDatabase, clsFileStore, iRequestId)
+      Try
+        clsRequest = RetrieveById(clsDatabase, clsFileStore, iRequestId)
+      Catch anExc As System.IO.IOException
+        ' The request is already reserved as Running; with its data unreadable it ends in Error
+        ' instead of staying Running.
+        clsCommand = New SqlCommand("UPDATE dbo.PMRequest SET Status = @Status, StatusText = @StatusText, LastUpdateTime = GETUTCDATE(), FinishTime = GETUTCDATE() WHERE PMRequestID = @PMRequestID")
+        clsCommand.Parameters.Add("@Status", SqlDbType.Int).Value = enumRequestStatus.Error
+        clsCommand.Parameters.Add("@StatusText", SqlDbType.VarChar, 256).Value = anExc.Message
+        clsCommand.Parameters.Add("@PMRequestID", SqlDbType.Int).Value = iRequestId
+        clsDatabase.ExecuteNonQuery(clsCommand)
+        Throw
+      End Try
     Else
       clsRequest = Nothing
     End If
@@ -734,15 +745,15 @@ Public Class CRequest
   Private Shared Function ReadBagFromFile(ByVal clsFileStore As MelviVan.IFileStore, ByVal sRelativePath As String) As CRPCBag
     Dim abtData() As Byte
     Dim clsBag As CRPCBag
-    ' Only an IOException is caught. It is logged and an empty bag is returned, so Retrieve still
-    ' returns the request without its data. Any other exception from the file store or from the
+    ' Only an IOException is caught. It is logged and rethrown, so Retrieve does not return the
+    ' request without its data. Any other exception from the file store or from the
     ' bag constructor propagates to the caller.
     Try
       abtData = clsFileStore.GetFileAsBytes(sRelativePath)
       clsBag = New CRPCBag(abtData)
     Catch anExc As System.IO.IOException
       sclsLog.LogError("Could not read file '" & sRelativePath & "'", anExc)
-      clsBag = New CRPCBag
+      Throw
     End Try
     Return clsBag
   End Function
