@@ -37,11 +37,17 @@ Public Class CLog
     Private mclsType As Type
     ''' <summary>
     ''' Typed as Object, so calls through it are late-bound. If the logger is Nothing after a failed
-    ''' initialization, each access retries the lookup by category.
+    ''' initialization, each access retries the lookup by type or category.
     ''' </summary>
     Private ReadOnly Property Log() As Object
         Get
-            If mclsLog Is Nothing Then InitLog()
+            If mclsLog Is Nothing Then
+                If mclsType IsNot Nothing Then
+                    InitLogByType()
+                Else
+                    InitLog()
+                End If
+            End If
             Return mclsLog
         End Get
     End Property
@@ -181,7 +187,7 @@ Public Class CLog
         Try
             ' Any failure writing this file is ignored, so logging never throws.
             Dim sFilename As String = IO.Path.Combine(msServerDirectory, "VERY_BAD_LOGGING_NOT_WORKING_LOG!!!.log")
-            Dim sContent As String = sMsg & vbCrLf & clsLogException.ToString
+            Dim sContent As String = sMsg & vbCrLf & clsLogException.ToString & vbCrLf
             IO.File.AppendAllText(sFilename, sContent)
         Catch ex As Exception
             ' This failed?  Nothing more to do I guess
@@ -191,7 +197,7 @@ Public Class CLog
         Try
             Dim sFilename As String = IO.Path.Combine(msServerDirectory, "VERY_BAD_LOGGING_NOT_WORKING_LOG!!!.log")
             ' Records both the application exception and the exception raised by log4net.
-            Dim sContent As String = sMsg & vbCrLf & clsAppException.ToString & vbCrLf & clsLogException.ToString
+            Dim sContent As String = sMsg & vbCrLf & Convert.ToString(clsAppException) & vbCrLf & clsLogException.ToString & vbCrLf
             IO.File.AppendAllText(sFilename, sContent)
         Catch ex As Exception
             ' This failed?  Nothing more to do I guess
