@@ -36,7 +36,7 @@ Public Class CServerSettings
         Get
             Dim sServer As String
 
-            sServer = Microsoft.Win32.Registry.GetValue(REG_KEY, "DBServer", "(local)").ToString
+            sServer = GetRegistryString("DBServer", "(local)")
 
             Return sServer
         End Get
@@ -47,7 +47,7 @@ Public Class CServerSettings
             Dim sServer As String
 
             ' Defaults to the DBServer setting, which is read even when GlobalServer is set.
-            sServer = Microsoft.Win32.Registry.GetValue(REG_KEY, "GlobalServer", DatabaseServer).ToString
+            sServer = GetRegistryString("GlobalServer", DatabaseServer)
 
             Return sServer
         End Get
@@ -240,8 +240,7 @@ Public Class CServerSettings
     End Property
 
     ''' <summary>
-    ''' Returns the value as text, or the default when the value is absent. Returns Nothing when the
-    ''' key is absent.
+    ''' Returns the value as text, or the default when the value or the whole key is absent.
     ''' </summary>
     Private Shared Function GetRegistryString(ByVal sValueName As String, ByVal sDefault As String) As String
         Dim obj As Object
@@ -251,7 +250,7 @@ Public Class CServerSettings
         If Not obj Is Nothing Then _
             Return obj.ToString
 
-        Return CStr(obj)
+        Return sDefault
     End Function
 
     Private Shared Function GetRegistryInteger(ByVal sValueName As String, ByVal iDefault As Integer) As Integer
@@ -261,7 +260,7 @@ Public Class CServerSettings
 
         i = iDefault
         ' DWORD values come back as Integer, and ToString gives their decimal text.
-        obj = Microsoft.Win32.Registry.GetValue(REG_KEY, sValueName, iDefault).ToString
+        obj = Microsoft.Win32.Registry.GetValue(REG_KEY, sValueName, iDefault)
 
         If Not obj Is Nothing Then _
             sValue = obj.ToString
@@ -280,7 +279,7 @@ Public Class CServerSettings
         Dim obj As Object
 
         b = bDefault
-        obj = Microsoft.Win32.Registry.GetValue(REG_KEY, sValueName, bDefault).ToString
+        obj = Microsoft.Win32.Registry.GetValue(REG_KEY, sValueName, bDefault)
 
         If Not obj Is Nothing Then _
             sValue = obj.ToString
