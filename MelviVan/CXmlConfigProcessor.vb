@@ -195,7 +195,7 @@ Public Class CXmlConfigProcessor
 				Catch ex As Exception
 					mclsLog.LogError("Exception while creating instance of '" & sTypeAttr & "'.", ex)
 				End Try
-				ConfigureObject(oValue, clsReader)
+				If Not clsReader.IsEmptyElement Then ConfigureObject(oValue, clsReader)
 			End If
 		End If
 
@@ -229,7 +229,8 @@ Public Class CXmlConfigProcessor
 			oArguments(0) = oValue
 		End If
 		Dim nInteresting As Integer = clsReader.Depth + 1
-		Do While clsReader.Read
+		Dim bEmpty As Boolean = clsReader.IsEmptyElement
+		Do While Not bEmpty AndAlso clsReader.Read
 			If clsReader.Depth < nInteresting Then
 				Exit Do
 			End If
