@@ -163,7 +163,7 @@ Public Class CBuildXSETStream
     Public Function CreateNewXSet(ByVal sLOBCd As String) As CXSet
         Dim sBaseLOBCd As String
         Dim clsLOBInfo As CLOBInfo = CLOBInfo.GetLOBInfo(mclsDatabase, sLOBCd)
-        If (clsLOBInfo.BaseLOBCd.Length > 0) Then
+        If (Not clsLOBInfo Is Nothing) AndAlso clsLOBInfo.BaseLOBCd.Length > 0 Then
             sBaseLOBCd = clsLOBInfo.BaseLOBCd
         Else
             sBaseLOBCd = sLOBCd
