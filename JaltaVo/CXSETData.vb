@@ -127,6 +127,7 @@ Public Class CXSETData
          End If
 
       Catch SystemEx As Exception
+         clsAgencyDB.ExecuteNonQuery("EXEC sXSET_RollBack " & lXSetHeaderID)
          Throw New Exception(String.Format("Error traversing child. sFromPath = '{0}', sChild ='{1}'", sFromPath, sChild), SystemEx)
 
       End Try
