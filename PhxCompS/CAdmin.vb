@@ -562,11 +562,11 @@ Public Class CAdmin
                 .Parameters(.Parameters.Count - 1).Value = ID
 
                 lstrStep = "Executing SQL"
-                Dim nId As Long = CLng(mclsAgency.DatabaseProxy.ExecuteScalar(lobjCmd))
-                If IsDBNull(nId) Then
+                Dim oId As Object = mclsAgency.DatabaseProxy.ExecuteScalar(lobjCmd)
+                If oId Is Nothing OrElse IsDBNull(oId) Then
                     Return 0
                 End If
-                Return nId
+                Return CLng(oId)
             End With
         Catch loEx As Exception
             Throw New Exception("CAdmin.GetEmployeeProfileID: Unable to get employee ProfileID:" & ControlChars.NewLine & lstrStep & ControlChars.NewLine & loEx.ToString, loEx)
@@ -804,8 +804,10 @@ Public Class CAdmin
 
         If oImage.RawFormat.Equals(System.Drawing.Imaging.ImageFormat.Icon) Then
             'handle icon file
+            oImage.Dispose()
             oFavIcon = New System.Drawing.Icon(sPath, 32, 32)
             oImage = oFavIcon.ToBitmap
+            oFavIcon.Dispose()
             sPicName = IO.Path.Combine(IO.Path.GetDirectoryName(sFileName), IO.Path.GetFileNameWithoutExtension(sFileName) & ".png")
 
             If sSectionName = "EntityAgencyLogo" Then
@@ -816,8 +818,13 @@ Public Class CAdmin
 
             sPath = mclsAgency.ResolvePath(sPath)
 
-            oImage.Save(sPath, System.Drawing.Imaging.ImageFormat.Png)
+            Try
+                oImage.Save(sPath, System.Drawing.Imaging.ImageFormat.Png)
+            Finally
+                oImage.Dispose()
+            End Try
         Else
+            oImage.Dispose()
             sPicName = sFileName
         End If
 
@@ -903,8 +910,9 @@ Public Class CAdmin
                 .Parameters(.Parameters.Count - 1).Value = iFeatureIndex
 
                 lstrStep = "Executing SQL"
-                iEnabled = CInt(mclsAgency.DatabaseProxy.ExecuteScalar(lSQLCmd))
-                If IsDBNull(iEnabled) Then Return 0
+                Dim oEnabled As Object = mclsAgency.DatabaseProxy.ExecuteScalar(lSQLCmd)
+                If oEnabled Is Nothing OrElse IsDBNull(oEnabled) Then Return 0
+                iEnabled = CInt(oEnabled)
                 Return iEnabled
             End With
         Catch loEx As Exception
@@ -994,6 +1002,12 @@ Public Class CAdmin
 
         oReader = mclsAgency.DatabaseProxy.ExecuteReader(oCmd)
 
-        Return CADOConverter.DataReaderToRecordset(oReader)
+        Try
+            Return CADOConverter.DataReaderToRecordset(oReader)
+        Finally
+            If Not oReader Is Nothing Then
+                oReader.Dispose()
+            End If
+        End Try
     End Function
 End Class
