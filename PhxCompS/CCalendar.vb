@@ -676,7 +676,7 @@ Public Class CCalendar
                 'Insert the appointment
                 sDBCmd = "exec sCAL_AddAppointment " & _
                     .EmployeeID.ToString() & ",'" & _
-                    .StartDate.ToUniversalTime().ToString() & "'," & _
+                    .StartDate.ToUniversalTime().ToString("s", System.Globalization.CultureInfo.InvariantCulture) & "'," & _
                     .Duration.ToString() & "," & _
                     Math.Abs(CInt(.AllDay)).ToString() & "," & _
                     Math.Abs(CInt(.Reoccurring)).ToString() & "," & _
@@ -759,7 +759,7 @@ Public Class CCalendar
                 sDBCmd = "exec sCAL_UpdateAppointment " & _
                       .AppointmentID.ToString() & "," & _
                       .EmployeeID.ToString() & ",'" & _
-                      .StartDate.ToUniversalTime().ToString() & "'," & _
+                      .StartDate.ToUniversalTime().ToString("s", System.Globalization.CultureInfo.InvariantCulture) & "'," & _
                       .Duration.ToString() & "," & _
                       Math.Abs(CInt(.AllDay)).ToString() & "," & _
                       Math.Abs(CInt(.Reoccurring)).ToString() & "," & _
@@ -876,7 +876,7 @@ Public Class CCalendar
         Try
             Select Case eLoadType
                 Case enumCalendarLoadType.calLoadEmployee
-                    sDBCmd = "exec sCAL_FetchAppointments '" & dtStart.ToString() & "', '" & dtEnd.ToString() & "', '" & lObjectID.ToString() & "'"
+                    sDBCmd = "exec sCAL_FetchAppointments '" & dtStart.ToString("s", System.Globalization.CultureInfo.InvariantCulture) & "', '" & dtEnd.ToString("s", System.Globalization.CultureInfo.InvariantCulture) & "', '" & lObjectID.ToString() & "'"
                 Case enumCalendarLoadType.calLoadClient
                     sDBCmd = "exec sCAL_FetchAppointmentsByClient " & lObjectID.ToString()
                 Case enumCalendarLoadType.calLoadNote
@@ -1129,7 +1129,7 @@ Public Class CCalendar
 
         Try
 
-            sDBCmd = "exec sCAL_GetSchedule '" & lAttendeeID.ToString() & "', '" & dtStart.ToString() & "', '" & dtEnd.ToString() & "'"
+            sDBCmd = "exec sCAL_GetSchedule '" & lAttendeeID.ToString() & "', '" & dtStart.ToString("s", System.Globalization.CultureInfo.InvariantCulture) & "', '" & dtEnd.ToString("s", System.Globalization.CultureInfo.InvariantCulture) & "'"
             Return mclsAgency.DatabaseProxy.OpenADORecordset(sDBCmd, True)
 
         Catch ex As Exception
