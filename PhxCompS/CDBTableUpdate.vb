@@ -203,6 +203,7 @@ Public Class CDBTableUpdate
         Dim fldOtherKey As ADODB.Field
 
         Dim bBulkSize As Boolean
+        Dim bChildrenRun As Boolean = False
 
         Dim cmdTemp As SqlClient.SqlCommand
 
@@ -419,14 +420,15 @@ Public Class CDBTableUpdate
                                 End If
                             End With
                         Case enumDBUpdate.dbupdDelete
-                            ' Each child processes its whole recordset before this row is
-                            ' deleted, and it does so once for every deleted row. No parent is
+                            ' Each child processes its whole recordset before the first deleted
+                            ' row is deleted, and only once per call. No parent is
                             ' passed, so a child row whose FK is -1 cannot be resolved here.
                             mobjaDELParam.objParam.Value = mobjaDELParam.objField.Value
 
                             ' Delete the children recordsets in reverse 
                             ' order (from bottom up)
-                            If Children.Count > 0 Then
+                            If Children.Count > 0 AndAlso Not bChildrenRun Then
+                                bChildrenRun = True
                                 For Each clsChild In Children.Values
                                     ' Children need the agency, employee and connection set
                                     ' from this instance before their UpdateTable calls Open.
@@ -462,10 +464,9 @@ SkipRecord:
 
                 UpdateTable = True
 
-                ' updType holds the flag of the last flagged row. Children run here unless
-                ' that row was a delete, in which case they already ran in the delete branch.
-                ' With no rows at all, updType is still 0 (update), so children run.
-                If updType <> enumDBUpdate.dbupdDelete Then
+                ' Children run here unless they already ran in the delete branch.
+                ' With no rows at all, children run.
+                If Not bChildrenRun Then
 
                     For Each clsChild In Children.Values
                         clsChild.mclsAgency = mclsAgency
@@ -635,11 +636,11 @@ SkipRecord:
             End If
         Next
 
-        ' Stamps UpdatedTs and UpdatedBy unless UpdatedBy is among the edited fields. At least
-        ' one non-key schema column is needed, otherwise strFields is Nothing and IndexOf
-        ' throws.
+        ' Stamps UpdatedTs and UpdatedBy unless UpdatedBy is among the edited fields, UpdatedTs
+        ' only when it is not edited either. At least one non-key schema column is needed,
+        ' otherwise strFields is Nothing and IndexOf throws.
         If strFields.IndexOf("UpdatedBy") = -1 Then
-            If Not clsTableSchema.Columns.Item("UpdatedTs") Is Nothing Then
+            If Not clsTableSchema.Columns.Item("UpdatedTs") Is Nothing AndAlso strFields.IndexOf("@UpdatedTs", StringComparison.OrdinalIgnoreCase) = -1 Then
                 strFields = strFields & strComma & String.Format("{0}=GetDate()", "UpdatedTs")
             End If
             If Not clsTableSchema.Columns.Item("UpdatedBy") Is Nothing Then
@@ -770,11 +771,12 @@ SkipRecord:
 
         miInsertFields = iFieldIndex
 
-        ' Audit stamps are added only when AddedBy is not among the edited fields. Example
+        ' Audit stamps are added only when AddedBy is not among the edited fields, and each
+        ' only when its own column is not edited either. Example
         ' with employee 17: "INSERT INTO T (Amount,AddedTs,AddedBy) VALUES
         ' (@Amount,GetDate(),17)".
         If strFields.IndexOf("AddedBy") = -1 Then
-            If Not clsTableSchema.Columns.Item("AddedTs") Is Nothing Then
+            If Not clsTableSchema.Columns.Item("AddedTs") Is Nothing AndAlso strFields.IndexOf("@AddedTs", StringComparison.OrdinalIgnoreCase) = -1 Then
                 strValues = strValues & strComma & "AddedTs"
                 strFields = strFields & strComma & "GetDate()"
             End If
@@ -784,12 +786,12 @@ SkipRecord:
                 strFields = strFields & strComma & miEmployeeId
             End If
 
-            If Not clsTableSchema.Columns.Item("UpdatedTs") Is Nothing Then
+            If Not clsTableSchema.Columns.Item("UpdatedTs") Is Nothing AndAlso strFields.IndexOf("@UpdatedTs", StringComparison.OrdinalIgnoreCase) = -1 Then
                 strValues = strValues & strComma & "UpdatedTs"
                 strFields = strFields & strComma & "GetDate()"
             End If
 
-            If Not clsTableSchema.Columns.Item("UpdatedBy") Is Nothing Then
+            If Not clsTableSchema.Columns.Item("UpdatedBy") Is Nothing AndAlso strFields.IndexOf("@UpdatedBy", StringComparison.OrdinalIgnoreCase) = -1 Then
                 strValues = strValues & strComma & "UpdatedBy"
                 strFields = strFields & strComma & miEmployeeId
             End If
