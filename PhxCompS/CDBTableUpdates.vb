@@ -202,7 +202,13 @@ End Class
             Next
 
             If IsTransaction = True Then
-                If Not IsNothing(clsTransaction) Then clsTransaction.Commit()
+                If Not IsNothing(clsTransaction) Then
+                    If bResult Then
+                        clsTransaction.Commit()
+                    Else
+                        clsTransaction.Rollback()
+                    End If
+                End If
             End If
         Catch exCall As Exception
             mclsLog.LogError(String.Format("{0}.{1}:" & vbCrLf & "State: '{2}'" & vbCrLf & "{3}", _
@@ -222,10 +228,8 @@ End Class
 
             Throw
         Finally
-            If IsTransaction = False Then
-                If Not IsNothing(clsConnection) Then
-                    If clsConnection.State <> ConnectionState.Closed Then clsConnection.Close()
-                End If
+            If Not IsNothing(clsConnection) Then
+                If clsConnection.State <> ConnectionState.Closed Then clsConnection.Close()
             End If
         End Try
         Return bResult
