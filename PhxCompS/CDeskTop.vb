@@ -1021,7 +1021,7 @@ Public Class CDeskTop
                 Else
                     ' Zero certificate tracking ID and certificate document id since we've already updated the document itself.
                     SQL = "UPDATE Certificate SET TFDocumentID = NULL, CertificateTrackingID = NULL WHERE CertificateFormID = " & CertificateID
-                    mclsAgency.DatabaseProxy.ExecuteReader(SQL)
+                    mclsAgency.DatabaseProxy.ExecuteNonQuery(SQL)
                     SQL = "SELECT ClientID, ISNULL(TFDocumentID, 0) AS TFDocumentID, FormName, CertificateFormID, CAST(1 AS BIT) AS 'Template' FROM CertificateForm WHERE CertificateFormID = " & CertificateID
                 End If
 
@@ -1132,7 +1132,11 @@ Public Class CDeskTop
                 ' Below to Save To TFDocument
                 TFDocNameStart = Template.IndexOf("<PROPERTY name=""Caption"" value=""")
                 TFDocNameLength = "<PROPERTY name=""Caption"" value=""".Length
-                TFDocName = Template.Substring(TFDocNameStart + TFDocNameLength, Template.IndexOf("></PROPERTY>", TFDocNameStart) - TFDocNameStart - 1 - TFDocNameLength)
+                If TFDocNameStart >= 0 Then
+                    TFDocName = Template.Substring(TFDocNameStart + TFDocNameLength, Template.IndexOf("></PROPERTY>", TFDocNameStart) - TFDocNameStart - 1 - TFDocNameLength)
+                Else
+                    TFDocName = String.Empty
+                End If
                 If TFDocName.Length > 0 Then
                     TFDocName1 = TFDocName
                 Else
@@ -1667,7 +1671,7 @@ Public Class CDeskTop
             End With
             '-- Now, execute the command:
             sDesc = "Executing SQL"
-            mclsAgency.DatabaseProxy.ExecuteReader(cmd)
+            mclsAgency.DatabaseProxy.ExecuteNonQuery(cmd)
 
         Catch ex As Exception
             Dim sMsg As String = String.Format("Exception raised while {0} in UpdateDocPrintTS. Client State is {1}", sDesc, State)
