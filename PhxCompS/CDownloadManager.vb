@@ -33,20 +33,27 @@ Public Class CDownloadManager
             mclsLog.LogInfo(msStatus)
             clsTaskStatusNotify.UpdateStatus(msStatus)
             Dim clsDownloadTasks As New List(Of IDownload)
+            Dim clsTaskAgencies As New List(Of CAgency)
 
             ' The loop reuses clsAgency as its variable. Afterwards it points at the last agency,
-            ' so every failure below is recorded against that agency. If the collection is empty
+            ' so the agency of each task is kept in clsTaskAgencies. If the collection is empty
             ' it stays Nothing, and no tasks are built.
             If clsAgency Is Nothing Then
                 ' NOTE: This situation should never occur in production
                 For Each clsAgency In clsAgencies
                     CreateFTPDownloadTasksForAgency(clsAgency, clsDownloadTasks)
                     CreateIvansDownloadTaskForAgency(clsAgency, clsDownloadTasks)
+                    While clsTaskAgencies.Count < clsDownloadTasks.Count
+                        clsTaskAgencies.Add(clsAgency)
+                    End While
                 Next
             Else
                 CreateFTPDownloadTasksForAgency(clsAgency, clsDownloadTasks)
                 CreateIvansDownloadTaskForAgency(clsAgency, clsDownloadTasks)
             End If
+            While clsTaskAgencies.Count < clsDownloadTasks.Count
+                clsTaskAgencies.Add(clsAgency)
+            End While
 
             msStatus = "Download executing prepared download tasks."
             mclsLog.LogInfo(msStatus)
@@ -64,7 +71,7 @@ Public Class CDownloadManager
                 If enuResult <> enumDownloadResult.eDownloadSuccess Then
                     ' The activity text is the task's Status, which holds the last message the
                     ' task set before it failed.
-                    clsAgency.Activities.InsertPolicyActivity(iActivityId, "", "", "", "", Nothing, 0, Nothing, 0, 0, Nothing, _
+                    clsTaskAgencies(clsDownloadTasks.IndexOf(objDownload)).Activities.InsertPolicyActivity(iActivityId, "", "", "", "", Nothing, 0, Nothing, 0, 0, Nothing, _
                                              objDownload.Status, enumPolicyActivityType.eFailure, 0, "", 0, 0, Nothing, "", "")
                     bFailure = True
                 Else
