@@ -176,7 +176,7 @@ Friend Class CIVANSDownload
             swriter.WriteLine("ECS = True")
             swriter.WriteLine("")
             swriter.WriteLine("[SITE]")
-            swriter.WriteLine("SiteCode = IE - Int")
+            swriter.WriteLine("SiteCode = IE-INT")
             swriter.WriteLine("Name=Information Exchange Internet")
             swriter.WriteLine("ServerAddress = api.ws.ivansinsurance.com")
             swriter.WriteLine("DialRequired = False")
@@ -233,7 +233,7 @@ Friend Class CIVANSDownload
     Private Function IgnoreFile(ByVal strFileName As String) As Boolean
 
         Dim IgnoreExtensions() As String = {".tmc"}
-        Dim sExtension As String = System.IO.Path.GetExtension(strFileName.Substring(0, strFileName.LastIndexOf(".")))
+        Dim sExtension As String = System.IO.Path.GetExtension(System.IO.Path.GetFileNameWithoutExtension(strFileName))
 
         If Array.IndexOf(IgnoreExtensions, sExtension.ToLower) >= 0 Then Return True
         If System.IO.Path.GetFileName(strFileName).ToLowerInvariant = "readme.txt" Then _
@@ -265,6 +265,10 @@ Friend Class CIVANSDownload
 
                     ' The company code is the name up to the first dot. For example, "ABC.123.dat"
                     ' goes to ABC\Archive\<yyyyMMdd> and ABC\Working.
+                    If fi.Name.IndexOf(".") < 0 Then
+                        mclsLog.LogInfo("Skipping downloaded file without a company code '" & FileList(iCtr) & "'.")
+                        Continue For
+                    End If
                     sCompanyCode = fi.Name.Substring(0, fi.Name.IndexOf("."))
                     sCompanyDirectory = System.IO.Path.Combine(sLocalPath, sCompanyCode)
 
