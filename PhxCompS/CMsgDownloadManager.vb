@@ -72,14 +72,18 @@ Public Class CMsgDownloadManager
 
 
             'Execute all tasks
+            ' A task whose GetFiles does not return success makes the overall result a failure,
+            ' and so does an exception.
+            iRetVal = enumDownloadResult.eDownloadSuccess
             For Each clsDownload In m_clsTasks
                 ' Tasks run in order. An exception from any task stops the rest, and the call
                 ' returns the failure result.
                 colData = clsDownload.GetFiles()
+                If colData <> enumDownloadResult.eDownloadSuccess Then
+                    iRetVal = colData
+                    mstrStatus = clsDownload.Status
+                End If
             Next
-            ' What GetFiles returns for each task does not change the overall result; only an
-            ' exception does.
-            iRetVal = enumDownloadResult.eDownloadSuccess
 
         Catch excError As Exception
             mstrStatus = "Error occured during download: " & excError.Message
