@@ -64,7 +64,7 @@ Imports SNU = MelviVan
                     GetHistoricalPolicy( _
                         oLimClass.Params.Item(2).DeSerializeParamData(False)))
             Case enumMethodType.mtCompareToCurrent
-                If oLimClass.Params.Count < 5 Then
+                If oLimClass.Params.Count < 4 Then
                     clsSerPar.SerializeStringParam( _
                     CompareToCurrent( _
                         oLimClass.Params.Item(2).DeSerializeParamData(False), _
@@ -2449,7 +2449,7 @@ Imports SNU = MelviVan
             cmd.CommandType = CommandType.StoredProcedure
             cmd.Parameters.Add(New SqlClient.SqlParameter("@EmployeeID", miEmployeeId))
 
-            mclsAgency.DatabaseProxy.ExecuteReader(cmd)
+            mclsAgency.DatabaseProxy.ExecuteNonQuery(cmd)
 
             Try
                 If IO.File.Exists(sFileName) Then
@@ -2500,6 +2500,7 @@ Imports SNU = MelviVan
 
         iLevel = -255
         oPerm.Load(sAclList, iLevel)
+        ' viewSSN is the Hide SSN permission (as CClient's mskAccFIN): granted, the numbers are masked.
         bHasAccess = (oPerm.GetPermission(PHX.CPermission.ACLEnum.viewSSN) = PHX.CPermission.ACLReturns.accAllowed)
 
         If bHasAccess = True And iFirstSSNMarker <> -1 Then
