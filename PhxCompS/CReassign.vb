@@ -27,6 +27,10 @@ Public Class CReassign
 				msState = value
 			End Set
 		End Property
+
+		Private Function SqlText(ByVal s As String) As String
+			Return "'" & Replace(s, "'", "''") & "'"
+		End Function
 #End Region
 
 #Region " Enumerations "
@@ -163,6 +167,7 @@ Public Class CReassign
         rs = Nothing
         Return -1
       Catch e As Exception
+        If rs IsNot Nothing AndAlso rs.State <> CInt(ADODB.ObjectStateEnum.adStateClosed) Then rs.Close()
         rs = Nothing
         clsBag = New CRPCBag
         clsBag.AddLong(1)
@@ -188,9 +193,9 @@ Public Class CReassign
 
       Select Case lReassignmentType
         Case enumReassignmentType.eReassignProducerAlpha
-          sSQL = String.Format("EXEC sDSK_Reassign_Client_Producer_By_Name {0}, {1}, {2}, {3}", miEntityID, sFromName, sToName, lEmployeeToID)
+          sSQL = String.Format("EXEC sDSK_Reassign_Client_Producer_By_Name {0}, {1}, {2}, {3}", miEntityID, SqlText(sFromName), SqlText(sToName), lEmployeeToID)
         Case enumReassignmentType.eReassignCSRAlpha
-          sSQL = String.Format("EXEC sDSK_Reassign_Client_CSR_By_Name {0}, {1}, {2}, {3}", miEntityID, sFromName, sToName, lEmployeeToID)
+          sSQL = String.Format("EXEC sDSK_Reassign_Client_CSR_By_Name {0}, {1}, {2}, {3}", miEntityID, SqlText(sFromName), SqlText(sToName), lEmployeeToID)
       End Select
 
       Try
@@ -209,6 +214,7 @@ Public Class CReassign
         rs = Nothing
         Return -1
       Catch e As Exception
+        If rs IsNot Nothing AndAlso rs.State <> CInt(ADODB.ObjectStateEnum.adStateClosed) Then rs.Close()
         rs = Nothing
         clsBag = New CRPCBag
         clsBag.AddLong(1)
@@ -228,9 +234,9 @@ Public Class CReassign
 
     	Select Case lReassignmentType
 				Case enumReassignmentType.eReassignProducerAlpha
-			    sSQL = String.Format("EXEC sDSK_Reassign_Producer_Count {0}, {1}, {2}", miEntityID, sFromName, sToName)
+			    sSQL = String.Format("EXEC sDSK_Reassign_Producer_Count {0}, {1}, {2}", miEntityID, SqlText(sFromName), SqlText(sToName))
   			Case enumReassignmentType.eReassignCSRAlpha
-    		  sSQL = String.Format("EXEC sDSK_Reassign_CSR_Count {0}, {1}, {2}", miEntityID, sFromName, sToName)
+    		  sSQL = String.Format("EXEC sDSK_Reassign_CSR_Count {0}, {1}, {2}", miEntityID, SqlText(sFromName), SqlText(sToName))
       End Select
 
   		Try
@@ -249,6 +255,7 @@ Public Class CReassign
   			rs = Nothing
   			Return -1
       Catch e As Exception
+  			If rs IsNot Nothing AndAlso rs.State <> CInt(ADODB.ObjectStateEnum.adStateClosed) Then rs.Close()
   			rs = Nothing
   			clsBag = New CRPCBag
   			clsBag.AddLong(1)
