@@ -2,6 +2,7 @@
 Imports System.Data.SqlClient
 Imports System.Collections.Generic
 Imports System.Collections.ObjectModel
+Imports System.Globalization
 Imports ADODB
 Imports MelviVan.CADOConverter
 
@@ -1645,16 +1646,16 @@ Public Class CReport
 
             If Not dtFromEffDt = Date.MinValue And Not dtToEffDt = Date.MinValue Then
                 sWhereClause = sWhereClause & _
-                    "EffDt > DATEADD(DAY, -1, '" & dtFromEffDt & "') " & _
-                    "AND EffDt < DATEADD(DAY, 1, '" & dtToEffDt & "')"
+                    "EffDt > DATEADD(DAY, -1, '" & dtFromEffDt.ToString("yyyyMMdd HH:mm:ss", CultureInfo.InvariantCulture) & "') " & _
+                    "AND EffDt < DATEADD(DAY, 1, '" & dtToEffDt.ToString("yyyyMMdd HH:mm:ss", CultureInfo.InvariantCulture) & "')"
 
             ElseIf dtFromEffDt <> Date.MinValue Then
                 sWhereClause = sWhereClause & _
-                    "EffDt > DATEADD(DAY, -1, '" & dtFromEffDt & "')"
+                    "EffDt > DATEADD(DAY, -1, '" & dtFromEffDt.ToString("yyyyMMdd HH:mm:ss", CultureInfo.InvariantCulture) & "')"
 
             ElseIf dtToEffDt <> Date.MinValue Then
                 sWhereClause = sWhereClause & _
-                    "EffDt < DATEADD(DAY, 1, '" & dtToEffDt & "')"
+                    "EffDt < DATEADD(DAY, 1, '" & dtToEffDt.ToString("yyyyMMdd HH:mm:ss", CultureInfo.InvariantCulture) & "')"
 
             End If
 
@@ -1666,17 +1667,17 @@ Public Class CReport
 
             If Not dtFromExpDt = Date.MinValue And Not dtToExpDt = Date.MinValue Then
                 sWhereClause = sWhereClause & _
-                    "ExpDt > DATEADD(DAY, -1, '" & dtFromExpDt & "') " & _
-                    "AND ExpDt < DATEADD(DAY, 1, '" & dtToExpDt & "')"
+                    "ExpDt > DATEADD(DAY, -1, '" & dtFromExpDt.ToString("yyyyMMdd HH:mm:ss", CultureInfo.InvariantCulture) & "') " & _
+                    "AND ExpDt < DATEADD(DAY, 1, '" & dtToExpDt.ToString("yyyyMMdd HH:mm:ss", CultureInfo.InvariantCulture) & "')"
 
 
             ElseIf dtFromExpDt <> Date.MinValue Then
                 sWhereClause = sWhereClause & _
-                    "ExpDt > DATEADD(DAY, -1, '" & dtFromExpDt & "')"
+                    "ExpDt > DATEADD(DAY, -1, '" & dtFromExpDt.ToString("yyyyMMdd HH:mm:ss", CultureInfo.InvariantCulture) & "')"
 
             ElseIf dtToExpDt <> Date.MinValue Then
                 sWhereClause = sWhereClause & _
-                    "ExpDt < DATEADD(DAY, 1, '" & dtToExpDt & "')"
+                    "ExpDt < DATEADD(DAY, 1, '" & dtToExpDt.ToString("yyyyMMdd HH:mm:ss", CultureInfo.InvariantCulture) & "')"
 
             End If
 
@@ -1769,19 +1770,19 @@ Public Class CReport
                 .Parameters.Add("@IncludeYEEntriesInd", SqlDbType.TinyInt)
                 .Parameters(.Parameters.Count - 1).Value = iIncludeYEEntriesInd
                 .Parameters.Add("@FromDt", SqlDbType.DateTime)
-                .Parameters(.Parameters.Count - 1).Value = IIf(dtFromDt = Date.MinValue, "01/01/1800", dtFromDt)
+                .Parameters(.Parameters.Count - 1).Value = IIf(dtFromDt = Date.MinValue, #1/1/1800#, dtFromDt)
                 .Parameters.Add("@ToDt", SqlDbType.DateTime)
-                .Parameters(.Parameters.Count - 1).Value = IIf(dtToDt = Date.MinValue, "12/30/9999", dtToDt)
+                .Parameters(.Parameters.Count - 1).Value = IIf(dtToDt = Date.MinValue, #12/30/9999#, dtToDt)
                 .Parameters.Add("@FromEffDt", SqlDbType.DateTime)
-                .Parameters(.Parameters.Count - 1).Value = IIf(dtFromEffDt = Date.MinValue, "01/01/1800", dtFromEffDt)
+                .Parameters(.Parameters.Count - 1).Value = IIf(dtFromEffDt = Date.MinValue, #1/1/1800#, dtFromEffDt)
                 .Parameters.Add("@ToEffDt", SqlDbType.DateTime)
-                .Parameters(.Parameters.Count - 1).Value = IIf(dtToEffDt = Date.MinValue, "12/30/9999", dtToEffDt)
+                .Parameters(.Parameters.Count - 1).Value = IIf(dtToEffDt = Date.MinValue, #12/30/9999#, dtToEffDt)
                 .Parameters.Add("@FromExpDt", SqlDbType.DateTime)
-                .Parameters(.Parameters.Count - 1).Value = IIf(dtFromExpDt = Date.MinValue, "01/01/1800", dtFromExpDt)
+                .Parameters(.Parameters.Count - 1).Value = IIf(dtFromExpDt = Date.MinValue, #1/1/1800#, dtFromExpDt)
                 .Parameters.Add("@ToExpDt", SqlDbType.DateTime)
-                .Parameters(.Parameters.Count - 1).Value = IIf(dtToExpDt = Date.MinValue, "12/30/9999", dtToExpDt)
+                .Parameters(.Parameters.Count - 1).Value = IIf(dtToExpDt = Date.MinValue, #12/30/9999#, dtToExpDt)
                 .Parameters.Add("@FiscalStartDt", SqlDbType.DateTime)
-                .Parameters(.Parameters.Count - 1).Value = IIf(dtFiscalStartDt = Date.MinValue, "1/1/1800", dtFiscalStartDt)
+                .Parameters(.Parameters.Count - 1).Value = IIf(dtFiscalStartDt = Date.MinValue, #1/1/1800#, dtFiscalStartDt)
                 .Parameters.Add("@ProfileID", SqlDbType.Int)
                 .Parameters(.Parameters.Count - 1).Value = iProfileID
                 .Parameters.Add("@ActAROpenID", SqlDbType.Int)
@@ -1818,6 +1819,7 @@ Public Class CReport
             pclsPhxParam.SerializeErrorParam("Failed to Prepare the SQL for the Report.  " & _
                                              "This error has been logged on the server, please " & _
                                              "Contact Support.")
+            Throw
         End Try
 
         Return CType(oRPCBag.GetRecordSet(), Recordset)
