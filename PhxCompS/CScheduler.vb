@@ -201,7 +201,7 @@ Public Class CScheduler
                             .CommandText = sSql_Update
                             .Parameters.Clear()
                             .Parameters.Add("@SCHSchedulesID", SqlDbType.Int)
-                            If rsTemp.Fields("SCHSchedulesID").Value Is Nothing Then
+                            If IsDBNull(rsTemp.Fields("SCHSchedulesID").Value) Then
                                 .Parameters("@SCHSchedulesID").Value = 0 'new child so no id
                             Else
                                 .Parameters("@SCHSchedulesID").Value = rsTemp.Fields("SCHSchedulesID").Value
@@ -213,7 +213,7 @@ Public Class CScheduler
                             .Parameters.Add("@EmployeeID", SqlDbType.Int)
                             .Parameters("@EmployeeID").Value = rsTemp.Fields("EmployeeID").Value
                             .Parameters.Add("@ProcessType", SqlDbType.Bit)
-                            If rsTemp.Fields("ProcessType").Value Is Nothing Then
+                            If IsDBNull(rsTemp.Fields("ProcessType").Value) Then
                                 ' A missing ProcessType is sent as 1, and a missing
                                 ' RecurrenceIndicator below is sent as 0.
                                 .Parameters("@ProcessType").Value = 1
@@ -223,7 +223,7 @@ Public Class CScheduler
                             .Parameters.Add("@StartTime", SqlDbType.DateTime)
                             .Parameters("@StartTime").Value = rsTemp.Fields("StartTime").Value
                             .Parameters.Add("@RecurrenceIndicator", SqlDbType.Bit)
-                            If rsTemp.Fields("RecurrenceIndicator").Value Is Nothing Then
+                            If IsDBNull(rsTemp.Fields("RecurrenceIndicator").Value) Then
                                 .Parameters("@RecurrenceIndicator").Value = 0
                             Else
                                 .Parameters("@RecurrenceIndicator").Value = rsTemp.Fields("RecurrenceIndicator").Value
