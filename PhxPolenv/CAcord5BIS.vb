@@ -79,6 +79,6 @@ Public Class CAcord5BIS
     End Function
 
     Public Function GetXML() As String Implements IACORDType.GetXML
-        Return String.Format("<ACORDType type=""5BIS"" InsuredName=""{0}"" CompanyID=""{1}"" AgencyID=""{2}"" />", msInsuredName, msCompanyID, msAgencyID)
+        Return String.Format("<ACORDType type=""5BIS"" InsuredName=""{0}"" CompanyID=""{1}"" AgencyID=""{2}"" />", System.Security.SecurityElement.Escape(msInsuredName), System.Security.SecurityElement.Escape(msCompanyID), System.Security.SecurityElement.Escape(msAgencyID))
     End Function
 End Class
