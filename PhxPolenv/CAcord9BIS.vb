@@ -105,6 +105,7 @@ Public Class CAcord9BIS
 
             msCounty = sData.Substring(OFFSET_CNTYN, LEN_CNTYN).TrimEnd()
             msTaxCode = sData.Substring(OFFSET_TAXCE, LEN_TAXCE).TrimEnd()
+            msCountry = sData.Substring(OFFSET_CRYCD, LEN_CRYD).TrimEnd()
         Catch ex As Exception
             Return (True)
         End Try
