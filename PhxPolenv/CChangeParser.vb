@@ -43,7 +43,7 @@ Public Class CChangeAddRecord
     ''' </summary>
     Public Function GetXML() As String
         Return String.Format("        <AddRecord AL3Field=""{2}"" XSETField=""{4}"" englishField=""{0}"" value=""{1}""/>{3}", _
-                              msField, msValue, msAL3, vbCrLf, msXSet)
+                              msField, System.Security.SecurityElement.Escape(msValue), msAL3, vbCrLf, msXSet)
     End Function
 
 
@@ -66,7 +66,7 @@ Public Class CChangeChangeRecord
     Public Function GetXML() As String
         ' Here {4} is the AL3 code, {5} the XSET path and {3} the line break.
         Return String.Format("        <ChangeRecord AL3Field=""{4}"" XSETField=""{5}""  englishField=""{0}"" value=""{1}"" oldvalue=""{2}"" />{3}", _
-                             msField, msValue, msOldValue, vbCrLf, msAL3, msXSET)
+                             msField, System.Security.SecurityElement.Escape(msValue), System.Security.SecurityElement.Escape(msOldValue), vbCrLf, msAL3, msXSET)
 
     End Function
 
@@ -90,7 +90,7 @@ Public Class CChangeDelRecord
     Public Function GetXML() As String
         ' The for attribute takes the second constructor argument, {1}.
         Return String.Format("        <DelRecord AL3Field=""{2}"" XSETField=""{4}"" englishField=""{0}"" for=""{1}""/>{3}", _
-                             msField, msFor, msAL3, vbCrLf, msXSet)
+                             msField, System.Security.SecurityElement.Escape(msFor), msAL3, vbCrLf, msXSet)
     End Function
 End Class
 ''' <summary>
@@ -185,7 +185,7 @@ Public Class CChangeChangeGroup
             sChanges &= oChange.GetXML
         Next
         Return String.Format("    <ChangeGroup AL3Group=""{6}"" XSETGroup=""{7}"" englishGroup=""{0}"" changeKey=""{1}"" changeFor=""{2}""> {3}{4}    </ChangeGroup>{5}", _
-                             msChangeWhat, msChangeKey, msChangeFor, vbCrLf, sChanges, vbCrLf, msAL3Group, msXSET)
+                             msChangeWhat, System.Security.SecurityElement.Escape(msChangeKey), System.Security.SecurityElement.Escape(msChangeFor), vbCrLf, sChanges, vbCrLf, msAL3Group, msXSET)
     End Function
 
     Sub New(ByVal sChangeWhat As String, ByVal sChangeKey As String, Optional ByVal sChangeFor As String = "")
@@ -375,7 +375,7 @@ Public Class CChangeParser
     End Function
     Private Sub RecordException(ByVal sGroup As String, ByVal sSeq As String, ByVal sLine As String)
 
-        msExceptions &= "Group: " & sGroup & " Sequence: " & sSeq & " Line: " & sLine & vbCrLf
+        msExceptions &= "Group: " & sGroup & " Sequence: " & sSeq & " Line: " & System.Security.SecurityElement.Escape(sLine) & vbCrLf
     End Sub
     ''' <summary>
     ''' Positions the mapping recordset on the row for a group and sequence. Seq goes into the
@@ -566,7 +566,7 @@ Exit_ChangeAdd:
                     sAL3 = mcolAL3GroupMappings(sWhat)
                     If FilterToAL3Field(sAL3.Substring(0, 4), sAL3.Substring(4, 2), sLine) Then
                         sXSET = CStr(mrsAL3Config.Fields("RecordSet").Value) & "." & CStr(mrsAL3Config.Fields("xsetpath").Value)
-                        Dim oDel As New CChangeDelRecord(sWhat, sAL3, sAL3, sXSET)
+                        Dim oDel As New CChangeDelRecord(sWhat, sFor, sAL3, sXSET)
                         mcolDeletes.Add(oDel)
                     Else
                         'nop the exception already recorded
@@ -656,6 +656,9 @@ Exit_ChangeAdd:
         mnCurState = eParseStates.eParse_Default
         msXML = ""
         msExceptions = ""
+        mcolAdditions.Clear()
+        mcolChanges.Clear()
+        mcolDeletes.Clear()
         Try
 
             With mclsPolConfig
@@ -713,6 +716,7 @@ Exit_ChangeAdd:
                     bDone = True
                 End If
             Loop
+            ChangeState(eParseStates.eParse_Default)
         Catch ex As Exception
             msXML = "<ErrorParseChangeFile>" & vbCrLf & "Message: " & ex.Message & vbCrLf & "Line: " & sLine & "</ErrorParseChangeFile>"
             Return False
