@@ -278,10 +278,11 @@ Public Class CCodeList
         If bFirst Then
             sName = sName & " AND CodeType = 'G'"
         Else
-            sName = sName & "  CodeType = 'G'"
+            sName = sName & " AND CodeType = 'G'"
         End If
-        ' From here bFirst is always True, so every later state or company clause is joined with
-        ' AND.
+        ' From here bFirst is always True, so every later company clause is joined with AND. The
+        ' state clause is joined with AND only when an earlier filter was given.
+        Dim bFilter As Boolean = bFirst
         bFirst = True
 
         rs = mclsAgency.DatabaseProxy.OpenADORecordset(sName, True)
@@ -317,7 +318,7 @@ Public Class CCodeList
         If Len(Trim(sStateCd)) > 0 Then
 
             ' add state code
-            If bFirst Then
+            If bFilter Then
                 sName = sName & " AND StateCd = '" & SqlText(sStateCd) & "' AND CodeType = 'S'"
             Else
                 sName = sName & " StateCd = '" & SqlText(sStateCd) & "' AND CodeType = 'S'"
@@ -339,7 +340,7 @@ Public Class CCodeList
                         ' The Try lets removal fail quietly when there is no existing entry. If
                         ' Remove fails, the Find and Delete on rsTemp are skipped.
                         col.Remove(rs.Fields("SISCdName").Value)
-                        rsTemp.Find("Recordsetname = '" & rs.Fields("SISAliasCdName").Value & "'")
+                        rsTemp.Find("Recordsetname = '" & rs.Fields("SISAliasCdName").Value & "'", 0, SearchDirectionEnum.adSearchForward, 1)
                         rsTemp.Delete(AffectEnum.adAffectCurrent)
                     Catch
                     End Try
@@ -354,7 +355,7 @@ Public Class CCodeList
                     ' remove general & primary items of the collection
                     Try
                         col.Remove(rs.Fields("SISCdName").Value)
-                        rsTemp.Find("Recordsetname = '" & rs.Fields("SISAliasCdName").Value & "'")
+                        rsTemp.Find("Recordsetname = '" & rs.Fields("SISAliasCdName").Value & "'", 0, SearchDirectionEnum.adSearchForward, 1)
                         rsTemp.Delete(AffectEnum.adAffectCurrent)
                     Catch
                     End Try
@@ -395,7 +396,7 @@ Public Class CCodeList
                     ' remove general & primary items of the collection
                     Try
                         col.Remove(rs.Fields("SISCdName").Value)
-                        rsTemp.Find("Recordsetname = '" & rs.Fields("SISAliasCdName").Value & "'")
+                        rsTemp.Find("Recordsetname = '" & rs.Fields("SISAliasCdName").Value & "'", 0, SearchDirectionEnum.adSearchForward, 1)
                         rsTemp.Delete(AffectEnum.adAffectCurrent)
                     Catch
                     End Try
@@ -410,7 +411,7 @@ Public Class CCodeList
                     ' remove general & primary items of the collection
                     Try
                         col.Remove(rs.Fields("SISCdName").Value)
-                        rsTemp.Find("Recordsetname = '" & rs.Fields("SISAliasCdName").Value & "'")
+                        rsTemp.Find("Recordsetname = '" & rs.Fields("SISAliasCdName").Value & "'", 0, SearchDirectionEnum.adSearchForward, 1)
                         rsTemp.Delete(AffectEnum.adAffectCurrent)
                     Catch
                     End Try
