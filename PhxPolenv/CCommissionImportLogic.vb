@@ -320,7 +320,7 @@ Imports ZENNEZO
                 'db14 Copied and adjusted from PolicyImportLogic.GetCompanyNAICID().
                 'db16 Consolidated the code. 
                 mclsPolicy.GetCompanyNAICID(iEntityId, miGroupProfileID, clsLineItemDetails.NAICCode, iCoGroupProfileID, iCompNAICID, sCompGroup)
-                If iCoGroupProfileID > 0 Then
+                If iCoGroupProfileID > 0 AndAlso miGroupProfileID = 0 Then
                     ' miGroupProfileID is a class field, so this overwrite lasts for every
                     ' later line item and statement handled by this instance. It also changes
                     ' the group profile written to later activity entries and passed to the
