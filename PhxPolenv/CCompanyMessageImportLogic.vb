@@ -132,7 +132,7 @@ Imports Sis_XSet = TalleVo
                 If asDownloadAssignToId.Length > 0 Then
                     If IsNumeric(asDownloadAssignToId(0)) Then
                         For iNext = 0 To UBound(asDownloadAssignToId)
-                            iReminderId = SaveReminder(CType(asDownloadAssignToId(iNext), Integer), miEmployeeID)
+                            If IsNumeric(asDownloadAssignToId(iNext)) Then iReminderId = SaveReminder(CType(asDownloadAssignToId(iNext), Integer), miEmployeeID)
                         Next
                     End If
                 End If
@@ -142,7 +142,7 @@ Imports Sis_XSet = TalleVo
 
             End If
 
-            Call RecordActivityLog(iNoteId, clsPolicy, iEntityID)
+            If Not RecordActivityLog(iNoteId, clsPolicy, iEntityID) Then Return enumImportAL3PolicyResults.ipProcessingError
             Return enumImportAL3PolicyResults.ipSuccess
         Catch ex As Exception
             Call RecordActivityLog(iNoteId, clsPolicy, iEntityID, ex)
@@ -188,7 +188,7 @@ Imports Sis_XSet = TalleVo
             Return iNoteId
 
         Catch ex As Exception
-            Return 0
+            Throw
         End Try
 
     End Function
@@ -222,7 +222,7 @@ Imports Sis_XSet = TalleVo
             Return iNoteID
 
         Catch ex As Exception
-            Return 0
+            Throw
         End Try
 
     End Function
@@ -328,9 +328,7 @@ Imports Sis_XSet = TalleVo
                 Return asDLAssingToId
 
             Catch ex As Exception
-                Dim sTemp(1) As String
-                sTemp(0) = ex.ToString
-                Return sTemp
+                Throw
             End Try
 
         End If
