@@ -107,8 +107,7 @@ Imports GalbeNia
         clsCodeList.SetSISData(clsConfig.getLOBCodeList(sLOB), clsConfig.getCodeList(sLOB, clsAL3Struct.ControllingState, "", PHXPolicyCfg.CPolConfig.enumProcessType.None))
         If clsXSET Is Nothing Then clsXSET = clsConfig.getXset("XMLStruct", sLOB)
 
-        iCompanyGroupProfileId = 16507
-        eTransactionType = CAL3Config.enumTransactionType.Policy
+        If iCompanyGroupProfileId = 0 Then iCompanyGroupProfileId = 16507
 
         clsAL3Cfg = clsConfig.GetAL3Config(iCompanyGroupProfileId, eTransactionType)
 
