@@ -197,29 +197,29 @@ Public Class CHTMLBuilder
                 For nField As Integer = LBound(aryAggregate) To UBound(aryAggregate)
                     Dim bFirstTimeThrough As Boolean = True
                     ' If not null, increment the record count for AVG function
-                    If Not IsDBNull(UnAggregatedRecordset.Fields(nField)) Then
+                    If Not IsDBNull(UnAggregatedRecordset.Fields(nField).Value) Then
                         aryAggregate(nField).Count = aryAggregate(nField).Count + 1
                         bFirstTimeThrough = False
                     End If
                     ' If the value is numeric, add it to the total
-                    If IsNumeric(UnAggregatedRecordset.Fields(nField)) Then
-                        aryAggregate(nField).Total = aryAggregate(nField).Total + Convert.ToDouble(UnAggregatedRecordset.Fields(nField))
+                    If IsNumeric(UnAggregatedRecordset.Fields(nField).Value) Then
+                        aryAggregate(nField).Total = aryAggregate(nField).Total + Convert.ToDouble(UnAggregatedRecordset.Fields(nField).Value)
                         bFirstTimeThrough = False
                     End If
                     ' if the value is >, reset the Max
-                    If aryAggregate(nField).Max < Convert.ToDouble(UnAggregatedRecordset.Fields(nField)) Then
-                        aryAggregate(nField).Max = Convert.ToDouble(UnAggregatedRecordset.Fields(nField))
+                    If IsNumeric(UnAggregatedRecordset.Fields(nField).Value) AndAlso (aryAggregate(nField).Count = 1 OrElse aryAggregate(nField).Max < Convert.ToDouble(UnAggregatedRecordset.Fields(nField).Value)) Then
+                        aryAggregate(nField).Max = Convert.ToDouble(UnAggregatedRecordset.Fields(nField).Value)
                         bFirstTimeThrough = False
                     End If
                     ' if the value is <, reset the Min
-                    If aryAggregate(nField).Min > Convert.ToDouble(UnAggregatedRecordset.Fields(nField)) Then
-                        aryAggregate(nField).Min = Convert.ToDouble(UnAggregatedRecordset.Fields(nField))
+                    If IsNumeric(UnAggregatedRecordset.Fields(nField).Value) AndAlso (aryAggregate(nField).Count = 1 OrElse aryAggregate(nField).Min > Convert.ToDouble(UnAggregatedRecordset.Fields(nField).Value)) Then
+                        aryAggregate(nField).Min = Convert.ToDouble(UnAggregatedRecordset.Fields(nField).Value)
                         bFirstTimeThrough = False
                     End If
                     ' If we've processed every possibility we initialize any empty Max values
                     ' with the first value
 
-                    If bFirstTimeThrough Then aryAggregate(nField).Max = Convert.ToDouble(UnAggregatedRecordset.Fields(nField))
+                    If bFirstTimeThrough AndAlso IsNumeric(UnAggregatedRecordset.Fields(nField).Value) Then aryAggregate(nField).Max = Convert.ToDouble(UnAggregatedRecordset.Fields(nField).Value)
                 Next
                 UnAggregatedRecordset.MoveNext()
             End While
@@ -341,7 +341,11 @@ Public Class CHTMLBuilder
                                         fldFormatted.Value = sValue
                                     End If
                                 Case "%"  ' Percentages
-                                    fldFormatted.Value = FormatPercent(CDbl(sValue) * 100, 0)
+                                    If IsNumeric(sValue) Then
+                                        fldFormatted.Value = FormatPercent(sValue, 0)
+                                    Else
+                                        fldFormatted.Value = sValue
+                                    End If
                                 Case "$00" ' Dollars
                                     If IsNumeric(sValue) Then
                                         fldFormatted.Value = FormatCurrency(sValue, 2)
@@ -349,7 +353,11 @@ Public Class CHTMLBuilder
                                         fldFormatted.Value = sValue
                                     End If
                                 Case "#00" ' Numbers
-                                    fldFormatted.Value = FormatNumber(sValue, 2)
+                                    If IsNumeric(sValue) Then
+                                        fldFormatted.Value = FormatNumber(sValue, 2)
+                                    Else
+                                        fldFormatted.Value = sValue
+                                    End If
                                 Case "%00" ' Percentages
                                     If IsNumeric(sValue) Then
                                         fldFormatted.Value = FormatPercent(sValue, 2)
