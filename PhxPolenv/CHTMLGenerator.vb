@@ -596,11 +596,11 @@ Public Class CHTMLGenerator
         Dim rsClone As ADODB.Recordset
 
         If sFilter = "" Then
-            rsClone = vSource.Clone
-            If rsClone Is Nothing Then
+            If vSource Is Nothing Then
                 SectionHeaderOnly(htm, sSectionHeader, True, "No Claim Data <BR> <BR>", eIndention)
                 Exit Function
             End If
+            rsClone = vSource.Clone
         Else
             rsClone = vSource.Clone
             rsClone.Filter = sFilter
