@@ -393,7 +393,7 @@ Partial Public Class CPolicy
         ' Assigning to the function name sets the return value that the Select below reads.
         ' Results not listed there, such as success with warnings, leave the activity in its
         ' current status.
-        ImportAL3Policy = ImportAL3Policy(clsPolicy, nCompanyGroupProfileID, clsActivities, nActivityId, clsTask, bNAICCheck, , iEntityID, iBranchID, eActivityStatus, False)
+        ImportAL3Policy = ImportAL3Policy(clsPolicy, nCompanyGroupProfileID, clsActivities, nActivityId, clsTask, bNAICCheck, , iEntityID, iBranchID, eActivityStatus, bIsDownload)
         Select Case ImportAL3Policy
             Case enumImportAL3PolicyResults.ipSuccess
                 clsActivities.UpdateActivity(nActivityId, _
