@@ -56,9 +56,8 @@ Partial Public Class CPolicy
         Else
           ' Default sort name is the last space-separated word, a space, then the first letter of
           ' the first word. For example, "John Q Smith" becomes "Smith J". A full name that is
-          ' empty or starts with a space gives an empty first part, and Substring(0, 1) then
-          ' throws.
-          sSortName = sFullNameParts(sFullNameParts.Length - 1) & " " & sFullNameParts(0).Substring(0, 1)
+          ' empty or starts with a space gives an empty first part, which adds no initial.
+          sSortName = sFullNameParts(sFullNameParts.Length - 1) & " " & Strings.Left(sFullNameParts(0), 1)
         End If
       End If
       .Parameters.Add(New SqlParameter("@SortName", sSortName))
@@ -131,9 +130,8 @@ Partial Public Class CPolicy
           sSortName = sFullNameParts(0)
         Else
           ' Same default sort name rule as in CreateNewClientProfile. For example, "Mary Ann Lee"
-          ' becomes "Lee M". A full name that is empty or starts with a space makes Substring(0,
-          ' 1) throw.
-          sSortName = sFullNameParts(sFullNameParts.Length - 1) & " " & sFullNameParts(0).Substring(0, 1)
+          ' becomes "Lee M". A full name that is empty or starts with a space adds no initial.
+          sSortName = sFullNameParts(sFullNameParts.Length - 1) & " " & Strings.Left(sFullNameParts(0), 1)
         End If
       End If
       .Parameters.Add(New SqlParameter("@SortName", sSortName))
@@ -586,6 +584,7 @@ Partial Public Class CPolicy
         sSQL = "exec dbo.sPOL_RecordHistory " & iOldPolicyID.ToString & ", 16, 0, 0, " & iEmployeeID.ToString
         Me.mclsAgencyDB.ExecuteNonQuery(sSQL)
       End If
+      Return True
 
     Catch ex As Exception
       Throw New Exception("Could not fully process policy delete.", ex)
