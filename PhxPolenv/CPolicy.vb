@@ -524,8 +524,9 @@ Partial Public Class CPolicy
                 ' employee ID. For policy 1200, agency 5, branch 1 and employee 42 this gives
                 ' "1200 5 1 42".
                 prs.Arguments = iPolicyId & " " & mclsAgency.ID & " " & iBranchID & " " & miEmployeeId
-                Dim p As Process = Process.Start(prs)
-                p.PriorityClass = ProcessPriorityClass.BelowNormal
+                Using p As Process = Process.Start(prs)
+                    p.PriorityClass = ProcessPriorityClass.BelowNormal
+                End Using
             Catch ex As Exception
                 'We may not want to shut down the process if this action
                 'fails right now.
