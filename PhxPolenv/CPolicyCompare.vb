@@ -83,7 +83,7 @@ Public Class CPolicyCompare
          TryDeleteFile(iniFilename)
       Catch e As Exception
          If bWantXML Then
-            sCompareText = "<ErrorCompare>" & e.Message & "</ErrorCompare>"
+            sCompareText = "<ErrorCompare>" & System.Security.SecurityElement.Escape(e.Message) & "</ErrorCompare>"
          End If
       Finally
          ' Cleanup of temporary files happens in Partner6 when the above ShellToPartner6Compare call is made.
