@@ -83,7 +83,7 @@ Public Class CPolicyDocuments
       End If
 
       Dim clsDoc As CTFDocument = GetPolicyVersionDocument(iPolTrackingID, rsHdr, PhxLibS.CTFileSystem.enumTFObjectTypes.PolicyPartialAL3)
-      If Not clsDoc Is Nothing Then
+      If Not clsDoc Is Nothing AndAlso clsDoc.Contents IsNot Nothing AndAlso clsDoc.Contents.Length > 0 Then
          Return clsDoc.Contents
       Else
          ' iPriorPolTrackingID is the prior version from the same day, or the most recent prior
@@ -114,7 +114,7 @@ Public Class CPolicyDocuments
 
       ' Get the compare document from Spiders Web if it's already there.
       Dim clsDoc As CTFDocument = GetPolicyVersionDocument(iPolTrackingID, rsHdr, PhxLibS.CTFileSystem.enumTFObjectTypes.PolicyChangesText)
-      If Not clsDoc Is Nothing Then
+      If Not clsDoc Is Nothing AndAlso clsDoc.Contents IsNot Nothing AndAlso clsDoc.Contents.Length > 0 Then
          byta = clsDoc.Contents
       Else
          ' Could not retrieve compare document from Spiders Web, so create it and store it there.
@@ -210,7 +210,8 @@ Public Class CPolicyDocuments
 
    ''' <summary>
    ''' One compare run produces both the compare text and the partial AL3. The partial is stored as
-   ''' well when the company needs one and none exists, which saves a second run later.
+   ''' well when the company needs one, none exists and the prior version matches the one a partial
+   ''' would be compared against, which saves a second run later.
    ''' </summary>
    Private Function CreateCompare(ByVal iPolTrackingID As Integer, ByVal iPriorPolTrackingID As Integer, ByVal rsPolicyHeader As Recordset) As Byte()
 
@@ -230,7 +231,9 @@ Public Class CPolicyDocuments
       Dim byta() As Byte = AttachCompare(iPolTrackingID, rsPolicyHeader, sCompareFile)
 
       If CompanyRequiresPartialImage(iPolTrackingID, rsPolicyHeader) Then
-         If Not PolicyVersionDocumentExists(iPolTrackingID, CTFileSystem.enumTFObjectTypes.PolicyPartialAL3) Then
+         Dim iPriorDayPolTrackingID As Integer = clsPolicy.GetPolicyPriorDayVersion(iPolTrackingID)
+         If (iPriorDayPolTrackingID = -1 OrElse iPriorDayPolTrackingID = iPriorPolTrackingID) AndAlso _
+            Not PolicyVersionDocumentExists(iPolTrackingID, CTFileSystem.enumTFObjectTypes.PolicyPartialAL3) Then
             AttachPartialAL3(iPolTrackingID, rsPolicyHeader, sPartialFile)
          End If
       End If
@@ -241,7 +244,8 @@ Public Class CPolicyDocuments
 
    ''' <summary>
    ''' Same as CreateCompare with the roles reversed: returns the partial AL3 and stores the compare
-   ''' text only if none is stored yet.
+   ''' text only if none is stored yet and the prior version is the most recent one, which a compare
+   ''' is made against.
    ''' </summary>
    Private Function CreatePartialImageAL3(ByVal iPolTrackingID As Integer, ByVal iPriorPolTrackingID As Integer, ByVal rsPolicyHeader As Recordset) As Byte()
 
@@ -258,7 +262,8 @@ Public Class CPolicyDocuments
 
       Dim byta() As Byte = AttachPartialAL3(iPolTrackingID, rsPolicyHeader, sPartialFile)
 
-      If Not PolicyVersionDocumentExists(iPolTrackingID, CTFileSystem.enumTFObjectTypes.PolicyChangesText) Then
+      If clsPolicy.GetPolicyPriorVersion(iPolTrackingID) = iPriorPolTrackingID AndAlso _
+         Not PolicyVersionDocumentExists(iPolTrackingID, CTFileSystem.enumTFObjectTypes.PolicyChangesText) Then
          AttachCompare(iPolTrackingID, rsPolicyHeader, sCompareFile)
       End If
 
