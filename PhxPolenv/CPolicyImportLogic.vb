@@ -811,7 +811,7 @@ Imports ZENNEZO
             Dim clsConvertToXSET As GalbeNia.IAL3ToXSetConverter = New GalbeNia.CPhxAL3ToXSet()
             ' Takes the QMProcessing flag from sADM_CompanyDownload_GET. It is true when the
             ' entity has no row for the group.
-            clsConvertToXSET.QMProcessing = GetQMProcessing(iEntityID, mnCompanyGroupID)
+            clsConvertToXSET.QMProcessing = GetQMProcessing(nCreateClient, mnCompanyGroupID)
             Dim clsConverter As CConversion = New CConversion()
 
             Dim polConfig As PHXPolicyCfg.CPolConfig
@@ -1517,7 +1517,9 @@ Imports ZENNEZO
                 End If
                 CPolicyUtility.SaveStringToFile(clsPolicy.AL3Data, sMultipleEntityFilew)
             End If
-            Me.SaveMultipleEntityDownload(clsPolicy, sMultipleEntityFilew)
+            If Not Me.SaveMultipleEntityDownload(clsPolicy, sMultipleEntityFilew) Then
+                Return enumImportAL3PolicyResults.ipProcessingError
+            End If
             Return enumImportAL3PolicyResults.ipVerificationError
         Catch ex As Exception
             Return enumImportAL3PolicyResults.ipProcessingError
@@ -1579,7 +1581,7 @@ Imports ZENNEZO
             End With
 
             Dim rdr As SqlClient.SqlDataReader = mclsAgency.DatabaseProxy.ExecuteReader(clsCmd)
-            Using dr As IDataReader = mclsAgency.DatabaseProxy.ExecuteReader(clsCmd)
+            Using dr As IDataReader = rdr
                 Do
                     rs = MelviVan.CADOConverter.DataReaderToRecordset(dr)
                 Loop While dr.NextResult
