@@ -248,10 +248,19 @@ Imports MelviVan
             End If
 
         Else
+            msProducerName = ""
+            msProducerName2 = ""
+            msProducerName3 = ""
+            msProducerName4 = ""
+            msProducerName5 = ""
+            msCommission1 = ""
+            msCommission2 = ""
+            msCommission3 = ""
+            msCommission4 = ""
+            msCommission5 = ""
             If Not rsCompanyGroupIconInfo Is Nothing AndAlso rsCompanyGroupIconInfo.RecordCount > 0 Then
                 msNAICCompanyName = rsCompanyGroupIconInfo.Fields("CompanyName").Value
                 msInsurerName = ""
-                msProducerName = ""
             End If
         End If
 
@@ -778,7 +787,7 @@ Imports MelviVan
 
         ' Cancelled policies get a red banner in the HTML page header. The date is left blank when
         ' PrevTrnEffTS is null or not a date.
-        If (Not returnXML AndAlso (newSummary.Fields("TemplateName").Value = "PageHeader" And mclsPolicyHeader.Fields("StatusCode").Value = "C")) Then
+        If (Not returnXML AndAlso (newSummary.Fields("TemplateName").Value = "PageHeader" AndAlso mclsPolicyHeader.RecordCount > 0 AndAlso mclsPolicyHeader.Fields("StatusCode").Value = "C")) Then
             Dim Fieldname As String = ""
             Try
                 If Not IsDBNull(mclsPolicyHeader.Fields("PrevTrnEffTS").Value) Then
@@ -920,7 +929,7 @@ Imports MelviVan
                 With newRecordset
                     .MoveFirst()
                     Do Until .EOF Or .BOF
-                        If (newRecordset.Fields("CurTermAmt").Value Is Nothing) And newRecordset.Fields("RtgMod").Value = "" Then
+                        If ((newRecordset.Fields("CurTermAmt").Value & "") = "") And newRecordset.Fields("RtgMod").Value = "" Then
                             If .RecordCount > 1 Then
                                 .Delete(ADODB.AffectEnum.adAffectCurrent)
                             End If
@@ -1337,7 +1346,7 @@ Imports MelviVan
                         If typFields(iIndex).Type = enumAggregateType.Max Then
                             If typFields(iIndex).Max < UnAggregatedRecordset.Fields(iIndex).Value Then typFields(iIndex).Max = UnAggregatedRecordset.Fields(iIndex).Value
                         ElseIf typFields(iIndex).Type = enumAggregateType.Min Then
-                            If typFields(iIndex).Min > UnAggregatedRecordset.Fields(iIndex).Value Then typFields(iIndex).Min = UnAggregatedRecordset.Fields(iIndex).Value
+                            If typFields(iIndex).Min Is Nothing OrElse typFields(iIndex).Min > UnAggregatedRecordset.Fields(iIndex).Value Then typFields(iIndex).Min = UnAggregatedRecordset.Fields(iIndex).Value
                         End If
                     End If
                     iIndex = iIndex + 1
@@ -1492,7 +1501,7 @@ Imports MelviVan
                         If (bCodeList) Then
 
                             'To retrieve correct CodeList to use in Filter.
-                            rsCodeList = rsCodeLists((fldUnFormatted.Name))
+                            If rsCodeLists((fldUnFormatted.Name)) IsNot Nothing Then rsCodeList = rsCodeLists((fldUnFormatted.Name))
 
                             Dim sCovCode As String
 
@@ -1717,7 +1726,7 @@ Imports MelviVan
 
         sPreviousKeyValue = ""
 
-        rsCopyFrom.MoveFirst()
+        If Not (rsCopyFrom.EOF And rsCopyFrom.BOF) Then rsCopyFrom.MoveFirst()
         rsCSL.Open()
         While Not rsCopyFrom.EOF
             ' The first row of a group is copied whole, and later rows only append their CSL
