@@ -38,7 +38,7 @@ Public Class CPolicyUtility
     <CLSCompliant(False)> _
     Public Shared Sub CheckRsArgument(ByVal rs As ADODB.Recordset, ByVal sFieldName As String)
         ' If rs is not initialized, it won't have a field. If it is, test the value.
-        If rs.Fields(sFieldName).Value Is Nothing Then Throw New ArgumentNullException(sFieldName)
+        If rs.Fields(sFieldName).Value Is Nothing OrElse Convert.IsDBNull(rs.Fields(sFieldName).Value) Then Throw New ArgumentNullException(sFieldName)
     End Sub
 
     Public Shared Function ConvertStringToBytes(ByVal sString As String) As Byte()
@@ -255,8 +255,8 @@ Public Class CPolicyUtility
         If strAL3Date Is Nothing OrElse strAL3Date = "" OrElse strAL3Date = "00000000" Then Return Nothing
         ' Eight characters are read as CCYYMMDD. Anything else is read as YYMMDD.
         If strAL3Date.Length = 8 Then
-            ' The month/day/year text is parsed with the current culture.
-            Return System.DateTime.Parse(strAL3Date.Substring(4, 2) & "/" & strAL3Date.Substring(6, 2) & "/" & strAL3Date.Substring(0, 4))
+            ' The month/day/year text is parsed with the invariant culture.
+            Return System.DateTime.Parse(strAL3Date.Substring(4, 2) & "/" & strAL3Date.Substring(6, 2) & "/" & strAL3Date.Substring(0, 4), System.Globalization.CultureInfo.InvariantCulture)
         Else
             DateStr = strAL3Date.Substring(0, 2)
             ' String comparison: years "00"–"49" map to 20xx and "50"–"99" to 19xx.
@@ -265,7 +265,7 @@ Public Class CPolicyUtility
             Else
                 DateStr = "19" & DateStr
             End If
-            Return System.DateTime.Parse(strAL3Date.Substring(2, 2) & "/" & strAL3Date.Substring(4, 2) & "/" & DateStr)
+            Return System.DateTime.Parse(strAL3Date.Substring(2, 2) & "/" & strAL3Date.Substring(4, 2) & "/" & DateStr, System.Globalization.CultureInfo.InvariantCulture)
         End If
     End Function
 
