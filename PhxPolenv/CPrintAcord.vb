@@ -133,7 +133,7 @@ Public Class CPrintAcord
                         ' adds 2.
                         iFileSize = Integer.Parse(sValue) + iCounter
                         iCounter = 2
-                        intFileOffset = iFileSize
+                        intFileOffset += iFileSize
                         bLOBList.AddRange(BitConverter.GetBytes(iFileSize))
                     Next
                     'Write the files to the header records.
@@ -403,7 +403,7 @@ Public Class CPrintAcord
             Throw New Exception("PHXPolEnv.PrintPolicy - Problem mapping Producer data from Policy Header", ex)
         End Try
 
-        If clsLOBInfo.LOBTypeCd = "C" Then
+        If Not clsLOBInfo Is Nothing AndAlso clsLOBInfo.LOBTypeCd = "C" Then
             sSQL = ":CommlPolicyInfo::0"
 
             Try
@@ -415,7 +415,7 @@ Public Class CPrintAcord
             End Try
         End If
 
-        If clsLOBInfo.LOBTypeCd = "P" Then
+        If Not clsLOBInfo Is Nothing AndAlso clsLOBInfo.LOBTypeCd = "P" Then
             sSQL = ":PolicyInfo::0"
 
             Try
@@ -910,6 +910,7 @@ NextLOB2:
                                 Dim _vehicleStateInfo As VehicleStateInfo = New VehicleStateInfo
                                 _vehicleStateInfo.XSETID = Integer.Parse(listStateCd(i))
                                 _vehicleStateInfo.StateCd = GetVehicleState(_vehicleStateInfo.XSETID, iXSETHeaderID)
+                                If _vehicleStateInfo.StateCd Is Nothing Then _vehicleStateInfo.StateCd = strControllingState
                                 listVehicleInfo.Add(_vehicleStateInfo)
                             End If
                         Next
@@ -1154,7 +1155,7 @@ NextLOB2:
             If sRelationString.Contains(":Producer:ProducerRoleCd='Contact':0,Producer:Nameinfo::1") Then
                 sSQL = "SELECT ProfileID FROM Employee WHERE EmployeeID = " & _
                 "(SELECT TOP 1 EmployeeID FROM vSYS_EmployeeRole WHERE FullName = '" & _
-                clsXset.PolicyHeader.Fields("ProdName").Value.ToString.Replace("'", "''") & "' AND Role = 'Producer')"
+                clsXset.PolicyHeader.Fields("ProdName").Value.ToString.Replace("''", "'").Replace("'", "''") & "' AND Role = 'Producer')"
                 rsProdProfile = mclsAgency.DatabaseProxy.OpenADORecordset(sSQL, False)
                 ' Only a single exact match replaces iProfileID; none or several keep the caller's
                 ' profile.
@@ -1218,38 +1219,38 @@ NextLOB2:
             ' later handed to the form printer.
             If Not IsDBNull(clsXset.PolicyHeader.Fields("ProdName").Value) Then
                 sFirstName = clsXset.PolicyHeader.Fields("ProdName").Value
-                clsXset.PolicyHeader.Fields("ProdName").Value = sFirstName.Replace("'", "''")
+                clsXset.PolicyHeader.Fields("ProdName").Value = sFirstName.Replace("''", "'").Replace("'", "''")
             End If
 
             If Not IsDBNull(clsXset.PolicyHeader.Fields("ProdName2").Value) Then
                 Dim sFName As String
                 sFName = clsXset.PolicyHeader.Fields("ProdName2").Value
-                clsXset.PolicyHeader.Fields("ProdName2").Value = sFName.Replace("'", "''")
+                clsXset.PolicyHeader.Fields("ProdName2").Value = sFName.Replace("''", "'").Replace("'", "''")
             End If
 
             If Not IsDBNull(clsXset.PolicyHeader.Fields("ProdName3").Value) Then
                 Dim sFName As String
                 sFName = clsXset.PolicyHeader.Fields("ProdName3").Value
-                clsXset.PolicyHeader.Fields("ProdName3").Value = sFName.Replace("'", "''")
+                clsXset.PolicyHeader.Fields("ProdName3").Value = sFName.Replace("''", "'").Replace("'", "''")
             End If
 
             If Not IsDBNull(clsXset.PolicyHeader.Fields("ProdName4").Value) Then
                 Dim sFName As String
                 sFName = clsXset.PolicyHeader.Fields("ProdName4").Value
-                clsXset.PolicyHeader.Fields("ProdName4").Value = sFName.Replace("'", "''")
+                clsXset.PolicyHeader.Fields("ProdName4").Value = sFName.Replace("''", "'").Replace("'", "''")
             End If
 
             If Not IsDBNull(clsXset.PolicyHeader.Fields("ProdName5").Value) Then
                 Dim sFName As String
                 sFName = clsXset.PolicyHeader.Fields("ProdName5").Value
-                clsXset.PolicyHeader.Fields("ProdName5").Value = sFName.Replace("'", "''")
+                clsXset.PolicyHeader.Fields("ProdName5").Value = sFName.Replace("''", "'").Replace("'", "''")
             End If
 
 
             If sRelationString.Contains("ProducerRoleCd='Producer'") And bHasItemPermission Then
                 sSQL = "SELECT ProfileID FROM Employee WHERE EmployeeID = " & _
                 "(SELECT TOP 1 EmployeeID FROM vSYS_EmployeeRole WHERE FullName = '" & _
-                clsXset.PolicyHeader.Fields("ProdName").Value.ToString.Replace("'", "''") & "' AND Role = 'Producer')"
+                clsXset.PolicyHeader.Fields("ProdName").Value.ToString.Replace("''", "'").Replace("'", "''") & "' AND Role = 'Producer')"
                 rsProdProfile = mclsAgency.DatabaseProxy.OpenADORecordset(sSQL, False)
                 If rsProdProfile.RecordCount = 1 Then
                     iProdProfileID = rsProdProfile.Fields("ProfileID").Value
@@ -1383,6 +1384,7 @@ NextLOB2:
             sSQL = " sPol_GetPrintConfig 'XX','" & Replace(sLOB, "'", "''") & "'"
             rsPHXPrintConfig = mclsAgency.DatabaseProxy.OpenADORecordset(sSQL, False)
         End If
+        If rsPHXPrintConfig.RecordCount = 0 Then Return rsPHXPrintConfig
 
         If rsPHXPrintConfig.Fields("FormType").Value = 1 Or _
             rsPHXPrintConfig.Fields("FormType").Value = 4 Then
@@ -1501,6 +1503,9 @@ NextLOB2:
         ' File.Copy does not overwrite an existing file. With no manifest, XEPDFfilename is empty
         ' and the copy throws.
         File.Copy(XEPDFfilename, PDFFilePath)
+        File.Delete(XEPDFfilename)
+        File.Delete(tfileName & ".manifest")
+        File.Delete(tfileName)
 
         Return System.Text.Encoding.ASCII.GetBytes(Path.GetFileName(PDFFilePath))
 
