@@ -217,7 +217,7 @@ Partial Public Class CPolConfig
 		Dim sConfigKey As String
 
 		' Set config key
-		sConfigKey = iCompanyGroupProfileID.ToString + ":" + eTransactionType.ToString
+		sConfigKey = iCompanyGroupProfileID.ToString + ":" + eTransactionType.ToString + ":" + sLOB + ":" + sLOBType + ":" + sStateCd + ":" + sCompanyID + ":" + sNAICCd
 
 		' Retrieve from cache
 		clsAL3Config = CType(mclsAL3ConfigCache(sConfigKey), ZENNEZO.CAL3Config)
@@ -411,6 +411,7 @@ Partial Public Class CPolConfig
 		Dim sAssociatedFile As String
 		Dim bytDocFile() As Byte = Nothing
 		Dim sState As String
+		Dim sLookupState As String
 		Dim sForm As String
 
 		Dim sXslt As String = ""
@@ -498,17 +499,17 @@ Partial Public Class CPolConfig
 				While Not (rsPrintConfig.EOF)
 					sLobCode = rsPrintConfig.Fields("LOBCd").Value
                     If (sState = "FL") And ((sLobCode = "CPKGE") Or (sLobCode = "INMRC")) Then
-                        sState = "FL"
+                        sLookupState = "FL"
                     Else
-                        sState = "XX"
+                        sLookupState = "XX"
                     End If
 
-                    sXslt = "EXEC sPol_GetPolConfig 'ACORDPRINT', '" & QuoteSql(sLobCode) & "', '" & QuoteSql(sState) & "','" & _
+                    sXslt = "EXEC sPol_GetPolConfig 'ACORDPRINT', '" & QuoteSql(sLobCode) & "', '" & QuoteSql(sLookupState) & "','" & _
                     QuoteSql(sCompanyCode) & "'"
 
                     rsTemp = mclsDatabase.OpenADORecordset(sXslt, False)
 					If rsTemp.RecordCount <= 0 Then
-						sXslt = "EXEC sPol_GetPolConfig 'ACORDPRINT', '" & QuoteSql(sLobCode) & "', '" & QuoteSql(sState) & "'"
+						sXslt = "EXEC sPol_GetPolConfig 'ACORDPRINT', '" & QuoteSql(sLobCode) & "', '" & QuoteSql(sLookupState) & "'"
 						rsTemp = mclsDatabase.OpenADORecordset(sXslt, False)
 					End If
 					While Not rsTemp.EOF
