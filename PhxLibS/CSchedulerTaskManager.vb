@@ -7,6 +7,7 @@ Imports System.Data.SqlClient
 ''' </summary>
 Public Class CSchedulerTaskManager
     Private mclsAgencyFactory As CAgencyFactory
+    Private mclsLog As New CLog(Me.GetType, "ENTERPRISE")
 
     Public Sub New(ByVal clsAgencyFactory As CAgencyFactory)
         mclsAgencyFactory = clsAgencyFactory
@@ -28,12 +29,12 @@ Public Class CSchedulerTaskManager
                 ' Reset so that a failed lookup cannot reuse the previous agency.
                 clsAgency = Nothing
 
-                ' An office whose lookup throws is skipped, and the search goes on with the
-                ' next one.
+                ' An office whose lookup throws is skipped and its exception logged, and the
+                ' search goes on with the next one.
                 Try
                     clsAgency = mclsAgencyFactory.GetAgency(iDBCount)
                 Catch ex As Exception
-
+                    mclsLog.LogError("Agency " & iDBCount & " could not be loaded.", ex)
                 End Try
 
                 If Not clsAgency Is Nothing Then
