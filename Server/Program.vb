@@ -141,9 +141,8 @@ Module Program
                     clsRequest.Parameters.AddString(clsTask.InitParameters)
                     clsScheduler.SetLastRunTime(clsTask, clsFactory.ProcessManager.AddRequest(clsRequest, True))
                 End If
-                ' With no agency enabled the manager answers a blank task (TaskID 0).
                 Dim clsMktTask As CMarketingTask = clsMarketing.GetDueMarketingTask()
-                If clsMktTask IsNot Nothing AndAlso clsMktTask.TaskID <> 0 Then
+                If clsMktTask IsNot Nothing Then
                     clsFactory.ProcessManager.AddRequest(MarketingRequest(clsMktTask), True)
                     Call New PhxCompS.CSystem(clsFactory.GetAgency(clsMktTask.AgencyID)).SetTaskAsInProcess(clsMktTask.TaskID)
                 End If
