@@ -56,6 +56,21 @@ Public Class CProcessManagerTests
     End Sub
 
     <Fact>
+    Public Sub UnreadableParametersFileIsNotTakenForAnEmptyBag()
+        Dim clsRequest As CRequest = CRequestBuilder.CreatePrintAcordRequest(5, 1, 2, New Byte(5000) {}, Nothing)
+        clsRequest.Priority = 200
+        Dim iId As Integer = mclsManager.AddRequest(clsRequest, True, True)
+        File.Delete(Path.Combine(msDataPath, "Request_" & iId & "_Parameters.dat"))
+
+        Assert.ThrowsAny(Of IOException)(Function() mclsManager.GetRequestById(iId))
+        Assert.ThrowsAny(Of IOException)(Function() mclsManager.Queue.ReserveNextRequest("worker1"))
+        Dim eStatus As enumRequestStatus
+        Dim sText As String = Nothing
+        Assert.True(mclsManager.GetStatus(iId, eStatus, sText))
+        Assert.Equal(enumRequestStatus.Error, eStatus)
+    End Sub
+
+    <Fact>
     Public Sub ParametersUnderTheThresholdStayInTheDatabase()
         Dim clsInner As New CRPCBag
         clsInner.AddString(New String("x"c, 2496))
