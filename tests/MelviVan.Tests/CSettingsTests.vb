@@ -51,8 +51,10 @@ Public Class CSettingsTests
         Dim clsTarget As New CConfigTarget
         Dim sXml As String =
             "<!-- settings --><target>" &
+            "<Other type=""" & GetType(CConfigTarget).AssemblyQualifiedName & """ />" &
             "<Count value=""12"" />" &
             "<Name value=""\\%MACHINENAME%\logs"" />" &
+            "<SetPair first=""a"" second=""b"" />" &
             "<Day value=""Friday"" />" &
             "<Missing value=""1"" />" &
             "<SetPair first=""x""><second value=""y"" /></SetPair>" &
@@ -73,6 +75,7 @@ Public Class CSettingsTests
         Public Property Name As String
         Public Property Day As DayOfWeek
         Public Property Child As CConfigTarget
+        Public Property Other As CConfigTarget
         Public Pair As String
         Public Sub SetPair(first As String, second As String)
             Pair = first & "," & second
