@@ -35,6 +35,7 @@ Public Class CProcessManagerTests
 
         Assert.True(mclsManager.RequeueRequest(iId))
         Assert.False(mclsManager.RequeueRequest(iId))
+        Assert.False(mclsManager.RequeueRequest(iId + 1000))
         Dim clsNext As CRequest = mclsManager.Queue.ReserveNextRequest("worker1")
         Assert.Equal(iId, clsNext.ID)
         Assert.Equal(enumRequestStatus.Running, clsNext.Status)
