@@ -1762,16 +1762,16 @@ Imports ZENNEZO
     End Function
 
     ''' <summary>
-    ''' Accepts YYMMDD or YYYYMMDD and rebuilds it as month/day/year for CDate; for example, YYMMDD
-    ''' becomes MM/DD/YY. Any other length, including empty, gives today.
+    ''' Accepts YYMMDD or YYYYMMDD and rebuilds it as month/day/year, parsed with the invariant
+    ''' culture; for example, YYMMDD becomes MM/DD/YY. Any other length, including empty, gives today.
     ''' </summary>
     Public Shared Function StringToDate(ByVal sDate As String) As Date
         If Len(sDate) = 6 Then
-            Return CDate(Mid(sDate, 3, 2) & "/" & Mid(sDate, 5, 2) & "/" & Mid(sDate, 1, 2))
+            Return Date.Parse(Mid(sDate, 3, 2) & "/" & Mid(sDate, 5, 2) & "/" & Mid(sDate, 1, 2), Globalization.CultureInfo.InvariantCulture)
         ElseIf Len(sDate) = 8 Then
-            Return CDate(Mid(sDate, 5, 2) & "/" & Mid(sDate, 7, 2) & "/" & Mid(sDate, 1, 4))
+            Return Date.Parse(Mid(sDate, 5, 2) & "/" & Mid(sDate, 7, 2) & "/" & Mid(sDate, 1, 4), Globalization.CultureInfo.InvariantCulture)
         Else
-            Return CDate(Date.Now.ToString("MM/dd/yyyy"))
+            Return Date.Today
         End If
     End Function
 
