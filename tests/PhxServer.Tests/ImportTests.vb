@@ -310,6 +310,9 @@ Public Class ImportTests
         Assert.Contains("Form: IDCARD" & vbCrLf & "LOB: IDCD" & vbCrLf & "State: VT", sComposed)
         Assert.Contains("PolicyNo: " & w.Name & "-P", sComposed)
         Assert.Contains("Vehicles: 1,2", sComposed)
+        ' The print leaves in the temp folder neither its reserved name nor the composed file nor the manifest.
+        Dim sTemp As String = Path.Combine(Path.GetTempPath(), Path.GetFileNameWithoutExtension(sFile))
+        Assert.Equal({False, False, False}, {File.Exists(sTemp), File.Exists(sTemp & ".xepdf"), File.Exists(sTemp & ".manifest")})
     End Sub
 
     <Fact>
