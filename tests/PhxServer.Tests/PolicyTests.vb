@@ -228,6 +228,20 @@ Public Class PolicyTests
     End Sub
 
     <Fact>
+    Public Sub VersionsComparedAsXMLHoldTheChangedPolicyNumberAsText()
+        Dim w As CWorld = NewWorld(1792)
+        Dim sConfig As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Global", "Config")
+        File.Copy(Path.Combine(sConfig, "RECDEF.DAT"), Path.Combine(sConfig, "ALTRECDEF.DAT"), True)
+        Dim iPolicyID As Integer = CInt(SaveNewPolicy(w, "PA&1792", 300D).Fields("PolicyID").Value)
+        Dim iFirst As Integer = PolTrackingID(iPolicyID)
+        SaveChanged(w.ClientIDOfSession, iPolicyID, Sub(x, id) x.Field(id, "PolicyNo").Value = "PA&1793")
+
+        Dim sCompare As String = CStr(Result(w.ClientIDOfSession, 70, iFirst, PolTrackingID(iPolicyID), True).DeSerializeParamData())
+
+        Assert.Equal("PA&1793", XDocument.Parse(sCompare).Root.Element("ChangeGroup").Attribute("changeFor").Value)
+    End Sub
+
+    <Fact>
     Public Sub PolicyLockedByOneEmployeeIsRefusedToAnother()
         Dim w As CWorld = NewWorld(1703)
         Dim iPolicyID As Integer = CInt(SaveNewPolicy(w, "PA-130", 100D).Fields("PolicyID").Value)
@@ -428,6 +442,17 @@ Public Class PolicyTests
         Assert.Equal("Status1715", clsCodes(0).Fields("RecordsetName").Value)
         Assert.Equal({"N", "R"}, ServerFixture.Rows(clsCodes(1)).Select(Function(r) CStr(r("Code"))).ToArray())
         Assert.Contains(ServerFixture.Rows(Recordsets(Result(w.ClientIDOfSession, 19))(0)), Function(r) CStr(r("StateName")) = "Maine")
+    End Sub
+
+    <Fact>
+    Public Sub CodeListsOfAStateAloneAreTheGeneralListsWithTheStatesOverridesInTheirPlace()
+        Dim w As CWorld = NewWorld(1791)
+        mclsServer.Execute("Agency", "INSERT INTO POLCodeList (LOBCd, SISCdName, SISAliasCdName, StateCd, CodeType, OverrideInd, TFileId) VALUES " & _
+            "('AUTOP', 'ST1791A', 'Status1791A', NULL, 'G', NULL, 1), ('AUTOP', 'ST1791B', 'Status1791B', NULL, 'G', NULL, 1), ('AUTOP', 'ST1791A', 'Status1791A', 'VT', 'S', 'O', 1)")
+
+        Dim clsCodes As List(Of ADODB.Recordset) = Recordsets(Result(w.ClientIDOfSession, 7, "", "", "VT", "", "", ""))
+
+        Assert.Equal({"Status1791B", "Status1791A"}, ServerFixture.Rows(clsCodes(0)).Select(Function(r) CStr(r("RecordsetName"))).Where(Function(s) s.Contains("1791")).ToArray())
     End Sub
 
     <Fact>
