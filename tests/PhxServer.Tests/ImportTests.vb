@@ -254,6 +254,20 @@ Public Class ImportTests
         Assert.Equal(2, Column("SELECT NoteID FROM NoteAssignment WHERE Assigned_EmployeeID = @E AND ReminderDesc = 'Company Message'", "@E", w.EmployeeID).Count)
     End Sub
 
+    <Fact>
+    Public Sub CompanyMessageRemindsTheAssignedEmployeeWhenTheSettingEndsWithItsSeparator()
+        Dim w As CWorld = NewWorld()
+        mclsServer.Execute("Agency", "DELETE FROM XESetting WHERE ContextLevel = 4 AND ContextKey = 1 AND Path IN ('Download\DLNotesAssign', 'Download\AssignToID'); " & _
+            "INSERT INTO XESetting (ContextLevel, ContextKey, Path, Value) VALUES (4, 1, 'Download\DLNotesAssign', '1'), (4, 1, 'Download\AssignToID', @E)", "@E", w.EmployeeID & ";")
+
+        Dim clsImport As Tuple(Of PhxPolenv.enumImportAL3PolicyFileResults, Integer) = Import(w, Header(w),
+            Transaction("MEM", 1, "2"), Group("6MEM", 100, 11, "M10001", 31, "RATE CHANGE"), Group("5ELG", 120, 31, "R2", 41, "001", 44, "RATES RISE 5 PERCENT"),
+            Group("3MTG", 240))
+
+        Assert.Equal(PhxPolenv.enumImportAL3PolicyFileResults.ipfSuccessAllProcessed, clsImport.Item1)
+        Assert.Equal(1, Column("SELECT NoteID FROM NoteAssignment WHERE Assigned_EmployeeID = @E AND ReminderDesc = 'Company Message'", "@E", w.EmployeeID).Count)
+    End Sub
+
     ''' <summary>
     ''' A file out of form is logged under the import and moved to the error folder as NAME.error, and nothing
     ''' of it is imported: a policy without its policy group, a statement without its automation level, a
