@@ -608,6 +608,9 @@ Public Class AdminTests
         Dim sInbox As String = Path.Combine(sTM, "Data", "Mailbox", "ACC1552.U1552", "AIDOWN", "IV1552")
         Directory.CreateDirectory(sInbox)
         File.WriteAllText(Path.Combine(sInbox, "P1.txt"), "1MHG ivans")
+        ' A file of no company code (no dot in its name) in the download folder is left there.
+        Directory.CreateDirectory(Path.Combine(sHome, "Download"))
+        File.WriteAllText(Path.Combine(sHome, "Download", "NOCODE1552"), "left")
         Microsoft.Win32.Registry.SetValue("HKEY_LOCAL_MACHINE\Software\IVANS\TM.NET", "Path", sTM)
         mclsServer.Execute("Agency", "INSERT INTO IVANSSetting (EntityID, Account, UserID, Password) VALUES (1552, 'ACC1552', 'U1552', 'pw'), (1552, 'ACC1553', '', 'pw')")
         Try
@@ -617,6 +620,8 @@ Public Class AdminTests
         End Try
 
         Assert.Equal("1MHG ivans", File.ReadAllText(Path.Combine(sHome, "Download", "IV1552", "Working", "IV1552.P1.txt.dat")))
+        Assert.Equal("left", File.ReadAllText(Path.Combine(sHome, "Download", "NOCODE1552")))
+        File.Delete(Path.Combine(sHome, "Download", "NOCODE1552"))
         ' Only the account with a whole login is configured.
         Dim sConfig As String = File.ReadAllText(Path.Combine(sTM, "Data", "Config", "PartnerXE.tmc"))
         Assert.Contains("Account = ACC1552", sConfig)
