@@ -225,6 +225,8 @@ Public Class PolicyTests
         ' The client's own XSet against the current version: the same number, no change.
         Dim bytaXSet As Byte() = Unpack(Recordsets(Result(w.ClientIDOfSession, 31, iPolicyID, False))(0))
         Assert.DoesNotContain("PA-121", CStr(Result(w.ClientIDOfSession, 4, bytaXSet, iPolicyID).DeSerializeParamData()))
+        ' Asked for XML, the compare answers it.
+        Assert.StartsWith("<AL3Compare>", CStr(Result(w.ClientIDOfSession, 4, bytaXSet, iPolicyID, True).DeSerializeParamData()))
     End Sub
 
     <Fact>
