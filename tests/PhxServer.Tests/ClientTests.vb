@@ -214,6 +214,14 @@ Public Class ClientTests
         Assert.Equal({0, 1}, {clsBag.GetLong(), clsBag.GetLong()})
         Assert.Equal(iToID, CInt(mclsServer.Row("Agency", "SELECT CSR_EmployeeID FROM Client WHERE ProfileID = @ID", "@ID", iInRangeID)("CSR_EmployeeID")))
         Assert.Equal(iToID - 1, CInt(mclsServer.Row("Agency", "SELECT CSR_EmployeeID FROM Client WHERE ProfileID = @ID", "@ID", iOutsideID)("CSR_EmployeeID")))
+
+        ' A name with an apostrophe, as O'Brien, counts and reassigns the same.
+        Dim iApostropheID As Integer = AddClient(iClientID, "O'Qxb Inside", 1, 0, iToID - 1)
+        clsBag = Reassign(iClientID, 3, 0, "O'QXA", "O'QXM", 7)
+        Assert.Equal({0, 1}, {clsBag.GetLong(), clsBag.GetLong()})
+        clsBag = Reassign(iClientID, 2, 0, "O'QXA", "O'QXM", iToID, 7)
+        Assert.Equal({0, 1}, {clsBag.GetLong(), clsBag.GetLong()})
+        Assert.Equal(iToID, CInt(mclsServer.Row("Agency", "SELECT CSR_EmployeeID FROM Client WHERE ProfileID = @ID", "@ID", iApostropheID)("CSR_EmployeeID")))
     End Sub
 
     <Theory>
