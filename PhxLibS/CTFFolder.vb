@@ -206,7 +206,7 @@ Public Class CTFFolder
                         & IIf(clsTFDoc.ObjectTypeID = Nothing, "NULL", CStr(clsTFDoc.ObjectTypeID)) & ", " _
                         & IIf(clsTFDoc.VersionRefID = Nothing, "NULL", CStr(clsTFDoc.VersionRefID)) & ", " _
                         & clsTFDoc.EmployeeID & ", " _
-                        & "'" & clsTFDoc.FolderDate.ToString("MM/dd/yyyy") & "', " _
+                        & "'" & clsTFDoc.FolderDate.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "', " _
                         & Val(clsTFDoc.PurgeCycle) & "," _
                         & IIf(bImmediate, CStr(nID), "NULL") & ", " _
                         & clsTFDoc.Contents.Length & ", '" _
@@ -307,7 +307,7 @@ Public Class CTFFolder
 
         ' The purge cycle goes as its integer value and the date as MM/dd/yyyy. Versions are
         ' included when the last argument is 1.
-        Dim sSQL As String = "exec sTF_FolderDocuments " & PurgeCycle & ",'" & FolderDate.ToString("MM/dd/yyyy") & "'," & IIf(bIncludeVersions, "1", "0")
+        Dim sSQL As String = "exec sTF_FolderDocuments " & PurgeCycle & ",'" & FolderDate.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "'," & IIf(bIncludeVersions, "1", "0")
         Try
 
             Using drDocs As SqlDataReader = mclsAgency.DatabaseProxy.ExecuteReader(sSQL)
@@ -406,7 +406,7 @@ Public Class CTFFolder
             End If
             sSQL = String.Format("exec sTF_AddTFVersion {0}, '{1}', {2}, {3}, {4}, {5}, {6}, {7}", _
                               clsTFDoc.TFDocumentID.ToString, _
-                              mdtFolderDate.ToString("MM/dd/yyyy"), _
+                              mdtFolderDate.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture), _
                               CInt(clsTFDoc.PurgeCycle).ToString, _
                               clsTFDoc.EmployeeID.ToString, _
                               clsTFDoc.TFIndexID.ToString, _
@@ -495,7 +495,7 @@ Public Class CTFFolder
 
             ' The folder is marked closed in the database only after every document has an archive
             ' index.
-            Dim sSQL2 As String = "exec dbo.sTF_CloseFolder " & CInt(PurgeCycle).ToString & ",'" & FolderDate.ToString("MM/dd/yyyy") & "'"
+            Dim sSQL2 As String = "exec dbo.sTF_CloseFolder " & CInt(PurgeCycle).ToString & ",'" & FolderDate.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "'"
             mclsAgency.DatabaseProxy.ExecuteNonQuery(sSQL2)
 
 
