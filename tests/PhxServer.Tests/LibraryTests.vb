@@ -215,6 +215,14 @@ Public Class LibraryTests
         Assert.True(CBool(Result(iClientID, 3, 7, sFile).DeSerializeParamData()))
         Assert.Equal(-1, Result(iClientID, 3, 3, sFile, True).DeSerializeParamData())
         Assert.False(CBool(Result(iClientID, 3, 7, sFile).DeSerializeParamData()))
+
+        ' With no data, the file uploaded to the Temp folder under the ID is saved and taken away.
+        Dim sUpload As String = Path.Combine(mclsServer.AgencyFolder, "Temp", "upload1610.tmp")
+        Directory.CreateDirectory(Path.GetDirectoryName(sUpload))
+        File.WriteAllBytes(sUpload, bytaContents)
+        Assert.Equal(-1, Result(iClientID, 3, 1, sFile, New Byte() {}, True, "upload1610.tmp").DeSerializeParamData())
+        Assert.Equal(bytaContents, Result(iClientID, 3, 2, sFile).DeSerializeParamData())
+        Assert.False(File.Exists(sUpload))
     End Sub
 
     <Fact>
