@@ -57,13 +57,13 @@ L0:
     End Function
 
     ''' <summary>
-    ''' Nothing is Date.MinValue, which gives NULL; other dates use the current culture's format.
+    ''' Nothing is Date.MinValue, which gives NULL; other dates are written as yyyy-MM-ddTHH:mm:ss.
     ''' </summary>
     Public Function DBDate(ByVal dtValue As Date) As String
         If dtValue = Nothing Then
             Return "NULL"
         End If
-        Return "'" & dtValue.ToString & "'"
+        Return "'" & dtValue.ToString("s", Globalization.CultureInfo.InvariantCulture) & "'"
     End Function
 
     ''' <summary>
