@@ -434,7 +434,7 @@ Public Class CPhxCommUtil
         lDate = BytesToNumber(baData, iStart, 3)
         lTime = BytesToNumber(baData, iStart + 3, 3)
 
-        Return (lDate.ToString("00/00/0000") & " " & lTime.ToString("00:00:00"))
+        Return Date.Parse(lDate.ToString("00/00/0000") & " " & lTime.ToString("00:00:00"), Globalization.CultureInfo.InvariantCulture)
 
     End Function
 
