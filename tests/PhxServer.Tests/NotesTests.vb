@@ -216,6 +216,29 @@ Public Class NotesTests
     End Sub
 
     <Fact>
+    Public Sub AppointmentOfAServerInADayFirstCultureIsStoredAndFetchedOnItsDay()
+        Dim iOwner As Short = NewEmployee("Dora Dayfirst")
+        ' The 13th of March, recurring to the 30th of April, handled in the test process under en-GB (13/03/2031).
+        Dim dtStart As New Date(2031, 3, 13, 10, 0, 0), dtEnd As New Date(2031, 4, 30)
+        Dim clsAppointment As New CCalendar.CCalendarAppointment With {.Serialized = Appointment(iOwner, dtStart, "Day first"), _
+            .Reoccurring = True, .PatternCode = CCalendar.CCalendarAppointment.enumCalPatternCode.calRepeatWeekly, .Every = 1, .EndDate = dtEnd}
+        Dim HandleCall = Function(iMethod As Integer, oaValues() As Object) New CCalendar().HandleCall(Nothing, _
+            ServerFixture.Method(CALENDAR, iMethod, oaValues), mclsServer.Agency(), iOwner).DeSerializeParamData()
+        Dim clsCulture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-GB")
+        Try
+            Dim iAppointmentID As Integer = CInt(CStr(HandleCall(5, {clsAppointment.Serialized})).Split(":"c)(0))
+            Dim oaDay() As Object = {DateBytes(dtStart.Date), DateBytes(dtStart.Date.AddDays(1).AddSeconds(-1))}
+            Assert.Equal({iAppointmentID}, ServerFixture.Rows(HandleCall(3, oaDay)).Select(Function(r) CInt(r("AppointmentID"))))
+            Assert.Equal({iAppointmentID}, ServerFixture.Rows(HandleCall(10, {CInt(iOwner), oaDay(0), oaDay(1)})).Select(Function(r) CInt(r("AppointmentID"))))
+            Assert.Equal({dtStart.ToUniversalTime(), dtEnd}, {CDate(mclsServer.Scalar("SELECT StartDt FROM CALAppointment WHERE AppointmentID = @ID", "@ID", iAppointmentID)), _
+                                                            CDate(mclsServer.Scalar("SELECT EndDt FROM CALRecurrence WHERE AppointmentID = @ID", "@ID", iAppointmentID))})
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = clsCulture
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub MeetingIsChangedThenDeclinedByItsAttendeeAndDeleted()
         Dim iOwner As Short = NewEmployee("Marta Mover")
         Dim iAttendee As Short = NewEmployee("Dan Decliner")
