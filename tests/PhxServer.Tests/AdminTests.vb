@@ -359,6 +359,21 @@ Public Class AdminTests
         Assert.Null(mclsServer.Scalar("SELECT PolClaimID FROM PolClaim WHERE ClaimCode = 'CL1521'"))
     End Sub
 
+    <Fact>
+    Public Sub ChildRowIsSavedOnceWhenItsParentTableDeletesTwoRows()
+        Dim iaClaims() As Integer = {"CL1522A", "CL1522B", "CL1522C"}.Select(Function(s) _
+            mclsServer.NewID("INSERT INTO PolClaim (PolTrackingID, ClaimCode) VALUES (1522, @Code)", "@Code", s)).ToArray()
+        ' Two claims deleted (flag 2), and a tracking row added (flag 1) for the third.
+        Dim clsClaim As CRPCBag = TableUpdate("PolClaim", "PolClaimID", "", _
+            Table({"PolClaimID", "ClaimCode", "SIS_MODFLAG"}, New Object() {iaClaims(0), "CL1522A", 2}, New Object() {iaClaims(1), "CL1522B", 2}), _
+            TableUpdate("PolClaimTracking", "PolClaimTrackingID", "PolClaimID", _
+                Table({"PolClaimTrackingID", "PolClaimID", "SIS_MODFLAG"}, New Object() {-1, iaClaims(2), 1})))
+        Result(25, 1, Bag(1, clsClaim, True))
+
+        Assert.Equal(1, CInt(mclsServer.Scalar("SELECT COUNT(*) FROM PolClaimTracking WHERE PolClaimID = @ID", "@ID", iaClaims(2))))
+        Assert.Equal(0, CInt(mclsServer.Scalar("SELECT COUNT(*) FROM PolClaim WHERE ClaimCode IN ('CL1522A', 'CL1522B')")))
+    End Sub
+
 #End Region
 
 #Region " CWebLinkSetup (33) and CWebLink (28): web links "
