@@ -289,6 +289,19 @@ Public Class MarketingTests
     End Sub
 
     <Fact>
+    Public Sub GenericFormWithoutACaptionIsFiledAsAnUnnamedFormOfTheClient()
+        Dim iClient As Integer = mclsServer.AddSession(1429, 71, "DSK10")
+        Dim iOwnerID As Integer = AddClient(1429, "Mu", "Salem", Nothing)
+        Dim bytaXSet() As Byte = Bag(Send(iClient, 29, 17, 1429, "AUTOP")).GetByteArray()
+        ' The document store's medium, as the library tests make it (4, 7).
+        mclsServer.Send(iClient, False, ServerFixture.Method(4, 7, IO.Path.Combine(mclsServer.AgencyFolder, "media"), "Library", 1))
+
+        ' The new XSet saved (method 21) with a form template of no Caption property, as a document of the client.
+        Dim iXSetID As Integer = Bag(Send(iClient, 29, 21, 1429, bytaXSet, "<FORM/>", iOwnerID, "<FORM><PROPERTY name=""Width"" value=""10""></PROPERTY></FORM>", "", 0, False, 0)).GetLong()
+        Assert.Equal("UNNAMED ACORD FORM" & iXSetID & ".xst", CStr(mclsServer.Scalar("SELECT FileName FROM TFDocument WHERE OwnerID = @ID", "@ID", iOwnerID)))
+    End Sub
+
+    <Fact>
     Public Sub ClientTreeAndQuickViewShowItsPeoplePoliciesAndClaims()
         Dim iClient As Integer = mclsServer.AddSession(1424, 65, "DSK5")
         Dim iOwnerID As Integer = AddClient(1424, "Kappa", "Salem", Nothing)
@@ -447,7 +460,7 @@ Public Class MarketingTests
 
     ''' <summary>
     ''' Sends one method whose bag holds the values (Integer as a long, Short as an integer, Nothing
-    ''' as an empty date) and returns the handler's result, or the error param.
+    ''' as an empty date, Byte() as a byte array) and returns the handler's result, or the error param.
     ''' </summary>
     Private Function Send(ByVal iClientID As Integer, ByVal iObjType As Integer, ByVal iMethodType As Integer, _
             ByVal ParamArray oaValues() As Object) As CPhxParam
@@ -463,6 +476,8 @@ Public Class MarketingTests
                 clsBag.AddInteger(CShort(oValue))
             ElseIf TypeOf oValue Is ADODB.Recordset Then
                 clsBag.AddRecordSet(oValue)
+            ElseIf TypeOf oValue Is Byte() Then
+                clsBag.AddByteArray(CType(oValue, Byte()))
             Else
                 clsBag.AddLong(CInt(oValue))
             End If
