@@ -279,7 +279,6 @@ Partial Public Class CAccounting : Implements PhxLibS.IPhxHandler
     ''' <param name="sTrnType">String containing the Transaction type to search by.</param>
     ''' <returns>Serialized ADO disconnected recordsets of the Transaction List Record.</returns>
     ''' <remarks>Called from the client module: CTransactions.vb/GetTransactionListRecord()</remarks>
-    ''' 1/31/2008 SharePoint #1455.
     Private Function GetTransactionListRecord(ByVal sTrnType As String) As PhxLibS.CPhxParam
 
         ' ** variable declaration
@@ -487,7 +486,7 @@ Partial Public Class CAccounting : Implements PhxLibS.IPhxHandler
     ''' <returns>Serialized Agency Commission Amount.</returns>
     ''' <remarks>Called from the client module: CMarket.GetDefaultAgencyCommission()</remarks>
     ''' <history>
-    '''     Sharepoint#36: Accounting Changes, added Amount
+    '''     Accounting Changes, added Amount
     ''' </history>
     Private Function GetDefaultAgencyCommission(ByVal iCompanyID As Integer, ByVal sActTransactionListID As String, ByVal sActTrnSubTypeListID As String, ByVal sPolLOBID As String,
                                                 ByVal sBillType As String, ByVal sCompanyProduct As String, ByVal dAmount As Decimal) As PhxLibS.CPhxParam
@@ -577,7 +576,6 @@ Partial Public Class CAccounting : Implements PhxLibS.IPhxHandler
     '''*********************************************************************
     '''* Summary: GetBankScreenInformationUsingPM Method that will find the Bank Screen Information
     ''' ********************************************************************
-    ''' SharePoint #1850
     Private Function GetBankScreenInformationUsingPM(ByVal iBank_ActChartOfAcctID As Integer, ByVal sCode As String, ByVal dtStartDt As Date, ByVal dtEndDt As Date) As PhxLibS.CPhxParam
 
         ' ** variable declaration
@@ -622,7 +620,6 @@ Partial Public Class CAccounting : Implements PhxLibS.IPhxHandler
     '''*********************************************************************
     '''* Summary: GetVendorScreenInformationUsingPM Method that will find the Vendor Screen Information
     ''' ********************************************************************
-    ''' SharePoint #1850
     Public Function GetVendorScreenInformationUsingPM(ByVal iVendorID As Integer, ByVal sCode As String, ByVal dtStartDt As Date, ByVal dtEndDt As Date) As PhxLibS.CPhxParam
 
         ' ** variable declaration
@@ -697,7 +694,6 @@ Partial Public Class CAccounting : Implements PhxLibS.IPhxHandler
     '''*********************************************************************
     '''* Summary: GetEmployeeChecksUsingPM Method that will find the Employee Checks
     ''' ********************************************************************
-    ''' SharePoint #1850
     Private Function GetEmployeeChecksUsingPM(ByVal iChkEmployeeID As Integer, ByVal dtStartDt As Date, ByVal dtEndDt As Date) As PhxLibS.CPhxParam
 
         ' ** variable declaration
@@ -735,7 +731,6 @@ Partial Public Class CAccounting : Implements PhxLibS.IPhxHandler
     '''*********************************************************************
     '''* Summary: GetMiscellaneousChecksUsingPM Method that will find the Miscellaneous Checks
     ''' ********************************************************************
-    ''' SharePoint #1850
     Private Function GetMiscellaneousChecksUsingPM(ByVal dtStartDt As Date, ByVal dtEndDt As Date) As PhxLibS.CPhxParam
 
         ' ** variable declaration
@@ -774,7 +769,6 @@ Partial Public Class CAccounting : Implements PhxLibS.IPhxHandler
     '''*********************************************************************
     '''* Summary: GetMiscellaneousReceiptsUsingPM Method that will find the Journal Entries for Misc Receipts
     ''' ********************************************************************
-    ''' SharePoint #1850
     Private Function GetMiscellaneousReceiptsUsingPM(ByVal dtStartDt As Date, ByVal dtEndDt As Date) As PhxLibS.CPhxParam
 
         ' ** variable declaration
@@ -811,7 +805,6 @@ Partial Public Class CAccounting : Implements PhxLibS.IPhxHandler
     '''*********************************************************************
     '''* Summary: GetGeneralJournalEntriesUsingPM Method that will find the General Journal Entries
     ''' ********************************************************************
-    ''' SharePoint #1850
     Private Function GetGeneralJournalEntriesUsingPM(ByVal dtStartDt As Date, ByVal dtEndDt As Date) As PhxLibS.CPhxParam
 
         ' ** variable declaration
@@ -848,7 +841,6 @@ Partial Public Class CAccounting : Implements PhxLibS.IPhxHandler
     '''*********************************************************************
     '''* Summary: GetJournalEntriesUsingPM Method that will find the Journal Entries of the specified type (Types is a concatenation of several JE Types)
     ''' ********************************************************************
-    ''' SharePoint #1850
     Private Function GetJournalEntriesUsingPM(ByVal sTypes As String, ByVal dtStartDt As Date, ByVal dtEndDt As Date) As PhxLibS.CPhxParam
 
         ' ** variable declaration

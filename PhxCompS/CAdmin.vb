@@ -583,7 +583,7 @@ Public Class CAdmin
         Try
             lstrStep = "Building command object"
             With lobjCmd
-                'LMS.22491 - refresh lists / combos from web from the database
+                'refresh lists / combos from web from the database
 
                 .CommandType = CommandType.StoredProcedure
 

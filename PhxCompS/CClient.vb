@@ -61,9 +61,7 @@ Public Class CClient
 		mtGetDocumentList = 41
 		mtGetHistory = 42
 		mtGetLinks = 43
-		'WIMS 2598
 		mtGetInvolvedClaims = 44
-		'BI_2926
 		mtGetProfile = 45
 		mtGetOwnerRefID = 46
 		mtGetProfileForLE = 47
@@ -247,7 +245,6 @@ Public Class CClient
 
 
 					Case enumMethodType.mtIndividualSummary
-						'BugOS06054
 						clsPhxRV.SerializeStringParam(GetIndividualSummaryHTML(CLng(.Params(2).DeSerializeParamData(False)), CLng(.Params(3).DeSerializeParamData(False)), CStr(.Params(4).DeSerializeParamData(False)), CLng(.Params(5).DeSerializeParamData(False))))
 
 
@@ -845,7 +842,7 @@ Public Class CClient
 				.Parameters(.Parameters.Count - 1).Value = lProfileID
 				.Parameters.Add("@ProfileType", SqlDbType.VarChar, 2)
 				.Parameters(.Parameters.Count - 1).Value = sProfileType
-				'BugOS06054 needed parameter for Update Mode
+				'needed parameter for Update Mode
 				.Parameters.Add("@OwnerID", SqlDbType.Int)
 				.Parameters(.Parameters.Count - 1).Value = lOwnerID
 			End With

@@ -290,7 +290,7 @@ Public Class CDBTableUpdate
                         GoTo SkipRecord
                     End If
 
-                    ' Portfolio - 29891: Transaction table - TransID and ItemID update
+                    ' Transaction table - TransID and ItemID update
                     If Not fldParentKey Is Nothing And Not clsParentPKs Is Nothing Then
                         Dim otherPK As CDBTablePK = Nothing
                         If msFKColumn.Length > 0 Then
