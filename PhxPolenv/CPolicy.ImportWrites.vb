@@ -568,9 +568,8 @@ Partial Public Class CPolicy
     Try
       bCommit = True
       Try
-        '2009-03-03 - Begin Ticket #10722 : The first policy must keep the first activity
+        '2009-03-03 - The first policy must keep the first activity
         sSQL = "exec dbo.sPOL_MovePolicyAttachments " & iOldPolicyID.ToString & "," & iNewPolicyID.ToString & "," & iEmployeeID.ToString
-        '2009-03-03 - End Ticket #10722
         Me.mclsAgencyDB.ExecuteNonQuery(sSQL)
       Catch ex As Exception
         Throw New Exception("Error trying to move attachments.", ex)

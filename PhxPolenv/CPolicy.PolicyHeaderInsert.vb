@@ -151,7 +151,7 @@ Partial Public Class CPolicy
         ' null first. Producer 1 in slot 6 is never cleared here.
         If (bIsRenewal Or bIsCopy) And rsSource.Fields("Prod_LockInd2").Value = 0 Then 'Clear producer 2, if we are renewing and the lock is off.
             rsSource.Fields("Prod_EmployeeID2").Value = DBNull.Value
-            'Default agent 2 from website customer to be blank on rewrite(Bug 00-03169)
+            'Default agent 2 from website customer to be blank on rewrite
             [ParamArray](32) = CPolicyUtility.CreateADOParameter(rsSource.Fields("Prod_EmployeeID2"))
         Else
             [ParamArray](32) = CPolicyUtility.CreateADOParameter(rsSource.Fields("Prod_EmployeeID2"))
@@ -162,7 +162,7 @@ Partial Public Class CPolicy
 
         If (bIsRenewal Or bIsCopy) And rsSource.Fields("Prod_LockInd3").Value = 0 Then 'Clear producer 3, if we are renewing and the lock is off.
             rsSource.Fields("Prod_EmployeeID3").Value = DBNull.Value
-            'Default agent 3 from website customer to be blank on rewrite(Bug 00-03169)
+            'Default agent 3 from website customer to be blank on rewrite
             [ParamArray](33) = CPolicyUtility.CreateADOParameter(rsSource.Fields("Prod_EmployeeID3"))
         Else
             [ParamArray](33) = CPolicyUtility.CreateADOParameter(rsSource.Fields("Prod_EmployeeID3"))
@@ -173,7 +173,7 @@ Partial Public Class CPolicy
 
         If (bIsRenewal Or bIsCopy) And rsSource.Fields("Prod_LockInd4").Value = 0 Then 'Clear producer 4, if we are renewing and the lock is off.
             rsSource.Fields("Prod_EmployeeID4").Value = DBNull.Value
-            'Default agent 4 from website customer to be blank on rewrite(Bug 00-03169)
+            'Default agent 4 from website customer to be blank on rewrite
             [ParamArray](34) = CPolicyUtility.CreateADOParameter(rsSource.Fields("Prod_EmployeeID4"))
         Else
             [ParamArray](34) = CPolicyUtility.CreateADOParameter(rsSource.Fields("Prod_EmployeeID4"))
@@ -184,7 +184,7 @@ Partial Public Class CPolicy
 
         If (bIsRenewal Or bIsCopy) And rsSource.Fields("Prod_LockInd5").Value = 0 Then 'Clear producer 5, if we are renewing and the lock is off.
             rsSource.Fields("Prod_EmployeeID5").Value = DBNull.Value
-            'Default agent 5 from website customer to be blank on rewrite(Bug 00-03169)
+            'Default agent 5 from website customer to be blank on rewrite
             [ParamArray](35) = CPolicyUtility.CreateADOParameter(rsSource.Fields("Prod_EmployeeID5"))
         Else
             [ParamArray](35) = CPolicyUtility.CreateADOParameter(rsSource.Fields("Prod_EmployeeID5"))
@@ -199,7 +199,7 @@ Partial Public Class CPolicy
         If (bIsRenewal Or bIsCopy) And rsSource.Fields("Prod_CommLockInd1").Value = 0 Then 'Clear producer 1, if we are renewing and the lock is off.
             rsSource.Fields("Prod_Commission").Value = DBNull.Value
             rsSource.Fields("Prod_CommType1").Value = DBNull.Value
-            'Default commission from web to be blank on rewrite(Bug 00-03169)
+            'Default commission from web to be blank on rewrite
             [ParamArray](40) = CPolicyUtility.CreateADOParameter(rsSource.Fields("Prod_Commission"))
             [ParamArray](45) = CPolicyUtility.CreateADOParameter(rsSource.Fields("Prod_CommType1"))
         Else
@@ -214,7 +214,7 @@ Partial Public Class CPolicy
         If (bIsRenewal Or bIsCopy) And rsSource.Fields("Prod_CommLockInd2").Value = 0 Then 'Clear producer 2, if we are renewing and the lock is off.
             rsSource.Fields("Prod_Commission2").Value = DBNull.Value
             rsSource.Fields("Prod_CommType2").Value = DBNull.Value
-            'Default commission from web to be blank on rewrite(Bug 00-03169)
+            'Default commission from web to be blank on rewrite
             [ParamArray](41) = CPolicyUtility.CreateADOParameter(rsSource.Fields("Prod_Commission2"))
             [ParamArray](46) = CPolicyUtility.CreateADOParameter(rsSource.Fields("Prod_CommType2"))
         Else
@@ -229,7 +229,7 @@ Partial Public Class CPolicy
         If (bIsRenewal Or bIsCopy) And rsSource.Fields("Prod_CommLockInd3").Value = 0 Then 'Clear producer 3, if we are renewing and the lock is off.
             rsSource.Fields("Prod_Commission3").Value = DBNull.Value
             rsSource.Fields("Prod_CommType3").Value = DBNull.Value
-            'Default commission from web to be blank on rewrite(Bug 00-03169)
+            'Default commission from web to be blank on rewrite
             [ParamArray](42) = CPolicyUtility.CreateADOParameter(rsSource.Fields("Prod_Commission3"))
             [ParamArray](47) = CPolicyUtility.CreateADOParameter(rsSource.Fields("Prod_CommType3"))
         Else
@@ -244,7 +244,7 @@ Partial Public Class CPolicy
         If (bIsRenewal Or bIsCopy) And rsSource.Fields("Prod_CommLockInd4").Value = 0 Then 'Clear producer 4, if we are renewing and the lock is off.
             rsSource.Fields("Prod_Commission4").Value = DBNull.Value
             rsSource.Fields("Prod_CommType4").Value = DBNull.Value
-            'Default commission from web to be blank on rewrite(Bug 00-03169)
+            'Default commission from web to be blank on rewrite
             [ParamArray](43) = CPolicyUtility.CreateADOParameter(rsSource.Fields("Prod_Commission4"))
             [ParamArray](48) = CPolicyUtility.CreateADOParameter(rsSource.Fields("Prod_CommType4"))
         Else
@@ -259,7 +259,7 @@ Partial Public Class CPolicy
         If (bIsRenewal Or bIsCopy) And rsSource.Fields("Prod_CommLockInd5").Value = 0 Then 'Clear producer 5, if we are renewing and the lock is off.
             rsSource.Fields("Prod_Commission5").Value = DBNull.Value
             rsSource.Fields("Prod_CommType5").Value = DBNull.Value
-            'Default commission from web to be blank on rewrite(Bug 00-03169)
+            'Default commission from web to be blank on rewrite
             [ParamArray](44) = CPolicyUtility.CreateADOParameter(rsSource.Fields("Prod_Commission5"))
             [ParamArray](49) = CPolicyUtility.CreateADOParameter(rsSource.Fields("Prod_CommType5"))
         Else

@@ -510,7 +510,7 @@ Partial Public Class CPolicy
         Catch
         End Try
 
-        'SCM - 1957 See if the calling process wants us to generate the summary cache here
+        'See if the calling process wants us to generate the summary cache here
         If bCacheSummary Then
             ' This starts before the save result is checked, so the summary process launches even
             ' when the save returns exists, cancel or an error. Any failure to start it is

@@ -827,14 +827,12 @@ Imports ZENNEZO
                     If Not rsExisting.EOF Then
                         clsPolicyXSET.XSETHeaderID = CInt(rsExisting("XSETHeaderID").Value)
                     End If
-                    '2846-EDP (Bug#93099)
                     If Not clsPolicyXSET.Node("CommlPackageInfo", "LOBCd='EDP'") Is Nothing Then
                         If Not clsPolicyXSET.Node("CommlPackageInfo", "LOBCd='EDP'").EOF Then
                             clsPolicyXSET.ProtectedEDPXSetIDs = GetProtectedXSetIDs(clsPolicyXSET.XSETHeaderID, "EDP")
                         End If
                     End If
 
-                    '2846-PKG
                     If Not clsPolicyXSET.Node("CommlPackageInfo", "LOBCd='EQPFL'") Is Nothing Then
                         If Not clsPolicyXSET.Node("CommlPackageInfo", "LOBCd='EQPFL'").EOF Then
                             clsPolicyXSET.ProtectedEQPFLXSetIDs = GetProtectedXSetIDs(clsPolicyXSET.XSETHeaderID, "EQPFL")

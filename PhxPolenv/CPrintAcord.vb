@@ -628,7 +628,7 @@ Public Class CPrintAcord
 
             ' Walks the package's CommlPackageInfo rows from last to first. Each listed sub-line
             ' prints the base CPKGE rows plus its own.
-            Case "CPKGE" 'Case57173
+            Case "CPKGE"
                 Dim LOBCd As Object = clsXSET.Query("CommlPackageInfo", Nothing)
                 x = UBound(LOBCd)
 
@@ -654,7 +654,7 @@ Public Class CPrintAcord
                                         rsAdditionalFormConfig.MoveNext()
                                     End While
 
-                                    'Remove CPKGE from the collection else double appear TFS 11042
+                                    'Remove CPKGE from the collection else double appear
                                     rsPHXPrintConfig.MoveFirst() 'move all the way up
                                     ' While a Filter is set, RecordCount counts only visible rows,
                                     ' so the loop ends once every CPKGE row is deleted. Setting
