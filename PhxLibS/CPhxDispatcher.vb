@@ -276,8 +276,8 @@ Public Class CPhxDispatcher
     Public Function GetHandler(ByVal eCompType As MPhxDefs.enumcommObjType) As IPhxHandler
 
         Dim clsDispatchObject As CPhxDispatchObject
-        Dim ass As Reflection.Assembly
-        Dim ich As Object
+        Dim oAssembly As Reflection.Assembly
+        Dim oHandler As Object
         Dim sType As String = ""
         Dim typ As System.Type
 
@@ -297,14 +297,14 @@ Public Class CPhxDispatcher
                 ' AssemblyName by path.
                 If UCase(ExtractField(clsDispatchObject.ClassName, 1, ".")) = "PHXLIBS" Then
                     'special case -- class in this assembly
-                    ass = Reflection.Assembly.GetExecutingAssembly()
+                    oAssembly = Reflection.Assembly.GetExecutingAssembly()
                 Else
                     'class is in a different assembly
-                    ass = Reflection.Assembly.LoadFrom(clsDispatchObject.AssemblyName)
+                    oAssembly = Reflection.Assembly.LoadFrom(clsDispatchObject.AssemblyName)
                 End If
 
                 sType = sType & " :: " & clsDispatchObject.ClassName
-                typ = ass.GetType(clsDispatchObject.ClassName)
+                typ = oAssembly.GetType(clsDispatchObject.ClassName)
 
                 ' The resolved type is cached on the entry, so later calls skip assembly loading.
                 ' Assembly.GetType returns Nothing for an unknown name, and CreateInstance then
@@ -321,10 +321,10 @@ Public Class CPhxDispatcher
 
             ' The class needs a public parameterless constructor; a new handler is created on
             ' every call.
-            ich = System.Activator.CreateInstance(typ)
+            oHandler = System.Activator.CreateInstance(typ)
 
             ' This throws InvalidCastException if the class does not implement IPhxHandler.
-            Return CType(ich, IPhxHandler)
+            Return CType(oHandler, IPhxHandler)
 
         Catch ex As Exception
             Throw New Exception("Requested Object Type not defined in the Server Configuration file '" & msDispatchFile & "'" & vbNewLine & "File Definition: " & sType & vbNewLine & ex.Message)
