@@ -5,7 +5,7 @@ Imports System.Text
 
 Friend Class CCommPacket
 	Private Const FLAG_ENCRYPTED As Integer = &H1
-	Private Const COMPRESSION_THRESHOLD As Integer = CInt(1024)
+	Private Const COMPRESSION_THRESHOLD As Integer = 1024
     Private miMsgType As Integer
     Private miClientID As Integer
 	Private miFlags As Integer
