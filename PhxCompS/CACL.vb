@@ -58,18 +58,18 @@ Public Class CACL
             'Send this off to a new function to get the details
             'add the fields together and send them back
 
-            Dim sCommandInfo As PhxLibS.CPhxMethod = clsMethod
+            Dim clsMeth As PhxLibS.CPhxMethod = clsMethod
 
             ' Only the second parameter is read. It holds an RPC bag whose values are taken in
             ' order.
-            bytaMsgIn = CType(sCommandInfo.Params(2).DeSerializeParamData(True), Byte())
+            bytaMsgIn = CType(clsMeth.Params(2).DeSerializeParamData(True), Byte())
 
             clsMsgIn = New MelviVan.CRPCBag(bytaMsgIn)
 
             retVal = 0
             sRoleDesc = ""
 
-            Select Case sCommandInfo.MethodType
+            Select Case clsMeth.MethodType
                 Case enumMethodType.efuncGetACLs
                     'clsMsgIn message contains {  BranchID, iEmployeeID  }
                     m_iBranchID = clsMsgIn.GetLong 'pull branchID
@@ -106,7 +106,7 @@ Public Class CACL
                     clsRPCBag.AddInteger(CShort(retVal))
 
                 Case Else
-                    Throw New Exception("Not implemented MethodRef: " & CStr(sCommandInfo.ObjType * 1000 + sCommandInfo.MethodType))
+                    Throw New Exception("Not implemented MethodRef: " & CStr(clsMeth.ObjType * 1000 + clsMeth.MethodType))
             End Select
 
             clsPhxParam.SerializeRPCBag(clsRPCBag)

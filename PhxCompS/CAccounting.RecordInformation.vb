@@ -19,7 +19,7 @@ Partial Public Class CAccounting
   Private Function GetCompanyInformation(ByVal iCompanyID As Integer) As PhxLibS.CPhxParam
 
     Dim clsPhxParam As New PhxLibS.CPhxParam
-    Dim lngCmd As New System.Data.SqlClient.SqlCommand
+    Dim sqlCmd As New System.Data.SqlClient.SqlCommand
     Dim rpc As New MelviVan.CRPCBag
 
     Dim sSQL As String = String.Empty
@@ -28,7 +28,7 @@ Partial Public Class CAccounting
 
     Try
 
-      With lngCmd
+      With sqlCmd
         ' sSQL names the step in progress, not a query; the Catch logs it to show where the call
         ' failed, so each stage must set it before it starts.
         sSQL = "Building command object"
@@ -49,7 +49,7 @@ Partial Public Class CAccounting
 
       ' Using disposes the reader even when conversion throws, so the Catch below runs with the
       ' reader already closed.
-      Using dr As System.Data.IDataReader = mclsAgency.DatabaseProxy.ExecuteReader(lngCmd)
+      Using dr As System.Data.IDataReader = mclsAgency.DatabaseProxy.ExecuteReader(sqlCmd)
 
         sSQL = "Converting to ADO classic recordset"
         ' The body runs before NextResult is checked, so the first result set is converted without
@@ -98,7 +98,7 @@ Partial Public Class CAccounting
 	Private Function GetBankAccountInformation(ByVal iActChartOfAcctID As Integer) As PhxLibS.CPhxParam
 
 		Dim clsPhxParam As New PhxLibS.CPhxParam
-		Dim lngCmd As New System.Data.SqlClient.SqlCommand
+		Dim sqlCmd As New System.Data.SqlClient.SqlCommand
 		Dim rpc As New MelviVan.CRPCBag
 
 		Dim sSQL As String = String.Empty
@@ -107,7 +107,7 @@ Partial Public Class CAccounting
 
 		Try
 
-			With lngCmd
+			With sqlCmd
 				sSQL = "Building command object"
 				.CommandText = "sACT_frmBank_SelBankInfo"
 				.CommandType = CommandType.StoredProcedure
@@ -123,7 +123,7 @@ Partial Public Class CAccounting
 
 			sSQL = "Executing SQL"
 
-      Using dr As System.Data.IDataReader = mclsAgency.DatabaseProxy.ExecuteReader(lngCmd)
+      Using dr As System.Data.IDataReader = mclsAgency.DatabaseProxy.ExecuteReader(sqlCmd)
 
         sSQL = "Converting to ADO classic recordset"
         Do
@@ -160,7 +160,7 @@ Partial Public Class CAccounting
 	Private Function GetEmployeeInformation(ByVal iEmployeeID As Integer) As PhxLibS.CPhxParam
 
 		Dim clsPhxParam As New PhxLibS.CPhxParam
-		Dim lngCmd As New System.Data.SqlClient.SqlCommand
+		Dim sqlCmd As New System.Data.SqlClient.SqlCommand
 		Dim rpc As New MelviVan.CRPCBag
 
 		Dim sSQL As String = String.Empty
@@ -169,7 +169,7 @@ Partial Public Class CAccounting
 
 		Try
 
-			With lngCmd
+			With sqlCmd
 				sSQL = "Building command object"
 				.CommandText = "sACT_frmEmployee_SelEmployeeInfo"
 				.CommandType = CommandType.StoredProcedure
@@ -182,7 +182,7 @@ Partial Public Class CAccounting
 			End With
 
 			sSQL = "Executing SQL"
-      Using dr As System.Data.IDataReader = mclsAgency.DatabaseProxy.ExecuteReader(lngCmd)
+      Using dr As System.Data.IDataReader = mclsAgency.DatabaseProxy.ExecuteReader(sqlCmd)
 
         sSQL = "Converting to ADO classic recordset"
         Do
@@ -219,7 +219,7 @@ Partial Public Class CAccounting
 	Private Function GetVendorInformation(ByVal iVendorID As Integer) As PhxLibS.CPhxParam
 
 		Dim clsPhxParam As New PhxLibS.CPhxParam
-		Dim lngCmd As New System.Data.SqlClient.SqlCommand
+		Dim sqlCmd As New System.Data.SqlClient.SqlCommand
 		Dim rpc As New MelviVan.CRPCBag
 
 		Dim sSQL As String = String.Empty
@@ -228,7 +228,7 @@ Partial Public Class CAccounting
 
 		Try
 
-			With lngCmd
+			With sqlCmd
 				sSQL = "Building command object"
 				.CommandText = "sACT_frmVendor_SelVendorInfo"
 				.CommandType = CommandType.StoredProcedure
@@ -241,7 +241,7 @@ Partial Public Class CAccounting
 			End With
 			sSQL = "Executing SQL"
 
-      Using dr As System.Data.IDataReader = mclsAgency.DatabaseProxy.ExecuteReader(lngCmd)
+      Using dr As System.Data.IDataReader = mclsAgency.DatabaseProxy.ExecuteReader(sqlCmd)
 
         sSQL = "Converting to ADO classic recordset"
         Do
@@ -278,7 +278,7 @@ Partial Public Class CAccounting
 	Private Function GetClientJournalInformation(ByVal iActClientJournalEntryID As Integer) As PhxLibS.CPhxParam
 
 		Dim clsPhxParam As New PhxLibS.CPhxParam
-		Dim lngCmd As New System.Data.SqlClient.SqlCommand
+		Dim sqlCmd As New System.Data.SqlClient.SqlCommand
 		Dim rpc As New MelviVan.CRPCBag
 
 		Dim sSQL As String = String.Empty
@@ -287,7 +287,7 @@ Partial Public Class CAccounting
 
 		Try
 
-			With lngCmd
+			With sqlCmd
 				sSQL = "Building command object"
 				.CommandText = "sACT_frmCLJE_LoadClientJournalEntry"
 				.CommandType = CommandType.StoredProcedure
@@ -300,7 +300,7 @@ Partial Public Class CAccounting
 			End With
 			sSQL = "Executing SQL"
 
-      Using dr As System.Data.IDataReader = mclsAgency.DatabaseProxy.ExecuteReader(lngCmd)
+      Using dr As System.Data.IDataReader = mclsAgency.DatabaseProxy.ExecuteReader(sqlCmd)
 
         sSQL = "Converting to ADO classic recordset"
         Do
@@ -337,7 +337,7 @@ Partial Public Class CAccounting
 	Private Function GetPayPlanInformation(ByVal iActARSaleID As Integer) As PhxLibS.CPhxParam
 
 		Dim clsPhxParam As New PhxLibS.CPhxParam
-		Dim lngCmd As New System.Data.SqlClient.SqlCommand
+		Dim sqlCmd As New System.Data.SqlClient.SqlCommand
 		Dim rpc As New MelviVan.CRPCBag
 
 		Dim sSQL As String = String.Empty
@@ -346,7 +346,7 @@ Partial Public Class CAccounting
 
 		Try
 
-			With lngCmd
+			With sqlCmd
 				sSQL = "Building command object"
 				.CommandText = "sACT_frmPayPlan_LoadPayPlan"
 				.CommandType = CommandType.StoredProcedure
@@ -359,7 +359,7 @@ Partial Public Class CAccounting
 			End With
 			sSQL = "Executing SQL"
 
-      Using dr As System.Data.IDataReader = mclsAgency.DatabaseProxy.ExecuteReader(lngCmd)
+      Using dr As System.Data.IDataReader = mclsAgency.DatabaseProxy.ExecuteReader(sqlCmd)
 
         sSQL = "Converting to ADO classic recordset"
         Do
@@ -396,7 +396,7 @@ Partial Public Class CAccounting
 	Private Function GetInvoiceInformation(ByVal iActARSaleID As Integer) As PhxLibS.CPhxParam
 
 		Dim clsPhxParam As New PhxLibS.CPhxParam
-		Dim lngCmd As New System.Data.SqlClient.SqlCommand
+		Dim sqlCmd As New System.Data.SqlClient.SqlCommand
 		Dim rpc As New MelviVan.CRPCBag
 
 		Dim sSQL As String = String.Empty
@@ -405,7 +405,7 @@ Partial Public Class CAccounting
 
 		Try
 
-			With lngCmd
+			With sqlCmd
 				sSQL = "Building command object"
 				.CommandText = "sACT_frmCLInv_SelInvoiceInfo"
 				.CommandType = CommandType.StoredProcedure
@@ -418,7 +418,7 @@ Partial Public Class CAccounting
 			End With
 			sSQL = "Executing SQL"
 
-      Using dr As System.Data.IDataReader = mclsAgency.DatabaseProxy.ExecuteReader(lngCmd)
+      Using dr As System.Data.IDataReader = mclsAgency.DatabaseProxy.ExecuteReader(sqlCmd)
 
         sSQL = "Converting to ADO classic recordset"
         Do
@@ -455,7 +455,7 @@ Partial Public Class CAccounting
 	Private Function GetInvoicePrintingInformation(ByVal iActARSaleID As Integer, ByVal bUseAgencyBillingAddress As Boolean) As PhxLibS.CPhxParam
 
 		Dim clsPhxParam As New PhxLibS.CPhxParam
-		Dim lngCmd As New System.Data.SqlClient.SqlCommand
+		Dim sqlCmd As New System.Data.SqlClient.SqlCommand
 		Dim rpc As New MelviVan.CRPCBag
 
 		Dim sSQL As String = String.Empty
@@ -464,7 +464,7 @@ Partial Public Class CAccounting
 
 		Try
 
-			With lngCmd
+			With sqlCmd
 				sSQL = "Building command object"
 				.CommandText = "sRPT_Invoice"
 				.CommandType = CommandType.StoredProcedure
@@ -483,7 +483,7 @@ Partial Public Class CAccounting
 			End With
 			sSQL = "Executing SQL"
 
-      Using dr As System.Data.IDataReader = mclsAgency.DatabaseProxy.ExecuteReader(lngCmd)
+      Using dr As System.Data.IDataReader = mclsAgency.DatabaseProxy.ExecuteReader(sqlCmd)
 
         sSQL = "Converting to ADO classic recordset"
         Do
@@ -520,7 +520,7 @@ Partial Public Class CAccounting
 	Private Function GetGLBalanceData(ByVal iActChartOfAcctID As Integer) As PhxLibS.CPhxParam
 
 		Dim clsPhxParam As New PhxLibS.CPhxParam
-		Dim lngCmd As New System.Data.SqlClient.SqlCommand
+		Dim sqlCmd As New System.Data.SqlClient.SqlCommand
 		Dim rpc As New MelviVan.CRPCBag
 
 		Dim sSQL As String = String.Empty
@@ -529,7 +529,7 @@ Partial Public Class CAccounting
 
 		Try
 
-			With lngCmd
+			With sqlCmd
 				sSQL = "Building command object"
 				.CommandText = "sACT_frmBalance_LoadBalances"
 				.CommandType = CommandType.StoredProcedure
@@ -542,7 +542,7 @@ Partial Public Class CAccounting
 			End With
 			sSQL = "Executing SQL"
 
-      Using dr As System.Data.IDataReader = mclsAgency.DatabaseProxy.ExecuteReader(lngCmd)
+      Using dr As System.Data.IDataReader = mclsAgency.DatabaseProxy.ExecuteReader(sqlCmd)
 
         sSQL = "Converting to ADO classic recordset"
         Do
@@ -579,7 +579,7 @@ Partial Public Class CAccounting
 	Private Function GetGLBudgetData(ByVal iActChartOfAcctID As Integer, ByVal dtFiscalStartDt As Date) As PhxLibS.CPhxParam
 
 		Dim clsPhxParam As New PhxLibS.CPhxParam
-		Dim lngCmd As New System.Data.SqlClient.SqlCommand
+		Dim sqlCmd As New System.Data.SqlClient.SqlCommand
 		Dim rpc As New MelviVan.CRPCBag
 
 		Dim sSQL As String = String.Empty
@@ -588,7 +588,7 @@ Partial Public Class CAccounting
 
 		Try
 
-			With lngCmd
+			With sqlCmd
 				sSQL = "Building command object"
 				.CommandText = "sACT_frmBudget_LoadBudget"
 				.CommandType = CommandType.StoredProcedure
@@ -608,7 +608,7 @@ Partial Public Class CAccounting
 
 			sSQL = "Executing SQL"
 
-      Using dr As System.Data.IDataReader = mclsAgency.DatabaseProxy.ExecuteReader(lngCmd)
+      Using dr As System.Data.IDataReader = mclsAgency.DatabaseProxy.ExecuteReader(sqlCmd)
 
         sSQL = "Converting to ADO classic recordset"
         Do
@@ -645,7 +645,7 @@ Partial Public Class CAccounting
 	Private Function GetGLTransactionData(ByVal iActGLTransactionID As Integer) As PhxLibS.CPhxParam
 
 		Dim clsPhxParam As New PhxLibS.CPhxParam
-		Dim lngCmd As New System.Data.SqlClient.SqlCommand
+		Dim sqlCmd As New System.Data.SqlClient.SqlCommand
 		Dim rpc As New MelviVan.CRPCBag
 
 		Dim sSQL As String = String.Empty
@@ -654,7 +654,7 @@ Partial Public Class CAccounting
 
 		Try
 
-			With lngCmd
+			With sqlCmd
 				sSQL = "Building command object"
 				.CommandText = "sACT_frmEntryDetail_SelTransaction"
 				.CommandType = CommandType.StoredProcedure
@@ -667,7 +667,7 @@ Partial Public Class CAccounting
 			End With
 			sSQL = "Executing SQL"
 
-      Using dr As System.Data.IDataReader = mclsAgency.DatabaseProxy.ExecuteReader(lngCmd)
+      Using dr As System.Data.IDataReader = mclsAgency.DatabaseProxy.ExecuteReader(sqlCmd)
 
         sSQL = "Converting to ADO classic recordset"
         Do
@@ -704,7 +704,7 @@ Partial Public Class CAccounting
 	Private Function GetPreviousBankRecData(ByVal iActBankRecID As Integer) As PhxLibS.CPhxParam
 
 		Dim clsPhxParam As New PhxLibS.CPhxParam
-		Dim lngCmd As New System.Data.SqlClient.SqlCommand
+		Dim sqlCmd As New System.Data.SqlClient.SqlCommand
 		Dim rpc As New MelviVan.CRPCBag
 
 		Dim sSQL As String = String.Empty
@@ -713,7 +713,7 @@ Partial Public Class CAccounting
 
 		Try
 
-			With lngCmd
+			With sqlCmd
 				sSQL = "Building command object"
 				.CommandText = "sACT_frmRecon_LoadBankReconciliation"
 				.CommandType = CommandType.StoredProcedure
@@ -730,7 +730,7 @@ Partial Public Class CAccounting
 
 			sSQL = "Executing SQL"
 
-      Using dr As System.Data.IDataReader = mclsAgency.DatabaseProxy.ExecuteReader(lngCmd)
+      Using dr As System.Data.IDataReader = mclsAgency.DatabaseProxy.ExecuteReader(sqlCmd)
 
         sSQL = "Converting to ADO classic recordset"
         Do
@@ -767,7 +767,7 @@ Partial Public Class CAccounting
 	Private Function GetBankReconciliationData(ByVal iActChartOfAcctID As Integer) As PhxLibS.CPhxParam
 
 		Dim clsPhxParam As New PhxLibS.CPhxParam
-		Dim lngCmd As New System.Data.SqlClient.SqlCommand
+		Dim sqlCmd As New System.Data.SqlClient.SqlCommand
 		Dim rpc As New MelviVan.CRPCBag
 
 		Dim sSQL As String = String.Empty
@@ -776,7 +776,7 @@ Partial Public Class CAccounting
 
 		Try
 
-			With lngCmd
+			With sqlCmd
         sSQL = "Building command object"
         .CommandText = "sACT_frmRecon_SelBankReconciliation"
         .CommandType = CommandType.StoredProcedure
@@ -793,7 +793,7 @@ Partial Public Class CAccounting
 
 			sSQL = "Executing SQL"
 
-      Using dr As System.Data.IDataReader = mclsAgency.DatabaseProxy.ExecuteReader(lngCmd)
+      Using dr As System.Data.IDataReader = mclsAgency.DatabaseProxy.ExecuteReader(sqlCmd)
 
         sSQL = "Converting to ADO classic recordset"
         Do

@@ -104,26 +104,26 @@ Public Class CCacheDB
         Dim oResult As Object
         Dim sCacheItem As String
         Dim iCacheSourceType As Byte
-        Dim sCommandInfo As PhxLibS.CPhxMethod
+        Dim clsMeth As PhxLibS.CPhxMethod
 
         mclsAgency = clsAgency
         Try
-            sCommandInfo = clsCommandInfo
+            clsMeth = clsCommandInfo
 
             'The first parameter is expected to be the state key
             sLogString = " fetching state key."
             ' This is read before dispatch for every method type. A request without a first
             ' parameter fails here and is logged as failing while fetching the state key.
-            State = CStr(sCommandInfo.Params(1).DeSerializeParamData(False))
+            State = CStr(clsMeth.Params(1).DeSerializeParamData(False))
 
-            Select Case sCommandInfo.MethodType
+            Select Case clsMeth.MethodType
 
                 Case enumMethodType.efuncGetCacheDBItem
 
                     ' { iEntityID, BranchID, iEmployeeId, LastAccessDate, bytaSecureBytes,  sAgencyName, sCacheItem }
                     'The sixth parameter is expected to be the name of the agency; this should match the name 
                     'of the currently running code.
-                    sAgencyCheck = CStr(sCommandInfo.Params(5).DeSerializeParamData(False))
+                    sAgencyCheck = CStr(clsMeth.Params(5).DeSerializeParamData(False))
                     ' The names are compared case-insensitively with the invariant culture. A
                     ' mismatch stops the call before any database or file read.
                     If sAgencyCheck.ToLowerInvariant <> clsAgency.AgencyName.ToLowerInvariant Then
@@ -133,9 +133,9 @@ Public Class CCacheDB
                     sLogString = " getting CacheDB item."
 
                     'Run the function that will locate the desired item
-                    oResult = GetCacheDBItem(CInt(sCommandInfo.Params(2).DeserializeParamData(False)),
-                                             CInt(sCommandInfo.Params(3).DeserializeParamData(False)),
-                                             CStr(sCommandInfo.Params(4).DeserializeParamData(False)),
+                    oResult = GetCacheDBItem(CInt(clsMeth.Params(2).DeserializeParamData(False)),
+                                             CInt(clsMeth.Params(3).DeserializeParamData(False)),
+                                             CStr(clsMeth.Params(4).DeserializeParamData(False)),
                                            iCacheSourceType)
                     ' The serializer must match what GetCacheDBItem returned: 3 is an ADODB
                     ' recordset, and 1, 2 and 4 are a byte array. Any other code, including 0,
@@ -151,18 +151,18 @@ Public Class CCacheDB
                             sLogString = " CacheDB data type of '" & iCacheSourceType.ToString & "' was not expected."
                             ' The reported reference is ObjType * 1000 + MethodType, so
                             ' ObjType 10 with method 1 gives 10001.
-                            Throw New Exception("Not implemented MethodRef: " & CStr(sCommandInfo.ObjType * 1000 + sCommandInfo.MethodType))
+                            Throw New Exception("Not implemented MethodRef: " & CStr(clsMeth.ObjType * 1000 + clsMeth.MethodType))
                     End Select
 
                     ' This is only reached after the payload is serialized, so the state is
                     ' echoed back only on success.
-                    sCommandInfo.Params(1).SerializeStringParam(State)
+                    clsMeth.Params(1).SerializeStringParam(State)
 
                 Case enumMethodType.efuncMarkItemUpdated
                     'Command Info Parameters:
                     'The third parameter should be the name of the cache item to update
                     sLogString = " fetching cache item to update."
-                    sCacheItem = CStr(sCommandInfo.Params(2).DeSerializeParamData(False))
+                    sCacheItem = CStr(clsMeth.Params(2).DeSerializeParamData(False))
 
                     ' The State text here is only a progress note. The first parameter is
                     ' cleared below whatever it holds.
@@ -173,22 +173,22 @@ Public Class CCacheDB
                     ' Success is always the integer 1. A failure surfaces as an exception,
                     ' never as another value.
                     clsPhxParam.SerializeIntegerParam(1)
-                    sCommandInfo.Params(1).SerializeStringParam("")
+                    clsMeth.Params(1).SerializeStringParam("")
 
                 Case enumMethodType.efuncGetCacheDBDefinition
 
                     clsPhxParam.SerializeRecordsetParam(GetCacheDBDefinition)
-                    sCommandInfo.Params(1).SerializeStringParam("")
+                    clsMeth.Params(1).SerializeStringParam("")
 
                 Case enumMethodType.efuncGetCacheItemDefinition
 
                     clsPhxParam.SerializeRecordsetParam( _
-                                GetCacheItemDefinition(CStr(sCommandInfo.Params(2).DeSerializeParamData(False))))
-                    sCommandInfo.Params(1).SerializeStringParam("")
+                                GetCacheItemDefinition(CStr(clsMeth.Params(2).DeSerializeParamData(False))))
+                    clsMeth.Params(1).SerializeStringParam("")
 
                 Case Else
 
-                    Throw New Exception("Not implemented MethodRef: " & CStr(sCommandInfo.ObjType * 1000 + sCommandInfo.MethodType))
+                    Throw New Exception("Not implemented MethodRef: " & CStr(clsMeth.ObjType * 1000 + clsMeth.MethodType))
             End Select
 
             Return clsPhxParam

@@ -119,9 +119,9 @@ Public Class CMarketing : Implements IPhxHandler
             '****  Load up the details from the request 
             '******************************************************************************************
 
-            Dim clsmethod1 = clsMethod
+            Dim clsMeth = clsMethod
 
-            Dim bytParamData() As Byte = CType(clsmethod1.Params.Item(2).DeSerializeParamData(True), Byte())
+            Dim bytParamData() As Byte = CType(clsMeth.Params.Item(2).DeSerializeParamData(True), Byte())
 
             bag = New MelviVan.CRPCBag(bytParamData)
 
@@ -135,7 +135,7 @@ Public Class CMarketing : Implements IPhxHandler
             '****************************************************************************************** 
             '****  Now we look at the different methods that are available and switch on them ********* 
             '******************************************************************************************
-            Select Case clsmethod1.MethodType
+            Select Case clsMeth.MethodType
 
 
 
@@ -365,7 +365,7 @@ Public Class CMarketing : Implements IPhxHandler
                     '****  Unpack the parameters and carry out the action
                     bag = GetMarketingCampaign(bag.GetString)
                 Case Else
-                    Throw New Exception("Not implemented MethodRef: " & (clsmethod1.ObjType * 1000) + clsmethod1.MethodType)
+                    Throw New Exception("Not implemented MethodRef: " & (clsMeth.ObjType * 1000) + clsMeth.MethodType)
 
             End Select
 

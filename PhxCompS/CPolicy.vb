@@ -447,11 +447,11 @@ Imports SNU = MelviVan
                 clsSerPar.SerializeRPCBag(clsBag)
             Case enumMethodType.mtGetCompanyGroupID
                 Dim lOrgId As Integer
-                Dim shtGroupCode As String
+                Dim sGroupCode As String
                 Dim iOK As Integer
                 lOrgId = clsBag.GetLong
-                shtGroupCode = clsBag.GetString
-                iOK = GetCompanyGroupID(lOrgId, shtGroupCode)
+                sGroupCode = clsBag.GetString
+                iOK = GetCompanyGroupID(lOrgId, sGroupCode)
                 clsBag.Clear()
                 clsBag.AddLong(iOK)
                 clsSerPar.SerializeRPCBag(clsBag)
