@@ -575,18 +575,18 @@ Partial Public Class CPolConfig
                     'This is a custom fix to pick the PDF file along with the associated pagemarkup file selecting alone is a bug
                     '***********************************************************************************************************************************
                     If ((sLobCode = "PPKGE") And ((Left(UCase(sAssociatedFile), 4)) = "P090") And ((Right(UCase(sAssociatedFile), 3)) = ".FM")) Then
-                        Dim myas As String
-                        myas = UCase(sAssociatedFile)
+                        Dim sPDFFile As String
+                        sPDFFile = UCase(sAssociatedFile)
 
                         ' For example "P090AB.FM" becomes "P090AB.PDF" and then "090AB.PDF". The
                         ' PDF counterpart is looked up without the first character.
-                        myas = Replace(myas, ".FM", ".PDF")
-                        myas = Mid(myas, 2)
+                        sPDFFile = Replace(sPDFFile, ".FM", ".PDF")
+                        sPDFFile = Mid(sPDFFile, 2)
 
-                        iDocID = clsTFile.GetCurrentDocumentID(myas)
+                        iDocID = clsTFile.GetCurrentDocumentID(sPDFFile)
 
                         bytDocFile = clsTFile.GetDocument(iDocID).Contents
-                        arrPrintConfig.Add(myas, bytDocFile)
+                        arrPrintConfig.Add(sPDFFile, bytDocFile)
 
                     End If
 
