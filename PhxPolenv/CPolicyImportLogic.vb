@@ -136,8 +136,8 @@ Imports ZENNEZO
         Dim nEntityGroupID As Integer
         ' Parsed before the Try, so a non-numeric message or sequence number throws to the caller
         ' and no activity is written.
-        Dim lmsgno As Integer = Integer.Parse(clsPolicy.MessageNumber)
-        Dim msgno As Integer = Integer.Parse(clsPolicy.SequenceNumber)
+        Dim iMessageNo As Integer = Integer.Parse(clsPolicy.MessageNumber)
+        Dim iSequenceNo As Integer = Integer.Parse(clsPolicy.SequenceNumber)
         Dim nDeleteTermID As Integer = 0
         Dim amrc As Integer = 0
         Dim sSMARTMatch As String = ""
@@ -333,8 +333,8 @@ Imports ZENNEZO
                                                   PhxLibS.enumPolicyActivityType.ipWarn, _
                                                   mnCompanyGroupID, _
                                                    msName, _
-                                                   lmsgno, _
-                                                   msgno, _
+                                                   iMessageNo, _
+                                                   iSequenceNo, _
                                                 CPolicyUtility.Al3DateToDate(clsPolicy.ExpirationDate), _
                                                 clsPolicy.ContractNo, _
                                                 clsPolicy.ProducerSubCode)
@@ -418,8 +418,8 @@ Imports ZENNEZO
                                                         PhxLibS.enumPolicyActivityType.ipFail, _
                                                         mnCompanyGroupID, _
                                                         msName, _
-                                                        lmsgno, _
-                                                        msgno, _
+                                                        iMessageNo, _
+                                                        iSequenceNo, _
                                                         CPolicyUtility.Al3DateToDate(clsPolicy.ExpirationDate), _
                                                         clsPolicy.ContractNo, _
                                                         clsPolicy.ProducerSubCode)
@@ -587,8 +587,8 @@ Imports ZENNEZO
                                                          PhxLibS.enumPolicyActivityType.ipWarn, _
                                                          mnCompanyGroupID, _
                                                          msName, _
-                                                         lmsgno, _
-                                                         msgno, _
+                                                         iMessageNo, _
+                                                         iSequenceNo, _
                                                         CPolicyUtility.Al3DateToDate(clsPolicy.ExpirationDate), _
                                                         clsPolicy.ContractNo, _
                                                         clsPolicy.ProducerSubCode)
@@ -795,8 +795,8 @@ Imports ZENNEZO
                                     PhxLibS.enumPolicyActivityType.ipDPA, _
                                     mnCompanyGroupID, _
                                     msName, _
-                                    lmsgno, _
-                                    msgno, _
+                                    iMessageNo, _
+                                    iSequenceNo, _
                                     CPolicyUtility.Al3DateToDate(clsPolicy.ExpirationDate), _
                                     clsPolicy.ContractNo, _
                                     clsPolicy.ProducerSubCode)
@@ -1264,8 +1264,8 @@ Imports ZENNEZO
                                                  PhxLibS.enumPolicyActivityType.ipSuccess, _
                                                  mnCompanyGroupID, _
                                                  msName, _
-                                                 lmsgno, _
-                                                 msgno, _
+                                                 iMessageNo, _
+                                                 iSequenceNo, _
                                                  CPolicyUtility.Al3DateToDate(clsPolicy.ExpirationDate), _
                                                  clsPolicy.ContractNo, _
                                                  clsPolicy.ProducerSubCode)
@@ -1312,8 +1312,8 @@ Imports ZENNEZO
                                                         PhxLibS.enumPolicyActivityType.ipFail, _
                                                         mnCompanyGroupID, _
                                                         msName, _
-                                                        lmsgno, _
-                                                        msgno, _
+                                                        iMessageNo, _
+                                                        iSequenceNo, _
                                                         CPolicyUtility.Al3DateToDate(clsPolicy.ExpirationDate), _
                                                         clsPolicy.ContractNo, _
                                                         clsPolicy.ProducerSubCode)
@@ -1357,8 +1357,8 @@ Imports ZENNEZO
                                                 PhxLibS.enumPolicyActivityType.ipFail, _
                                                 mnCompanyGroupID, _
                                                 msName, _
-                                                lmsgno, _
-                                                msgno, _
+                                                iMessageNo, _
+                                                iSequenceNo, _
                                                 CPolicyUtility.Al3DateToDate(clsPolicy.ExpirationDate), _
                                                 clsPolicy.ContractNo, _
                                                 clsPolicy.ProducerSubCode)
@@ -1432,8 +1432,8 @@ Imports ZENNEZO
                                                   Optional ByVal sFailedReason As String = "") As enumImportAL3PolicyResults
 
         ' Parsed before the Try, so a non-numeric message or sequence number throws to the caller.
-        Dim lmsgno As Integer = Integer.Parse(clsPolicy.MessageNumber)
-        Dim msgno As Integer = Integer.Parse(clsPolicy.SequenceNumber)
+        Dim iMessageNo As Integer = Integer.Parse(clsPolicy.MessageNumber)
+        Dim iSequenceNo As Integer = Integer.Parse(clsPolicy.SequenceNumber)
         Dim sCSETID As String
         Dim sWriterCompCode As String
         Dim sWriterCompCSET As String
@@ -1491,8 +1491,8 @@ Imports ZENNEZO
                                              PhxLibS.enumPolicyActivityType.ipFail, _
                                              mnCompanyGroupID, _
                                              msName, _
-                                             lmsgno, _
-                                             msgno, _
+                                             iMessageNo, _
+                                             iSequenceNo, _
                                              CPolicyUtility.Al3DateToDate(clsPolicy.ExpirationDate), _
                                              clsPolicy.ContractNo, _
                                              clsPolicy.ProducerSubCode)
@@ -1710,8 +1710,8 @@ Imports ZENNEZO
             Dim clsException As CException
             Dim eActivityType As enumPolicyActivityType
 
-            Dim lmsgno As Integer = Integer.Parse(clsPolicy.MessageNumber)
-            Dim msgno As Integer = Integer.Parse(clsPolicy.SequenceNumber)
+            Dim iMessageNo As Integer = Integer.Parse(clsPolicy.MessageNumber)
+            Dim iSequenceNo As Integer = Integer.Parse(clsPolicy.SequenceNumber)
 
             For i As Integer = 1 To colExceptions.Count
                 clsException = colExceptions.Item(i)
@@ -1745,8 +1745,8 @@ Imports ZENNEZO
                                                     eActivityType, _
                                                     mnCompanyGroupID, _
                                                     msName, _
-                                                    lmsgno, _
-                                                    msgno, _
+                                                    iMessageNo, _
+                                                    iSequenceNo, _
                                                     CPolicyUtility.Al3DateToDate(clsPolicy.ExpirationDate), _
                                                     clsPolicy.ContractNo, _
                                                     clsPolicy.ProducerSubCode)

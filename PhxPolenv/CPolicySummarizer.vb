@@ -529,7 +529,7 @@ Imports MelviVan
     ''' </summary>
     Private Sub ProcessSummary(ByVal rstSummaries As Recordset, ByVal HTML As System.Text.StringBuilder, ByVal sFilter As String, ByVal ParentRecordset As Recordset, ByVal clsLOBInfo As JaltaVo.CLOBInfo, ByVal clsXSet As CXSet, ByVal clsCodeLists As CCodeList)
 
-        Dim iHTMLTemplate As CHTMLTemplate
+        Dim clsHTMLTemplate As CHTMLTemplate
         Dim rsData As Recordset
         Dim savedBookMark As Object
         Dim rsSort As Recordset
@@ -604,44 +604,44 @@ Imports MelviVan
                     ProcessTemplate(mclsTemplates, rstSummaries.Fields("sectionheader").Value, rstSummaries.Fields("indentionlevel").Value, HTML)
                 End If
             Else
-                iHTMLTemplate = New CHTMLTemplate
-                iHTMLTemplate.Profile = mclsTemplates
+                clsHTMLTemplate = New CHTMLTemplate
+                clsHTMLTemplate.Profile = mclsTemplates
 
                 ' The clone has its own filter and position, so rsData is left as it was.
-                iHTMLTemplate.recordset = rsData.Clone(ADODB.LockTypeEnum.adLockReadOnly)
+                clsHTMLTemplate.recordset = rsData.Clone(ADODB.LockTypeEnum.adLockReadOnly)
 
-                iHTMLTemplate.SectionHeader = rstSummaries.Fields("SectionHeader").Value
-                iHTMLTemplate.Indention = rstSummaries.Fields("IndentionLevel").Value
+                clsHTMLTemplate.SectionHeader = rstSummaries.Fields("SectionHeader").Value
+                clsHTMLTemplate.Indention = rstSummaries.Fields("IndentionLevel").Value
                 Dim rFilter As String = rsSort.Fields("ParentXMark").Value
                 Dim sTmpFilter As String = rsData.Filter
                 On Error Resume Next
                 ' Rows with an empty link value are hidden. The '' comparison fails on non-text
                 ' columns, so a null comparison is tried instead.
-                iHTMLTemplate.recordset.Filter = sTmpFilter & " and [" & rFilter & "] <> ''"
+                clsHTMLTemplate.recordset.Filter = sTmpFilter & " and [" & rFilter & "] <> ''"
                 If (Err.Number <> 0) Then
-                    iHTMLTemplate.recordset.Filter = sTmpFilter & " and [" & rFilter & "] <> null"
+                    clsHTMLTemplate.recordset.Filter = sTmpFilter & " and [" & rFilter & "] <> null"
                 End If
                 On Error GoTo 0
-                If Not iHTMLTemplate.recordset Is Nothing Then
+                If Not clsHTMLTemplate.recordset Is Nothing Then
 
                     mclsTemplates.Fields("repeatingind").Value = 0
-                    While Not iHTMLTemplate.recordset.EOF
+                    While Not clsHTMLTemplate.recordset.EOF
                         mclsTemplates.Filter = "[TemplateName] = '" & rstSummaries.Fields("TemplateName").Value & "'"
-                        iHTMLTemplate.Profile = mclsTemplates
-                        savedBookMark = iHTMLTemplate.recordset.Bookmark
+                        clsHTMLTemplate.Profile = mclsTemplates
+                        savedBookMark = clsHTMLTemplate.recordset.Bookmark
 
-                        Dim Flist As String() = FieldList(iHTMLTemplate.recordset)
+                        Dim Flist As String() = FieldList(clsHTMLTemplate.recordset)
                         Dim fl As String = String.Join(",", Flist)
-                        iHTMLTemplate.FieldNames = fl
+                        clsHTMLTemplate.FieldNames = fl
 
                         ' HTML may move the recordset, so the row is restored before and after
                         ' rendering.
-                        iHTMLTemplate.recordset.Bookmark = savedBookMark
-                        HTML.Append(iHTMLTemplate.HTML)
-                        iHTMLTemplate.recordset.Bookmark = savedBookMark
+                        clsHTMLTemplate.recordset.Bookmark = savedBookMark
+                        HTML.Append(clsHTMLTemplate.HTML)
+                        clsHTMLTemplate.recordset.Bookmark = savedBookMark
 
-                        If Not iHTMLTemplate.recordset Is Nothing Then
-                            If Not iHTMLTemplate.recordset.EOF Then
+                        If Not clsHTMLTemplate.recordset Is Nothing Then
+                            If Not clsHTMLTemplate.recordset.EOF Then
                                 ' Added so Forms are properly retrieved for PL up under the Driver (When formid != null)
                                 rsSort = rstSummaries.Clone(ADODB.LockTypeEnum.adLockReadOnly)
                                 rsSort.Filter = "[ParentName] = '" & rstSummaries.Fields("Name").Value & "'"
@@ -654,15 +654,15 @@ Imports MelviVan
                                 rsSort.Sort = "[Seq] asc, [HTMLPolicySummaryID] asc"
                                 On Error GoTo 0
 
-                                If Not IsDBNull(iHTMLTemplate.recordset.Fields(rFilter).Value) Then
-                                    savedBookMark = iHTMLTemplate.recordset.Bookmark
+                                If Not IsDBNull(clsHTMLTemplate.recordset.Fields(rFilter).Value) Then
+                                    savedBookMark = clsHTMLTemplate.recordset.Bookmark
                                     ' The child call filters its data by this row's link value,
                                     ' for example [Key] = '3'.
-                                    ProcessSummary(rsSort, HTML, "[" & rFilter & "] = '" & iHTMLTemplate.recordset.Fields(rFilter).Value & "'", Nothing, clsLOBInfo, clsXSet, clsCodeLists)
-                                    iHTMLTemplate.recordset.Bookmark = savedBookMark
+                                    ProcessSummary(rsSort, HTML, "[" & rFilter & "] = '" & clsHTMLTemplate.recordset.Fields(rFilter).Value & "'", Nothing, clsLOBInfo, clsXSet, clsCodeLists)
+                                    clsHTMLTemplate.recordset.Bookmark = savedBookMark
                                 End If
 
-                                iHTMLTemplate.recordset.MoveNext()
+                                clsHTMLTemplate.recordset.MoveNext()
 
                             End If
                         Else
@@ -676,13 +676,13 @@ Imports MelviVan
     End Sub
 
     Public Sub ProcessTemplate(ByVal newTemplate As Recordset, ByVal newSectionHeader As String, ByVal newIndention As CEnumerations.enumIndentionLevel, ByVal HTML As System.Text.StringBuilder)
-        Dim iTemplate As New CHTMLTemplate
+        Dim clsTemplate As New CHTMLTemplate
 
-        iTemplate.Profile = newTemplate
-        iTemplate.SectionHeader = newSectionHeader
-        iTemplate.Indention = newIndention
+        clsTemplate.Profile = newTemplate
+        clsTemplate.SectionHeader = newSectionHeader
+        clsTemplate.Indention = newIndention
 
-        HTML.Append(iTemplate.HTML)
+        HTML.Append(clsTemplate.HTML)
     End Sub
 
     ''' <summary>
@@ -691,7 +691,7 @@ Imports MelviVan
     ''' </summary>
     Public Function ProcessTemplate(ByVal newTemplate As Recordset, ByVal newSectionHeader As String, ByVal newIndention As CEnumerations.enumIndentionLevel, ByVal newRecordset As Recordset, ByVal newSummary As Recordset, ByVal newLOBInfo As JaltaVo.CLOBInfo, ByVal newXSet As CXSet, ByVal newCodeLists As CCodeList, Optional ByVal returnXML As Boolean = False, Optional ByVal sStateCd As String = "", Optional ByVal clsAgency As CAgency = Nothing) As String
 
-        Dim iHTMLTemplate As New CHTMLTemplate(clsAgency)
+        Dim clsHTMLTemplate As New CHTMLTemplate(clsAgency)
         Dim rsTmp As Recordset
         ' The template receives an unfiltered clone of the summary list.
         rsTmp = newSummary.Clone(ADODB.LockTypeEnum.adLockReadOnly)
@@ -700,15 +700,15 @@ Imports MelviVan
         If newSummary.Fields("TemplateName").Value = "VehicleInformationPersonal" Then
             Dim iCompanyDrvNo As Integer
             Dim iPolicyID As Integer
-            Dim iXSetID As String
+            Dim sXSetID As String
             Dim clsRec As ADODB.Recordset
             iPolicyID = mclsPolicyHeader.Fields("XSETHeaderID").Value
             clsRec = newRecordset
             If Not clsRec.EOF And Not clsRec.BOF Then
                 clsRec.MoveFirst()
                 While Not (clsRec.EOF Or clsRec.BOF)
-                    iXSetID = newRecordset.Fields("XSETID").Value.ToString
-                    iCompanyDrvNo = GetDriverNumber(iPolicyID, iXSetID)
+                    sXSetID = newRecordset.Fields("XSETID").Value.ToString
+                    iCompanyDrvNo = GetDriverNumber(iPolicyID, sXSetID)
 
                     ' A driver number of 0 means none was found, and it is shown as null.
                     If iCompanyDrvNo = 0 Then
@@ -726,20 +726,20 @@ Imports MelviVan
         End If
 
         If newSummary.Fields("TemplateName").Value = "AdvancedOptions" Then
-            Dim iCommln As String
-            Dim iOptCd As String
-            Dim iCovCd As String
-            Dim iSISCd As String
-            Dim iOptDesc As String
+            Dim sCommln As String
+            Dim sOptCd As String
+            Dim sCovCd As String
+            Dim sSISCd As String
+            Dim sOptDesc As String
             Dim clsRec As ADODB.Recordset
 
-            iCommln = newLOBInfo.LOBCd
+            sCommln = newLOBInfo.LOBCd
 
             ' For package policies the LOB is taken from the LOB filter of the most recent
             ' XLinkRecordset call.
-            If iCommln = "CPKGE" Or iCommln = "PPKGE" Then
+            If sCommln = "CPKGE" Or sCommln = "PPKGE" Then
 
-                iCommln = lastLOBFilter
+                sCommln = lastLOBFilter
 
             End If
 
@@ -748,22 +748,22 @@ Imports MelviVan
                 If Not clsRec.EOF Or Not clsRec.BOF Then
                     clsRec.MoveFirst()
                     While Not (clsRec.EOF Or clsRec.BOF)
-                        iCovCd = newRecordset.Fields("CovCd").Value.ToString
+                        sCovCd = newRecordset.Fields("CovCd").Value.ToString
                         ' The code name is coverage plus LOB plus "OptionCd", so PIP and AUTOP
                         ' give PIPAUTOPOptionCd.
-                        iSISCd = iCovCd & iCommln & "OptionCd"
-                        iOptCd = newRecordset.Fields("OptionCd").Value.ToString
+                        sSISCd = sCovCd & sCommln & "OptionCd"
+                        sOptCd = newRecordset.Fields("OptionCd").Value.ToString
 
-                        If (((iCovCd = "PIP") Or (iCovCd = "APIP") Or (iCovCd = "EPIP") Or (iCovCd = "COLL") Or (iCovCd = "COMP") Or (iCovCd = "TORT")) And ((iCommln = "AUTOP") Or (iCommln = "AUTOB") Or (iCommln = "CYCLE"))) Then
-                            iOptDesc = GetAdvOptionDesc(sStateCd, iCovCd, iOptCd, iSISCd)
+                        If (((sCovCd = "PIP") Or (sCovCd = "APIP") Or (sCovCd = "EPIP") Or (sCovCd = "COLL") Or (sCovCd = "COMP") Or (sCovCd = "TORT")) And ((sCommln = "AUTOP") Or (sCommln = "AUTOB") Or (sCommln = "CYCLE"))) Then
+                            sOptDesc = GetAdvOptionDesc(sStateCd, sCovCd, sOptCd, sSISCd)
                             ' The existing description is kept when the lookup returns nothing.
-                            If (iOptDesc <> "") Then
-                                newRecordset.Fields("Description").Value = iOptDesc
+                            If (sOptDesc <> "") Then
+                                newRecordset.Fields("Description").Value = sOptDesc
                             End If
-                        ElseIf (((iCovCd = "MEDPM") Or (iCovCd = "PL")) And ((iCommln = "DFIRE") Or (iCommln = "HOME") Or (iCommln = "MHOME"))) Then
-                            iOptDesc = GetAdvOptionDesc(sStateCd, iCovCd, iOptCd, iSISCd)
-                            If (iOptDesc <> "") Then
-                                newRecordset.Fields("Description").Value = iOptDesc
+                        ElseIf (((sCovCd = "MEDPM") Or (sCovCd = "PL")) And ((sCommln = "DFIRE") Or (sCommln = "HOME") Or (sCommln = "MHOME"))) Then
+                            sOptDesc = GetAdvOptionDesc(sStateCd, sCovCd, sOptCd, sSISCd)
+                            If (sOptDesc <> "") Then
+                                newRecordset.Fields("Description").Value = sOptDesc
                             End If
                         End If
 
@@ -913,14 +913,14 @@ Imports MelviVan
             newRecordset.Fields("LOBDescription").Value = sOTHRCLOBDesc
         End If
 
-        iHTMLTemplate.Summaries = rsTmp
-        iHTMLTemplate.LOBInfo = newLOBInfo
-        iHTMLTemplate.XSet = newXSet
-        iHTMLTemplate.CodeLists = newCodeLists
-        iHTMLTemplate.recordset = newRecordset
-        iHTMLTemplate.Profile = newTemplate
-        iHTMLTemplate.SectionHeader = newSectionHeader
-        iHTMLTemplate.Indention = newIndention
+        clsHTMLTemplate.Summaries = rsTmp
+        clsHTMLTemplate.LOBInfo = newLOBInfo
+        clsHTMLTemplate.XSet = newXSet
+        clsHTMLTemplate.CodeLists = newCodeLists
+        clsHTMLTemplate.recordset = newRecordset
+        clsHTMLTemplate.Profile = newTemplate
+        clsHTMLTemplate.SectionHeader = newSectionHeader
+        clsHTMLTemplate.Indention = newIndention
 
         If Not newRecordset Is Nothing Then
             ' Rows with no current term amount and an empty rating mod are deleted only while more
@@ -968,20 +968,20 @@ Imports MelviVan
 
             ' FieldNames are set only when the recordset has rows; an empty recordset leaves them
             ' unassigned.
-            If Not iHTMLTemplate.recordset.EOF Then
-                iHTMLTemplate.ReturnXML = returnXML
-                Dim fields As String() = FieldList(iHTMLTemplate.recordset)
+            If Not clsHTMLTemplate.recordset.EOF Then
+                clsHTMLTemplate.ReturnXML = returnXML
+                Dim fields As String() = FieldList(clsHTMLTemplate.recordset)
                 Dim fieldnamelist As String = String.Join(",", fields)
-                iHTMLTemplate.FieldNames = fieldnamelist
+                clsHTMLTemplate.FieldNames = fieldnamelist
             End If
         Else
-            iHTMLTemplate.FieldNames = ""
+            clsHTMLTemplate.FieldNames = ""
         End If
 
         If returnXML = True Then
-            Return iHTMLTemplate.XML
+            Return clsHTMLTemplate.XML
         Else
-            Return iHTMLTemplate.HTML
+            Return clsHTMLTemplate.HTML
         End If
 
     End Function

@@ -108,14 +108,14 @@ Public Class CPolicyUtility
     <CLSCompliant(False)> _
     Public Shared Function DeSerializeXSet(ByVal clsPolConfig As PHXPolicyCfg.CPolConfig, ByVal bXSet() As Byte) As TalleVo.CXSet
         Dim clsXDB As New TalleVo.CXDB
-        Dim nXSet As TalleVo.CXSet
+        Dim clsXSet As TalleVo.CXSet
 
         ' Same node-definition source as SerializeXSet, so bytes written there are read back
         ' against the same definitions.
         clsXDB.Initialize(clsPolConfig.GetNodeDef)
-        nXSet = clsXDB.BytesToXSet(bXSet)
+        clsXSet = clsXDB.BytesToXSet(bXSet)
 
-        Return nXSet
+        Return clsXSet
     End Function
 
     <CLSCompliant(False)> _

@@ -919,17 +919,17 @@ NextLOB2:
                         ' 12 and 15 garaged in AA and BB as the controlling state, gives a card
                         ' for AA with "12,15" and one for BB with "0".
                         listVehicleInfo = listVehicleInfo.OrderBy(Function(c) c.StateCd).ToList()
-                        Dim bCurrentState As String = listVehicleInfo(0).StateCd
+                        Dim sCurrentState As String = listVehicleInfo(0).StateCd
                         Dim strVehData As String = String.Empty
 
                         For i = 0 To listVehicleInfo.Count - 1
                             ' strVehData carries a trailing comma between IDs, removed just before
                             ' each card is printed.
-                            If listVehicleInfo(i).StateCd.Equals(bCurrentState) Then ' Same State Create One ID
+                            If listVehicleInfo(i).StateCd.Equals(sCurrentState) Then ' Same State Create One ID
                                 strVehData = strVehData & listVehicleInfo(i).XSETID.ToString & ","
                                 If i = listVehicleInfo.Count - 1 Then
                                     strVehData = strVehData.Remove(strVehData.Length - 1)
-                                    GenerateIDCard(clsPolicyConfig, clsXSET, bCurrentState, _
+                                    GenerateIDCard(clsPolicyConfig, clsXSET, sCurrentState, _
                                         sOutputPDFFilename, sLOB, clsConfig, _
                                         sCompanyCode, strVehData, clsXSETLeg, _
                                         rsPolicyHeader, rsStates, sSignatureFile)
@@ -938,14 +938,14 @@ NextLOB2:
 
                             Else
                                 strVehData = strVehData.Remove(strVehData.Length - 1)
-                                GenerateIDCard(clsPolicyConfig, clsXSET, bCurrentState, _
+                                GenerateIDCard(clsPolicyConfig, clsXSET, sCurrentState, _
                                     sOutputPDFFilename, sLOB, clsConfig, _
                                     sCompanyCode, strVehData, clsXSETLeg, _
                                     rsPolicyHeader, rsStates, sSignatureFile)
-                                bCurrentState = listVehicleInfo(i).StateCd
+                                sCurrentState = listVehicleInfo(i).StateCd
                                 strVehData = listVehicleInfo(i).XSETID.ToString
                                 If i = listVehicleInfo.Count - 1 Then ' Last Item
-                                    GenerateIDCard(clsPolicyConfig, clsXSET, bCurrentState, _
+                                    GenerateIDCard(clsPolicyConfig, clsXSET, sCurrentState, _
                                         sOutputPDFFilename, sLOB, clsConfig, _
                                         sCompanyCode, strVehData, clsXSETLeg, _
                                         rsPolicyHeader, rsStates, sSignatureFile)
