@@ -497,8 +497,6 @@ Exit_ChangeAdd:
                     Dim nColonPos As Integer
                     Dim nFromPos As Integer
                     Dim nToPos As Integer
-                    Dim sToVal As String
-                    Dim sFromVal As String
                     Dim sAL3 As String
                     Dim sXSET As String
                     nColonPos = sLine.IndexOf(":")

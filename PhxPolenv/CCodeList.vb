@@ -216,7 +216,6 @@ Public Class CCodeList
         Dim col As Microsoft.VisualBasic.Collection = New Microsoft.VisualBasic.Collection
         cls = New PhxLibS.CSISDBFile(mclsAgency)
         Dim rs As ADODB.Recordset
-        Dim rsNames As ADODB.Recordset
         Dim rsTemp As ADODB.Recordset = New ADODB.Recordset
         Dim sName As String
         Dim sNameNoDelimit As String

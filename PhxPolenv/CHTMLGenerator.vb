@@ -42,7 +42,6 @@ Public Class CHTMLGenerator
 
     Public Function GenerateHTML(ByVal eType As enumHTML, ByVal rsHTMLTemplates As ADODB.Recordset, ByVal vSource As Object, Optional ByVal sClassType As String = "", Optional ByVal sParam As String = "", Optional ByVal bHideSSN As Boolean = False) As String
         Const STR_PROCEDURE As String = CLASS_NAME & "GenerateHTML"
-        Dim eHTMLType As enumHTML
 
 
         Try

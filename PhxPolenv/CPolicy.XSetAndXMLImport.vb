@@ -32,7 +32,6 @@ Partial Public Class CPolicy
                                                ByVal lEntityID As Long, _
                                                ByVal sNAICCd As String) As Boolean
         Dim aFile() As Byte
-        Dim CurPolicy As ZENNEZO.CAL3PolicyInfo
         Dim fldPolKey As ADODB.Recordset
         Dim fldAgent As ADODB.Recordset
         Dim fldNAICCd As ADODB.Recordset

@@ -139,7 +139,6 @@ Imports ZENNEZO
         Dim iMessageNo As Integer = Integer.Parse(clsPolicy.MessageNumber)
         Dim iSequenceNo As Integer = Integer.Parse(clsPolicy.SequenceNumber)
         Dim nDeleteTermID As Integer = 0
-        Dim amrc As Integer = 0
         Dim sSMARTMatch As String = ""
 
         Dim nCSREmployeeID As Integer = 0
@@ -386,7 +385,6 @@ Imports ZENNEZO
                 If sSMARTMatch = "DeleteOldPolicy" Then
                     nDeleteTermID = nTermID
                 End If
-                amrc = nTermID
                 enMatchType = enumPolicyMatchTypes.SmartMatch1
             End If
 
