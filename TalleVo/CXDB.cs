@@ -451,7 +451,7 @@ namespace TalleVo
 
                 // The company unique arguments are left empty, so an XSet built here has no
                 // company unique definition.
-                oXSet.Initialize( (VBA.Collection)oReshape, (Recordset)mrsNodeDef.Clone(), (Recordset)rsNodeHeader.Clone(), rsXSetHeader,
+                oXSet.Initialize( oReshape, mrsNodeDef.Clone(), rsNodeHeader.Clone(), rsXSetHeader,
                     rsOriginal.Fields["SourceType"].Value.ToString().Trim(),
                     DateTime.Now, 
                     rsOriginal.Fields["ControllingStateCd"].Value.ToString().Trim(),
@@ -743,7 +743,7 @@ namespace TalleVo
 				}
 
 				// Put the XSet together.
-				if (clsXSet.Initialize(colRS, (ADODB.Recordset) mrsNodeDef.Clone(), (ADODB.Recordset) rsXSetIndex.Clone(), rsUnique, sSourceType, dXMLFileDate, sControllingStateCd, sLOB1, sLOBType1, sCompanyId, sPolUID, nNAICCode, dDateTimeStamp, sTransactionStatus, nDatabaseKey, btSetFormat, IDList, ChapterList, sCUList, sCUChapterList, "", "", msIDRefNodeID, blnIntelligentUnique, colCUChapter, colCUIDs))
+				if (clsXSet.Initialize(colRS, mrsNodeDef.Clone(), rsXSetIndex.Clone(), rsUnique, sSourceType, dXMLFileDate, sControllingStateCd, sLOB1, sLOBType1, sCompanyId, sPolUID, nNAICCode, dDateTimeStamp, sTransactionStatus, nDatabaseKey, btSetFormat, IDList, ChapterList, sCUList, sCUChapterList, "", "", msIDRefNodeID, blnIntelligentUnique, colCUChapter, colCUIDs))
 				{
 					returnXSet = clsXSet;
 					rsXSetIndex = null;

@@ -163,7 +163,7 @@ namespace TalleVo
                             return recordsetReturn;
                         }
                         //Get the ParentXSetID of the child node and find the node in the tree
-                        ((ADODB.Recordset)rsNode).Find("XSetID=" + sNodeKey, 0, ADODB.SearchDirectionEnum.adSearchForward, 1);
+                        rsNode.Find("XSetID=" + sNodeKey, 0, ADODB.SearchDirectionEnum.adSearchForward, 1);
 
                         // For reference nodes, the siblings of the requested record share one
                         // refXSetID. Filtering on it returns every child under the same parent.
@@ -253,18 +253,18 @@ namespace TalleVo
                                 {
                                     rsNode.Filter = 0;
                                 }
-                                ((ADODB.Recordset)rsNode).Find("XSetID=" + sReferenceXSetID, 0, ADODB.SearchDirectionEnum.adSearchForward, 1);
+                                rsNode.Find("XSetID=" + sReferenceXSetID, 0, ADODB.SearchDirectionEnum.adSearchForward, 1);
 
                                 sErrMsg = "Error in NodeID. Node does not exist in index. Cannot find node.";
                                 // In this hierarchical set, a field named after a child node holds
                                 // that child's recordset. This is why the field Value is cast to
                                 // Recordset.
-                                recordsetReturn = (ADODB.Recordset)((ADODB.Recordset)rsNode).Fields[sNodeName].Value;
+                                recordsetReturn = (ADODB.Recordset)rsNode.Fields[sNodeName].Value;
 
                                 sErrMsg = "Error in Filter. Filter must be a valid ADO filter6.";
                                 if (!string.IsNullOrEmpty(sFilter))
 
-                                    ((ADODB.Recordset)recordsetReturn).Filter = sFilter;
+                                    recordsetReturn.Filter = sFilter;
                             }
                         }
                     }
@@ -286,29 +286,29 @@ namespace TalleVo
                         {
                             rsNode.Filter = 0;
                         }
-                        ((ADODB.Recordset)rsNode).Find("refXSetID=0", 0, ADODB.SearchDirectionEnum.adSearchForward, 1);
-                        if (((ADODB.Recordset)rsNode).EOF)
+                        rsNode.Find("refXSetID=0", 0, ADODB.SearchDirectionEnum.adSearchForward, 1);
+                        if (rsNode.EOF)
                         {
                             sErrMsg = "Error in NodeHolder. Cannot add record to NodeHolder. Cannot add new record.";
-                            ((ADODB.Recordset)rsNode).AddNew();
+                            rsNode.AddNew();
 
                             sErrMsg = "Error in NodeID. Node deos not exist in index. Cannot find node.";
-                            recordsetReturn = (ADODB.Recordset)((ADODB.Recordset)rsNode).Fields[sNodeKey].Value;
-                            ((ADODB.Recordset)rsNode).Delete();
+                            recordsetReturn = (ADODB.Recordset)rsNode.Fields[sNodeKey].Value;
+                            rsNode.Delete();
                             if (!string.IsNullOrEmpty(sFilter))
                             {
                                 sErrMsg = "Error in Filter. Filter must be a valid ADO filter.";
-                                ((ADODB.Recordset)recordsetReturn).Filter = sFilter;
+                                recordsetReturn.Filter = sFilter;
                             }
                         }
                         else
                         {
                             sErrMsg = "Error in NodeID. Node does not exist in index. Cannot find node.";
-                            recordsetReturn = (ADODB.Recordset)((ADODB.Recordset)rsNode).Fields[sNodeKey].Value;
+                            recordsetReturn = (ADODB.Recordset)rsNode.Fields[sNodeKey].Value;
                             if (!string.IsNullOrEmpty(sFilter))
                             {
                                 sErrMsg = "Error in Filter. Filter must be a valid ADO filter7.";
-                                ((ADODB.Recordset)recordsetReturn).Filter = sFilter;
+                                recordsetReturn.Filter = sFilter;
                             }
                         }
                     }
@@ -446,7 +446,7 @@ namespace TalleVo
                         rsNode.Filter = 0;
                     }
                     //We must find the parent so we can get the collection object    
-                    ((ADODB.Recordset)rsNode).Find("XSetID=" + sFilterArr[0], 0, ADODB.SearchDirectionEnum.adSearchForward, 1);
+                    rsNode.Find("XSetID=" + sFilterArr[0], 0, ADODB.SearchDirectionEnum.adSearchForward, 1);
 
                     if (sNodeName.Equals("Location"))
                     {
@@ -617,38 +617,38 @@ namespace TalleVo
                             // found by its refXSetID.
                             if (sNodeID.Equals(GetNodeID(sFilterArr[0])))
                             {
-                                ((ADODB.Recordset)rsNode).Find("XSetID=" + sFilterArr[0], 0, ADODB.SearchDirectionEnum.adSearchForward, 1);
+                                rsNode.Find("XSetID=" + sFilterArr[0], 0, ADODB.SearchDirectionEnum.adSearchForward, 1);
                             }
                             else
                             {
-                                ((ADODB.Recordset)rsNode).Find("refXSetID=" + sFilterArr[0], 0, ADODB.SearchDirectionEnum.adSearchForward, 1);
+                                rsNode.Find("refXSetID=" + sFilterArr[0], 0, ADODB.SearchDirectionEnum.adSearchForward, 1);
                             }
 
                             //Check to see if it is an new record();
-                            if (((ADODB.Recordset)rsNode).EOF)
+                            if (rsNode.EOF)
                             {
                                 sErrMsg = "Error in NodeHolder. Cannot add record to NodeHolder. Cannot add new record.";
                                 //Add New as a way to get the structure
-                                ((ADODB.Recordset)rsNode).AddNew();
+                                rsNode.AddNew();
 
                                 sErrMsg = "Error in NodeID. Node does not exist in index. Cannot find node.";
-                                recordsetReturn = (ADODB.Recordset)((ADODB.Recordset)rsNode).Fields[sFilterArr[1].ToString()].Value;
-                                ((ADODB.Recordset)rsNode).Delete();
+                                recordsetReturn = (ADODB.Recordset)rsNode.Fields[sFilterArr[1].ToString()].Value;
+                                rsNode.Delete();
                                 if (!string.IsNullOrEmpty(sFilter))
                                 {
                                     sErrMsg = "Error in Filter. Filter must be a valid ADO filter.";
-                                    ((ADODB.Recordset)recordsetReturn).Filter = sFilter;
+                                    recordsetReturn.Filter = sFilter;
                                 }
                             }
                             else
                             {
                                 //Return the first child node
                                 sErrMsg = "Error in NodeID. Node does not exist in index. Cannot find node.";
-                                recordsetReturn = (ADODB.Recordset)((ADODB.Recordset)rsNode).Fields[sFilterArr[1].ToString()].Value;
+                                recordsetReturn = (ADODB.Recordset)rsNode.Fields[sFilterArr[1].ToString()].Value;
                                 if (!string.IsNullOrEmpty(sFilter))
                                 {
                                     sErrMsg = "Error in Filter. Filter must be valid ADO filter.";
-                                    ((ADODB.Recordset)recordsetReturn).Filter = sFilter;
+                                    recordsetReturn.Filter = sFilter;
                                 }
                             }
                         }
@@ -717,7 +717,7 @@ namespace TalleVo
                                                     sFilterCriteria = sFilterCriteria + " OR (refXSetID=" + sReferenceXSetID + " AND PKGRefXSetID=" + msLOBFilterID + " AND " + element.Trim().Replace("(", "").Replace(")", "") + ")";
                                                 }
                                             }
-                                            ((ADODB.Recordset)rsNode).Filter = sFilterCriteria;
+                                            rsNode.Filter = sFilterCriteria;
                                         }
                                         else
                                         {
@@ -743,7 +743,7 @@ namespace TalleVo
                                                     sFilterCriteria = sFilterCriteria + " OR (refXSetID=" + sReferenceXSetID + " AND " + element.Trim().Replace("(", "").Replace(")", "") + ")";
                                                 }
                                             }
-                                            ((ADODB.Recordset)rsNode).Filter = sFilterCriteria;
+                                            rsNode.Filter = sFilterCriteria;
                                         }
                                         else
                                         {
@@ -812,9 +812,9 @@ namespace TalleVo
                                         //Get the LOB Extended record referenced by the ChildXSetID move through and return only the needed LOBXSet
                                         for (; !rsNode.EOF; rsNode.MoveNext())
                                         {
-                                            if (sFilterList.ToLower().Contains("," + ((ADODB.Recordset)rsNode).Fields["ChildXSetID"].Value.ToString().ToLower() + ","))
+                                            if (sFilterList.ToLower().Contains("," + rsNode.Fields["ChildXSetID"].Value.ToString().ToLower() + ","))
                                             {
-                                                sCUID = sCUID + " OR XSetID=" + ((ADODB.Recordset)rsNode).Fields["ChildXSetID"].Value.ToString();
+                                                sCUID = sCUID + " OR XSetID=" + rsNode.Fields["ChildXSetID"].Value.ToString();
                                             }
                                         }
 
@@ -826,7 +826,7 @@ namespace TalleVo
                                         // The cached Location set is filtered in place rather than
                                         // through a clone, so the filter stays on the shared set.
                                         recordsetReturn = (ADODB.Recordset)((ADODB.Recordset)mcolNode.Item(ref vKey));
-                                        ((ADODB.Recordset)recordsetReturn).Filter = sCUID.Substring(4);
+                                        recordsetReturn.Filter = sCUID.Substring(4);
                                     }
                                     else
                                     {
@@ -841,22 +841,22 @@ namespace TalleVo
 
                                         // ChildXSetID of the current parent record points to the
                                         // one Location whose child set is returned.
-                                        sFilterList = ((ADODB.Recordset)rsNode).Fields["ChildXSetID"].Value.ToString();
+                                        sFilterList = rsNode.Fields["ChildXSetID"].Value.ToString();
                                         ((ADODB.Recordset)mrsNodeDef).Find("NodePath='Location'", 0, ADODB.SearchDirectionEnum.adSearchForward, 1);
                                         vKey = ((ADODB.Recordset)mrsNodeDef).Fields[0].Value.ToString();
 
                                         rsNode = ((ADODB.Recordset)mcolNode.Item(ref vKey)).Clone(ADODB.LockTypeEnum.adLockUnspecified);
-                                        ((ADODB.Recordset)rsNode).Find("XSetID=" + sFilterList, 0, ADODB.SearchDirectionEnum.adSearchForward, 1);
-                                        recordsetReturn = (ADODB.Recordset)((ADODB.Recordset)rsNode).Fields[sFilterArr[1].ToString()].Value;
+                                        rsNode.Find("XSetID=" + sFilterList, 0, ADODB.SearchDirectionEnum.adSearchForward, 1);
+                                        recordsetReturn = (ADODB.Recordset)rsNode.Fields[sFilterArr[1].ToString()].Value;
 
                                         if (!string.IsNullOrEmpty(sFilter))
                                         {
                                             sErrMsg = "Error in Filter. Filter must be a valid ADO filter2.";
-                                            ((ADODB.Recordset)recordsetReturn).Filter = sFilter;
+                                            recordsetReturn.Filter = sFilter;
                                         }
                                         else
                                         {
-                                            ((ADODB.Recordset)recordsetReturn).Filter = 0;
+                                            recordsetReturn.Filter = 0;
                                         }
                                     }
                                     else
@@ -865,7 +865,7 @@ namespace TalleVo
                                         // makes the field lookup throw. That case returns null.
                                         try
                                         {
-                                            recordsetReturn = (ADODB.Recordset)((ADODB.Recordset)rsNode).Fields[sFilterArr[1].ToString()].Value;
+                                            recordsetReturn = (ADODB.Recordset)rsNode.Fields[sFilterArr[1].ToString()].Value;
                                         }
                                         catch
                                         {
@@ -874,7 +874,7 @@ namespace TalleVo
                                         if (!string.IsNullOrEmpty(sFilter))
                                         {
                                             sErrMsg = "Error in Filter. Filter must be a valid ADO filter3.";
-                                            ((ADODB.Recordset)recordsetReturn).Filter = sFilter;
+                                            recordsetReturn.Filter = sFilter;
                                         }
                                     }
                                 }
