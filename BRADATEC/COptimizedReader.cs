@@ -149,7 +149,7 @@ namespace BRADATEC
 			startIdx = TotalBytes;
 
 			// DOCUMENT POSITION
-			for(startIdx = TotalBytes, bytes = new byte[4]; idx < 4; startIdx ++)
+			for(startIdx = TotalBytes, bytes = new byte[LEAF_STRUCT_DOCPOS_SIZE]; idx < LEAF_STRUCT_DOCPOS_SIZE; startIdx ++)
 			{
 				bytes[idx] = ByteBA[startIdx];
 				idx ++;
@@ -160,7 +160,7 @@ namespace BRADATEC
 			startIdx = TotalBytes;
 
 			// DESCRIPTION
-			for(startIdx = TotalBytes, bytes = new byte[2]; idx < 2; startIdx ++)
+			for(startIdx = TotalBytes, bytes = new byte[LEAF_STRUCT_DESCRIPTION_SIZE]; idx < LEAF_STRUCT_DESCRIPTION_SIZE; startIdx ++)
 			{
 				bytes[idx] = ByteBA[startIdx];
 				idx ++;
@@ -171,7 +171,7 @@ namespace BRADATEC
 			startIdx = TotalBytes;
 	
 			// DOCUMENT SIZE
-			for(startIdx = TotalBytes, bytes = new byte[4]; idx < 4; startIdx ++)
+			for(startIdx = TotalBytes, bytes = new byte[LEAF_STRUCT_DOCLENGTH_SIZE]; idx < LEAF_STRUCT_DOCLENGTH_SIZE; startIdx ++)
 			{
 				bytes[idx] = ByteBA[startIdx];
 				idx ++;
@@ -182,7 +182,7 @@ namespace BRADATEC
 			startIdx = TotalBytes;
 
 			// DOCUMENT DATE CREATED
-			for(startIdx = TotalBytes, bytes = new byte[8]; idx < 8; startIdx ++)
+			for(startIdx = TotalBytes, bytes = new byte[LEAF_STRUCT_DOCCREATEDDATE_SIZE]; idx < LEAF_STRUCT_DOCCREATEDDATE_SIZE; startIdx ++)
 			{
 				bytes[idx] = ByteBA[startIdx];
 				idx ++;
@@ -193,7 +193,7 @@ namespace BRADATEC
 			startIdx = TotalBytes;
 
 			// DOCUMENT TYPE
-			for(startIdx = TotalBytes, bytes = new byte[1]; idx < 1; startIdx ++)
+			for(startIdx = TotalBytes, bytes = new byte[LEAF_STRUCT_DOCTYPE_SIZE]; idx < LEAF_STRUCT_DOCTYPE_SIZE; startIdx ++)
 			{
 				bytes[idx] = ByteBA[startIdx];
 				idx ++;
@@ -226,7 +226,7 @@ namespace BRADATEC
 			startIdx = TotalBytes;
 
 			// DOCUMENT FLAGS
-			for(startIdx = TotalBytes, bytes = new byte[4]; idx < 4; startIdx ++)
+			for(startIdx = TotalBytes, bytes = new byte[LEAF_STRUCT_DOCUMENTFLAGS_SIZE]; idx < LEAF_STRUCT_DOCUMENTFLAGS_SIZE; startIdx ++)
 			{
 				bytes[idx] = ByteBA[startIdx];
 				idx ++;
@@ -262,7 +262,7 @@ namespace BRADATEC
 			typeFILEPageHeader typeFILEPageHR = new typeFILEPageHeader();
 
 			// INDEX INDICATOR
-			for(intStart = 0, bytes = new byte[2]; intStart <= 1; intStart ++)
+			for(intStart = 0, bytes = new byte[PAGE_STRUCT_INDICATOR_SIZE]; intStart <= PAGE_STRUCT_INDICATOR_SIZE - 1; intStart ++)
 			{
 				bytes[intIdx] = ByteBA[intStart];
 				intIdx++;
@@ -273,7 +273,7 @@ namespace BRADATEC
 			intStart = intTotal;
 
 			// PAGE SIZE
-			for(intStart = intTotal, bytes = new byte[4]; intIdx < 4; intStart ++)
+			for(intStart = intTotal, bytes = new byte[PAGE_STRUCT__PAGELENGTH_SIZE]; intIdx < PAGE_STRUCT__PAGELENGTH_SIZE; intStart ++)
 			{
 				bytes[intIdx] = ByteBA[intStart];
 				intIdx ++;
@@ -284,7 +284,7 @@ namespace BRADATEC
 			intStart = intTotal;
 
 			// NEXT PAGE POSITION
-			for(intStart = intTotal, bytes = new byte[4]; intIdx < 4; intStart ++)
+			for(intStart = intTotal, bytes = new byte[PAGE_STRUCT_NEXTPAGEPOS_SIZE]; intIdx < PAGE_STRUCT_NEXTPAGEPOS_SIZE; intStart ++)
 			{
 				bytes[intIdx] = ByteBA[intStart];
 				intIdx ++;
@@ -295,7 +295,7 @@ namespace BRADATEC
 			intStart = intTotal;
 
 			// ENTRY BUFFER
-			for(intStart = intTotal, bytes = new byte[2]; intIdx < 2; intStart ++)
+			for(intStart = intTotal, bytes = new byte[PAGE_STRUCT_PAGEBUFFER_SIZE]; intIdx < PAGE_STRUCT_PAGEBUFFER_SIZE; intStart ++)
 			{
 				bytes[intIdx] = ByteBA[intStart];
 				intIdx ++;
@@ -306,7 +306,7 @@ namespace BRADATEC
 			intStart = intTotal;
 
 			// INDEXES USED
-			for(intStart = intTotal, bytes = new byte[2]; intIdx < 2; intStart ++)
+			for(intStart = intTotal, bytes = new byte[PAGE_STRUCT_USEDINDEXES_SIZE]; intIdx < PAGE_STRUCT_USEDINDEXES_SIZE; intStart ++)
 			{
 				bytes[intIdx] = ByteBA[intStart];
 				intIdx ++;
