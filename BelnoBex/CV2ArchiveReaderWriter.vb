@@ -971,7 +971,6 @@ Partial Friend Class CV2ArchiveReaderWriter
 		Dim clsIndexEntries As IList(Of CV2IndexEntry)
 		Dim clsIndexEntry As CV2IndexEntry
 		Dim lngPagePosition As Integer
-		Dim lngPosition As Integer
 
 		' Create collection of objects
 		clsIndexEntries = New List(Of CV2IndexEntry)
