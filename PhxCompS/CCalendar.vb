@@ -74,7 +74,6 @@ Public Class CCalendar
         Dim dtStartDate As DateTime
         Dim dtEndDate As DateTime
         Dim clsAppointment As CCalendarAppointment
-        Dim sCmd As String
         Dim clsAppointmentAdd As CCalendarAppointment
         Dim sResult As String
         Dim lNotUsed As Integer
@@ -83,7 +82,6 @@ Public Class CCalendar
         Dim lAppointmentID As Long
         Dim dtDate As DateTime
         Dim dtToday As DateTime
-        Dim iDayofweek As Integer
         Dim lAttendeeID As Integer
 
 

@@ -35,8 +35,6 @@ Public Class CClaim
     Public Function HandleCall(ByVal bytaPhxReq() As Byte, ByVal clsMethod As CPhxMethod, ByVal clsAgency As CAgency, ByVal iEmployeeId As Integer) As PhxLibS.CPhxParam Implements PhxLibS.IPhxHandler.HandleCall
         Dim clsPhxParam As New PhxLibS.CPhxParam
         Dim clsRPCBag As CRPCBag
-        Dim iResult As Integer
-        Dim sXml As String
         Dim sXSET As String
         Dim XSetID As Integer
         Dim ClaimXSetID As Integer

@@ -118,7 +118,6 @@ Friend Class CFTPDownload
     Private Function MoveFilesToCompanyDirectory() As Boolean
         ' Move all files downloaded from FTP transfer to correct company directory for processing of file
         Dim iCtr As Integer
-        Dim fi As System.IO.FileInfo
         Dim sWorkingFolderFile As String
         Dim sArchiveFolderFile As String
         Dim sMove As String
