@@ -22,7 +22,6 @@ namespace MelviNor
         
 		public string SYS_GetTempPath()
 		{
-			int lResult;
 
 			// The buffer is filled with spaces so SYS_NTrim can trim the unused tail.
 			string sBuffer = new string(' ', MAX_PATH);
