@@ -221,7 +221,6 @@ namespace ZENNEZO
         public CAL3RefItem GetRefItem(string sAL3Group, string sRefValue, int iSeq, string sParentGroup)
         {
             CAL3RefItem oRefItem=new CAL3RefItem();
-            String[] saKey;
 
             if (sAL3Group.Trim() == "" || sParentGroup.Trim() == "") { return oRefItem; }
             // iSeq.ToString() is never blank, so this check returns only if sRefValue is blank and
