@@ -140,9 +140,9 @@ public class CSISDB
 
         // Reverses DateTo4BytesString: the uint prints as eight digits, split as yyyy, MM and dd.
         // A value with fewer than eight digits makes Substring throw.
-        string iDate = BitConverter.ToUInt32(byteDate, 0).ToString();
+        string sDate = BitConverter.ToUInt32(byteDate, 0).ToString();
 
-        return new DateTime(Convert.ToInt32(iDate.Substring(0, 4)), Convert.ToInt32(iDate.Substring(4, 2)), Convert.ToInt32(iDate.Substring(6, 2)));
+        return new DateTime(Convert.ToInt32(sDate.Substring(0, 4)), Convert.ToInt32(sDate.Substring(4, 2)), Convert.ToInt32(sDate.Substring(6, 2)));
     }
 
     /// <summary>
