@@ -279,8 +279,8 @@ namespace GalbeNia
                             clsQueue.XSetID = (int)clsQueue.XLink.GetXSetField(RS_XSET_ID, 1);
                             // for each field in config recordset defined for this node we need to take the field
                             // get the value from the xsetnet xlink object and store on al3
-                            string iLinkInd;
-                            string iXSETID;
+                            string sLinkInd;
+                            string sXSETID;
                             string sXsetValue;
                             object vXSetValue;
 
@@ -375,21 +375,21 @@ namespace GalbeNia
                                     break;
                                 default:
                                     // Get the linkind and xsetid just loaded
-                                    iLinkInd = clsQueue.XLink.GetXSetField("LinkInd", 1).ToString();
-                                    iXSETID = clsQueue.XLink.GetXSetField(RS_XSET_ID, 1).ToString();
+                                    sLinkInd = clsQueue.XLink.GetXSetField("LinkInd", 1).ToString();
+                                    sXSETID = clsQueue.XLink.GetXSetField(RS_XSET_ID, 1).ToString();
                                     // Even though some of these dont have to be real XSet nodes we concider everything a node here
-                                    if (clsXSet.ChildRow(iXSETID, "Remarks", 0) != null)
+                                    if (clsXSet.ChildRow(sXSETID, "Remarks", 0) != null)
                                     {
                                         // ProcessLinks refilters rsConfig to 5RMK, so the config
                                         // cursor for this group is not usable after this call.
-                                        ProcessLinks(sAL3Key, sLevel, sAL3Node, iXSETID, rsConfig, clsXSet, clsAL3, ref clsQueue, ref colLinks);
+                                        ProcessLinks(sAL3Key, sLevel, sAL3Node, sXSETID, rsConfig, clsXSet, clsAL3, ref clsQueue, ref colLinks);
                                     }
                                     // Calling ProcessLinks a second time for the same XSETID is a
                                     // no-op, because colLinks already holds that id. A row with
                                     // only CompanyUnique data is emitted through this branch.
-                                    if (clsXSet.ChildRow(iXSETID, "CompanyUnique", 0) != null)
+                                    if (clsXSet.ChildRow(sXSETID, "CompanyUnique", 0) != null)
                                     {
-                                        ProcessLinks(sAL3Key, sLevel, sAL3Node, iXSETID, rsConfig, clsXSet, clsAL3, ref clsQueue, ref colLinks);
+                                        ProcessLinks(sAL3Key, sLevel, sAL3Node, sXSETID, rsConfig, clsXSet, clsAL3, ref clsQueue, ref colLinks);
                                     }
                                     break;
                             }
@@ -424,8 +424,8 @@ namespace GalbeNia
             {
                 if (FilterConfigFile(ref rsConfig, sAL3Node, sConfigFilter))
                 {
-                    string iLinkInd;
-                    string iXSETID;
+                    string sLinkInd;
+                    string sXSETID;
                     string sXsetValue;
                     object vXSetValue;
 
@@ -523,16 +523,16 @@ namespace GalbeNia
                                 if (sAL3Node != "5LHG")
                                 {
                                     // Get the linkind and xsetid just loaded
-                                    iLinkInd = clsQueue.XLink.GetXSetField("LinkInd", 1).ToString();
-                                    iXSETID = clsQueue.XLink.GetXSetField(RS_XSET_ID, 1).ToString();
+                                    sLinkInd = clsQueue.XLink.GetXSetField("LinkInd", 1).ToString();
+                                    sXSETID = clsQueue.XLink.GetXSetField(RS_XSET_ID, 1).ToString();
                                     // Even though some of these dont have to be real XSet nodes we concider everything a node here
-                                    if (clsXSet.ChildRow(iXSETID, "Remarks", 0) != null)
+                                    if (clsXSet.ChildRow(sXSETID, "Remarks", 0) != null)
                                     {
-                                        ProcessLinks(sAL3Key, sLevel, sAL3Node, iXSETID, rsConfig, clsXSet, clsAL3, ref clsQueue, ref colLinks);
+                                        ProcessLinks(sAL3Key, sLevel, sAL3Node, sXSETID, rsConfig, clsXSet, clsAL3, ref clsQueue, ref colLinks);
                                     }
-                                    if (clsXSet.ChildRow(iXSETID, "CompanyUnique", 0) != null)
+                                    if (clsXSet.ChildRow(sXSETID, "CompanyUnique", 0) != null)
                                     {
-                                        ProcessLinks(sAL3Key, sLevel, sAL3Node, iXSETID, rsConfig, clsXSet, clsAL3, ref clsQueue, ref colLinks);
+                                        ProcessLinks(sAL3Key, sLevel, sAL3Node, sXSETID, rsConfig, clsXSet, clsAL3, ref clsQueue, ref colLinks);
                                     }
                                 }
 
