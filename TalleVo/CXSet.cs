@@ -667,7 +667,7 @@ namespace TalleVo
         {
 
             string sErrHelp = "";
-            string iCurrRecXSetID;
+            string sCurrRecXSetID;
             int tempValue;  //hold Parsed value returned from TryParse
             object sPackageInfoID;
             string[] sqlArray;
@@ -697,7 +697,7 @@ namespace TalleVo
                 // The new record's XSetID and the key used to find the locations recordset both
                 // come from the same node definition row, so the Find above must succeed before
                 // either value is read.
-                iCurrRecXSetID = mrsNodeDef.Fields[0].Value.ToString() + NextIDSequence();
+                sCurrRecXSetID = mrsNodeDef.Fields[0].Value.ToString() + NextIDSequence();
                 sPackageInfoID = mrsNodeDef.Fields[0].Value.ToString();
 
                 // With no LOB given, the parent is the current filter ID; empty values are
@@ -705,7 +705,7 @@ namespace TalleVo
                 if (string.IsNullOrEmpty(sLOBXSetID))
                 {
                     sqlArray = new string[] { "XSetID", "ParentXSetID", "ChildXSetID" };
-                    valueArray = new string[] { iCurrRecXSetID, msLOBFilterID, sXSetID };
+                    valueArray = new string[] { sCurrRecXSetID, msLOBFilterID, sXSetID };
 
                     ((ADODB.Recordset)mcolNode.Item(sPackageInfoID)).AddNew(missingArgument, missingArgument);
 
@@ -727,7 +727,7 @@ namespace TalleVo
 
                         {
                             sqlArray = new string[] { "XSetID", "ParentXSetID", "ChildXSetID" };
-                            valueArray = new string[] { iCurrRecXSetID, sLOBXSetID, sXSetID };
+                            valueArray = new string[] { sCurrRecXSetID, sLOBXSetID, sXSetID };
 
                             ((ADODB.Recordset)mcolNode.Item(sPackageInfoID)).AddNew(missingArgument, missingArgument);
                             for (int i = 0; i < sqlArray.Length; i++)
@@ -764,7 +764,7 @@ namespace TalleVo
                         object[] bindingArray = { "XSetID", "ParentXSetID", "ChildXSetID" };
                         vBindArray = bindingArray;
 
-                        object[] valueArr = { iCurrRecXSetID, sLOBXSetID, sXSetID };
+                        object[] valueArr = { sCurrRecXSetID, sLOBXSetID, sXSetID };
                         vValueArray = valueArr;
 
                         ((ADODB.Recordset)mcolNode.Item(sPackageInfoID)).AddNew(vBindArray, vValueArray);
@@ -772,7 +772,7 @@ namespace TalleVo
                 }
 
                 // The new record's ID is kept so the caller can read it from LastXSetID.
-                msLastXSetID = iCurrRecXSetID;
+                msLastXSetID = sCurrRecXSetID;
                 return true;
             }
             catch (System.Exception ex)
