@@ -10,6 +10,8 @@ Public Class CPolicyUtilityTests
         Try
             Assert.Equal(#2/13/2024#, CPolicyUtility.Al3DateToDate("20240213"))
             Assert.Equal(#3/4/2024#, CPolicyUtility.Al3DateToDate("240304"))
+            Assert.Equal(#2/13/2024#, CPolicyImportLogic.StringToDate("20240213"))
+            Assert.Equal(#3/4/2024#, CPolicyImportLogic.StringToDate("240304"))
         Finally
             Thread.CurrentThread.CurrentCulture = clsCulture
         End Try
