@@ -27,10 +27,6 @@ Public Class CReassign
 				msState = value
 			End Set
 		End Property
-
-		Private Function SqlText(ByVal s As String) As String
-			Return "'" & Replace(s, "'", "''") & "'"
-		End Function
 #End Region
 
 #Region " Enumerations "
@@ -193,9 +189,9 @@ Public Class CReassign
 
       Select Case lReassignmentType
         Case enumReassignmentType.eReassignProducerAlpha
-          sSQL = String.Format("EXEC sDSK_Reassign_Client_Producer_By_Name {0}, {1}, {2}, {3}", miEntityID, SqlText(sFromName), SqlText(sToName), lEmployeeToID)
+          sSQL = String.Format("EXEC sDSK_Reassign_Client_Producer_By_Name {0}, {1}, {2}, {3}", miEntityID, DBString(sFromName, False), DBString(sToName, False), lEmployeeToID)
         Case enumReassignmentType.eReassignCSRAlpha
-          sSQL = String.Format("EXEC sDSK_Reassign_Client_CSR_By_Name {0}, {1}, {2}, {3}", miEntityID, SqlText(sFromName), SqlText(sToName), lEmployeeToID)
+          sSQL = String.Format("EXEC sDSK_Reassign_Client_CSR_By_Name {0}, {1}, {2}, {3}", miEntityID, DBString(sFromName, False), DBString(sToName, False), lEmployeeToID)
       End Select
 
       Try
@@ -234,9 +230,9 @@ Public Class CReassign
 
     	Select Case lReassignmentType
 				Case enumReassignmentType.eReassignProducerAlpha
-			    sSQL = String.Format("EXEC sDSK_Reassign_Producer_Count {0}, {1}, {2}", miEntityID, SqlText(sFromName), SqlText(sToName))
+			    sSQL = String.Format("EXEC sDSK_Reassign_Producer_Count {0}, {1}, {2}", miEntityID, DBString(sFromName, False), DBString(sToName, False))
   			Case enumReassignmentType.eReassignCSRAlpha
-    		  sSQL = String.Format("EXEC sDSK_Reassign_CSR_Count {0}, {1}, {2}", miEntityID, SqlText(sFromName), SqlText(sToName))
+    		  sSQL = String.Format("EXEC sDSK_Reassign_CSR_Count {0}, {1}, {2}", miEntityID, DBString(sFromName, False), DBString(sToName, False))
       End Select
 
   		Try
