@@ -338,6 +338,8 @@ Public Class CLetterEditor
                                         sCurResolveID = sCurResolveID & " " & CStr(iEntityID) & ",'" & SQLEscape(sUniqueLevelList) & "'"
                                 End Select
 
+                            Case Else
+                                Throw New System.Exception("Unknown access ID: " & arrResolveList(iProcedureName))
                         End Select
                         rsResolveData = mclsAgency.DatabaseProxy.OpenADORecordset(sCurResolveID, True)
                         If rsResolveData.EOF Then
@@ -575,7 +577,7 @@ NextInt:
             Next iLoop1
             If Not bCallUniqueData Then Return bSuccess
             If sResolveID = "" Then sResolveID = "C"
-            sCurResolveID = "EXEC sLE_GetUniqueData " & CStr(iEntityID) & ",'" & sResolveID & "','" & NumericIDList(sResolveIDList) & "'"
+            sCurResolveID = "EXEC sLE_GetUniqueData " & CStr(iEntityID) & ",'" & SQLEscape(sResolveID) & "','" & NumericIDList(sResolveIDList) & "'"
             'Get the resolved fields
             rsTemp = mclsAgency.DatabaseProxy.OpenADORecordset(sCurResolveID, False)
             If rsTemp.EOF Then Return bSuccess
