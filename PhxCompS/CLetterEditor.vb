@@ -505,6 +505,8 @@ NextInt:
                 Case "sLE_Agency", "AgencyID", "EnterpriseID", "EntityID", "BranchID"
                     sCurResolveID = sCurResolveID & " " & CStr(iEntityID) & ",'" & SQLEscape(sDetailList(1)) & "'"
 
+                Case Else
+                    Throw New System.Exception("Unknown access ID: " & sColumnName)
             End Select
 
             'Get the resolved fields
