@@ -130,6 +130,7 @@ Public Class CReassign
 
       Dim rs As ADODB.Recordset
       Dim sSQL As String = ""
+      Dim cmd As New ADODB.Command
 
       Select Case lReassignmentType
         Case enumReassignmentType.eReassignNotes
@@ -139,15 +140,19 @@ Public Class CReassign
         Case enumReassignmentType.eReassignClientCSR
           sSQL = String.Format("EXEC sDSK_Reassign_Client_CSR {0}, {1}, {2}, {3}", miEntityID, lEmployeeFromID, lEmployeeToID, lReassignmentScope)
         Case enumReassignmentType.eReassignPolicyProducer
-          sSQL = String.Format("EXEC sDSK_Reassign_Policy_Producer {0}, {1}, {2}, {3}", miEntityID, lEmployeeFromID, lEmployeeToID, sReassignmentList)
+          sSQL = String.Format("EXEC sDSK_Reassign_Policy_Producer {0}, {1}, {2}, ?", miEntityID, lEmployeeFromID, lEmployeeToID)
+          cmd.Parameters.Append(cmd.CreateParameter("@PolicyList", ADODB.DataTypeEnum.adVarChar, ADODB.ParameterDirectionEnum.adParamInput, 8000, sReassignmentList.Trim("'"c)))
         Case enumReassignmentType.eReassignPolicyCSR
-          sSQL = String.Format("EXEC sDSK_Reassign_Policy_CSR {0}, {1}, {2}, {3}", miEntityID, lEmployeeFromID, lEmployeeToID, sReassignmentList)
+          sSQL = String.Format("EXEC sDSK_Reassign_Policy_CSR {0}, {1}, {2}, ?", miEntityID, lEmployeeFromID, lEmployeeToID)
+          cmd.Parameters.Append(cmd.CreateParameter("@PolicyList", ADODB.DataTypeEnum.adVarChar, ADODB.ParameterDirectionEnum.adParamInput, 8000, sReassignmentList.Trim("'"c)))
         Case enumReassignmentType.eReassignClientProspect
           sSQL = String.Format("EXEC sDSK_Reassign_Client_Prospect {0}, {1}, {2}, {3}", miEntityID, lEmployeeFromID, lEmployeeToID, Me.miEmployeeId)
       End Select
 
       Try
-        rs = mclsAgency.DatabaseProxy.OpenADORecordset(sSQL, False)
+        cmd.CommandText = sSQL
+        cmd.CommandTimeout = 120
+        rs = mclsAgency.DatabaseProxy.OpenADOCommand(cmd, False)
 
         If CLng(rs.Fields.Item(0).Value) = 0 Then
           clsBag.AddLong(0)

@@ -191,6 +191,10 @@ Public Class ClientTests
         Assert.Equal({0, 1}, {clsBag.GetLong(), clsBag.GetLong()})
         clsBag = Reassign(iClientID, 1, 0, iFromID, iToID, 1, 0, "")
         Assert.Equal({0, 1}, {clsBag.GetLong(), clsBag.GetLong()})
+        ' Type 4 (policy producer) with no list: all the employee's policies.
+        mclsServer.Execute("Agency", "UPDATE Policy SET Prod_EmployeeID = @E WHERE Client_ProfileID = @ID", "@E", iFromID, "@ID", iProfileID)
+        clsBag = Reassign(iClientID, 1, 0, iFromID, iToID, 4, 0, "")
+        Assert.Equal({0, 2}, {clsBag.GetLong(), clsBag.GetLong()})
 
         Assert.Equal({"REASPOL-1:" & iToID, "REASPOL-2:" & iFromID}, _
             ServerFixture.Rows(CType(Answer(iClientID, 8, 8, 1, iProfileID).Params(2).DeSerializeParamData(), ADODB.Recordset)) _
