@@ -1431,7 +1431,7 @@ Imports SNU = MelviVan
 
         Dim sFile As String
         If File.Exists(sFileName) AndAlso bMultipleEntityDL = True Then
-            sFile = sFileName
+            sFile = SNU.CFileUtility.PathCombine(mclsAgency.AgencyDirectory, sFileName)
         Else
             ' Resolve the filename if it is a relative path
             sFile = mclsAgency.ResolvePath(sFileName)
@@ -1672,7 +1672,7 @@ Imports SNU = MelviVan
         Try
             clsPolicy = New PhxPolenv.CPolicy(mclsAgency, miEmployeeId)
 
-            If clsPolicy.MoveDownloadErrorFile(sFileName) Then
+            If clsPolicy.MoveDownloadErrorFile(SNU.CFileUtility.PathCombine(mclsAgency.AgencyDirectory, sFileName)) Then
                 Return 1
             Else
                 Return 0
@@ -2452,6 +2452,7 @@ Imports SNU = MelviVan
             mclsAgency.DatabaseProxy.ExecuteNonQuery(cmd)
 
             Try
+                sFileName = SNU.CFileUtility.PathCombine(mclsAgency.AgencyDirectory, sFileName)
                 If IO.File.Exists(sFileName) Then
                     IO.File.Delete(sFileName)
                 End If
