@@ -3,6 +3,7 @@ Imports System.Data.SqlClient
 Imports System.Collections.Generic
 Imports System.Collections.ObjectModel
 Imports System.Globalization
+Imports System.Text.RegularExpressions
 Imports ADODB
 Imports MelviVan.CADOConverter
 
@@ -12,6 +13,10 @@ Public Class CReport
     Private Const OBJTYPE As Integer = 37000
 
     Private Const CLASS_NAME As String = "CReport"
+
+    ' A value of a filter list or change condition: a quoted text ('' a quote) or a number
+    Private Const NUMBER_VALUE As String = "[-+]?(?:\d+(?:\.\d*)?|\.\d+)"
+    Private Const LIST_VALUE As String = "'(?:[^']|'')*'|" & NUMBER_VALUE
 
     Private mclsLog As New MelviVan.CLog(Me.GetType())
 
@@ -204,14 +209,15 @@ Public Class CReport
 
                         Dim sDefaultSelectStatement As String = CStr(rsSQLForReport.Fields("DefaultSelectStatement").Value)
                         Dim sDefaultOrderByClause As String = CStr(rsSQLForReport.Fields("DefaultOrderByClause").Value)
+                        Dim clsSQLParams As New List(Of SqlParameter)
                         Dim sSQLStatement As String = BuildSQL(sAddedWhereClause, sAddedOrderBy, sCompanyIDList, _
                                                                sPolStatusList, sTransactionList, sLOBList, sDollarChange, _
                                                                sPercentChange, _
                                                                dtFromEffDt, dtToEffDt, dtFromExpDt, dtToExpDt, _
                                                                iProdEmployeeID, iCSREmployeeID, sDefaultSelectStatement, _
-                                                               sDefaultOrderByClause, bIsSubReport)
+                                                               sDefaultOrderByClause, bIsSubReport, clsSQLParams)
 
-                        HandleCall = RunReport(sSQLStatement)
+                        HandleCall = RunReport(sSQLStatement, clsSQLParams)
 
                     Case enumMethodType.eGetLOBListForReports
                         HandleCall = GetLOBListForReports()
@@ -1504,7 +1510,8 @@ Public Class CReport
     '--------------------------------------------------------------------------
     ' Name: RunReport
     '--------------------------------------------------------------------------
-    Private Function RunReport(ByVal sSQLStatement As String) As PhxLibS.CPhxParam
+    Private Function RunReport(ByVal sSQLStatement As String, _
+                               ByVal clsSQLParams As List(Of SqlParameter)) As PhxLibS.CPhxParam
         Dim pclsPhxParam As New PhxLibS.CPhxParam
         Dim pclsCmd As New SqlCommand
         Dim sProcName As String
@@ -1521,6 +1528,7 @@ Public Class CReport
                 sProcName = "Building command object"
                 .CommandText = sSQLStatement
                 .CommandType = CommandType.Text
+                .Parameters.AddRange(clsSQLParams.ToArray())
             End With
 
             sProcName = "Executing SQL"
@@ -1573,7 +1581,8 @@ Public Class CReport
                               ByVal iCSR_EmployeeID As Integer, _
                               ByVal sDefaultSelectStatement As String, _
                               ByVal sDefaultOrderByClause As String, _
-                              ByVal bIsSubReport As Boolean) As String
+                              ByVal bIsSubReport As Boolean, _
+                              ByVal clsSQLParams As List(Of SqlParameter)) As String
         'Used By == BuildAndRunReport
 
         ' Variables
@@ -1588,7 +1597,7 @@ Public Class CReport
             '<Begin>-------------- Main report --------------
 
             If sCompanyIDList.Length > 0 Then
-                sWhereClause = "Group_ProfileID IN " & sCompanyIDList
+                sWhereClause = "Group_ProfileID IN " & ListParameters(sCompanyIDList, clsSQLParams)
             End If
 
             If sPolStatusList.Length > 0 Then
@@ -1596,7 +1605,7 @@ Public Class CReport
                     sWhereClause = sWhereClause & " AND "
                 End If
 
-                sWhereClause = sWhereClause & "StatusCode IN " & sPolStatusList
+                sWhereClause = sWhereClause & "StatusCode IN " & ListParameters(sPolStatusList, clsSQLParams)
             End If
 
             If sTransactionList.Length > 0 Then
@@ -1604,7 +1613,7 @@ Public Class CReport
                     sWhereClause = sWhereClause & " AND "
                 End If
 
-                sWhereClause = sWhereClause & "Description IN " & sTransactionList
+                sWhereClause = sWhereClause & "Description IN " & ListParameters(sTransactionList, clsSQLParams)
             End If
 
             If sLOBList.Length > 0 Then
@@ -1612,7 +1621,7 @@ Public Class CReport
                     sWhereClause = sWhereClause & " AND "
                 End If
 
-                sWhereClause = sWhereClause & "LOBCode IN " & sLOBList
+                sWhereClause = sWhereClause & "LOBCode IN " & ListParameters(sLOBList, clsSQLParams)
             End If
 
             If sDollarChange.Length > 0 Then
@@ -1620,7 +1629,7 @@ Public Class CReport
                     sWhereClause = sWhereClause & " AND "
                 End If
 
-                sDollarChange = sDollarChange.Replace("$$", "DollarChange")
+                sDollarChange = ChangeParameters(sDollarChange, "DollarChange", clsSQLParams)
 
                 sWhereClause = sWhereClause & " " & sDollarChange
             End If
@@ -1630,7 +1639,7 @@ Public Class CReport
                     sWhereClause = sWhereClause & " AND "
                 End If
 
-                sPercentChange = sPercentChange.Replace("$$", "PercentChangeNetPrem")
+                sPercentChange = ChangeParameters(sPercentChange, "PercentChangeNetPrem", clsSQLParams)
 
                 sWhereClause = sWhereClause & " " & sPercentChange
             End If
@@ -1724,6 +1733,65 @@ Public Class CReport
 
         ' Don't need a final where, all clients will pick a report and one criteria minimum.
         BuildSQL = Trim(Trim(sDefaultSelectStatement & Space(1) & sWhereClause) & Space(1) & sOrderBy)
+
+    End Function
+
+    '--------------------------------------------------------------------------
+    ' Name: ListParameters
+    '--------------------------------------------------------------------------
+    Private Function ListParameters(ByVal sList As String, _
+                                    ByVal clsSQLParams As List(Of SqlParameter)) As String
+        'Used By == BuildSQL: a list such as (1, 2) or ('A', 'B') as (@Value0, @Value1)
+
+        Dim clsList As Match = Regex.Match(sList, "^\s*\(\s*(?<v>" & LIST_VALUE & ")(?:\s*,\s*(?<v>" & LIST_VALUE & "))*\s*\)\s*$")
+        Dim sNames As New List(Of String)
+
+        If Not clsList.Success Then
+            Throw New ArgumentException("Not a list of values: " & sList)
+        End If
+
+        For Each clsValue As Capture In clsList.Groups("v").Captures
+            sNames.Add(AddValueParameter(clsValue.Value, clsSQLParams))
+        Next
+
+        Return "(" & String.Join(", ", sNames) & ")"
+
+    End Function
+
+    '--------------------------------------------------------------------------
+    ' Name: ChangeParameters
+    '--------------------------------------------------------------------------
+    Private Function ChangeParameters(ByVal sChange As String, _
+                                      ByVal sColumn As String, _
+                                      ByVal clsSQLParams As List(Of SqlParameter)) As String
+        'Used By == BuildSQL: a change condition such as $$ >= 100, $$ standing for the column
+
+        If Not Regex.IsMatch(sChange, "^(?:\s*(?>\$\$|" & NUMBER_VALUE & "|[<>=!]+|[()]|\b(?:AND|OR|NOT|BETWEEN)\b))*\s*$", _
+                             RegexOptions.IgnoreCase) Then
+            Throw New ArgumentException("Not a change condition: " & sChange)
+        End If
+
+        Return Regex.Replace(sChange, "\$\$|" & NUMBER_VALUE, _
+                             Function(clsMatch As Match) If(clsMatch.Value = "$$", sColumn, AddValueParameter(clsMatch.Value, clsSQLParams)))
+
+    End Function
+
+    '--------------------------------------------------------------------------
+    ' Name: AddValueParameter
+    '--------------------------------------------------------------------------
+    Private Function AddValueParameter(ByVal sValue As String, _
+                                       ByVal clsSQLParams As List(Of SqlParameter)) As String
+        'Used By == ListParameters, ChangeParameters: a quoted text or a number as a parameter; returns its name
+
+        Dim sName As String = "@Value" & clsSQLParams.Count
+
+        If sValue.StartsWith("'") Then
+            clsSQLParams.Add(New SqlParameter(sName, sValue.Substring(1, sValue.Length - 2).Replace("''", "'")))
+        Else
+            clsSQLParams.Add(New SqlParameter(sName, Decimal.Parse(sValue, NumberStyles.Float, CultureInfo.InvariantCulture)))
+        End If
+
+        Return sName
 
     End Function
 

@@ -169,6 +169,29 @@ Public Class MarketingTests
     End Sub
 
     <Fact>
+    Public Sub ReportFiltersOnTheCompanyStatusTransactionAndLOBListsAndTheChanges()
+        Dim iClient As Integer = mclsServer.AddSession(1416, 57, "RPT7")
+        Dim iReportID As Integer = AddReport("Changes 1416", "SELECT * FROM (SELECT PolicyNo, CompanyNAICID AS Group_ProfileID, " & _
+            "Status AS StatusCode, Comments AS Description, LOBSubCode AS LOBCode, Premium AS DollarChange, " & _
+            "Premium AS PercentChangeNetPrem FROM Policy WHERE EntityID = @EntityID) P")
+        ' A and H meet every filter; each of the others fails one.
+        For Each oaPolicy As Object() In {New Object() {"A", 7, "A", "Insured's request", "AUTOP", 150}, New Object() {"B", 9, "A", "Renewal", "AUTOP", 150}, _
+                New Object() {"C", 8, "C", "Renewal", "AUTOP", 150}, New Object() {"D", 8, "A", "Rewrite", "AUTOP", 150}, _
+                New Object() {"E", 7, "A", "Renewal", "HOME", 150}, New Object() {"F", 8, "A", "Renewal", "AUTOP", 50}, _
+                New Object() {"G", 8, "A", "Renewal", "AUTOP", 600}, New Object() {"H", 8, "A", "Renewal", "AUTOP", 200}}
+            mclsServer.Execute("Agency", "INSERT INTO Policy (Client_ProfileID, EntityID, PolicyNo, CompanyNAICID, Status, Comments, LOBSubCode, Premium) " & _
+                "VALUES (0, 1416, @No, @Company, @Status, @Description, @LOB, @Premium)", "@No", "CHG1416" & CStr(oaPolicy(0)), _
+                "@Company", oaPolicy(1), "@Status", oaPolicy(2), "@Description", oaPolicy(3), "@LOB", oaPolicy(4), "@Premium", oaPolicy(5))
+        Next
+
+        Dim clsReports As Collection = Bag(Send(iClient, 37, 22, 1416, iReportID, "", "", "(7, 8)", "('A')", Nothing, Nothing, _
+            Nothing, Nothing, Nothing, 0, 0, Nothing, Nothing, 0S, 0, 0, 0, False, "('Insured''s request', 'Renewal')", "('AUTOP')", _
+            "$$ >= 100", "$$ < 500", 0, 0, 0, 0, "")).GetRSCollection()
+
+        Assert.Equal({"CHG1416A", "CHG1416H"}, ServerFixture.Rows(CType(clsReports(1), ADODB.Recordset)).Select(Function(r) CStr(r("PolicyNo"))))
+    End Sub
+
+    <Fact>
     Public Sub CriteriaSavedUnderANameMakeASavedReportOfTheCategory()
         Dim iClient As Integer = mclsServer.AddSession(1411, 51, "RPT2")
         Dim clsReport = mclsServer.Row("Agency", "SELECT RptReportListID, RptCategoryID FROM RptReportList WHERE ReportName = 'Client list'")
