@@ -280,12 +280,12 @@ Public Class CHTMLTemplate
                             ElseIf Left(UCase(sFieldValue), 3) = "SSN" Then
                                 If IsDBNull(f.Value) Then f.Value = ""
                                 If Me.mbHideSSN Then
-                                    ' Only an 11-character value, the dashed form, gets the masked
-                                    ' format, which keeps the last four characters. For example,
-                                    ' "123-45-6789" keeps "6789". Values of any other length are
-                                    ' shown through Format unchanged.
-                                    If Len(LTrim(RTrim(f.Value))) = 11 Then
-                                        sHTML = Replace(mclsHTML.ToString(), sTokenArray(0) & sFieldValue & sTokenArray(0), System.Net.WebUtility.HtmlEncode(Format(f.Value, "###-##-" & f.Value.ToString.Substring(7, 4)) + "") + "")
+                                    ' An 11-character value, the dashed form, or a 9-character one,
+                                    ' the digits alone, is masked, keeping the last four characters.
+                                    ' For example, "123-45-6789" and "123456789" give "###-##-6789".
+                                    ' Values of any other length are shown through Format unchanged.
+                                    If Len(LTrim(RTrim(f.Value))) = 11 Or Len(LTrim(RTrim(f.Value))) = 9 Then
+                                        sHTML = Replace(mclsHTML.ToString(), sTokenArray(0) & sFieldValue & sTokenArray(0), System.Net.WebUtility.HtmlEncode("###-##-" & Right(LTrim(RTrim(f.Value)), 4)) + "")
                                     Else
                                         sHTML = Replace(mclsHTML.ToString(), sTokenArray(0) & sFieldValue & sTokenArray(0), System.Net.WebUtility.HtmlEncode(Format(f.Value, f.Value) + "") + "")
                                     End If
@@ -576,8 +576,8 @@ Public Class CHTMLTemplate
                         ElseIf Left(UCase(sFieldValue), 3) = "SSN" Then
                             If IsDBNull(f.Value) Then f.Value = ""
                             If Me.mbHideSSN Then
-                                If Len(LTrim(RTrim(f.Value))) = 11 Then
-                                    sFinalXML = Replace(mXML.ToString, sTokenArray(0) & sFieldValue & sTokenArray(0), Format(f.Value, "###-##-" & f.Value.ToString.Substring(7, 4)) + "")
+                                If Len(LTrim(RTrim(f.Value))) = 11 Or Len(LTrim(RTrim(f.Value))) = 9 Then
+                                    sFinalXML = Replace(mXML.ToString, sTokenArray(0) & sFieldValue & sTokenArray(0), "###-##-" & Right(LTrim(RTrim(f.Value)), 4) + "")
                                 Else
                                     sFinalXML = Replace(mXML.ToString, sTokenArray(0) & sFieldValue & sTokenArray(0), Format(f.Value, f.Value) + "")
                                 End If

@@ -42,4 +42,17 @@ Public Class CHTMLGeneratorTests
 
         Assert.Contains("<tfoot>first note</tfoot>", sHTML)
     End Sub
+
+    <Fact>
+    Public Sub IndividualSummaryMasksAnUndashedSSNWhenHidden()
+        Dim rsTemplates As ADODB.Recordset = Recordset({"TemplateName", "TemplateHTML", "FieldMapping", "RepeatingInd"},
+            New Object() {"Contacts4A", "<p>^^FullName^^</p>", "FullName", "False"},
+            New Object() {"IndividualSummary", "<td>^^SSN^^</td>", "Salutation,Title,DOB,SSN", "False"})
+
+        Dim rsIndividual As ADODB.Recordset = Recordset({"FullName", "Salutation", "Title", "DOB", "TaxID"}, New Object() {"Ann Lee", "", "", "", "123456789"})
+
+        Dim sHTML As String = New CHTMLGenerator().GenerateHTML(CHTMLGenerator.enumHTML.eIndividual, rsTemplates, New Object() {Nothing, rsIndividual, Nothing}, "", "", True)
+
+        Assert.Contains("<td>###-##-6789</td>", sHTML)
+    End Sub
 End Class
