@@ -399,6 +399,7 @@ Public Class CWebLinkCompany
             .Parameters.Add(New SqlClient.SqlParameter("@WaitGraphic", clsFunction.WaitGraphic))
             .Parameters.Add(New SqlClient.SqlParameter("@ShowSplash", clsFunction.ShowSplash))
             .Parameters.Add(New SqlClient.SqlParameter("@TemplateXML", clsFunction.CustomizationFile))
+            .Parameters.Add(New SqlClient.SqlParameter("@CRLFFormatInd", clsFunction.CRLFFormat))
             ' Every function is sent, unmodified ones included. Only the delete flag depends on
             ' status.
             If clsFunction.Status = enumFunctionStatus.fsDeleted Then

@@ -1737,6 +1737,7 @@ CREATE PROCEDURE sPOL_UpdateWebLinkFunction
     @WaitGraphic varchar(100),
     @ShowSplash tinyint,
     @TemplateXML varchar(max),
+    @CRLFFormatInd bit,
     @Delete bit
 AS
 BEGIN
@@ -1747,10 +1748,10 @@ BEGIN
     BEGIN
         INSERT INTO CompanyWebLinkFn (CompanyWebLinkID, FunctionKey, FunctionDesc, IconType, SendPolicyInd, TransactionType, PassStr,
             HiddenInd, Header1, Header2, Header3, PostTarget, ErrorCode, ErrorText, ResponseNode, NewAction, URL1, URL2, WaitGraphic,
-            ShowSplash, TemplateXML)
+            ShowSplash, TemplateXML, CRLFFormatInd)
         VALUES (@CompanyWebLinkID, @FunctionKey, @FunctionDesc, @IconType, @SendPolicyInd, @TransactionType, @PassStr,
             @HiddenInd, @Header1, @Header2, @Header3, @PostTarget, @ErrorCode, @ErrorText, @ResponseNode, @NewAction, @URL1, @URL2,
-            @WaitGraphic, @ShowSplash, @TemplateXML)
+            @WaitGraphic, @ShowSplash, @TemplateXML, @CRLFFormatInd)
         SET @CompanyWebLinkFnID = SCOPE_IDENTITY()
     END
     ELSE
@@ -1758,7 +1759,8 @@ BEGIN
             IconType = @IconType, SendPolicyInd = @SendPolicyInd, TransactionType = @TransactionType, PassStr = @PassStr,
             HiddenInd = @HiddenInd, Header1 = @Header1, Header2 = @Header2, Header3 = @Header3, PostTarget = @PostTarget,
             ErrorCode = @ErrorCode, ErrorText = @ErrorText, ResponseNode = @ResponseNode, NewAction = @NewAction, URL1 = @URL1,
-            URL2 = @URL2, WaitGraphic = @WaitGraphic, ShowSplash = @ShowSplash, TemplateXML = @TemplateXML
+            URL2 = @URL2, WaitGraphic = @WaitGraphic, ShowSplash = @ShowSplash, TemplateXML = @TemplateXML,
+            CRLFFormatInd = @CRLFFormatInd
         WHERE CompanyWebLinkFnID = @CompanyWebLinkFnID
 END
 GO

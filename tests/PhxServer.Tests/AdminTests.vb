@@ -378,8 +378,8 @@ Public Class AdminTests
 
 #Region " CWebLinkSetup (33) and CWebLink (28): web links "
 
-    ''' <summary>A web-link function as CWebLinkFunction.RPCData packs it (new, with the given key, description and transaction type).</summary>
-    Private Shared Function WebLinkFunction(ByVal iID As Integer, ByVal sKey As String, ByVal sDescription As String, ByVal sTransactionType As String) As CRPCBag
+    ''' <summary>A web-link function as CWebLinkFunction.RPCData packs it (new, with the given key, description, transaction type and line-ending flag).</summary>
+    Private Shared Function WebLinkFunction(ByVal iID As Integer, ByVal sKey As String, ByVal sDescription As String, ByVal sTransactionType As String, Optional ByVal bCRLFFormat As Boolean = False) As CRPCBag
         Dim clsBag As New CRPCBag
         clsBag.AddLong(iID) : clsBag.AddString("") : clsBag.AddByte(0) : clsBag.AddBoolean(False) : clsBag.AddByte(0) : clsBag.AddString("")
         clsBag.AddString(sKey) : clsBag.AddString(sDescription) : clsBag.AddString("") : clsBag.AddBoolean(True)
@@ -388,7 +388,7 @@ Public Class AdminTests
         clsBag.AddByte(1) : clsBag.AddString("") : clsBag.AddString("") : clsBag.AddString("") : clsBag.AddByte(0)
         clsBag.AddString("") : clsBag.AddInteger(0) : clsBag.AddString("") : clsBag.AddString("") : clsBag.AddLong(0) : clsBag.AddString("")
         clsBag.AddLong(0) : clsBag.AddString("") : clsBag.AddString("") : clsBag.AddDate(Date.Today) : clsBag.AddDate(Date.Today)
-        clsBag.AddLong(enumFunctionStatusNew) : clsBag.AddBoolean(False)
+        clsBag.AddLong(enumFunctionStatusNew) : clsBag.AddBoolean(bCRLFFormat)
         Return clsBag
     End Function
 
@@ -401,10 +401,11 @@ Public Class AdminTests
         Dim iGroupID As Integer = CInt(clsGroup("CompanyGroupID"))
 
         Dim clsCompany As CRPCBag = Bag(0, iGroupID, "https://carrier.example/agents", 1, True, 0, "pw", True, 0, 1530, _
-            Bag(1, WebLinkFunction(0, "QUOTE", "Quote", "RQ")))
+            Bag(1, WebLinkFunction(0, "QUOTE", "Quote", "RQ", True)))
         Dim clsSaved As CRPCBag = ServerFixture.Bag(Send(33, 2, Bag(clsCompany)).Methods(0).Params(2)).GetPropertyBag()
         Dim iWebLinkID As Integer = clsSaved.GetLong()
         Assert.True(iWebLinkID > 0)
+        Assert.True(CBool(mclsServer.Scalar("SELECT CRLFFormatInd FROM CompanyWebLinkFn WHERE CompanyWebLinkID = @ID", "@ID", iWebLinkID)))
         Assert.Equal(1, CInt(mclsServer.Scalar("SELECT Functions FROM WebLinkSysConfiguration WHERE Group_ProfileID = @ID", "@ID", clsGroup("Group_ProfileID"))))
 
         Dim clsRead As CRPCBag = ServerFixture.Bag(Send(33, 1, Bag(iGroupID, 1530)).Methods(0).Params(2)).GetPropertyBag()
