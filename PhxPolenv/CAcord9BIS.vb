@@ -87,25 +87,23 @@ Public Class CAcord9BIS
             Return (False)
         End Try
 
-        ' These fields are optional. Reads stop at the first one past the end and True is
-        ' still returned, so every field later in this list stays unset even if it would fit.
-        ' For example, a 220-character record sets phone type code 1 (offset 177), but the
-        ' extension at 239 fails, so street 3 stays unset although it ends at 208. Reading
-        ' every field needs 259 characters.
+        ' These fields are optional. They are read in column order and reads stop at the first
+        ' one past the end, with True still returned, so a shorter record sets every field it
+        ' holds in full. For example, a 220-character record sets everything through street 3,
+        ' which ends at 208. Reading every field needs 259 characters.
         Try
+            msPhone2 = sData.Substring(OFFSET_PHONE2, LEN_PHONE2).TrimEnd()
+            msCounty = sData.Substring(OFFSET_CNTYN, LEN_CNTYN).TrimEnd()
+            msTaxCode = sData.Substring(OFFSET_TAXCE, LEN_TAXCE).TrimEnd()
+            msCountry = sData.Substring(OFFSET_CRYCD, LEN_CRYD).TrimEnd()
             msPhoneTypeCode1 = sData.Substring(OFFSET_ITNTC1, LEN_ITNTC1).TrimEnd()
-            msPhoneExt1 = sData.Substring(OFFSET_PHEXT1, LEN_PHEXT1).TrimEnd()
             msStreet3 = sData.Substring(OFFSET_STREET3, LEN_STREET3).TrimEnd()
 
 
             msStreet4 = sData.Substring(OFFSET_STREET4, LEN_STREET4).TrimEnd()
-            msPhone2 = sData.Substring(OFFSET_PHONE2, LEN_PHONE2).TrimEnd()
             msPhoneTypeCode2 = sData.Substring(OFFSET_ITNTC2, LEN_ITNTC2).TrimEnd()
+            msPhoneExt1 = sData.Substring(OFFSET_PHEXT1, LEN_PHEXT1).TrimEnd()
             msPhoneExt2 = sData.Substring(OFFSET_PHEXT2, LEN_PHEXT2).TrimEnd()
-
-            msCounty = sData.Substring(OFFSET_CNTYN, LEN_CNTYN).TrimEnd()
-            msTaxCode = sData.Substring(OFFSET_TAXCE, LEN_TAXCE).TrimEnd()
-            msCountry = sData.Substring(OFFSET_CRYCD, LEN_CRYD).TrimEnd()
         Catch ex As Exception
             Return (True)
         End Try
