@@ -996,10 +996,10 @@ namespace ZENNEZO
             varBookmark = mrsData.Bookmark;
             try
             {
+                // The bookmark is put back below, so msLastNodeKey keeps naming the row it returns to.
                 if (sNodeKey != msLastNodeKey)
                 {
                     mrsData.Find("Key='" + sNodeKey + "'", 0, SearchDirectionEnum.adSearchForward, 1);
-                    msLastNodeKey = sNodeKey;
                 }
                 sTemp = mrsData.Fields["Data"].Value.ToString(); //debug
                 bool IsBlank;
@@ -1033,7 +1033,6 @@ namespace ZENNEZO
                 if (sNodeKey != msLastNodeKey)
                 {
                     mrsData.Find("Key='" + sNodeKey + "'", 0, SearchDirectionEnum.adSearchForward, 1);
-                    msLastNodeKey = sNodeKey;
                 }
                 sTemp = mrsData.Fields["Data"].Value.ToString(); //debug
                 bool IsBlank;

@@ -103,6 +103,20 @@ namespace ZENNEZO.Tests
         }
 
         [Fact]
+        public void ABlankCheckLeavesTheNextReadAndWriteOnTheCheckedGroup()
+        {
+            AL3 clsAL3 = Parsed(Policy("HOME"));
+            Assert.Equal("POL-9", clsAL3.PolicyNo.Trim());
+
+            Assert.False(clsAL3.IsBlank("B15BIS0001"));
+            Assert.EndsWith("DOE", clsAL3.GetString("B15BIS0001", "5BIS01").TrimEnd());
+            Assert.False(clsAL3.IsQuestionMarkRow("B15BIS0001"));
+            clsAL3.ValueSet("B15BIS0001", "5BIS01", "CACME WIDGETS");
+            Assert.Equal("POL-9", clsAL3.PolicyNo.Trim());
+            Assert.Equal("CACME WIDGETS", clsAL3.GetString("B15BIS0001", "5BIS01").Trim());
+        }
+
+        [Fact]
         public void SaveEndsWhenNoChildRowHasData()
         {
             AL3 clsAL3 = Parsed(Lines(Header("C1", "1"), Transaction("PCH", "3", "P"),
