@@ -416,8 +416,8 @@ namespace GalbeNia
                     sRelationString = rsConfig.Fields[RS_RELATION_STRING].Value.ToString().Trim();
                     if (sRelationString.Length > 0)
                     {
-                        // Protected groups keep only those of their records that were also
-                        // updated. Other records in the group stay open to deletion.
+                        // Protected groups keep the records this download did not update;
+                        // updated records are kept anyway.
                         if (clsAL3Config.IsGroupProtected(sGroup))
                         {
                             lXSetIDsCount = 0;
@@ -429,7 +429,7 @@ namespace GalbeNia
                             for (int iCntr = 1; iCntr <= lXSetIDsCount; iCntr++)
                             {
                                 objFind = iCntr;
-                                if (CollectionContains(this.mcolUpdatedXSetIDs, colTemp.Item(ref objFind).ToString()))
+                                if (!CollectionContains(this.mcolUpdatedXSetIDs, colTemp.Item(ref objFind).ToString()))
                                 {
                                     object objCol;
                                     objCol = colTemp.Item(ref objFind);

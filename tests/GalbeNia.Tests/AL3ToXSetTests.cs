@@ -198,6 +198,28 @@ namespace GalbeNia.Tests
         }
 
         [Fact]
+        public void AProtectedGroupKeepsTheOldRowsTheMessageLeavesOut()
+        {
+            CXSet clsXSet = PolicyXSet("PA-77", new object[] { "100300002", "100100001", DBNull.Value, DBNull.Value, false, "R1", "Moved" },
+                                       new object[] { "100300003", "100100001", DBNull.Value, DBNull.Value, false, "R2", "Sold car" });
+            CAL3Config clsConfig = new CAL3Config();
+            clsConfig.Configure(Table(new object[] { "PolAL3TransactionTypeID", DataTypeEnum.adInteger, 0, "AL3Group", DataTypeEnum.adVarChar, 4 }, new object[] { 1, "5CSI" }),
+                Table(new object[] { "PolAL3TransactionTypeID", DataTypeEnum.adInteger, 0, "PolAL3FlagTypeID", DataTypeEnum.adInteger, 0,
+                    "AL3Group", DataTypeEnum.adVarChar, 4, "FieldSequence", DataTypeEnum.adInteger, 0 }, new object[] { 1, 2, "5BPI", 1 }, new object[] { 1, 2, "5CSI", 1 }), null);
+
+            // The reason group's relation names its path from the top, where the protected rows are gathered.
+            Recordset rsMapping = Mapping();
+            rsMapping.Find("RelationString = ':Reason::0'", 0, SearchDirectionEnum.adSearchForward, BookmarkEnum.adBookmarkFirst);
+            rsMapping.Fields["RelationString"].Value = "PolicyInfo:Reason::0";
+
+            Assert.True(new CPhxAL3ToXSet().Convert(Message("NBS", "20240315", "R2 Sold both cars"), "", clsXSet, rsMapping, StatusCodes(), clsConfig));
+
+            Assert.Equal(2, clsXSet.Node("100100001.Reason", "").RecordCount);
+            Assert.Equal("Moved", clsXSet.Field("100300002", "ReasonDesc").Value);
+            Assert.Equal("Sold both cars", clsXSet.Field("100300003", "ReasonDesc").Value);
+        }
+
+        [Fact]
         public void AGroupWhoseKeySortsBeforeItsParentsStillHangsUnderIt()
         {
             // The reason's prefix B1 sorts the group under it (sort key B15CSI...) before the reason (F15BPI...).
