@@ -839,6 +839,8 @@ namespace TalleVo
                 // Only return the NodeIDs that are there
                 if (mrsNodeDef.RecordCount == 0)
                 {
+                    // The shared definition is unfiltered again for later Find calls.
+                    mrsNodeDef.Filter = 0;
                     // No instance returns a one-element array holding "", not null.
                     arrEmpty = "".Split('.');
                     return arrEmpty;
@@ -858,6 +860,7 @@ namespace TalleVo
                         QueryNode1[l] = mrsNodeDef.Fields["NodeID"].Value;
                         mrsNodeDef.MoveNext();
                     }
+                    mrsNodeDef.Filter = 0;
 
                     // Return Array object
                     return QueryNode1;

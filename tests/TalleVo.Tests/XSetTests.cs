@@ -74,8 +74,10 @@ public class XSetTests
     public void NavigateAndQuery()
     {
         CXSet xset = Build(new CXDB());
+        Assert.Equal("1002", ((object[])xset.QueryNode("Driver"))[0].ToString());
         Assert.Equal("Policy.Driver", xset.NodePath(DRIVER1));
         Assert.Equal("Driver", xset.NodeName(DRIVER2));
+        Assert.Equal("Policy", xset.NodeName(POLICY));
         Assert.Equal(new object[] { "Driver" }, xset.ChildName("Policy"));
         Assert.Equal("Bob", xset.ChildRow(POLICY, "Driver", 2)["Name"].Value);
         Assert.Equal(1, xset.Child(POLICY, "Driver", "Age > 35").RecordCount);
