@@ -1252,8 +1252,7 @@ namespace GalbeNia
 												{ }
 												// The XLink read here is set only if ProcessXLink
 												// reached it; a null XLink makes this line throw,
-												// which the outer catch swallows and ends the whole
-												// output.
+												// which the outer catch passes on to the caller.
 												if (sCommand == "5BIS")
 												{
 													iLOBObj =
@@ -1804,7 +1803,7 @@ namespace GalbeNia
 					}
 					catch (Exception)
 					{
-						//== do nothing
+						throw;
 					}
 
 				} //CreateOutput

@@ -165,6 +165,28 @@ namespace GalbeNia.Tests
             Assert.Equal("5BPIF10001", clsReader.GetField(17, 10));
         }
 
+        // A group that cannot be processed (here a hierarchy row without its Repeating flag) fails the
+        // conversion instead of returning the groups written before it as a whole transaction.
+        [Fact]
+        public void ConvertFailsWhenAGroupCannotBeProcessed()
+        {
+            Recordset rsConfig = Table(new object[] { "GroupID", DataTypeEnum.adVarChar, 4, "RelationString", DataTypeEnum.adVarChar, 100,
+                    "Seq", DataTypeEnum.adVarChar, 3, "XSetPath", DataTypeEnum.adVarChar, 50, "RowRelation", DataTypeEnum.adInteger, 0,
+                    "SISCdName", DataTypeEnum.adVarChar, 30, "XOR", DataTypeEnum.adVarChar, 10 },
+                new object[] { "5BPI", ":PolicyInfo::0", "", "", DBNull.Value, "", DBNull.Value },
+                new object[] { "5BPI", DBNull.Value, "01", "PolicyNumber", 1, "", DBNull.Value },
+                new object[] { "5CSI", ":Reason::0", "", "", DBNull.Value, "", DBNull.Value });
+            Recordset rsHierarchy = Table(new object[] { "ID", DataTypeEnum.adInteger, 0, "LC", DataTypeEnum.adVarChar, 10,
+                    "ProcType", DataTypeEnum.adInteger, 0, "RelType", DataTypeEnum.adInteger, 0, "Level", DataTypeEnum.adVarChar, 2,
+                    "Group", DataTypeEnum.adVarChar, 4, "Filter", DataTypeEnum.adVarChar, 50, "Repeating", DataTypeEnum.adBoolean, 0,
+                    "Parent_GroupName", DataTypeEnum.adVarChar, 4 },
+                new object[] { 1, "1", 0, 0, "F1", "5BPI", "", false, "" },
+                new object[] { 2, "2", 0, 0, "G1", "5CSI", "", DBNull.Value, "5BPI" });
+            IXSetToAL3Converter clsConverter = new CMain();
+
+            Assert.ThrowsAny<Exception>(() => clsConverter.Convert(PolicyXSet(), "AUTOP", rsConfig, NewAL3(), StatusCodes(), rsHierarchy));
+        }
+
         // A company unique row attached to no other row becomes its own group under the policy record,
         // which keeps its own data.
         [Fact]
