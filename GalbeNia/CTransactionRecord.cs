@@ -734,9 +734,9 @@ namespace GalbeNia {
 			object fieldName="";
 			CChangedField cfield;
 			try {
-				// The new NameTcd is looked up at level 0, then at level 2, while the stored name
-				// is read at levels 1 and 2.
-				int seq = 0;
+				// The new NameTcd is looked up at level 1, then at level 2, as the stored name
+				// is read.
+				int seq = 1;
 				try {
 					fieldName = "NameTcd|" + seq;
 					cfield = (CChangedField)mcolChangedFields.Item(fieldName);

@@ -41,7 +41,9 @@ namespace GalbeNia.Tests
             Recordset rsReasons = Table(NodeSpec("ReasonCd", DataTypeEnum.adVarChar, 3, "ReasonDesc", DataTypeEnum.adVarChar, 20), aaReasons);
             Recordset rsForms = Table(NodeSpec("vrefXSetID", DataTypeEnum.adInteger, 0, "FormNumber", DataTypeEnum.adVarChar, 3, "FormDesc", DataTypeEnum.adVarChar, 20), aaForms);
             Recordset rsPolicy = Table(NodeSpec("PolicyNumber", DataTypeEnum.adVarChar, 20, "PolicyStatusCd", DataTypeEnum.adVarChar, 5,
-                    "EffDt", DataTypeEnum.adDate, 0, "Reason", DataTypeEnum.adChapter, 0),
+                    "EffDt", DataTypeEnum.adDate, 0, "Reason", DataTypeEnum.adChapter, 0, "NameTcd", DataTypeEnum.adVarChar, 1,
+                    "nameprefix", DataTypeEnum.adVarChar, 8, "fname", DataTypeEnum.adVarChar, 60, "mname", DataTypeEnum.adVarChar, 11,
+                    "lname", DataTypeEnum.adVarChar, 20, "namesuffix", DataTypeEnum.adVarChar, 4, "indexname", DataTypeEnum.adVarChar, 8),
                 new object[] { "100100001", DBNull.Value, DBNull.Value, DBNull.Value, false, sPolicyNumber, "X", new DateTime(2020, 1, 1), rsReasons });
             Recordset rsFormHolder = Table(NodeSpec("Form", DataTypeEnum.adChapter, 0),
                 new object[] { "100400001", DBNull.Value, "100100001", DBNull.Value, false, rsForms });
@@ -290,6 +292,29 @@ namespace GalbeNia.Tests
             // The holder row is not in the message; the updated form keeps it from the removal of old rows.
             Assert.Equal(1, clsXSet.Node("Forms", "").RecordCount);
             Assert.Equal("New", clsXSet.Field("100500002", "FormDesc").Value);
+        }
+
+        // A policy keyed on its insured's name (5BPI 05 at 80, %NameFormat at level 1) is found by that name.
+        [Fact]
+        public void ARowKeyedOnTheNameIsFoundByTheName()
+        {
+            CXSet clsXSet = PolicyXSet("PA-77");
+            clsXSet.Field("100100001", "NameTcd").Value = "P";
+            clsXSet.Field("100100001", "fname").Value = "JOHN";
+            Recordset rsMapping = Mapping();
+            rsMapping.AddNew(new object[] { "GroupID", "Seq", "XSetPath", "RowRelation", "Recordset" }, new object[] { "5BPI", "05", "%NameFormat", 1, "" });
+            CAL3Config clsConfig = new CAL3Config();
+            clsConfig.Configure(Table(new object[] { "PolAL3TransactionTypeID", DataTypeEnum.adInteger, 0, "AL3Group", DataTypeEnum.adVarChar, 4 }),
+                Table(new object[] { "PolAL3TransactionTypeID", DataTypeEnum.adInteger, 0, "PolAL3FlagTypeID", DataTypeEnum.adInteger, 0,
+                    "AL3Group", DataTypeEnum.adVarChar, 4, "FieldSequence", DataTypeEnum.adInteger, 0 }, new object[] { 1, 2, "5BPI", 5 }), null);
+
+            new CPhxAL3ToXSet().Convert(Parsed(Record("2TRG", "", "", 40, "") + Record("5BPI", "F10001", "", 100, "PA-78".PadRight(25) + "NBS20240315     AUTOP   P        JOHN")),
+                "", clsXSet, rsMapping, StatusCodes(), clsConfig);
+
+            Recordset rsPolicy = clsXSet.Node("PolicyInfo", "");
+            Assert.Equal(1, rsPolicy.RecordCount);
+            Assert.Equal(100100001, rsPolicy.Fields["XSetID"].Value);
+            Assert.Equal("PA-78", rsPolicy.Fields["PolicyNumber"].Value);
         }
 
         [Fact]
