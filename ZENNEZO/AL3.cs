@@ -1122,16 +1122,6 @@ namespace ZENNEZO
                 }
 
 
-                //*** Load the definition for the LOB if present.
-                if (msDefinitionPath.Length > 0)
-                {
-                    sFile = msDefinitionPath + msLOB + ".xst";
-                    if (File.Exists(sFile))
-                    {
-                        mclsGroupDef.DefinitionFile = sFile;
-                    }
-                }
-
                 //try to get the LOB from the DataBuffer.
                 int iPolPos2, iRecLen, iRecPos, iPosLAG, iPosBIS;
                 string sBuffer = sDataBuffer;
@@ -1178,6 +1168,16 @@ namespace ZENNEZO
                     }
                     else
                     { msLOB = ""; }
+                }
+
+                //*** Load the definition for the LOB given, or else for the LOB found in the file.
+                if (msDefinitionPath.Length > 0)
+                {
+                    sFile = msDefinitionPath + (LOB.Length > 0 ? LOB : msLOB) + ".xst";
+                    if (File.Exists(sFile))
+                    {
+                        mclsGroupDef.DefinitionFile = sFile;
+                    }
                 }
 
                 //*** Get the State from the Data Buffer;

@@ -143,5 +143,20 @@ namespace ZENNEZO.Tests
             Assert.Equal("NY", clsAL3.ControllingState);
             Assert.Equal("POL-9", clsAL3.PolicyNo.Trim());
         }
+
+        // With no line of business given, the definition is the one of the line found in the file.
+        [Fact]
+        public void OpenAL3FileWithoutALineOfBusinessUsesTheDefinitionOfTheFilesLine()
+        {
+            string sFile = TempFile(Policy("HOME"));
+            string sFolder = Path.GetDirectoryName(sFile) + Path.DirectorySeparatorChar;
+            Definition().Save(sFolder + "HOME.xst", PersistFormatEnum.adPersistADTG);
+            AL3 clsAL3 = new AL3();
+
+            Assert.True(clsAL3.OpenAL3File(sFile, "", sFolder));
+
+            Assert.Equal("HOME", clsAL3.LOB);
+            Assert.Equal("POL-9", clsAL3.PolicyNo.Trim());
+        }
     }
 }
