@@ -49,7 +49,7 @@ namespace ZENNEZO
 
         private int miLevel;
         private string msFileName;
-        private string msDefinitionPath;
+        private string msDefinitionPath = "";
         private string msLOB;
         private bool mbSilentMode;
         private string msLastNodeKey;

@@ -158,5 +158,22 @@ namespace ZENNEZO.Tests
             Assert.Equal("HOME", clsAL3.LOB);
             Assert.Equal("POL-9", clsAL3.PolicyNo.Trim());
         }
+
+        // With no definition folder, the definition already given is kept.
+        [Fact]
+        public void OpenAL3FileWithoutADefinitionFolderUsesTheDefinitionGiven()
+        {
+            ADODB.Stream clsStream = new ADODB.Stream();
+            clsStream.Type = StreamTypeEnum.adTypeBinary;
+            clsStream.Open(Missing.Value, ConnectModeEnum.adModeUnknown, StreamOpenOptionsEnum.adOpenStreamUnspecified, "", "");
+            Definition().Save(clsStream, PersistFormatEnum.adPersistXML);
+            clsStream.Position = 0;
+            AL3 clsAL3 = new AL3();
+            clsAL3.SetAL3DefinitionBytes((byte[])clsStream.Read(-1));
+
+            Assert.True(clsAL3.OpenAL3File(TempFile(Policy("HOME")), "HOME", ""));
+
+            Assert.Equal("POL-9", clsAL3.PolicyNo.Trim());
+        }
     }
 }
