@@ -998,6 +998,11 @@ Public Class CDatabase
         ' to Integer.
         Dim lAffected As Object = Nothing
 
+        ' No ADO transaction support for now.
+        If mbIsTransaction Then
+            Throw New NotSupportedException("At this time only ADO.NET functions are supported for transactions.")
+        End If
+
         ' try to open a new connection for this sproc
         Try
 
@@ -1013,8 +1018,6 @@ Public Class CDatabase
             ' set options for the command and associate with the connection
             With cm
                 ' The command always runs as a stored procedure on its own new ADO connection.
-                ' There is no transaction check here, so this runs outside any transaction this
-                ' object holds.
                 .ActiveConnection = cn
                 .CommandText = sCommand
                 .CommandType = ADODB.CommandTypeEnum.adCmdStoredProc

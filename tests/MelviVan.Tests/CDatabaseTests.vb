@@ -46,6 +46,18 @@ Public Class CDatabaseTests
     End Sub
 
     <Fact>
+    Public Sub AdoProcedureIsRefusedInATransaction()
+        mclsDatabase.ExecuteNonQuery("CREATE TABLE TestAdoTran (ID int NOT NULL)")
+        mclsDatabase.ExecuteNonQuery("CREATE PROCEDURE sTest_AddAdoTran AS INSERT INTO TestAdoTran (ID) VALUES (1)")
+
+        Dim clsTransaction As CDatabase = mclsDatabase.BeginTransaction()
+        Assert.Throws(Of NotSupportedException)(Function() clsTransaction.ExecADOCommand("sTest_AddAdoTran", New ADODB.Parameter() {}))
+        clsTransaction.RollbackTransaction()
+
+        Assert.Equal(0, mclsDatabase.ExecuteScalar("SELECT COUNT(*) FROM TestAdoTran"))
+    End Sub
+
+    <Fact>
     Public Sub AdoRecordsetsComeBackDisconnected()
         mclsDatabase.ExecuteNonQuery("CREATE TABLE TestAdo (ID int NOT NULL, Name varchar(20) NULL, Amount money NULL)")
         mclsDatabase.ExecuteNonQuery("INSERT INTO TestAdo (ID, Name, Amount) VALUES (1, 'one', 1.5)")
