@@ -340,11 +340,13 @@ Imports System.Text
 
     Public Function AddRecordSet(ByVal rsData As Object) As Boolean
         If meMode = enumRPCBagModes.rpbModeWrite Then
-            ' Nothing goes out as a zero length, which GetRecordSet reads back as Nothing.
+            ' Nothing or a closed recordset goes out as a zero length, which GetRecordSet reads
+            ' back as Nothing.
             If rsData Is Nothing Then
                 AddLong(0)
                 Return True
             ElseIf rsData.State = ADODB.ObjectStateEnum.adStateClosed Then
+                AddLong(0)
                 Exit Function
             End If
 

@@ -40,6 +40,27 @@ Public Class CRPCBagTests
     End Sub
 
     <Fact>
+    Public Sub ClosedRecordsetInACollectionReadsBackAsNothing()
+        Dim colRecordsets As New Collection
+        colRecordsets.Add(CTestEnvironment.MakeRecordset())
+        colRecordsets.Add(New ADODB.Recordset)
+        colRecordsets.Add(CTestEnvironment.MakeRecordset())
+        Dim clsBag As New CRPCBag
+        clsBag.AddRsCollection(colRecordsets)
+        clsBag.AddString("end")
+
+        Dim baData() As Byte = Nothing
+        clsBag.InternalData(baData, CRPCBag.enumRPCBagModes.ForSerialization)
+        Dim clsRead As New CRPCBag(baData)
+
+        Dim colRead As Collection = clsRead.GetRSCollection()
+        Assert.Equal(3, colRead.Count)
+        Assert.Null(colRead("RS2"))
+        Assert.Equal("One", CType(colRead("RS3"), ADODB.Recordset).Fields("Name").Value)
+        Assert.Equal("end", clsRead.GetString())
+    End Sub
+
+    <Fact>
     Public Sub NestedBagIsCountedOnce()
         Dim clsInner As New CRPCBag
         clsInner.AddString(New String("x"c, 95))
