@@ -654,7 +654,7 @@ Public Class CPhxCommUtil
     End Function
 
 	Public Shared Function SerializeMultipleRecordsetParam(ByVal colRecordSets As ICollection(Of String)) As Byte()
-		Dim bytData As Byte() = Nothing
+		Dim bytData(5) As Byte
         Dim mybytData As Byte()
         Dim iDataLength As Integer = 0
         Dim iCurrentLength As Integer
@@ -679,7 +679,7 @@ Public Class CPhxCommUtil
         Return bytData
     End Function
     Public Shared Function SerializeMultipleRecordsetParam(ByVal colRecordSets As Collection) As Byte()
-        Dim bytData As Byte() = Nothing
+        Dim bytData(5) As Byte
         Dim mybytData As Byte()
         Dim iDataLength As Integer = 0
         Dim iCurrentLength As Integer

@@ -62,6 +62,18 @@ Public Class ProtocolTests
     End Sub
 
     <Fact>
+    Public Sub EmptyRecordsetCollectionsGiveAnEmptyRecordset()
+        Dim clsaParams() As CPhxParam = {New CPhxParam, New CPhxParam}
+        clsaParams(0).SerializeMultipleRecordsetParam(New Collection)
+        clsaParams(1).SerializeMultipleRecordsetParam(New List(Of String))
+
+        For Each clsParam As CPhxParam In clsaParams
+            Assert.Equal(6, clsParam.Param.Length)
+            Assert.Equal(ADODB.ObjectStateEnum.adStateClosed, CType(clsParam.DeSerializeParamData(), ADODB.Recordset).State)
+        Next
+    End Sub
+
+    <Fact>
     Public Sub ResponseRefusesAMissingOrTooShortRequest()
         Dim clsResponse As New CPhxResponse
         clsResponse.ASPValidate = New CPHXValidation
