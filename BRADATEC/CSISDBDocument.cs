@@ -234,7 +234,7 @@ public class CSISDBDocument
         try
         {
             bool returnValue;
-            using (var dataOut = new System.IO.FileStream(sFileSpec, System.IO.FileMode.Open))
+            using (var dataOut = new System.IO.FileStream(sFileSpec, System.IO.FileMode.Open, System.IO.FileAccess.Read))
             {
                 using (var bwIn = new BinaryReader(dataOut))
                 {

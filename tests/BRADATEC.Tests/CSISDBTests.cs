@@ -139,4 +139,17 @@ public class CSISDBTests : IDisposable
         Assert.True(clsDB.DocumentContains(2, "needle"));
         Assert.False(clsDB.DocumentContains(1, "needle"));
     }
+
+    [Fact]
+    public void ImportReadsAFileOthersMayOnlyRead()
+    {
+        string sSource = Path.Combine(msDir, "in.txt");
+        File.WriteAllText(sSource, "contents");
+        var clsDocument = new CSISDBDocument();
+        using (new FileStream(sSource, FileMode.Open, FileAccess.Read, FileShare.Read))
+        {
+            Assert.True(clsDocument.ImportFile(sSource), clsDocument.LastErrorDesc);
+        }
+        Assert.Equal("contents", Encoding.ASCII.GetString(clsDocument.Document));
+    }
 }
