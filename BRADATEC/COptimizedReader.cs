@@ -106,7 +106,7 @@ namespace BRADATEC
 		/// <summary>
 		/// Holds the start position of each page, indexed by page number minus 1.
 		/// </summary>
-		private int[] mlaPagePointers = new int[999];
+		private int[] mlaPagePointers = new int[PAGE_LOCATION_ENTRIES];
 		private int mlStartingPosition;
 		
 		public CSISDB mclsSource;
