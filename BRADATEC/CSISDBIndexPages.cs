@@ -111,6 +111,7 @@ namespace BRADATEC
 
                     // Populate index entry data
                     sSection = "Population Index Entry Data";
+                    stIndexEntry.uIndexData = new typeFILELeafIndex();
                     stIndexEntry.uIndexData.sAddedby = clsDocument.AddedBy; // 20 Bytes
                     stIndexEntry.uIndexData.sCheckOutID = sDocumentStatus; // 4 Bytes
                     // The document is placed just past the current end of the file. The same
@@ -135,6 +136,7 @@ namespace BRADATEC
                     // header is rewritten, so the count on disk includes the new entry.
                     byte[] newBuffer = ToByteArray(stIndexEntry.uIndexData);
                     oStream.WriteAt(newBuffer, stIndexEntry.lEntryPos, newBuffer.Length);
+                    muaEntries[lNexIndex] = stIndexEntry;
                     mlEntriesUsed++;
 
                     typeIndexPages stPage = muaPages[stIndexEntry.lPageNumber];
