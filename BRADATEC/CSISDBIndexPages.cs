@@ -38,6 +38,41 @@ namespace BRADATEC
             }
         }
 
+        // Reads back a page header or an entry in the order and widths that ToByteArray writes.
+        private typeFILEPageHeader HeaderFromByteArray(byte[] source)
+        {
+            using (var reader = new BinaryReader(new MemoryStream(source)))
+            {
+                typeFILEPageHeader stHeader = new typeFILEPageHeader();
+                stHeader.iIndexIndicator = reader.ReadInt16();
+                stHeader.lPageSize = reader.ReadInt32();
+                stHeader.lNextPagePos = reader.ReadInt32();
+                stHeader.iPageEntryBuffer = reader.ReadInt16();
+                stHeader.iIndexesUsed = reader.ReadInt16();
+                return stHeader;
+            }
+        }
+
+        private typeFILELeafIndex EntryFromByteArray(byte[] source)
+        {
+            using (var reader = new BinaryReader(new MemoryStream(source)))
+            {
+                typeFILELeafIndex stEntry = new typeFILELeafIndex();
+                stEntry.sAddedby = reader.GetText(EMPLOYEENAME_LENGTH);
+                stEntry.sCheckOutID = reader.GetText(DOCUMENT_STATUS_LENGTH);
+                stEntry.lDocumentPos = reader.ReadInt32();
+                stEntry.iDescriptionSize = reader.ReadInt16();
+                stEntry.lDocumentSize = reader.ReadInt32();
+                stEntry.dtDocumentCreated = DateTime.FromOADate(reader.ReadDouble());
+                stEntry.bytDocumentType = reader.ReadByte();
+                stEntry.sFileName = reader.GetText(FILENAME_LENGTH);
+                stEntry.sBusinessID = reader.GetText(BUSINESS_ID_LENGTH);
+                stEntry.lDocumentFlags = reader.ReadInt32();
+                stEntry.sReserved = reader.GetText(RESERVED_LEAF_SIZE);
+                return stEntry;
+            }
+        }
+
         const int INDEX_INDICATOR = -256;
         const int EMPLOYEENAME_LENGTH = 20;
         const int DOCUMENT_STATUS_LENGTH = 4;
@@ -697,6 +732,7 @@ namespace BRADATEC
 
                     byte[] header = ToByteArray(muaPages[mlPages].uPageHeader);
                     oStream.ReadAt(header, lPagePos, header.Length);
+                    muaPages[mlPages].uPageHeader = HeaderFromByteArray(header);
 
 
                     sSection = "Verifying page integrity";
@@ -739,6 +775,7 @@ namespace BRADATEC
                         {
                             byte[] lpIndexBuffer = ToByteArray(stEntry);
                             oStream.ReadAt(lpIndexBuffer, lPagePosition, lpIndexBuffer.Length);
+                            stEntry = EntryFromByteArray(lpIndexBuffer);
 
                             if ((lPosition + mlEntriesAllocated) >= mlEntriesReserved)
                             {

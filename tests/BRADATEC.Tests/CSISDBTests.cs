@@ -152,4 +152,21 @@ public class CSISDBTests : IDisposable
         }
         Assert.Equal("contents", Encoding.ASCII.GetString(clsDocument.Document));
     }
+
+    // Created without flags, a container is version 1, the older index layout.
+    [Fact]
+    public void Version1ContainerAddsReadsBackAndReopens()
+    {
+        var clsDB = new CSISDB();
+        Assert.True(clsDB.CreateFile(Spec, 0), clsDB.LastErrorDesc);
+        Assert.Equal(1, Add(clsDB, "a.txt", "first"));
+        Assert.Equal(2, Add(clsDB, "b.txt", "second"));
+        Assert.Equal("second", Encoding.ASCII.GetString(clsDB.Document(2).Document));
+
+        var clsReopened = new CSISDB();
+        Assert.True(clsReopened.OpenFile(Spec), clsReopened.LastErrorDesc);
+        Assert.Equal(2, clsReopened.ItemCount());
+        Assert.Equal("second", Encoding.ASCII.GetString(clsReopened.Document(2).Document));
+        Assert.Equal(1, clsReopened.FindCurrentDocument("a.txt"));
+    }
 }
