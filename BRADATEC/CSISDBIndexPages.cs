@@ -320,6 +320,9 @@ namespace BRADATEC
                             else
                             {
                                 lEntryIndex++;
+                                // The entry data is shared with the old slot, so the document's
+                                // old position is kept before the entry is given its new one.
+                                long lMoveFrom = stIndexEntry.uIndexData.lDocumentPos;
                                 muaEntries[lEntryIndex].uIndexData = stIndexEntry.uIndexData;
                                 if (muaEntries[lEntryIndex].lPageNumber > lPage)
                                 {
@@ -338,7 +341,7 @@ namespace BRADATEC
                                 // Slot position inside the relocated page. The (lAccepted - 1)
                                 // term places the first kept entry right after the 14-byte header.
                                 muaEntries[lEntryIndex].lEntryPos = muaPages[lPage].lPagePos + PAGE_HEADER_LENGTH + (lAccepted - 1L) * INDEX_ENTRY_LENGTH;
-                                clsDocuments.MoveDocument(msFileSpec, stIndexEntry.uIndexData.lDocumentPos, lDocWritePos);
+                                clsDocuments.MoveDocument(msFileSpec, lMoveFrom, lDocWritePos);
                             }
                             // Advances past the document's buffer whether or not it was moved, so
                             // the next document is placed right after this one.

@@ -169,4 +169,21 @@ public class CSISDBTests : IDisposable
         Assert.Equal("second", Encoding.ASCII.GetString(clsReopened.Document(2).Document));
         Assert.Equal(1, clsReopened.FindCurrentDocument("a.txt"));
     }
+
+    [Fact]
+    public void Version1CompressMovesTheKeptDocuments()
+    {
+        var clsDB = new CSISDB();
+        clsDB.CreateFile(Spec, 0);
+        Add(clsDB, "a.txt", "first");
+        Add(clsDB, "b.txt", "second");
+        Add(clsDB, "c.txt", "third");
+        Assert.True(clsDB.DeleteDocument(1), clsDB.LastErrorDesc);
+        Assert.True(clsDB.CompressTFile(), clsDB.LastErrorDesc);
+
+        var clsReopened = new CSISDB();
+        Assert.True(clsReopened.OpenFile(Spec), clsReopened.LastErrorDesc);
+        Assert.Equal("second", Encoding.ASCII.GetString(clsReopened.Document(1).Document));
+        Assert.Equal("third", Encoding.ASCII.GetString(clsReopened.Document(2).Document));
+    }
 }
