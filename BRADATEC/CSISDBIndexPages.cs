@@ -594,7 +594,7 @@ namespace BRADATEC
                 {
                     if (ReadIndexPage(lIndexCounter, msFileSpec, FileSize) == false)
                     {
-                        bReturn = true;
+                        bReturn = false;
                         break;
                     }
                     lIndexCounter = muaPages[mlPages].uPageHeader.lNextPagePos;

@@ -186,4 +186,18 @@ public class CSISDBTests : IDisposable
         Assert.Equal("second", Encoding.ASCII.GetString(clsReopened.Document(1).Document));
         Assert.Equal("third", Encoding.ASCII.GetString(clsReopened.Document(2).Document));
     }
+
+    [Fact]
+    public void Version1OpenFailsOnADamagedIndexPage()
+    {
+        var clsDB = new CSISDB();
+        clsDB.CreateFile(Spec, 0);
+        Add(clsDB, "a.txt", "first");
+        using (var oStream = new FileStream(Spec, FileMode.Open))
+        {
+            oStream.Position = 26;  // the first index page's indicator
+            oStream.Write(new byte[2], 0, 2);
+        }
+        Assert.False(new CSISDB().OpenFile(Spec));
+    }
 }
