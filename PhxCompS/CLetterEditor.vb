@@ -981,7 +981,7 @@ NextInt:
                 prmTemp.Direction = ParameterDirection.ReturnValue
 
                 prmTemp = .Parameters.Add("@EntityID", SqlDbType.Int)
-                prmTemp.Value = 1
+                prmTemp.Value = iEntityID
                 prmTemp.Direction = ParameterDirection.Input
 
                 prmTemp = .Parameters.Add("@InputTagID", SqlDbType.Int)
