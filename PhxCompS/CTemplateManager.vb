@@ -460,7 +460,7 @@ Public Class CTemplateManager
         Dim iEntityID As Integer
 
         mclsAgency = clsAgency
-        bGo = True
+        bGo = False
 
         Dim sResult As String
         sLookupSQL = "SELECT Value FROM dbo.XESetting WHERE Path = 'MultiEntity\LE\MoveAgencyTemplates'"

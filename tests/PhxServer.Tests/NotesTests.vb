@@ -433,6 +433,11 @@ Public Class NotesTests
 
         Assert.True(ServerFixture.Bag(CallOK(iClientID, TEMPLATES, 6, TemplateBag(1))).GetBoolean())
         Assert.Equal("1", mclsServer.Row("Agency", "SELECT Value FROM XESetting WHERE Path = 'MultiEntity\LE\MoveAgencyTemplates'")("Value"))
+
+        ' Moved (or being moved): a later call moves nothing.
+        mclsServer.Execute("Agency", "UPDATE XESetting SET Value = '-1' WHERE Path = 'MultiEntity\LE\MoveAgencyTemplates'")
+        Assert.False(ServerFixture.Bag(CallOK(iClientID, TEMPLATES, 6, TemplateBag(1))).GetBoolean())
+        Assert.Equal("-1", mclsServer.Row("Agency", "SELECT Value FROM XESetting WHERE Path = 'MultiEntity\LE\MoveAgencyTemplates'")("Value"))
     End Sub
 
     <Fact>
