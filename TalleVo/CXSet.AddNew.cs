@@ -66,10 +66,10 @@ namespace TalleVo
                         // The node id is derived from the XSetID. New ids are built as node id
                         // plus a sequence number, so both kinds of id share that prefix.
                         sNodeID = GetNodeID(sNodeKey);
-                        // This is a plain substring test on the root id list, not a
-                        // comma-delimited match. Root ids take their name from mcolCUID and have
+                        // The root id list is comma-delimited, so the id is wrapped in commas to
+                        // match it whole. Root ids take their name from mcolCUID and have
                         // no NodePath, so sNodePath stays empty.
-                        A3 = msRootCUID.Contains(sNodeID);
+                        A3 = msRootCUID.Contains("," + sNodeID + ",");
                         if (A3)
                         {
                             vaKey = sNodeID;

@@ -265,4 +265,38 @@ public class XSetTests
         CXSet saved = db.BytesToXSet(db.XSetToBytes(xset));
         Assert.Equal(new string('H', 30) + "0724" + "100315" + "20240316" + "Y", saved.Field(CU, "RawData").Value);
     }
+
+    // ---- AddNew on sets of their own: a holder item added by name, a sibling of a short node id ----
+
+    [Fact]
+    public void AddNewBySiblingXSetIDWhoseNodeIDIsPartOfARootID()
+    {
+        Recordset def = OwnNodeDef();
+        Row(def, 900, "Extra", "Extra", "");
+        Recordset extras = Node();
+        Row(extras, 90000001, DBNull.Value, DBNull.Value, DBNull.Value, false);
+        VBA.Collection colCUID = new VBA.Collection();
+        colCUID.Add("GRP1", "9001");
+        CXSet xset = Own(def, ",9001,", ",GRP1,", colCUID, "900", extras, "9001", Node());
+        Assert.Equal("90000011", xset.AddNew("90000001")["XSETID"].Value.ToString());
+        Assert.Equal(2, extras.RecordCount);
+    }
+
+    private static Recordset OwnNodeDef()
+    {
+        return Open(new object[] { "NodeID", DataTypeEnum.adInteger, 0, "NodeName", DataTypeEnum.adVarChar, 50,
+            "NodePath", DataTypeEnum.adVarChar, 100, "ChildIDList", DataTypeEnum.adVarChar, 100 });
+    }
+
+    /// <summary>A set from the given node definitions and node recordsets (node id, recordset pairs); last id used 10.</summary>
+    private static CXSet Own(Recordset def, string sCUIDs, string sCUChapters, VBA.Collection colCUID, params object[] idAndNode)
+    {
+        VBA.Collection col = new VBA.Collection();
+        for (int i = 0; i < idAndNode.Length; i += 2)
+            col.Add(idAndNode[i + 1], idAndNode[i]);
+        CXSet xset = new CXSet();
+        Assert.True(xset.Initialize(col, def, null, null, "S", DateTime.Now, "NY", "AUTOP", "P", "ACME", "12345", 10, DateTime.Now, "N", 7, 3,
+            "", "", "", "", sCUIDs, sCUChapters, "", false, colCUID, new VBA.Collection()));
+        return xset;
+    }
 }
