@@ -354,7 +354,7 @@ namespace TalleVo
                                 // The created holder gets its own fresh id, and that id becomes
                                 // the parent of the record added below.
                                 sParentXSetID = (sNodeID + this.NextIDSequence());
-                                A3 = PACKAGE_LIST.ToLower().Contains("," + sNodeName.ToLower() + ",");
+                                A3 = PACKAGE_LIST.ToLower().Contains("," + sNodeKey.ToLower() + ",");
                                 if (A3)
                                 {
                                     tNames = new object[]
@@ -389,8 +389,8 @@ namespace TalleVo
                             // The ChildIDList of the holder path is used as the node id for the
                             // child records. This works only when it holds a single id.
                             sNodeID = ((object)((ADODB._Recordset)this.mrsNodeDef).Fields[(object)"ChildIDList"].Value).ToString();
-                            // The name is reset to the key, so the package check below tests the
-                            // child name and not the holder name.
+                            // The name is set to the key, so the package check below tests the
+                            // child name, as the holder check above does.
                             sNodeName = sNodeKey;
                             sNextID = (sNodeID + this.NextIDSequence());
                             sMsg = "Error adding new record.";

@@ -269,6 +269,22 @@ public class XSetTests
     // ---- AddNew on sets of their own: a holder item added by name, a sibling of a short node id ----
 
     [Fact]
+    public void AddNewByHolderItemNameGivesTheNewHolderThePackageReference()
+    {
+        Recordset def = OwnNodeDef();
+        Row(def, 1004, "coverages", "coverages", "1005");
+        Row(def, 1005, "coverage", "coverages.coverage", "");
+        Row(def, 1030, "PackageInfo", "PackageInfo", "");
+        Recordset holders = Node();
+        CXSet xset = Own(def, "", "", new VBA.Collection(), "1004", holders, "1005", Node("vrefXSetID", DataTypeEnum.adInteger, 0),
+            "1030", Open(new object[] { "XSetID", DataTypeEnum.adInteger, 0, "LOBCd", DataTypeEnum.adVarChar, 6 }));
+        xset.LOBFilter = "AUTOP";
+        xset.AddNew("coverage");
+        Assert.Equal(1, holders.RecordCount);
+        Assert.Equal(xset.LOBFilterID, Convert.ToString(holders.Fields["PKGRefXSETID"].Value));
+    }
+
+    [Fact]
     public void AddNewBySiblingXSetIDWhoseNodeIDIsPartOfARootID()
     {
         Recordset def = OwnNodeDef();
