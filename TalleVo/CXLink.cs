@@ -529,7 +529,7 @@ namespace TalleVo
                             string NewXSETID = Convert.ToString(this.mclsXSet.AddNew(NodeName)["XSetID"].Value);
 
                             mclsXSet.Field(Convert.ToString(mrsXMark.Fields[XCol].Value), "ParentXSetID").Value = NewXSETID;
-                            mrsXMark.Fields[0].Value = Nodes[0];
+                            mrsXMark.Fields[0].Value = NewXSETID;
                         }
 
                     }
