@@ -550,7 +550,8 @@ namespace TalleVo
                             while (!rsNode.EOF)
                             {
                                 // Every XSetID allowed by the caller's filter is collected, for
-                                // example "5,9,".
+                                // example "5,9,". The test below puts a comma in front and matches
+                                // ",ID,", so an ID such as 5 does not match inside 15.
                                 sXSetIDList = sXSetIDList + rsNode.Fields[0].Value.ToString() + ",";
                                 rsNode.MoveNext();
                             }
@@ -558,7 +559,7 @@ namespace TalleVo
                             //Grab the IDXSetID that has already been moved and build an or string
                             while (!((ADODB.Recordset)mcolNode.Item(ref vNode)).EOF)
                             {
-                                if (sXSetIDList.Contains(((ADODB.Recordset)mcolNode.Item(ref vNode)).Fields["IDRefXSetID"].Value.ToString()))
+                                if (("," + sXSetIDList).Contains("," + ((ADODB.Recordset)mcolNode.Item(ref vNode)).Fields["IDRefXSetID"].Value.ToString() + ","))
                                 {
                                     // Each index hit that also passes the caller's filter adds one
                                     // OR term. The list starts with " OR ", and the Substring(4)

@@ -315,4 +315,68 @@ public class XSetTests
             "", "", "", "", sCUIDs, sCUChapters, "", false, colCUID, new VBA.Collection()));
         return xset;
     }
+
+    // Locations: package AUTOP (105000020) refers to location LOC1 through a PackageInfo.Locations row whose
+    // XSetID is iLocationsID. The IdRef index links LOC1 to two dwellings, DWELL and iSecondDwellID.
+    // LOC1 and LOC2 each have a remark.
+    private const string LOC1 = "103000011", LOC2 = "103000012", DWELL = "104000015";
+
+    private static CXSet BuildWithLocations(int iLocationsID = 105100021, int iSecondDwellID = 104000016)
+    {
+        CXDB db = new CXDB();
+        Recordset def = NodeDef();
+        Row(def, 1030, "Location", "Location", "", "", "", "", "1");
+        Row(def, 1040, "Dwell", "Dwell", "", "", "", "", "1");
+        Row(def, 1050, "PackageInfo", "PackageInfo", "1051", "Locations", "", "", "1");
+        Row(def, 1051, "Locations", "PackageInfo.Locations", "", "", "", "", "1");
+        Assert.True(db.Initialize(def));
+        VBA.Collection col = db.CreateVBACollection();
+        Recordset header = Open(new object[] {
+            "SourceType", DataTypeEnum.adChar, 1, "ControllingStateCd", DataTypeEnum.adChar, 2, "LOB", DataTypeEnum.adVarChar, 6,
+            "LOBType", DataTypeEnum.adChar, 1, "CompanyId", DataTypeEnum.adVarChar, 20, "NAICCode", DataTypeEnum.adVarChar, 15,
+            "LastXSETID", DataTypeEnum.adInteger, 0, "TransStatus", DataTypeEnum.adVarChar, 6, "DatabaseKey", DataTypeEnum.adInteger, 0,
+            "XSETVersion", DataTypeEnum.adSmallInt, 0 });
+        Row(header, "S", "NY", "AUTOP", "P", "ACME", "12345", 50, "N", 7, 3);
+        col.Add(header, "XSETHeader");
+
+        Recordset location = Node("Addr1", DataTypeEnum.adVarChar, 30);
+        Row(location, LOC1, DBNull.Value, DBNull.Value, DBNull.Value, false, "1 Main St");
+        Row(location, LOC2, DBNull.Value, DBNull.Value, DBNull.Value, false, "2 Side St");
+        Recordset dwell = Node("Usage", DataTypeEnum.adVarChar, 20);
+        Row(dwell, DWELL, DBNull.Value, DBNull.Value, DBNull.Value, false, "Primary");
+        Row(dwell, iSecondDwellID, DBNull.Value, DBNull.Value, DBNull.Value, false, "Seasonal");
+        Recordset idref = Node("IDNodeName", DataTypeEnum.adVarChar, 30, "IdXSETID", DataTypeEnum.adInteger, 0,
+            "IDRefNodeName", DataTypeEnum.adVarChar, 30, "IdRefXSETID", DataTypeEnum.adInteger, 0);
+        Row(idref, 101000031, DBNull.Value, DBNull.Value, DBNull.Value, false, "Location", LOC1, "Dwell", DWELL);
+        Row(idref, 101000032, DBNull.Value, DBNull.Value, DBNull.Value, false, "Location", LOC1, "Dwell", iSecondDwellID);
+        Recordset remarks = Node("RemarkText", DataTypeEnum.adVarChar, 50);
+        Row(remarks, 100300041, DBNull.Value, LOC1, DBNull.Value, false, "one");
+        Row(remarks, 100300042, DBNull.Value, LOC2, DBNull.Value, false, "two");
+        Recordset locations = Node("ChildXSETID", DataTypeEnum.adInteger, 0);
+        Row(locations, iLocationsID, "105000020", DBNull.Value, DBNull.Value, false, LOC1);
+        Recordset package = Node("LOBCd", DataTypeEnum.adVarChar, 6, "Locations", DataTypeEnum.adChapter, 0);
+        Row(package, "105000020", DBNull.Value, DBNull.Value, DBNull.Value, false, "AUTOP", locations);
+
+        foreach (var pair in new object[][] { new object[] { location, "Location" }, new object[] { dwell, "Dwell" },
+                                              new object[] { idref, "IdRef" }, new object[] { remarks, "Remarks" },
+                                              new object[] { package, "PackageInfo" } })
+        {
+            Recordset rs = (Recordset)pair[0];
+            rs.Properties["Reshape Name"].Value = pair[1];
+            col.Add(rs, (string)pair[1]);
+        }
+        Recordset nodeHeader = Open(new object[] { "NodeID", DataTypeEnum.adVarChar, 4, "NodeName", DataTypeEnum.adVarChar, 50,
+            "NodeStart", DataTypeEnum.adInteger, 0, "NodeSize", DataTypeEnum.adInteger, 0 });
+        return db.BytesToXSet(db.XSetToBytes(db.CreatePolicyXSetAsXSet(col, "AUTOP", "P", 3, nodeHeader)));
+    }
+
+    [Fact]
+    public void IndexedChildKeepsOnlyTheRowsTheFilterAllows()
+    {
+        Assert.Equal(2, BuildWithLocations().Node(LOC1 + ".Dwell", "").RecordCount);
+        // The second dwelling's ID, 5, is part of the allowed ID 104000015 but is not allowed itself.
+        Recordset dwell = BuildWithLocations(iSecondDwellID: 5).Node(LOC1 + ".Dwell", "Usage='Primary'");
+        Assert.Equal(1, dwell.RecordCount);
+        Assert.Equal(DWELL, dwell.Fields["XSETID"].Value.ToString());
+    }
 }
