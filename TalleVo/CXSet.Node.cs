@@ -145,10 +145,11 @@ namespace TalleVo
                                 {
 
                                     // Element 0 of the QueryLocationRef result is used as the
-                                    // reference, and only its first character is tested below.
+                                    // reference, and only its first character is tested below:
+                                    // a first digit above '0' narrows the node to the first location.
                                     sReferenceXSetID = QueryLocationRef(rsNode.Fields["XSETID"].Value.ToString(), null)[0].ToString();
                                     ((ADODB.Recordset)mrsNodeDef).Find("NodeID=" + sNodeID, 0, ADODB.SearchDirectionEnum.adSearchForward, 1);
-                                    if (sReferenceXSetID.ToString()[0] > 0)
+                                    if (sReferenceXSetID.ToString()[0] > '0')
                                     {
 
                                         rsNode.Filter = "XSETID=" + rsNode.Fields["XSETID"].Value;

@@ -379,4 +379,16 @@ public class XSetTests
         Assert.Equal(1, dwell.RecordCount);
         Assert.Equal(DWELL, dwell.Fields["XSETID"].Value.ToString());
     }
+
+    [Fact]
+    public void ReadOnlyLocationNodeIsNarrowedOnlyWhenThePackageReferenceIsSet()
+    {
+        CXSet xset = BuildWithLocations();
+        Assert.Equal(2, xset.Node("1030", "").RecordCount);
+        xset.LOBFilter = "AUTOP";
+        Assert.Equal(1, xset.Node("1030", "").RecordCount);
+        xset = BuildWithLocations(iLocationsID: 0);
+        xset.LOBFilter = "AUTOP";
+        Assert.Equal(2, xset.Node("1030", "").RecordCount);
+    }
 }
