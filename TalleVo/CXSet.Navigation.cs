@@ -1246,6 +1246,7 @@ namespace TalleVo
                                     // create a child recordset with the XSetID, this will be the connection
                                     // argument upon entry into this recurse
                                     RSTemp = Child(RS.Fields[0].Value.ToString(), vPath[iLevel].ToString().ToUpper(), "");
+                                    vTemp = vFilter[iLevel].ToString();
 
                                     // check to see if there is a vFilter value
                                     if (!string.IsNullOrEmpty(vFilter[iLevel].ToString()))
@@ -1266,10 +1267,11 @@ namespace TalleVo
                                     {
                                         vFilter[iLevel] = "(" + RSTemp.Filter.ToString() + ")";
                                     }
-                                    // vFilter is shared by all recursion branches. A filter
-                                    // combined here stays in the array for later rows at this
-                                    // level.
+                                    // vFilter is shared by all recursion branches, so the
+                                    // caller's filter is put back after this row. The next row
+                                    // combines its own child filter with it, not with this one.
                                     sQueryString = sQueryString + QueryRecursion(vPath, vFilter, iLevel, RSTemp.Clone(LockTypeEnum.adLockUnspecified));
+                                    vFilter[iLevel] = vTemp;
 
                                 }
                                 else

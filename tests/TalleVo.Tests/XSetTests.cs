@@ -391,4 +391,12 @@ public class XSetTests
         xset.LOBFilter = "AUTOP";
         Assert.Equal(2, xset.Node("1030", "").RecordCount);
     }
+
+    [Fact]
+    public void QueryThroughAReferencedLevelKeepsEveryParentRow()
+    {
+        CXSet xset = BuildWithLocations();
+        Assert.Equal(new[] { "100300041", "100300042" }, xset.Query("Location.REMARKS", null));
+        Assert.Equal(new[] { "100300042" }, xset.Query("Location.REMARKS", new[] { "", "RemarkText='two'" }));
+    }
 }
