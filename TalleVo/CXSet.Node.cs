@@ -82,7 +82,7 @@ namespace TalleVo
                         // Root CU nodes are named from mcolCUID, not from mrsNodeDef. For them
                         // sNodePath stays empty, so the NodePath test further down does not treat
                         // them as root members.
-                        if (msRootCUID.Contains(sNodeID))
+                        if (msRootCUID.Contains("," + sNodeID + ","))
                         {
                             vNode = sNodeID;
                             sNodeName = mcolCUID.Item(ref vNode).ToString();

@@ -296,6 +296,7 @@ public class XSetTests
         CXSet xset = Own(def, ",9001,", ",GRP1,", colCUID, "900", extras, "9001", Node());
         Assert.Equal("90000011", xset.AddNew("90000001")["XSETID"].Value.ToString());
         Assert.Equal(2, extras.RecordCount);
+        Assert.Equal(2, xset.Node("90000001", "").RecordCount);
     }
 
     private static Recordset OwnNodeDef()
