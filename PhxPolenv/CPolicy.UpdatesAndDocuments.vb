@@ -296,12 +296,16 @@ Partial Public Class CPolicy
         Try
             Dim LoopComplete As Boolean = True
             Dim LastUpdt As DateTime
+            Dim AbortReleased As Boolean = False
             While LoopComplete
                 ' Polls every 3 seconds, so abort requests and the stall check are seen at most
                 ' about 3 seconds late while the importer runs.
                 If Not importProcess.WaitForExit(3000) Then
-                    If clsTaskStatusNotify.AbortRequests = 1 Then
+                    ' The mutex is released once: a second release would throw, as this thread
+                    ' no longer owns it.
+                    If clsTaskStatusNotify.AbortRequests = 1 And Not AbortReleased Then
                         AbortMutex.ReleaseMutex()
+                        AbortReleased = True
                     End If
                     Dim TaskInfo As ObvaNex.CRequestInfo = mclsAgency.ProcessManager.GetRequestInfoById(iPMRequestID)
                     LastUpdt = TaskInfo.LastUpdateTimeUTC

@@ -538,6 +538,7 @@ Partial Public Class CPolicy
 
         Try
             Dim bContinue As Boolean = True
+            Dim bAbortReleased As Boolean = False
             ' Polls in 3-second waits, so abort requests and the stall check are looked at about
             ' every 3 seconds until the process exits.
             While bContinue = True
@@ -545,8 +546,9 @@ Partial Public Class CPolicy
                 If Not proc.WaitForExit(3000) Then
                     ' Releasing the named mutex makes it available to any process or thread
                     ' waiting on the same name.
-                    If clsTaskStatusNotify.AbortRequests = 1 Then
+                    If clsTaskStatusNotify.AbortRequests = 1 And Not bAbortReleased Then
                         objMutex.ReleaseMutex()
+                        bAbortReleased = True
                     End If
                     ' Kill the import activity only when it hung at least for 20 minutes and beyond
                     Dim objRequestInfo As ObvaNex.CRequestInfo = mclsAgency.ProcessManager.GetRequestInfoById(iPMRequestID)
@@ -667,11 +669,13 @@ Partial Public Class CPolicy
 
         Try
             Dim bContinue As Boolean = True
+            Dim bAbortReleased As Boolean = False
             While bContinue = True
                 'Wait for the process to end for 3 sec and then continue loop
                 If Not proc.WaitForExit(3000) Then
-                    If clsTaskStatusNotify.AbortRequests = 1 Then
+                    If clsTaskStatusNotify.AbortRequests = 1 And Not bAbortReleased Then
                         objMutex.ReleaseMutex()
+                        bAbortReleased = True
                     End If
                     ' Kill the import activity only when it hung at least for 20 minutes and beyond
                     Dim objRequestInfo As ObvaNex.CRequestInfo = mclsAgency.ProcessManager.GetRequestInfoById(iPMRequestID)

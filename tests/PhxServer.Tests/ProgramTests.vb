@@ -78,12 +78,13 @@ Public Class ProgramTests
         Return CStr(mclsServer.Row("PHXSYS", "SELECT StatusText FROM PMRequest WHERE PMRequestID = @R", "@R", iRequestID)("StatusText"))
     End Function
 
-    ''' <summary>The task's status notify: no abort asked.</summary>
+    ''' <summary>The task's status notify: no abort asked, unless Aborts is set.</summary>
     Private Class CNotify
         Implements ITaskStatusNotify
+        Public Aborts As Integer
         Public ReadOnly Property AbortRequests As Integer Implements ITaskStatusNotify.AbortRequests
             Get
-                Return 0
+                Return Aborts
             End Get
         End Property
         Public Sub UpdateStatus(ByVal sStatus As String) Implements ITaskStatusNotify.UpdateStatus
@@ -184,6 +185,31 @@ Public Class ProgramTests
         Assert.True(File.Exists(Path.Combine(sFolder, "error", "bad.al3.error")))
         Assert.Equal(0, CInt(mclsServer.Row("Agency", "SELECT COUNT(*) AS N FROM Policy WHERE PolicyNo = @P", "@P", w.Name & "-1")("N")))
         Assert.Equal("3|1|None of the policies were imported due to verification errors.", StatusText(iRequestID))
+    End Sub
+
+    <Fact>
+    Public Sub AbortAskedWhileImportAL3RunsLetsItFinishAndReturnsItsResult()
+        Dim w As CWorld = NewWorld()
+        Dim sFolder As String = NewFolder(w)
+        Dim sFile As String = Path.Combine(sFolder, "many.al3")
+        ' Policies enough that the import outlasts two of the launcher's 3-second waits.
+        Dim sbFile As New Text.StringBuilder(Group("1MHG", 100, 47, "K" & w.Name, 79, "000001") & vbCrLf)
+        For i As Integer = 1 To 50
+            sbFile.Append(AL3Policy(w, w.Name & "-" & i, i, "ANN"))
+        Next
+        File.WriteAllText(sFile, sbFile.ToString() & Group("3MTG", 240) & vbCrLf)
+        Dim clsAgency As CAgency = Agency()
+        Dim iRequestID As Integer = RunningRequest(clsAgency, w, "CImportAL3PolicyFileTask")
+        Dim dtStart As Date = Date.UtcNow
+
+        ' The abort is asked from the start; the launcher releases its abort mutex once, at its first wait.
+        ' Under Mono the importer cannot open that mutex, so it imports the whole file.
+        Dim eResult As enumImportAL3PolicyFileResults = New CPolicy(clsAgency, w.EmployeeID).LaunchImportAL3PolicyFile(sFile, w.GroupProfileID, _
+            New CNotify With {.Aborts = 1}, iRequestID, 0, Path.Combine(sFolder, "archive"), Path.Combine(sFolder, "error"), w.EntityID, w.BranchID)
+
+        Assert.True(Date.UtcNow - dtStart > TimeSpan.FromSeconds(6))
+        Assert.Equal(enumImportAL3PolicyFileResults.ipfSuccessAllProcessed, eResult)
+        Assert.Equal("3|3|All policies were imported successfully.", StatusText(iRequestID))
     End Sub
 
     <Fact>
