@@ -596,9 +596,9 @@ Partial Public Class CPolConfig
 
                     If (iDocID > 0) Then
                         ' Restricts the print configuration to this form's row. This first pass
-                        ' adds only rows whose RowType is P.
+                        ' adds only rows whose RowType is P (none when the form has no row).
                         rsPrintConfig.Filter = "FormName='" & sForm & "'"
-                        If (rsPrintConfig.Fields("RowType").Value = "P") Then
+                        If Not rsPrintConfig.EOF AndAlso (rsPrintConfig.Fields("RowType").Value = "P") Then
                             'extract the tfile Contents to memory
                             ' convert to stream if doc file, load as is if other
                             If InStr(rsTemp.Fields("AssociatedFileName").Value, ".pdf", CompareMethod.Text) > 0 Then
@@ -704,9 +704,10 @@ Partial Public Class CPolConfig
                     iDocID = clsTFile.GetCurrentDocumentID(sAssociatedFile)
 
                     rsPrintConfig.Filter = "FormName='" & sForm & "'"
-                    ' The second pass adds only non-primary forms, and only PDF files. Primary
-                    ' forms were added in the first pass.
-                    If (rsPrintConfig.Fields("RowType").Value <> "P") Then
+                    ' The second pass adds only non-primary forms, and only PDF files; a form with
+                    ' no row in the print configuration is left out. Primary forms were added in
+                    ' the first pass.
+                    If Not rsPrintConfig.EOF AndAlso (rsPrintConfig.Fields("RowType").Value <> "P") Then
                         If (iDocID > 0) Then
 
                             'extract the tfile Contents to memory

@@ -330,6 +330,26 @@ Public Class ImportTests
     End Sub
 
     <Fact>
+    Public Sub PrintConfigOfAPrimaryAndAssociatedFormLeavesOutAFormWithNoRowInIt()
+        Const sLOB As String = "PRNT"
+        ' The line's primary form in NY (FormType 3), and a form of every state (XX) that NY's print configuration has no row for.
+        mclsServer.Execute("Agency", "INSERT INTO PolConfig (ProcessName, LOBCd, StateCd, AssociatedFileName, FormName, FormType, RowType) VALUES " & _
+            "('ACORDPRINT', @L, 'NY', @NYFile, @NYForm, 3, 'P'), ('ACORDPRINT', @L, 'XX', @XXFile, @XXForm, 3, 'A')", _
+            "@L", sLOB, "@NYFile", sLOB & "NY.PDF", "@NYForm", sLOB & "NY", "@XXFile", sLOB & "XX.PDF", "@XXForm", sLOB & "XX")
+        Dim sArchive As String = Path.Combine(mclsServer.Root, sLOB & ".SDB")
+        Dim clsArchive As BelnoBex.CSISDBArchive = BelnoBex.CSISDBArchive.CreateArchive(sArchive, 4)
+        For Each sFile As String In {sLOB & "NY.PDF", sLOB & "XX.PDF"}
+            clsArchive.AddDocument(New BelnoBex.CSISDBDocument With {.FileName = sFile, .Contents = Text.Encoding.ASCII.GetBytes(sFile)})
+        Next
+        Dim clsDatabase As New CDatabase("tests", "tests", mclsServer.DBServer, "Agency")
+        Dim rsPrintConfig As ADODB.Recordset = clsDatabase.OpenADORecordset("EXEC sPol_GetPrintConfig 'NY', 'PRNT'", False)
+
+        Dim clsForms As Specialized.ListDictionary = New PHXPolicyCfg.CPolConfig("", sArchive, clsDatabase).getPrintConfig(rsPrintConfig, "")
+
+        Assert.Equal({sLOB & "NY.PDF"}, clsForms.Keys.Cast(Of String)())
+    End Sub
+
+    <Fact>
     Public Sub WebLinkFunctionOfAPolicyHasThePolicysMergeFieldsFilledIn()
         Dim w As CWorld = NewWorld()
         Dim iPolicyID As Integer = ImportedPolicy(w, w.Name & "-W")
