@@ -36,18 +36,24 @@ internal static class XSetFixture
         return rs;
     }
 
-    /// <summary>Builds the XSet the way the program does: recordsets in, bytes out and back.</summary>
-    public static CXSet Build(CXDB db, string sSourceType = "S", string sCompanyUniqueData = "AB0042", bool bCoverage = false)
+    /// <summary>Adds the XSETHeader recordset of a NY AUTOP set with the given source type and last id used.</summary>
+    public static void AddHeader(VBA.Collection col, string sSourceType, int iLastXSetID)
     {
-        Assert(db.Initialize(NodeDef()));
-        VBA.Collection col = db.CreateVBACollection();
         Recordset header = Open(new object[] {
             "SourceType", DataTypeEnum.adChar, 1, "ControllingStateCd", DataTypeEnum.adChar, 2, "LOB", DataTypeEnum.adVarChar, 6,
             "LOBType", DataTypeEnum.adChar, 1, "CompanyId", DataTypeEnum.adVarChar, 20, "NAICCode", DataTypeEnum.adVarChar, 15,
             "LastXSETID", DataTypeEnum.adInteger, 0, "TransStatus", DataTypeEnum.adVarChar, 6, "DatabaseKey", DataTypeEnum.adInteger, 0,
             "XSETVersion", DataTypeEnum.adSmallInt, 0 });
-        Row(header, sSourceType, "NY", "AUTOP", "P", "ACME", "12345", 10, "N", 7, 3);
+        Row(header, sSourceType, "NY", "AUTOP", "P", "ACME", "12345", iLastXSetID, "N", 7, 3);
         col.Add(header, "XSETHeader");
+    }
+
+    /// <summary>Builds the XSet the way the program does: recordsets in, bytes out and back.</summary>
+    public static CXSet Build(CXDB db, string sSourceType = "S", string sCompanyUniqueData = "AB0042", bool bCoverage = false)
+    {
+        Assert(db.Initialize(NodeDef()));
+        VBA.Collection col = db.CreateVBACollection();
+        AddHeader(col, sSourceType, 10);
 
         Recordset drivers = Node("Name", DataTypeEnum.adVarChar, 30, "Age", DataTypeEnum.adInteger, 0);
         Row(drivers, DRIVER1, POLICY, DBNull.Value, DBNull.Value, false, "Ann", 30);

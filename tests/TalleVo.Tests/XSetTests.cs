@@ -332,13 +332,7 @@ public class XSetTests
         Row(def, 1051, "Locations", "PackageInfo.Locations", "", "", "", "", "1");
         Assert.True(db.Initialize(def));
         VBA.Collection col = db.CreateVBACollection();
-        Recordset header = Open(new object[] {
-            "SourceType", DataTypeEnum.adChar, 1, "ControllingStateCd", DataTypeEnum.adChar, 2, "LOB", DataTypeEnum.adVarChar, 6,
-            "LOBType", DataTypeEnum.adChar, 1, "CompanyId", DataTypeEnum.adVarChar, 20, "NAICCode", DataTypeEnum.adVarChar, 15,
-            "LastXSETID", DataTypeEnum.adInteger, 0, "TransStatus", DataTypeEnum.adVarChar, 6, "DatabaseKey", DataTypeEnum.adInteger, 0,
-            "XSETVersion", DataTypeEnum.adSmallInt, 0 });
-        Row(header, "S", "NY", "AUTOP", "P", "ACME", "12345", 50, "N", 7, 3);
-        col.Add(header, "XSETHeader");
+        AddHeader(col, "S", 50);
 
         Recordset location = Node("Addr1", DataTypeEnum.adVarChar, 30);
         Row(location, LOC1, DBNull.Value, DBNull.Value, DBNull.Value, false, "1 Main St");
