@@ -223,8 +223,8 @@ Imports System.Text
                 Return Nothing
             Else
                 ' The numeric format pads and inserts separators, e.g. 90509 becomes "09:05:09".
-                ' CDate then parses the month-first text under the current culture.
-                Return CDate(lDate.ToString("00/00/0000") & " " & lTime.ToString("00:00:00"))
+                ' The month-first text is parsed with the invariant culture, whatever the machine's.
+                Return Date.ParseExact(lDate.ToString("00/00/0000") & " " & lTime.ToString("00:00:00"), "MM/dd/yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture)
             End If
         Else
             Throw New Exception("RPC Data is not set - illegal operation")

@@ -40,6 +40,22 @@ Public Class CRPCBagTests
     End Sub
 
     <Fact>
+    Public Sub DateReadsBackOnAMachineThatPutsTheDayFirst()
+        Dim clsBag As New CRPCBag
+        clsBag.AddDate(#12/25/2026 8:05:09 AM#)
+        Dim baData() As Byte = Nothing
+        clsBag.InternalData(baData, CRPCBag.enumRPCBagModes.ForSerialization)
+
+        Dim clsCulture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-GB")
+        Try
+            Assert.Equal(#12/25/2026 8:05:09 AM#, New CRPCBag(baData).GetDate())
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = clsCulture
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ClosedRecordsetInACollectionReadsBackAsNothing()
         Dim colRecordsets As New Collection
         colRecordsets.Add(CTestEnvironment.MakeRecordset())
