@@ -229,8 +229,7 @@ public class CSISDBDocument
     /// </summary>
     public bool ImportFile(string sFileSpec)
     {
-        // Sets the bytes directly, leaving mbDataLoaded and Size unchanged, unlike the Document
-        // setter.
+        // Goes through the Document setter, so the document counts as loaded and Size follows.
         try
         {
             bool returnValue;
@@ -240,7 +239,7 @@ public class CSISDBDocument
                 {
                     // Reads the whole file into memory; files over int.MaxValue bytes do not fit
                     // the cast.
-                    mbaDocument = bwIn.ReadBytes((int)dataOut.Length);
+                    Document = bwIn.ReadBytes((int)dataOut.Length);
                 }
 
                 dataOut.Close();

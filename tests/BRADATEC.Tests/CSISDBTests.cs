@@ -151,6 +151,9 @@ public class CSISDBTests : IDisposable
             Assert.True(clsDocument.ImportFile(sSource), clsDocument.LastErrorDesc);
         }
         Assert.Equal("contents", Encoding.ASCII.GetString(clsDocument.Document));
+        Assert.Equal(8, clsDocument.Size);
+        Assert.True(clsDocument.ExportFile(msDir, "out.txt"), clsDocument.LastErrorDesc);
+        Assert.Equal("contents", File.ReadAllText(Path.Combine(msDir, "out.txt")));
     }
 
     // Created without flags, a container is version 1, the older index layout.
