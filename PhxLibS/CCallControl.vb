@@ -206,7 +206,7 @@ Public Class CPhxParam
         Dim writer As New IO.BinaryWriter(IO.File.Open(sFileName, IO.FileMode.CreateNew))
         writer.Write(miPType)
         writer.Write(miPLength)
-        writer.Write(mbytParam)
+        writer.Write(mbytParam, miParamBase, miPLength)
         writer.Close()
 
     End Sub

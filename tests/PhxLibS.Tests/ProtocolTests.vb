@@ -56,6 +56,13 @@ Public Class ProtocolTests
             Assert.Equal("Smith", CType(.Params(6).DeSerializeParamData(), ADODB.Recordset).Fields("Name").Value)
             Assert.Equal(MPhxDefs.enumcommParamType.paramError, .Params(7).PType)
             Assert.Equal("bad", Encoding.ASCII.GetString(.Params(7).Param, 6, 3))
+
+            ' A parameter read out of the request saves only its own bytes.
+            Dim sFile As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"), "param.bin")
+            .Params(2).SerializeToFile(sFile)
+            Dim clsSaved As New CPhxParam
+            clsSaved.DeSerializeFromFile(sFile)
+            Assert.Equal(-5, clsSaved.DeSerializeParamData())
         End With
         Assert.Equal(3, clsParsed.Methods(2).ObjType)
         Assert.Equal("GLOBAL\a.txt", clsParsed.Methods(2).Params(2).DeSerializeParamData())
