@@ -186,8 +186,8 @@ namespace MelviNor
 			int lReturn;
 			bool bOpenKey = false;
 			
-			// Asking for the key name already held returns false without reopening it.
-			if(msKeyName == sKeyName)
+			// Asking for the key already held, by root and name, returns false without reopening it.
+			if(msKeyName == sKeyName && meKeyType == eHKey)
 			{
 				return false;
 			}

@@ -14,6 +14,10 @@ public class RegistryTests
             clsKey.SetValue("DBServer", "127.0.0.1,1433");
             clsKey.SetValue("Port", 8080, RegistryValueKind.DWord);
         }
+        using (RegistryKey clsKey = Registry.LocalMachine.CreateSubKey(sKeyName))
+        {
+            clsKey.SetValue("DBServer", "machine");
+        }
         try
         {
             var clsRegistry = new CRegistry();
@@ -23,10 +27,15 @@ public class RegistryTests
             Assert.True(clsRegistry.OpenKey(CRegistry.enumRegHKValue.HK_CurrentUser, sKeyName));
             Assert.Equal("127.0.0.1,1433", clsRegistry.Value("DBServer", CRegistry.enumRegValueTypes.regTypeString));
             Assert.Equal(8080, clsRegistry.Value("Port", CRegistry.enumRegValueTypes.regTypeDWord));
+
+            // The same key name under another root is that root's key.
+            Assert.True(clsRegistry.OpenKey(CRegistry.enumRegHKValue.HK_LocalMachine, sKeyName));
+            Assert.Equal("machine", clsRegistry.Value("DBServer", CRegistry.enumRegValueTypes.regTypeString));
         }
         finally
         {
             Registry.CurrentUser.DeleteSubKeyTree(sKeyName);
+            Registry.LocalMachine.DeleteSubKeyTree(sKeyName);
         }
     }
 }
