@@ -381,9 +381,9 @@ namespace TalleVo
                             if (!string.IsNullOrEmpty(sFilter))
                             {
                                 // Package lists are limited to records whose PKGRefXSetID is the
-                                // current package. The caller's filter is ANDed on, not wrapped in
-                                // parentheses.
-                                rsNode.Filter = "PKGRefXSetID=" + msLOBFilterID + " AND " + sFilter;
+                                // current package. ADO takes no OR inside an AND group, so the
+                                // package condition is ANDed onto each OR term of the caller's filter.
+                                rsNode.Filter = "(PKGRefXSetID=" + msLOBFilterID + " AND " + string.Join(") OR (PKGRefXSetID=" + msLOBFilterID + " AND ", System.Text.RegularExpressions.Regex.Split(sFilter, " or ", System.Text.RegularExpressions.RegexOptions.IgnoreCase)) + ")";
                             }
                             else
                             {

@@ -394,4 +394,15 @@ public class XSetTests
         Assert.Equal(new[] { "100300041", "100300042" }, xset.Query("Location.REMARKS", null));
         Assert.Equal(new[] { "100300042" }, xset.Query("Location.REMARKS", new[] { "", "RemarkText='two'" }));
     }
+
+    [Fact]
+    public void PackageListNodeByNameKeepsEveryOrTermInThePackage()
+    {
+        CXSet xset = BuildWithLocations();
+        xset.LOBFilter = "AUTOP";
+        xset.Field("100300041", "PKGRefXSETID").Value = xset.LOBFilterID;
+        Recordset remarks = xset.Node("Remarks", "RemarkText='one' OR RemarkText='two'");
+        Assert.Equal(1, remarks.RecordCount);
+        Assert.Equal("100300041", remarks.Fields["XSETID"].Value.ToString());
+    }
 }
