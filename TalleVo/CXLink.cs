@@ -514,9 +514,9 @@ namespace TalleVo
 
                     if (FieldName.ToUpper().Equals("VREFXSETID"))
                     {
-                        // The node collection name is formed by adding "s" to the segment's first
-                        // part.
-                        string NodeName = mvPath.GetValue(0, XCol).ToString() + "s";
+                        // The holder node name is formed by adding "s" to the node name of the
+                        // column's path row (column XCol is filled from row XCol - 1).
+                        string NodeName = mvPath.GetValue(XCol - 1, 1).ToString() + "s";
                         string[] strArray = { "refXSetID=" + NewValue };
 
                         object[] Nodes = this.mclsXSet.Query(NodeName, strArray);

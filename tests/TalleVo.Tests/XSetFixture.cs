@@ -76,8 +76,8 @@ internal static class XSetFixture
         }
         if (bCoverage)
         {
-            Recordset coverage = Node("CovCd", DataTypeEnum.adVarChar, 10);
-            Row(coverage, COVERAGE, COVERAGES, DBNull.Value, DBNull.Value, false, "BI");
+            Recordset coverage = Node("vrefXSetID", DataTypeEnum.adInteger, 0, "CovCd", DataTypeEnum.adVarChar, 10);
+            Row(coverage, COVERAGE, COVERAGES, DBNull.Value, DBNull.Value, false, POLICY, "BI");
             Recordset coverages = Node("coverage", DataTypeEnum.adChapter, 0);
             Row(coverages, COVERAGES, DBNull.Value, POLICY, DBNull.Value, false, coverage);
             coverages.Properties["Reshape Name"].Value = "coverages";

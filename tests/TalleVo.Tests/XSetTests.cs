@@ -128,6 +128,16 @@ public class XSetTests
     }
 
     [Fact]
+    public void XLinkSetsTheReferenceFieldOfAFifthColumn()
+    {
+        CXSet xset = Build(new CXDB(), bCoverage: true);
+        CXLink link = xset.CreateXlink(":Policy,Policy:Driver::1,Policy:Driver::1,Policy:Driver::1,Policy:coverage::1");
+        new CXView().CreateRS(link, false, "CovCd.5", null);
+        link.SetXSetField("vrefXSetID", 5, DRIVER1);
+        Assert.Equal(DRIVER1, xset.Field(COVERAGE, "vrefXSetID").Value.ToString());
+    }
+
+    [Fact]
     public void DisconnectedXLinkLogsChangesAsAPlan()
     {
         CXSet xset = Build(new CXDB());
