@@ -184,9 +184,9 @@ namespace TalleVo
                             sErrMsg = "Error in Filter. Filter must be a valid ADO filter5.";
                             if (!string.IsNullOrEmpty(sFilter))
                             {
-                                // The caller's filter is wrapped in parentheses so that an OR
-                                // inside it cannot escape the refXSetID condition.
-                                rsNode.Filter = "(refXSetID=" + sReferenceXSetID + ") AND (" + sFilter + ")";
+                                // ADO takes no OR inside an AND group, so the refXSetID
+                                // condition is ANDed onto each OR term of the caller's filter.
+                                rsNode.Filter = "(refXSetID=" + sReferenceXSetID + " AND " + string.Join(") OR (refXSetID=" + sReferenceXSetID + " AND ", System.Text.RegularExpressions.Regex.Split(sFilter, " or ", System.Text.RegularExpressions.RegexOptions.IgnoreCase)) + ")";
                             }
                             else
                             {
