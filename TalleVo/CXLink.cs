@@ -525,8 +525,9 @@ namespace TalleVo
                         // the reference is created and linked as parent.
                         if (System.Convert.ToInt32(Nodes.GetUpperBound(0)) == -1)
                         {
-                            this.mclsXSet.AddNew(NodeName)["refXSetID"].Value = NewValue;
-                            string NewXSETID = Convert.ToString(this.mclsXSet.AddNew(NodeName)["XSetID"].Value);
+                            Fields NewHolder = this.mclsXSet.AddNew(NodeName);
+                            NewHolder["refXSetID"].Value = NewValue;
+                            string NewXSETID = Convert.ToString(NewHolder["XSetID"].Value);
 
                             mclsXSet.Field(Convert.ToString(mrsXMark.Fields[XCol].Value), "ParentXSetID").Value = NewXSETID;
                             mrsXMark.Fields[0].Value = NewXSETID;
