@@ -483,7 +483,7 @@ Public Class CTemplateManager
 
                         clsActivities = New CActivities(mclsAgency)
 
-                        iEntityID = entityID
+                        iEntityID = Entitydr.GetInt32(Entitydr.GetOrdinal("EntityID"))
                         sOldFilePath = mclsAgency.ResolvePath("Templates\")
 
 

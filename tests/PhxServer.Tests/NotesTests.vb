@@ -430,8 +430,11 @@ Public Class NotesTests
     Public Sub AgencyTemplatesAreMovedIntoTheEntitiesFoldersOnce()
         Dim iClientID As Integer = mclsServer.AddSession(1332, NewEmployee("Max Mover"), "TM3")
         mclsServer.Execute("Agency", "INSERT INTO XESetting (ContextLevel, ContextKey, Path, Value) VALUES (0, 0, 'MultiEntity\LE\MoveAgencyTemplates', '0')")
+        Dim iaEntities() As Integer = {NewEntity("Mover One"), NewEntity("Mover Two")}
 
         Assert.True(ServerFixture.Bag(CallOK(iClientID, TEMPLATES, 6, TemplateBag(1))).GetBoolean())
+        ' Each entity has its own templates folder.
+        Assert.All(iaEntities, Sub(i) Assert.True(Directory.Exists(Path.Combine(mclsServer.AgencyFolder, "Templates", i.ToString("000")))))
         Assert.Equal("1", mclsServer.Row("Agency", "SELECT Value FROM XESetting WHERE Path = 'MultiEntity\LE\MoveAgencyTemplates'")("Value"))
 
         ' Moved (or being moved): a later call moves nothing.
@@ -516,6 +519,10 @@ Public Class NotesTests
     Private Function NewProfile(ByVal iClass As Integer, ByVal sName As String) As Integer
         Return CInt(mclsServer.Row("Agency", "INSERT INTO Profile (ProfileClassID, Name) VALUES (@Class, @Name); " & _
             "SELECT CAST(SCOPE_IDENTITY() AS int) AS ID", "@Class", iClass, "@Name", sName)("ID"))
+    End Function
+
+    Private Function NewEntity(ByVal sName As String) As Integer
+        Return mclsServer.NewID("INSERT INTO Entity (ProfileID) VALUES (@P)", "@P", NewProfile(11, sName))
     End Function
 
     ''' <summary>A note of the owner (a company group, or none) with its text, added as the policy imports add messages.</summary>
