@@ -331,7 +331,7 @@ Partial Public Class CPolicy
             ' The last-name argument is read from the NameInfo row where the loop above stopped.
             ' The profile id returned here is the one used for the header below.
             iLocalClientProfileID = clsPolicy.CreateNewClientProfile(miEmployeeId, lEntityID, True, strCompanyCode, strPrimaryName, _
-                                                    iBranchID, iDivisionID, iDepartmentID, GetString(fldNAICCd.Fields("LName")), _
+                                                    iBranchID, iDivisionID, iDepartmentID, If(fldNAICCd Is Nothing OrElse fldNAICCd.EOF, "", GetString(fldNAICCd.Fields("LName"))), _
                                                     sAddr1, sAddr2, sCity, sState, sZip, sCounty, _
                                                     sAgencyPhone, sAgencyPhoneExt, sBusPhone, sBusPhoneExt, sEmail, _
                                                     sFax, sFaxExt, sWebPage)

@@ -307,4 +307,25 @@ Public Class ProgramTests
         Assert.Equal(320D, CDec(clsPolicy("Premium")))
     End Sub
 
+    <Fact>
+    Public Sub AcordXMLPolicyOfAnInsuredWithNoNameIsImportedForANewClientWithNoName()
+        Dim w As CWorld = NewWorld()
+        Dim clsAgency As CAgency = Agency()
+        Dim sFolder As String = NewFolder(w)
+        Dim sFile As String = Path.Combine(sFolder, "noname.xml")
+        File.WriteAllText(sFile, "<ACORD><InsuranceSvcRq><PersAutoPolicyAddRq>" & _
+            "<PolicyInfo><PolicyNo>" & w.Name & "</PolicyNo><LOBCd>AUTOP</LOBCd><NAICCd>" & w.NAIC & "</NAICCd>" & _
+            "<EffDt>2024-03-01</EffDt><ExpDt>2025-03-01</ExpDt><CurTermAmt>320</CurTermAmt></PolicyInfo>" & _
+            "<Insured></Insured>" & _
+            "</PersAutoPolicyAddRq></InsuranceSvcRq></ACORD>")
+
+        Dim eResult As enumImportAL3PolicyFileResults = New CPolicy(clsAgency, w.EmployeeID).LaunchImportXMLFile(sFile, w.GroupProfileID, _
+            New CNotify, RunningRequest(clsAgency, w, "CImportAL3PolicyFileTask"), 0, Path.Combine(sFolder, "archive"), "", w.EntityID, w.BranchID)
+
+        Assert.Equal(enumImportAL3PolicyFileResults.ipfSuccessAllProcessed, eResult)
+        Dim clsPolicy As Dictionary(Of String, Object) = mclsServer.Row("Agency", "SELECT C.Name, C.SortName, C.EntityID FROM Policy P JOIN Profile C ON C.ProfileID = P.Client_ProfileID " & _
+            "WHERE P.PolicyNo = @N AND P.CompanyNAICID = @C", "@N", w.Name, "@C", w.CompanyNAICID)
+        Assert.Equal({"", " ", CStr(w.EntityID)}, {CStr(clsPolicy("Name")), CStr(clsPolicy("SortName")), CStr(clsPolicy("EntityID"))})
+    End Sub
+
 End Class
