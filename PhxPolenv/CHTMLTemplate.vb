@@ -902,9 +902,9 @@ Public Class CHTMLTemplate
                 sPhone = Trim(Replace(Replace(Replace(Replace(Replace(Replace(sPhone, "(", ""), ")", ""), "-", ""), ".", ""), " ", ""), "?", ""))
             End If
             If Not IsNumeric(sPhone) Then
-                sNewPhone = Trim(rs.Fields(sParms(0)).Value.ToString() + "")
-                ' A value that is still not numeric is shown raw from the first parameter's
-                ' column; the jump also skips the extension.
+                sNewPhone = If(bIsValue, Trim(FieldMapping + ""), Trim(rs.Fields(sParms(0)).Value.ToString() + ""))
+                ' A value that is still not numeric is shown raw, as passed or from the first
+                ' parameter's column; the jump also skips the extension.
                 GoTo newphoneformatexit
             End If
             If Len(sPhone) > 10 And Left(sPhone, 1) = "1" Then

@@ -55,4 +55,23 @@ Public Class CHTMLGeneratorTests
 
         Assert.Contains("<td>###-##-6789</td>", sHTML)
     End Sub
+
+    <Fact>
+    Public Sub PhoneTokenWithLettersShowsItsOwnValue()
+        Dim rsTemplates As ADODB.Recordset = Recordset({"TemplateName", "TemplateHTML", "FieldMapping", "RepeatingInd"},
+            New Object() {"Contacts4A", "<td>^^Phone^^</td><td>^^PhoneExt^^</td>", "FullName,Addr1,Addr2,City,State,Zip,Phone,Fax,Web,Email,ProfileID,CommentLogo,ProfileType,PhoneExt", "False"})
+        Dim rsContact As ADODB.Recordset = Recordset({"Phone", "PhoneExt"}, New Object() {"555-1234", "ext 12"})
+
+        Dim sHTML As String = New CHTMLGenerator().GenerateHTML(CHTMLGenerator.enumHTML.eSubContact, rsTemplates, rsContact)
+
+        Assert.Contains("<td>555-1234</td><td>ext 12</td>", sHTML)
+
+        ' The XML render passes the value the same way, here from a recordset with no Phone column.
+        Dim clsTemplate As New CHTMLTemplate With {.ReturnXML = True, .Summaries = Recordset({"Name"}, New Object() {"Vehicles"}),
+            .Profile = Recordset({"TemplateHTML", "FieldMapping", "RepeatingInd"}, New Object() {"<Phone>^^PhoneHome^^</Phone>", "PhoneHome", "False"}),
+            .recordset = Recordset({"HomePhone"}, New Object() {"555-HOME"})}
+        clsTemplate.FieldNames = "HomePhone"
+
+        Assert.Equal("<Phone>555-HOME</Phone>", clsTemplate.XML)
+    End Sub
 End Class
