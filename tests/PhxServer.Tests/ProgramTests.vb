@@ -98,6 +98,19 @@ Public Class ProgramTests
         Return sFolder
     End Function
 
+    ''' <summary>Imports through AcordXMLImporter a policy of the world's company, with the insured element given.</summary>
+    Private Function ImportNewPolicyXML(ByVal w As CWorld, ByVal sInsured As String) As enumImportAL3PolicyFileResults
+        Dim clsAgency As CAgency = Agency()
+        Dim sFolder As String = NewFolder(w)
+        Dim sFile As String = Path.Combine(sFolder, "new.xml")
+        File.WriteAllText(sFile, "<ACORD><InsuranceSvcRq><PersAutoPolicyAddRq>" & _
+            "<PolicyInfo><PolicyNo>" & w.Name & "</PolicyNo><LOBCd>AUTOP</LOBCd><NAICCd>" & w.NAIC & "</NAICCd>" & _
+            "<EffDt>2024-03-01</EffDt><ExpDt>2025-03-01</ExpDt><CurTermAmt>320</CurTermAmt></PolicyInfo>" & _
+            sInsured & "</PersAutoPolicyAddRq></InsuranceSvcRq></ACORD>")
+        Return New CPolicy(clsAgency, w.EmployeeID).LaunchImportXMLFile(sFile, w.GroupProfileID, _
+            New CNotify, RunningRequest(clsAgency, w, "CImportAL3PolicyFileTask"), 0, Path.Combine(sFolder, "archive"), "", w.EntityID, w.BranchID)
+    End Function
+
     ''' <summary>An AL3 group: its name, its 3-digit length and the fields at their 1-based positions.</summary>
     Private Shared Function Group(ByVal sName As String, ByVal iLength As Integer, ByVal ParamArray oaFields() As Object) As String
         Dim ac() As Char = New String(" "c, iLength).ToCharArray()
@@ -288,19 +301,7 @@ Public Class ProgramTests
     <Fact>
     Public Sub AcordXMLPolicyOfAnInsuredNotOnFileIsImportedForANewClientOfItsName()
         Dim w As CWorld = NewWorld()
-        Dim clsAgency As CAgency = Agency()
-        Dim sFolder As String = NewFolder(w)
-        Dim sFile As String = Path.Combine(sFolder, "new.xml")
-        File.WriteAllText(sFile, "<ACORD><InsuranceSvcRq><PersAutoPolicyAddRq>" & _
-            "<PolicyInfo><PolicyNo>" & w.Name & "</PolicyNo><LOBCd>AUTOP</LOBCd><NAICCd>" & w.NAIC & "</NAICCd>" & _
-            "<EffDt>2024-03-01</EffDt><ExpDt>2025-03-01</ExpDt><CurTermAmt>320</CurTermAmt></PolicyInfo>" & _
-            "<Insured><NameInfo><NameTcd>P</NameTcd><FName>ann</FName><LName>" & w.Name & "</LName></NameInfo></Insured>" & _
-            "</PersAutoPolicyAddRq></InsuranceSvcRq></ACORD>")
-
-        Dim eResult As enumImportAL3PolicyFileResults = New CPolicy(clsAgency, w.EmployeeID).LaunchImportXMLFile(sFile, w.GroupProfileID, _
-            New CNotify, RunningRequest(clsAgency, w, "CImportAL3PolicyFileTask"), 0, Path.Combine(sFolder, "archive"), "", w.EntityID, w.BranchID)
-
-        Assert.Equal(enumImportAL3PolicyFileResults.ipfSuccessAllProcessed, eResult)
+        Assert.Equal(enumImportAL3PolicyFileResults.ipfSuccessAllProcessed, ImportNewPolicyXML(w, "<Insured><NameInfo><NameTcd>P</NameTcd><FName>ann</FName><LName>" & w.Name & "</LName></NameInfo></Insured>"))
         Dim clsPolicy As Dictionary(Of String, Object) = mclsServer.Row("Agency", "SELECT C.Name, P.Premium FROM Policy P JOIN Profile C ON C.ProfileID = P.Client_ProfileID " & _
             "WHERE P.PolicyNo = @N AND P.CompanyNAICID = @C", "@N", w.Name, "@C", w.CompanyNAICID)
         Assert.Equal("Ann " & w.Name.Substring(0, 1) & w.Name.Substring(1).ToLower(), CStr(clsPolicy("Name")))
@@ -310,19 +311,7 @@ Public Class ProgramTests
     <Fact>
     Public Sub AcordXMLPolicyOfAnInsuredWithNoNameIsImportedForANewClientWithNoName()
         Dim w As CWorld = NewWorld()
-        Dim clsAgency As CAgency = Agency()
-        Dim sFolder As String = NewFolder(w)
-        Dim sFile As String = Path.Combine(sFolder, "noname.xml")
-        File.WriteAllText(sFile, "<ACORD><InsuranceSvcRq><PersAutoPolicyAddRq>" & _
-            "<PolicyInfo><PolicyNo>" & w.Name & "</PolicyNo><LOBCd>AUTOP</LOBCd><NAICCd>" & w.NAIC & "</NAICCd>" & _
-            "<EffDt>2024-03-01</EffDt><ExpDt>2025-03-01</ExpDt><CurTermAmt>320</CurTermAmt></PolicyInfo>" & _
-            "<Insured></Insured>" & _
-            "</PersAutoPolicyAddRq></InsuranceSvcRq></ACORD>")
-
-        Dim eResult As enumImportAL3PolicyFileResults = New CPolicy(clsAgency, w.EmployeeID).LaunchImportXMLFile(sFile, w.GroupProfileID, _
-            New CNotify, RunningRequest(clsAgency, w, "CImportAL3PolicyFileTask"), 0, Path.Combine(sFolder, "archive"), "", w.EntityID, w.BranchID)
-
-        Assert.Equal(enumImportAL3PolicyFileResults.ipfSuccessAllProcessed, eResult)
+        Assert.Equal(enumImportAL3PolicyFileResults.ipfSuccessAllProcessed, ImportNewPolicyXML(w, "<Insured></Insured>"))
         Dim clsPolicy As Dictionary(Of String, Object) = mclsServer.Row("Agency", "SELECT C.Name, C.SortName, C.EntityID FROM Policy P JOIN Profile C ON C.ProfileID = P.Client_ProfileID " & _
             "WHERE P.PolicyNo = @N AND P.CompanyNAICID = @C", "@N", w.Name, "@C", w.CompanyNAICID)
         Assert.Equal({"", " ", CStr(w.EntityID)}, {CStr(clsPolicy("Name")), CStr(clsPolicy("SortName")), CStr(clsPolicy("EntityID"))})
